@@ -1,0 +1,38 @@
+Public Class SQLConn
+    Public Shared IsNodeAdded As Boolean = False
+    Public Shared SQLInstanceName, SQLUserName, SQLPassword As String
+    Public Shared SQLDB() As String
+
+    ''' <summary>
+    ''' Lists databases on SQLInstanceName, skipping the system databases and RBBACKUP, sorted by
+    ''' name. Returns Nothing when there are no rows or on any error, which is swallowed. SQLDB
+    ''' changes only on success.
+    ''' </summary>
+    Public Shared Function GetSQLDatabaseName() As String()
+        Dim ds As RBackupDAL.DataAccess
+        Dim dr As IDataReader
+        Dim strdb() As String = Nothing
+        ds = New RBackupDAL.DataAccess
+        dr = Nothing
+        Dim intDealercnt As Integer = 0
+        Try
+            ds.Provider = RBackupDAL.EnumProviders.SQL
+            ' A non-empty SQLUserName selects SQL login. Otherwise Windows authentication is used.
+            If SQLUserName <> "" Then
+                ds.ConnectionString = "Data Source=" & SQLInstanceName & ";Initial Catalog=Master;User ID=" & SQLUserName & ";Password=" & SQLPassword
+            Else
+                ds.ConnectionString = "Data Source=" & SQLInstanceName & ";Initial Catalog=Master;Integrated Security=SSPI"
+            End If
+            dr = ds.GetReader("SELECT Name FROM SYSDATABASES Where Name <> 'tempdb' AND Name <> 'master' AND Name <> 'model' AND Name <> 'RBBACKUP' AND Name <> 'msdb' order by Name")
+            Do While dr.Read()
+                ReDim Preserve strdb(intDealercnt)
+                strdb(intDealercnt) = dr("Name")
+                intDealercnt = intDealercnt + 1
+            Loop
+            dr.Close()
+            SQLDB = strdb
+        Catch ex As Exception
+        End Try
+        Return strdb
+    End Function
+End Class

@@ -1,0 +1,1114 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Data;
+using System.Data.OleDb;
+using System.Data.SqlClient;
+using System.Diagnostics;
+using System.Drawing;
+using System.Runtime.InteropServices.ComTypes;
+using System.Security.AccessControl;
+using System.Security.Principal;
+using System.Threading;
+using System.Windows.Forms;
+using GlacialComponents.Controls;
+using GlacialComponents.Controls.Painters;
+using NGDataManager;
+using NGRestore.Exchange;
+using NGRestore.MSSQL;
+using NGRestore.MSSQL.Exceptions;
+using RBSBackupAgent;
+using BrilerenSystemLib;
+using BrilerenSystemLib.Common;
+using BrilerenSystemLib.Config;
+using BrilerenSystemLib.Const;
+using BrilerenSystemLib.Const.Constants;
+using BrilerenSystemLib.DataBase;
+using BrilerenSystemLib.Logs;
+using BrilerenSystemLib.Util;
+using RestoreAgent.MailRestoreMgr;
+using SharePointRestore;
+using BrilerenSystemLib.ManualBackup;
+using Restore.UIControls;
+
+namespace Restore.UIControls
+{
+    public partial class RestoreUIControl : System.Windows.Forms.UserControl
+	{
+		public delegate void UpdateFileInfo(cRestore cRest);
+		
+		public delegate void DelSearchFinished();
+
+        public delegate System.Data.DataTable LoadDataFiles(string sQuery);
+
+        public delegate void FileFinishRestore(long lngFileID);
+
+        public delegate void UpdateStatus(string strMessage);
+
+        public delegate void LoadFiles(string sQuery);
+
+        public delegate void AddItemDelegate(string strRootNode, string strNode, cRestore cRest);
+
+        public delegate void IdleDelegate();
+
+        static public colRestore cTmpColRest = new colRestore();
+        static public System.Data.DataTable dtNTFSPermission = new System.Data.DataTable();
+        static public string sClientTempPath = "";
+        static bool bFirstRun = true;
+        public static int iPermAdd = 0;
+        public static int iPermSub = 0;
+
+        public delegate void BindGridItems(string sPath, bool status, string strMask);
+
+        public delegate void AddNodeToTreeViewDelegate(string subPathAgg, string value);
+
+		/// <summary>
+		/// Timer-driven retry pass. The bOperationinProgress flag is the re-entrancy guard: a tick
+		/// that lands while the previous one is still running returns at once, and the flag is
+		/// cleared again at the end of the body even after a caught exception.
+		/// </summary>
+		private void tmrRetryRestore_Tick(object sender, EventArgs e)
+		{
+            if (!bOperationinProgress)
+            {
+                // Setting RetryFailedFiles before any item is refreshed makes UpdateProgressItem
+                // also call UpdateErrorProgressItem for failed entries during this pass.
+                Manager.RetryFailedFiles = true;
+                bOperationinProgress = true;
+                if (!bLoginStatus)
+                    bLoginStatus = DoLogin(true);
+                cRestoreList.FTPConnected();
+
+                // The FTPConnected call above is expected to set Manager.bSReConnect. When that
+                // flag is false the whole retry is abandoned, and only tmrRestore is switched off
+                // here; tmrRetryRestore itself keeps ticking.
+                if (!Manager.bSReConnect)
+                {
+                    AddStatus("Failed to connect to server");
+                    cRestoreList.Logout();
+                    cRestoreList.ReleaseFTPComponent();
+                    UpdateAllItems();
+                    tmrRestore.Enabled = false;
+                    // This early return skips the reset at the end of the method, so the guard
+                    // flag has to be cleared here or every later tick would be ignored.
+                    bOperationinProgress = false;
+                    return;
+                }
+
+                try
+                {
+                    // A cancel takes priority over any pending work. Manager.CanClose is raised
+                    // only after the logout and the release of the FTP component.
+                    if (Manager.ProcessCancelled)
+                    {
+                        cRestoreList.Logout();
+                        Manager.CanClose = true;
+                        cRestoreList.ReleaseFTPComponent();
+                        OnCancelled(e);
+                    }
+                    else if (cRestoreList.Count > 0)
+                    {
+                        // Downloads are still owed while either the normal or the base counters
+                        // are short of their totals. Errors count as settled, so a file that
+                        // failed once is not fetched again by this check.
+                        if ((cRestoreList.DownloadDoneCount + cRestoreList.DownloadErrorCount) < cRestoreList.Count
+                            || (cRestoreList.BaseDownloadDoneCount + cRestoreList.BaseDownloadErrorCount) < cRestoreList.BaseCount)
+                        {
+                            // Only one download runs at a time. DownloadinProgress is set here
+                            // before the work item is queued and is expected to be cleared by the
+                            // worker.
+                            if (!cRestoreList.DownloadinProgress)
+                            {
+                                cRestItem = cRestoreList.getNextFile_Retry();
+                                if (cRestItem != null)
+                                {
+                                    fArgs = new FileEventArgs(cRestItem);
+                                    OnFileInfoRequested(fArgs);
+                                }
+
+                                if (bLoadCustom)
+                                    AddStatus(GetIniFileString(langfile, "restore", "Msg2", "Restore in Progress..."));
+                                else
+                                    AddStatus("Restore in Progress...");
+
+                                // Base downloads are always drained before the normal retry queue
+                                // is consulted, so a file's base is fetched before anything that
+                                // depends on it.
+                                if ((cRestoreList.BaseDownloadDoneCount + cRestoreList.BaseDownloadErrorCount) < cRestoreList.BaseCount)
+                                {
+                                    cRestItem = cRestoreList.getNextBaseDownload();
+                                    if (cRestItem != null)
+                                    {
+                                        cRestoreList.DownloadinProgress = true;
+                                        cRestoreList.RestoreClass = cRestItem;
+                                        cRestoreList.UpdateLocations(cRestItem.SubFolder, cRestItem.StoreName);
+                                        // Local and cloud stores skip the login entirely. A server
+                                        // store with bSkipServerAuth set queues nothing, but the
+                                        // busy flag stays set, which leaves the item to the worker
+                                        // state as it stands.
+                                        if (cRestoreList.bLocal || cRestoreList.bCloud)
+                                        {
+                                            ThreadPool.QueueUserWorkItem(new WaitCallback(cRestoreList.RestoreBaseFTP), state);
+                                        }
+                                        else if (!cRestoreList.bSkipServerAuth)
+                                        {
+                                            if (!bLoginStatus)
+                                                bLoginStatus = DoLogin(true);
+                                            if (cRestoreList.FTPConnected())
+                                            {
+                                                ThreadPool.QueueUserWorkItem(new WaitCallback(cRestoreList.RestoreBaseFTP), state);
+                                            }
+                                            else
+                                            {
+                                                // When the connection is down the busy flag is
+                                                // cleared so the next tick can try again, and the
+                                                // session is torn down and rebuilt through a logout
+                                                // followed by a login.
+                                                AddStatus("Unable to connect to server..");
+                                                cRestoreList.DownloadinProgress = false;
+                                                // The results of these DoLogin calls are not stored,
+                                                // so bLoginStatus keeps whatever value it had
+                                                // before.
+                                                DoLogin(false);
+                                                DoLogin(true);
+                                                cRestoreList.FTPConnected();
+                                            }
+                                        }
+                                        Manager.WriteLog("Retrying - " + cRestItem.FileName);
+                                        UpdateProgressItem(cRestItem);
+                                    }
+                                }
+                                else
+                                {
+                                    cRestItem = cRestoreList.getNextDownload_Retry();
+                                    if (cRestItem != null)
+                                    {
+                                        cRestoreList.DownloadinProgress = true;
+                                        cRestoreList.RestoreClass = cRestItem;
+                                        cRestoreList.UpdateLocations(cRestItem.SubFolder, cRestItem.StoreName);
+                                        if (cRestoreList.bLocal || cRestoreList.bCloud)
+                                        {
+                                            ThreadPool.QueueUserWorkItem(new WaitCallback(cRestoreList.RestoreFTP), state);
+                                        }
+                                        else if (!cRestoreList.bSkipServerAuth)
+                                        {
+                                            if (!bLoginStatus)
+                                                bLoginStatus = DoLogin(true);
+                                            if (cRestoreList.FTPConnected())
+                                            {
+                                                ThreadPool.QueueUserWorkItem(new WaitCallback(cRestoreList.RestoreFTP), state);
+                                            }
+                                            else
+                                            {
+                                                AddStatus("Unable to connect to server..");
+                                                cRestoreList.DownloadinProgress = false;
+                                                DoLogin(false);
+                                                DoLogin(true);
+                                                cRestoreList.FTPConnected();
+                                            }
+                                        }
+                                        Manager.WriteLog("Retrying - " + cRestItem.FileName);
+                                        // RetryDone is set only on normal downloads, not on base
+                                        // downloads, so the normal retry queue can tell which
+                                        // files it has already handed out again.
+                                        cRestItem.RetryDone = true;
+                                        UpdateProgressItem(cRestItem);
+                                    }
+                                }
+                            }
+                        }
+
+                        // Extraction trails the downloads. One extraction is started per tick
+                        // while fewer files are extracted or failed than downloaded or failed.
+                        if ((cRestoreList.RestoreDoneCount + cRestoreList.RestoreErrorCount) < (cRestoreList.DownloadDoneCount + cRestoreList.DownloadErrorCount))
+                        {
+                            try
+                            {
+                                // Nothing is started while a blocking decryption is running. The
+                                // check is repeated on the next tick, and any failure in
+                                // StartRestore is swallowed so the tick still completes.
+                                if (!Manager.bBlockingDecryption)
+                                {
+                                    cRestoreList.IncrementExtractCount();
+                                    StartRestore();
+                                }
+                            }
+                            catch (Exception)
+                            {
+                            }
+                        }
+                        else if ((cRestoreList.RestoreDoneCount + cRestoreList.RestoreErrorCount) > 0
+                            && (cRestoreList.RestoreDoneCount + cRestoreList.RestoreErrorCount) == (cRestoreList.DownloadDoneCount + cRestoreList.DownloadErrorCount)
+                            && (cRestoreList.DownloadDoneCount + cRestoreList.DownloadErrorCount) >= cRestoreList.Count)
+                        {
+                            Manager.WriteLog("Step 2");
+                            // Mail-server restores run once, after every file has been extracted.
+                            // bExchRestoreinProgress stops a later tick from starting them a
+                            // second time, and it also holds back completion until it is cleared.
+                            if (cRestoreList.ExchRestoreCount() > 0 && !bExchRestoreinProgress)
+                            {
+                                bExchRestoreinProgress = true;
+                                ExchangeRestore();
+                            }
+                            else if (cRestoreList.ExchRestoreCount() == 0 && !bExchRestoreinProgress
+                                && (cRestoreList.DownloadDoneCount + cRestoreList.DownloadErrorCount) >= cRestoreList.Count)
+                            {
+                                UpdateAllItems();
+                                if (!bSilentInterface)
+                                    tabRestoreProgress.Show();
+                                OnRestoreFinished();
+
+                                // An error in the mail-server restore alone is enough to report
+                                // the run as completed with errors, even when the file restore
+                                // itself had no failures.
+                                if (cRestoreList.RestoreErrorCount > 0 || hasExchangeRestoreErrors)
+                                {
+                                    if (hasExchangeRestoreErrors)
+                                        Manager.WriteLog("ExchangeRestoreErrors - " + hasExchangeRestoreErrors.ToString(), 3);
+
+                                    Manager.WriteLog("---------------------------------------------------------------------------------------------", 0);
+                                    Manager.WriteLog("Files Selected      : " + cRestoreList.Count.ToString() + " file(s)", 0);
+                                    Manager.WriteLog("Files Restored      : " + cRestoreList.RestoreDoneCount.ToString() + " file(s)", 0);
+                                    if (cRestoreList.RestoreErrorCount > 0)
+                                        Manager.WriteLog("Files Failed        : " + cRestoreList.RestoreErrorCount.ToString() + " file(s)", 0);
+                                    // A size mismatch is logged but does not by itself send the
+                                    // run down the error path.
+                                    if (cRestoreList.SizeMismatchCount > 0)
+                                        Manager.WriteLog("Files Size Mismatch : " + cRestoreList.SizeMismatchCount.ToString() + " file(s)", 0);
+                                    Manager.WriteLog("---------------------------------------------------------------------------------------------", 0);
+
+                                    if (bLoadCustom)
+                                        AddStatus(GetIniFileString(langfile, "restore", "Msg3", "Restore Completed With Errors."));
+                                    else
+                                        AddStatus("Restore Completed With Errors.");
+
+                                    // The logout is skipped while a download worker is still
+                                    // active, so that its connection is not pulled away
+                                    // mid-transfer.
+                                    if (cRestoreList.FTPConnected() && !cRestoreList.DownloadinProgress)
+                                        cRestoreList.Logout();
+                                }
+                                else
+                                {
+                                    if (bLoadCustom)
+                                        AddStatus(GetIniFileString(langfile, "restore", "RestoreCompleted", "Restore Complete."));
+                                    else
+                                        AddStatus("Restore Complete.");
+
+                                    // Permission files are restored only after an error-free run.
+                                    RestorePermissionFiles();
+                                    if (cRestoreList.FTPConnected() && !cRestoreList.DownloadinProgress)
+                                        cRestoreList.Logout();
+                                }
+
+                                // Turning this timer off ends the retry cycle. The completion
+                                // block can run only once, because the flag is cleared and no
+                                // further tick follows.
+                                tmrRetryRestore.Enabled = false;
+                                EnableControls(true);
+                                if (!bSilentInterface)
+                                {
+                                    btnList.Enabled = true;
+                                    btnRestore.Enabled = true;
+                                }
+
+                                // The flag is cleared after the notice so that a restart prompt is
+                                // shown once per system-state restore.
+                                if (Manager.bSysStateRestoreCompleted)
+                                {
+                                    if (bSilentInterface)
+                                        Manager.WriteLog("The Machine has to be restarted for the System State Restore to take effect.", 0);
+                                    else
+                                        MessageBox.Show("The Machine has to be restarted for the System State Restore to take effect.", "System State Restore", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
+                                    Manager.bSysStateRestoreCompleted = false;
+                                }
+                            }
+                        }
+                        UpdateAllItems();
+                    }
+                    UpdateAllItems();
+                }
+                catch (Exception excp)
+                {
+                    Manager.WriteLog("Error in Timer_Event, Error: " + excp.Message, 0);
+                }
+                bOperationinProgress = false;
+            }
+        }
+
+        /// <summary>
+        /// Starts the first pass: it requests info for the next file and then hands one download to
+        /// a worker. It has the same shape as the retry tick but uses the non-retry queues, and its
+        /// cRestoreColl argument is not read.
+        /// </summary>
+        private void RestoreLoop(colRestore cRestoreColl)
+        {
+            try
+            {
+                cRestItem = cRestoreList.getNextFile();
+                if (cRestItem != null)
+                {
+                    fArgs = new FileEventArgs(cRestItem);
+                    OnFileInfoRequested(fArgs);
+                }
+
+                if (bLoadCustom)
+                    AddStatus(GetIniFileString(langfile, "restore", "Msg2", "Restore in Progress..."));
+                else
+                    AddStatus("Restore in Progress...");
+
+                // As in the retry path, base downloads are always queued ahead of normal
+                // downloads.
+                if ((cRestoreList.BaseDownloadDoneCount + cRestoreList.BaseDownloadErrorCount) < cRestoreList.BaseCount)
+                {
+                    cRestItem = cRestoreList.getNextBaseDownload();
+                    if (cRestItem != null)
+                    {
+                        cRestoreList.DownloadinProgress = true;
+                        cRestoreList.RestoreClass = cRestItem;
+                        cRestoreList.UpdateLocations(cRestItem.SubFolder, cRestItem.StoreName);
+                        if (cRestoreList.bLocal || cRestoreList.bCloud)
+                        {
+                            ThreadPool.QueueUserWorkItem(new WaitCallback(cRestoreList.RestoreBaseFTP), state);
+                        }
+                        else if (!cRestoreList.bSkipServerAuth)
+                        {
+                            if (!bLoginStatus)
+                                bLoginStatus = DoLogin(true);
+                            if (cRestoreList.FTPConnected())
+                            {
+                                ThreadPool.QueueUserWorkItem(new WaitCallback(cRestoreList.RestoreBaseFTP), state);
+                            }
+                            else
+                            {
+                                // The busy flag is cleared so the next call can pick the item up
+                                // again. The login results here are discarded.
+                                AddStatus("Unable to connect to server..");
+                                cRestoreList.DownloadinProgress = false;
+                                DoLogin(false);
+                                DoLogin(true);
+                                cRestoreList.FTPConnected();
+                            }
+                        }
+                        UpdateProgressItem(cRestItem);
+                    }
+                }
+                else
+                {
+                    cRestItem = cRestoreList.getNextDownload();
+                    if (cRestItem != null)
+                    {
+                        cRestoreList.DownloadinProgress = true;
+                        cRestoreList.RestoreClass = cRestItem;
+                        cRestoreList.UpdateLocations(cRestItem.SubFolder, cRestItem.StoreName);
+                        if (cRestoreList.bLocal || cRestoreList.bCloud)
+                        {
+                            ThreadPool.QueueUserWorkItem(new WaitCallback(cRestoreList.RestoreFTP), state);
+                        }
+                        else if (!cRestoreList.bSkipServerAuth)
+                        {
+                            if (!bLoginStatus)
+                                bLoginStatus = DoLogin(true);
+                            if (cRestoreList.FTPConnected())
+                            {
+                                ThreadPool.QueueUserWorkItem(new WaitCallback(cRestoreList.RestoreFTP), state);
+                            }
+                            else
+                            {
+                                AddStatus("Unable to connect to server..");
+                                cRestoreList.DownloadinProgress = false;
+                                DoLogin(false);
+                                DoLogin(true);
+                                cRestoreList.FTPConnected();
+                            }
+                        }
+                        UpdateProgressItem(cRestItem);
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                Manager.WriteLog("Excp(RestoreLoop) - " + ex.Message.ToString());
+            }
+        }
+
+
+
+        /// <summary>
+        /// Refreshes every row, marks extracted files as restored in the catalog, and drops
+        /// finished rows, meaning any status at or above RS_EXTRACTED. It does nothing in silent
+        /// mode.
+        /// </summary>
+        private void UpdateAllItems()
+		{			
+			if(!bSilentInterface)
+			{
+				GLItem item = null;
+				cRestore cTmpRest;
+				ArrayList DeleteGLItem = new ArrayList();
+                // A re-entrancy guard, needed because the tick calls this several times and calls
+                // can overlap through message pumping.
+                if (!bUpdateAllItemRunning)
+                {
+                    bUpdateAllItemRunning = true;
+                    foreach (GLItem item1 in ProgressGLList.Items)
+                    {
+                        item = item1;
+                        cTmpRest = (cRestore)item.Tag;
+                        UpdateProgressItem(cTmpRest, item);
+
+                        // This relies on the numeric order of RestoreStatus: every status from
+                        // RS_EXTRACTED upward counts as finished and leaves the list. Only
+                        // RS_EXTRACTED itself is written to the catalog as restored.
+                        if (cTmpRest.Status >= (int)Manager.RestoreStatus.RS_EXTRACTED)
+                        {
+                            if (cTmpRest.Status == (int)Manager.RestoreStatus.RS_EXTRACTED)
+                            {
+                                MarkFileRestored(cTmpRest.RcdID);
+                            }
+
+                            DeleteGLItem.Add(item);
+                        }
+                    }
+
+                    // Rows are collected first and removed afterwards, because removing them while
+                    // enumerating Items would break the foreach.
+                    if (DeleteGLItem.Count > 0)
+                    {
+                        foreach (GLItem item1 in DeleteGLItem)
+                            ProgressGLList.Items.Remove(item1);
+                    }
+
+                    // The two summary rows "Files" and "Bytes" are created on the first call and
+                    // updated in place after that. On creation the error column, SubItems[3], is
+                    // left blank until the next refresh.
+                    if (RProgressGLList.Items.Count > 0)
+                    {
+                        foreach (GLItem item1 in RProgressGLList.Items)
+                        {
+                            item = item1;
+                            if (item.Text == "Files")
+                            {
+                                item.SubItems[1].Text = cRestoreList.FileCount.ToString();
+                                item.SubItems[2].Text = cRestoreList.RestoreDoneCount.ToString();
+
+                                item.SubItems[3].Text = cRestoreList.RestoreErrorCount.ToString();
+                            }
+                            else if (item.Text == "Bytes")
+                            {
+                                item.SubItems[1].Text = Manager.FileSize(cRestoreList.RestoreSize);
+                                item.SubItems[2].Text = Manager.FileSize(cRestoreList.RestoredSize);
+                                item.SubItems[3].Text = Manager.FileSize(cRestoreList.NotRestoredSize);
+                            }
+                        }
+                    }
+                    else
+                    {
+                        item = RProgressGLList.Items.Add("Files");
+                        item.SubItems[1].Text = cRestoreList.FileCount.ToString();
+                        item.SubItems[2].Text = cRestoreList.RestoreDoneCount.ToString();
+                        item = RProgressGLList.Items.Add("Bytes");
+                        item.SubItems[1].Text = Manager.FileSize(cRestoreList.RestoreSize);
+                        item.SubItems[2].Text = Manager.FileSize(cRestoreList.RestoredSize);
+                    }
+                    bUpdateAllItemRunning = false;
+                }
+
+			}
+		}		
+		
+		/// <summary>
+		/// Finds or adds the row for cRest by reference equality on its Tag and then redraws its
+		/// columns. It does nothing in silent mode.
+		/// </summary>
+		private void UpdateProgressItem(cRestore cRest)
+		{
+			if (!bSilentInterface)
+			{
+				bool bFound = false;
+				int divisor = 0;
+				int iValue = 0;
+				GLItem item1 = null;
+
+				foreach (GLItem item in ProgressGLList.Items)
+				{
+					item1 = item as GLItem;
+					cRestore cTmpRest = (cRestore)item1.Tag;
+					if (cTmpRest == cRest)
+					{
+						bFound = true;
+						break;
+					}
+				}
+				if(!bFound)
+				{
+					item1 = ProgressGLList.Items.Add(FileNameOnly(cRest.FileName));
+					item1.SubItems[1].Text = FilePath(cRest.FileName);
+					item1.Tag = cRest;
+				}
+				
+				item1.SubItems[2].Text = Manager.FileSize(cRest.OrigSize);
+				if(cRest.Status == (int)Manager.RestoreStatus.RS_NONE)
+				{
+                    if (bLoadCustom)
+                    {
+                        item1.SubItems[3].Text = GetIniFileString(langfile, "restore", "Initializing", "Initializing");
+                    }
+                    else
+                    {
+                        item1.SubItems[3].Text = "Initializing";
+                    }
+				}
+				else if(cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOADING || cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOADED)
+				{
+                    if (bLoadCustom)
+                    {
+                        item1.SubItems[3].Text = GetIniFileString(langfile, "restore", "Download", "Download");
+                    }
+                    else
+                    {
+                        item1.SubItems[3].Text = "Download";
+                    }
+				}
+				else if(cRest.Status == (int)Manager.RestoreStatus.RS_EXTRACTING || cRest.Status == (int)Manager.RestoreStatus.RS_EXTRACTED)
+				{
+                    if (bLoadCustom)
+                    {
+                        item1.SubItems[3].Text = GetIniFileString(langfile, "restore", "Extract", "Extract");
+                    }
+                    else
+                    {
+                        item1.SubItems[3].Text = "Extract";
+                    }
+				}
+				else if(cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOAD_FAILED || cRest.Status == (int)Manager.RestoreStatus.RS_RESTORE_FAILED)
+				{
+					item1.SubItems[3].Text = "Error in process";
+					if(Manager.RetryFailedFiles == true)
+					{
+						UpdateErrorProgressItem(cRest);
+					}
+				}
+				// Percent for the current phase. The download phase measures against the prepared
+				// sizes. Extraction measures against prepared plus original sizes, while it checks
+				// only the original sizes for zero.
+				if(cRest.Status == (int)Manager.RestoreStatus.RS_NONE)
+				{
+					divisor = 0;
+				}
+				else if (cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOADING)
+				{	
+					// With no prepared size the percentage is 100 only when nothing has been
+					// downloaded yet. Otherwise divisor stays 0.
+					if((cRest.PrepSize + cRest.bPrepSize) > 0) 
+					{
+						// If TotalDownload and the sizes are integral, the division truncates
+						// before the multiplication by 100, so anything below the full amount
+						// gives 0. For example, 500 / 1000 * 100 = 0. With floating-point values
+						// the same figures give 50.
+						divisor = Convert.ToInt32(cRest.TotalDownload / (cRest.PrepSize + cRest.bPrepSize) * 100);
+					}
+					else if(cRest.TotalDownload <= 0)
+					{
+						divisor = 100;
+					}
+				}
+				else if (cRest.Status == (int)Manager.RestoreStatus.RS_EXTRACTING)
+				{
+					if((cRest.OrigSize + cRest.bOrigSize) > 0)
+						divisor = Convert.ToInt32(cRest.TotalExtract / (cRest.PrepSize + cRest.bPrepSize + cRest.OrigSize + cRest.bOrigSize) * 100);
+					else if(cRest.TotalExtract <= 0)
+					{
+						divisor = 100;
+					}
+				}
+				else if (cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOADED || cRest.Status == (int)Manager.RestoreStatus.RS_EXTRACTED || cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOAD_FAILED)
+				{
+					divisor = 100;
+				}
+
+				// Clamped to 0..100 so that overshooting counters never show more than 100
+				// percent.
+				if(divisor > 100) {iValue = 100;} else if(divisor < 0) {iValue = 0;} else {iValue = divisor;}
+
+				if(cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOADING || cRest.Status == (int)Manager.RestoreStatus.RS_EXTRACTING)
+				{
+					item1.SubItems[4].Text = "(" + iValue + "%) " + cRest.SubStatus;						
+				}
+				else if(cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOADED || cRest.Status == (int)Manager.RestoreStatus.RS_EXTRACTED)
+				{
+					if(cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOADED)
+                    {
+                        if (bLoadCustom)
+                        {
+                            item1.SubItems[4].Text = GetIniFileString(langfile, "restore", "DownloadCompleted", "Download Completed");
+                        }
+                        else
+                        {
+                            item1.SubItems[4].Text = "Download Completed.";
+                        }
+
+                    }
+					else
+                    {
+                        if (bLoadCustom)
+                        {
+                            item1.SubItems[4].Text = GetIniFileString(langfile, "restore", "RestoreCompleted", "Restore Completed");
+                        }
+                        else
+                        {
+                            item1.SubItems[4].Text = "Restore Completed.";
+                        }
+                    }
+				}
+				else
+				{
+					item1.SubItems[4].Text = cRest.SubStatus;
+				}
+			}
+        }
+
+        /// <summary>
+        /// Same as the overload above, except that when the caller already holds the row, it is
+        /// found by its index instead of by searching on the Tag.
+        /// </summary>
+        private void UpdateProgressItem(cRestore cRest, GLItem currentItem)
+        {
+            if (!bSilentInterface)
+            {
+                bool bFound = false;
+                int divisor = 0;
+                int iValue = 0;
+                int itemIndex = 0;
+                GLItem item1 = null;
+
+                if (currentItem == null)
+                {
+                    foreach (GLItem item in ProgressGLList.Items)
+                    {
+                        item1 = item as GLItem;
+                        cRestore cTmpRest = (cRestore)item1.Tag;
+                        if (cTmpRest == cRest)
+                        {
+                            bFound = true;
+                            break;
+                        }
+                    }
+                    if (!bFound)
+                    {
+                        item1 = ProgressGLList.Items.Add(FileNameOnly(cRest.FileName));
+                        item1.SubItems[1].Text = FilePath(cRest.FileName);
+                        item1.Tag = cRest;
+                    }
+                }
+                else
+                {
+                    // FindItemIndex is assumed to find currentItem. This overload is only called
+                    // with rows taken from ProgressGLList itself.
+                    itemIndex = ProgressGLList.Items.FindItemIndex(currentItem);
+                    item1 = ProgressGLList.Items[itemIndex];
+                }
+
+                item1.SubItems[2].Text = Manager.FileSize(cRest.OrigSize);
+                if (cRest.Status == (int)Manager.RestoreStatus.RS_NONE)
+                {
+                    if (bLoadCustom)
+                    {
+                        item1.SubItems[3].Text = GetIniFileString(langfile, "restore", "Initializing", "Initializing");
+                    }
+                    else
+                    {
+                        item1.SubItems[3].Text = "Initializing";
+                    }
+                }
+                else if (cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOADING || cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOADED)
+                {
+                    if (bLoadCustom)
+                    {
+                        item1.SubItems[3].Text = GetIniFileString(langfile, "restore", "Download", "Download");
+                    }
+                    else
+                    {
+                        item1.SubItems[3].Text = "Download";
+                    }
+                }
+                else if (cRest.Status == (int)Manager.RestoreStatus.RS_EXTRACTING || cRest.Status == (int)Manager.RestoreStatus.RS_EXTRACTED)
+                {
+                    if (bLoadCustom)
+                    {
+                        item1.SubItems[3].Text = GetIniFileString(langfile, "restore", "Extract", "Extract");
+                    }
+                    else
+                    {
+                        item1.SubItems[3].Text = "Extract";
+                    }
+                }
+                else if (cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOAD_FAILED || cRest.Status == (int)Manager.RestoreStatus.RS_RESTORE_FAILED)
+                {
+                    item1.SubItems[3].Text = "Error in process";
+                    if (Manager.RetryFailedFiles == true)
+                    {
+                        UpdateErrorProgressItem(cRest);
+                    }
+                }
+
+                if (cRest.Status == (int)Manager.RestoreStatus.RS_NONE)
+                {
+                    divisor = 0;
+                }
+                else if (cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOADING)
+                {
+                    if ((cRest.PrepSize + cRest.bPrepSize) > 0)
+                    {
+                        divisor = Convert.ToInt32(cRest.TotalDownload / (cRest.PrepSize + cRest.bPrepSize) * 100);
+                    }
+                    else if (cRest.TotalDownload <= 0)
+                    {
+                        divisor = 100;
+                    }
+                }
+                else if (cRest.Status == (int)Manager.RestoreStatus.RS_EXTRACTING)
+                {
+                    if ((cRest.OrigSize + cRest.bOrigSize) > 0)
+                        divisor = Convert.ToInt32(cRest.TotalExtract / (cRest.PrepSize + cRest.bPrepSize + cRest.OrigSize + cRest.bOrigSize) * 100);
+                    else if (cRest.TotalExtract <= 0)
+                    {
+                        divisor = 100;
+                    }
+                }
+                else if (cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOADED || cRest.Status == (int)Manager.RestoreStatus.RS_EXTRACTED || cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOAD_FAILED)
+                {
+                    divisor = 100;
+                }
+
+                if (divisor > 100) { iValue = 100; } else if (divisor < 0) { iValue = 0; } else { iValue = divisor; }
+
+                if (cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOADING || cRest.Status == (int)Manager.RestoreStatus.RS_EXTRACTING)
+                {
+                    item1.SubItems[4].Text = "(" + iValue + "%) " + cRest.SubStatus;
+                }
+                else if (cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOADED || cRest.Status == (int)Manager.RestoreStatus.RS_EXTRACTED)
+                {
+                    if (cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOADED)
+                    {
+                        if (bLoadCustom)
+                        {
+                            item1.SubItems[4].Text = GetIniFileString(langfile, "restore", "DownloadCompleted", "Download Completed");
+                        }
+                        else
+                        {
+                            item1.SubItems[4].Text = "Download Completed.";
+                        }
+
+                    }
+                    else
+                    {
+                        if (bLoadCustom)
+                        {
+                            item1.SubItems[4].Text = GetIniFileString(langfile, "restore", "RestoreCompleted", "Restore Completed");
+                        }
+                        else
+                        {
+                            item1.SubItems[4].Text = "Restore Completed.";
+                        }
+                    }
+                }
+                else
+                {
+                    item1.SubItems[4].Text = cRest.SubStatus;
+                }
+
+            }
+        }
+
+        /// <summary>
+        /// Sets the catalog row to status 3 and clears its restore mark. It returns false on any
+        /// failure, including a DBType other than 0 (OLE DB) or 1 (SQL Server), which leaves status
+        /// untouched.
+        /// </summary>
+        private bool UpdateStatusForSizeMismatch(long lngFileID)
+        {
+            Manager.WriteLog("CALLING UpdateStatusForSizeMismatch()...");
+            bool status = false;
+            string sqlSelect = "";
+            try
+            {
+                // The ID is a long and is concatenated straight into the SQL, so no quoting is
+                // involved.
+                sqlSelect = "UPDATE [Catalog] Set [Status] = 3, [Restore] = 0 Where [ID] = " + lngFileID;
+                Manager.WriteLog("QUERY - " + sqlSelect);
+                if (Manager.DBType == 0)
+                {
+                    try
+                    {
+                        using (OleDbConnection m_Connection = new OleDbConnection(_ConnString))
+                        {
+                            OleDbCommand cmd = new OleDbCommand(sqlSelect, m_Connection);
+                            m_Connection.Open();
+                            cmd.ExecuteNonQuery();
+                            status = true;
+                            m_Connection.Close();
+                            cmd = null;
+                        }
+                    }
+                    catch (Exception)
+                    {
+                        status = false;
+                    }
+                }
+                else if (Manager.DBType == 1)
+                {
+                    try
+                    {
+                        using (SqlConnection m_Connection = new SqlConnection(_ConnString))
+                        {
+                            SqlCommand cmd = new SqlCommand(sqlSelect, m_Connection);
+                            m_Connection.Open();
+                            cmd.ExecuteNonQuery();
+                            status = true;
+                            m_Connection.Close();
+                            cmd = null;
+                        }
+                    }
+                    catch (Exception)
+                    {
+                        status = false;
+                    }
+                }
+            }
+            catch (Exception)
+            {
+                status = false;
+            }
+            return status;
+        }
+
+        private void EnableControls(bool bStatus)
+        {
+            btnList.Enabled = bStatus;
+            btnAdd.Enabled = bStatus;
+            btnSearch.Enabled = bStatus;
+            btnChange.Enabled = bStatus;
+            chkRestoreAll.Enabled = bStatus;
+            chkLatest.Enabled = bStatus;
+            chkShowPermission.Enabled = bStatus;
+            chkRestorePermissionFile.Enabled = bStatus;
+            dtpFrom.Enabled = bStatus;
+            dtpTo.Enabled = bStatus;
+            cmbDate.Enabled = bStatus;
+            cmbBackupset.Enabled = bStatus;
+            cmbBackupLocation.Enabled = bStatus;
+            txtSearchString.Enabled = bStatus;
+            btnRestore.Enabled = bStatus; 
+        }
+
+        /// <summary>
+        /// Clears both restore marks, 1 and -1, across the whole catalog. The connection string is
+        /// built first if it is empty. Failures are only logged.
+        /// </summary>
+        private void ClearMarkedFiles()
+        {
+            Manager.WriteLog("CALLING ClearMarkedFiles()...");
+            string sqlSelect = "";
+            try
+            {
+                sqlSelect = "UPDATE [Catalog] Set [Restore] = 0 WHERE (([Restore] = 1) OR ([Restore] = -1))";
+                Manager.WriteLog("QUERY - " + sqlSelect);
+                if (String.IsNullOrEmpty(_ConnString))
+                    InitiateConnection();
+                if (Manager.DBType == 0)
+                {
+                    try
+                    {
+                        using (OleDbConnection m_Connection = new OleDbConnection(_ConnString))
+                        {
+                            OleDbCommand cmd = new OleDbCommand(sqlSelect, m_Connection);
+                            m_Connection.Open();
+                            cmd.ExecuteNonQuery();
+                            m_Connection.Close();
+                            cmd = null;
+                        }
+                    }
+                    catch (Exception excp)
+                    {
+                        Manager.WriteLog("Excp(ClearMarkedFiles) - " + excp.Message.ToString(), 0);
+                    }
+                }
+                else if (Manager.DBType == 1)
+                {
+                    try
+                    {
+                        using (SqlConnection m_Connection = new SqlConnection(_ConnString))
+                        {
+                            SqlCommand cmd = new SqlCommand(sqlSelect, m_Connection);
+                            m_Connection.Open();
+                            cmd.ExecuteNonQuery();
+                            m_Connection.Close();
+                            cmd = null;
+                        }
+                    }
+                    catch (Exception excp)
+                    {
+                        Manager.WriteLog("Excp(ClearMarkedFiles) - " + excp.Message.ToString(), 0);
+                    }
+                }
+            }
+            catch (Exception excpmain)
+            {
+                Manager.WriteLog("Excp(ClearMarkedFiles) - " + excpmain.Message.ToString(), 0);
+            }
+        }
+
+        /// <summary>
+        /// SQL Server variant: computes the file-name start index for each path row that has no
+        /// index yet, using the last backslash found by reversing the string.
+        /// </summary>
+        private void Update_FileIndex_BackEnd()
+        {
+            string sqlSelect = "";
+            try
+            {
+                // SUBSTRING with start 0 returns one character fewer than requested, so this
+                // yields the name without the backslash. The result is its 1-based position minus
+                // 2. For C:\a\b.txt, b.txt starts at 6, so the index is 4, the 0-based position of
+                // the last backslash. A name with no backslash gives -2, which FileIndex_Reset
+                // later sets back to 0.
+                sqlSelect = "UPDATE [Catalog] " +
+                    " SET FileIndex = (CHARINDEX(REVERSE(SUBSTRING(REVERSE([Filename])," +
+                    "0," +
+                    "CHARINDEX('\\',REVERSE([Filename])))), [Filename]) - 2) " +
+                    " WHERE (LPathID IS NULL OR LPathID = 0)" +
+                    " AND ([FileName] IS NOT NULL)" +
+                    " AND (FileIndex IS NULL OR FileIndex = 0) ";
+                int iRowsAffected = set_Data(sqlSelect);
+                Manager.WriteLog("Records affected - " + iRowsAffected);
+            }
+            catch (Exception excp)
+            {
+                Manager.WriteLog("Excp(Update_FileIndex_BackEnd) - " + excp.Message.ToString());
+            }
+            this.Refresh();
+        }
+
+        /// <summary>
+        /// Access variant: handles at most 200000 rows per call, paging by ID through
+        /// lngFileIndexCatID. The stored index is LastIndexOf('\\'), which is 0-based and matches
+        /// the server formula.
+        /// </summary>
+        private void Update_FileIndex_MDB()
+        {
+            try
+            {
+                var sw = new Stopwatch();
+                DataSet ds = new DataSet();
+                sw.Start();
+
+                string sqlSelect = "SELECT Top 200000 [ID], [Filename], [FileIndex] " +
+                    "FROM [Catalog] " +
+                    "WHERE ([FileIndex] IS Null or [FileIndex]= 0) " +
+                    "AND (LPathID IS NULL OR LPathID = 0) AND [ID] > " + lngFileIndexCatID;
+                Manager.WriteLog("Calling(Update_FileIndex_MDB) - " + sqlSelect);
+                OleDbConnection conn = new OleDbConnection();
+                conn.ConnectionString = _ConnString;
+                // CommandTimeout 0 means no timeout, because the fill can be large. The connection
+                // is closed only on the success path.
+                conn.Open();
+
+                OleDbDataAdapter dataadapter = new OleDbDataAdapter(new OleDbCommand(sqlSelect, conn) { CommandTimeout = 0 });
+                Manager.WriteLog("Phase - 1 => " + lngFileIndexCatID);
+
+                try
+                {
+                    // DoEvents keeps the UI responding during the long fill and the row loop, but
+                    // it also lets timer ticks run in the middle of this work.
+                    Application.DoEvents();
+                    dataadapter.Fill(ds, "Catlog");
+                }
+                catch (Exception excp)
+                {
+                    throw excp;
+                }
+                Manager.WriteLog("Phase - 2");
+                string tmp = "";
+                int index = 0;
+                if (ds != null && ds.Tables[0].Rows.Count > 0)
+                {
+                    int iRowCnt;
+                    for (iRowCnt = 0; iRowCnt <= ds.Tables[0].Rows.Count - 1; iRowCnt++)
+                    {
+                        Application.DoEvents();
+                        tmp = Convert.ToString(ds.Tables[0].Rows[iRowCnt]["FileName"]);
+                        if (!String.IsNullOrEmpty(tmp) && tmp.Contains(@"\"))
+                        {
+                            try
+                            {
+                                // The paging cursor moves only when the last row of the batch
+                                // contains a backslash. If it does not, the next call rescans from
+                                // the same ID and the unchanged rows come back.
+                                if(iRowCnt == ds.Tables[0].Rows.Count - 1)
+                                    lngFileIndexCatID = Convert.ToInt32(ds.Tables[0].Rows[iRowCnt]["ID"]);
+                                index = tmp.LastIndexOf("\\");
+                                index = int.Parse(index.ToString());
+                                // A backslash in first position gives 0, which is left unwritten,
+                                // so that row stays indistinguishable from an unindexed one.
+                                if (index > 0)
+                                {
+                                    ds.Tables[0].Rows[iRowCnt]["FileIndex"] = index.ToString();
+                                }
+                            }
+                            catch
+                            {
+                            }
+                        }
+                    }
+                    Manager.WriteLog("Phase - 3");
+                    // The command builder needs the selected primary key [ID] to build the UPDATE.
+                    // The quotes are set with spaces so that generated column names come out as "
+                    // [name] ".
+                    OleDbCommandBuilder objCmdBldr = new OleDbCommandBuilder(dataadapter);
+                    objCmdBldr.QuotePrefix = " [";
+                    objCmdBldr.QuoteSuffix = "] ";
+                    dataadapter.UpdateCommand = objCmdBldr.GetUpdateCommand();
+                    dataadapter.Update(ds, "Catlog");
+                }
+                else
+                {
+                    // An empty batch resets the cursor, so the next call starts again from the
+                    // beginning of the catalog.
+                    lngFileIndexCatID = 0;
+                }
+
+                sw.Stop();
+                Manager.WriteLog("Phase - 4 => " + string.Format("{0:0.0} seconds", sw.ElapsedMilliseconds / 1000d));
+                conn.Close();
+            }
+            catch (Exception excp)
+            {
+                Manager.WriteLog("Excp(Update_FileIndex_MDB) - " + excp.Message.ToString());
+            }
+        }
+
+        /// <summary>
+        /// Negative indexes, such as -2 from names without a backslash in the server formula, are
+        /// set to 0. That puts them back in the unindexed set.
+        /// </summary>
+        private void FileIndex_Reset()
+        {
+            string sqlSelect = "";
+            try
+            {
+                sqlSelect = "UPDATE [Catalog] SET FileIndex = 0 WHERE FileIndex < 0";
+                int iRowsAffected = set_Data(sqlSelect);
+                Manager.WriteLog("FIR - Records affected - " + iRowsAffected);
+            }
+            catch (Exception excp)
+            {
+                Manager.WriteLog("Excp(FileIndex_Reset) - " + excp.Message.ToString());
+            }
+        }
+
+
+
+    }
+
+}

@@ -1,0 +1,364 @@
+namespace JalriLin
+{
+    using Delete.UIControls;
+    using Dart.PowerTCP.Ftp;
+    using System;
+    using System.Data;
+    using System.Data.OleDb;
+    using System.Data.SqlClient;
+    using System.Diagnostics;
+    using System.IO;
+    using System.Net.Mail;
+    using System.Net.Mime;
+    using System.Security.Principal;
+    using System.Windows.Forms;
+    using System.Globalization;
+
+    public partial class jalriLin : Form
+    {
+        private static DataTable dsLongPaths256 = new DataTable();
+        private static DataTable dsLongPaths = new DataTable();
+        private static int _hook = 0;
+
+        private void AddColumnToDB()
+        {
+            int num = 0;
+            Manager.WriteLog("Calling - AddColumnToDB()...", 3);
+            if (Manager.DBType == 0)
+            {
+                try
+                {
+                    OleDbCommand command = new OleDbCommand();
+                    if (this.oleDB.State != ConnectionState.Open)
+                    {
+                        this.oleDB.Open();
+                    }
+                    using (OleDbCommand command2 = new OleDbCommand("select * from [Catalog]", this.oleDB))
+                    {
+                        using (OleDbDataReader reader = command2.ExecuteReader(CommandBehavior.SchemaOnly))
+                        {
+                            // A schema-only read returns the column list of [Catalog] without
+                            // reading any rows.
+                            DataTable schemaTable = reader.GetSchemaTable();
+                            foreach (DataRow row in schemaTable.Rows)
+                            {
+                                foreach (DataColumn column in schemaTable.Columns)
+                                {
+                                    if (column.ColumnName == "ColumnName")
+                                    {
+                                        // The name match is exact and case-sensitive. A column
+                                        // spelled in a different case is not counted, and ALTER
+                                        // TABLE is then attempted.
+                                        if (row[column].ToString() == "Delete")
+                                        {
+                                            num++;
+                                        }
+                                    }
+                                }
+                            }
+                        }
+                    }
+                    // The column is added only when it is missing, so repeated calls leave an
+                    // existing column unchanged.
+                    if (num == 0)
+                    {
+                        // Access needs ADD COLUMN, while the SQL Server branch below uses plain
+                        // ADD. Both add a nullable BIT flag.
+                        string cmdText = "ALTER TABLE [Catalog] ADD COLUMN [Delete] BIT";
+                        command.Connection = this.oleDB;
+                        if (this.oleDB.State != ConnectionState.Open)
+                        {
+                            this.oleDB.Open();
+                        }
+                        command.CommandText = cmdText;
+                        command.ExecuteNonQuery();
+                    }
+                    return;
+                }
+                catch (Exception exception)
+                {
+                    Manager.WriteLog("ERROR in AddColumnToDB() - " + exception.Message.ToString(), 0);
+                    return;
+                }
+            }
+            try
+            {
+                SqlCommand command3 = new SqlCommand();
+                if (this.sqlConn.State != ConnectionState.Open)
+                {
+                    this.sqlConn.Open();
+                }
+                using (SqlCommand command4 = new SqlCommand("select * from [Catalog]", this.sqlConn))
+                {
+                    using (SqlDataReader reader2 = command4.ExecuteReader(CommandBehavior.SchemaOnly))
+                    {
+                        DataTable table2 = reader2.GetSchemaTable();
+                        foreach (DataRow row2 in table2.Rows)
+                        {
+                            foreach (DataColumn column2 in table2.Columns)
+                            {
+                                if (column2.ColumnName == "ColumnName")
+                                {
+                                    if (row2[column2].ToString() == "Delete")
+                                    {
+                                        num++;
+                                    }
+                                }
+                            }
+                        }
+                    }
+                }
+                if (num == 0)
+                {
+                    string text2 = "ALTER TABLE [Catalog] ADD [Delete] BIT";
+                    command3.Connection = this.sqlConn;
+                    if (this.sqlConn.State != ConnectionState.Open)
+                    {
+                        this.sqlConn.Open();
+                    }
+                    command3.CommandText = text2;
+                    command3.ExecuteNonQuery();
+                }
+            }
+            catch (Exception exception2)
+            {
+                Manager.WriteLog("ERROR in AddColumnToDB() - " + exception2.Message.ToString());
+            }
+        }
+
+        private void jalriLin_FormClosing(object sender, FormClosingEventArgs e)
+        {
+            Manager.WriteLog("Calling - jalriLin_FormClosing()...", 3);
+            try
+            {
+                // The settings file sits in the database folder, which is found by stripping
+                // "backup.mdb" from the database path.
+                if (File.Exists(Manager.AppendBS(this._DBPath.Replace("backup.mdb", "")) + "BCRestore.ini"))
+                {
+                    File.Delete(Manager.AppendBS(this._DBPath.Replace("backup.mdb", "")) + "BCRestore.ini");
+                }
+            }
+            catch (Exception exception)
+            {
+                // Errors are only logged, so a failed delete does not stop the window from
+                // closing.
+                Manager.WriteLog("Error in jalriLin_FormClosing()" + exception.Message.ToString(), 0);
+            }
+        }
+
+        private void update_FileIndex()
+        {
+            string str;
+            DataTable table = new DataTable();
+            string text1 = "";
+            string text2 = "";
+            int num = 0;
+            int num2 = 0;
+            Manager.WriteLog("Calling - update_FileIndex()...", 3);
+            try
+            {
+                if (Manager.DBType == 0)
+                {
+                    // In Access, + propagates Null, so a missing folder or file part in
+                    // LongPaths256 falls back to the catalog's own Filename.
+                    text1 =
+                        "SELECT C.[ID], IIf(IsNull(L.[SourceFolder] + '\\' + L.[SourceFile]), C.[Filename], L.[SourceFolder] + '\\' + L.[SourceFile]) AS [Filename] " +
+                        "From SetNames INNER JOIN (LongPaths256 L RIGHT JOIN [Catalog] C ON L.LPathID = C.LPathID) ON SetNames.ID = C.SetNameID " +
+                        "Where C.FileIndex = 0 OR C.FileIndex Is Null ";
+                }
+                else
+                {
+                    // The long path is used only when the extension and set also match the catalog
+                    // row. Otherwise the catalog's own Filename is used.
+                    text1 =
+                        "Select Catalog.[ID], CASE WHEN Catalog.LPathID > 0 AND Catalog.Extension = L.Extension " +
+                        "AND Catalog.SetNameID = L.SetNameID THEN (L.SourceFolder + '\\' + L.SourceFile) ELSE Catalog.Filename END AS [FileName] " +
+                        "From SetNames INNER JOIN (LongPaths256 L RIGHT JOIN [Catalog] ON L.LPathID = Catalog.LPathID) ON SetNames.ID = Catalog.SetNameID " +
+                        "Where Catalog.FileIndex = 0 OR Catalog.FileIndex Is Null ";
+                }
+                table = this.get_Data(text1);
+                if ((table != null) && (table.Rows.Count > 0))
+                {
+                    for (int i = 0; i < table.Rows.Count; i++)
+                    {
+                        text2 = "";
+                        num = 0;
+                        num2 = 0;
+                        // Each row has its own try, so one bad row is logged and the remaining
+                        // rows are still updated.
+                        try
+                        {
+                            text2 = Convert.ToString(table.Rows[i]["FileName"]);
+                            if (!string.IsNullOrEmpty(text2))
+                            {
+                                if (text2.Contains(@"\"))
+                                {
+                                    // FileIndex is the 0-based position of the last backslash, so
+                                    // the file name starts at FileIndex + 1. For 'C:\dir\a.txt' it
+                                    // is 6.
+                                    num2 = text2.LastIndexOf(@"\");
+                                }
+                                num = Convert.ToInt32(table.Rows[i]["ID"] == DBNull.Value ? 0 : Convert.ToInt32(table.Rows[i]["ID"]));
+                                // A name with no backslash, or with one only at position 0, is
+                                // left at 0 and is selected again on the next run.
+                                if ((num > 0) && (num2 > 0))
+                                {
+                                    str = "UPDATE [CATALOG] SET FileIndex = " + num2 + " WHERE [ID] = " + num;
+                                    this.set_Data(str);
+                                }
+                            }
+                        }
+                        catch (Exception exception)
+                        {
+                            Manager.WriteLog("Excp(add_FileIndex) - " + exception.Message.ToString(), 0);
+                        }
+                    }
+                }
+            }
+            catch (Exception exception2)
+            {
+                Manager.WriteLog("Excp(add_FileIndex) - " + exception2.Message.ToString(), 0);
+            }
+        }
+
+        private void Update_FileIndex_BackEnd()
+        {
+            Manager.WriteLog("Calling - Update_FileIndex_BackEnd()...", 3);
+            string cmdText = "";
+            try
+            {
+                // Worked example for [Filename] 'C:\dir\a.txt': the reversed name has its first
+                // backslash at 6, SUBSTRING(...,0,6) yields 5 characters 'txt.a', reversed back to
+                // 'a.txt', found at 1-based position 8, minus 2 gives 6. That is the same 0-based
+                // last-backslash index that LastIndexOf returns in the other routines. A name with
+                // no backslash comes out as -2, which FileIndex_Reset turns back into 0.
+                cmdText = "UPDATE [Catalog]  SET FileIndex = (CHARINDEX(REVERSE(SUBSTRING(REVERSE([Filename]),0,CHARINDEX('\\',REVERSE([Filename])))), [Filename]) - 2)  WHERE (LPathID IS NULL OR LPathID = 0) AND ([FileName] IS NOT NULL) AND (FileIndex IS NULL OR FileIndex = 0) ";
+                int i = this.set_Data(cmdText);
+                Manager.WriteLog("Records affected - " + i, 3);
+            }
+            catch (Exception exception)
+            {
+                Manager.WriteLog("Excp(Update_FileIndex_BackEnd) - " + exception.Message.ToString(), 0);
+            }
+        }
+
+        private void Update_FileIndex_MDB()
+        {
+            Manager.WriteLog("Calling - Update_FileIndex_MDB()...", 3);
+            try
+            {
+                Stopwatch sw = new Stopwatch();
+                DataSet set = new DataSet();
+                sw.Start();
+                // Works in batches of up to 200000 rows, starting after the ID stored in
+                // lngFileIndexCatID.
+                string selectCommand = "SELECT Top 200000 ID, Filename, FileIndex FROM [Catalog] WHERE [ID] > " + lngFileIndexCatID;
+                Manager.WriteLog("Update_FileIndex_MDB Query - " + selectCommand, 3);
+                OleDbConnection oleDBConn = new OleDbConnection();
+                oleDBConn.ConnectionString = this._ConnString;
+                oleDBConn.Open();
+                OleDbCommand command = new OleDbCommand(selectCommand, oleDBConn);
+                // A value of 0 removes the command timeout, so large Access catalogs can fill
+                // without expiring.
+                command.CommandTimeout = 0;
+                OleDbDataAdapter adap = new OleDbDataAdapter(command);
+                Manager.WriteLog("Phase - 1 - " + lngFileIndexCatID);
+                try
+                {
+                    adap.Fill(set, "Catlog");
+                }
+                catch (Exception exc)
+                {
+                    throw exc;
+                }
+                Manager.WriteLog("Phase - 2");
+                string text1 = "";
+                int num = 0;
+                if ((set != null) && (set.Tables[0].Rows.Count > 0))
+                {
+                    int i = 0;
+                    while (true)
+                    {
+                        if (i >= set.Tables[0].Rows.Count)
+                        {
+                            Manager.WriteLog("Phase - 3");
+                            // The command builder derives the UPDATE from the select, which
+                            // includes ID as the row key. Only rows changed in the loop below are
+                            // written back.
+                            OleDbCommandBuilder oleDB = new OleDbCommandBuilder(adap);
+                            oleDB.QuotePrefix = " [";
+                            oleDB.QuoteSuffix = "] ";
+                            adap.UpdateCommand = oleDB.GetUpdateCommand();
+                            adap.Update(set, "Catlog");
+                            break;
+                        }
+                        text1 = Convert.ToString(set.Tables[0].Rows[i]["FileName"]);
+                        if ((!string.IsNullOrEmpty(text1)) && text1.Contains("\\"))
+                        {
+                            try
+                            {
+                                // The batch position moves forward only when the last row of the
+                                // batch has a path with a backslash.
+                                if (i == (set.Tables[0].Rows.Count - 1))
+                                {
+                                    this.lngFileIndexCatID = Convert.ToInt32(set.Tables[0].Rows[i]["ID"]);
+                                }
+                                num = text1.LastIndexOf("\\");
+                                // The string is converted to the FileIndex column's type by the
+                                // DataRow.
+                                set.Tables[0].Rows[i]["FileIndex"] = num.ToString();
+                            }
+                            catch
+                            {
+                            }
+                        }
+                        i++;
+                    }
+                }
+                else
+                {
+                    // An empty batch resets the position to 0.
+                    this.lngFileIndexCatID = 0L;
+                }
+                sw.Stop();
+                Manager.WriteLog("Phase - 4 - " + string.Format("{0:0.0} seconds", ((double) sw.ElapsedMilliseconds) / 1000.0));
+                oleDBConn.Close();
+            }
+            catch (Exception exception)
+            {
+                Manager.WriteLog("Excp(Update_FileIndex_MDB) - " + exception.Message.ToString(), 0);
+            }
+        }
+
+        private void FileIndex_Reset()
+        {
+            Manager.WriteLog("Calling - FileIndex_Reset()", 3);
+            try
+            {
+                // Negative values can come from Update_FileIndex_BackEnd when a name has no
+                // backslash. Resetting them to 0 lets the "FileIndex = 0 OR Is Null" filters pick
+                // those rows up again.
+                string cmdText = "UPDATE [Catalog] SET FileIndex = 0 WHERE FileIndex < 0";
+                int i = this.set_Data(cmdText);
+                Manager.WriteLog("FIR - Records affected - " + i, 3);
+            }
+            catch (Exception exception)
+            {
+                Manager.WriteLog("Excp(FileIndex_Reset) - " + exception.Message.ToString(), 0);
+            }
+        }
+
+        private delegate int HookProc(int nCode, IntPtr wParam, IntPtr lParam);
+
+        public delegate void IdleDelegate();
+    }
+
+    internal class clsproperty
+    {
+        private CultureInfo cinfo;
+
+        public clsproperty()
+        {
+        }
+    }
+}

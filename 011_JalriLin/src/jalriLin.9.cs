@@ -1,0 +1,985 @@
+using System;
+using System.Data;
+using System.Windows.Forms;
+using System.Data.OleDb;
+using System.Data.SqlClient;
+using System.IO;
+using Microsoft.Win32;
+using System.Diagnostics;
+using System.Security;
+using System.Text;
+using Delete.UIControls;
+
+namespace JalriLin
+{
+    public partial class jalriLin : Form
+    {
+        #region rov restore functions      
+        /// <summary>
+        /// SQLDB only
+        /// Looks up the base and dependent file information of a restore item
+        /// </summary>
+        private cRestore PopulateRestore_SQLDB(cRestore cRestCopy)
+        {
+            Manager.WriteLog("CALLING PopulateRestore_SQLDB(cRestore)...");
+            string fName = null;
+            string fExtension;
+            long lID;
+            long lSetNameID; DateTime dtDatestamp;
+            string strAttrib = null;
+            string strStoreName = null;
+            int iEncryptMethod;
+            string strFilename = null;
+            int iStoreMethod;
+            string strStoreLoc = null;
+            string strCopySubFolder;
+            double dbOrigSize;
+            double dbPrepSize;
+            string fExtension2 = null;
+            long lLongPathID = 0;
+            int iSetNameID = 0;
+            DateTime dtDatestamp2 = new DateTime();
+            string strAttrib2 = null;
+            int iStoreMethod2 = 0;
+            string strStoreName2 = null;
+            int iEncryptMethod2 = 0;
+            string strSSubFolder = null;
+            double dbOrigSize2 = 0;
+            double dbPrepSize2 = 0;
+            string strBasePatchPath = null;
+            string strFFolder = null;
+            string strFullPFolder = null;
+            string strMachine;
+            string strCmd;
+            long lPatchType; long lPatch = 0;
+            bool bHasPatchBaseExists = false;
+            bool bPathID = false;
+            long lLongPathID1 = 0;
+            bool bBasePatchExists = false;
+            string strPlugIn;
+            string longPath2;
+            long lPatchStatus = 0;
+            bool bDependent = false;
+            string strDependentFolder = null;
+            string strPatchFile = null;
+            cRestore cFileRest;
+            #region SQLINFO
+            string dbInstance = "";
+            string dbUsername = "";
+            string dbPassword = "";
+            #endregion
+            try
+            {
+                SqlCommand cmd;
+                cmd = new SqlCommand();
+                if (sqlConn.State != ConnectionState.Open)
+                { InitiateConnection(); }
+                cmd.Connection = sqlConn;
+                lID = cRestCopy.RcdID;
+                // The caller's cRestore is only read here; a new cRestore is built and returned,
+                // so the caller must use the return value.
+                bPathID = cRestCopy.bPathID;
+                fName = cRestCopy.FileName;
+                strFFolder = cRestCopy.File;
+                fExtension = cRestCopy.Ext;
+                lSetNameID = cRestCopy.SNID;
+                dtDatestamp = cRestCopy.DateStamp;
+                strAttrib = cRestCopy.Attrib;
+                iStoreMethod = cRestCopy.StoreMethod;
+                strStoreLoc = cRestCopy.StoreName;
+                iEncryptMethod = cRestCopy.EncryptMethod;
+                strCopySubFolder = cRestCopy.SubFolder;
+                dbOrigSize = cRestCopy.OrigSize;
+                dbPrepSize = cRestCopy.PrepSize;
+                lPatchType = cRestCopy.PatchType;
+                strPlugIn = cRestCopy.PlugIn;
+                strDependentFolder = cRestCopy.DependentFolder;
+
+                strFullPFolder = cRestCopy.FullPFolder;
+                //** Check for associated base files
+                bHasPatchBaseExists = cRestCopy.bPatchExists;
+
+                Manager.WriteLog("PatchType - " + lPatchType.ToString());
+                if (lPatchType == 1)
+                {
+                    // It is a base - check for any FullPatches associated
+                    if (fName.Length > 255)
+                    {
+                        longPath2 = fName.Substring(0, 250);
+                    }
+                    else
+                    {
+                        longPath2 = fName;
+                    }
+                    strCmd = @"SELECT * FROM Patch WHERE [FileName] = N'" + longPath2.Replace("'", "''") + "' AND SetNameID = " + lSetNameID + " AND PatchStatus = 0";
+                    cmd.CommandText = strCmd;
+                    Manager.WriteLog("Query(1) - " + cmd.CommandText);
+                    SqlDataReader mdbReader = cmd.ExecuteReader();
+                    if (mdbReader.HasRows)
+                    {
+                        // Every row is visited and the flag is overwritten each time, so only the
+                        // last row decides bBasePatchExists; a matching CatalogID followed by a
+                        // non-matching row ends as false.
+                        while (mdbReader.Read())
+                        {
+                            // lPatchStatus is reused here to hold CatalogID, not the PatchStatus
+                            // column.
+                            lPatchStatus = mdbReader.GetInt64(mdbReader.GetOrdinal("CatalogID"));
+
+                            if (lID == lPatchStatus)
+                            {
+                                strBasePatchPath = GarleVikUI.AppendBS(getPatchRefPath()) + mdbReader.GetString(mdbReader.GetOrdinal("BasePatchName"));
+
+                                if (File.Exists(strBasePatchPath)) { bBasePatchExists = true; }
+                                else
+                                {
+                                    bBasePatchExists = false;
+                                }
+                            }
+                            else
+                            {
+                                bBasePatchExists = false;
+                            }
+                        }
+                    }
+                    else
+                    {
+                        bBasePatchExists = false;
+                    }
+                    mdbReader.Close();
+                }
+                // This is a separate if, not else-if, so the dependent-folder branch below runs
+                // only when PatchType is not 2, even when PatchType is 1.
+                if (lPatchType == 2)
+                {
+                    // It is a FullPatch - need to find base file
+                    // Determine what lID we are looking for.
+                    if (strFullPFolder != "")
+                    {
+                        // lLongPathID1 is still 0 at this point, so the path-ID form of the query
+                        // matches LongPathID = 0.
+                        if (bPathID)
+                        { strCmd = @"SELECT * FROM FullCatalog WHERE LongPathID = " + lLongPathID1 + " AND SetNameID = " + lSetNameID + " AND SubFolder LIKE '" + (strFullPFolder ?? "").Replace("'", "''") + "' AND Patch = 1 ORDER BY DateStamp DESC"; }
+                        else
+                        {
+                            strCmd = @"SELECT * FROM FullCatalog WHERE [Filename] = N'" + fName.Replace("'", "''") + "' AND SetNameID = " + lSetNameID + " AND SubFolder LIKE '" + (strFullPFolder ?? "").Replace("'", "''") + "' AND Patch = 1 ORDER BY DateStamp DESC";
+                        }
+                    }
+                    else
+                    {
+                        if (bPathID)
+                        { strCmd = @"SELECT * FROM FullCatalog WHERE LongPathID = " + lLongPathID1 + " AND SetNameID = " + lSetNameID + " AND ID < " + lID + " AND Patch = 1 ORDER BY DateStamp DESC"; }
+                        else
+                        {
+                            strCmd = @"SELECT * FROM FullCatalog WHERE [Filename] = N'" + fName.Replace("'", "''") + "' AND SetNameID = " + lSetNameID + " AND ID < " + lID + " AND Patch = 1 ORDER BY DateStamp DESC";
+                        }
+                    }
+                    cmd.CommandText = strCmd;
+                    Manager.WriteLog("Query(2) - " + cmd.CommandText);
+                    SqlDataReader mdbReader = cmd.ExecuteReader();
+                    // Fallback query: retry with FirstSlash applied to the folder, or repeat the
+                    // ID < lID search when no folder is set. The first reader must be closed
+                    // before the next ExecuteReader because one connection allows only one open
+                    // reader.
+                    if (!mdbReader.HasRows)
+                    {
+                        if (!string.IsNullOrEmpty(strFullPFolder))
+                        {
+                            string strSubSubFolder = FirstSlash(strFullPFolder);
+
+                            if (bPathID)
+                            {
+                                strCmd = @"SELECT * FROM FullCatalog WHERE LongPathID = " + lLongPathID1 + " AND SetNameID = " + lSetNameID + " AND SubFolder = '" + strSubSubFolder.Replace("'", "''") + "' AND Patch = 1 ORDER BY DateStamp DESC";
+                            }
+                            else
+                            {
+                                strCmd = @"SELECT * FROM FullCatalog WHERE [Filename] = N'" + fName.Replace("'", "''") + "' AND SetNameID = " + lSetNameID + " AND SubFolder = '" + strSubSubFolder.Replace("'", "''") + "' AND Patch = 1 ORDER BY DateStamp DESC";
+                            }
+                        }
+                        else
+                        {
+                            if (bPathID)
+                            {
+                                strCmd = @"SELECT * FROM FullCatalog WHERE LongPathID = " + lLongPathID1 + " AND SetNameID = " + lSetNameID + " AND ID < " + lID + " AND Patch = 1 ORDER BY DateStamp DESC";
+                            }
+                            else
+                            {
+                                strCmd = @"SELECT * FROM FullCatalog WHERE [Filename] = N'" + fName.Replace("'", "''") + "' AND SetNameID = " + lSetNameID + " AND ID < " + lID + " AND Patch = 1 ORDER BY DateStamp DESC";
+                            }
+                        }
+                        mdbReader.Close();
+                        cmd.CommandText = strCmd;
+                        Manager.WriteLog("Query(3) - " + cmd.CommandText);
+                        mdbReader = cmd.ExecuteReader();
+                    }
+                    // Only the first, newest row is used as the base.
+                    if (mdbReader.HasRows)
+                    {
+                        if (mdbReader.Read())
+                        {
+                            lLongPathID1 = 0;
+                            lLongPathID = mdbReader.GetInt64(mdbReader.GetOrdinal("ID"));
+                            Manager.WriteLog("PopulateRestore_SQLDB(1)" + lLongPathID.ToString());
+                            // A null Filename means the name is stored in LongPaths; LongpathID is
+                            // kept so the full path can be read after this reader closes.
+                            if (mdbReader.GetValue(mdbReader.GetOrdinal("Filename")) == System.DBNull.Value)
+                            {
+                                Manager.WriteLog("PopulateRestore_SQLDB(2)" + lLongPathID.ToString());
+
+                                lLongPathID1 = mdbReader.GetInt64(mdbReader.GetOrdinal("LongpathID"));
+                                Manager.WriteLog("PopulateRestore_SQLDB(3)" + lLongPathID1.ToString());
+                            }
+                            else
+                            {
+                                Manager.WriteLog("PopulateRestore_SQLDB(4)" + lLongPathID1.ToString());
+                                strFilename = mdbReader.GetString(mdbReader.GetOrdinal("Filename"));
+                                Manager.WriteLog("PopulateRestore_SQLDB(5)" + strFilename.ToString());
+                            }
+                            fExtension2 = mdbReader.GetString(mdbReader.GetOrdinal("Extension"));
+                            Manager.WriteLog("PopulateRestore_SQLDB(6)" + fExtension2.ToString());
+                            iSetNameID = mdbReader.GetInt32(mdbReader.GetOrdinal("SetNameID"));
+                            Manager.WriteLog("PopulateRestore_SQLDB(7)" + iSetNameID.ToString());
+                            dtDatestamp2 = mdbReader.GetDateTime(mdbReader.GetOrdinal("DateStamp"));
+                            Manager.WriteLog("PopulateRestore_SQLDB(8)" + dtDatestamp2.ToString());
+                            strAttrib2 = GarleVikUI.DecryptString(mdbReader.GetString(mdbReader.GetOrdinal("Attributes")));
+
+                            Manager.WriteLog("PopulateRestore_SQLDB(9)" + strAttrib2.ToString());
+                            if (mdbReader.GetValue(mdbReader.GetOrdinal("StoreMethod")) == System.DBNull.Value)
+                            {
+                                iStoreMethod2 = 0;
+                            }
+                            else
+                            {
+                                iStoreMethod2 = mdbReader.GetInt32(mdbReader.GetOrdinal("StoreMethod"));
+                            }
+                            Manager.WriteLog("PopulateRestore_SQLDB(5)" + iStoreMethod2.ToString());
+                            if (iStoreMethod2 == 0)
+                            {
+                                // StoreMethod 0 stores the file under its own name plus the
+                                // restore item's extension, e.g. "report" and "doc" give
+                                // "report.doc". This needs Filename to be non-null.
+                                strStoreName2 = mdbReader.GetString(mdbReader.GetOrdinal("Filename")) + "." + fExtension;
+                            }
+                            else
+                            {
+                                strStoreName2 = mdbReader.GetString(mdbReader.GetOrdinal("StoreName"));
+                            }
+                            Manager.WriteLog("PopulateRestore_SQLDB(6)" + strStoreName2.ToString());
+                            if (mdbReader.GetValue(mdbReader.GetOrdinal("EncryptMethod")) == System.DBNull.Value)
+                            {
+                                iEncryptMethod2 = 0;
+                            }
+                            else
+                            {
+                                iEncryptMethod2 = mdbReader.GetInt32(mdbReader.GetOrdinal("EncryptMethod"));
+                            }
+                            if (mdbReader.GetValue(mdbReader.GetOrdinal("SubFolder")) == System.DBNull.Value)
+                            {
+                                strSSubFolder = "";
+                            }
+                            else
+                            {
+                                strSSubFolder = mdbReader.GetString(mdbReader.GetOrdinal("SubFolder"));
+                            }
+                            if ((mdbReader["OrigSize"] == null) || mdbReader["OrigSize"] == System.DBNull.Value)
+                            {
+                                dbOrigSize2 = 0;
+                            }
+                            else
+                            {
+                                dbOrigSize2 = Convert.ToDouble(mdbReader["OrigSize"]);
+                            }
+                            if ((mdbReader["PrepSize"] == null) || mdbReader["PrepSize"] == System.DBNull.Value)
+                            {
+                                dbPrepSize2 = 0;
+                            }
+                            else
+                            {
+                                dbPrepSize2 = Convert.ToDouble(mdbReader["PrepSize"]);
+                            }
+
+                            // strFilename is still null here when Filename was null in the row, so
+                            // this line throws and the catch returns HasFullInformation = 2.
+                            if (strFilename.Length > 255)
+                            {
+                                longPath2 = strFilename.Substring(0, 250);
+                            }
+                            else
+                            {
+                                longPath2 = strFilename;
+                            }
+
+                            // The reader is closed before the LongPaths query because the shared
+                            // connection can hold only one open reader.
+                            mdbReader.Close();
+                            // Replaces strFilename with the full long path; longPath2 was already
+                            // built from the earlier value and is what the Patch lookup uses.
+                            if (lLongPathID1 > 0)
+                            {
+                                strCmd = @"SELECT * FROM LongPaths WHERE PathID = " + lLongPathID1;
+                                cmd.CommandText = strCmd;
+                                Manager.WriteLog("Query(4) - " + cmd.CommandText);
+                                SqlDataReader mdbReader2 = cmd.ExecuteReader();
+
+                                if (mdbReader2.Read())
+                                {
+                                    strFilename = mdbReader2.GetString(mdbReader2.GetOrdinal("LongPath"));
+                                }
+                                mdbReader2.Close();
+                            }
+                            // The Patch table is looked up by the base file name, and a row counts
+                            // only if its CatalogID equals the base row's ID.
+                            strCmd = @"SELECT * FROM Patch WHERE [FileName] = N'" + longPath2.Replace("'", "''") + "' AND SetNameID = " + lSetNameID + " AND PatchStatus = 0";
+                            cmd.CommandText = strCmd;
+                            Manager.WriteLog("Query(5) - " + cmd.CommandText);
+                            SqlDataReader mdbReader3 = cmd.ExecuteReader();
+                            if (mdbReader3.HasRows)
+                            {
+                                while (mdbReader3.Read())
+                                {
+                                    if (lLongPathID == mdbReader3.GetInt64(mdbReader3.GetOrdinal("CatalogID")))
+                                    {
+                                        strBasePatchPath = GarleVikUI.AppendBS(getPatchRefPath()) + mdbReader3.GetString(mdbReader3.GetOrdinal("BasePatchName"));
+
+                                        if (File.Exists(strBasePatchPath))
+                                        {
+                                            bBasePatchExists = true;
+                                        }
+                                        else
+                                        {
+                                            bBasePatchExists = false;
+                                        }
+                                    }
+                                    else
+                                    {
+                                        bBasePatchExists = false;
+                                    }
+                                }
+                            }
+                            else
+                            {
+                                bBasePatchExists = false;
+                            }
+                            mdbReader3.Close();
+                        }
+                        else
+                        {
+                            mdbReader.Close();
+                        }
+                    }
+                    else
+                    {
+                        // No base row exists; the FullPatch item's own name is looked up in Patch
+                        // and only the first row is checked, without comparing CatalogID.
+                        mdbReader.Close();
+
+                        if (fName.Length > 255)
+                        {
+                            longPath2 = fName.Substring(0, 250);
+                        }
+                        else
+                        {
+                            longPath2 = fName;
+                        }
+                        strCmd = @"SELECT * FROM Patch WHERE [FileName] = N'" + longPath2.Replace("'", "''") + "' AND SetNameID = " + lSetNameID + " AND PatchStatus = 0";
+                        cmd.CommandText = strCmd;
+                        Manager.WriteLog("Query(6) - " + cmd.CommandText);
+                        SqlDataReader mdbReader2 = cmd.ExecuteReader();
+                        if (mdbReader2.HasRows)
+                        {
+                            if (mdbReader2.Read())
+                            {
+                                strBasePatchPath = GarleVikUI.AppendBS(getPatchRefPath()) + mdbReader2.GetString(mdbReader2.GetOrdinal("BasePatchName"));
+
+                                if (File.Exists(strBasePatchPath)) { bBasePatchExists = true; }
+                                else
+                                {
+                                    bBasePatchExists = false;
+                                }
+                            }
+                            else
+                            {
+                                bBasePatchExists = false;
+                            }
+                        }
+                        else
+                        {
+                            bBasePatchExists = false;
+                        }
+                        mdbReader2.Close();
+                    }
+                }
+                else if ((strDependentFolder != "") && (strDependentFolder != null) && (strDependentFolder != "Full"))
+                {
+                    bDependent = true;
+                    if (bPathID)
+                    {
+                        strCmd = @"SELECT * FROM FullCatalog WHERE LongPathID = " + lLongPathID1 + " AND SetNameID = " + lSetNameID + " AND SubFolder LIKE '" + strDependentFolder.Replace("'", "''") + "' ORDER BY DateStamp DESC";
+                    }
+                    else
+                    {
+                        strCmd = @"SELECT * FROM FullCatalog WHERE [Filename] = N'" + fName.Replace("'", "''") + "' AND SetNameID = " + lSetNameID + " AND SubFolder LIKE '" + strDependentFolder.Replace("'", "''") + "' ORDER BY DateStamp DESC";
+                    }
+
+                    cmd.CommandText = strCmd;
+                    Manager.WriteLog("Query(7) - " + cmd.CommandText);
+                    SqlDataReader mdbReader = cmd.ExecuteReader();
+                    if (!mdbReader.HasRows)
+                    {
+                        // If the dependent folder finds nothing, the search repeats with
+                        // FirstSlash of FullPFolder. FullPFolder is not null-checked on this path.
+                        string strSubFolder = FirstSlash(strFullPFolder);
+
+                        if (bPathID)
+                        {
+                            strCmd = @"SELECT * FROM FullCatalog WHERE LongPathID = " + lLongPathID1 + " AND SetNameID = " + lSetNameID + " AND SubFolder = '" + strSubFolder.Replace("'", "''") + "' ORDER BY DateStamp DESC";
+
+                        }
+                        else
+                        {
+                            strCmd = @"SELECT * FROM FullCatalog WHERE [Filename] = N'" + fName.Replace("'", "''") + "' AND SetNameID = " + lSetNameID + " AND SubFolder = '" + strSubFolder.Replace("'", "''") + "' ORDER BY DateStamp DESC";
+
+                        }
+                        mdbReader.Close();
+                        cmd.CommandText = strCmd;
+                        Manager.WriteLog("Query(8) - " + cmd.CommandText);
+                        mdbReader = cmd.ExecuteReader();
+                    }
+                    // When no row is found lPatch stays 0, the patch lookup is skipped, and this
+                    // reader is left open.
+                    if (mdbReader.Read())
+                    {
+                        lLongPathID1 = 0;
+                        lLongPathID = mdbReader.GetInt64(mdbReader.GetOrdinal("ID"));
+                        if (mdbReader.GetValue(mdbReader.GetOrdinal("Filename")) == System.DBNull.Value)
+                        {
+                            lLongPathID1 = mdbReader.GetInt64(mdbReader.GetOrdinal("LongpathID"));
+                        }
+                        else
+                        {
+                            strFilename = mdbReader.GetString(mdbReader.GetOrdinal("Filename"));
+                        }
+                        fExtension2 = mdbReader.GetString(mdbReader.GetOrdinal("Extension"));
+                        iSetNameID = mdbReader.GetInt32(mdbReader.GetOrdinal("SetNameID"));
+                        dtDatestamp2 = mdbReader.GetDateTime(mdbReader.GetOrdinal("DateStamp"));
+                        strAttrib2 = GarleVikUI.DecryptString(mdbReader.GetString(mdbReader.GetOrdinal("Attributes")));
+
+                        if (mdbReader.GetValue(mdbReader.GetOrdinal("StoreMethod")) == System.DBNull.Value)
+                        {
+                            iStoreMethod2 = 0;
+                        }
+                        else
+                        {
+                            iStoreMethod2 = mdbReader.GetInt32(mdbReader.GetOrdinal("StoreMethod"));
+                        }
+                        if (iStoreMethod2 == 0)
+                        {
+                            strStoreName2 = mdbReader.GetString(mdbReader.GetOrdinal("Filename")) + "." + fExtension;
+                        }
+                        else
+                        {
+                            strStoreName2 = mdbReader.GetString(mdbReader.GetOrdinal("StoreName"));
+                        }
+                        if (mdbReader.GetValue(mdbReader.GetOrdinal("EncryptMethod")) == System.DBNull.Value)
+                        {
+                            iEncryptMethod2 = 0;
+                        }
+                        else
+                        {
+                            iEncryptMethod2 = mdbReader.GetInt32(mdbReader.GetOrdinal("EncryptMethod"));
+                        }
+                        if (mdbReader.GetValue(mdbReader.GetOrdinal("SubFolder")) == System.DBNull.Value)
+                        {
+                            strSSubFolder = "";
+                        }
+                        else
+                        {
+                            strSSubFolder = mdbReader.GetString(mdbReader.GetOrdinal("SubFolder"));
+                        }
+                        if ((mdbReader["OrigSize"] == null) || mdbReader["OrigSize"] == System.DBNull.Value)
+                        {
+                            dbOrigSize2 = 0;
+                        }
+                        else
+                        {
+                            dbOrigSize2 = Convert.ToDouble(mdbReader["OrigSize"]);
+                        }
+                        if ((mdbReader["PrepSize"] == null) || mdbReader["PrepSize"] == System.DBNull.Value)
+                        {
+                            dbPrepSize2 = 0;
+                        }
+                        else
+                        {
+                            dbPrepSize2 = Convert.ToDouble(mdbReader["PrepSize"]);
+                        }
+                        if (mdbReader.GetValue(mdbReader.GetOrdinal("Patch")) == System.DBNull.Value)
+                        {
+                            lPatch = 0;
+                        }
+                        else
+                        {
+                            lPatch = mdbReader.GetInt64(mdbReader.GetOrdinal("Patch"));
+                        }
+                        if (strFilename.Length > 255)
+                        {
+                            longPath2 = strFilename.Substring(0, 250);
+                        }
+                        else
+                        {
+                            longPath2 = strFilename;
+                        }
+                        mdbReader.Close();
+                    }
+                    // Only a base row flagged Patch = 1 leads to this lookup, which uses the
+                    // restore item's own name.
+                    if (lPatch == 1) // A Patch File
+                    {
+                        if (cRestCopy.FileName.Length > 255)
+                        {
+                            longPath2 = cRestCopy.FileName.Substring(0, 250);
+                        }
+                        else
+                        {
+                            longPath2 = cRestCopy.FileName;
+                        }
+                        strCmd = @"SELECT * FROM Patch WHERE [FileName] = N'" + longPath2.Replace("'", "''") + "' AND SetNameID = " + lSetNameID + " AND PatchStatus = 0";
+                        cmd.CommandText = strCmd;
+                        Manager.WriteLog("Query(9) - " + cmd.CommandText);
+                        SqlDataReader mdbReader2 = cmd.ExecuteReader();
+                        if (mdbReader2.HasRows)
+                        {
+                            while (mdbReader2.Read())
+                            {
+                                // CatalogID is read as Int32 here but as Int64 in the other Patch
+                                // lookups; the column type decides which one succeeds.
+                                if (lLongPathID == mdbReader2.GetInt32(mdbReader2.GetOrdinal("CatalogID")))
+                                {
+                                    strPatchFile = GarleVikUI.AppendBS(getPatchRefPath()) + mdbReader2.GetString(mdbReader2.GetOrdinal("BasePatchName"));
+                                    File.Exists(strPatchFile);
+                                }
+                            }
+
+                        }
+                        mdbReader2.Close();
+                    }
+
+                }
+                #region SECURITY INFO
+                // Plug-in names are matched exactly and are case-sensitive.
+                if (strPlugIn == "Active Directory")
+                {
+                    strMachine = Environment.MachineName;
+                    if (GarleVikUI.hasActDir(strMachine))
+                    {
+                    }
+                }
+                else if (strPlugIn == "SQL Server")
+                {
+                    // For the SQL Server plug-in, the instance and credentials come from the
+                    // item's SetNames row; user and password are stored encrypted and decrypted
+                    // here. Null columns become empty strings.
+                    cmd.CommandText = @"SELECT * FROM SetNames WHERE ID = " + lSetNameID;
+                    Manager.WriteLog("Query(10) - " + cmd.CommandText);
+                    SqlDataReader mdbReader = cmd.ExecuteReader();
+                    if (mdbReader.HasRows)
+                    {
+                        if (mdbReader.Read())
+                        {
+                            if (mdbReader.GetValue(mdbReader.GetOrdinal("SQLInstance")) == System.DBNull.Value)
+                            {
+                                dbInstance = "";
+                            }
+                            else
+                            {
+                                dbInstance = mdbReader.GetString(mdbReader.GetOrdinal("SQLInstance"));
+                            }
+
+                            if (mdbReader.GetValue(mdbReader.GetOrdinal("SQLUser")) == System.DBNull.Value)
+                            {
+                                dbUsername = "";
+                            }
+                            else
+                            {
+                                dbUsername = GarleVikUI.DecryptString(mdbReader.GetString(mdbReader.GetOrdinal("SQLUser")));
+                            }
+                            if (mdbReader.GetValue(mdbReader.GetOrdinal("SQLPass")) == System.DBNull.Value)
+                            {
+                                dbPassword = "";
+                            }
+                            else
+                            {
+                                dbPassword = GarleVikUI.DecryptString(mdbReader.GetString(mdbReader.GetOrdinal("SQLPass")));
+                            }
+
+                        }
+                    }
+                    mdbReader.Close();
+
+                }
+                #endregion
+
+
+                // fName is passed in two argument positions, and strStoreName is still null here;
+                // strStoreLoc holds the item's StoreName.
+                cFileRest = new cRestore(lID, fName, fExtension, strCopySubFolder, lSetNameID,
+                    dtDatestamp, strAttrib, fName, iStoreMethod, strStoreLoc, iEncryptMethod,
+                    strPlugIn, strFFolder, dbOrigSize, dbPrepSize, lPatchType, strStoreName, bHasPatchBaseExists, strBasePatchPath);
+
+                cFileRest.SQLInstance = dbInstance;
+                cFileRest.SQLUser = dbUsername;
+                cFileRest.SQLPass = dbPassword;
+
+                // Base details are attached for a FullPatch or a dependent file; if no base row
+                // was found these fields keep their defaults (0, null, empty) rather than failing.
+                if ((lPatchType == 2) || (bDependent == true))
+                {
+                    cFileRest.AddBaseInfo(lLongPathID, strFilename, fExtension2, strSSubFolder, (long)iSetNameID, dtDatestamp2, strAttrib2,
+                                                strFilename, iStoreMethod2, strStoreName2, iEncryptMethod2, dbOrigSize2, dbPrepSize2, bBasePatchExists);
+                }
+                else if (lPatchType == 1)
+                {
+                    cFileRest.bBaseExists = bBasePatchExists;
+                }
+
+                if (bDependent == true)
+                {
+                    cFileRest.HasDependentFile = true;
+                    cFileRest.DependentFolder = strDependentFolder;
+                }
+
+                if (strPlugIn == "Active Directory")
+                {
+                    strMachine = Environment.MachineName;
+                }
+
+                // 1 marks a fully populated result; the catch block sets 2 instead.
+                cFileRest.HasFullInformation = 1;
+
+
+
+            }
+            catch (Exception Ex)
+            {
+                Manager.WriteLog("ERROR in PopulateRestore_SQLDB(cRestore) - " + Ex.Message.ToString());
+
+                // On any failure an empty cRestore is returned with HasFullInformation = 2, so
+                // callers must check that flag instead of expecting an exception.
+                cFileRest = new cRestore();
+                cFileRest.HasFullInformation = 2;
+            }
+            return cFileRest;
+        }
+        #endregion
+
+
+
+
+        #region Database Functions
+
+        // Checked to see a fieldname is within a datatable passed to it.
+        // Must pass the return value check the Columns version
+        private string CheckColumnExists(DataTable dTable, string colName)
+        {
+            Manager.WriteLog("Calling - CheckColumnExists()...", 3);
+
+            string fRtn = null;
+
+            int iExist = 0;
+            try
+            {
+                // Rows.Count is never negative, so this test always passes and an empty table is
+                // still searched by its columns.
+                if (dTable.Rows.Count >= 0)
+                {
+                    foreach (DataColumn ocol in dTable.Columns)
+                    {
+                        if (ocol.ColumnName == colName)
+                        {
+                            fRtn = "Exists";
+                            iExist = 1;
+                        }
+                    }
+                }
+
+                // Any loop error also returns null, so a null result does not tell "missing" from
+                // "failed".
+                if (iExist == 0)
+                {
+                    fRtn = null;
+                }
+            }
+            catch (Exception)
+            {
+                fRtn = null;
+                Manager.WriteLog("Error in  CheckColumnExists()...", 0);
+            }
+            return fRtn;
+        }
+
+        // Add new fields to tables in a version upgrade - Will have a default value
+        private int AddFieldsWithDefault(string TableName, string FieldName, string MDBType, string SQLType)
+        {
+            int rTn = 0;
+            string cAlter = "";
+            try
+            {
+                cAlter = "ALTER TABLE [" + TableName + "] ADD " + FieldName + " " + SQLType;
+                // y holds the Access type form but is never run; the SQLType command is sent to
+                // both databases.
+                string y = "ALTER TABLE [" + TableName + "] ADD " + FieldName + " " + MDBType;
+
+                if (Manager.DBType == 0)
+                {
+                    try
+                    {
+                        OleDbConnection cConn = new OleDbConnection(_ConnString);
+                        try
+                        {
+                            // Returns what ExecuteNonQuery gives for the ALTER; errors are logged
+                            // here and leave the result at 0.
+                            OleDbCommand cCmd = new OleDbCommand(cAlter, cConn);
+                            cConn.Open();
+                            rTn = cCmd.ExecuteNonQuery();
+
+                            cConn.Close();
+                            cCmd = null;
+                        }
+                        finally { if (cConn != null)((IDisposable)cConn).Dispose(); }
+                    }
+                    catch (Exception ex)
+                    {
+                        Manager.WriteLog("Excp(AddFieldsWithDefault) - " + ex.Message.ToString(), 0);
+                    }
+                }
+                else if (Manager.DBType == 1)
+                {
+                    try
+                    {
+                        SqlConnection cConn = new SqlConnection(_ConnString);
+                        try
+                        {
+                            SqlCommand cCmd = new SqlCommand(cAlter, cConn);
+                            // A CommandTimeout of 0 means no time limit, so schema changes on
+                            // large tables are not cut off.
+                            cCmd.CommandTimeout = 0;
+                            cConn.Open();
+                            rTn = cCmd.ExecuteNonQuery();
+
+                            cConn.Close();
+                            cCmd = null;
+                        }
+                        finally { if (cConn != null)((IDisposable)cConn).Dispose(); }
+                    }
+                    catch (Exception ex)
+                    {
+                        Manager.WriteLog("Excp(AddFieldsWithDefault) - " + ex.Message.ToString(), 0);
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                Manager.WriteLog("Excp(AddFieldsWithDefault) - " + ex.Message.ToString(), 0);
+                if (ex.Message == "")
+                {
+                    rTn = 0;
+                }
+                else
+                {
+                    rTn = 1;
+                }
+            }
+            return rTn;
+        }
+
+        // Update new fields on tables in a version upgrade - Will have a default value
+        private int UpdateFieldsWithDefault(string TableName, string FieldName, string Value)
+        {
+            Manager.WriteLog("Calling - UpdateFieldsWithDefault()...", 3);
+
+            int rTn = 0;
+            string cUpdate = "";
+            try
+            {
+                // Format the Update Query
+                cUpdate = "UPDATE [" + TableName + "] " + "SET [" + FieldName + "] = '" + (Value ?? "").Replace("'", "''") + "'";
+
+                if (Manager.DBType == 0)
+                {
+                    try
+                    {
+                        OleDbConnection cConn = new OleDbConnection(_ConnString);
+                        try
+                        {
+                            OleDbCommand cCmd = new OleDbCommand(cUpdate, cConn);
+                            cConn.Open();
+                            rTn = cCmd.ExecuteNonQuery();
+
+                            cConn.Close();
+                            cCmd = null;
+                        }
+                        finally { if (cConn != null)((IDisposable)cConn).Dispose(); }
+                    }
+                    catch (Exception ex)
+                    {
+                        Manager.WriteLog("Excp(UpdateFieldsWithDefault) - " + ex.Message.ToString(), 0);
+                    }
+                }
+                else if (Manager.DBType == 1)
+                {
+                    try
+                    {
+                        SqlConnection cConn = new SqlConnection(_ConnString);
+                        try
+                        {
+                            SqlCommand cCmd = new SqlCommand(cUpdate, cConn);
+                            cCmd.CommandTimeout = 0;
+                            cConn.Open();
+                            rTn = cCmd.ExecuteNonQuery();
+
+                            cConn.Close();
+                            cCmd = null;
+                        }
+                        finally { if (cConn != null)((IDisposable)cConn).Dispose(); }
+                    }
+                    catch (Exception ex)
+                    {
+                        Manager.WriteLog("Excp(UpdateFieldsWithDefault) - " + ex.Message.ToString(), 0);
+                    }
+                }
+            }
+            catch (Exception)
+            {
+            }
+            return rTn;
+        }
+
+        /* ************************************************************ */
+        // Process queries - Pass SQL for MSAccess OR MSSQL
+        private DataTable get_Data(string sQuery)
+        {
+            Manager.WriteLog("CALLING - get_Data()...", 3);
+            DataSet ds = new DataSet();
+            DataTable dt = new DataTable();
+
+            try
+            {
+                Manager.WriteLog("QUERY get_Data() - " + sQuery, 3);
+                // Run the query against MSAccess DB - Need to create a new connection
+                if (Manager.DBType == 0)
+                {
+                    try
+                    {
+                        using (OleDbConnection cConn = new OleDbConnection(_ConnString))
+                        {
+                            OleDbCommand cAccessCmd = new OleDbCommand(sQuery, cConn);
+                            cConn.Open();
+                            OleDbDataAdapter dAdp = new OleDbDataAdapter();
+                            dAdp.SelectCommand = cAccessCmd;
+                            dAdp.Fill(ds);
+                            cConn.Close();
+                            dAdp = null;
+                            cAccessCmd = null;
+                        }
+                    }
+                    catch (Exception ex)
+                    {
+                        Manager.WriteLog("Error in get_Data() - " + ex.Message.ToString(), 0);
+                    }
+                }
+                else if (Manager.DBType == 1)
+                {
+                    try
+                    {
+                        using (SqlConnection cConn = new SqlConnection(_ConnString))
+                        {
+                            SqlCommand cSQLCmd = new SqlCommand(sQuery, cConn);
+                            cSQLCmd.CommandTimeout = 0;
+                            cConn.Open();
+                            SqlDataAdapter dAdp = new SqlDataAdapter();
+                            dAdp.SelectCommand = cSQLCmd;
+                            dAdp.Fill(ds);
+                            cConn.Close();
+                            dAdp = null;
+                            cSQLCmd = null;
+                        }
+                    }
+                    catch (Exception ex)
+                    {
+                        Manager.WriteLog("Error in get_Data() - " + ex.Message.ToString(), 0);
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                Manager.WriteLog("Error in get_Data() - " + ex.Message.ToString(), 0);
+            }
+            // When the query fails or DBType is neither 0 nor 1, the DataSet has no tables and
+            // this line throws instead of returning an empty table.
+            dt = ds.Tables[0];
+                return dt;
+            }
+
+            /* ************************************************************ */
+            // Process queries - Pass SQL for MSAccess OR MSSQL
+            private int set_Data(string sQuery)
+            {
+                Manager.WriteLog("CALLING - set_Data()...", 3);
+                int RtN = 0;
+
+                try
+                {
+                    Manager.WriteLog("set_Data QUERY - " + sQuery, 3);
+                    // Run the query against MSAccess DB - Need to create a new connection
+                    if (Manager.DBType == 0)
+                    {
+                        try
+                        {
+                            using (OleDbConnection cConn = new OleDbConnection(_ConnString))
+                            {
+                                OleDbCommand cAccessCmd = new OleDbCommand(sQuery, cConn);
+                                cConn.Open();
+                                RtN = cAccessCmd.ExecuteNonQuery();
+                                cConn.Close();
+                                cAccessCmd = null;
+                            }
+                        }
+                        catch (Exception ex)
+                        {
+                            Manager.WriteLog("Error in set_Data() - " + ex.Message.ToString(), 0);
+                        }
+                    }
+                    else if (Manager.DBType == 1)
+                    {
+                        try
+                        {
+                            using (SqlConnection cConn = new SqlConnection(_ConnString))
+                            {
+                                SqlCommand cSQLCmd = new SqlCommand(sQuery, cConn);
+                                cSQLCmd.CommandTimeout = 0;
+                                cConn.Open();
+                                RtN = cSQLCmd.ExecuteNonQuery();
+                                cConn.Close();
+                                cSQLCmd = null;
+                            }
+                        }
+                        catch (Exception ex)
+                        {
+                            Manager.WriteLog("Error in set_Data() - " + ex.Message.ToString(), 0);
+                        }
+                    }
+                }
+                catch (Exception ex)
+                {
+                    Manager.WriteLog("Error in set_Data() - " + ex.Message.ToString(), 0);
+                }
+                // ExecuteNonQuery returns -1 for statements that report no row count; that is
+                // changed to 1 so callers see success rather than a negative value.
+                if (RtN == -1)
+                {
+                    RtN = 1;
+                }
+                return RtN;
+            }
+        #endregion
+        }
+}

@@ -1,0 +1,10 @@
+namespace lanriVik {
+	/// <summary>
+	/// Severity of a trace message.
+	/// </summary>
+	public enum TraceType {
+		INFO,
+		ERROR,
+		DEBUG
+	};
+}
