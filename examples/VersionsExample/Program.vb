@@ -1,4 +1,6 @@
 ' Example: shows the client's version, its release date and the newest entries of its change log.
+Imports build
+
 Module Program
     Sub Main(args As String())
         Dim versions As New clVersions()
