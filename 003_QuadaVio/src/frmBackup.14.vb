@@ -4,13 +4,6 @@ Imports QuadaVio.QuadaVio
 Partial Public Class frmBackup
     Inherits System.Windows.Forms.Form
 
-#Region "API Calls"
-    ''' <summary>
-    ''' Deletes a scheduled task by name; btnRename_Click passes "rb-" followed by the set name.
-    ''' The return value is not checked.
-    ''' </summary>
-    Private Declare Function deleteTask Lib "Schedule.dll" Alias "DeleteTask" (ByRef TaskName As String) As Integer
-#End Region
 
 #Region "variables"
 

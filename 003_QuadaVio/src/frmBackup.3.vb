@@ -144,8 +144,8 @@ Partial Public Class frmBackup
             ' ReportProgress throws InvalidOperationException unless the worker has
             ' WorkerReportsProgress set.
             bgrWorker.ReportProgress(5)
-            Dim thread0 As New Thread(New ThreadStart(AddressOf Init))
-            Dim thread1 As New Thread(New ThreadStart(AddressOf Read_Predefined_Set))
+            Dim thread0 As New Thread(New System.Threading.ThreadStart(AddressOf Init))
+            Dim thread1 As New Thread(New System.Threading.ThreadStart(AddressOf Read_Predefined_Set))
             thread0.Start()
             thread1.Start()
             bgrWorker.ReportProgress(10)

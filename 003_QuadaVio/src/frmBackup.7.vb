@@ -10,31 +10,6 @@ Partial Public Class frmBackup
 
 #Region "Declaration Section"
 
-#Region "Platform Invokes"
-    ''' <summary>
-    ''' Declare with no Ansi or Unicode modifier marshals these strings as ANSI.
-    ''' </summary>
-    Private Declare Function deleteTask Lib "Schedule.dll" Alias "DeleteTask" (ByVal TaskName As String) As Integer
-    ''' <summary>
-    ''' Callers treat any nonzero result as "task exists".
-    ''' </summary>
-    Private Declare Function TaskStatus Lib "Schedule.dll" (ByVal TaskName As String) As Integer
-    Private Declare Function CreateTrigger Lib "Schedule.dll" (ByVal TaskName As String, _
-                                                               ByVal intHour As Integer, _
-                                                               ByVal intMin As Integer, _
-                                                               ByVal strFreq As String, _
-                                                               ByVal strDays As String, _
-                                                               ByVal strWeeks As String, _
-                                                               ByVal intYear As Integer, _
-                                                               ByVal intMonth As Integer, _
-                                                               ByVal intDate As Integer) As Integer
-    Private Declare Function ChangeUser Lib "Schedule.dll" (ByVal TaskName As String, _
-                                                            ByVal UserName As String, _
-                                                            ByVal Password As String, _
-                                                            ByVal iType As Integer) As Integer
-
-#End Region
-
 
 #End Region
 

@@ -3,7 +3,6 @@ Imports QuadaVio.QuadaVio
 Imports System.IO
 Imports System.Threading
 Imports System.IO.IsolatedStorage
-Imports Interop.IWshRuntimeLibrary
 Imports RBSysLibNet82
 Imports System.Runtime.InteropServices
 Imports System.Data.SqlClient

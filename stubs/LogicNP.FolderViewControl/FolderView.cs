@@ -20,7 +20,7 @@ namespace LogicNP.FolderViewControl
     public class FolderViewEventArgs : EventArgs
     {
         public FolderViewEventArgs(FOVTreeNode node) { Node = node; }
-        public FOVTreeNode Node { get; }
+        public FOVTreeNode Node { get; set; }
     }
 
     public class FolderViewCancelEventArgs : FolderViewEventArgs
@@ -99,6 +99,12 @@ namespace LogicNP.FolderViewControl
         }
 
         public new FOVTreeNode Parent => base.Parent as FOVTreeNode;
+
+        public bool Selected
+        {
+            get => TreeView != null && TreeView.SelectedNode == this;
+            set { if (value && TreeView != null) TreeView.SelectedNode = this; }
+        }
 
         public FOVTreeNode NextSibling => NextNode as FOVTreeNode;
 

@@ -112,6 +112,8 @@ namespace RBackupDAL
         public IDataReader GetReader(string sql) => Reader(sql);
         public int InsertCommand(string sql) => Execute(sql);
         public int UpdateCommand(string sql) => Execute(sql);
+        /// <summary>An update whose values are given as parameters @p0, @p1, ...</summary>
+        public int UpdateCommand(string sql, params object[] values) => Execute(sql, values);
         public int DeleteCommand(string sql) => Execute(sql);
 
         /// <summary>SELECT fields FROM table, ordered by orderBy when one is given.</summary>

@@ -14,7 +14,6 @@ Partial Public Class frmBackupSet
 
 #Region " Windows Form Designer generated code "
 
-    Private Declare Function deleteTask Lib "Schedule.dll" Alias "DeleteTask" (ByVal TaskName As String) As Integer
 
 #End Region
 
