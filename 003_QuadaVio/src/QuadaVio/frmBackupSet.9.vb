@@ -14,6 +14,7 @@ Partial Public Class frmBackupSet
 
 #Region " Windows Form Designer generated code "
 
+    Private Declare Function deleteTask Lib "Schedule.dll" Alias "DeleteTask" (ByVal TaskName As String) As Integer
 
 #End Region
 
