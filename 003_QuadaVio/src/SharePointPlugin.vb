@@ -119,7 +119,7 @@ Public Class SharePointPlugin
 
             If gStsadmPath = "" Then
                 ' The stored value is a folder, and stsadm.exe is appended to it.
-                strStatus = GetLocalMachineRegSetting("Example Software\QuadaVio\Plugins\SharePoint", "stsadm")
+                strStatus = GetLocalMachineRegSetting("FennoVik, Inc.\QuadaVio\Plugins\SharePoint", "stsadm")
                 If Dir(AppendBS(strStatus) & "stsadm.exe") <> "" Then
                     gStsadmPath = AppendBS(strStatus) & "stsadm.exe"
                     bAvail = True
@@ -175,12 +175,12 @@ oops:
         If strCust <> "" Then
             loadSharePointNodes(ftree, fv, strCust, "Site Collections")
             Dim strCustomSites As String
-            strCustomSites = GetLocalMachineRegSetting("Example Software\QuadaVio\Plugins\SharePoint", "CustomSites")
+            strCustomSites = GetLocalMachineRegSetting("FennoVik, Inc.\QuadaVio\Plugins\SharePoint", "CustomSites")
             ' Example: stored "a" plus input "b" gives "a:?b"; with nothing stored it gives "b".
             ' There is no duplicate check, so the same site entered twice is stored twice.
             strCustomSites = IIf(strCustomSites <> "", strCustomSites & ":?", "") & strCust
             gstrCustomSites = strCustomSites
-            SaveLocalMachineRegSetting("Example Software\QuadaVio\Plugins\SharePoint", "CustomSites", strCustomSites)
+            SaveLocalMachineRegSetting("FennoVik, Inc.\QuadaVio\Plugins\SharePoint", "CustomSites", strCustomSites)
         End If
     End Sub
 
@@ -213,7 +213,7 @@ oops:
             ' neither list.
             If IsNothing(fchildnode) Then
                 'Support older versions of QuadaVio for Custom Site Collections instead of only Custom Items
-                strCustNodes = GetLocalMachineRegSetting("Example Software\QuadaVio\Plugins\SharePoint", "CustomSites")
+                strCustNodes = GetLocalMachineRegSetting("FennoVik, Inc.\QuadaVio\Plugins\SharePoint", "CustomSites")
                 gstrCustomSites = strCustNodes
                 If strCustNodes <> "" Then
                     ' Empty pieces from doubled or trailing separators are skipped below. Example:
@@ -226,7 +226,7 @@ oops:
                         End If
                     Next
                 End If
-                strCustNodes = GetLocalMachineRegSetting("Example Software\QuadaVio\Plugins\SharePoint", "CustomItems")
+                strCustNodes = GetLocalMachineRegSetting("FennoVik, Inc.\QuadaVio\Plugins\SharePoint", "CustomItems")
                 gstrCustomItems = strCustNodes
                 If strCustNodes <> "" Then
                     arrNodes = Split(strCustNodes, ":?")

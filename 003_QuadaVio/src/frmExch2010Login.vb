@@ -71,12 +71,12 @@ Public Class frmExch2010Login
         SaveSettings = True
         Dim crypt As New RBSysLibNet82.cCryptoSys()
         Try
-            SaveLocalMachineRegSetting("Quantum Tech, Inc.\QuadaVio\Plugins\Exchange Server", "ServerName", txtServerName.Text)
-            SaveLocalMachineRegSetting("Quantum Tech, Inc.\QuadaVio\Plugins\Exchange Server", "Username", crypt.stringEncrypt(txtUsername.Text, "ENCRYPTION_KEY_PLACEHOLDER"))
-            SaveLocalMachineRegSetting("Quantum Tech, Inc.\QuadaVio\Plugins\Exchange Server", "Password", crypt.stringEncrypt(txtPassword.Text, "ENCRYPTION_KEY_PLACEHOLDER"))
+            SaveLocalMachineRegSetting("FennoVik, Inc.\QuadaVio\Plugins\Exchange Server", "ServerName", txtServerName.Text)
+            SaveLocalMachineRegSetting("FennoVik, Inc.\QuadaVio\Plugins\Exchange Server", "Username", crypt.stringEncrypt(txtUsername.Text, "ENCRYPTION_KEY_PLACEHOLDER"))
+            SaveLocalMachineRegSetting("FennoVik, Inc.\QuadaVio\Plugins\Exchange Server", "Password", crypt.stringEncrypt(txtPassword.Text, "ENCRYPTION_KEY_PLACEHOLDER"))
             ' "1" marks the stored username and password as written by stringEncrypt; the server
             ' name is stored as plain text.
-            SaveLocalMachineRegSetting("Quantum Tech, Inc.\QuadaVio\Plugins\Exchange Server", "EncryptionMethod", "1")
+            SaveLocalMachineRegSetting("FennoVik, Inc.\QuadaVio\Plugins\Exchange Server", "EncryptionMethod", "1")
             clog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "Exchange Login : Settings Saved")
             Return True
         Catch ex As Exception
