@@ -245,13 +245,13 @@ Partial Public Class frmBackup
         ' Image.FromFile throws if a file is missing, and there is no Try here. The exception
         ' reaches the caller with the earlier buttons already set. Each file stays locked while
         ' its image is in use.
-        img = Image.FromFile(Application.StartupPath & "\Img\include.jpg")
+        img = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\include.jpg"))
         Me.btnInclude.Image = CType(img, Image)
-        img = Image.FromFile(Application.StartupPath & "\Img\exclude.jpg")
+        img = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\exclude.jpg"))
         Me.btnExclude.Image = CType(img, Image)
-        img = Image.FromFile(Application.StartupPath & "\Img\clear.jpg")
+        img = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\clear.jpg"))
         Me.btnClear.Image = CType(img, Image)
-        img = Image.FromFile(Application.StartupPath & "\Img\clearall.jpg")
+        img = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\clearall.jpg"))
         Me.btnClearAll.Image = CType(img, Image)
 
     End Sub
@@ -259,19 +259,19 @@ Partial Public Class frmBackup
     Private Sub SetAutoSelectButtonImage()
         Dim img As Image
         Try
-            img = Image.FromFile(Application.StartupPath & "\Img\include.jpg")
+            img = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\include.jpg"))
             btnAInclude.Image = CType(img, Image)
-            img = Image.FromFile(Application.StartupPath & "\Img\exclude.jpg")
+            img = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\exclude.jpg"))
             btnAExclude.Image = CType(img, Image)
-            img = Image.FromFile(Application.StartupPath & "\Img\clear.jpg")
+            img = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\clear.jpg"))
             btnAClear.Image = CType(img, Image)
-            img = Image.FromFile(Application.StartupPath & "\Img\clearall.jpg")
+            img = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\clearall.jpg"))
             btnAClearAll.Image = CType(img, Image)
-            img = Image.FromFile(Application.StartupPath & "\Img\include.jpg")
+            img = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\include.jpg"))
             Me.btnUInclude.Image = CType(img, Image)
-            img = Image.FromFile(Application.StartupPath & "\Img\exclude.jpg")
+            img = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\exclude.jpg"))
             Me.btnUExclude.Image = CType(img, Image)
-            img = Image.FromFile(Application.StartupPath & "\Img\clear.jpg")
+            img = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\clear.jpg"))
             Me.btnUClear.Image = CType(img, Image)
         Catch ex As Exception
             ' A missing image stops the remaining assignments. Outside the DEV logging modes the

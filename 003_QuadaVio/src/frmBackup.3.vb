@@ -100,7 +100,7 @@ Partial Public Class frmBackup
                     Dim frmIcon As New Icon(Application.StartupPath + "\RBIcon.ico")
                     'For form icon
                     Me.Icon = frmIcon
-                    Dim img As Image = Image.FromFile(System.Windows.Forms.Application.StartupPath + "\Img\Backupset.gif")
+                    Dim img As Image = Image.FromStream(IO.File.OpenRead(System.Windows.Forms.Application.StartupPath + "\Img\Backupset.gif"))
                     'For backup set picture
                     pbBackupSet.Image = img
                     'Patch

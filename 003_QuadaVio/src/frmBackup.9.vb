@@ -199,35 +199,35 @@ Partial Public Class frmBackup
                         ' separator. For example, "SpecialFolder=Desktop" gives "Desktop".
                         If (arrPreBackupSet(IdxCount).Substring(14) = "Desktop") Then
                             If System.IO.Directory.Exists(GetSpecialFolderPath("Desktop")) Then
-                                ImgIconList2.Images.Add(Image.FromFile(Application.StartupPath + "\img\Desktop.ico"))
+                                ImgIconList2.Images.Add(Image.FromStream(IO.File.OpenRead(Application.StartupPath + "\img\Desktop.ico")))
                                 Dim itemX As ListViewItem = New ListViewItem(arrPreBackupSet(IdxCount).Substring(14), Index)
                                 Index += 1
                                 lvFileSet.Items.Add(itemX)
                             End If
                         ElseIf (arrPreBackupSet(IdxCount).Substring(14) = "My Documents") Then
                             If System.IO.Directory.Exists(GetSpecialFolderPath("My Documents")) Then
-                                ImgIconList2.Images.Add(Image.FromFile(Application.StartupPath + "\img\Mydocument.ico"))
+                                ImgIconList2.Images.Add(Image.FromStream(IO.File.OpenRead(Application.StartupPath + "\img\Mydocument.ico")))
                                 Dim itemX As ListViewItem = New ListViewItem(arrPreBackupSet(IdxCount).Substring(14), Index)
                                 Index += 1
                                 lvFileSet.Items.Add(itemX)
                             End If
                         ElseIf (arrPreBackupSet(IdxCount).Substring(14) = "Favorites") Then
                             If System.IO.Directory.Exists(GetSpecialFolderPath("Favorites")) Then
-                                ImgIconList2.Images.Add(Image.FromFile(Application.StartupPath + "\img\Favorites.ico"))
+                                ImgIconList2.Images.Add(Image.FromStream(IO.File.OpenRead(Application.StartupPath + "\img\Favorites.ico")))
                                 Dim itemX As ListViewItem = New ListViewItem(arrPreBackupSet(IdxCount).Substring(14), Index)
                                 Index += 1
                                 lvFileSet.Items.Add(itemX)
                             End If
                         ElseIf (arrPreBackupSet(IdxCount).Substring(14) = "My Music") Then
                             If System.IO.Directory.Exists(GetSpecialFolderPath("My Music")) Then
-                                ImgIconList2.Images.Add(Image.FromFile(Application.StartupPath + "\img\Audio.ico"))
+                                ImgIconList2.Images.Add(Image.FromStream(IO.File.OpenRead(Application.StartupPath + "\img\Audio.ico")))
                                 Dim itemX As ListViewItem = New ListViewItem(arrPreBackupSet(IdxCount).Substring(14), Index)
                                 Index += 1
                                 lvFileSet.Items.Add(itemX)
                             End If
                         ElseIf (arrPreBackupSet(IdxCount).Substring(14) = "System") Then
                             If System.IO.Directory.Exists(GetSpecialFolderPath("System")) Then
-                                ImgIconList2.Images.Add(Image.FromFile(Application.StartupPath + "\img\Computer.ico"))
+                                ImgIconList2.Images.Add(Image.FromStream(IO.File.OpenRead(Application.StartupPath + "\img\Computer.ico")))
                                 Dim itemX As ListViewItem = New ListViewItem(arrPreBackupSet(IdxCount).Substring(14), Index)
                                 Index += 1
                                 lvFileSet.Items.Add(itemX)
@@ -241,7 +241,7 @@ Partial Public Class frmBackup
                                 lvFileSet.Items.Add(itemX)
                             End If
                         Else
-                            ImgIconList2.Images.Add(Image.FromFile(Application.StartupPath + "\img\folder.ico"))
+                            ImgIconList2.Images.Add(Image.FromStream(IO.File.OpenRead(Application.StartupPath + "\img\folder.ico")))
                             Dim itemX As ListViewItem = New ListViewItem(arrPreBackupSet(IdxCount).Substring(14), Index)
                             Index += 1
                             lvFileSet.Items.Add(itemX)

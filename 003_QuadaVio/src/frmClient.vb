@@ -213,6 +213,9 @@ Public Class frmClient
         Timer1.Enabled = False
         Hide()
         frmBackup.Show()
+        ' The wizard starts loading when it is first activated. Under X without a window manager
+        ' no window is ever activated, so the main window starts its load timer as activation would.
+        frmBackup.MainTimer.Enabled = True
     End Sub
 
     Private Sub btnRunNow_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnRunNow.Click

@@ -156,7 +156,8 @@ namespace LogicNP.FolderViewControl
         public void SetSpecialFolderAsRoot(SpecialFolders folder)
         {
             Nodes.Clear();
-            var root = new FOVTreeNode("My Computer", "") { Loaded = true };
+            // The shell names My Computer by its class id; paths that start with ":" are shell items, not files.
+            var root = new FOVTreeNode("My Computer", "::{20D04FE0-3AEA-1069-A2D8-08002B30309D}") { Loaded = true };
             Nodes.Add(root);
             RaiseNodeAdd(root);
             IEnumerable<string> drives = System.IO.Path.DirectorySeparatorChar == '/'
@@ -231,6 +232,7 @@ namespace LogicNP.FolderViewControl
             var root = GetFirstNode();
             if (root == null) return null;
             if (want == Norm(root.Path)) return root;
+            if (want.StartsWith(":")) return null;
             var level = root;
             while (level != null)
             {
@@ -240,7 +242,7 @@ namespace LogicNP.FolderViewControl
                 {
                     var cp = Norm(child.Path);
                     if (cp == want) return child;
-                    if (cp == "" ? want.StartsWith("\\") : want.StartsWith(cp + "\\")) { next = child; break; }
+                    if (want.StartsWith(cp == "\\" ? cp : cp + "\\")) { next = child; break; }
                 }
                 level = next;
             }

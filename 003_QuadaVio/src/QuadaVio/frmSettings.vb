@@ -166,10 +166,10 @@ Public Class frmSettings
             ' bLocked True means the group is editable and the Admin menu is shown.
             bLocked = root.GetValue("OverrideLocks")
             If bLocked = False Then
-                unlockImage = Image.FromFile(Application.StartupPath & "\Img\Locked.jpg")
+                unlockImage = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\Locked.jpg"))
                 gbLoginInfo.Enabled = False
             Else
-                unlockImage = Image.FromFile(Application.StartupPath & "\Img\UnLocked.jpg")
+                unlockImage = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\UnLocked.jpg"))
                 bLocked = True
                 gbLoginInfo.Enabled = True
                 pbUnLock.Image = unlockImage
@@ -596,7 +596,7 @@ Public Class frmSettings
             Dim res As Windows.Forms.DialogResult = frmL.ShowDialog
             If res = Windows.Forms.DialogResult.OK Then
                 bLocked = True
-                Dim unlockImage As System.Drawing.Image = Image.FromFile(Application.StartupPath & "\Img\UnLocked.jpg")
+                Dim unlockImage As System.Drawing.Image = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\UnLocked.jpg"))
                 btnSaveSettings.Text = GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "btnCancel", "Cancel")
                 mnuAdmin.Visible = True
                 pbUnLock.Image = unlockImage
