@@ -85,20 +85,20 @@ sealed class Session : IDisposable
         cmd.ExecuteNonQuery();
     }
 
-    const string UserObjects = "type IN ('table','view') AND name NOT LIKE 'sqlite%' AND substr(name, 1, 2) <> '__'";
+    static string UserObjects(string m = "") => m + "type IN ('table','view') AND " + m + "name NOT LIKE 'sqlite%' AND substr(" + m + "name, 1, 2) <> '__'";
     static readonly string CatalogViews =
-        "CREATE TEMP VIEW sysobjects AS SELECT name, rowid AS id, CASE type WHEN 'table' THEN 'U' ELSE 'V' END AS xtype, CASE type WHEN 'table' THEN 'U' ELSE 'V' END AS type, 1 AS uid, 0 AS parent_obj, '2000-01-01 00:00:00.000' AS crdate FROM main.sqlite_master WHERE " + UserObjects +
+        "CREATE TEMP VIEW sysobjects AS SELECT name, rowid AS id, CASE type WHEN 'table' THEN 'U' ELSE 'V' END AS xtype, CASE type WHEN 'table' THEN 'U' ELSE 'V' END AS type, 1 AS uid, 0 AS parent_obj, '2000-01-01 00:00:00.000' AS crdate FROM main.sqlite_master WHERE " + UserObjects() +
         " UNION ALL SELECT name, 1000000 + rowid, 'P', 'P', 1, 0, '2000-01-01 00:00:00.000' FROM main.__procs;" +
         "CREATE TEMP VIEW sys_objects AS SELECT name, id AS object_id, type, CASE type WHEN 'U' THEN 'USER_TABLE' WHEN 'V' THEN 'VIEW' ELSE 'SQL_STORED_PROCEDURE' END AS type_desc, 1 AS schema_id, 0 AS parent_object_id FROM sysobjects;" +
         "CREATE TEMP VIEW sys_tables AS SELECT * FROM sys_objects WHERE type = 'U';" +
         "CREATE TEMP VIEW sys_views AS SELECT * FROM sys_objects WHERE type = 'V';" +
         "CREATE TEMP VIEW sys_procedures AS SELECT * FROM sys_objects WHERE type = 'P';" +
-        "CREATE TEMP VIEW INFORMATION_SCHEMA_TABLES AS SELECT 'RBBACKUP' AS TABLE_CATALOG, 'dbo' AS TABLE_SCHEMA, name AS TABLE_NAME, CASE type WHEN 'table' THEN 'BASE TABLE' ELSE 'VIEW' END AS TABLE_TYPE FROM main.sqlite_master WHERE " + UserObjects + ";" +
+        "CREATE TEMP VIEW INFORMATION_SCHEMA_TABLES AS SELECT 'RBBACKUP' AS TABLE_CATALOG, 'dbo' AS TABLE_SCHEMA, name AS TABLE_NAME, CASE type WHEN 'table' THEN 'BASE TABLE' ELSE 'VIEW' END AS TABLE_TYPE FROM main.sqlite_master WHERE " + UserObjects() + ";" +
         "CREATE TEMP VIEW INFORMATION_SCHEMA_VIEWS AS SELECT TABLE_CATALOG, TABLE_SCHEMA, TABLE_NAME FROM INFORMATION_SCHEMA_TABLES WHERE TABLE_TYPE = 'VIEW';" +
         "CREATE TEMP VIEW INFORMATION_SCHEMA_ROUTINES AS SELECT 'RBBACKUP' AS ROUTINE_CATALOG, 'dbo' AS ROUTINE_SCHEMA, name AS ROUTINE_NAME, name AS SPECIFIC_NAME, 'PROCEDURE' AS ROUTINE_TYPE FROM main.__procs;" +
         "CREATE TEMP VIEW INFORMATION_SCHEMA_COLUMNS AS SELECT 'RBBACKUP' AS TABLE_CATALOG, 'dbo' AS TABLE_SCHEMA, m.name AS TABLE_NAME, p.name AS COLUMN_NAME, p.cid + 1 AS ORDINAL_POSITION, p.dflt_value AS COLUMN_DEFAULT," +
         " CASE WHEN p.\"notnull\" THEN 'NO' ELSE 'YES' END AS IS_NULLABLE, lower(CASE WHEN instr(p.type, '(') > 0 THEN substr(p.type, 1, instr(p.type, '(') - 1) ELSE p.type END) AS DATA_TYPE," +
-        " CASE WHEN instr(p.type, '(') > 0 THEN CAST(substr(p.type, instr(p.type, '(') + 1) AS INTEGER) END AS CHARACTER_MAXIMUM_LENGTH FROM main.sqlite_master m JOIN pragma_table_info(m.name) p WHERE m." + UserObjects + ";" +
+        " CASE WHEN instr(p.type, '(') > 0 THEN CAST(substr(p.type, instr(p.type, '(') + 1) AS INTEGER) END AS CHARACTER_MAXIMUM_LENGTH FROM main.sqlite_master m JOIN pragma_table_info(m.name) p WHERE " + UserObjects("m.") + ";" +
         "CREATE TEMP VIEW syscolumns AS SELECT c.COLUMN_NAME AS name, o.id AS id, c.ORDINAL_POSITION AS colid FROM INFORMATION_SCHEMA_COLUMNS c JOIN sysobjects o ON o.name = c.TABLE_NAME;" +
         "CREATE TEMP VIEW sys_columns AS SELECT name, id AS object_id, colid AS column_id FROM syscolumns;";
 

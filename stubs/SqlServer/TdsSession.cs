@@ -66,19 +66,11 @@ sealed class TdsSession : IResultSink
         {
             while (true)
             {
-                var message = ReadMessage(out byte type, out byte status);
-                if (message == null) break;
-                if ((status & 0x18) != 0) session?.Reset();
-                switch (type)
-                {
-                    case 0x12: Prelogin(); break;
-                    case 0x10: Login(message); break;
-                    case 0x01: Batch(message); break;
-                    case 0x03: Rpc(message); break;
-                    case 0x0E: TransactionManager(message); break;
-                    case 0x06: WriteDone(0xFD, 0x20, null); Flush(); break;
-                    default: Fail(new SqlError(50000, "Unsupported TDS packet type " + type)); WriteDone(0xFD, 0x02, null); Flush(); break;
-                }
+                byte[] message;
+                byte type, status;
+                if (mars) { if (!ReadMars(out message, out type, out status)) break; }
+                else if ((message = ReadMessage(out type, out status)) == null) break;
+                Handle(message, type, status);
             }
         }
         catch (IOException) { }
@@ -88,6 +80,21 @@ sealed class TdsSession : IResultSink
         {
             session?.Dispose();
             client.Close();
+        }
+    }
+
+    void Handle(byte[] message, byte type, byte status)
+    {
+        if ((status & 0x18) != 0) session?.Reset();
+        switch (type)
+        {
+            case 0x12: Prelogin(message); break;
+            case 0x10: Login(message); break;
+            case 0x01: Batch(message); break;
+            case 0x03: Rpc(message); break;
+            case 0x0E: TransactionManager(message); break;
+            case 0x06: WriteDone(0xFD, 0x20, null); Flush(); break;
+            default: Fail(new SqlError(50000, "Unsupported TDS packet type " + type)); WriteDone(0xFD, 0x02, null); Flush(); break;
         }
     }
 
@@ -121,6 +128,94 @@ sealed class TdsSession : IResultSink
         return true;
     }
 
+    // ---- MARS: the session multiplexing protocol (SMP) carries each command's TDS packets in its own channel.
+    sealed class Channel
+    {
+        public MemoryStream Incoming = new MemoryStream();
+        public uint SendSeq, ClientWindow = 4, ReceivedSeq;
+        public Queue<(uint, byte[])> Outgoing = new Queue<(uint, byte[])>();
+    }
+
+    bool mars, marsAfterLogin; // SqlClient switches to SMP once the login is answered
+    readonly Dictionary<int, Channel> channels = new Dictionary<int, Channel>();
+    int currentSid;
+
+    bool ReadMars(out byte[] message, out byte type, out byte status)
+    {
+        message = null; type = 0; status = 0;
+        var header = new byte[16];
+        while (true)
+        {
+            if (!ReadExactly(header, 16)) return false;
+            byte flags = header[1];
+            int sid = BitConverter.ToUInt16(header, 2);
+            int length = BitConverter.ToInt32(header, 4);
+            uint seq = BitConverter.ToUInt32(header, 8), window = BitConverter.ToUInt32(header, 12);
+            var payload = new byte[length - 16];
+            if (!ReadExactly(payload, payload.Length)) return false;
+            if (!channels.TryGetValue(sid, out var ch)) channels[sid] = ch = new Channel();
+            if (window > ch.ClientWindow) ch.ClientWindow = window;
+            if ((flags & 0x04) != 0) { channels.Remove(sid); continue; }
+            if ((flags & 0x08) != 0)
+            {
+                ch.ReceivedSeq = seq;
+                SendSmp(sid, 0x02, ch.SendSeq, ch.ReceivedSeq + 4, new byte[0]);
+                ch.Incoming.Write(payload, 0, payload.Length);
+                if (TakeMessage(ch, out message, out type, out status)) { currentSid = sid; return true; }
+            }
+            SendQueued(sid, ch);
+        }
+    }
+
+    // A complete TDS message (packets up to end of message) from a channel's bytes, if one is there.
+    static bool TakeMessage(Channel ch, out byte[] message, out byte type, out byte status)
+    {
+        message = null; type = 0; status = 0;
+        byte[] data = ch.Incoming.ToArray();
+        var body = new MemoryStream();
+        int p = 0;
+        while (p + 8 <= data.Length)
+        {
+            int length = (data[p + 2] << 8) | data[p + 3];
+            if (p + length > data.Length) return false;
+            if (body.Length == 0) { type = data[p]; status = data[p + 1]; }
+            body.Write(data, p + 8, length - 8);
+            bool last = (data[p + 1] & 0x01) != 0;
+            p += length;
+            if (last)
+            {
+                message = body.ToArray();
+                ch.Incoming = new MemoryStream();
+                ch.Incoming.Write(data, p, data.Length - p);
+                return true;
+            }
+        }
+        return false;
+    }
+
+    void SendSmp(int sid, byte flags, uint seq, uint window, byte[] payload)
+    {
+        var h = new byte[16 + payload.Length];
+        h[0] = 0x53; h[1] = flags;
+        BitConverter.GetBytes((ushort)sid).CopyTo(h, 2);
+        BitConverter.GetBytes(h.Length).CopyTo(h, 4);
+        BitConverter.GetBytes(seq).CopyTo(h, 8);
+        BitConverter.GetBytes(window).CopyTo(h, 12);
+        payload.CopyTo(h, 16);
+        stream.Write(h, 0, h.Length);
+    }
+
+    // Sends a channel's packets as far as the client's window allows; the rest waits for its acknowledgement.
+    void SendQueued(int sid, Channel ch)
+    {
+        while (ch.Outgoing.Count > 0 && ch.Outgoing.Peek().Item1 <= ch.ClientWindow)
+        {
+            var (seq, packet) = ch.Outgoing.Dequeue();
+            SendSmp(sid, 0x08, seq, ch.ReceivedSeq + 4, packet);
+        }
+        stream.Flush();
+    }
+
     void Flush(byte type = 0x04)
     {
         byte[] data = output.ToArray();
@@ -138,10 +233,12 @@ sealed class TdsSession : IResultSink
             packet[3] = (byte)(n + 8);
             packet[6] = id++;
             Buffer.BlockCopy(data, offset, packet, 8, n);
-            stream.Write(packet, 0, packet.Length);
+            if (mars) { var ch = channels[currentSid]; ch.Outgoing.Enqueue((++ch.SendSeq, packet)); }
+            else stream.Write(packet, 0, packet.Length);
             offset += n;
         } while (offset < data.Length);
-        stream.Flush();
+        if (mars) SendQueued(currentSid, channels[currentSid]);
+        else stream.Flush();
     }
 
     // ---- writing tokens
@@ -311,10 +408,16 @@ sealed class TdsSession : IResultSink
     static decimal Pow10(int n) { decimal r = 1; for (int i = 0; i < n; i++) r *= 10; return r; }
 
     // ---- requests
-    void Prelogin()
+    void Prelogin(byte[] request)
     {
-        // Options: VERSION, ENCRYPTION (not supported), INSTOPT, THREADID, MARS (off).
-        byte[][] values = { new byte[] { 11, 0, 0x0C, 0x38, 0, 0 }, new byte[] { 2 }, new byte[] { 0 }, new byte[0], new byte[] { 0 } };
+        bool wantsMars = false;
+        for (int i = 0; i + 5 <= request.Length && request[i] != 0xFF; i += 5)
+        {
+            int offset0 = (request[i + 1] << 8) | request[i + 2], length0 = (request[i + 3] << 8) | request[i + 4];
+            if (request[i] == 4 && length0 > 0 && offset0 < request.Length) wantsMars = request[offset0] == 1;
+        }
+        // Options: VERSION, ENCRYPTION (not supported), INSTOPT, THREADID, MARS (as the client asks).
+        byte[][] values = { new byte[] { 11, 0, 0x0C, 0x38, 0, 0 }, new byte[] { 2 }, new byte[] { 0 }, new byte[0], new byte[] { (byte)(wantsMars ? 1 : 0) } };
         int offset = values.Length * 5 + 1;
         for (int i = 0; i < values.Length; i++)
         {
@@ -324,12 +427,14 @@ sealed class TdsSession : IResultSink
         B(0xFF);
         foreach (var v in values) Bytes(v);
         Flush();
+        marsAfterLogin = wantsMars;
     }
 
     void Login(byte[] m)
     {
         int requested = BitConverter.ToInt32(m, 8);
-        string database = LoginString(m, 68) ;
+        string database = LoginString(m, 68);
+        // Integrated security sends an SSPI token here; like SQL logins, it is accepted as it is.
         session = new Session();
         if (requested >= 512 && requested <= 32767) packetSize = requested;
         EnvChange(EnvDatabase, string.IsNullOrEmpty(database) ? "master" : database, "master");
@@ -345,6 +450,7 @@ sealed class TdsSession : IResultSink
         packetSize = 4096;
         Flush();
         packetSize = saved;
+        mars = marsAfterLogin;
     }
 
     static string LoginString(byte[] m, int at)
