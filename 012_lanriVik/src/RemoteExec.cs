@@ -8,6 +8,7 @@ using System.Security;
 using System.Diagnostics;
 using System.Text;
 using System.Threading;
+using rbRunPSScript;
 
 namespace lanriVik
 {
@@ -1056,12 +1057,14 @@ namespace lanriVik
                 Collection<PSObject> results = m_ExchangePS.Invoke();
 
                 // Any record in the error stream turns the call into an exception, even if some
-                // results came back. The messages are joined with no separator.
+                // results came back. The messages are joined with no separator, and the stream is
+                // cleared so that the next command does not fail on these errors again.
                 if (m_ExchangePS.Streams.Error.Count > 0)
                 {
                     StringBuilder errMss = new StringBuilder();
                     foreach (ErrorRecord err in m_ExchangePS.Streams.Error)
                         errMss.Append(err.Exception.Message);
+                    m_ExchangePS.Streams.Error.Clear();
                     throw new Exception(errMss.ToString());
                 }
 
