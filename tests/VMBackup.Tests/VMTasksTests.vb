@@ -68,6 +68,7 @@ Public Class VMTasksTests
         Assert.Equal("Error", tasks.VMStatus)
         Assert.Equal(0, tasks.VMProgress)
         Assert.EndsWith(" in FullSnapshotClone()", tasks.VMError)
+        Assert.Contains(tasks.VMError, File.ReadAllText(tasks.strLog))
     End Sub
 
     <Fact>

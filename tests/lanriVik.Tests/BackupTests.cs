@@ -58,6 +58,8 @@ public class BackupTests : IDisposable
         string command = null;
         Assert.Empty(exec.CreateFullBackupRequest("nobody", Path.Combine(folder, "x.pst"), ref command));
         Assert.StartsWith("New-MailboxExportRequest -Mailbox 'nobody'", command);
+        Assert.Contains("[MESSAGE] Error in CreateFullBackupRequest(). Err : The operation couldn't be performed because object 'nobody' couldn't be found.",
+            File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "lanriVik.log")));
         Assert.Empty(exec.GetAllBackupRequest());
     }
 
