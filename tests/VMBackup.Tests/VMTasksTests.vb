@@ -87,14 +87,16 @@ Public Class VMTasksTests
     <Fact>
     Public Sub ReadsTheWorkstationVersionFromTheRegistry()
         Const key As String = "Software\VMware, Inc.\VMware Workstation"
+        Dim installed As Object = Registry.GetValue("HKEY_LOCAL_MACHINE\" & key, "ProductVersion", Nothing)
         Try
             Registry.LocalMachine.CreateSubKey(key).SetValue("ProductVersion", "12.5.9")
             Assert.Equal("12.5", tasks.VMWareVersion())
             Registry.LocalMachine.CreateSubKey(key).SetValue("ProductVersion", "7.1.4")
             Assert.Equal("0", tasks.VMWareVersion())
-        Finally
             Registry.LocalMachine.DeleteSubKeyTree(key, False)
+            Assert.Equal("0", tasks.VMWareVersion())
+        Finally
+            If installed IsNot Nothing Then Registry.LocalMachine.CreateSubKey(key).SetValue("ProductVersion", installed)
         End Try
-        Assert.Equal("0", tasks.VMWareVersion())
     End Sub
 End Class
