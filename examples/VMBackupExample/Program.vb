@@ -30,6 +30,12 @@ Module Program
         Next
         Console.WriteLine("Clone: " & tasks.ReadvmxFileforRunningVirtualMachines(Directory.GetFiles(cloneFolder, "*.vmx")(0)) & tasks.VMError)
         Console.WriteLine("Restore snapshot found: " & tasks.RestoreVirtualMachines(vmx))
+        ' The user takes the snapshot that the restore looks for, in Workstation.
+        Using workstation As New VMWareVirtualHost()
+            workstation.ConnectToVMWareWorkstation()
+            workstation.Open(vmx).Snapshots.CreateSnapshot("Alex Test Snapshot", "", 1, 120)
+        End Using
+        Console.WriteLine("Restore snapshot found: " & tasks.RestoreVirtualMachines(vmx))
     End Sub
 
     Function MakeMachine(folder As String, name As String, displayName As String, running As Boolean) As String
