@@ -356,7 +356,7 @@ Public Class modDB
                     strPath = sfn
                 End If
                 sQuery = "SELECT * FROM Patch WHERE (Patch.Filename = '" & Replace(strPath, "'", "''") & "' AND Patch.SetNameID = " & lngSetID & ")"
-                rsID = db.Execute(sQuery)
+                rsID.Open(sQuery, db, 3, 3)
                 If rsID.RecordCount > 0 Then
                     ' update the patch record
                     If lngPatchCount = 0 Then
@@ -370,9 +370,8 @@ Public Class modDB
                 Else
                     lngResult = 4
                     lngID = 0
-                    ' A positional INSERT: the values must follow the table's column order. The
-                    ' second value is always 0.
-                    sQuery = "INSERT INTO Patch Values (" & lngSetID & "," & lngID & ",'" & Replace(strPath, "'", "''") & "','" & Replace(sBasePatch, "'", "''") & "'," & lngPatchCount & "," & lngBaseRes & ")"
+                    ' The second value, CatalogID, is always 0.
+                    sQuery = "INSERT INTO Patch (SetNameID, CatalogID, FileName, BasePatchName, PatchCount, PatchStatus) Values (" & lngSetID & "," & lngID & ",'" & Replace(strPath, "'", "''") & "','" & Replace(sBasePatch, "'", "''") & "'," & lngPatchCount & "," & lngBaseRes & ")"
                     db.Execute(sQuery)
                 End If
             End If

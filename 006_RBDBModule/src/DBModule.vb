@@ -184,15 +184,15 @@ Public Class DBModule
 
             If strUserName <> "" Then
                 ' A connect timeout of 0 makes Open wait without limit for the server.
-                gConnectionString = "Initial Catalog=" + strDBName + ";Data Source=" + strSerName + ";uid=" + strUserName + ";password=" + strPassword + ";integrated security=SSPI;persist security info=false;Connection Timeout=0"
+                gConnectionString = "Initial Catalog=" + strDBName + ";Data Source=" + strSerName + ";uid=" + strUserName + ";password=" + strPassword + ";persist security info=false;Connection Timeout=0"
             Else
                 gConnectionString = "Initial Catalog=" + strDBName + ";Data Source=" + strSerName + ";integrated security=SSPI;persist security info=false;Connection Timeout=0"
             End If
 
-            DB_SQL_Connection.ConnectionString = Me.gConnectionString
             If DB_SQL_Connection.State = ConnectionState.Open Then
                 DB_Close()
             End If
+            DB_SQL_Connection.ConnectionString = Me.gConnectionString
             DB_SQL_Connection.Open()
             ' True is returned only after Open has succeeded. A SqlException during Open is logged
             ' and gives False.
