@@ -61,6 +61,8 @@ namespace Dart.PowerTCP.Ftp
             client.Config.CheckCapabilities = false;
             client.Config.SocketKeepAlive = true;
             client.Config.StaleDataCheck = false;
+            client.Config.LogUserName = client.Config.LogPassword = true; // there are no credentials to mask
+            client.Config.LogHost = true;
             client.Config.DataConnectionType = Passive ? FtpDataConnectionType.PASV : FtpDataConnectionType.PORT;
             client.Config.ListingParser = FtpParser.Unix;
             if (Timeout > 0)
@@ -70,10 +72,15 @@ namespace Dart.PowerTCP.Ftp
             }
             client.LegacyLogger = (level, line) =>
             {
-                if (line.StartsWith("> ") || line.StartsWith("< "))
-                    Trace?.Invoke(this, new SegmentEventArgs(new Segment(line.Substring(2), line[0] == '>')));
+                bool sent = line.StartsWith("Command:  ");
+                if (!sent && !line.StartsWith("Response: ")) return;
+                line = line.Substring(10);
+                if (sent && line.StartsWith("PASS ")) line = "PASS ********";
+                int took = line.LastIndexOf(" [");
+                if (!sent && took > 0) line = line.Substring(0, took);
+                Trace?.Invoke(this, new SegmentEventArgs(new Segment(line, sent)));
             };
-            client.Connect();
+            client.ConnectWithoutLogin();
             OnConnectedChanged();
             FtpReply hello = client.Welcome;
             return new Response(CodeOf(hello), hello.Message);
@@ -105,7 +112,7 @@ namespace Dart.PowerTCP.Ftp
                 long offset = 0;
                 if (Restart && StoreType == StoreType.Replace)
                 {
-                    long held = client.GetFileSize(remoteFile, 0);
+                    long held = SizeOrMinusOne(remoteFile);
                     if (held > 0 && held <= local.Length) offset = held;
                 }
                 local.Position = offset;
@@ -122,7 +129,7 @@ namespace Dart.PowerTCP.Ftp
             EnsureLoggedIn();
             SetDataMode();
             long offset = Restart && File.Exists(localFile) ? new FileInfo(localFile).Length : 0;
-            long length = client.GetFileSize(remoteFile, -1);
+            long length = SizeOrMinusOne(remoteFile);
             if (offset > 0 && length >= 0 && offset > length) offset = 0;
             using (var local = new FileStream(localFile, offset > 0 ? FileMode.Append : FileMode.Create, FileAccess.Write))
             {
@@ -151,17 +158,18 @@ namespace Dart.PowerTCP.Ftp
             EnsureLoggedIn();
             SetDataMode();
             var listing = new Listing();
-            foreach (FtpListItem item in client.GetListing(listSpec, FtpListOption.ForceList | FtpListOption.NoPath))
+            foreach (string line in client.ExecuteDownloadText(string.IsNullOrEmpty(listSpec) ? "LIST" : "LIST " + listSpec))
             {
-                string[] cols = (item.Input ?? "").Split(new[] { ' ' }, 9, StringSplitOptions.RemoveEmptyEntries);
+                // "drwxr-xr-x 1 owner group 4096 Jan 01 12:00 name" (Unix listing)
+                string[] cols = line.Split(new[] { ' ' }, 9, StringSplitOptions.RemoveEmptyEntries);
+                if (cols.Length < 9) continue;
                 listing.Add(new ListEntry
                 {
-                    Name = item.Name,
-                    Size = item.Size,
-                    Type = item.Type == FtpObjectType.Directory ? EntryType.Directory
-                         : item.Type == FtpObjectType.Link ? EntryType.Link : EntryType.File,
-                    TimeStamp = cols.Length >= 8 ? cols[5] + " " + cols[6] + " " + cols[7] : "",
-                    Text = item.Input
+                    Name = cols[8],
+                    Size = long.TryParse(cols[4], out long size) ? size : 0,
+                    Type = line[0] == 'd' ? EntryType.Directory : line[0] == 'l' ? EntryType.Link : EntryType.File,
+                    TimeStamp = cols[5] + " " + cols[6] + " " + cols[7],
+                    Text = line
                 });
             }
             return listing;
@@ -201,6 +209,12 @@ namespace Dart.PowerTCP.Ftp
                 throw new FtpProtocolException(r);
             }
             return r;
+        }
+
+        private long SizeOrMinusOne(string remoteFile)
+        {
+            FtpReply reply = client.Execute("SIZE " + remoteFile);
+            return reply.Code == "213" && long.TryParse(reply.Message.Trim(), out long size) ? size : -1;
         }
 
         private static int CodeOf(FtpReply reply) => int.TryParse(reply.Code, out int code) ? code : 0;
@@ -249,7 +263,12 @@ namespace Dart.PowerTCP.Ftp
             }
             finally
             {
-                try { data.Dispose(); }
+                try
+                {
+                    data.Dispose();
+                    FtpReply done = client.GetReply();
+                    if (!done.Success && !aborted) throw new FtpProtocolException(new Response(CodeOf(done), done.Message));
+                }
                 catch (Exception) when (aborted) { }
             }
             if (aborted)
@@ -268,11 +287,24 @@ namespace Dart.PowerTCP.Ftp
             OnConnectedChanged();
         }
 
-        // FluentFTP keeps the welcome reply to itself.
         private class Client : FtpClient
         {
             public Client(string host, int port) : base(host, port) { }
+
+            // FluentFTP keeps the welcome reply to itself.
             public FtpReply Welcome => HandshakeReply;
+
+            // FluentFTP's Connect ends with a PWD, which a server refuses before the login: the connection
+            // stands then, and the state that Connect leaves after its PWD is set here.
+            public void ConnectWithoutLogin()
+            {
+                try { Connect(); }
+                catch (FluentFTP.Exceptions.FtpCommandException) when (IsConnected)
+                {
+                    Status.AllowCheckStaleData = true;
+                    Status.InCriticalSequence = false;
+                }
+            }
         }
 
         private void OnConnectedChanged()
