@@ -79,7 +79,7 @@ sealed class Session : IDisposable
         connection.Open();
         Functions.Register(connection);
         db = connection.Handle;
-        raw.sqlite3_busy_timeout(db, 60000);
+        raw.sqlite3_busy_timeout(db, 30000);
         using var cmd = connection.CreateCommand();
         cmd.CommandText = CatalogViews;
         cmd.ExecuteNonQuery();
@@ -120,7 +120,7 @@ sealed class Session : IDisposable
     {
         if (tranCount == 0)
         {
-            Exec("BEGIN");
+            Exec("BEGIN IMMEDIATE");
             TransactionId = Interlocked.Increment(ref transactionCounter);
         }
         tranCount++;
@@ -979,6 +979,7 @@ sealed class Session : IDisposable
             if (r.DeclTypes[i] == null && Regex.IsMatch(name, @"[()'+*/,]|^\s*$|^-?\d")) name = "";
             var col = new ColumnInfo(name, Kind(r.DeclTypes[i], r.Rows, i, out byte scale));
             col.Scale = scale;
+            col.Identity = r.DeclTypes[i] == "INTEGER"; // the stand-in writes IDENTITY columns as INTEGER PRIMARY KEY AUTOINCREMENT
             columns.Add(col);
         }
         var rows = new List<object[]>(r.Rows.Count);

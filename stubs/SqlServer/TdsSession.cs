@@ -13,6 +13,7 @@ sealed class ColumnInfo
     public string Name;
     public ColKind Kind;
     public byte Precision = 38, Scale;
+    public bool Identity;
     public ColumnInfo(string name, ColKind kind) { Name = name; Kind = kind; }
 }
 
@@ -293,7 +294,7 @@ sealed class TdsSession : IResultSink
         foreach (var c in columns)
         {
             I32(0);
-            U16(0x0009);
+            U16(c.Identity ? 0x0010 : 0x0009);
             TypeInfo(c);
             BVarChar(c.Name);
         }
