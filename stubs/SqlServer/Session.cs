@@ -73,15 +73,20 @@ sealed class Session : IDisposable
     public bool LastEndWasCommit { get; private set; }
     public Scope LastScope;
 
-    public Session()
+    public readonly string DatabaseName;
+
+    public Session(string database = "RBBACKUP")
     {
+        DatabaseName = string.IsNullOrEmpty(database) || database.Equals("master", StringComparison.OrdinalIgnoreCase) ? "RBBACKUP" : database;
         connection = new SqliteConnection("Data Source=" + Database.File + ";Pooling=False;Default Timeout=60");
         connection.Open();
         Functions.Register(connection);
         db = connection.Handle;
         raw.sqlite3_busy_timeout(db, 30000);
         using var cmd = connection.CreateCommand();
-        cmd.CommandText = CatalogViews;
+        cmd.CommandText = CatalogViews +
+            "CREATE TEMP VIEW sys_databases AS SELECT " + Rewriter.Quote(DatabaseName) + " AS name, 5 AS database_id;" +
+            "CREATE TEMP VIEW sys_master_files AS SELECT 5 AS database_id, " + Rewriter.Quote(DatabaseName) + " AS name, 'ROWS' AS type_desc, 0 AS type UNION ALL SELECT 5, " + Rewriter.Quote(DatabaseName + "_log") + ", 'LOG', 1;";
         cmd.ExecuteNonQuery();
     }
 
@@ -271,13 +276,42 @@ sealed class Session : IDisposable
                 return;
             case "BREAK": breaking = true; return;
             case "CONTINUE": continuing = true; return;
-            case "USE": case "CHECKPOINT": case "GRANT": case "REVOKE": case "DENY": case "WAITFOR":
+            case "USE": case "GRANT": case "REVOKE": case "DENY": case "WAITFOR":
                 return;
+            case "CHECKPOINT":
+                if (tranCount == 0) Run("PRAGMA wal_checkpoint(PASSIVE)", scope);
+                return;
+            case "DBCC": Dbcc(t, scope, sink); return;
             case "TRUNCATE":
                 Run("DELETE FROM " + rw.Sql(t.Skip(2).ToList()), scope);
                 return;
         }
         throw new SqlError(102, "Incorrect syntax near '" + t[0].Text + "'.");
+    }
+
+    // DBCC: the log is SQLite's write-ahead file, shrunk by a checkpoint; SQLPERF(LOGSPACE) reports its size.
+    void Dbcc(List<Token> t, Scope scope, IResultSink sink)
+    {
+        string command = t.Count > 1 ? t[1].Upper : "";
+        switch (command)
+        {
+            case "SHRINKFILE": case "SHRINKDATABASE":
+                if (tranCount == 0) Run("PRAGMA wal_checkpoint(TRUNCATE)", scope);
+                return;
+            case "DROPCLEANBUFFERS": case "FREEPROCCACHE": case "FREESYSTEMCACHE": case "CHECKDB": case "UPDATEUSAGE":
+                return;
+            case "SQLPERF":
+                {
+                    var wal = new FileInfo(Database.File + "-wal");
+                    double size = (wal.Exists ? wal.Length : 0) / 1048576.0;
+                    var pages = Run("PRAGMA wal_checkpoint(PASSIVE)", scope).Rows[0];
+                    double used = pages[1] is long total && total > 0 ? 100.0 * ((long)pages[1] - (long)pages[2]) / total : 0;
+                    var columns = new List<ColumnInfo> { new ColumnInfo("Database Name", ColKind.NVarChar), new ColumnInfo("Log Size (MB)", ColKind.Real), new ColumnInfo("Log Space Used (%)", ColKind.Real), new ColumnInfo("Status", ColKind.Int) };
+                    sink.ResultSet(columns, new List<object[]> { new object[] { DatabaseName, size, used, 0L } }, scope.InProc, !noCount);
+                    return;
+                }
+        }
+        throw new SqlError(2526, "Incorrect DBCC statement. Check the documentation for the correct DBCC syntax and options.");
     }
 
     void Count(long changes, Scope scope, IResultSink sink)

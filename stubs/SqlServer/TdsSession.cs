@@ -436,7 +436,7 @@ sealed class TdsSession : IResultSink
         int requested = BitConverter.ToInt32(m, 8);
         string database = LoginString(m, 68);
         // Integrated security sends an SSPI token here; like SQL logins, it is accepted as it is.
-        session = new Session();
+        session = new Session(database);
         if (requested >= 512 && requested <= 32767) packetSize = requested;
         EnvChange(EnvDatabase, string.IsNullOrEmpty(database) ? "master" : database, "master");
         EnvChange(EnvCollation, Collation, new byte[0]);
