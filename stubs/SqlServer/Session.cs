@@ -85,7 +85,8 @@ sealed class Session : IDisposable
         raw.sqlite3_busy_timeout(db, 30000);
         using var cmd = connection.CreateCommand();
         cmd.CommandText = CatalogViews +
-            "CREATE TEMP VIEW sys_databases AS SELECT " + Rewriter.Quote(DatabaseName) + " AS name, 5 AS database_id;" +
+            "CREATE TEMP VIEW sys_databases AS SELECT 'master' AS name, 1 AS database_id UNION ALL SELECT 'tempdb', 2 UNION ALL SELECT 'model', 3 UNION ALL SELECT 'msdb', 4 UNION ALL SELECT " + Rewriter.Quote(DatabaseName) + ", 5;" +
+            "CREATE TEMP VIEW sysdatabases AS SELECT name, database_id AS dbid FROM sys_databases;" +
             "CREATE TEMP VIEW sys_master_files AS SELECT 5 AS database_id, " + Rewriter.Quote(DatabaseName) + " AS name, 'ROWS' AS type_desc, 0 AS type UNION ALL SELECT 5, " + Rewriter.Quote(DatabaseName + "_log") + ", 'LOG', 1;";
         cmd.ExecuteNonQuery();
     }
@@ -237,7 +238,7 @@ sealed class Session : IDisposable
             case "UPDATE": case "DELETE": case "MERGE":
                 {
                     string sql = kind == "UPDATE" ? UpdateFrom(t, rw) : kind == "DELETE" ? DeleteFrom(t, rw) : null;
-                    var r = Run(sql ?? rw.Sql(t), scope);
+                    var r = Run(sql ?? (kind == "UPDATE" ? rw.Sql(Unqualified(Rewriter.Tree(t))) : rw.Sql(t)), scope);
                     Count(r.Changes, scope, sink);
                     return;
                 }
@@ -450,6 +451,27 @@ sealed class Session : IDisposable
             sets.Add("[" + column.Text + "] = (SELECT " + rw.Sql(item.Skip(eq + 1).ToList()) + " FROM " + source + " WHERE " + Rewriter.EmitToken(target) + ".rowid = __t.rowid" + filter + " LIMIT 1)");
         }
         return "UPDATE [" + table + "] AS __t SET " + string.Join(", ", sets) + " WHERE __t.rowid IN (SELECT " + Rewriter.EmitToken(target) + ".rowid FROM " + source + (whereNodes.Count > 0 ? " WHERE " + rw.Sql(whereNodes) : "") + ")";
+    }
+
+    // UPDATE t SET t.col = …: SQLite names the column alone.
+    static List<Node> Unqualified(List<Node> nodes)
+    {
+        var r = new List<Node>();
+        bool inSet = false, itemStart = false;
+        for (int i = 0; i < nodes.Count; i++)
+        {
+            var n = nodes[i];
+            if (n.Is("SET")) { inSet = true; itemStart = true; r.Add(n); continue; }
+            if (n.Is("WHERE")) inSet = false;
+            if (inSet && itemStart && n.Tok != null && n.Tok.IsName && i + 2 < nodes.Count && nodes[i + 1].IsOp(".") && nodes[i + 2].Tok != null && nodes[i + 2].Tok.IsName)
+            {
+                i++;
+                continue;
+            }
+            itemStart = inSet && n.IsOp(",");
+            r.Add(n);
+        }
+        return r;
     }
 
     // DELETE a FROM a JOIN b … / DELETE FROM a FROM a JOIN b …

@@ -294,7 +294,7 @@ sealed class TdsSession : IResultSink
         foreach (var c in columns)
         {
             I32(0);
-            U16(c.Identity ? 0x0010 : 0x0009);
+            U16(c.Identity ? 0x0011 : 0x0009); // nullable always: SqlClient reads a non-nullable INTN without its length
             TypeInfo(c);
             BVarChar(c.Name);
         }
