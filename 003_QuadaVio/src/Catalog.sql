@@ -192,8 +192,10 @@ CREATE TABLE Preferences (
     FTPUserName NVARCHAR(255) NULL,
     FTPPassword NVARCHAR(255) NULL,
     ServerURL NVARCHAR(255) NULL,
-    FTPPort INT NULL,
-    Authentication INT NULL
+    FTPPort NVARCHAR(10) NULL,
+    Authentication NVARCHAR(255) NULL,
+    OverridePW NVARCHAR(255) NULL,
+    ClientLocks NVARCHAR(MAX) NULL
 )
 GO
 
@@ -223,11 +225,12 @@ CREATE TABLE Schedule (
     PurgeDeleted BIT NULL,
     SetsOnServer INT NULL,
     SizeLimit BIGINT NULL,
-    SchedulerFlags INT NULL,
+    SchedulerFlags NVARCHAR(50) NULL,
     ShutDown BIT NULL,
     NETReady NVARCHAR(50) NULL,
     WindowsUserName NVARCHAR(255) NULL,
-    WindowsPassword NVARCHAR(255) NULL
+    WindowsPassword NVARCHAR(255) NULL,
+    Permanent NVARCHAR(10) NULL
 )
 GO
 
