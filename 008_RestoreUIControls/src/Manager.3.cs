@@ -817,14 +817,14 @@ namespace Restore.UIControls
             int iPriorityVal = Convert.ToInt32(objPriorityVal);
             try
             {
-                NGRestoreUI.PwaEnableThreadMode(1);
-                NGRestoreUI.PwaApplyPatch(strPatch, strSource, strDest);
+                RestoreUIControl.PwaEnableThreadMode(1);
+                RestoreUIControl.PwaApplyPatch(strPatch, strSource, strDest);
                 WriteLog("Delay 0.1");
                 Thread.Sleep(100);
 
                 // The patch runs asynchronously. A negative status is an error, 65535 or above
                 // means finished, and anything else is polled again every second.
-                lngPatchVal = NGRestoreUI.PwaGetRunningStatus();
+                lngPatchVal = RestoreUIControl.PwaGetRunningStatus();
                 while (bCheckFlg == false)
                 {
                     if (lngPatchVal < 0)
@@ -877,7 +877,7 @@ namespace Restore.UIControls
                     {
                         WriteLog("Delay 1");
                         Thread.Sleep(1000);
-                        lngPatchVal = NGRestoreUI.PwaGetRunningStatus();
+                        lngPatchVal = RestoreUIControl.PwaGetRunningStatus();
                     }
                 }
                 
@@ -921,7 +921,7 @@ namespace Restore.UIControls
             if (sPlugin == "System State")
             {
                 cCurrRestore.SubStatus = "Restoring System State..";
-                bReturnVal = NGRestoreUI.Restore(sPath);
+                bReturnVal = RestoreUIControl.Restore(sPath);
                 if (bReturnVal == true)
                 {
                     cCurrRestore.SubStatus = "System State Restore Completed. Restart the machine for the changes to take effect.";
@@ -944,7 +944,7 @@ namespace Restore.UIControls
             {
                 cCurrRestore.SubStatus = "Restoring Active Directory..";
                 sPcName = System.Environment.MachineName;
-                bReturnVal = NGRestoreUI.ADRestore(sPcName, sPath);
+                bReturnVal = RestoreUIControl.ADRestore(sPcName, sPath);
                 if (bReturnVal == true)
                 {
                     cCurrRestore.SubStatus = "Reboot the Computer in Normal Mode for the Active Directory to take effect.";

@@ -2,15 +2,11 @@ using System;
 using System.Collections.Generic;
 using System.Drawing;
 using System.Windows.Forms;
-using RBCommon;
-using RBExchCommon;
 using Restore.UIControls;
 using System.IO;
 using System.ServiceProcess;
 using Microsoft.Experimental.IO;
 using System.Collections;
-using NGRestore.UIControls;
-using NGRestore.UIControls.Properties;
 
 namespace Restore.UIControls
 {

@@ -1,12 +1,10 @@
 using System;
 using System.IO;
 using System.Threading;
-using RBS.SQL;
 using System.Diagnostics;
 using System.Data.SqlClient;
 using Microsoft.Experimental.IO;
 using System.Windows.Forms;
-using rbsBMR;
 using System.Runtime.InteropServices;
 using Xceed.Zip;
 using Xceed.FileSystem;

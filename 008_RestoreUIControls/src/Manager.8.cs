@@ -6,7 +6,6 @@ using System.Windows.Forms;
 using ADODB;
 using Microsoft.Win32;
 using Microsoft.VisualBasic.CompilerServices;
-using rbSysLib;
 
 namespace Restore.UIControls
 {

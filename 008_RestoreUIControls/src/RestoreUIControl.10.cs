@@ -1,15 +1,7 @@
 namespace Restore.UIControls
 {
-    using Dart.PowerTCP.FtpExportedTypes;
-    using GlacialComponents.Controls.GlacialList.GlacialListSubItemTypes;
     using Microsoft.Experimental.IO;
     using Microsoft.Win32;
-    using LANRERO.BackupAgent.Business.Components;
-    using LANRERO.BackupAgent.DataAccess.Components;
-    using LANRERO.BackupAgent.DataAccess.Components.Base;
-    using LANRERO.Exchange.IO;
-    using LANRERO.Exchange.Restore;
-    using LANREROAgentBKCatalog;
     using System;
     using System.ComponentModel;
     using System.Data;
@@ -22,7 +14,6 @@ namespace Restore.UIControls
     using System.Security.Principal;
     using System.ServiceProcess;
     using System.Windows.Forms;
-    using Xceed.Compression;
     using Xceed.FileSystem;
     using Xceed.Zip;
 
@@ -726,7 +717,7 @@ namespace Restore.UIControls
         {
             try
             {
-                if (!e.Node.Text.Contains(":") && !e.Node.Text.Contains(this.strTopNode))
+                if (!e.Node.Text.Contains(":") && !e.Node.Text.Contains(strTopNode))
                 {
                     if (e.Node.ImageIndex != 2)
                     {
@@ -906,8 +897,8 @@ namespace Restore.UIControls
             // to English otherwise.
             if (bLoadCustom)
             {
-                sMsg1 = this.GetIniFileString(langfile, "restore", "Msg6", "File Selection Complete (");
-                sMsg2 = " " + this.GetIniFileString(langfile, "restore", "Msg7", " Files)");
+                sMsg1 = GetIniFileString(langfile, "restore", "Msg6", "File Selection Complete (");
+                sMsg2 = " " + GetIniFileString(langfile, "restore", "Msg7", " Files)");
             }
             else
             {

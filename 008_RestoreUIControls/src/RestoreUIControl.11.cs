@@ -14,13 +14,8 @@ using System.Timers;
 using Microsoft.Experimental.IO;
 using Microsoft.Win32;
 using Xceed.FileSystem;
-using RBSysLib;
 using Restore;
 using Restore.UIControls;
-using SharePointBackup;
-using VHDBackup;
-using SQLBackup;
-using ECR_ActivationNetLibrary;
 using System.Linq;
 
 namespace Restore.UIControls

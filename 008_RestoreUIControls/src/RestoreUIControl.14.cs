@@ -12,23 +12,6 @@ using System.Security.Principal;
 using System.Threading;
 using System.Windows.Forms;
 using GlacialComponents.Controls;
-using GlacialComponents.Controls.Painters;
-using NGDataManager;
-using NGRestore.Exchange;
-using NGRestore.MSSQL;
-using NGRestore.MSSQL.Exceptions;
-using RBSBackupAgent;
-using BrilerenSystemLib;
-using BrilerenSystemLib.Common;
-using BrilerenSystemLib.Config;
-using BrilerenSystemLib.Const;
-using BrilerenSystemLib.Const.Constants;
-using BrilerenSystemLib.DataBase;
-using BrilerenSystemLib.Logs;
-using BrilerenSystemLib.Util;
-using RestoreAgent.MailRestoreMgr;
-using SharePointRestore;
-using BrilerenSystemLib.ManualBackup;
 using Restore.UIControls;
 
 namespace Restore.UIControls
@@ -57,8 +40,6 @@ namespace Restore.UIControls
         static bool bFirstRun = true;
         public static int iPermAdd = 0;
         public static int iPermSub = 0;
-
-        public delegate void BindGridItems(string sPath, bool status, string strMask);
 
         public delegate void AddNodeToTreeViewDelegate(string subPathAgg, string value);
 
@@ -430,92 +411,7 @@ namespace Restore.UIControls
             {
                 Manager.WriteLog("Excp(RestoreLoop) - " + ex.Message.ToString());
             }
-        }
-
-
-
-        /// <summary>
-        /// Refreshes every row, marks extracted files as restored in the catalog, and drops
-        /// finished rows, meaning any status at or above RS_EXTRACTED. It does nothing in silent
-        /// mode.
-        /// </summary>
-        private void UpdateAllItems()
-		{			
-			if(!bSilentInterface)
-			{
-				GLItem item = null;
-				cRestore cTmpRest;
-				ArrayList DeleteGLItem = new ArrayList();
-                // A re-entrancy guard, needed because the tick calls this several times and calls
-                // can overlap through message pumping.
-                if (!bUpdateAllItemRunning)
-                {
-                    bUpdateAllItemRunning = true;
-                    foreach (GLItem item1 in ProgressGLList.Items)
-                    {
-                        item = item1;
-                        cTmpRest = (cRestore)item.Tag;
-                        UpdateProgressItem(cTmpRest, item);
-
-                        // This relies on the numeric order of RestoreStatus: every status from
-                        // RS_EXTRACTED upward counts as finished and leaves the list. Only
-                        // RS_EXTRACTED itself is written to the catalog as restored.
-                        if (cTmpRest.Status >= (int)Manager.RestoreStatus.RS_EXTRACTED)
-                        {
-                            if (cTmpRest.Status == (int)Manager.RestoreStatus.RS_EXTRACTED)
-                            {
-                                MarkFileRestored(cTmpRest.RcdID);
-                            }
-
-                            DeleteGLItem.Add(item);
-                        }
-                    }
-
-                    // Rows are collected first and removed afterwards, because removing them while
-                    // enumerating Items would break the foreach.
-                    if (DeleteGLItem.Count > 0)
-                    {
-                        foreach (GLItem item1 in DeleteGLItem)
-                            ProgressGLList.Items.Remove(item1);
-                    }
-
-                    // The two summary rows "Files" and "Bytes" are created on the first call and
-                    // updated in place after that. On creation the error column, SubItems[3], is
-                    // left blank until the next refresh.
-                    if (RProgressGLList.Items.Count > 0)
-                    {
-                        foreach (GLItem item1 in RProgressGLList.Items)
-                        {
-                            item = item1;
-                            if (item.Text == "Files")
-                            {
-                                item.SubItems[1].Text = cRestoreList.FileCount.ToString();
-                                item.SubItems[2].Text = cRestoreList.RestoreDoneCount.ToString();
-
-                                item.SubItems[3].Text = cRestoreList.RestoreErrorCount.ToString();
-                            }
-                            else if (item.Text == "Bytes")
-                            {
-                                item.SubItems[1].Text = Manager.FileSize(cRestoreList.RestoreSize);
-                                item.SubItems[2].Text = Manager.FileSize(cRestoreList.RestoredSize);
-                                item.SubItems[3].Text = Manager.FileSize(cRestoreList.NotRestoredSize);
-                            }
-                        }
-                    }
-                    else
-                    {
-                        item = RProgressGLList.Items.Add("Files");
-                        item.SubItems[1].Text = cRestoreList.FileCount.ToString();
-                        item.SubItems[2].Text = cRestoreList.RestoreDoneCount.ToString();
-                        item = RProgressGLList.Items.Add("Bytes");
-                        item.SubItems[1].Text = Manager.FileSize(cRestoreList.RestoreSize);
-                        item.SubItems[2].Text = Manager.FileSize(cRestoreList.RestoredSize);
-                    }
-                    bUpdateAllItemRunning = false;
-                }
-
-			}
-		}		
+        }		
 		
 		/// <summary>
 		/// Finds or adds the row for cRest by reference equality on its Tag and then redraws its

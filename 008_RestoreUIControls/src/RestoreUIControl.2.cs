@@ -10,13 +10,11 @@ using System.Collections.Generic;
 using System.Security.Cryptography; 
 using DESBytes;
 using RBSysLibNet82;
-using WaitingWin;
 using Microsoft.Win32;
 using System.Data.OleDb;
 using System.Data.SqlClient;
 using System.IO;
 using System.Globalization;
-using SQLBackupAgentNet;
 using Microsoft.VisualBasic;
 using Xceed.FileSystem;
 
@@ -38,7 +36,6 @@ namespace Restore.UIControls
             this.tmrRestore.Tick += new System.EventHandler(this.tmrRestore_Tick);
 
         }
-        private DESBytes.clsDESBytesClass desNEW = new DESBytesClass();
 		/// <summary>
 		/// en-US gives a fixed culture for formatting, independent of the user's locale.
 		/// </summary>

@@ -10,16 +10,6 @@ using System.Windows.Forms;
 
 using System.Net.NetworkInformation;
 using GlacialComponents.Controls;
-using Interprocess;
-using rbsRestore;
-using rbsRestoreExchange2007PF;
-using rbsRestoreExchange2010PF;
-using rbsRestoreExchange2013PF;
-using rbsRestoreSQLPF;
-using rbsRestoreADPF;
-using rbsRestoreSysStatePF;
-using rbsRestoreSharePoint2010PF;
-using rbsRestoreSharePoint2013PF;
 using System.ServiceProcess;
 using System.Data.OleDb;
 using System.Data.SqlClient;
@@ -30,7 +20,6 @@ namespace Restore.UIControls
 {
     public partial class RestoreUIControl : System.Windows.Forms.UserControl
     {
-        private SqlConnection sqlConn;
 
         /// <summary>
         /// Runs the pre-restore dialogs in order: VMware redirect, override settings, the
@@ -666,87 +655,6 @@ namespace Restore.UIControls
                 {
                     MessageBox.Show("Error in establishing connection to the database " + er.Message);
                 }
-            }
-        }
-
-        /// <summary>
-        /// Reads TempPath from the first Preferences row into sClientTempPath. On no rows or any
-        /// error, the previous value is kept.
-        /// </summary>
-        private void GetClientTempPath()
-        {
-            Manager.WriteLog("CALLING GetClientTempPath()...");
-            InitiateConnection();
-            string sQry = "";
-            DataTable Dt = new DataTable();
-            try
-            {
-                sQry = "SELECT * FROM [Preferences]";
-                Manager.WriteLog("QUERY - " + sQry);
-                if (Manager.DBType == 0)
-                {
-                    try
-                    {
-                        // Uses its own short-lived connection, separate from the one
-                        // InitiateConnection keeps open.
-                        using (OleDbConnection conn = new OleDbConnection(_ConnString))
-                        {
-                            OleDbCommand cmd = new OleDbCommand(sQry, conn);
-                            // Open connection.
-                            conn.Open();
-
-                            var adapter = new OleDbDataAdapter();
-                            adapter.SelectCommand = cmd;
-                            adapter.Fill(Dt);
-                            conn.Close();
-
-                            adapter = null;
-                            cmd = null;
-                        }
-
-                        if (Dt != null && Dt.Rows.Count > 0)
-                        {
-                            sClientTempPath = Convert.ToString(Dt.Rows[0]["TempPath"]);
-                        }
-                    }
-                    catch (Exception er)
-                    {
-                        Manager.WriteLog("Error in GetClientTempPath() - " + er.Message.ToString());
-                    }
-                }
-                else if (Manager.DBType == 1)
-                {
-                    try
-                    {
-                        using (SqlConnection conn = new SqlConnection(_ConnString))
-                        {
-                            SqlCommand cmd = new SqlCommand(sQry, conn);
-                            // Open connection.
-                            conn.Open();
-
-                            var adapter = new SqlDataAdapter();
-                            adapter.SelectCommand = cmd;
-                            adapter.Fill(Dt);
-                            conn.Close();
-
-                            adapter = null;
-                            cmd = null;
-                        }
-
-                        if (Dt != null && Dt.Rows.Count > 0)
-                        {
-                            sClientTempPath = Convert.ToString(Dt.Rows[0]["TempPath"]);
-                        }
-                    }
-                    catch (Exception er)
-                    {
-                        Manager.WriteLog("Error in GetClientTempPath() - " + er.Message.ToString());
-                    }
-                }
-            }
-            catch (Exception er)
-            {
-                Manager.WriteLog("Error in GetClientTempPath() - " + er.Message.ToString());
             }
         }
         /// <summary>

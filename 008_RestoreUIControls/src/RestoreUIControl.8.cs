@@ -6,14 +6,11 @@ using System.Windows.Forms;
 using Microsoft.Win32;
 using System.IO;
 using Microsoft.Experimental.IO;
-using RBSetMgr;
-using RBSChedMgr;
 using System.Data.OleDb;
 using System.Threading;
 using System.Linq;
 using System.Data.SqlClient;
 using System.Data.Sql;
-using DataObjects;
 using System.Security.Policy;
 namespace Restore.UIControls
 {

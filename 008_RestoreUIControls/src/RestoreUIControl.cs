@@ -9,17 +9,7 @@ using System.Windows.Forms.VisualStyles;
 using Dart.PowerTCP.Ftp;
 
 using GlacialComponents.Controls;
-using LANRERONetProcs;
-using NGRestore.UIProviders;   
-using NGRestore.RestoreProvider;
 using VssLibrary;
-using LANRERORestoreProvider;
-using s3crypt;
-using NGRestore.Common;
-using NGRestore.RestorePlugins;
-using lanrero.Schemas.ManagementAPI.v1;
-using lanrero.User.Manage;
-using lanreroLogMessage;
 
 namespace Restore.UIControls
 {

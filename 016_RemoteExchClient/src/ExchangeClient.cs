@@ -597,7 +597,7 @@ namespace RemoteExchClient
 
 			try
 			{
-				RegistryKey remoteKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+				RegistryKey remoteKey = Registry.LocalMachine;
 				RegistryKey subkey = remoteKey.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Plugins\Exchange Server");
 				object limit = subkey.GetValue("IncrementLimit", def);
 				iLimit = Convert.ToInt32(limit);
@@ -675,7 +675,7 @@ namespace RemoteExchClient
 
             try
             {
-                RegistryKey remoteKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                RegistryKey remoteKey = Registry.LocalMachine;
                 RegistryKey subkey = remoteKey.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Plugins\Exchange Server");
                 object limit = subkey.GetValue("IncrementLimit", def);
                 iLimit = Convert.ToInt32(limit);

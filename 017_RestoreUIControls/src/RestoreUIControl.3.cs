@@ -17,29 +17,6 @@ namespace Restore.UIControls
 	/// </summary>
 	public partial class RestoreUIControl : System.Windows.Forms.UserControl
 	{
-		/// <summary>
-		/// Loop all the children of the parent node passed in, and cascade the state
-		/// of the parent to the children.
-		/// </summary>
-		/// <param name="nodeSource">The parent node - whose children
-		/// we'll set state on</param>
-		void CheckChildren(TreeNode nodeSource)
-		{
-			// Recurses to every depth. Each level has its own catch, so a failure deep down shows
-			// one message and the outer loop goes on with the next sibling.
-			try
-			{
-				foreach (TreeNode tn in nodeSource.Nodes)
-				{
-					tn.Checked = nodeSource.Checked;
-					CheckChildren(tn);
-				}
-			}
-			catch(Exception e)
-			{
-				MessageBox.Show("Error in making selection (child nodes), Error Information: " + e.Message);
-			}
-		}
 
 		/// <summary>
 		/// Walks a backslash-separated path by node Text. The first segment is matched against
@@ -212,74 +189,6 @@ namespace Restore.UIControls
 			return hasActiveDirectory(sServer);
 		}
 
-		/// <summary>
-		/// Rows are cleared on every call, but columns are added only the first time. Keep each
-		/// list's two branches in step so it has the same columns whichever header text is used.
-		/// </summary>
-		private void InitializeProgress()
-		{
-			this.ProgressGLList.Items.Clear(); //Clear the progress List:
-			if (this.ProgressGLList.Columns.Count <= 0) //If the Columns are not set already, then set them:
-			{
-				if (this.bLoadCustom == true)
-				{
-					this.ProgressGLList.Columns.Add(GetIniFileString(this.langfile, "restore", "FileName", "FileName"), 100);
-					this.ProgressGLList.Columns.Add(GetIniFileString(this.langfile, "restore", "Path", "Path"), 100);
-					this.ProgressGLList.Columns.Add(GetIniFileString(this.langfile, "restore", "Size", "Size"), 80);
-					this.ProgressGLList.Columns.Add(GetIniFileString(this.langfile, "restore", "Process", "Process"), 80);
-					this.ProgressGLList.Columns.Add(GetIniFileString(this.langfile, "restore", "Status", "Status"), 100);
-				}
-				else
-				{
-					this.ProgressGLList.Columns.Add("FileName", 100);
-					this.ProgressGLList.Columns.Add("Path", 100);
-					this.ProgressGLList.Columns.Add("Size", 80);
-					this.ProgressGLList.Columns.Add("Process", 80);
-					this.ProgressGLList.Columns.Add("Status", 100);
-				}
-			}
-			this.RProgressGLList.Items.Clear(); //Clear the progress List:
-			if (this.RProgressGLList.Columns.Count <= 0) //If the Columns are not set already, then set them:
-			{
-				if (this.bLoadCustom == true)
-				{
-					// The first column has no header.
-					this.RProgressGLList.Columns.Add("", 100);
-					this.RProgressGLList.Columns.Add(GetIniFileString(this.langfile, "restore", "Selected", "Selected"), 100);
-					this.RProgressGLList.Columns.Add(GetIniFileString(this.langfile, "restore", "Restored", "Restored"), 100);
-					this.RProgressGLList.Columns.Add(GetIniFileString(this.langfile, "restore", "NotRestored", "Not Restored"), 100);
-				}
-				else
-				{
-					this.RProgressGLList.Columns.Add("", 100);
-					this.RProgressGLList.Columns.Add("Selected", 100);
-					this.RProgressGLList.Columns.Add("Restored", 100);
-					this.RProgressGLList.Columns.Add("Not Restored", 100);
-				}
-			}
-
-			// Rows in this list are not cleared here.
-			if (this.EProgressGLList.Columns.Count <= 0) //If the Columns are not set already, then set them:
-			{
-				if (this.bLoadCustom == true)
-				{
-					this.EProgressGLList.Columns.Add(GetIniFileString(this.langfile, "restore", "FileName", "Filename"), 100);
-					this.EProgressGLList.Columns.Add(GetIniFileString(this.langfile, "restore", "Path", "Path"), 100);
-					this.EProgressGLList.Columns.Add(GetIniFileString(this.langfile, "restore", "Size", "Size"), 80);
-					this.EProgressGLList.Columns.Add(GetIniFileString(this.langfile, "restore", "Process", "Process"), 80);
-					this.EProgressGLList.Columns.Add(GetIniFileString(this.langfile, "restore", "Error", "Error"), 100);
-				}
-				else
-				{
-					this.EProgressGLList.Columns.Add("FileName", 100);
-					this.EProgressGLList.Columns.Add("Path", 100);
-					this.EProgressGLList.Columns.Add("Size", 80);
-					this.EProgressGLList.Columns.Add("Process", 80);
-					this.EProgressGLList.Columns.Add("Error", 100);
-				}
-			}
-		}
-
 		private bool GetLocalBackupPath(ref string strPath, string strKey)
 		{
 			bool bStat = false;
@@ -346,22 +255,6 @@ namespace Restore.UIControls
 			{
 			}
 			return strReturn;
-		}
-
-		/// <summary>
-		/// The same pair is pushed to the restore list, this control and Manager. Change all three
-		/// together so they stay consistent.
-		/// </summary>
-		public void setTempPathParams(string sRefpath, string sPatchRefPath)
-		{
-			this.cRestoreList.RefPath = sRefpath;
-			this.cRestoreList.PatchRefPath = sPatchRefPath;
-
-			strRefpath = sRefpath;
-			strPatchRefPath = sPatchRefPath;
-
-			Manager.RefPath = sRefpath;
-			Manager.PatchRefPath = sPatchRefPath;
 		}
 
 		public bool isExch2007()
@@ -453,15 +346,6 @@ namespace Restore.UIControls
 			{
 				return false;
 			}
-		}
-
-		private void ExchangeRestore()
-		{
-			object statusObj = null;
-			// Set before queuing so the flag is already true when the worker starts. It is not
-			// cleared in this method.
-			bExchRestoreinProgress = true;
-			ThreadPool.QueueUserWorkItem(new WaitCallback(RestoreExch), statusObj);
 		}
 
 		/// <summary>

@@ -28,7 +28,7 @@ namespace SQLBackupAgent
             return "";
         }
 
-        public bool RestoreBackupSet(string sDatabase, string sDataFolder, ref string[] arrFiles)
+        public bool RestoreBackupSet(string sDatabase, string sDataFolder, ref Array arrFiles)
         {
             lastError = "No SQL Server backup agent on this machine; database " + sDatabase + " not restored.";
             return false;
