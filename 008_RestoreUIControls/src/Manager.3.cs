@@ -809,7 +809,7 @@ namespace Restore.UIControls
             bool bCheckFlg = false;
             long lngPatchVal;
             RegistryKey remoteKey;
-            RegistryKey localKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+            RegistryKey localKey = Registry.LocalMachine;
             remoteKey = localKey.OpenSubKey(REG_CLIENT_SETTINGS);
             // Priority defaults to "0" when the value is absent. A missing REG_CLIENT_SETTINGS key
             // makes remoteKey null, and this happens before the try block.

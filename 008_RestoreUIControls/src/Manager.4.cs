@@ -91,7 +91,7 @@ namespace Restore.UIControls
 					sConnect = "Server=" + cCurrRestore.SQLInstance + "; Uid =" + cCurrRestore.SQLUser + "; Pwd =" + cCurrRestore.SQLPass + ";";
 				}
 				objCon.CursorLocation = CursorLocationEnum.adUseClient;
-				RegistryKey oRegistryM1 = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+				RegistryKey oRegistryM1 = Registry.LocalMachine;
 				RegistryKey o = oRegistryM1.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Plugins\\SQL Server");
 				try
 				{
@@ -254,7 +254,7 @@ namespace Restore.UIControls
 							}
 							try
 							{
-								RegistryKey oRegistryM = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+								RegistryKey oRegistryM = Registry.LocalMachine;
 								RegistryKey oKey = oRegistryM.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Plugins\\SQL Server");
 								if (oKey != null)
 								{
@@ -460,7 +460,7 @@ namespace Restore.UIControls
 			cCurrRestore.SubStatus = "Restoring " + sPlugin + "..";
 			try
 			{
-				RegistryKey oRegistryM = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+				RegistryKey oRegistryM = Registry.LocalMachine;
 				RegistryKey oKey = oRegistryM.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Plugins\\Exchange Server");
 				// The 64-bit switch is always read from the Exchange Server key, whatever sPlugin
 				// is. If the value is missing, the 32-bit Session is used.
@@ -476,7 +476,7 @@ namespace Restore.UIControls
 			try
 			{
 				// Retrive the proper VSS Writer Key in the Helper do the restore
-				RegistryKey oRegistryM = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+				RegistryKey oRegistryM = Registry.LocalMachine;
 				RegistryKey oKey = oRegistryM.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Plugins\\" + sPluginFolder);
 				// Get the Writer Controller
 				sComponentID = oKey.GetValue("WriterId", "").ToString();
@@ -544,7 +544,7 @@ namespace Restore.UIControls
 				cCurrRestore.SubStatus = sPlugin + " restore finished successfully.";
 				try
 				{
-					RegistryKey oRegistryM = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+					RegistryKey oRegistryM = Registry.LocalMachine;
 					RegistryKey oKey = oRegistryM.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Plugins\\Exchange Server(VSS)");
 					if (oKey == null)
 					{
@@ -663,7 +663,7 @@ namespace Restore.UIControls
 			{
 				if (strType == "Local Machine")
 				{
-					oKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+					oKey = Registry.LocalMachine;
 				}
 				RegistryKey o = oKey.OpenSubKey(strRegPath);
 				if (o != null)
@@ -769,7 +769,7 @@ namespace Restore.UIControls
 			string sTmp;
 			try
 			{
-				RegistryKey oRegistryM = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+				RegistryKey oRegistryM = Registry.LocalMachine;
 				RegistryKey o = oRegistryM.OpenSubKey(REG_CLIENT_SETTINGS);
 				try
 				{
@@ -984,7 +984,7 @@ namespace Restore.UIControls
 			string strSysLoc = null;
 			try
 			{
-				RegistryKey regLocalKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+				RegistryKey regLocalKey = Registry.LocalMachine;
 				RegistryKey oKey = regLocalKey.OpenSubKey(@"SOFTWARE\Microsoft\Windows NT\CurrentVersion");
 				try
 				{

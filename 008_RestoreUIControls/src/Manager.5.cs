@@ -449,7 +449,7 @@ namespace Restore.UIControls
             // The Access file location comes from the ClientDB value under the local machine key.
             // If the key or value is missing, sSourcePath stays null and the default path below is
             // used.
-            RegistryKey RegLocalMachine = RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
+            RegistryKey RegLocalMachine = Registry.LocalMachine;
             RegistryKey RegSetting = RegLocalMachine.OpenSubKey(REG_CLIENT_SETTINGS);
             try
             {

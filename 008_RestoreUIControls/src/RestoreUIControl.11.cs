@@ -326,7 +326,7 @@ namespace Restore.UIControls
                     // e.g. "D:\App\..." gives "D:RestoreControloverride". If that folder does not
                     // exist, or the registry read fails, C:\RestoreControloverride is used
                     // instead.
-                    RegistryKey OurBaseKey = RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
+                    RegistryKey OurBaseKey = Registry.LocalMachine;
                     RegistryKey OurKey = OurBaseKey.OpenSubKey("Software\\Example Vendor\\QuadaVio\\Settings");
                     strPath = OurKey.GetValue("ApplicationFolder").ToString();
                     if (!string.IsNullOrEmpty(strPath))
@@ -364,7 +364,7 @@ namespace Restore.UIControls
                         strRedirect = fldrRestore.SelectedPath;
                         Manager.strVMBackupPath = strRedirect;
                         Manager.sDPathNew = strRedirect;
-                        RegistryKey OurBaseKey = RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
+                        RegistryKey OurBaseKey = Registry.LocalMachine;
                         RegistryKey OurKey = OurBaseKey.OpenSubKey("Software\\Example Vendor\\QuadaVio\\Settings", true);
                         try
                         {
@@ -638,7 +638,7 @@ namespace Restore.UIControls
                                     strRedirect = fldrRestore.SelectedPath;
                                     Manager.strVMBackupPath = strRedirect;
                                     Manager.sDPathNew = strRedirect;
-                                    RegistryKey OurBaseKey = RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
+                                    RegistryKey OurBaseKey = Registry.LocalMachine;
                                     RegistryKey OurKey = OurBaseKey.OpenSubKey("Software\\Example Vendor\\QuadaVio\\Settings", true);
                                     try
                                     {

@@ -119,7 +119,7 @@ namespace Restore.UIControls
 
 			// An empty machine name opens the local machine's HKLM. All the settings below come
 			// from this key, not from rk above.
-			Microsoft.Win32.RegistryKey rLoc = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
+			Microsoft.Win32.RegistryKey rLoc = Microsoft.Win32.Registry.LocalMachine;
 			Microsoft.Win32.RegistryKey rOpen = rLoc.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Settings");
 			string strLogFolder = AppDomain.CurrentDomain.BaseDirectory;
 			int intLogLevel = 0;
@@ -311,7 +311,7 @@ namespace Restore.UIControls
                 Manager.Is64Bit = false;
             }
 
-            Microsoft.Win32.RegistryKey rLoc = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
+            Microsoft.Win32.RegistryKey rLoc = Microsoft.Win32.Registry.LocalMachine;
             Microsoft.Win32.RegistryKey rOpen = rLoc.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Settings");
             string strLogFolder = AppDomain.CurrentDomain.BaseDirectory;
             int intLogLevel = 0;
@@ -944,7 +944,7 @@ namespace Restore.UIControls
 			string cfgConnection = null;
 			string ctConnection = null;
 
-			Microsoft.Win32.RegistryKey rLoc = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
+			Microsoft.Win32.RegistryKey rLoc = Microsoft.Win32.Registry.LocalMachine;
 			Microsoft.Win32.RegistryKey rOpen = rLoc.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Settings");
 
 			string sDBPath;

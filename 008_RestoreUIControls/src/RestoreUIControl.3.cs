@@ -46,7 +46,7 @@ namespace Restore.UIControls
                     {
                         // An empty machine name opens the local HKLM hive. If the key or value is
                         // missing, the exception falls through to the C: default below.
-                        RegistryKey key = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                        RegistryKey key = Registry.LocalMachine;
                         RegistryKey registryKey = key.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
                         sOVPath = registryKey.GetValue("ApplicationFolder").ToString();
                         if (!string.IsNullOrEmpty(sOVPath))
@@ -94,7 +94,7 @@ namespace Restore.UIControls
 
                                 // Stores the chosen folder as RestoreFolder. A failed write is
                                 // ignored, so the redirect still applies to this session.
-                                RegistryKey reRestore = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                                RegistryKey reRestore = Registry.LocalMachine;
                                 RegistryKey redistregRestore = reRestore.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
                                 try
                                 {
@@ -381,7 +381,7 @@ namespace Restore.UIControls
                                     Manager.strVMBackupPath = this.strRedirect;
                                     Manager.sDPathNew = this.strRedirect;
 
-                                    RegistryKey reRestore = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                                    RegistryKey reRestore = Registry.LocalMachine;
                                     RegistryKey redistregRestore = reRestore.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
                                     try
                                     {
