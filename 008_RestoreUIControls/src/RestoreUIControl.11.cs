@@ -327,7 +327,7 @@ namespace Restore.UIControls
                     // exist, or the registry read fails, C:\RestoreControloverride is used
                     // instead.
                     RegistryKey OurBaseKey = Registry.LocalMachine;
-                    RegistryKey OurKey = OurBaseKey.OpenSubKey("Software\\Example Vendor\\QuadaVio\\Settings");
+                    RegistryKey OurKey = OurBaseKey.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Settings");
                     strPath = OurKey.GetValue("ApplicationFolder").ToString();
                     if (!string.IsNullOrEmpty(strPath))
                     {
@@ -365,7 +365,7 @@ namespace Restore.UIControls
                         Manager.strVMBackupPath = strRedirect;
                         Manager.sDPathNew = strRedirect;
                         RegistryKey OurBaseKey = Registry.LocalMachine;
-                        RegistryKey OurKey = OurBaseKey.OpenSubKey("Software\\Example Vendor\\QuadaVio\\Settings", true);
+                        RegistryKey OurKey = OurBaseKey.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Settings", true);
                         try
                         {
                             // The chosen folder is saved as RestoreFolder in the settings key;
@@ -639,7 +639,7 @@ namespace Restore.UIControls
                                     Manager.strVMBackupPath = strRedirect;
                                     Manager.sDPathNew = strRedirect;
                                     RegistryKey OurBaseKey = Registry.LocalMachine;
-                                    RegistryKey OurKey = OurBaseKey.OpenSubKey("Software\\Example Vendor\\QuadaVio\\Settings", true);
+                                    RegistryKey OurKey = OurBaseKey.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Settings", true);
                                     try
                                     {
                                         OurKey.SetValue("RestoreFolder", strRedirect);
