@@ -4,11 +4,8 @@ using System.Net.Sockets;
 using System.IO;
 using System.Windows.Forms;
 using System.Threading;
-using PTCommon;
 using Dart.PowerTCP.Ftp;
 using System.Security.Cryptography;
-using RB.Utils;
-using diCrSysApi;
 
 namespace VelreVel
 {

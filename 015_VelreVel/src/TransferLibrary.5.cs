@@ -4,7 +4,6 @@ using System.IO;
 using System.Windows.Forms;
 using Dart.PowerTCP.Ftp;
 using Delimon.Win32.IO;
-using RBSysLibNet82.Classes;
 using System.Threading;
 using System.Net.NetworkInformation;
 using Microsoft.SqlServer.Server;

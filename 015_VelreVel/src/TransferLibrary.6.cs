@@ -1,11 +1,9 @@
 using System;
 using System.IO;
 using System.Windows.Forms;
-using diCrSysAPINet;
 using Dart.PowerTCP.Ftp;
 using System.Diagnostics;
 using System.IO.Compression;
-using RBSysLibNet;
 using System.Threading;
 using System.Net.NetworkInformation;
 using System.Net.Sockets;

@@ -4,16 +4,13 @@ using System.Diagnostics;
 using System.Windows;
 using System.Windows.Forms;
 using System.IO;
-using RBSysLibNet82.Security;
 #region FTP
 using Dart.PowerTCP.Ftp;
 #endregion FTP
 using System.Data.SqlClient;
 #region 'DiAMONDLib
-using diCrSysAPINet;
 #endregion 'DiAMONDLib
 #region NORSATIX Descryption
-using RBSysLib;
 #endregion NORSATIX Decryption
 
 namespace VelreVel

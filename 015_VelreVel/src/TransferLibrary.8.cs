@@ -1,7 +1,4 @@
 using System;
-using RBSysLibNet82.RBSysLib.SysStruct;
-using RBSysLibNet82.RBSysLib;
-using RBSysLibNet82.RBSysLib.SysData;
 
 using System.Data;
 using System.Data.SqlClient;

@@ -8,12 +8,9 @@ using System.Security.Cryptography;
 using System.Net.Sockets;
 using Delimon.Win32.IO;
 using RBSysLibNet82;
-using diCrSysAPINet;
-using RBUtilities;
 using DESBytes;
 
 using Dart.PowerTCP.Ftp;
-using Dart.PowerTCP.Ftp.Support;
 
 
 namespace VelreVel

@@ -13,7 +13,6 @@ using System.Threading;
 using System.Net.NetworkInformation;
 using System.Data.Common;
 using System.Data.SqlTypes;
-using diCrSysAPINet;
 using Dart.PowerTCP.Ftp;
 using System.Runtime.CompilerServices;
 using System.Security.Cryptography;
@@ -28,12 +27,12 @@ namespace VelreVel
         /// <summary>
         /// Key under the native registry view.
         /// </summary>
-        private const String REG_CLIENT_SETTINGS = "Software\\Quantum Tech, Inc.\\QuadaVio\\Settings";
+        private const String REG_CLIENT_SETTINGS = "Software\\FennoVik, Inc.\\QuadaVio\\Settings";
         /// <summary>
         /// The same key as a 32-bit process sees it through the Wow6432Node redirection on 64-bit
         /// Windows.
         /// </summary>
-        private const String REG_CLIENT_SETTINGS_64 = "SOFTWARE\\Wow6432Node\\Quantum Tech, Inc.\\QuadaVio\\Settings";
+        private const String REG_CLIENT_SETTINGS_64 = "SOFTWARE\\Wow6432Node\\FennoVik, Inc.\\QuadaVio\\Settings";
 
         public string BackupLogPath;
         public string gSQLConnectionString;
