@@ -17,10 +17,10 @@ namespace rbsstamina
             return crc;
         }
 
-        /// <summary>The value as upper-case hex, four digits at least, e.g. 0x2F gives "002F".</summary>
+        /// <summary>The value as eight upper-case hex digits, the width of a store name's CRC field, e.g. 0x2F gives "0000002F".</summary>
         public static string DxHexStr(int value)
         {
-            return value.ToString("X4");
+            return value.ToString("X8");
         }
     }
 
