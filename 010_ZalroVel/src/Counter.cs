@@ -4,11 +4,7 @@ using System.Data.Linq;
 using System.Data.OleDb;
 using Microsoft.VisualBasic;
 
-using MessageLib;
-using briveDor;
 using System.ServiceProcess;
-using cVfsLib;
-using briveDor.Log;
 using GetDirectorySize;
 using System.Data.SqlClient;
 using VelreVel;

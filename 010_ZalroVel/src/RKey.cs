@@ -9,11 +9,11 @@ namespace ZalroVel
         /// These are relative subkey paths with no root hive. The caller decides which hive to open
         /// them under.
         /// </summary>
-        static public string QUADAVIO_SETTINGS = "Quantum Tech, Inc.\\QuadaVio\\Settings";
-        static public string QUADAVIO_VERSION = "Quantum Tech, Inc.\\Versions";
-        static public string QUADAVIO_SQL_SERVER = "Quantum Tech, Inc.\\QuadaVio\\Plugins\\SQL Server";
-        static public string QUADAVIO_EXCHANGE_SERVER = "Quantum Tech, Inc.\\QuadaVio\\Plugins\\Exchange Server(VSS)";
-        static public string QUADAVIO_ACTIVE_DIRECTORY = "Quantum Tech, Inc.\\QuadaVio\\Plugins\\Active Directory(VSS)";
+        static public string QUADAVIO_SETTINGS = "FennoVik, Inc.\\QuadaVio\\Settings";
+        static public string QUADAVIO_VERSION = "FennoVik, Inc.\\Versions";
+        static public string QUADAVIO_SQL_SERVER = "FennoVik, Inc.\\QuadaVio\\Plugins\\SQL Server";
+        static public string QUADAVIO_EXCHANGE_SERVER = "FennoVik, Inc.\\QuadaVio\\Plugins\\Exchange Server(VSS)";
+        static public string QUADAVIO_ACTIVE_DIRECTORY = "FennoVik, Inc.\\QuadaVio\\Plugins\\Active Directory(VSS)";
         static public string BMR_STATUS = "";
         static public int LOG_LEVEL = 0;
         static public int LOG_SIZE;

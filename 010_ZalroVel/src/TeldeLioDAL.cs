@@ -88,6 +88,33 @@ namespace ZalroVel
             return QDataTable;
         }
         /// <summary>
+        /// get_Data with one value, passed as the parameter @Value of the query (Jet takes it by
+        /// position). Returns the filled table, or null on any error.
+        /// </summary>
+        public static DataTable get_Data(string sQuery, string srcTableName, object value)
+        {
+            try
+            {
+                using (System.Data.Common.DbConnection conn = DBConn.DB_Type == 0 ? (System.Data.Common.DbConnection)new OleDbConnection(DBConn.ConnectionString) : new SqlConnection(DBConn.ConnectionString))
+                using (System.Data.Common.DbCommand cmd = conn.CreateCommand())
+                {
+                    cmd.CommandText = sQuery;
+                    System.Data.Common.DbParameter p = cmd.CreateParameter();
+                    p.ParameterName = "@Value";
+                    p.Value = value;
+                    cmd.Parameters.Add(p);
+                    conn.Open();
+                    DataTable dt = new DataTable(srcTableName);
+                    using (System.Data.Common.DbDataReader r = cmd.ExecuteReader()) dt.Load(r);
+                    return dt;
+                }
+            }
+            catch (Exception)
+            {
+                return null;
+            }
+        }
+        /// <summary>
         /// Adds a column using the type text that matches the active engine: MDBType for OleDb,
         /// SQLType otherwise. Names are joined into the SQL as they are, so they must come from
         /// code and not from user input.

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Data.SqlClient;
 using System.IO;
 using ScanLibrary;
-using briveDor.Log; 
 
 namespace ZalroVel
 {

@@ -13,15 +13,6 @@ using System.Threading.Tasks;
 using ScanLibrary;
 
 using Microsoft.Win32;
-using GetSize;
-using RBSAbstractLog;
-using RBSAbstractVSS;
-using MySqlVSSCheckPoint;
-using SqlVssCheckpoint;
-using RBSSAAD;
-using RBSOracleVSS;
-using SqlAAD;
-using MyOracle;
 
 namespace ZalroVel
 {

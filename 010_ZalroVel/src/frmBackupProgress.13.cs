@@ -11,7 +11,6 @@ using Microsoft.Experimental.IO;
 using Microsoft.Win32;
 using System.ServiceProcess;
 using System.Runtime.InteropServices;
-using VSSControlv2;
 using System.Security.Principal;
 
 namespace ZalroVel

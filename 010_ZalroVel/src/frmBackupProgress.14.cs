@@ -3,14 +3,11 @@ using System.Drawing.Printing;
 using System.Diagnostics;
 using System.IO;
 using System.Windows.Forms;
-using RBSysLib81;
 
 using System.Linq;
 
-using RBCryptoLib;
 using System.Security.Cryptography.X509Certificates;
 
-using Waek.Utils;
 
 namespace ZalroVel
 {

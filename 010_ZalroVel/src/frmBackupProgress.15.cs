@@ -16,10 +16,7 @@ using System.Reflection.Emit;
 using Microsoft.Experimental.IO;
 
 using RemoteExchClient;
-using RemoteExchClientLib;
-using RBExcip;
 using VelreVel;
-using RBScanCtx;
 using VssLibrary;
 using rbsstamina;
 

@@ -6,8 +6,6 @@ using System.Diagnostics;
 using System.Data.SqlClient;
 using System.Collections.Generic;
 using System.Data.OleDb;
-using RBCommon;
-using RBSecurity;
 using GetDirectorySize;
 using Microsoft.VisualBasic;
 

@@ -7,28 +7,12 @@ using System.Data.OleDb;
 using System.Data.SqlClient;
 using System.IO;
 using System.IO.Compression;
-using Alphaleonis.Win32.Vss;
 using Delimon.Win32.IO;
 using System.ServiceProcess;
 using System.Linq;
 using System.Net.Sockets;
 
 using Microsoft.VisualBasic;
-using ImageProcess;
-using rbSoft;
-using BMR;
-using RBSecurity;
-using RBUtilities;
-using ws_Encrypt;
-using BMR_ENV;
-using BMR_ENCRYPT;
-using BMR_ENC_ICV;
-using rbKeys;
-using BMR_Backup;
-using NDP_Backup;
-using VBFunctions;
-using RBCommonDeclare;
-using RBCommon;
 
 namespace ZalroVel
 {

@@ -15,19 +15,13 @@ using System.Security.Cryptography;
 using System.Data.Odbc;
 using System.Linq;
 
-using VSSControl;
-using Alphaleonis.Win32.Vss;
 
-using RBSecurity;
-using RBCore;
 using Microsoft.Win32;
 using System.Diagnostics;
-using retention;
 using Microsoft.VisualBasic;
 using Microsoft.Experimental.IO;
 
 using RBSysLibNet82;
-using SysLibDotNet;
 using Path = Delimon.Win32.IO.Path;
 
 namespace ZalroVel
@@ -199,9 +193,9 @@ namespace ZalroVel
 
             // The INI is updated only when it already exists; this method never creates it.
             // Slashes are removed from Ext before it is written.
-            if (System.IO.File.Exists(this.AppendBS(gsClientPath) + "%session$info.ini"))
+            if (System.IO.File.Exists(AppendBS(gsClientPath) + "%session$info.ini"))
             {
-                INIFile sIni = new INIFile(this.AppendBS(gsClientPath) + "%session$info.ini");
+                INIFile sIni = new INIFile(AppendBS(gsClientPath) + "%session$info.ini");
                 sIni.IniWriteValue("Session", "SetName", BackupSet_Info.BackupSetName.ToString());
                 sIni.IniWriteValue("Session", "Ext", BackupSet_Info.Next_Extension.Replace("/", "").ToString());
                 sIni.IniWriteValue("Session", "BackupType", BackupSet_Info.BackupType.ToString());

@@ -8,6 +8,7 @@ using System.Threading;
 using System.Windows.Forms;
 
 using VssLibrary;
+using rbsstamina;
 using Microsoft.Win32;
 using System.Security;
 using RBSysLibNet82;
@@ -15,7 +16,6 @@ using Delimon.Win32.IO;
 using Microsoft.Experimental.IO;
 using Microsoft.VisualBasic;
 using System.Runtime.CompilerServices;
-using getDiskPartitions.classes;
 
 namespace ZalroVel
 {

@@ -6,7 +6,6 @@ using System.Diagnostics;
 using System.IO;
 using Delimon.Win32.IO;
 
-using RBScan;
 using VelreVel;
 using rbsstamina;
 using rbsBMR;

@@ -11,8 +11,6 @@ using System.Security.Principal;
 using System.ServiceProcess;
 using Delimon.Win32.IO;
 using RBSysLibNet82;
-using VSSLib;
-using clsRemoteExList;
 
 namespace ZalroVel
 {
@@ -112,7 +110,7 @@ namespace ZalroVel
                 // The extension has "/" removed and each single quote doubled so it fits inside
                 // the quoted SQL literal. SetNameID is numeric and goes in unquoted.
                 QueryString = "SELECT [ID], [DateStamp], [Filename], [Exception], [ExcepCode] FROM [BackupAuditLog] WHERE [SetNameID]=" + BackupSet_Info.SetNameID + " AND [Extension]='" + BackupSet_Info.Next_Extension.Replace("/", "").Replace("'", "''") + "'";
-                dt_Exceptions = rbsBMR.TeldeLioDAL.get_Data(QueryString, "BackupAuditLog");
+                dt_Exceptions = TeldeLioDAL.get_Data(QueryString, "BackupAuditLog");
 
                 if (dt_Exceptions != null)
                 {

@@ -2,8 +2,6 @@ using System;
 using System.Data;
 using System.Windows.Forms;
 using System.Threading;
-using RBSysLib;
-using RBRegHelper;
 using Microsoft.VisualBasic;
 
 
@@ -313,7 +311,7 @@ namespace ZalroVel
             try
             {
                 gsTemPath = "C:\\Temp\\RBackup\\\\Cache";
-                Microsoft.Win32.RegistryKey userReg = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
+                Microsoft.Win32.RegistryKey userReg = Microsoft.Win32.Registry.LocalMachine;
                 Microsoft.Win32.RegistryKey r2Reg = userReg.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
 
                 // GetValue returns null for a missing value, so ToString throws and the outer
@@ -478,7 +476,7 @@ namespace ZalroVel
 
                 try
                 {
-                    gsClientPath = GetRegKeyValue(RBRegHelper.RKey.QUADAVIO_SETTINGS, "ClientDB", "");
+                    gsClientPath = GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "ClientDB", "");
                 }
                 catch (Exception)
                 {
@@ -507,7 +505,7 @@ namespace ZalroVel
 
                     try
                     {
-                        gsSQLServerName = GetRegKeyValue(RBRegHelper.RKey.QUADAVIO_SETTINGS, "DBServer", "");
+                        gsSQLServerName = GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "DBServer", "");
                     }
                     catch (Exception)
                     {
@@ -516,7 +514,7 @@ namespace ZalroVel
 
                     try
                     {
-                        gsSQLDBName = GetRegKeyValue(RBRegHelper.RKey.QUADAVIO_SETTINGS, "DBName", "");
+                        gsSQLDBName = GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "DBName", "");
                     }
                     catch (Exception)
                     {
@@ -525,7 +523,7 @@ namespace ZalroVel
 
                     try
                     {
-                        gsSQLUserName = GetRegKeyValue(RBRegHelper.RKey.QUADAVIO_SETTINGS, "DBUser", "");
+                        gsSQLUserName = GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "DBUser", "");
                     }
                     catch (Exception)
                     {
@@ -534,7 +532,7 @@ namespace ZalroVel
 
                     try
                     {
-                        gsSQLPassword = GetRegKeyValue(RBRegHelper.RKey.QUADAVIO_SETTINGS, "DBPass", "");
+                        gsSQLPassword = GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "DBPass", "");
                     }
                     catch (Exception)
                     {
@@ -545,7 +543,7 @@ namespace ZalroVel
                 // transfer selection
                 try
                 {
-                    sTransferSelection = GetRegKeyValue(RBRegHelper.RKey.QUADAVIO_SETTINGS, "TransferSelection", "1000");
+                    sTransferSelection = GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "TransferSelection", "1000");
                 }
                 catch (Exception)
                 {
@@ -555,7 +553,7 @@ namespace ZalroVel
                 // throttle time
                 try
                 {
-                    sThrottle = GetRegKeyValue(RBRegHelper.RKey.QUADAVIO_SETTINGS, "BufferSize", "6553600");
+                    sThrottle = GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "BufferSize", "6553600");
                 }
                 catch (Exception)
                 {
@@ -565,7 +563,7 @@ namespace ZalroVel
                 // timeout time
                 try
                 {
-                    sTimeout = GetRegKeyValue(RBRegHelper.RKey.QUADAVIO_SETTINGS, "Timeout", "30");
+                    sTimeout = GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "Timeout", "30");
                 }
                 catch (Exception)
                 {
@@ -583,7 +581,7 @@ namespace ZalroVel
 
                 try
                 {
-                    bUsePassive = GetRegKeyValue(RBRegHelper.RKey.QUADAVIO_SETTINGS, "UsePassive", "True");
+                    bUsePassive = GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "UsePassive", "True");
                 }
                 catch (Exception)
                 {
@@ -592,7 +590,7 @@ namespace ZalroVel
 
                 try
                 {
-                    bForcePassive = GetRegKeyValue(RBRegHelper.RKey.QUADAVIO_SETTINGS, "ForcePassive", "False");
+                    bForcePassive = GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "ForcePassive", "False");
                 }
                 catch (Exception)
                 {
@@ -613,7 +611,7 @@ namespace ZalroVel
                 // transfer interval
                 try
                 {
-                    sTransferInterval = GetRegKeyValue(RBRegHelper.RKey.QUADAVIO_SETTINGS, "TransferInterval", "60");
+                    sTransferInterval = GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "TransferInterval", "60");
                 }
                 catch (Exception)
                 {
@@ -623,7 +621,7 @@ namespace ZalroVel
                 // c2d backup path
                 try
                 {
-                    sC2DPath = GetRegKeyValue(RBRegHelper.RKey.QUADAVIO_SETTINGS, "C2DPath", "");
+                    sC2DPath = GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "C2DPath", "");
                 }
                 catch (Exception)
                 {
@@ -633,7 +631,7 @@ namespace ZalroVel
                 // Cloud transfer path
                 try
                 {
-                    sCloudPath = GetRegKeyValue(RBRegHelper.RKey.QUADAVIO_SETTINGS, "CSPath", "");
+                    sCloudPath = GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "CSPath", "");
                 }
                 catch (Exception)
                 {
@@ -643,7 +641,7 @@ namespace ZalroVel
                 // Local transfer path
                 try
                 {
-                    sLocalPath = GetRegKeyValue(RBRegHelper.RKey.QUADAVIO_SETTINGS, "LocalTransferPath", "");
+                    sLocalPath = GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "LocalTransferPath", "");
                 }
                 catch (Exception)
                 {
@@ -653,7 +651,7 @@ namespace ZalroVel
                 //AlterNativeSerino
                 try
                 {
-                    sAltSerialNo = GetRegKeyValue(RBRegHelper.RKey.QUADAVIO_SETTINGS, "AltSer", "");
+                    sAltSerialNo = GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "AltSer", "");
                 }
                 catch (Exception)
                 {
@@ -662,7 +660,7 @@ namespace ZalroVel
 
                 try
                 {
-                    sOverrideHS = GetRegKeyValue(RBRegHelper.RKey.QUADAVIO_SETTINGS, "OverrideHS", "");
+                    sOverrideHS = GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "OverrideHS", "");
                 }
                 catch (Exception)
                 {

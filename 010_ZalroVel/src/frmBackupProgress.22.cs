@@ -12,7 +12,6 @@ using System.Threading;
 
 using System.Net.Sockets;
 
-using getDiskPartition;
 using System.ServiceProcess;
 
 namespace ZalroVel

@@ -1,8 +1,6 @@
 #region
 
 using Microsoft.Win32;
-using RBRoboMailSupport_dotNet;
-using RBSecurity;
 using VelreVel;
 using ScanLibrary;
 using System;
@@ -15,9 +13,7 @@ using System.Security;
 using System.ServiceProcess;
 using System.Windows.Forms;
 using VssLibrary;
-using Utilities = RBCommonLib.Utilities;
 using GetDirectorySize;
-using getDiskPartition;
 
 #endregion
 namespace ZalroVel
@@ -25,7 +21,6 @@ namespace ZalroVel
         public partial class frmBackupProgress : Form
         {
             private bool IsPrepCompleted = false;
-            protected LogWriter log;
             private bool IsResumeLast = false;
             private bool IsScanCompleted = false;
             private int intBatchDBType = 0;
@@ -34,20 +29,9 @@ namespace ZalroVel
             [DllImport("rdll.dll")]
             public static extern bool Restore(string BackupPath);
 
-            private string sTrans_DB_Folder = "";
-            private ScanEngine objPrepSet = null;
-            private string sTempDBName = "";
 
-            private string sPrepTempDBName = "";
-            private long intBatchCount;
-            private string sBatchConnStringMDB = "";
 
-            private TransferLibrary objTransfer = null;
-            private string sQuery = "";
 
-            private static int SESSION_LOG = 0;
-            private static int LOG0 = 0;
-            private static int LOG3 = 3;
 
             //----------------------------------------Added for Backup Before DBTemp  --- Start
 

@@ -9,7 +9,6 @@ using Microsoft.Win32;
 using VelreVel;
 using ScanLibrary;
 using VssLibrary;
-using getDiskPartition;
 
 namespace ZalroVel
 {
@@ -97,7 +96,7 @@ namespace ZalroVel
                     objTransfer.FTPQueueLimit = RKey.QueueLimit;
                     // Type 2 is the differential backup and type 4 is the bit backup. Every other
                     // type leaves both flags false.
-                    if (this.BackupSet_Info.BackupType == 2)
+                    if (BackupSet_Info.BackupType == 2)
                     {
                         objTransfer.ST_IsDifferential = true;
                     }
@@ -230,13 +229,13 @@ namespace ZalroVel
                         objInit.IniWriteValue("Session", "UpdateInfo", strUpdateInfo.ToString());
                         objInit.IniWriteValue("Session", "ConnCount", "1");
                         objInit.IniWriteValue("Session", "Completed", "False");
-                        objInit.IniWriteValue("Session", "SetID", this.BackupSet_Info.SetNameID.ToString());
-                        objInit.IniWriteValue("Session", "SetName", this.BackupSet_Info.BackupSetName.ToString());
-                        objInit.IniWriteValue("Session", "Ext", this.BackupSet_Info.Next_Extension.Replace("/", ""));
+                        objInit.IniWriteValue("Session", "SetID", BackupSet_Info.SetNameID.ToString());
+                        objInit.IniWriteValue("Session", "SetName", BackupSet_Info.BackupSetName.ToString());
+                        objInit.IniWriteValue("Session", "Ext", BackupSet_Info.Next_Extension.Replace("/", ""));
                         // A new session starts with Status 3 and Completed False. These are the
                         // states the server side reads back later.
                         objInit.IniWriteValue("Session", "Status", "3");
-                        objInit.IniWriteValue("Session", "BackupType", this.BackupSet_Info.BackupType.ToString());
+                        objInit.IniWriteValue("Session", "BackupType", BackupSet_Info.BackupType.ToString());
                         objInit.IniWriteValue("Session", "Window", Sch_Prop.Window.ToString());
                         objInit.IniWriteValue("Session", "SessionStart", strSessionStart.ToString());
                         objInit.IniWriteValue("Session", "ServerTime", strSessionStart.ToString());
@@ -687,7 +686,7 @@ namespace ZalroVel
                                     ", HostRcdID = " + this.BA_HostRcdID +
                                     ", ExchBackupType = " + BA_ExchBackupType +
                                     " WHERE Extension = ?" +
-                                    " And [SetNameID] = " + this.BackupSet_Info.SetNameID + " And [Status]  <> 6";
+                                    " And [SetNameID] = " + BackupSet_Info.SetNameID + " And [Status]  <> 6";
                         }
                         else
                         {
@@ -708,7 +707,7 @@ namespace ZalroVel
                                     ", Plugins = ?" +
                                     ", ExchBackupType = " + BA_ExchBackupType +
                                     " WHERE Extension = ?" +
-                                    " And [SetNameID] = " + this.BackupSet_Info.SetNameID + " And [Status]  <> 6";
+                                    " And [SetNameID] = " + BackupSet_Info.SetNameID + " And [Status]  <> 6";
                         }
                     }
 
@@ -729,7 +728,7 @@ namespace ZalroVel
                                 }
                                 // A null extension becomes an empty string, so the command never
                                 // gets a null parameter value.
-                                cmd.Parameters.AddWithValue("?", this.BackupSet_Info.Next_Extension ?? "");
+                                cmd.Parameters.AddWithValue("?", BackupSet_Info.Next_Extension ?? "");
                             }
 
                             // A failed update is only logged. The audit row may then lag behind
@@ -830,7 +829,7 @@ namespace ZalroVel
                                     ", HostRcdID = " + this.BA_HostRcdID +
                                     ", ExchBackupType = " + BA_ExchBackupType +
                                     " WHERE Extension = @Extension" +
-                                    " And [SetNameID] = " + this.BackupSet_Info.SetNameID + " And [Status]  <> 6";
+                                    " And [SetNameID] = " + BackupSet_Info.SetNameID + " And [Status]  <> 6";
                         }
                         else
                         {
@@ -851,7 +850,7 @@ namespace ZalroVel
                                     ", Plugins = @Plugins" +
                                     ", ExchBackupType = " + BA_ExchBackupType +
                                     " WHERE Extension = @Extension" +
-                                    " And [SetNameID] = " + this.BackupSet_Info.SetNameID + " And [Status]  <> 6";
+                                    " And [SetNameID] = " + BackupSet_Info.SetNameID + " And [Status]  <> 6";
                         }
                     }
 
@@ -867,7 +866,7 @@ namespace ZalroVel
                                 {
                                     cmd.Parameters.AddWithValue("@Plugins", this.BA_Plugins);
                                 }
-                                cmd.Parameters.AddWithValue("@Extension", this.BackupSet_Info.Next_Extension ?? "");
+                                cmd.Parameters.AddWithValue("@Extension", BackupSet_Info.Next_Extension ?? "");
                             }
 
                             try
@@ -953,9 +952,9 @@ namespace ZalroVel
             {
                 INIFile objIni = new INIFile(AppendBS(gsClientPath) + "BackupProgress.ini"); 
 
-                objIni.IniWriteValue("Session", "SetID", this.BackupSet_Info.SetNameID.ToString());
-                objIni.IniWriteValue("Session", "SetName", this.BackupSet_Info.BackupSetName.ToString());
-                objIni.IniWriteValue("Session", "Ext", this.BackupSet_Info.Next_Extension.Replace("/", ""));
+                objIni.IniWriteValue("Session", "SetID", BackupSet_Info.SetNameID.ToString());
+                objIni.IniWriteValue("Session", "SetName", BackupSet_Info.BackupSetName.ToString());
+                objIni.IniWriteValue("Session", "Ext", BackupSet_Info.Next_Extension.Replace("/", ""));
                 objIni.IniWriteValue("Session", "RcdID", sRCDID.ToString());
 
                 objIni.IniWriteValue("Session", "FilesSelected", Counter.Files_Inserted.ToString());
@@ -1016,7 +1015,7 @@ namespace ZalroVel
                     string strSQL = "";
 
                     strSQL = "UPDATE [BackupAudit] SET [Status] = 4 WHERE Extension = ?" +
-                            " And [SetNameID] = " + this.BackupSet_Info.SetNameID + " And [Status]  <> 6";
+                            " And [SetNameID] = " + BackupSet_Info.SetNameID + " And [Status]  <> 6";
 
                     conn.Open();
 
@@ -1024,7 +1023,7 @@ namespace ZalroVel
                     {
                         using (System.Data.OleDb.OleDbCommand cmd = new System.Data.OleDb.OleDbCommand(strSQL, conn))
                         {
-                            cmd.Parameters.AddWithValue("?", this.BackupSet_Info.Next_Extension ?? "");
+                            cmd.Parameters.AddWithValue("?", BackupSet_Info.Next_Extension ?? "");
 
                             try
                             {

@@ -8,56 +8,23 @@ using System.Reflection;
 using System.IO;
 using System.Text.RegularExpressions;
 
-using VSCom;
-using VSource;
-using RBCore;
-using RBSettings;
-using RBSystemInfo;
 using RemoteExchClient;
-using VSLogger;
-using RBSyncMirror;
-using RBCommon;
-using RBConfigurations;
-using rbs.Stamina;
 using Shell32;
-using SevenZip;
-using CapexLoglib;
 
-using FileFolderNameSpace;
-using RBBackupErrorAnalyzer;
 
-using RBScanHome;
-using VelreVelEngine;
-using VelreVelManager;
-using RBPauseContracts;
-using RBBackupContracts;
-using RBStaminaContracts;
 using Delimon.Win32.IO;
 using GetDirectorySize;
-using RBConstants;
-using RBExchange;
 using rbsBMR;
 using ScanLibrary;
 using VelreVel;
-using RBSyncLib;
 
-using RBBitLocker;
-using VSSnapShot;
 using VssLibrary;
 
 using System.Linq;
 
-using FilterLibrary;
-using ProcessEngine;
-using Microsoft.Win32.TaskScheduler;
 using System.ServiceProcess;
-using RBCommonService;
-using rbServer;
 using Microsoft.Experimental.IO;
 
-using RBCommon.Models;
-using RBCommon.Utils;
-using rbSysLibrary.utility;
 using RBSysLibNet82;
 
 namespace ZalroVel

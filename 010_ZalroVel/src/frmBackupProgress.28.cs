@@ -553,14 +553,5 @@ namespace ZalroVel
             }
         }
 
-        /// <summary>
-        /// Doubles each single quote so the value can sit inside a quoted SQL text literal. For
-        /// example, a'b becomes a''b. A null value becomes an empty string. Numbers placed into
-        /// queries, such as SetNameID, do not go through this method.
-        /// </summary>
-        private static string EscapeSqlText(object value)
-        {
-            return Convert.ToString(value).Replace("'", "''");
-        }
     }
 }

@@ -13,7 +13,6 @@ using System.Linq;
 using ADODB;
 using Microsoft.Win32;
 using SQLBackupAgent;
-using Utility;
 namespace ZalroVel
 {    
     public partial class frmBackupProgress : System.Windows.Forms.Form

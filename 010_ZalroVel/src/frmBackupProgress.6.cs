@@ -14,10 +14,7 @@ using System.Security;
 using System.ServiceProcess;
 using System.Xml.Serialization;
 
-using getDiskPartition;
 using RBSysLibNet82;
-using RBCommSett;
-using RBCommStamina;
 using ScanLibrary;
 using VelreVel;
 using RemoteExchClient;

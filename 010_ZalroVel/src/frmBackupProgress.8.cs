@@ -16,16 +16,12 @@ using System.ServiceProcess;
 using RemoteExchClient;
 using System.Security.AccessControl;
 
-using SqlSupport_Engine_16;// for SendStatusMessage.
 using System.Data.SqlClient;
 using System.Security.Cryptography;
 using System.Runtime.CompilerServices;
 using Microsoft.Experimental.IO;// for get file attributes
 
-using ZalroVel.GalleBex;
-using TeldeLio.TeldeLioDAL;
 using System.Xml.Serialization;
-using CustomBandHandler;
 using System.Drawing;
 using System.Drawing.Imaging;
 using VssLibrary;
@@ -607,11 +603,11 @@ namespace ZalroVel
                 {
                     // For a long path, the base name is generated from the short copy's name,
                     // while the length still comes from the real file.
-                    objBitBkup.BasePatchName = objGenName.GenBaseFileName(f.FullName, BackupSet_Info.Next_Extension, f.Length, isDataComparison: false);
+                    objBitBkup.BasePatchName = objGenName.GenBaseFileName(f.FullName, BackupSet_Info.Next_Extension, f.Length, OnlyName: false);
                 }
                 else
                 {
-                    objBitBkup.BasePatchName = objGenName.GenBaseFileName(objBitBkup.LPFileName, BackupSet_Info.Next_Extension, f.Length, isDataComparison: false);
+                    objBitBkup.BasePatchName = objGenName.GenBaseFileName(objBitBkup.LPFileName, BackupSet_Info.Next_Extension, f.Length, OnlyName: false);
                 }
 
                 if (!System.IO.Directory.Exists(BITBACKUP_TEMPPATH))

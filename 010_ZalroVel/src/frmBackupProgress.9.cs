@@ -55,7 +55,7 @@ namespace ZalroVel
 
                     if (System.IO.Directory.Exists(AppendBS(BITBACKUP_TEMPPATH) + BackupSet_Info.Next_Extension))
                     {
-                        setPatchParameters();
+                        setPatchParameters(0);
 
                         try
                         {
@@ -390,7 +390,7 @@ namespace ZalroVel
                 {
                     log.WriteLog("Phase 1 - First time backup so do full backup", LOG3, SESSION_LOG, "S");
 
-                    Do_Full_Routine_BB_Delimon(f);
+                    Do_Full_Routine_BB_Delimon(f, 0);
                 }
                 else
                 {
@@ -461,7 +461,7 @@ namespace ZalroVel
 
                             // For a new file, CatalogID stays zero after the full copy, so the
                             // patch decision below is skipped.
-                            Do_Full_Routine_BB_Delimon(f);
+                            Do_Full_Routine_BB_Delimon(f, 0);
                         }
                     }
 
@@ -535,7 +535,7 @@ namespace ZalroVel
 
                                 if (System.IO.Directory.Exists(AppendBS(BITBACKUP_TEMPPATH) + BackupSet_Info.Next_Extension))
                                 {
-                                    setPatchParameters();
+                                    setPatchParameters(0);
 
                                     try
                                     {

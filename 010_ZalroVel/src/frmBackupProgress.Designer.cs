@@ -5,7 +5,6 @@ using System.Data.SqlClient;
 using System.Threading;
 using System.Windows.Forms;
 
-using DB;
 using System.Data.SqlTypes;
 using System.IO;
 

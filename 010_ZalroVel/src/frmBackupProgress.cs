@@ -13,13 +13,11 @@ using GetDirectorySize;
 using System.Data.SqlClient;
 using System.Data.OleDb;
 using VssLibrary;
-using RemExchDLL;
 using rbsBMR;
 using Microsoft.VisualBasic.Devices;
 using ScanLibrary;
 using System.ServiceProcess;
 using Microsoft.Experimental.IO;
-using rbsGetDiskPartition;
 
 namespace ZalroVel
 {

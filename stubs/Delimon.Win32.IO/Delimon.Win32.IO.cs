@@ -35,7 +35,7 @@ namespace Delimon.Win32.IO
         public static string GetExtension(string path) { return SysIO.Path.GetExtension(path); }
     }
 
-    public class FileInfo
+    public partial class FileInfo
     {
         private readonly SysIO.FileInfo info;
         public FileInfo(string fileName) { info = new SysIO.FileInfo(fileName); }
