@@ -65,6 +65,7 @@ namespace Dart.PowerTCP.Ftp
             client.Config.LogHost = true;
             client.Config.DataConnectionType = Passive ? FtpDataConnectionType.PASV : FtpDataConnectionType.PORT;
             client.Config.ListingParser = FtpParser.Unix;
+            client.Config.SanitizeUrlEncoding = false; // the client names its session file "%session$info.ini"
             if (Timeout > 0)
             {
                 client.Config.ConnectTimeout = client.Config.ReadTimeout = Timeout * 1000;
