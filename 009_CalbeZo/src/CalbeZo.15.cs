@@ -4,7 +4,6 @@ using System.Text;
 
 using Restore.UIControls;
 
-using RBCommonTasks;
 //Dart PowerTCP FTP DLL
 using Dart.PowerTCP.Ftp;
 using System.Windows.Forms;

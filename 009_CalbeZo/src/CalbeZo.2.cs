@@ -1,5 +1,4 @@
 using System;
-using LogManager;
 using System.Data.SqlClient;
 using System.Data;
 using Microsoft.Win32;
@@ -16,14 +15,6 @@ namespace CalbeZo
         #region CONSTANTS DECLRATION
         private const string REG_CLIENT_SETTINGS = @"Software\FennoVik, Inc.\QuadaVio\Settings";
         #endregion CONSTANTS DECLRATION
-
-        #region PRIVATE VARIABLE DECLRATION(S)
-        private string _sPatchRefPath;
-        private int intFleCNT;
-        private static string strFName;
-        private static string strFleName;
-        #endregion PRIVATE VARIABLE DECLRATION(S)
-
         #region MOVE FILES TO ORIGINAL LOCATION
         /// <summary>
         /// Called whenever any file restore to original location should be coped to original location.
@@ -259,9 +250,7 @@ namespace CalbeZo
             string key = default(string);
             try
             {
-                // An empty machine name opens the local machine's registry.
-                RegistryKey remoteKey = RegistryKey.OpenRemoteBaseKey(
-                RegistryHive.LocalMachine, "");
+                RegistryKey remoteKey = Registry.LocalMachine;
                 RegistryKey newKey = remoteKey.OpenSubKey(REG_CLIENT_SETTINGS);
 
                 try
@@ -303,8 +292,7 @@ namespace CalbeZo
             string strPath = default(string);
             try
             {
-                RegistryKey remoteKey = RegistryKey.OpenRemoteBaseKey(
-                RegistryHive.LocalMachine, "");
+                RegistryKey remoteKey = Registry.LocalMachine;
                 RegistryKey newKey = remoteKey.OpenSubKey(REG_CLIENT_SETTINGS);
 
                 try

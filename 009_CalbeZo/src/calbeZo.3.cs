@@ -9,13 +9,9 @@ using Restore.UIControls;
 using Microsoft.Win32;
 using System.ComponentModel.Design;
 using Microsoft.Experimental.IO;
-using PowerTCP.FTP;
-using Ionic.Zip;
 using System.Data.OleDb;
 using System.Data.SqlClient;
 using System.Data;
-using Quantum.LorleraService;
-using PowerTCP.TCPCommon;
 using System.Net.Sockets;
 using System.Security.Cryptography;
 using System.Drawing.Drawing2D;
@@ -73,10 +69,9 @@ namespace CalbeZo
             bool bPatchExists = false;
             string sPatchPath = null;
 
-            // An empty machine name makes OpenRemoteBaseKey open the local machine's hive. The
-            // Culture value must be present: GetValue returns null when it is absent, and ToString
-            // on null throws here, outside any try block.
-            Microsoft.Win32.RegistryKey baseRegistryKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
+            // The Culture value must be present: GetValue returns null when it is absent, and
+            // ToString on null throws here, outside any try block.
+            Microsoft.Win32.RegistryKey baseRegistryKey = Microsoft.Win32.Registry.LocalMachine;
             Microsoft.Win32.RegistryKey clientSubKey = baseRegistryKey.OpenSubKey(REG_CLIENT_SETTINGS);
             gCulture = clientSubKey.GetValue("Culture").ToString();
 

@@ -15,12 +15,6 @@ namespace CalbeZo
 {
     public partial class calbeZo : Form
     {
-        /// <summary>
-        /// This single connection is shared by every query in the method. It is opened on demand
-        /// and left open afterwards.
-        /// </summary>
-        private SqlConnection sqlConn = null;
-        private RestoreUIControl GarleVikUI;
 
         /// <summary>
         /// This method builds a restore record for one catalog entry. It finds the newest earlier

@@ -7,13 +7,10 @@ namespace CalbeZo
     using System.Data.SqlClient;
     using System.Windows.Forms;
     
-    using Restore.Business;
     using Restore.UIControls;
     using System.Security.Principal;
     using System.Security.AccessControl;
-    using Wchar;
     using Microsoft.Experimental.IO;
-    using Restore.UIControls.Networks;
     using System.Globalization;
    
     

@@ -19,8 +19,7 @@ namespace CalbeZo
 {
     public partial class calbeZo : System.Windows.Forms.Form
     {
-        private const string REG_CLIENT_SETTINGS = "Software\\Quantum Tech, Inc.\\QuadaVio\\Settings";
-        private const string REG_CLIENT_SETTINGS_64 = "Software\\Wow6432Node\\Quantum Tech, Inc.\\QuadaVio\\Settings";
+        private const string REG_CLIENT_SETTINGS_64 = "Software\\Wow6432Node\\FennoVik, Inc.\\QuadaVio\\Settings";
         private OleDbConnection oleDB;
         private SqlConnection sqlConn;
         private RestoreUIControl GarleVikUI;
@@ -78,10 +77,9 @@ namespace CalbeZo
                     throw ex;
                 }
                 this.StartPosition = FormStartPosition.CenterScreen;
-                // Opens HKLM of the local machine; an empty machine name means local. A missing
-                // settings key gives a null rk, and the outer empty catch swallows the failure,
-                // leaving the form partly set up.
-                RegistryKey adminBase = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                // Opens HKLM of the local machine. A missing settings key gives a null rk, and the
+                // outer empty catch swallows the failure, leaving the form partly set up.
+                RegistryKey adminBase = Registry.LocalMachine;
                 RegistryKey rk = adminBase.OpenSubKey(REG_CLIENT_SETTINGS);
                 string cdb = rk.GetValue("ClientDB").ToString();
                 _DBPath = System.IO.Path.Combine(cdb, "backup.mdb");
@@ -152,7 +150,7 @@ namespace CalbeZo
                 else
                     InitializeComponent();
 
-                RegistryKey adminBase = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                RegistryKey adminBase = Registry.LocalMachine;
                 RegistryKey rk = adminBase.OpenSubKey(REG_CLIENT_SETTINGS);
                 try
                 {
@@ -257,7 +255,7 @@ namespace CalbeZo
             this.Height = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height - 50;
             Manager.WriteLog("CALLING GarleVikUI_Load()...");
 
-            RegistryKey adminBase = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+            RegistryKey adminBase = Registry.LocalMachine;
             RegistryKey rk = adminBase.OpenSubKey(REG_CLIENT_SETTINGS);
             gCulture = rk.GetValue("Culture").ToString();
             if (gCulture != null && gCulture != "English US")
@@ -275,7 +273,7 @@ namespace CalbeZo
             //************ DIS 256 BIT CODE **********************//
 
             Manager.DisAES256 = "False"; // Set it to false all the time
-            RegistryKey adminBase2 = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+            RegistryKey adminBase2 = Registry.LocalMachine;
             // The 32-bit view under Wow6432Node is checked first and wins whenever that key
             // exists. Both keys are opened writable, so this needs write access to HKLM.
             RegistryKey rk2 = adminBase2.OpenSubKey(REG_CLIENT_SETTINGS_64, true);
@@ -484,7 +482,7 @@ namespace CalbeZo
                 Manager.WriteLog("CALLING InitiateConnection(Ctrl)...");
                 try
                 {
-                    RegistryKey adminBase = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                    RegistryKey adminBase = Registry.LocalMachine;
                     RegistryKey rk = adminBase.OpenSubKey(REG_CLIENT_SETTINGS);
                     string value3 = rk.GetValue("SwitchSQL").ToString();
                     Manager.WriteLog("_DBPath - " + _DBPath.ToString());
@@ -601,7 +599,7 @@ namespace CalbeZo
             {
                 string sClientDBPath;
                 string inifilepath;
-                RegistryKey adminBase = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                RegistryKey adminBase = Registry.LocalMachine;
                 RegistryKey rk = adminBase.OpenSubKey(REG_CLIENT_SETTINGS);
                 sClientDBPath = rk.GetValue("ClientDB").ToString();
                 inifilepath = GarleVikUI.AppendBS(sClientDBPath) + "cinfo.ini";
@@ -641,7 +639,7 @@ namespace CalbeZo
             string inifilepath = null;
             try
             {
-                RegistryKey adminBase = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                RegistryKey adminBase = Registry.LocalMachine;
                 RegistryKey rk = adminBase.OpenSubKey(REG_CLIENT_SETTINGS);
                 string sClientDBPath = rk.GetValue("ClientDB").ToString();
                 // Language files sit at <ClientDB>\Culture\<lang>\<lang>.ini.
@@ -663,7 +661,7 @@ namespace CalbeZo
         {
             try
             {
-                RegistryKey adminBase = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                RegistryKey adminBase = Registry.LocalMachine;
                 RegistryKey rk = adminBase.OpenSubKey(REG_CLIENT_SETTINGS);
                 gCulture = rk.GetValue("Culture").ToString();
                 if (gCulture != null && gCulture != "English US")

@@ -1,11 +1,10 @@
 using System;
-using System.Data.OleDb;
 using System.IO;
 using System.Text;
 using System.Windows.Forms;
 using Restore.UIControls;
+using rbManager = Restore.UIControls.Manager;
 using Xceed.Zip;
-using Microsoft.Win32;
 using Xceed.FileSystem;
 
 namespace CalbeZo
