@@ -237,7 +237,7 @@ namespace CalbeZo
                                     FileToRestore.bPatchExists = bPatchExists;
 
                                     string E = FileToRestore.FileName;
-                                    string F = FileToRestore.DateStamp;
+                                    string F = FileToRestore.DateStamp.ToString();
                                     string J = FileToRestore.PlugIn;
 
                                     // Each row is queued as soon as it is built, so a failure on a
@@ -413,7 +413,7 @@ namespace CalbeZo
                                     FileToRestore.bPatchExists = bPatchExists;
 
                                     string E = FileToRestore.FileName;
-                                    string F = FileToRestore.DateStamp;
+                                    string F = FileToRestore.DateStamp.ToString();
                                     string J = FileToRestore.PlugIn;
 
                                     GarleVikUI.AddItemToRestore(FileToRestore);
