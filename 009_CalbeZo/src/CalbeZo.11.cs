@@ -1,10 +1,8 @@
 using System;
 using System.Data;
-using System.Text;
 using System.Windows.Forms;
 using System.Data.OleDb;
 using System.IO;
-using Dart.PowerTCP.Ftp;
 using System.Xml.XPath;
 
 namespace CalbeZo

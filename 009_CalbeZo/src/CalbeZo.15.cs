@@ -1,18 +1,14 @@
 using System;
-using System.Linq;
 using System.Text;
 
 using Restore.UIControls;
 
 //Dart PowerTCP FTP DLL
-using Dart.PowerTCP.Ftp;
 using System.Windows.Forms;
 using System.Data;
 using System.IO;
-using System.Security;
 using System.Data.OleDb;
 //Database Tables of connects to the SQL Databases
-using System.Data.SqlClient;
 using System.Xml.Serialization;
 using Microsoft.Experimental.IO;
 

@@ -1,11 +1,8 @@
 using System;
-using System.Data.SqlClient;
 using System.Data;
 using Microsoft.Win32;
-using System.Windows.Forms;
 using System.ServiceProcess;
 using System.IO;
-using System.Linq;
 using Restore.UIControls;
 
 namespace CalbeZo

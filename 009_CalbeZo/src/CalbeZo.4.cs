@@ -2,10 +2,8 @@ using System;
 using System.Data;
 using System.Data.SqlClient;
 using System.Collections;
-using System.IO;
 using System.Text;
 using System.Windows.Forms;
-using System.Security.Cryptography;
 using System.Data.OleDb;
 namespace CalbeZo
 {

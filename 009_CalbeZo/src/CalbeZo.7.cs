@@ -1,20 +1,16 @@
-using System;
 using System.Linq;
 using System.Text;
 
 namespace CalbeZo
 {
     using System;
-    using System.Data;
     using System.IO;
-    using System.Text;
     using System.Windows.Forms;
     using Microsoft.Win32;
     using System.Security.AccessControl;
     using System.Security.Principal;
     using Restore.UIControls;
     using System.Data.SqlClient;
-    using System.Net.Sockets;
     using System.Security.Cryptography;
     using Dart.PowerTCP.Ftp;
     using Microsoft.Experimental.IO;

@@ -1,9 +1,6 @@
 using System;
-using System.Text;
 using System.Collections;
-using System.IO;
 using System.Windows.Forms;
-using Microsoft.Win32;
 using System.Data.OleDb;
 using System.Data.SqlClient;
 using System.Data;

@@ -1,5 +1,4 @@
 using System;
-using System.Windows.Forms;
 using Dart.PowerTCP.Ftp;
 
 namespace CalbeZo

@@ -1,11 +1,8 @@
 using System;
 using System.Data.OleDb;
-using System.IO;
 using System.Windows;
 using System.Windows.Forms;
-using Dart.PowerTCP.Ftp;
 using Restore.UIControls;
-using Microsoft.Experimental.IO;
 namespace CalbeZo
 {
     public partial class calbeZo : Form

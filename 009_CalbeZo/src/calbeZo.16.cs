@@ -1,15 +1,11 @@
-using RestoreUIControl = Restore.UIControls.RestoreUIControl;
 using cRestore = Restore.UIControls.cRestore;
 using Manager = Restore.UIControls.Manager;
 using System;
-using System.Linq;
 using System.Text;
 using System.Windows.Forms;
 using System.Data;
 using System.Data.SqlClient;
-using Microsoft.Win32;
 using System.IO;
-using Dart.PowerTCP.Ftp;
 using Microsoft.Experimental.IO;
 using System.Data.SqlTypes;
 using System.Security.Cryptography;

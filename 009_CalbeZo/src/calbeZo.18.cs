@@ -1,10 +1,8 @@
 using System;
 using System.Data;
 using System.Data.SqlClient;
-using System.Text;
 using System.Windows.Forms;
 using System.IO;
-using System.Globalization;
 using System.Collections;
 using System.Net.NetworkInformation;
 using Restore.UIControls;

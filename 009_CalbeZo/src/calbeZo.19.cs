@@ -1,9 +1,7 @@
 using System;
 using System.Collections;
-using System.IO;
 using System.Linq;
 using System.Windows.Forms;
-using System.Security.Cryptography.X509Certificates;
 
 using System.Data;
 using System.Data.OleDb;

@@ -1,17 +1,13 @@
 using System;
 using System.Collections;
-using System.Diagnostics;
 using System.Drawing;
 using System.IO;
-using System.Text;
 using System.Windows.Forms;
 using Restore.UIControls;
-using Microsoft.Win32;
 using System.ComponentModel.Design;
 using Microsoft.Experimental.IO;
 using System.Data.OleDb;
 using System.Data.SqlClient;
-using System.Data;
 using System.Net.Sockets;
 using System.Security.Cryptography;
 using System.Drawing.Drawing2D;

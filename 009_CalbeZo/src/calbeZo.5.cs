@@ -1,9 +1,7 @@
 using System;
 using System.Data;
-using System.IO;
 using System.Security;
 using System.Windows.Forms;
-using Dart.PowerTCP.Ftp;
 using Microsoft.Experimental.IO;
 using System.Data.SqlClient;
 using Restore.UIControls;

@@ -1,10 +1,8 @@
 using System;
 using System.Data;
-using System.Text;
 using System.Windows.Forms;
 using System.Timers;
 using System.IO;
-using System.Security.Cryptography;
 using System.Data.SqlClient;
 using Restore.UIControls;
 

@@ -1,12 +1,10 @@
 using System;
-using System.Data;
 using System.Windows.Forms;
 
 using System.Data.OleDb;
 
 using Restore.UIControls;
 
-using System.IO;
 
 using Microsoft.Win32;
 

@@ -1,4 +1,3 @@
-using System;
 using System.Windows.Forms;
 using System.Data;
 using System.Data.OleDb;

@@ -1,6 +1,5 @@
 using System;
 using System.Collections;
-using System.ComponentModel;
 using System.Drawing;
 using System.Data;
 using System.Data.OleDb;
@@ -12,7 +11,6 @@ using Microsoft.Win32;
 using Restore.UIControls;
 using Microsoft.Experimental.IO;
 
-using Dart.PowerTCP.Ftp;
 using System.Runtime.InteropServices;
 
 namespace CalbeZo
