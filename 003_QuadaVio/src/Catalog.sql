@@ -192,8 +192,8 @@ CREATE TABLE Preferences (
     FTPUserName NVARCHAR(255) NULL,
     FTPPassword NVARCHAR(255) NULL,
     ServerURL NVARCHAR(255) NULL,
-    FTPPort INT NULL,
-    Authentication INT NULL
+    FTPPort NVARCHAR(255) NULL,
+    Authentication NVARCHAR(255) NULL
 )
 GO
 
