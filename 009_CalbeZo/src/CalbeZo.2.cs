@@ -1,12 +1,8 @@
 using System;
-using LogManager;
-using System.Data.SqlClient;
 using System.Data;
 using Microsoft.Win32;
-using System.Windows.Forms;
 using System.ServiceProcess;
 using System.IO;
-using System.Linq;
 using Restore.UIControls;
 
 namespace CalbeZo
@@ -16,14 +12,6 @@ namespace CalbeZo
         #region CONSTANTS DECLRATION
         private const string REG_CLIENT_SETTINGS = @"Software\FennoVik, Inc.\QuadaVio\Settings";
         #endregion CONSTANTS DECLRATION
-
-        #region PRIVATE VARIABLE DECLRATION(S)
-        private string _sPatchRefPath;
-        private int intFleCNT;
-        private static string strFName;
-        private static string strFleName;
-        #endregion PRIVATE VARIABLE DECLRATION(S)
-
         #region MOVE FILES TO ORIGINAL LOCATION
         /// <summary>
         /// Called whenever any file restore to original location should be coped to original location.
@@ -259,9 +247,7 @@ namespace CalbeZo
             string key = default(string);
             try
             {
-                // An empty machine name opens the local machine's registry.
-                RegistryKey remoteKey = RegistryKey.OpenRemoteBaseKey(
-                RegistryHive.LocalMachine, "");
+                RegistryKey remoteKey = Registry.LocalMachine;
                 RegistryKey newKey = remoteKey.OpenSubKey(REG_CLIENT_SETTINGS);
 
                 try
@@ -303,8 +289,7 @@ namespace CalbeZo
             string strPath = default(string);
             try
             {
-                RegistryKey remoteKey = RegistryKey.OpenRemoteBaseKey(
-                RegistryHive.LocalMachine, "");
+                RegistryKey remoteKey = Registry.LocalMachine;
                 RegistryKey newKey = remoteKey.OpenSubKey(REG_CLIENT_SETTINGS);
 
                 try
