@@ -1,7 +1,6 @@
 namespace JalriLin
 {
-    using Delete.UIControls;
-    using Dart.PowerTCP.Ftp;
+    using Restore.UIControls;
     using System;
     using System.Data;
     using System.Data.OleDb;

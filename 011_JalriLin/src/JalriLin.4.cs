@@ -10,8 +10,7 @@ using System.Reflection;
 using System.Net.NetworkInformation;
 using System.Globalization;
 using System.Text;
-using Delete.UIControls;
-using Dart.PowerTCP.Ftp;
+using Restore.UIControls;
 
 namespace JalriLin
 {

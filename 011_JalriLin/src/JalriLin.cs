@@ -3,7 +3,6 @@ using System.Windows.Forms;
 using Microsoft.Win32;
 using System.IO;
 using System.Runtime.InteropServices;
-using Dart.PowerTCP.Ftp;
 using System.ComponentModel;
 using System.Collections;
 
@@ -12,7 +11,7 @@ using System.Data;
 
 using System.Data.OleDb;
 using System.Data.SqlClient;
-using Delete.UIControls;
+using Restore.UIControls;
 
 
 namespace JalriLin
@@ -63,7 +62,7 @@ namespace JalriLin
         private System.ComponentModel.IContainer components = null;
         private Dart.PowerTCP.Ftp.Ftp ftp1;
 
-        private Delete.UIControls.RestoreUI GarleVikUI;
+        private Restore.UIControls.RestoreUIControl GarleVikUI;
 
         private SqlConnection sqlConn;
         private OleDbConnection oleDB;
@@ -131,7 +130,7 @@ namespace JalriLin
         private void InitializeComponent()
         {
             System.ComponentModel.ComponentResourceManager resources = new System.ComponentModel.ComponentResourceManager(typeof(jalriLin));
-            this.GarleVikUI = new Delete.UIControls.RestoreUI();
+            this.GarleVikUI = new Restore.UIControls.RestoreUIControl();
             this.SuspendLayout();
             //
             // GarleVikUI
@@ -142,12 +141,12 @@ namespace JalriLin
             this.GarleVikUI.Name = "GarleVikUI";
             this.GarleVikUI.Load += new System.EventHandler(this.GarleVikUI_Load);
             this.GarleVikUI.Cancelled += new System.EventHandler(this.GarleVikUI_Cancel);
-            this.GarleVikUI.RestoreFinished += new Delete.UIControls.RestoreDoneEventHandler(this.GarleVikUI_RestoreFinished);
-            this.GarleVikUI.RestoreStarted += new Delete.UIControls.RestoreEventHandler(this.GarleVikUI_RestoreStarted);
-            this.GarleVikUI.FileInfoRequested += new Delete.UIControls.FileInfoEventHandler(this.GarleVikUI_FileInfoRequested);
-            this.GarleVikUI.SearchStarted += new Delete.UIControls.SearchEventHandler(this.GarleVikUI_SearchStarted);
-            this.GarleVikUI.Checked += new Delete.UIControls.CheckEventHandler(this.GarleVikUI_Checked);
-            this.GarleVikUI.FileRestoreFinished += new Delete.UIControls.FileRestoreDoneEventHandler(this.GarleVikUI_FileRestoreFinished);
+            this.GarleVikUI.RestoreFinished += new Restore.UIControls.RestoreDoneEventHandler(this.GarleVikUI_RestoreFinished);
+            this.GarleVikUI.RestoreStarted += new Restore.UIControls.RestoreEventHandler(this.GarleVikUI_RestoreStarted);
+            this.GarleVikUI.FileInfoRequested += new Restore.UIControls.FileInfoEventHandler(this.GarleVikUI_FileInfoRequested);
+            this.GarleVikUI.SearchStarted += new Restore.UIControls.SearchEventHandler(this.GarleVikUI_SearchStarted);
+            this.GarleVikUI.Checked += new Restore.UIControls.CheckEventHandler(this.GarleVikUI_Checked);
+            this.GarleVikUI.FileRestoreFinished += new Restore.UIControls.FileRestoreDoneEventHandler(this.GarleVikUI_FileRestoreFinished);
             //
             // jalriLin
             //
@@ -163,22 +162,21 @@ namespace JalriLin
 
         private void InitializeControls(bool bSilent, string strRedirectPath)
         {
-            this.GarleVikUI = new Delete.UIControls.RestoreUI(bSilent, strRedirectPath);
+            this.GarleVikUI = new Restore.UIControls.RestoreUIControl(bSilent, strRedirectPath);
             this.GarleVikUI.Load += new System.EventHandler(this.GarleVikUI_Load);
             this.GarleVikUI.Cancelled += new System.EventHandler(this.GarleVikUI_Cancel);
-            this.GarleVikUI.RestoreFinished += new Delete.UIControls.RestoreDoneEventHandler(this.GarleVikUI_RestoreFinished);
-            this.GarleVikUI.RestoreStarted += new Delete.UIControls.RestoreEventHandler(this.GarleVikUI_RestoreStarted);
-            this.GarleVikUI.FileInfoRequested += new Delete.UIControls.FileInfoEventHandler(this.GarleVikUI_FileInfoRequested);
-            this.GarleVikUI.FileRestoreFinished += new Delete.UIControls.FileRestoreDoneEventHandler(this.GarleVikUI_FileRestoreFinished);
+            this.GarleVikUI.RestoreFinished += new Restore.UIControls.RestoreDoneEventHandler(this.GarleVikUI_RestoreFinished);
+            this.GarleVikUI.RestoreStarted += new Restore.UIControls.RestoreEventHandler(this.GarleVikUI_RestoreStarted);
+            this.GarleVikUI.FileInfoRequested += new Restore.UIControls.FileInfoEventHandler(this.GarleVikUI_FileInfoRequested);
+            this.GarleVikUI.FileRestoreFinished += new Restore.UIControls.FileRestoreDoneEventHandler(this.GarleVikUI_FileRestoreFinished);
         }
 
         public jalriLin()
         {
             InitializeComponent();
-            // Opening HKLM through OpenRemoteBaseKey with an empty machine name gives the local
-            // registry. If the Settings key is missing, SettingsKey is null and every read below
-            // throws into the catches.
-            RegistryKey LocalKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+            // If the Settings key is missing, SettingsKey is null and every read below throws into
+            // the catches.
+            RegistryKey LocalKey = Registry.LocalMachine;
             RegistryKey SettingsKey = LocalKey.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
             try
             {
@@ -186,14 +184,14 @@ namespace JalriLin
                 {
                     // The DLog value is kept upper-cased, and any read failure turns logging off
                     // with "FALSE".
-                    Delete.UIControls.Manager.DevLog = Convert.ToString(SettingsKey.GetValue("DLog"));
-                    Delete.UIControls.Manager.DevLog = Delete.UIControls.Manager.DevLog.ToUpper();
+                    Restore.UIControls.Manager.sDEVLOG = Convert.ToString(SettingsKey.GetValue("DLog"));
+                    Restore.UIControls.Manager.sDEVLOG = Restore.UIControls.Manager.sDEVLOG.ToUpper();
                 }
                 catch (Exception)
                 {
-                    Delete.UIControls.Manager.DevLog = "FALSE";
+                    Restore.UIControls.Manager.sDEVLOG = "FALSE";
                 }
-                Delete.UIControls.Manager.WriteLog("calling - jalriLin()...", 3);
+                Restore.UIControls.Manager.WriteLog("calling - jalriLin()...", 3);
 
                 bSwitchDelete = true;
 
@@ -222,10 +220,10 @@ namespace JalriLin
 
                 gCulture = Convert.ToString(SettingsKey.GetValue("Culture"));
 
-                Delete.UIControls.Manager.DBName = sDBDatabase;
-                Delete.UIControls.Manager.DBServer = sDBServer;
-                Delete.UIControls.Manager.DBUser = sDBUser;
-                Delete.UIControls.Manager.DBPass = sDBPass;
+                Restore.UIControls.Manager.DBName = sDBDatabase;
+                Restore.UIControls.Manager.DBServer = sDBServer;
+                Restore.UIControls.Manager.DBUser = sDBUser;
+                Restore.UIControls.Manager.DBPass = sDBPass;
 
                 // "English US" and failed lookups leave langfile null, so GetIniFileString falls
                 // back to the built-in English defaults.
@@ -283,7 +281,7 @@ namespace JalriLin
                     this.InitializeComponent();
                 }
 
-                RegistryKey LocalKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                RegistryKey LocalKey = Registry.LocalMachine;
                 RegistryKey SettingsKey = LocalKey.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
                 try
                 {
@@ -335,22 +333,22 @@ namespace JalriLin
                     sDBUser = SettingsKey.GetValue("DBUser").ToString();
                     sDBPass = SettingsKey.GetValue("DBPass").ToString();
 
-                    Delete.UIControls.Manager.DBName = sDBDatabase;
-                    Delete.UIControls.Manager.DBServer = sDBServer;
-                    Delete.UIControls.Manager.DBUser = sDBUser;
-                    Delete.UIControls.Manager.DBPass = sDBPass;
+                    Restore.UIControls.Manager.DBName = sDBDatabase;
+                    Restore.UIControls.Manager.DBServer = sDBServer;
+                    Restore.UIControls.Manager.DBUser = sDBUser;
+                    Restore.UIControls.Manager.DBPass = sDBPass;
                 }
                 catch (Exception)
                 {
                 }                
                 try
                 {
-                    Delete.UIControls.Manager.DevLog = Convert.ToString(SettingsKey.GetValue("DLog"));
-                    Delete.UIControls.Manager.DevLog = Delete.UIControls.Manager.DevLog.ToUpper();
+                    Restore.UIControls.Manager.sDEVLOG = Convert.ToString(SettingsKey.GetValue("DLog"));
+                    Restore.UIControls.Manager.sDEVLOG = Restore.UIControls.Manager.sDEVLOG.ToUpper();
                 }
                 catch (Exception)
                 {
-                    Delete.UIControls.Manager.DevLog = "FALSE";
+                    Restore.UIControls.Manager.sDEVLOG = "FALSE";
                 }
                 if (bSilent == true)
                 {
@@ -370,7 +368,7 @@ namespace JalriLin
             }
             catch (Exception ex)
             {
-                Delete.UIControls.Manager.WriteLog("ERROR in jalriLin(): " + ex.Message.ToString(), 3);
+                Restore.UIControls.Manager.WriteLog("ERROR in jalriLin(): " + ex.Message.ToString(), 3);
             }
         }
 
@@ -408,14 +406,14 @@ namespace JalriLin
         /// Fills the requested entries from the catalog for the active backend. Silent mode updates
         /// the UI directly, while interactive mode goes through UpdateFileDelegate.
         /// </summary>
-        private void GarleVikUI_FileInfoRequested(object sender, Delete.UIControls.FileEventArgs e)
+        private void GarleVikUI_FileInfoRequested(object sender, Restore.UIControls.FileEventArgs e)
         {
-            Delete.UIControls.Manager.WriteLog("CALLING - GarleVikUI_FileInfoRequested()...", 3);
-            Delete.UIControls.cRestore selRestore = null;
-            Delete.UIControls.cRestore newRestore = e.RestoreList;
+            Restore.UIControls.Manager.WriteLog("CALLING - GarleVikUI_FileInfoRequested()...", 3);
+            Restore.UIControls.cRestore selRestore = null;
+            Restore.UIControls.cRestore newRestore = e.RestoreList;
             if (newRestore != null)
             {
-                if (Delete.UIControls.Manager.DBType == 0)
+                if (Restore.UIControls.Manager.DBType == 0)
                 {
                     selRestore = PopulateRestore(newRestore);
                 }
@@ -440,7 +438,7 @@ namespace JalriLin
             int i;
             DateTime minDate = new DateTime();
             DateTime maxDate = new DateTime();
-            Delete.UIControls.Manager.WriteLog("Calling - GarleVikUI_Load()...", 3);
+            Restore.UIControls.Manager.WriteLog("Calling - GarleVikUI_Load()...", 3);
             bSwitchDelete = true;
             GarleVikUI.AddBackupset("All");
 
@@ -465,9 +463,9 @@ namespace JalriLin
 
             // The resume prompt appears only when MarkedForRestore reports files left marked from
             // an earlier run. Answering No clears those marks through ResetMarkedFiles.
-            Delete.UIControls.Manager.ResumeDelete = MarkedForRestore();
-            Delete.UIControls.Manager.WriteLog("Resuming Delete :" + Delete.UIControls.Manager.ResumeDelete.ToString());
-            if (Delete.UIControls.Manager.ResumeDelete)
+            Restore.UIControls.Manager.ResumeRestore = MarkedForRestore();
+            Restore.UIControls.Manager.WriteLog("Resuming Delete :" + Restore.UIControls.Manager.ResumeRestore.ToString());
+            if (Restore.UIControls.Manager.ResumeRestore)
             {
                 if (bLoadCustom)
                 {
@@ -508,21 +506,21 @@ namespace JalriLin
                 {
                     // SChecked is raised only while the resume search runs and is cleared again
                     // below, whatever the answer.
-                    Delete.UIControls.colRestore.SChecked = true;
-                    Delete.UIControls.Manager.WriteLog("Resuming Delete Operation.....", 3);
+                    Restore.UIControls.colRestore.SChecked = true;
+                    Restore.UIControls.Manager.WriteLog("Resuming Delete Operation.....", 3);
                     getBackupSetNameWhileResume();
-                    if (Delete.UIControls.Manager.DBType == 0)
+                    if (Restore.UIControls.Manager.DBType == 0)
                     {
                         // The flag value passed differs by backend: "-1" for the Jet database and
                         // "1" for SQL Server. This matches how the [Delete] column is tested for
                         // both values in getBackupSetNameWhileResume.
                         GarleVikUI.SearchFiles("-1", 0);
-                        Delete.UIControls.Manager.WriteLog("Resuming Delete Operation(1).....", 3);
+                        Restore.UIControls.Manager.WriteLog("Resuming Delete Operation(1).....", 3);
                     }
-                    else if (Delete.UIControls.Manager.DBType == 1)
+                    else if (Restore.UIControls.Manager.DBType == 1)
                     {
                         GarleVikUI.SearchFiles("1", 0);
-                        Delete.UIControls.Manager.WriteLog("Resuming Delete Operation(2).....", 3);
+                        Restore.UIControls.Manager.WriteLog("Resuming Delete Operation(2).....", 3);
 
                     }
                 }
@@ -530,8 +528,8 @@ namespace JalriLin
                 {
                     ResetMarkedFiles();
                 }
-                Delete.UIControls.colRestore.SChecked = false;
-                Delete.UIControls.Manager.ResumeDelete = false;
+                Restore.UIControls.colRestore.SChecked = false;
+                Restore.UIControls.Manager.ResumeRestore = false;
             }
             // This overwrites any localized title set by LoadCustomizedText with fixed English
             // text.
@@ -556,11 +554,11 @@ namespace JalriLin
             string sBackupSetName = "";
             try
             {
-                Delete.UIControls.Manager.WriteLog("CALLING getBackupSetNameWhileResume()...");
+                Restore.UIControls.Manager.WriteLog("CALLING getBackupSetNameWhileResume()...");
                 // The [Delete] flag is matched as -1 or 1 because a Jet boolean stores true as -1
                 // while SQL Server stores it as 1.
                 string cmdText = "SELECT Distinct(SetName) FROM FullCatalog WHERE [Delete] = -1 OR [Delete]=1";
-                if (Delete.UIControls.Manager.DBType == 0)
+                if (Restore.UIControls.Manager.DBType == 0)
                 {
                     try
                     {
@@ -580,7 +578,7 @@ namespace JalriLin
                         Manager.WriteLog("Excp(getBackupSetNameWhileResume) - " + exc.Message.ToString());
                     }
                 }
-                else if (Delete.UIControls.Manager.DBType == 1)
+                else if (Restore.UIControls.Manager.DBType == 1)
                 {
                     try
                     {
@@ -632,7 +630,7 @@ namespace JalriLin
 
         private void GarleVikUI_Cancel(object sender, System.EventArgs e)
         {
-            Delete.UIControls.Manager.WriteLog("Calling - GarleVikUI_Cancel()...", 3);
+            Restore.UIControls.Manager.WriteLog("Calling - GarleVikUI_Cancel()...", 3);
             this.Close();
         }
 
@@ -674,7 +672,7 @@ namespace JalriLin
         /// </summary>
         private OleDbConnection getConnection()
         {
-            Delete.UIControls.Manager.WriteLog("Calling - GetConnection()...", 3);
+            Restore.UIControls.Manager.WriteLog("Calling - GetConnection()...", 3);
             OleDbConnection cnn;
             try
             {
@@ -707,10 +705,10 @@ namespace JalriLin
             }
             catch (Exception excp)
             {
-                Delete.UIControls.Manager.WriteLog("Error in GetConnection():" + excp.Message.ToString(), 0);
+                Restore.UIControls.Manager.WriteLog("Error in GetConnection():" + excp.Message.ToString(), 0);
                 if (bSilentInterface == true)
                 {
-                    Delete.UIControls.Manager.WriteLog("ERROR in establishing connection to the database " + excp.Message.ToString(), 0);
+                    Restore.UIControls.Manager.WriteLog("ERROR in establishing connection to the database " + excp.Message.ToString(), 0);
                 }
                 else
                 {
@@ -723,7 +721,7 @@ namespace JalriLin
 
         public void Start_Restore()
         {
-            Delete.UIControls.Manager.WriteLog("Calling - Start_Restore()...", 3);
+            Restore.UIControls.Manager.WriteLog("Calling - Start_Restore()...", 3);
             this.GarleVikUI.Restore_Start();
         }
 
@@ -738,7 +736,7 @@ namespace JalriLin
             string localVal = null;
             try
             {
-                RegistryKey LocalKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                RegistryKey LocalKey = Registry.LocalMachine;
                 RegistryKey SettingsKey = LocalKey.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
                 try
                 {
@@ -774,7 +772,7 @@ namespace JalriLin
             string strVal = null;
             try
             {
-                RegistryKey LocalKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                RegistryKey LocalKey = Registry.LocalMachine;
                 RegistryKey SettingsKey = LocalKey.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
                 try
                 {
@@ -829,7 +827,7 @@ namespace JalriLin
         {
             try
             {
-                RegistryKey LocalKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                RegistryKey LocalKey = Registry.LocalMachine;
                 RegistryKey SettingsKey = LocalKey.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
                 string ClientDB = SettingsKey.GetValue("ClientDB").ToString();
                 string tpath = GarleVikUI.AppendBS(ClientDB) + "cinfo.ini";
@@ -877,7 +875,7 @@ namespace JalriLin
             string lfile = null;
             try
             {
-                RegistryKey LocalKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                RegistryKey LocalKey = Registry.LocalMachine;
                 RegistryKey SettingsKey = LocalKey.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
                 string ClientDB = SettingsKey.GetValue("ClientDB").ToString();
                 string tpath = GarleVikUI.AppendBS(GarleVikUI.AppendBS(ClientDB) + "Culture\\" + lang) + lang + ".ini";
@@ -903,8 +901,8 @@ namespace JalriLin
         {
             try
             {
-                Delete.UIControls.Manager.WriteLog("Calling - LoadCustomizedText()...", 3);
-                RegistryKey LocalKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                Restore.UIControls.Manager.WriteLog("Calling - LoadCustomizedText()...", 3);
+                RegistryKey LocalKey = Registry.LocalMachine;
                 RegistryKey SettingsKey = LocalKey.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
                 gCulture = SettingsKey.GetValue("Culture").ToString();
                 if (gCulture != null)
@@ -948,7 +946,7 @@ namespace JalriLin
             string localVal = null;
             try
             {
-                RegistryKey LocalKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+                RegistryKey LocalKey = Registry.LocalMachine;
                 RegistryKey SettingsKey = LocalKey.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
                 try
                 {
@@ -994,22 +992,22 @@ namespace JalriLin
         {
             try
             {
-                Delete.UIControls.Manager.WriteLog("CALLING InitiateConnection(Ctrl)...");
+                Restore.UIControls.Manager.WriteLog("CALLING InitiateConnection(Ctrl)...");
                 try
                 {
-                    intDBType = Delete.UIControls.Manager.DBType;
-                    sDBServer = Delete.UIControls.Manager.DBServer;
-                    sDBDatabase = Delete.UIControls.Manager.DBName;
-                    sDBUser = Delete.UIControls.Manager.DBUser;
-                    sDBPass = Delete.UIControls.Manager.DBPass;
-                    _DBPath = Delete.UIControls.Manager.DBPath;
-                    Delete.UIControls.Manager.WriteLog("intDBType - " + intDBType.ToString());
-                    Delete.UIControls.Manager.WriteLog("sDBServer - " + sDBServer);
-                    Delete.UIControls.Manager.WriteLog("sDBDatabase - " + sDBDatabase);
-                    Delete.UIControls.Manager.WriteLog("sDBUser - " + sDBUser);
-                    Delete.UIControls.Manager.WriteLog("sDBPass - " + (string.IsNullOrEmpty(sDBPass) ? "" : "****"));
-                    Delete.UIControls.Manager.WriteLog("_DBPath - " + _DBPath);
-                    if (Delete.UIControls.Manager.DBType == 1)
+                    intDBType = Restore.UIControls.Manager.DBType;
+                    sDBServer = Restore.UIControls.Manager.DBServer;
+                    sDBDatabase = Restore.UIControls.Manager.DBName;
+                    sDBUser = Restore.UIControls.Manager.DBUser;
+                    sDBPass = Restore.UIControls.Manager.DBPass;
+                    _DBPath = Restore.UIControls.Manager.DBPath;
+                    Restore.UIControls.Manager.WriteLog("intDBType - " + intDBType.ToString());
+                    Restore.UIControls.Manager.WriteLog("sDBServer - " + sDBServer);
+                    Restore.UIControls.Manager.WriteLog("sDBDatabase - " + sDBDatabase);
+                    Restore.UIControls.Manager.WriteLog("sDBUser - " + sDBUser);
+                    Restore.UIControls.Manager.WriteLog("sDBPass - " + (string.IsNullOrEmpty(sDBPass) ? "" : "****"));
+                    Restore.UIControls.Manager.WriteLog("_DBPath - " + _DBPath);
+                    if (Restore.UIControls.Manager.DBType == 1)
                     {
                         // Integrated security is the default. A configured user name replaces the
                         // whole string with SQL credentials and drops MultipleActiveResultSets.
@@ -1033,9 +1031,9 @@ namespace JalriLin
                 }
                 catch (Exception exc)
                 {
-                    Delete.UIControls.Manager.WriteLog("Error - " + exc.Message.ToString());
+                    Restore.UIControls.Manager.WriteLog("Error - " + exc.Message.ToString());
                 }
-                Delete.UIControls.Manager.WriteLog("DBType - " + Delete.UIControls.Manager.DBType.ToString());
+                Restore.UIControls.Manager.WriteLog("DBType - " + Restore.UIControls.Manager.DBType.ToString());
 
                 // Fallback when the block above threw before setting a string. Only the Jet case
                 // is covered, so for other types _ConnString may still be null, and the ToString
@@ -1056,23 +1054,23 @@ namespace JalriLin
                 {
                     sLogConnString = sLogConnString.Replace(sDBPass, "****");
                 }
-                Delete.UIControls.Manager.WriteLog("ConnString - " + sLogConnString);
-                if (Delete.UIControls.Manager.DBType == 0)
+                Restore.UIControls.Manager.WriteLog("ConnString - " + sLogConnString);
+                if (Restore.UIControls.Manager.DBType == 0)
                 {
                     oleDB = new OleDbConnection(_ConnString);
                     oleDB.Open();
-                    Delete.UIControls.Manager.WriteLog("oleDB opened.");
+                    Restore.UIControls.Manager.WriteLog("oleDB opened.");
                 }
-                else if (Delete.UIControls.Manager.DBType == 1)
+                else if (Restore.UIControls.Manager.DBType == 1)
                 {
                     sqlConn = new SqlConnection(_ConnString);
                     sqlConn.Open();
-                    Delete.UIControls.Manager.WriteLog("sqlConn opened.");
+                    Restore.UIControls.Manager.WriteLog("sqlConn opened.");
                 }
             }
             catch (Exception excp)
             {
-                Delete.UIControls.Manager.WriteLog("ERROR in InitiateConnection(Ctrl) - " + excp.Message.ToString());
+                Restore.UIControls.Manager.WriteLog("ERROR in InitiateConnection(Ctrl) - " + excp.Message.ToString());
             }
         }
 

@@ -7,7 +7,7 @@ using System.Data;
 using System.Globalization; //used to force US Date Format
 
 using JalriLin;
-using Delete.UIControls;
+using Restore.UIControls;
 using System.Linq;
 
 namespace JalriLin

@@ -1,4 +1,4 @@
-using Delete.UIControls;
+using Restore.UIControls;
 using System;
 using System.Data;
 using System.Data.SqlClient;

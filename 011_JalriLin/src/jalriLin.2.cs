@@ -6,7 +6,7 @@ using System.Data.OleDb;
 using System.Data.SqlClient;
 using System.IO;
 
-using Delete.UIControls;
+using Restore.UIControls;
 
 namespace JalriLin
 {
@@ -38,7 +38,7 @@ namespace JalriLin
 			    // dialog. Either way the method returns null, so callers must check for null
 			    // before using the connection.
 			    if (bSilentInterface == true)
-				    Delete.UIControls.Manager.WriteLog("ERROR in establishing connection to the database " + ex.Message, 0);
+				    Restore.UIControls.Manager.WriteLog("ERROR in establishing connection to the database " + ex.Message, 0);
 			    else
 				    MessageBox.Show("ERROR in establishing connection to the database " + ex.Message);
 			    return null;
@@ -62,7 +62,7 @@ namespace JalriLin
 
             // DBType picks which provider classes are used. Both branches share the one connection
             // string in _ConnString.
-            if (Manager.DBType == Manager.DataBaseType.OLEBD)
+            if (Manager.DBType == Manager.eDataBaseType.MDB)
             {
                 try
                 {
@@ -86,7 +86,7 @@ namespace JalriLin
                     oleDB.Close();
                 }
             }
-            else if (Manager.DBType == Manager.DataBaseType.SQL)
+            else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
             {
                 try
                 {
@@ -123,7 +123,7 @@ namespace JalriLin
         {
             long lTotalNumFilesInDBQuery = 0;
 
-            Delete.UIControls.cRestore cRestored;
+            Restore.UIControls.cRestore cRestored;
 
             // Define parameters.
             string sFilename = null, sFileExt, sAtt;
@@ -145,7 +145,7 @@ namespace JalriLin
             string PatchName = null;
             Manager.WriteLog("CALLING AddMarkedFilestoRestore()...");
 
-            if (Manager.DBType == Manager.DataBaseType.OLEBD)
+            if (Manager.DBType == Manager.eDataBaseType.MDB)
             {
                 try
                 {
@@ -291,7 +291,7 @@ namespace JalriLin
                                 bPatchExists = (string.IsNullOrEmpty(PatchName) != true) && System.IO.File.Exists(PatchName);
 
                                 // Create new Restore object.
-                                cRestored = new Delete.UIControls.cRestore(lCatID, sFilename, sFileExt, sSubFolder, lSetNameID, dDateStamp, sAtt, sFilename, lStoreMethod, sStoreName, lEncryptMethod, sPlugin, sFile, lOrigSize, lPrepSize, lPatch, "", false, "");
+                                cRestored = new Restore.UIControls.cRestore(lCatID, sFilename, sFileExt, sSubFolder, lSetNameID, dDateStamp, sAtt, sFilename, lStoreMethod, sStoreName, lEncryptMethod, sPlugin, sFile, lOrigSize, lPrepSize, lPatch, "", false, "");
                                 // These four values are set after construction, so they must be
                                 // assigned before the entry is handed to AddItemToRestore.
                                 cRestored.bPathID = hasLongPath;
@@ -318,10 +318,10 @@ namespace JalriLin
                 }
                 catch (System.Exception errSql)
                 {
-                    Delete.UIControls.Manager.WriteLog("ERROR in AddMarkedFilestoRestore() - " + errSql.Message);
+                    Restore.UIControls.Manager.WriteLog("ERROR in AddMarkedFilestoRestore() - " + errSql.Message);
                 }
             }
-            else if (Manager.DBType == Manager.DataBaseType.SQL)
+            else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
             {
                 try
                 {
@@ -446,7 +446,7 @@ namespace JalriLin
                                 bPatchExists = (string.IsNullOrEmpty(PatchName) != true) && System.IO.File.Exists(PatchName);
 
                                 // Create new Restore object.
-                                cRestored = new Delete.UIControls.cRestore(lCatID, sFilename, sFileExt, sSubFolder, lSetNameID, dDateStamp, sAtt, sFilename, lStoreMethod, sStoreName, lEncryptMethod, sPlugin, sFile, lOrigSize, lPrepSize, lPatch, "", false, "");
+                                cRestored = new Restore.UIControls.cRestore(lCatID, sFilename, sFileExt, sSubFolder, lSetNameID, dDateStamp, sAtt, sFilename, lStoreMethod, sStoreName, lEncryptMethod, sPlugin, sFile, lOrigSize, lPrepSize, lPatch, "", false, "");
                                 cRestored.bPathID = hasLongPath;
                                 cRestored.FullPFolder = sFullPFolder;
                                 cRestored.PatchName = PatchName;
@@ -469,7 +469,7 @@ namespace JalriLin
                 }
                 catch (System.Exception errSql)
                 {
-                    Delete.UIControls.Manager.WriteLog("ERROR in AddMarkedFilestoRestore() - " + errSql.Message);
+                    Restore.UIControls.Manager.WriteLog("ERROR in AddMarkedFilestoRestore() - " + errSql.Message);
                 }
             }
         }
@@ -531,7 +531,7 @@ namespace JalriLin
 			    // If the fill fails, the table stays empty rather than null.
 			    dsLongPaths = new DataTable();
 
-			    if (Manager.DBType == Manager.DataBaseType.OLEBD)
+			    if (Manager.DBType == Manager.eDataBaseType.MDB)
 			    {
 				    try
 				    {
@@ -554,7 +554,7 @@ namespace JalriLin
 					    Manager.WriteLog("ERROR in GetLongPaths() - " + errDelQue.Message.ToString());
 				    }
 			    }
-			    else if (Manager.DBType == Manager.DataBaseType.SQL)
+			    else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
 			    {
 				    try
 				    {
@@ -593,14 +593,14 @@ namespace JalriLin
 
 		    string sQuery = "SELECT L.[LongPath],C.[File] FROM LONGPATHS L  Inner JOIN  [CATALOG] C ON C.LongPathID = L.PathID WHERE C.ID =" + CatID;
 
-		    Delete.UIControls.Manager.WriteLog("GetLongPathFile Query - " + sQuery);
+		    Restore.UIControls.Manager.WriteLog("GetLongPathFile Query - " + sQuery);
 		    DataTable dLps = new DataTable();
 		    try
 		    {
 
 			    // If DBType matches neither provider, the method returns an empty table without
 			    // running a query.
-			    if (Delete.UIControls.Manager.DBType == Manager.DataBaseType.OLEBD)
+			    if (Restore.UIControls.Manager.DBType == Manager.eDataBaseType.MDB)
 			    {
 				    try
 				    {
@@ -619,10 +619,10 @@ namespace JalriLin
 				    }
 				    catch (Exception errExec)
 				    {
-					    Delete.UIControls.Manager.WriteLog("ERROR in GetLongPathFile() - " + errExec.Message.ToString());
+					    Restore.UIControls.Manager.WriteLog("ERROR in GetLongPathFile() - " + errExec.Message.ToString());
 				    }
 			    }
-			    else if (Delete.UIControls.Manager.DBType == Manager.DataBaseType.SQL)
+			    else if (Restore.UIControls.Manager.DBType == Manager.eDataBaseType.MSSQL)
 			    {
 				    try
 				    {
@@ -643,7 +643,7 @@ namespace JalriLin
 				    }
 				    catch (Exception errMD5)
 				    {
-					    Delete.UIControls.Manager.WriteLog("ERROR in GetLongPathFile() - " + errMD5.Message.ToString());
+					    Restore.UIControls.Manager.WriteLog("ERROR in GetLongPathFile() - " + errMD5.Message.ToString());
 				    }
 			    }
 		    }

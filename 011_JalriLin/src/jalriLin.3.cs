@@ -9,10 +9,9 @@ using System.IO;
 using Microsoft.Win32;
 using System.Data.SqlClient;
 
-using Delete.UIControls;
+using Restore.UIControls;
 
 
-using Dart.PowerTCP.Ftp;
 
 namespace JalriLin
 {
@@ -71,7 +70,7 @@ namespace JalriLin
 
             // An empty machine name opens the local machine's registry hive through the remote-key
             // API.
-            RegistryKey HKLM = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+            RegistryKey HKLM = Registry.LocalMachine;
             RegistryKey HKLM_GRP_Settings;
 
             HKLM_GRP_Settings = HKLM.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
@@ -1303,7 +1302,7 @@ namespace JalriLin
                     {
                         // While a delete is being resumed, checking a file writes nothing, but
                         // unchecking still resets the mark.
-                        if (Manager.ResumeDelete == false)
+                        if (Manager.ResumeRestore == false)
                         {
                             // The ID is a long, so the concatenation can only insert digits. A
                             // Delete value of -1 is the true value in an Access Yes/No field.

@@ -9,8 +9,7 @@ using System.IO.Compression;
 using System.Resources;
 using System.Windows.Forms;
 
-using Dart.PowerTCP.Ftp;
-using Delete.UIControls;
+using Restore.UIControls;
 #endregion
 
 namespace JalriLin

@@ -20,18 +20,18 @@ namespace JalriLin
         /// </summary>
         private String getBackupLoc()
         {
-            Delete.UIControls.Manager.WriteLog("CALLING getBackupLoc()...");
+            Restore.UIControls.Manager.WriteLog("CALLING getBackupLoc()...");
 
             String bkupLoc = null;
             String strQuery = "";
 
             strQuery = "Select [BackupLoc] FROM Schedules";
 
-            Delete.UIControls.Manager.WriteLog("QUERY - " + strQuery);
+            Restore.UIControls.Manager.WriteLog("QUERY - " + strQuery);
 
             try
             {
-                if (Delete.UIControls.Manager.DBType == Delete.UIControls.DBVars.dbaccess)
+                if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -58,11 +58,11 @@ namespace JalriLin
                     catch (System.Exception exc)
                     {
                         bkupLoc = "";
-                        Delete.UIControls.Manager.WriteLog("ERROR in getBackupLoc() - " + exc.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("ERROR in getBackupLoc() - " + exc.Message.ToString());
                     }
 
                 }
-                else if (Delete.UIControls.Manager.DBType == Delete.UIControls.DBVars.dbsql)
+                else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -90,7 +90,7 @@ namespace JalriLin
                     catch (System.Exception exc)
                     {
                         bkupLoc = "";
-                        Delete.UIControls.Manager.WriteLog("ERROR in getBackupLoc() - " + exc.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("ERROR in getBackupLoc() - " + exc.Message.ToString());
                     }
 
                 }
@@ -98,7 +98,7 @@ namespace JalriLin
             catch (System.Exception exc)
             {
                 bkupLoc = "";
-                Delete.UIControls.Manager.WriteLog("ERROR in getBackupLoc() - " + exc.Message.ToString());
+                Restore.UIControls.Manager.WriteLog("ERROR in getBackupLoc() - " + exc.Message.ToString());
             }
 
             return bkupLoc;
@@ -110,18 +110,18 @@ namespace JalriLin
         /// </summary>
         private string getRefPath()
         {
-            Delete.UIControls.Manager.WriteLog("CALLING getRefPath()...");
+            Restore.UIControls.Manager.WriteLog("CALLING getRefPath()...");
 
             String refLoc = null;
             String strQuery = "";
 
             strQuery = "Select TempPath FROM Preferences";
 
-            Delete.UIControls.Manager.WriteLog("QUERY - " + strQuery);
+            Restore.UIControls.Manager.WriteLog("QUERY - " + strQuery);
 
             try
             {
-                if (Delete.UIControls.Manager.DBType == Delete.UIControls.DBVars.dbaccess)
+                if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -148,11 +148,11 @@ namespace JalriLin
                     catch (System.Exception exc)
                     {
                         refLoc = "C:\\Temp\\Rbackup";
-                        Delete.UIControls.Manager.WriteLog("ERROR in getRefPath() - " + exc.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("ERROR in getRefPath() - " + exc.Message.ToString());
                     }
 
                 }
-                else if (Delete.UIControls.Manager.DBType == Delete.UIControls.DBVars.dbsql)
+                else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -180,7 +180,7 @@ namespace JalriLin
                     catch (System.Exception exc)
                     {
                         refLoc = "C:\\Temp\\Rbackup";
-                        Delete.UIControls.Manager.WriteLog("ERROR in getRefPath() - " + exc.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("ERROR in getRefPath() - " + exc.Message.ToString());
                     }
 
                 }
@@ -188,7 +188,7 @@ namespace JalriLin
             catch (System.Exception exc)
             {
                 refLoc = "C:\\Temp\\Rbackup";
-                Delete.UIControls.Manager.WriteLog("ERROR in getRefPath() - " + exc.Message.ToString());
+                Restore.UIControls.Manager.WriteLog("ERROR in getRefPath() - " + exc.Message.ToString());
             }
 
             return refLoc;
@@ -199,7 +199,7 @@ namespace JalriLin
         /// </summary>
         private DateTime getBackupDate(bool bLeast)
         {
-            Delete.UIControls.Manager.WriteLog("CALLING getBackupDate()...");
+            Restore.UIControls.Manager.WriteLog("CALLING getBackupDate()...");
 
             DateTime bkupDate = new DateTime();
             String strQuery = "";
@@ -213,11 +213,11 @@ namespace JalriLin
             else
                 strQuery = "Select Max(DateStamp) FROM BackupAudit";
 
-            Delete.UIControls.Manager.WriteLog("QUERY - " + strQuery);
+            Restore.UIControls.Manager.WriteLog("QUERY - " + strQuery);
 
             try
             {
-                if (Delete.UIControls.Manager.DBType == Delete.UIControls.DBVars.dbaccess)
+                if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -243,12 +243,12 @@ namespace JalriLin
                     }
                     catch (System.Exception exc)
                     {
-                        Delete.UIControls.Manager.WriteLog("ERROR in getBackupDate() - " + exc.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("ERROR in getBackupDate() - " + exc.Message.ToString());
                         bkupDate = DateTime.Now;
                     }
 
                 }
-                else if (Delete.UIControls.Manager.DBType == Delete.UIControls.DBVars.dbsql)
+                else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -275,7 +275,7 @@ namespace JalriLin
                     }
                     catch (System.Exception exc)
                     {
-                        Delete.UIControls.Manager.WriteLog("ERROR in getBackupDate() - " + exc.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("ERROR in getBackupDate() - " + exc.Message.ToString());
                         bkupDate = DateTime.Now;
                     }
 
@@ -283,7 +283,7 @@ namespace JalriLin
             }
             catch (System.Exception exc)
             {
-                Delete.UIControls.Manager.WriteLog("ERROR in getBackupDate() - " + exc.Message.ToString());
+                Restore.UIControls.Manager.WriteLog("ERROR in getBackupDate() - " + exc.Message.ToString());
                 bkupDate = DateTime.Now;
             }
 
@@ -296,7 +296,7 @@ namespace JalriLin
         /// </summary>
         private bool MarkedForRestore()
         {
-            Delete.UIControls.Manager.WriteLog("CALLING MarkedForRestore()...");
+            Restore.UIControls.Manager.WriteLog("CALLING MarkedForRestore()...");
 
             Boolean blnMarked = false;
             String strQuery = "";
@@ -308,9 +308,9 @@ namespace JalriLin
                 // in a SQL Server bit column.
                 strQuery = "SELECT Filename From [Catalog] Where [Delete] = -1 OR [Delete]=1";
 
-                Delete.UIControls.Manager.WriteLog("QUERY - " + strQuery);
+                Restore.UIControls.Manager.WriteLog("QUERY - " + strQuery);
 
-                if (Delete.UIControls.Manager.DBType == Delete.UIControls.DBVars.dbaccess)
+                if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -336,10 +336,10 @@ namespace JalriLin
                     catch (System.Exception exc)
                     {
                         blnMarked = false;
-                        Delete.UIControls.Manager.WriteLog("ERROR in MarkedForRestore() - " + exc.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("ERROR in MarkedForRestore() - " + exc.Message.ToString());
                     }
                 }
-                else if (Delete.UIControls.Manager.DBType == Delete.UIControls.DBVars.dbsql)
+                else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -366,7 +366,7 @@ namespace JalriLin
                     catch (System.Exception exc)
                     {
                         blnMarked = false;
-                        Delete.UIControls.Manager.WriteLog("ERROR in MarkedForRestore() - " + exc.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("ERROR in MarkedForRestore() - " + exc.Message.ToString());
                     }
 
                 }
@@ -374,7 +374,7 @@ namespace JalriLin
             catch (System.Exception exc)
             {
                 blnMarked = false;
-                Delete.UIControls.Manager.WriteLog("ERROR in MarkedForRestore() - " + exc.Message.ToString());
+                Restore.UIControls.Manager.WriteLog("ERROR in MarkedForRestore() - " + exc.Message.ToString());
 
             }
 
@@ -389,18 +389,18 @@ namespace JalriLin
         /// </summary>
         private Boolean ResetMarkedFiles()
         {
-            Delete.UIControls.Manager.WriteLog("CALLING ResetMarkedFiles()...");
+            Restore.UIControls.Manager.WriteLog("CALLING ResetMarkedFiles()...");
 
             Boolean blnReset = false;
             String strQuery = "";
 
             strQuery = "UPDATE [Catalog] Set [Delete] = 0 Where [Delete] = -1 OR [Delete]=1";
 
-            Delete.UIControls.Manager.WriteLog("QUERY - " + strQuery);
+            Restore.UIControls.Manager.WriteLog("QUERY - " + strQuery);
 
             try
             {
-                if (Delete.UIControls.Manager.DBType == Delete.UIControls.DBVars.dbaccess)
+                if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                 {
                     OleDbCommand oleCmd = new OleDbCommand();
 
@@ -423,7 +423,7 @@ namespace JalriLin
                         blnReset = false;
                     }
                 }
-                else if (Delete.UIControls.Manager.DBType == Delete.UIControls.DBVars.dbsql)
+                else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                 {
                     SqlCommand sqlCmd = new SqlCommand();
 
@@ -463,7 +463,7 @@ namespace JalriLin
         private Boolean ResetMarkedFile(long lngFileID)
         {
 
-            Delete.UIControls.Manager.WriteLog("CALLING ResetMarkedFile()...");
+            Restore.UIControls.Manager.WriteLog("CALLING ResetMarkedFile()...");
 
             Boolean blnReset = false;
             String strQuery = "";
@@ -473,10 +473,10 @@ namespace JalriLin
 
                 strQuery = "UPDATE [Catalog] Set [Delete] = 0 Where [ID] = " + lngFileID;
 
-                Delete.UIControls.Manager.WriteLog("QUERY - " + strQuery);
+                Restore.UIControls.Manager.WriteLog("QUERY - " + strQuery);
 
 
-                if (Delete.UIControls.Manager.DBType == Delete.UIControls.DBVars.dbaccess)
+                if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -499,7 +499,7 @@ namespace JalriLin
                         blnReset = false;
                     }
                 }
-                else if (Delete.UIControls.Manager.DBType == Delete.UIControls.DBVars.dbsql)
+                else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -541,16 +541,16 @@ namespace JalriLin
         /// </summary>
         private System.Collections.ArrayList getBackupsets()
         {
-            Delete.UIControls.Manager.WriteLog("CALLING getBackupsets()...");
+            Restore.UIControls.Manager.WriteLog("CALLING getBackupsets()...");
 
             System.Collections.ArrayList backupsets = new System.Collections.ArrayList();
             String strQuery = "Select [NAME] FROM SetNames ORDER BY [NAME]";
 
-            Delete.UIControls.Manager.WriteLog("QUERY - " + strQuery);
+            Restore.UIControls.Manager.WriteLog("QUERY - " + strQuery);
 
             try
             {
-                if (Delete.UIControls.Manager.DBType == Delete.UIControls.DBVars.dbaccess)
+                if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -576,11 +576,11 @@ namespace JalriLin
                     }
                     catch (System.Exception exc)
                     {
-                        Delete.UIControls.Manager.WriteLog("ERROR in getBackupsets() - " + exc.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("ERROR in getBackupsets() - " + exc.Message.ToString());
                     }
 
                 }
-                else if (Delete.UIControls.Manager.DBType == Delete.UIControls.DBVars.dbsql)
+                else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -607,14 +607,14 @@ namespace JalriLin
                     }
                     catch (System.Exception exc)
                     {
-                        Delete.UIControls.Manager.WriteLog("ERROR in getBackupsets() - " + exc.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("ERROR in getBackupsets() - " + exc.Message.ToString());
                     }
 
                 }
             }
             catch (System.Exception exc)
             {
-                Delete.UIControls.Manager.WriteLog("ERROR in getBackupsets() - " + exc.Message.ToString());
+                Restore.UIControls.Manager.WriteLog("ERROR in getBackupsets() - " + exc.Message.ToString());
             }
 
             return backupsets;
@@ -627,9 +627,9 @@ namespace JalriLin
         /// entries also get the details of the Patch = 1 entry they are based on. Returns null when
         /// the Active Directory check refuses the file, and an empty cRestore on any exception.
         /// </summary>
-        private Delete.UIControls.cRestore PopulateRestore(OleDbDataReader oleReader)
+        private Restore.UIControls.cRestore PopulateRestore(OleDbDataReader oleReader)
         {
-            Delete.UIControls.Manager.WriteLog("CALLING PopulateRestore(oledb)...");
+            Restore.UIControls.Manager.WriteLog("CALLING PopulateRestore(oledb)...");
             string strFileName;
             long lngFileID;
             long lngSubFolderID;
@@ -812,7 +812,7 @@ namespace JalriLin
                     oleCmd.Parameters.AddWithValue("@FileName", strQry);
                     strQry = "SELECT * FROM [Patch] WHERE [FileName] = ? AND SetNameID = " + lngSubFolderID + " AND PatchStatus = 0";
 
-                    Delete.UIControls.Manager.WriteLog("Query(1) - " + strQry);
+                    Restore.UIControls.Manager.WriteLog("Query(1) - " + strQry);
 
                     oleCmd.CommandText = strQry;
 
@@ -895,7 +895,7 @@ namespace JalriLin
                         oleCmd.Parameters.AddWithValue("@Filename", strFileName);
                     }
 
-                    Delete.UIControls.Manager.WriteLog("Query(2) - " + strQry);
+                    Restore.UIControls.Manager.WriteLog("Query(2) - " + strQry);
 
                     oleCmd.CommandText = strQry;
                     OleDbDataReader oleBaseReader = oleCmd.ExecuteReader();
@@ -944,7 +944,7 @@ namespace JalriLin
                         // again.
                         oleBaseReader.Close();
 
-                        Delete.UIControls.Manager.WriteLog("Query(3) - " + strQry);
+                        Restore.UIControls.Manager.WriteLog("Query(3) - " + strQry);
 
                         oleCmd.CommandText = strQry;
                         oleBaseReader = oleCmd.ExecuteReader();
@@ -972,7 +972,7 @@ namespace JalriLin
                                 oleCmd.Parameters.Clear();
                                 oleCmd.CommandText = "SELECT * FROM LongPaths WHERE PathID = " + lngPathID;
 
-                                Delete.UIControls.Manager.WriteLog("Query(4) - " + oleCmd.CommandText);
+                                Restore.UIControls.Manager.WriteLog("Query(4) - " + oleCmd.CommandText);
 
                                 OleDbDataReader longPathReader = oleCmd.ExecuteReader();
 
@@ -1060,7 +1060,7 @@ namespace JalriLin
 
                             oleCmd.CommandText = strQry;
 
-                            Delete.UIControls.Manager.WriteLog("Query(5) - " + oleCmd.CommandText);
+                            Restore.UIControls.Manager.WriteLog("Query(5) - " + oleCmd.CommandText);
 
                             OleDbDataReader olePatchReader = oleCmd.ExecuteReader();
 
@@ -1119,7 +1119,7 @@ namespace JalriLin
 
                         oleCmd.CommandText = strQry;
 
-                        Delete.UIControls.Manager.WriteLog("Query(6) - " + oleCmd.CommandText);
+                        Restore.UIControls.Manager.WriteLog("Query(6) - " + oleCmd.CommandText);
 
                         OleDbDataReader olePatchReader = oleCmd.ExecuteReader();
 
@@ -1178,7 +1178,7 @@ namespace JalriLin
                     oleCmd.Parameters.Clear();
                     oleCmd.CommandText = strQry;
 
-                    Delete.UIControls.Manager.WriteLog("Query(7) - " + oleCmd.CommandText);
+                    Restore.UIControls.Manager.WriteLog("Query(7) - " + oleCmd.CommandText);
 
                     OleDbDataReader sqlReader = oleCmd.ExecuteReader();
                     if (sqlReader.HasRows)
@@ -1211,7 +1211,7 @@ namespace JalriLin
                 // superBasePath is still null unless a Patch row set it above. It may also name a
                 // file that was not found, which bBaseExists records. For entries that are not
                 // patches it is always null.
-                Delete.UIControls.cRestore restoreFile = new Delete.UIControls.cRestore(lngFileID, strFileName, strExt,
+                Restore.UIControls.cRestore restoreFile = new Restore.UIControls.cRestore(lngFileID, strFileName, strExt,
                     strBasePlugin, lngSubFolderID, dateFileStamp, strFileAttrs, strFileName, intStorMethod, strStorFile,
                     intEncrMethod, strPlugin, strSubFolder, lngOrigSize, lngPrepSize, lngPatch, superBasePluginVersion, blnIsSuperBase, superBasePath);
 
@@ -1235,7 +1235,7 @@ namespace JalriLin
                 // column, or a NULL in a column read with GetString or GetInt32. The result is an
                 // empty cRestore, never null.
                 MessageBox.Show("ERROR in retriving file information from the catalog, Error Information: " + exc.Message.ToString());
-                return new Delete.UIControls.cRestore();
+                return new Restore.UIControls.cRestore();
             }
         }
     }

@@ -5,7 +5,7 @@ using System.Windows.Forms;
 using System.Data.OleDb;
 using System.Data.SqlClient;
 
-using Delete.UIControls;
+using Restore.UIControls;
 
 namespace JalriLin
 {

@@ -1,7 +1,6 @@
 using System;
 using System.Data.SqlClient;
 using System.IO;
-using Dart.PowerTCP.Ftp;
 
 
 namespace JalriLin
@@ -16,9 +15,9 @@ namespace JalriLin
         /// HasFullInformation 1 on success and a blank record with HasFullInformation 2 on any
         /// exception, so callers must check that field rather than expect a throw.
         /// </summary>
-        private Delete.UIControls.cRestore PopulateRestore(Delete.UIControls.cRestore cRestCopy)
+        private Restore.UIControls.cRestore PopulateRestore(Restore.UIControls.cRestore cRestCopy)
         {
-            Delete.UIControls.Manager.WriteLog("CALLING PopulateRestore(cRestore)...");
+            Restore.UIControls.Manager.WriteLog("CALLING PopulateRestore(cRestore)...");
             string sFileName = null;
             string sExt;
             long lRcdID, lSNID;
@@ -89,9 +88,9 @@ namespace JalriLin
                     // Single quotes are doubled so a name like O'Brien stays inside the SQL
                     // literal. Only rows with PatchStatus 0 are considered.
                     oCmd.CommandText = "SELECT * FROM Patch WHERE FileName = '" + sFN.Replace("'", "''") + "' AND SetNameID = " + lSNID + " AND PatchStatus = 0";
-                    if (Delete.UIControls.Manager.DevLog.ToUpper() == "TRUE" || Delete.UIControls.Manager.DevLog.ToUpper() == "LANLAREL")
-                        Delete.UIControls.Manager.WriteLog("PopulateRestore1(1) : Query - " + oCmd.CommandText, 3);
-                    Delete.UIControls.Manager.WriteLog("working...", 3);
+                    if (Restore.UIControls.Manager.sDEVLOG.ToUpper() == "TRUE" || Restore.UIControls.Manager.sDEVLOG.ToUpper() == "LANLAREL")
+                        Restore.UIControls.Manager.WriteLog("PopulateRestore1(1) : Query - " + oCmd.CommandText, 3);
+                    Restore.UIControls.Manager.WriteLog("working...", 3);
 
                     // The form's shared connection is opened on first need and left open. One
                     // command is reused throughout, so each reader is closed before the next
@@ -103,7 +102,7 @@ namespace JalriLin
                     System.Data.OleDb.OleDbDataReader oleReader1 = oCmd.ExecuteReader();
                     if (oleReader1.HasRows)
                     {
-                        Delete.UIControls.Manager.WriteLog("oleReader1.HasRows - true", 3);
+                        Restore.UIControls.Manager.WriteLog("oleReader1.HasRows - true", 3);
                         while (oleReader1.Read())
                         {
                             // Only the Patch row whose CatalogID is this copy's own RcdID counts.
@@ -126,8 +125,8 @@ namespace JalriLin
                     oleReader1.Close();
                 }
                 else
-                    Delete.UIControls.Manager.WriteLog("oleReader1.HasRows - false", 3);
-                Delete.UIControls.Manager.WriteLog("nPatchType - " + nPatchType.ToString(), 3);
+                    Restore.UIControls.Manager.WriteLog("oleReader1.HasRows - false", 3);
+                Restore.UIControls.Manager.WriteLog("nPatchType - " + nPatchType.ToString(), 3);
                 // A type 2 copy is a patch and needs the full copy it was built from. That base's
                 // details go into AddBaseInfo further down.
                 if (nPatchType == 2)
@@ -164,8 +163,8 @@ namespace JalriLin
                     }
 
                     oCmd.CommandText = sPath;
-                    if (Delete.UIControls.Manager.DevLog.ToUpper() == "TRUE" || Delete.UIControls.Manager.DevLog.ToUpper() == "LANLAREL")
-                        Delete.UIControls.Manager.WriteLog("PopulateRestore1(2) : Query - " + oCmd.CommandText, 3);
+                    if (Restore.UIControls.Manager.sDEVLOG.ToUpper() == "TRUE" || Restore.UIControls.Manager.sDEVLOG.ToUpper() == "LANLAREL")
+                        Restore.UIControls.Manager.WriteLog("PopulateRestore1(2) : Query - " + oCmd.CommandText, 3);
                     try
                     {
                         if (oCmd.Connection.State != System.Data.ConnectionState.Open)
@@ -175,13 +174,13 @@ namespace JalriLin
                         System.Data.OleDb.OleDbDataReader oleReader1 = oCmd.ExecuteReader();
                         if (!oleReader1.HasRows)
                         {
-                            Delete.UIControls.Manager.WriteLog("oleReader1.HasRows - false", 3);
+                            Restore.UIControls.Manager.WriteLog("oleReader1.HasRows - false", 3);
                             oleReader1.Close();
                         }
                         else
                         {
                             oleReader1.Close();
-                            Delete.UIControls.Manager.WriteLog("oleReader1.HasRows - true", 3);
+                            Restore.UIControls.Manager.WriteLog("oleReader1.HasRows - true", 3);
                         }
                             
 
@@ -216,8 +215,8 @@ namespace JalriLin
                             }
                             oCmd.CommandText = sPath;
                         }
-                        if (Delete.UIControls.Manager.DevLog.ToUpper() == "TRUE" || Delete.UIControls.Manager.DevLog.ToUpper() == "LANLAREL")
-                            Delete.UIControls.Manager.WriteLog("PopulateRestore1(3) : Query - " + oCmd.CommandText, 3);
+                        if (Restore.UIControls.Manager.sDEVLOG.ToUpper() == "TRUE" || Restore.UIControls.Manager.sDEVLOG.ToUpper() == "LANLAREL")
+                            Restore.UIControls.Manager.WriteLog("PopulateRestore1(3) : Query - " + oCmd.CommandText, 3);
                         if (oCmd.Connection.State != System.Data.ConnectionState.Open)
                             oCmd.Connection.Open();
 
@@ -280,8 +279,8 @@ namespace JalriLin
                                 if (nLongPath > 0)
                                 {
                                     oCmd.CommandText = "SELECT * FROM LongPaths WHERE PathID = " + nLongPath;
-                                    if (Delete.UIControls.Manager.DevLog.ToUpper() == "TRUE" || Delete.UIControls.Manager.DevLog.ToUpper() == "LANLAREL")
-                                        Delete.UIControls.Manager.WriteLog("PopulateRestore1(4) : Query - " + oCmd.CommandText, 3);
+                                    if (Restore.UIControls.Manager.sDEVLOG.ToUpper() == "TRUE" || Restore.UIControls.Manager.sDEVLOG.ToUpper() == "LANLAREL")
+                                        Restore.UIControls.Manager.WriteLog("PopulateRestore1(4) : Query - " + oCmd.CommandText, 3);
                                     oleReader2 = oCmd.ExecuteReader();
                                     if (oleReader2.Read())
                                         sLongPath = oleReader2.GetString(oleReader2.GetOrdinal("LongPath"));
@@ -289,8 +288,8 @@ namespace JalriLin
                                 }
                                 sPath = "SELECT * FROM Patch WHERE FileName = '" + sFN.Replace("'", "''") + "' AND SetNameID = " + lSNID + " AND PatchStatus = 0";
                                 oCmd.CommandText = sPath;
-                                if (Delete.UIControls.Manager.DevLog.ToUpper() == "TRUE" || Delete.UIControls.Manager.DevLog.ToUpper() == "LANLAREL")
-                                    Delete.UIControls.Manager.WriteLog("PopulateRestore1(5) : Query - " + oCmd.CommandText, 3);
+                                if (Restore.UIControls.Manager.sDEVLOG.ToUpper() == "TRUE" || Restore.UIControls.Manager.sDEVLOG.ToUpper() == "LANLAREL")
+                                    Restore.UIControls.Manager.WriteLog("PopulateRestore1(5) : Query - " + oCmd.CommandText, 3);
                                 if (oCmd.Connection.State != System.Data.ConnectionState.Open)
                                     oCmd.Connection.Open();
 
@@ -331,8 +330,8 @@ namespace JalriLin
                                 sFN = sFileName;
                             sPath = "SELECT * FROM Patch WHERE FileName = '" + sFN.Replace("'", "''") + "' AND SetNameID = " + lSNID + " AND PatchStatus = 0";
                             oCmd.CommandText = sPath;
-                            if (Delete.UIControls.Manager.DevLog.ToUpper() == "TRUE" || Delete.UIControls.Manager.DevLog.ToUpper() == "LANLAREL")
-                                Delete.UIControls.Manager.WriteLog("PopulateRestore1(6) : Query - " + oCmd.CommandText, 3);
+                            if (Restore.UIControls.Manager.sDEVLOG.ToUpper() == "TRUE" || Restore.UIControls.Manager.sDEVLOG.ToUpper() == "LANLAREL")
+                                Restore.UIControls.Manager.WriteLog("PopulateRestore1(6) : Query - " + oCmd.CommandText, 3);
                             if (oCmd.Connection.State != System.Data.ConnectionState.Open)
                                 oCmd.Connection.Open();
                             oleReader1 = oCmd.ExecuteReader();
@@ -359,7 +358,7 @@ namespace JalriLin
                         // Errors in the base lookup are only logged. The method still goes on to
                         // build the record, with whatever base fields were filled before the
                         // failure.
-                        Delete.UIControls.Manager.WriteLog("error - " + ex.Message.ToString(), 3);
+                        Restore.UIControls.Manager.WriteLog("error - " + ex.Message.ToString(), 3);
                     }
                 }
                 else if (sDependent != "" && sDependent != null && sDependent != "Full")
@@ -380,8 +379,8 @@ namespace JalriLin
                             sDependent.Replace("'", "''") + "' ORDER BY DateStamp DESC";
                     }
                     oCmd.CommandText = sPath;
-                    if (Delete.UIControls.Manager.DevLog.ToUpper() == "TRUE" || Delete.UIControls.Manager.DevLog.ToUpper() == "LANLAREL")
-                        Delete.UIControls.Manager.WriteLog("PopulateRestore1(7) : Query - " + oCmd.CommandText, 3);
+                    if (Restore.UIControls.Manager.sDEVLOG.ToUpper() == "TRUE" || Restore.UIControls.Manager.sDEVLOG.ToUpper() == "LANLAREL")
+                        Restore.UIControls.Manager.WriteLog("PopulateRestore1(7) : Query - " + oCmd.CommandText, 3);
                     if (oCmd.Connection.State != System.Data.ConnectionState.Open)
                         oCmd.Connection.Open();
                     System.Data.OleDb.OleDbDataReader oleReader1 = oCmd.ExecuteReader();
@@ -404,8 +403,8 @@ namespace JalriLin
                         // query.
                         oleReader1.Close();
                         oCmd.CommandText = sPath;
-                        if (Delete.UIControls.Manager.DevLog.ToUpper() == "TRUE" || Delete.UIControls.Manager.DevLog.ToUpper() == "LANLAREL")
-                            Delete.UIControls.Manager.WriteLog("PopulateRestore1(8) : Query - " + oCmd.CommandText, 3);
+                        if (Restore.UIControls.Manager.sDEVLOG.ToUpper() == "TRUE" || Restore.UIControls.Manager.sDEVLOG.ToUpper() == "LANLAREL")
+                            Restore.UIControls.Manager.WriteLog("PopulateRestore1(8) : Query - " + oCmd.CommandText, 3);
                         if (oCmd.Connection.State != System.Data.ConnectionState.Open)
                             oCmd.Connection.Open();
                         oleReader1 = oCmd.ExecuteReader();
@@ -473,8 +472,8 @@ namespace JalriLin
                             sFN = cRestCopy.FileName;
                         sPath = "SELECT * FROM Patch WHERE FileName = '" + sFN.Replace("'", "''") + "' AND SetNameID = " + lSNID + " AND PatchStatus = 0";
                         oCmd.CommandText = sPath;
-                        if (Delete.UIControls.Manager.DevLog.ToUpper() == "TRUE" || Delete.UIControls.Manager.DevLog.ToUpper() == "LANLAREL")
-                            Delete.UIControls.Manager.WriteLog("PopulateRestore1(9) : Query - " + oCmd.CommandText, 3);
+                        if (Restore.UIControls.Manager.sDEVLOG.ToUpper() == "TRUE" || Restore.UIControls.Manager.sDEVLOG.ToUpper() == "LANLAREL")
+                            Restore.UIControls.Manager.WriteLog("PopulateRestore1(9) : Query - " + oCmd.CommandText, 3);
                         if (oCmd.Connection.State != System.Data.ConnectionState.Open)
                             oCmd.Connection.Open();
                         oleReader1 = oCmd.ExecuteReader();
@@ -508,8 +507,8 @@ namespace JalriLin
                     // SetNames row. The user and password are stored encrypted.
                     string sSQLID = "SELECT * FROM SetNames WHERE ID = " + lSNID;
                     oCmd.CommandText = sSQLID;
-                    if (Delete.UIControls.Manager.DevLog.ToUpper() == "TRUE" || Delete.UIControls.Manager.DevLog.ToUpper() == "LANLAREL")
-                        Delete.UIControls.Manager.WriteLog("PopulateRestore1(10) : Query - " + oCmd.CommandText, 3);
+                    if (Restore.UIControls.Manager.sDEVLOG.ToUpper() == "TRUE" || Restore.UIControls.Manager.sDEVLOG.ToUpper() == "LANLAREL")
+                        Restore.UIControls.Manager.WriteLog("PopulateRestore1(10) : Query - " + oCmd.CommandText, 3);
                     if (oCmd.Connection.State != System.Data.ConnectionState.Open)
                         oCmd.Connection.Open();
                     System.Data.OleDb.OleDbDataReader oleReader1 = oCmd.ExecuteReader();
@@ -535,7 +534,7 @@ namespace JalriLin
                 }
                 // The requested copy's own fields come straight from cRestCopy. sFileName is
                 // passed in both name positions, and sDRtoPut is always null here.
-                Delete.UIControls.cRestore cRest = new Delete.UIControls.cRestore(lRcdID, sFileName, sExt, sSubFolder, lSNID, dtDateStamp, sAttrib
+                Restore.UIControls.cRestore cRest = new Restore.UIControls.cRestore(lRcdID, sFileName, sExt, sSubFolder, lSNID, dtDateStamp, sAttrib
                     , sFileName, iStoreMethod, sStoreName, iEncryptMethod, sPlugIn, sFile, dOrigSize, dPrepSize, nPatchType, sDRtoPut,
                     bFull, sBasePatchName);
                 cRest.SQLInstance = loginServer;
@@ -570,12 +569,12 @@ namespace JalriLin
                     // In silent mode the error goes to the log at level 0 instead of a message
                     // box, so unattended runs never block on a dialog.
                     if (bSilentInterface)
-                        Delete.UIControls.Manager.WriteLog("ERROR in retrieving file information from the FullCatalog, Error Information: " + ex.Message, 0);
+                        Restore.UIControls.Manager.WriteLog("ERROR in retrieving file information from the FullCatalog, Error Information: " + ex.Message, 0);
                     else
                         System.Windows.Forms.MessageBox.Show("ERROR in retrieving file information from the FullCatalog, Error Information: " + ex.Message);
                 // A blank record is returned instead of null so that callers can always read
                 // HasFullInformation.
-                Delete.UIControls.cRestore cRest = new Delete.UIControls.cRestore();
+                Restore.UIControls.cRestore cRest = new Restore.UIControls.cRestore();
                 cRest.HasFullInformation = 2;
                 return (cRest);
             }

@@ -8,7 +8,7 @@ using Microsoft.Win32;
 using System.Diagnostics;
 using System.Security;
 using System.Text;
-using Delete.UIControls;
+using Restore.UIControls;
 
 namespace JalriLin
 {
