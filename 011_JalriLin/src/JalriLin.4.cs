@@ -109,7 +109,7 @@ namespace JalriLin
         {
             try
             {
-                int iFileID = e.FileID;
+                long iFileID = e.FileID;
             }
             catch (Exception error)
             {

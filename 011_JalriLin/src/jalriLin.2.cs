@@ -291,7 +291,7 @@ namespace JalriLin
                                 bPatchExists = (string.IsNullOrEmpty(PatchName) != true) && System.IO.File.Exists(PatchName);
 
                                 // Create new Restore object.
-                                cRestored = new Restore.UIControls.cRestore(lCatID, sFilename, sFileExt, sSubFolder, lSetNameID, dDateStamp, sAtt, sFilename, lStoreMethod, sStoreName, lEncryptMethod, sPlugin, sFile, lOrigSize, lPrepSize, lPatch, "", false, "");
+                                cRestored = new Restore.UIControls.cRestore(lCatID, sFilename, sFileExt, sSubFolder, lSetNameID, dDateStamp, sAtt, sFilename, lStoreMethod, sStoreName, lEncryptMethod, sPlugin, sFile, lOrigSize, lPrepSize, lPatch, "", false, "", 0);
                                 // These four values are set after construction, so they must be
                                 // assigned before the entry is handed to AddItemToRestore.
                                 cRestored.bPathID = hasLongPath;
@@ -446,7 +446,7 @@ namespace JalriLin
                                 bPatchExists = (string.IsNullOrEmpty(PatchName) != true) && System.IO.File.Exists(PatchName);
 
                                 // Create new Restore object.
-                                cRestored = new Restore.UIControls.cRestore(lCatID, sFilename, sFileExt, sSubFolder, lSetNameID, dDateStamp, sAtt, sFilename, lStoreMethod, sStoreName, lEncryptMethod, sPlugin, sFile, lOrigSize, lPrepSize, lPatch, "", false, "");
+                                cRestored = new Restore.UIControls.cRestore(lCatID, sFilename, sFileExt, sSubFolder, lSetNameID, dDateStamp, sAtt, sFilename, lStoreMethod, sStoreName, lEncryptMethod, sPlugin, sFile, lOrigSize, lPrepSize, lPatch, "", false, "", 0);
                                 cRestored.bPathID = hasLongPath;
                                 cRestored.FullPFolder = sFullPFolder;
                                 cRestored.PatchName = PatchName;

@@ -565,12 +565,12 @@ namespace JalriLin
                                 hvCache = "";
                             }
 
-                            Restore = new cRestore(PatchName, "");
+                            Restore = new cRestore();
                             Restore = new cRestore(BackupID, strLongPathName,
                                                     sFileName, sSubFolder, lngBackupID,
                                                     dtFileDateStamp, strAttributes, strLongPathName, lStoreMthd,
                                                     strStoreName, lEncryptMthd, strPlugIn, VMSourceName, OrigSize,
-                                                    lPrepSize, PatchID, "", false, "");
+                                                    lPrepSize, PatchID, "", false, "", 0);
 
                             // These fields are not constructor arguments. They are set after
                             // construction, before the item is handed to the UI.
@@ -1098,7 +1098,7 @@ namespace JalriLin
                                                     sFileName, sSubFolder, lngBackupID,
                                                     dtFileDateStamp, strAttributes, strLongPathName, lStoreMthd,
                                                     strStoreName, lEncryptMthd, strPlugIn, VMSourceName, OrigSize,
-                                                    lPrepSize, PatchID, "", false, "");
+                                                    lPrepSize, PatchID, "", false, "", 0);
 
                             Restore.bPathID = bLPPresent;
                             Restore.FullPFolder = strFullPFolder;

@@ -1213,7 +1213,7 @@ namespace JalriLin
                 // patches it is always null.
                 Restore.UIControls.cRestore restoreFile = new Restore.UIControls.cRestore(lngFileID, strFileName, strExt,
                     strBasePlugin, lngSubFolderID, dateFileStamp, strFileAttrs, strFileName, intStorMethod, strStorFile,
-                    intEncrMethod, strPlugin, strSubFolder, lngOrigSize, lngPrepSize, lngPatch, superBasePluginVersion, blnIsSuperBase, superBasePath);
+                    intEncrMethod, strPlugin, strSubFolder, lngOrigSize, lngPrepSize, lngPatch, superBasePluginVersion, blnIsSuperBase, superBasePath, 0);
 
                 // Only patch 2 entries carry base details. Patch 1 entries carry just the exists
                 // flag, and other Patch values add nothing here.

@@ -471,7 +471,7 @@ namespace JalriLin
                 }
 
                 // origname is passed both as the name and as the original name.
-                cRestore restore = new cRestore(dbID, origname, fileext, dbsubfolder, dbsetnameID, dbdatestamp, dbattributes, origname, storemethod, pstorename, encryptmethod, plugin, file, dborigsize, dbprepsize, patch, basepluginpath, folderpatch, basepatchpath);
+                cRestore restore = new cRestore(dbID, origname, fileext, dbsubfolder, dbsetnameID, dbdatestamp, dbattributes, origname, storemethod, pstorename, encryptmethod, plugin, file, dborigsize, dbprepsize, patch, basepluginpath, folderpatch, basepatchpath, 0);
 
 
                 // For an incremental entry the base fields always go in, even when no base catalog

@@ -536,7 +536,7 @@ namespace JalriLin
                 // passed in both name positions, and sDRtoPut is always null here.
                 Restore.UIControls.cRestore cRest = new Restore.UIControls.cRestore(lRcdID, sFileName, sExt, sSubFolder, lSNID, dtDateStamp, sAttrib
                     , sFileName, iStoreMethod, sStoreName, iEncryptMethod, sPlugIn, sFile, dOrigSize, dPrepSize, nPatchType, sDRtoPut,
-                    bFull, sBasePatchName);
+                    bFull, sBasePatchName, cRestCopy.LPathID);
                 cRest.SQLInstance = loginServer;
                 cRest.SQLUser = loginUser;
                 cRest.SQLPass = loginPass;

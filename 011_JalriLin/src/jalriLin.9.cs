@@ -623,7 +623,7 @@ namespace JalriLin
                 // strStoreLoc holds the item's StoreName.
                 cFileRest = new cRestore(lID, fName, fExtension, strCopySubFolder, lSetNameID,
                     dtDatestamp, strAttrib, fName, iStoreMethod, strStoreLoc, iEncryptMethod,
-                    strPlugIn, strFFolder, dbOrigSize, dbPrepSize, lPatchType, strStoreName, bHasPatchBaseExists, strBasePatchPath);
+                    strPlugIn, strFFolder, dbOrigSize, dbPrepSize, lPatchType, strStoreName, bHasPatchBaseExists, strBasePatchPath, cRestCopy.LPathID);
 
                 cFileRest.SQLInstance = dbInstance;
                 cFileRest.SQLUser = dbUsername;
