@@ -1,9 +1,6 @@
 using System;
-using System.Text;
 using System.Collections;
-using System.IO;
 using System.Windows.Forms;
-using Microsoft.Win32;
 using System.Data.OleDb;
 using System.Data.SqlClient;
 using System.Data;
@@ -237,7 +234,7 @@ namespace CalbeZo
                                     FileToRestore.bPatchExists = bPatchExists;
 
                                     string E = FileToRestore.FileName;
-                                    string F = FileToRestore.DateStamp;
+                                    string F = FileToRestore.DateStamp.ToString();
                                     string J = FileToRestore.PlugIn;
 
                                     // Each row is queued as soon as it is built, so a failure on a
@@ -413,7 +410,7 @@ namespace CalbeZo
                                     FileToRestore.bPatchExists = bPatchExists;
 
                                     string E = FileToRestore.FileName;
-                                    string F = FileToRestore.DateStamp;
+                                    string F = FileToRestore.DateStamp.ToString();
                                     string J = FileToRestore.PlugIn;
 
                                     GarleVikUI.AddItemToRestore(FileToRestore);
