@@ -172,12 +172,12 @@ Partial Public Class frmBackup
         Next
         ' The override values are kept as strings and compared case-insensitively with "true"
         ' where they are used.
-        clsProperty.gOverrideAD = GetLocalMachineRegSetting("FennoVik, Inc.\\QuadaVio\\Settings", "OverrideAD")
-        clsProperty.gOverrideSQL = GetLocalMachineRegSetting("FennoVik, Inc.\\QuadaVio\\Settings", "OverrideSQL")
-        clsProperty.gOverrideExch = GetLocalMachineRegSetting("FennoVik, Inc.\\QuadaVio\\Settings", "OverrideExch")
+        clsProperty.gOverrideAD = GetLocalMachineRegSetting("FennoVik, Inc.\QuadaVio\Settings", "OverrideAD")
+        clsProperty.gOverrideSQL = GetLocalMachineRegSetting("FennoVik, Inc.\QuadaVio\Settings", "OverrideSQL")
+        clsProperty.gOverrideExch = GetLocalMachineRegSetting("FennoVik, Inc.\QuadaVio\Settings", "OverrideExch")
         ' CBool throws on an empty or non-boolean string. Under On Error Resume Next the
         ' assignment is then skipped, and gbServerOS keeps its earlier value.
-        clsProperty.gbServerOS = CBool(GetLocalMachineRegSetting("FennoVik, Inc.\\QuadaVio\\Settings", "ServerOS"))
+        clsProperty.gbServerOS = CBool(GetLocalMachineRegSetting("FennoVik, Inc.\QuadaVio\Settings", "ServerOS"))
 
         ' LoadPlugins iterates colPlugs, so this must run before it.
         colPlugs = cPluginHandler.Plugins
@@ -376,7 +376,7 @@ Partial Public Class frmBackup
 
                             cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "Plugin Loaded Successfully:" & CurrPlugIn.FriendlyName)
                             SharePointPlugin.CheckSPointCacheFolder(CurrPlugIn.FriendlyName)
-                            SharePointPlugin.gstrCustomSites = GetLocalMachineRegSetting("FennoVik, Inc.\\QuadaVio\\Plugins\\SharePoint", "CustomSites")
+                            SharePointPlugin.gstrCustomSites = GetLocalMachineRegSetting("FennoVik, Inc.\QuadaVio\Plugins\SharePoint", "CustomSites")
                         End If
 
                     Catch ex As Exception

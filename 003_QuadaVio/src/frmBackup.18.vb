@@ -377,7 +377,7 @@ Partial Public Class frmBackup
     Private Sub ChangeSetSch(ByVal regValue As String)
 
         Dim oRegistryKey As Microsoft.Win32.RegistryKey = Nothing
-        oRegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\\FennoVik, Inc.\\QuadaVio\\Settings", True)
+        oRegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Settings", True)
         oRegistryKey.SetValue("SetSch", regValue)
         oRegistryKey.Close()
 
@@ -666,7 +666,7 @@ L1:
         startbs = Nothing
         ' OpenSubKey returns Nothing if the settings key is missing, and SetValue below then
         ' raises an error, which is logged as phase 11.
-        startbs = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\\FennoVik, Inc.\\QuadaVio\\Settings", True)
+        startbs = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Settings", True)
         If rbCreateBackupSet.Checked = True Then
             MsgBox(GetLanguageValues(strLangPath.ToString, "SimpleInterface", "msgBackupSet", "Backup Set") & ":" & strBSName & " " & GetLanguageValues(strLangPath.ToString, "SimpleInterface", "SavedMsg", "Saved Successfully"), MsgBoxStyle.OkOnly, GetLanguageValues(strLangPath.ToString, "SimpleInterface", "SaveSet", "Save Set"))
         Else

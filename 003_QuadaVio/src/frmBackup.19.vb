@@ -41,7 +41,7 @@ Partial Public Class frmBackup
             AttemptWindow = Nothing
 
             ' Opening the regkey in write mode.
-            AttemptWindow = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\\FennoVik, Inc.\\QuadaVio\\Settings", True)
+            AttemptWindow = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Settings", True)
             Dim i As Integer
             ddlAttemptWindow.Items.Clear()
             ' Hours are listed from 23 down to 1, with "Unlimited" appended last, so it sits at

@@ -201,7 +201,7 @@ Partial Public Class frmBackup
             End If
             ' The key is opened with write access. If it is absent or cannot be opened, the
             ' exception is caught below and EditBackupSet is skipped.
-            vers = Registry.LocalMachine.OpenSubKey("SOFTWARE\\FennoVik, Inc.\\QuadaVio\\Settings", True)
+            vers = Registry.LocalMachine.OpenSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Settings", True)
             ' A missing value defaults to 10000. A non-numeric value makes Convert.ToInt32 throw,
             ' which also skips EditBackupSet.
             iToolTipDuration = Convert.ToInt32(vers.GetValue("TooltipDuration", "10000"))

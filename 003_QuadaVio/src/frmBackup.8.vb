@@ -245,7 +245,7 @@ Partial Public Class frmBackup
             rm = New System.Resources.ResourceManager("QuadaVio.resource", System.Reflection.Assembly.GetExecutingAssembly())
 
             regkey = Nothing
-            regkey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\\FennoVik, Inc.\\QuadaVio\\Settings", True)
+            regkey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Settings", True)
 
             ' A Window of 0 means unlimited. Any other value is shown as hours, so 3 becomes "3
             ' Hour", or uses the language file's word for other cultures.

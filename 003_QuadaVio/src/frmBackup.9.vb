@@ -315,7 +315,7 @@ Partial Public Class frmBackup
         Dim sPath As String = ""
         Try
             Dim rKey As RegistryKey = Nothing
-            rKey = Registry.CurrentUser.OpenSubKey("Software\\Microsoft\\Windows\\CurrentVersion\\Explorer\\User Shell Folders", True)
+            rKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\User Shell Folders", True)
 
             If sFolder = "Application Data" Then
                 ' For the "system" account this name gives "".

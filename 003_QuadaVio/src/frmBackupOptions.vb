@@ -109,7 +109,7 @@ Partial Public Class frmBackupOptions
             cCrypto = New clsEncrypt()
             ' Opened writable. If the key is missing this stays Nothing, and GetBackupOptions then
             ' fails on its first read and logs the error.
-            root = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\\FennoVik, Inc.\\QuadaVio\\Settings", True)
+            root = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Settings", True)
             BindTransferValues()
             BindPriorityValues()
             GetBackupOptions()

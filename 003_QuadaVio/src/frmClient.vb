@@ -26,6 +26,7 @@ Public Class frmClient
     Friend WithEvents btnLogFolder As New Button With {.Text = "Log Folder", .Location = New Point(12, 180), .Size = New Size(128, 28)}
     Friend WithEvents btnFileDates As New Button With {.Text = "File Dates", .Location = New Point(148, 180), .Size = New Size(128, 28)}
     Friend WithEvents lblBackupLog As New Label With {.Location = New Point(12, 216), .Size = New Size(400, 18)}
+    Friend WithEvents dlgFolder As New FolderBrowserDialog
     Private cLog As New ClientLog
     Private strLangPath As String
 
@@ -233,10 +234,8 @@ Public Class frmClient
 
     ''' <summary>Asks for a folder and opens the dialog that sets the modified date of its files.</summary>
     Private Sub btnFileDates_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnFileDates.Click
-        Using dlg As New FolderBrowserDialog
-            If dlg.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
-            frmModifyDateSetting.lblSourcePath.Text = dlg.SelectedPath
-        End Using
+        If dlgFolder.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
+        frmModifyDateSetting.lblSourcePath.Text = dlgFolder.SelectedPath
         frmModifyDateSetting.ShowDialog(Me)
     End Sub
 

@@ -104,7 +104,7 @@ Public Class frmClientLocks
             ' Opened writable on HKEY_LOCAL_MACHINE because SaveAdminOptions writes through this
             ' same key. If the key is missing, OpenSubKey returns Nothing and its first use
             ' throws. Without write access, this call throws.
-            root = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\\FennoVik, Inc.\\QuadaVio\\Settings", True)
+            root = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Settings", True)
             Me.Text = sAdminOption
             Dim FileErrorIcon As Icon = New Icon(Application.StartupPath & "\RBIcon.ico")
             Me.Icon = FileErrorIcon

@@ -15,7 +15,7 @@ Public Class frmEditLogFolder
     End Sub
     Private Sub frmEditLogFolder_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' Opened writable because Apply writes back through this same handle.
-        root = Registry.LocalMachine.OpenSubKey("SOFTWARE\\FennoVik, Inc.\\QuadaVio\\Settings", True)
+        root = Registry.LocalMachine.OpenSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Settings", True)
         ' The text box stays blank unless a value is stored.
         If root.GetValue("LogFolder") <> Nothing Then
             txtLogFolderPath.Text = root.GetValue("LogFolder")

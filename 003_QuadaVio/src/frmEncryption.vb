@@ -49,7 +49,7 @@ Public Class frmEncryption
 
             ' Opened writable because NeedsKey is written later. If the key is absent, root is
             ' Nothing, and the registry steps fail into the empty Catch blocks.
-            root = Registry.LocalMachine.OpenSubKey("SOFTWARE\\FennoVik, Inc.\\QuadaVio\\Settings", True)
+            root = Registry.LocalMachine.OpenSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Settings", True)
             Dim rs As IDataReader = Nothing
 
             '******************************************************************

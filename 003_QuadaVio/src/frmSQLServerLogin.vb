@@ -65,7 +65,7 @@ Public Class frmSQLServerLogin
         Else
             cmbAuthentication.SelectedIndex = 0
         End If
-        settingsKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\FennoVik, Inc.\\QuadaVio\\Settings", True)
+        settingsKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Settings", True)
     End Sub
     Private Sub ChangeCulture()
         ' Every caption is read from the SimpleInterface section. The English text is the default

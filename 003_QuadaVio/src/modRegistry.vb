@@ -49,7 +49,7 @@ Module modRegistry
         Dim rkey As RegistryKey = Nothing
 
         Try
-            rkey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\" & Key, True)
+            rkey = Registry.LocalMachine.OpenSubKey("SOFTWARE\" & Key, True)
             rkey.SetValue(Value, Data)
         Catch ex As Exception
 
@@ -67,7 +67,7 @@ Module modRegistry
         Dim data As String = Nothing
 
         Try
-            rkey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\" & Key, True)
+            rkey = Registry.LocalMachine.OpenSubKey("SOFTWARE\" & Key, True)
             ' GetValue gives Nothing for a missing value, so ToString throws and the Catch returns
             ' "".
             If rkey IsNot Nothing Then data = rkey.GetValue(Value).ToString

@@ -96,7 +96,7 @@ Public Class frmSettings
             ' Opened writable because the save and advanced-mode handlers write through root. If
             ' the key does not exist, root is Nothing and the next line throws. The Catch then
             ' skips the database load and lock setup.
-            root = Registry.LocalMachine.OpenSubKey("SOFTWARE\\FennoVik, Inc.\\QuadaVio\\Settings", True)
+            root = Registry.LocalMachine.OpenSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Settings", True)
             ' Trace "True" wins over LogLevel and maps to index 3. Otherwise LogLevel is the
             ' index, and it has to be 0-3 or SelectedIndex throws. Example: LogLevel "2" with
             ' Trace "False" selects index 2. When LogLevel is absent nothing is read and index 0
