@@ -271,19 +271,19 @@ Public Class frmClientLocks
 
         ' This position has no checkbox on this form. Any stored value other than "0" is written
         ' back as "1", so saving never clears a lock that was set elsewhere.
-        If clsProperty.arrayLock(5) = "0" Then
+        If Chr(clsProperty.arrayLock(5)) = "0" Then
             ClientLock = ClientLock & "0"
         Else
             ClientLock = ClientLock & "1"
         End If
 
-        If clsProperty.arrayLock(6) = "0" Then
+        If Chr(clsProperty.arrayLock(6)) = "0" Then
             ClientLock = ClientLock & "0"
         Else
             ClientLock = ClientLock & "1"
         End If
 
-        If clsProperty.arrayLock(7) = "0" Then
+        If Chr(clsProperty.arrayLock(7)) = "0" Then
             ClientLock = ClientLock & "0"
         Else
             ClientLock = ClientLock & "1"
@@ -301,13 +301,13 @@ Public Class frmClientLocks
             ClientLock = ClientLock & "0"
         End If
 
-        If clsProperty.arrayLock(10) = "0" Then
+        If Chr(clsProperty.arrayLock(10)) = "0" Then
             ClientLock = ClientLock & "0"
         Else
             ClientLock = ClientLock & "1"
         End If
 
-        If clsProperty.arrayLock(11) = "0" Then
+        If Chr(clsProperty.arrayLock(11)) = "0" Then
             ClientLock = ClientLock & "0"
         Else
             ClientLock = ClientLock & "1"
@@ -343,43 +343,43 @@ Public Class frmClientLocks
             ClientLock = ClientLock & "0"
         End If
 
-        If clsProperty.arrayLock(17) = "0" Then
+        If Chr(clsProperty.arrayLock(17)) = "0" Then
             ClientLock = ClientLock & "0"
         Else
             ClientLock = ClientLock & "1"
         End If
 
-        If clsProperty.arrayLock(18) = "0" Then
+        If Chr(clsProperty.arrayLock(18)) = "0" Then
             ClientLock = ClientLock & "0"
         Else
             ClientLock = ClientLock & "1"
         End If
 
-        If clsProperty.arrayLock(19) = "0" Then
+        If Chr(clsProperty.arrayLock(19)) = "0" Then
             ClientLock = ClientLock & "0"
         Else
             ClientLock = ClientLock & "1"
         End If
 
-        If clsProperty.arrayLock(20) = "0" Then
+        If Chr(clsProperty.arrayLock(20)) = "0" Then
             ClientLock = ClientLock & "0"
         Else
             ClientLock = ClientLock & "1"
         End If
 
-        If clsProperty.arrayLock(21) = "0" Then
+        If Chr(clsProperty.arrayLock(21)) = "0" Then
             ClientLock = ClientLock & "0"
         Else
             ClientLock = ClientLock & "1"
         End If
 
-        If clsProperty.arrayLock(22) = "0" Then
+        If Chr(clsProperty.arrayLock(22)) = "0" Then
             ClientLock = ClientLock & "0"
         Else
             ClientLock = ClientLock & "1"
         End If
 
-        If clsProperty.arrayLock(23) = "0" Then
+        If Chr(clsProperty.arrayLock(23)) = "0" Then
             ClientLock = ClientLock & "0"
         Else
             ClientLock = ClientLock & "1"

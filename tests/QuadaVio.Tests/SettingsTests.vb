@@ -1,0 +1,83 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports Xunit
+
+Public Class SettingsTests
+    Private Const OverridePassword As String = "admin-pw"
+
+    ''' <summary>Opens Preferences from the main window and unlocks it with the override password, as a user double-clicking the lock.</summary>
+    Private Function OpenUnlockedPreferences(ByVal client As Global.QuadaVio.frmClient) As Global.QuadaVio.QuadaVio.frmSettings
+        Sql.Execute("UPDATE Preferences SET OverridePW = @p0, ClientLocks = NULL", Global.QuadaVio.DESBytesNew.EncryptStringNew(OverridePassword))
+        ' The limits an installed client keeps in its settings.
+        For Each v In {"QueueLimit=100", "SubfolderLimit=100", "TimeOut=600", "StoreNameChars=20", "RetainLogs=30", "BitBackupFolderLimit=1000"}
+            Settings.SetValue(v.Split("="c)(0), v.Split("="c)(1))
+        Next
+        client.btnSettings.PerformClick()
+        ProgramFolder.Pump(200)
+        Dim s = Global.QuadaVio.My.MyProject.Forms.frmSettings
+        Using w As New DialogWatcher(Sub(f)
+                                         Dim login = CType(f, Global.QuadaVio.frmLogin)
+                                         login.txtPassword.Text = "wrong"
+                                         login.btnOK.PerformClick()
+                                         login.txtPassword.Text = OverridePassword
+                                         login.btnOK.PerformClick()
+                                     End Sub)
+            GetType(Control).GetMethod("OnDoubleClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(s.pbUnLock, {EventArgs.Empty})
+            Assert.Equal({"Login: Invalid Password"}, w.Messages)
+        End Using
+        Assert.True(s.gbLoginInfo.Enabled)
+        Return s
+    End Function
+
+    <Fact>
+    Public Sub PreferencesSaveTheLogLevelAndTheEncryptedLogin()
+        Dim client = StartClient()
+        Dim s = OpenUnlockedPreferences(client)
+        Try
+        s.txtUserName.Text = "backup-user"
+        s.txtPassword.Text = "secret"
+        s.txtConfirmPassword.Text = "other"
+        s.ddlLogLevel.SelectedIndex = 2
+        Using w As New DialogWatcher(Sub(f) f.Close())
+            s.btnSaveSettings.PerformClick()
+            s.txtConfirmPassword.Text = "secret"
+            s.btnSaveSettings.PerformClick()
+            Assert.Equal({"Invalid Password: Password and Confirm Password should be same", "Settings: Preferences Saved Successfully"}, w.Messages)
+        End Using
+        Assert.Equal("2", Settings.GetValue("LogLevel"))
+        Assert.Equal("False", Settings.GetValue("Trace"))
+        Dim stored As String = CStr(Sql.Scalar("SELECT FTPLogin FROM Preferences"))
+        Assert.NotEqual("backup-user", stored)
+        Assert.Equal("backup-user", Global.QuadaVio.DESBytesNew.DecryptStringNew(stored))
+        Assert.Equal("secret", Global.QuadaVio.DESBytesNew.DecryptStringNew(Sql.Scalar("SELECT FTPPassword FROM Preferences")))
+        Assert.True(client.Visible)
+        Finally
+            s.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ClientLocksAreSavedAndLockTheMainWindow()
+        Dim client = StartClient()
+        Assert.True(client.btnRunNow.Enabled)
+        Dim s = OpenUnlockedPreferences(client)
+        Try
+        Using w As New DialogWatcher(Sub(f)
+                                         Dim locks = CType(f, Global.QuadaVio.frmClientLocks)
+                                         locks.chkLockRunNow.Checked = True
+                                         locks.btnOK.PerformClick()
+                                     End Sub)
+            s.mnuClientLocks.PerformClick()
+            Assert.Equal({"Information: Admin Options Updated Successfully"}, w.Messages)
+        End Using
+        Assert.Equal("000000001000000000000000", Sql.Scalar("SELECT ClientLocks FROM Preferences"))
+        Assert.False(client.btnRunNow.Enabled)
+        Assert.True(client.btnSettings.Enabled)
+        Sql.Execute("UPDATE Preferences SET ClientLocks = NULL")
+        client.SetClientLockValue()
+        client.SetClientLocks()
+        Finally
+            s.Close()
+        End Try
+    End Sub
+End Class
