@@ -80,4 +80,39 @@ Public Class SettingsTests
             s.Close()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub EncryptionKeyIsGeneratedAndStoredEncrypted()
+        Dim client = StartClient()
+        Dim s = OpenUnlockedPreferences(client)
+        Dim key As String = Nothing
+        Try
+            Using w As New DialogWatcher(Sub(f)
+                                             If TypeOf f Is Global.QuadaVio.frmEncryption Then
+                                                 Dim d = CType(f, Global.QuadaVio.frmEncryption)
+                                                 d.cmbEncryptionMethod.SelectedIndex = 6
+                                                 d.txtEncryptionKey.Text = New String("k"c, 40)
+                                                 d.btnApply.PerformClick()
+                                                 d.btnGenerateKey.PerformClick()
+                                                 key = d.txtEncryptionKey.Text
+                                                 d.btnApply.PerformClick()
+                                                 d.btnApply.PerformClick()
+                                             Else
+                                                 f.Close()
+                                             End If
+                                         End Sub)
+                s.mnuEncryptionKey.PerformClick()
+                Assert.Equal("Warning: You must enter a valid  32 character encryption key for the AES 256-bit (Most Secure but slowest)", w.Messages(0))
+                Assert.StartsWith("Create Key File:", w.Messages(1))
+            End Using
+            Assert.Equal(32, key.Length)
+            Assert.Equal(7, CInt(Sql.Scalar("SELECT EncryptMethod FROM Preferences")))
+            Dim stored As String = CStr(Sql.Scalar("SELECT EncryptPW FROM Preferences"))
+            Assert.NotEqual(key, stored)
+            Assert.Equal(key, Global.QuadaVio.DESBytesNew.DecryptStringNew(stored))
+            Assert.Equal("False", Settings.GetValue("NeedsKey"))
+        Finally
+            s.Close()
+        End Try
+    End Sub
 End Class
