@@ -16,6 +16,8 @@ Public Module Program
     End Property
 
     Public ReadOnly AppFolder As String = Path.Combine(Path.GetTempPath(), "quadavio-app-" & Guid.NewGuid().ToString("N"))
+    ''' <summary>Where the scheduler's stand-in keeps the tasks of this run.</summary>
+    Public ReadOnly TaskFolder As String = Path.Combine(AppFolder, "Tasks")
 
     ''' <summary>Starts the stand-in, points the settings at it and opens the main window.</summary>
     Public Function StartClient() As Global.QuadaVio.frmClient
@@ -27,6 +29,7 @@ Public Module Program
             Process.Start("chmod", "+x """ & Path.Combine(AppFolder, "rbclient.exe") & """").WaitForExit()
         End If
         Settings.SetValue("ApplicationFolder", AppFolder)
+        Environment.SetEnvironmentVariable("SCHEDULE_TASKS", TaskFolder)
         Dim f = Global.QuadaVio.My.MyProject.Forms.frmClient
         f.Show()
         ProgramFolder.Pump(200)

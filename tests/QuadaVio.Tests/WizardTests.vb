@@ -49,4 +49,37 @@ Public Class WizardTests
                                         id, Path.GetDirectoryName(source), Path.GetFileName(source))))
         Assert.True(client.Visible)
     End Sub
+
+    <Fact>
+    Public Sub WizardRenamesAndDeletesASet()
+        Dim name As String = NewSet("Rename")
+        NewSet("Other")
+        Dim newName As String = name & " new"
+        Dim client = StartClient()
+        Dim b = OpenWizard(client)
+        b.rbEditBackupSet.Checked = True
+        b.cmbBSName.SelectedIndex = b.cmbBSName.FindStringExact(name)
+        ProgramFolder.Pump(1000)
+        Using w As New DialogWatcher(Sub(f)
+                                         Dim d = CType(f, Global.QuadaVio.QuadaVio.frmEditSetName)
+                                         d.txtSetName.Text = "VMware"
+                                         d.btnApply.PerformClick()
+                                         d.txtSetName.Text = newName
+                                         d.btnApply.PerformClick()
+                                     End Sub)
+            b.btnRename.PerformClick()
+            Assert.Equal({"Backup Set: Reserved Backup Set Name", "Information: Backupset Renamed Successfully"}, w.Messages)
+        End Using
+        Dim id As Integer = CInt(Sql.Scalar("SELECT ID FROM SetNames WHERE [Name] = @p0", newName))
+        b.cmbBSName.SelectedIndex = b.cmbBSName.FindStringExact(newName)
+        ProgramFolder.Pump(1000)
+        Using w As New DialogWatcher() With {.Answer = DialogResult.Yes}
+            b.btnBSDelete.PerformClick()
+            Assert.Equal(2, w.Messages.Count)
+            Assert.StartsWith("Backup Set: Are you sure you want to delete this backup set - " & newName & " ?", w.Messages(0))
+            Assert.Equal("Backup Set: Backup Set - " & newName & " deleted", w.Messages(1))
+        End Using
+        Assert.Equal(0, CInt(Sql.Scalar("SELECT COUNT(*) FROM SetNames WHERE ID = @p0", id)))
+        b.Close()
+    End Sub
 End Class
