@@ -237,7 +237,7 @@ sealed class Session : IDisposable
             case "INSERT": Insert(t, scope, sink); return;
             case "UPDATE": case "DELETE": case "MERGE":
                 {
-                    string sql = kind == "UPDATE" ? UpdateFrom(t, rw) : kind == "DELETE" ? DeleteFrom(t, rw) : null;
+                    string sql = kind == "UPDATE" ? UpdateFrom(t, rw) ?? UpdateView(t, rw, scope) : kind == "DELETE" ? DeleteFrom(t, rw) : null;
                     var r = Run(sql ?? (kind == "UPDATE" ? rw.Sql(Unqualified(Rewriter.Tree(t))) : rw.Sql(t)), scope);
                     Count(r.Changes, scope, sink);
                     return;
@@ -246,7 +246,18 @@ sealed class Session : IDisposable
             case "DECLARE": Declare(t, scope); return;
             case "EXEC": case "EXECUTE": ExecStatement(t, scope, sink, null); return;
             case "CREATE": Create(t, scope, sink); return;
-            case "ALTER": AlterTable(t, scope); sink.Done(null, scope.InProc); return;
+            case "ALTER":
+                if (t.Count > 2 && t[1].Is("VIEW"))
+                {
+                    // ALTER VIEW: the view is made anew under the same name.
+                    string view = PlainName(t[2].Text);
+                    if ((long)Run("SELECT COUNT(*) FROM sqlite_master WHERE type = 'view' AND name = @n COLLATE NOCASE", Values(("@n", view))).Rows[0][0] == 0)
+                        throw new SqlError(208, "Invalid object name '" + view + "'.");
+                    Run("DROP VIEW [" + view + "]", scope);
+                    Create(new List<Token> { new Token(TK.Word, "CREATE", 0) }.Concat(t.Skip(1)).ToList(), scope, sink);
+                    return;
+                }
+                AlterTable(t, scope); sink.Done(null, scope.InProc); return;
             case "DROP": Drop(t, scope); sink.Done(null, scope.InProc); return;
             case "BEGIN":
                 BeginTransaction();
@@ -451,6 +462,53 @@ sealed class Session : IDisposable
             sets.Add("[" + column.Text + "] = (SELECT " + rw.Sql(item.Skip(eq + 1).ToList()) + " FROM " + source + " WHERE " + Rewriter.EmitToken(target) + ".rowid = __t.rowid" + filter + " LIMIT 1)");
         }
         return "UPDATE [" + table + "] AS __t SET " + string.Join(", ", sets) + " WHERE __t.rowid IN (SELECT " + Rewriter.EmitToken(target) + ".rowid FROM " + source + (whereNodes.Count > 0 ? " WHERE " + rw.Sql(whereNodes) : "") + ")";
+    }
+
+    // UPDATE view SET col = … WHERE …: as SQL Server does for a view over one table, the change goes to the
+    // table that the columns come from, for the rows whose key the view shows.
+    string UpdateView(List<Token> t, Rewriter rw, Scope scope)
+    {
+        if (t.Count < 4 || !t[1].IsName) return null;
+        string view = PlainName(t[1].Text);
+        if ((long)Run("SELECT COUNT(*) FROM sqlite_master WHERE type = 'view' AND name = @n COLLATE NOCASE", Values(("@n", view))).Rows[0][0] == 0) return null;
+        var nodes = Unqualified(Rewriter.Tree(t));
+        int set = nodes.FindIndex(n => n.Is("SET"));
+        int where = nodes.FindIndex(n => n.Is("WHERE"));
+        if (set != 2) return null;
+        var origins = Origins(view);
+        string table = null;
+        var sets = new List<string>();
+        foreach (var item in Rewriter.SplitCommas(nodes.Skip(3).Take((where < 0 ? nodes.Count : where) - 3).ToList()))
+        {
+            if (item.Count < 3 || !item[1].IsOp("=") || !origins.TryGetValue(item[0].Tok.Text, out var origin))
+                throw new SqlError(4406, "Update or insert of view or function '" + view + "' failed because it contains a derived or constant field.");
+            if (table != null && !table.Equals(origin.Item1, StringComparison.OrdinalIgnoreCase))
+                throw new SqlError(4405, "View or function '" + view + "' is not updatable because the modification affects multiple base tables.");
+            table = origin.Item1;
+            sets.Add("[" + origin.Item2 + "] = " + rw.Sql(item.Skip(2).ToList()));
+        }
+        var key = Run("SELECT name FROM pragma_table_info(@t) WHERE pk = 1", Values(("@t", table)));
+        string keyColumn = key.Rows.Count == 1 ? (string)key.Rows[0][0] : null;
+        string shown = keyColumn == null ? null : origins.FirstOrDefault(o => o.Value.Item1.Equals(table, StringComparison.OrdinalIgnoreCase) && o.Value.Item2.Equals(keyColumn, StringComparison.OrdinalIgnoreCase)).Key;
+        if (shown == null) throw new SqlError(4405, "View or function '" + view + "' is not updatable because it does not show the key of '" + table + "'.");
+        return "UPDATE [" + table + "] SET " + string.Join(", ", sets) + " WHERE [" + keyColumn + "] IN (SELECT [" + shown + "] FROM [" + view + "]" + (where < 0 ? "" : " WHERE " + rw.Sql(nodes.Skip(where + 1).ToList())) + ")";
+    }
+
+    // The table and column that each column of a view comes from.
+    Dictionary<string, (string, string)> Origins(string view)
+    {
+        var map = new Dictionary<string, (string, string)>(StringComparer.OrdinalIgnoreCase);
+        if (raw.sqlite3_prepare_v2(db, "SELECT * FROM [" + view + "]", out sqlite3_stmt stmt) != raw.SQLITE_OK) throw Map(raw.sqlite3_errmsg(db).utf8_to_string(), view);
+        using (stmt)
+        {
+            for (int i = 0; i < raw.sqlite3_column_count(stmt); i++)
+            {
+                string table = raw.sqlite3_column_table_name(stmt, i).utf8_to_string(), column = raw.sqlite3_column_origin_name(stmt, i).utf8_to_string();
+                string name = raw.sqlite3_column_name(stmt, i).utf8_to_string();
+                if (table != null && column != null && !map.ContainsKey(name)) map[name] = (table, column);
+            }
+        }
+        return map;
     }
 
     // UPDATE t SET t.col = …: SQLite names the column alone.
