@@ -32,6 +32,19 @@ static class Program
                 }
             }
         }
+        // Started by a test run: the stand-in ends with the process that started it.
+        if (int.TryParse(Environment.GetEnvironmentVariable("SQLSTANDIN_PARENT"), out int parent))
+        {
+            new Thread(() =>
+            {
+                while (true)
+                {
+                    Thread.Sleep(2000);
+                    try { if (System.Diagnostics.Process.GetProcessById(parent).HasExited) Environment.Exit(0); }
+                    catch (ArgumentException) { Environment.Exit(0); }
+                }
+            }) { IsBackground = true }.Start();
+        }
         var listener = new TcpListener(IPAddress.Loopback, port);
         listener.Start();
         Console.WriteLine("SQL Server stand-in listening on 127.0.0.1," + port + " (database " + dbFile + ")");
