@@ -33,6 +33,13 @@ static class Functions
         return null;
     }
 
+    // A string given to a datetime column: '' is 1900-01-01, as in SQL Server; what is no date fails.
+    static string StoredDate(string s)
+    {
+        if (s.Trim().Length == 0) return Iso(new DateTime(1900, 1, 1));
+        return ToIso(s) ?? throw new SqlError(241, "Conversion failed when converting date and/or time from character string.");
+    }
+
     public static string Iso(DateTime d) => d.ToString(IsoFormat, CultureInfo.InvariantCulture);
 
     public static string ToIso(object v) { var d = ParseDate(v); return d.HasValue ? Iso(d.Value) : null; }
@@ -224,7 +231,7 @@ static class Functions
         c.CreateFunction("tsql_str", (object[] a) => Null(a[0]) ? DBNull.Value : (object)Math.Round(Convert.ToDouble(a[0]), a.Length > 2 ? Convert.ToInt32(a[2]) : 0).ToString(CultureInfo.InvariantCulture).PadLeft(a.Length > 1 ? Convert.ToInt32(a[1]) : 10), true);
         c.CreateFunction("tsql_isnumeric", (object a) => IsNumber(a) || (a is string s && double.TryParse(s, NumberStyles.Float, CultureInfo.InvariantCulture, out _)) ? 1L : 0L, true);
         c.CreateFunction("tsql_plainname", (object a) => Null(a) ? DBNull.Value : (object)Session.PlainName(Text(a)), true);
-        c.CreateFunction("tsql_date", (object a) => a is string s ? (object)(ToIso(s) ?? s) : Db(a is DBNull ? null : a), true);
+        c.CreateFunction("tsql_date", (object a) => a is string s ? (object)StoredDate(s) : Db(a is DBNull ? null : a), true);
         c.CreateFunction("tsql_bit", (object a) => Null(a) ? DBNull.Value : a is string s ? (object)(s.Equals("true", StringComparison.OrdinalIgnoreCase) || (double.TryParse(s, NumberStyles.Float, CultureInfo.InvariantCulture, out var d) && d != 0) ? 1L : 0L)
             : Convert.ToDouble(a, CultureInfo.InvariantCulture) != 0 ? 1L : 0L, true);
     }

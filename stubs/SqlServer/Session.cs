@@ -1076,6 +1076,9 @@ sealed class Session : IDisposable
         if ((m = Regex.Match(message, @"NOT NULL constraint failed: (\w+)\.(\w+)")).Success) return new SqlError(515, "Cannot insert the value NULL into column '" + m.Groups[2].Value + "', table 'dbo." + m.Groups[1].Value + "'; column does not allow nulls. INSERT fails.");
         if ((m = Regex.Match(message, "near \"(.*)\": syntax error")).Success) return new SqlError(102, "Incorrect syntax near '" + m.Groups[1].Value + "'.");
         if ((m = Regex.Match(message, @"no such function: (\w+)")).Success) return new SqlError(195, "'" + m.Groups[1].Value + "' is not a recognized built-in function name.");
+        if (message.StartsWith("Conversion failed when converting date")) return new SqlError(241, message);
+        if (message.StartsWith("Conversion failed")) return new SqlError(245, message);
+        if (message.StartsWith("Invalid length parameter")) return new SqlError(536, message);
         if (message.Contains("duplicate column name")) return new SqlError(2705, message);
         if (message.Contains("database is locked") || message.Contains("busy")) return new SqlError(1222, "Lock request time out period exceeded.");
         return new SqlError(50000, message);
