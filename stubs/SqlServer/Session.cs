@@ -397,8 +397,33 @@ sealed class Session : IDisposable
         }
         var result = Run(rw.Sql(nodes), scope);
         rowCount = result.Rows.Count;
+        AggregateTypes(nodes, listStart, from, rw, result);
         var columns = Columns(result);
         sink.ResultSet(columns.Item1, columns.Item2, scope.InProc, !noCount);
+    }
+
+    // SUM, MAX and MIN of a column answer in the column's type, as in SQL Server (SQLite declares no type for them).
+    void AggregateTypes(List<Node> nodes, int listStart, int from, Rewriter rw, RawResult result)
+    {
+        if (from < 0) return;
+        var items = Rewriter.SplitCommas(nodes.Skip(listStart).Take(from - listStart).ToList());
+        if (items.Count != result.DeclTypes.Length) return;
+        for (int i = 0; i < items.Count; i++)
+        {
+            var item = items[i];
+            if (result.DeclTypes[i] != null || item.Count < 2 || !(item[0].Is("SUM") || item[0].Is("MAX") || item[0].Is("MIN")) || !item[1].IsParen) continue;
+            var arg = item[1].Kids;
+            bool column = arg.Count == 1 && arg[0].Tok != null && arg[0].Tok.IsName || arg.Count == 3 && arg[1].IsOp(".");
+            if (!column) continue;
+            string probe = rw.Sql(new List<Node> { new Node { Tok = new Token(TK.Word, "SELECT", 0) } }.Concat(arg).Concat(nodes.Skip(from)).ToList());
+            if (raw.sqlite3_prepare_v2(db, probe, out sqlite3_stmt stmt) != raw.SQLITE_OK) continue;
+            using (stmt)
+            {
+                string decl = raw.sqlite3_column_decltype(stmt, 0).utf8_to_string();
+                if (decl != null && item[0].Is("SUM") && Regex.IsMatch(decl, "^(tiny|small)int", RegexOptions.IgnoreCase)) decl = "int";
+                result.DeclTypes[i] = decl == "INTEGER" ? "int" : decl;
+            }
+        }
     }
 
     // INSERT … VALUES / SELECT, and INSERT … EXEC (the procedure's first result set is inserted).
@@ -1093,7 +1118,7 @@ sealed class Session : IDisposable
         for (int i = 0; i < r.Names.Length; i++)
         {
             string name = r.Names[i] ?? "";
-            if (r.DeclTypes[i] == null && Regex.IsMatch(name, @"[()'+*/,]|^\s*$|^-?\d")) name = "";
+            if (Regex.IsMatch(name, @"[()'+*/,]|^\s*$|^-?\d")) name = ""; // an expression without alias has no name
             var col = new ColumnInfo(name, Kind(r.DeclTypes[i], r.Rows, i, out byte scale));
             col.Scale = scale;
             col.Identity = r.DeclTypes[i] == "INTEGER"; // the stand-in writes IDENTITY columns as INTEGER PRIMARY KEY AUTOINCREMENT
