@@ -294,6 +294,8 @@ sealed class Session : IDisposable
                 if (tranCount == 0) Run("PRAGMA wal_checkpoint(PASSIVE)", scope);
                 return;
             case "DBCC": Dbcc(t, scope, sink); return;
+            case "BACKUP": Backup(t, scope, sink); return;
+            case "RESTORE": Restore(t, scope, sink); return;
             case "TRUNCATE":
                 Run("DELETE FROM " + rw.Sql(t.Skip(2).ToList()), scope);
                 return;
@@ -324,6 +326,111 @@ sealed class Session : IDisposable
                 }
         }
         throw new SqlError(2526, "Incorrect DBCC statement. Check the documentation for the correct DBCC syntax and options.");
+    }
+
+    // BACKUP DATABASE/LOG name TO DISK = file: a copy of the SQLite database (VACUUM INTO) that carries its
+    // backup header; log sequence numbers count the backups, so a differential names its full backup's.
+    void Backup(List<Token> t, Scope scope, IResultSink sink)
+    {
+        var nodes = Rewriter.Tree(t);
+        int to = nodes.FindIndex(n => n.Is("TO"));
+        if (nodes.Count < 4 || !(nodes[1].Is("DATABASE") || nodes[1].Is("LOG")) || to < 0 || to + 3 >= nodes.Count || !nodes[to + 1].Is("DISK"))
+            throw new SqlError(102, "Incorrect syntax near 'BACKUP'.");
+        string database = PlainName(nodes[2].Tok.Kind == TK.Var ? Functions.Text(scope.Get(nodes[2].Tok.Text)) : nodes[2].Tok.Text);
+        if (!database.Equals(DatabaseName, StringComparison.OrdinalIgnoreCase))
+            throw new SqlError(911, "Database '" + database + "' does not exist. Make sure that the name is entered correctly.");
+        if (tranCount > 0) throw new SqlError(3021, "Cannot perform a backup or restore operation within a transaction.");
+        int with = nodes.FindIndex(to, n => n.Is("WITH"));
+        var rw = new Rewriter(this, scope);
+        string file = Functions.Text(Scalar("SELECT " + rw.Sql(nodes.Skip(to + 3).Take((with < 0 ? nodes.Count : with) - to - 3).ToList()), scope));
+        bool differential = with > 0 && nodes.Skip(with).Any(n => n.Is("DIFFERENTIAL"));
+        int type = nodes[1].Is("LOG") ? 2 : differential ? 5 : 1;
+        var started = DateTime.Now;
+        Run("CREATE TABLE IF NOT EXISTS main.__backups (lsn INTEGER PRIMARY KEY AUTOINCREMENT, type INTEGER, file TEXT, date TEXT)", scope);
+        var lastFull = Run("SELECT MAX(lsn) FROM main.__backups WHERE type = 1", scope).Rows[0][0];
+        Run("INSERT INTO main.__backups (type, file, date) VALUES (@t, @f, @d)", Values(("@t", (long)type), ("@f", file), ("@d", Functions.Iso(started))));
+        long lsn = raw.sqlite3_last_insert_rowid(db);
+        if (File.Exists(file)) File.Delete(file);
+        Run("VACUUM INTO @f", Values(("@f", file)));
+        using (var copy = new SqliteConnection("Data Source=" + file + ";Pooling=False"))
+        {
+            copy.Open();
+            using var cmd = copy.CreateCommand();
+            cmd.CommandText = "DROP TABLE IF EXISTS __backup_header; CREATE TABLE __backup_header (BackupType INTEGER, DatabaseName TEXT, BackupStartDate TEXT, BackupFinishDate TEXT, FirstLSN INTEGER, LastLSN INTEGER, CheckpointLSN INTEGER, DatabaseBackupLSN INTEGER);" +
+                "INSERT INTO __backup_header VALUES (@t, @n, @s, @e, @l, @l + 1, @l, @b)";
+            cmd.Parameters.AddWithValue("@t", type);
+            cmd.Parameters.AddWithValue("@n", DatabaseName);
+            cmd.Parameters.AddWithValue("@s", Functions.Iso(started));
+            cmd.Parameters.AddWithValue("@e", Functions.Iso(DateTime.Now));
+            cmd.Parameters.AddWithValue("@l", lsn * 1000);
+            cmd.Parameters.AddWithValue("@b", lastFull is long full ? full * 1000 : 0L);
+            cmd.ExecuteNonQuery();
+        }
+        long pages = new FileInfo(file).Length / 4096;
+        sink.Info("Processed " + pages + " pages for database '" + DatabaseName + "', file '" + DatabaseName + "' on file 1.");
+    }
+
+    // RESTORE VERIFYONLY / HEADERONLY / FILELISTONLY FROM DISK = file read a backup that BACKUP wrote.
+    void Restore(List<Token> t, Scope scope, IResultSink sink)
+    {
+        var nodes = Rewriter.Tree(t);
+        int from = nodes.FindIndex(n => n.Is("FROM"));
+        if (nodes.Count < 2 || from < 0 || from + 3 >= nodes.Count || !nodes[from + 1].Is("DISK")) throw new SqlError(102, "Incorrect syntax near 'RESTORE'.");
+        string what = nodes[1].Tok.Upper;
+        if (what == "DATABASE" || what == "LOG") throw new SqlError(3101, "Exclusive access could not be obtained because the database is in use.");
+        int with = nodes.FindIndex(from, n => n.Is("WITH"));
+        var rw = new Rewriter(this, scope);
+        string file = Functions.Text(Scalar("SELECT " + rw.Sql(nodes.Skip(from + 3).Take((with < 0 ? nodes.Count : with) - from - 3).ToList()), scope));
+        var header = new List<object[]>();
+        try
+        {
+            if (!File.Exists(file)) throw new IOException();
+            using var copy = new SqliteConnection("Data Source=" + file + ";Mode=ReadOnly;Pooling=False");
+            copy.Open();
+            using var cmd = copy.CreateCommand();
+            cmd.CommandText = "PRAGMA integrity_check";
+            if (!"ok".Equals(cmd.ExecuteScalar())) throw new IOException();
+            cmd.CommandText = "SELECT BackupType, DatabaseName, BackupStartDate, BackupFinishDate, FirstLSN, LastLSN, CheckpointLSN, DatabaseBackupLSN FROM __backup_header";
+            using var reader = cmd.ExecuteReader();
+            while (reader.Read())
+            {
+                var row = new object[8];
+                reader.GetValues(row);
+                header.Add(row);
+            }
+        }
+        catch (Exception e) when (e is IOException || e is SqliteException || e is UnauthorizedAccessException)
+        {
+            throw new SqlError(3201, "Cannot open backup device '" + file + "'. Operating system error 2(The system cannot find the file specified.).");
+        }
+        if (header.Count == 0) throw new SqlError(3241, "The media family on device '" + file + "' is incorrectly formed. SQL Server cannot process this media family.");
+        switch (what)
+        {
+            case "VERIFYONLY":
+                sink.Info("The backup set on file 1 is valid.");
+                return;
+            case "HEADERONLY":
+                {
+                    var columns = new List<ColumnInfo>
+                    {
+                        new ColumnInfo("BackupName", ColKind.NVarChar), new ColumnInfo("BackupType", ColKind.SmallInt), new ColumnInfo("DatabaseName", ColKind.NVarChar),
+                        new ColumnInfo("BackupStartDate", ColKind.DateTime), new ColumnInfo("BackupFinishDate", ColKind.DateTime),
+                        new ColumnInfo("FirstLSN", ColKind.Decimal) { Precision = 25 }, new ColumnInfo("LastLSN", ColKind.Decimal) { Precision = 25 },
+                        new ColumnInfo("CheckpointLSN", ColKind.Decimal) { Precision = 25 }, new ColumnInfo("DatabaseBackupLSN", ColKind.Decimal) { Precision = 25 },
+                        new ColumnInfo("Position", ColKind.SmallInt),
+                    };
+                    var rows = header.Select(h => new object[] { null, h[0], h[1], Functions.ParseDate(h[2]), Functions.ParseDate(h[3]), h[4], h[5], h[6], h[7], 1L }).ToList();
+                    sink.ResultSet(columns, rows, scope.InProc, !noCount);
+                    return;
+                }
+            case "FILELISTONLY":
+                {
+                    var columns = new List<ColumnInfo> { new ColumnInfo("LogicalName", ColKind.NVarChar), new ColumnInfo("PhysicalName", ColKind.NVarChar), new ColumnInfo("Type", ColKind.NVarChar), new ColumnInfo("Size", ColKind.BigInt) };
+                    sink.ResultSet(columns, new List<object[]> { new object[] { (string)header[0][1], file, "D", new FileInfo(file).Length } }, scope.InProc, !noCount);
+                    return;
+                }
+        }
+        throw new SqlError(102, "Incorrect syntax near '" + what + "'.");
     }
 
     void Count(long changes, Scope scope, IResultSink sink)

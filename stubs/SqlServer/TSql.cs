@@ -131,7 +131,7 @@ sealed class Parser
     {
         "SELECT", "INSERT", "UPDATE", "DELETE", "SET", "DECLARE", "IF", "ELSE", "WHILE", "BEGIN", "END", "EXEC", "EXECUTE",
         "CREATE", "ALTER", "DROP", "PRINT", "RETURN", "USE", "TRUNCATE", "COMMIT", "ROLLBACK", "SAVE", "DBCC", "CHECKPOINT",
-        "RAISERROR", "GRANT", "REVOKE", "DENY", "BREAK", "CONTINUE", "GOTO", "WAITFOR", "OPEN", "FETCH", "CLOSE", "DEALLOCATE", "MERGE", "THROW"
+        "RAISERROR", "BACKUP", "RESTORE", "GRANT", "REVOKE", "DENY", "BREAK", "CONTINUE", "GOTO", "WAITFOR", "OPEN", "FETCH", "CLOSE", "DEALLOCATE", "MERGE", "THROW"
     };
 
     readonly List<Token> t;
