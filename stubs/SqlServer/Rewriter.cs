@@ -119,9 +119,10 @@ sealed class Rewriter
     {
         var nodes = Names(input);
         nodes = Calls(nodes);
-        nodes = Top(nodes, statement || (nodes.Count > 0 && nodes[0].Is("SELECT")));
+        nodes = Top(nodes, statement || (nodes.Count > 0 && nodes[0].Is("SELECT")), out string limit);
         nodes = Values(nodes);
         nodes = Concatenation(nodes);
+        if (limit != null) nodes.Add(Node.Raw("LIMIT " + limit));
         return nodes;
     }
 
@@ -220,14 +221,15 @@ sealed class Rewriter
     }
 
     // SELECT [DISTINCT] TOP n / TOP (n) [PERCENT] … becomes … LIMIT n at the end of the same query.
-    List<Node> Top(List<Node> n, bool query)
+    List<Node> Top(List<Node> n, bool query, out string limit)
     {
+        limit = null;
         if (!query) return n;
         int at = -1;
         for (int i = 1; i < n.Count; i++)
             if (n[i].Is("TOP") && (n[i - 1].Is("SELECT") || n[i - 1].Is("DISTINCT") || n[i - 1].Is("ALL"))) { at = i; break; }
         if (at < 0 || at + 1 >= n.Count) return n;
-        var limit = n[at + 1];
+        var count = n[at + 1];
         int remove = 2;
         bool percent = at + 2 < n.Count && n[at + 2].Is("PERCENT");
         if (percent) remove++;
@@ -235,8 +237,7 @@ sealed class Rewriter
         var r = new List<Node>(n);
         r.RemoveRange(at, remove);
         if (percent) return r;
-        string value = limit.IsGroup ? Emit(limit.Kids) : EmitToken(limit.Tok);
-        r.Add(Node.Raw("LIMIT " + value));
+        limit = count.IsGroup ? Emit(count.Kids) : EmitToken(count.Tok);
         return r;
     }
 
