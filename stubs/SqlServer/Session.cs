@@ -277,6 +277,9 @@ sealed class Session : IDisposable
                     var nodes = Rewriter.Tree(t.Skip(1).ToList());
                     var args = Rewriter.SplitCommas(nodes.Count > 0 && nodes[0].IsParen ? nodes[0].Kids : nodes);
                     string message = Functions.Text(Scalar("SELECT " + rw.Sql(args[0]), scope)) ?? "";
+                    // %d, %i, %s and %u take the arguments after severity and state.
+                    int next = 3;
+                    message = Regex.Replace(message, "%[-+ 0#]*[0-9]*[disuxX]", m => next < args.Count ? Functions.Text(Scalar("SELECT " + rw.Sql(args[next++]), scope)) ?? "(null)" : m.Value);
                     int severity = args.Count > 1 ? Convert.ToInt32(Scalar("SELECT " + rw.Sql(args[1]), scope)) : 16;
                     if (severity >= 11) throw new SqlError(50000, message, (byte)Math.Min(severity, 16));
                     sink.Info(message);
@@ -987,7 +990,7 @@ sealed class Session : IDisposable
                 type += "(" + Rewriter.Emit(item[2].Kids).Replace(" ", "").Replace("max", "1073741823", StringComparison.OrdinalIgnoreCase) + ")";
                 k = 3;
             }
-            var rest = item.Skip(k).ToList();
+            var rest = Defaults(item.Skip(k).ToList());
             int collate = rest.FindIndex(n => n.Is("COLLATE"));
             if (collate >= 0) rest.RemoveRange(collate, 2);
             string def = column + " " + type + (rest.Count > 0 ? " " + rw.Sql(rest) : "");
@@ -996,6 +999,19 @@ sealed class Session : IDisposable
         }
         Run("CREATE " + (temp ? "TEMP " : "") + "TABLE " + name + " (" + string.Join(", ", defs) + ")", scope);
         Normalizers(name.Trim('[', ']'), temp);
+    }
+
+    // DEFAULT GETDATE(): SQLite takes a function as a default only in parentheses.
+    static List<Node> Defaults(List<Node> item)
+    {
+        var r = new List<Node>(item);
+        for (int i = 0; i + 2 < r.Count; i++)
+        {
+            if (!r[i].Is("DEFAULT") || r[i + 1].Tok == null || r[i + 1].Tok.Kind != TK.Word || !r[i + 2].IsParen) continue;
+            r[i + 1] = new Node { Kids = new List<Node> { r[i + 1], r[i + 2] }, Open = "(", Close = ")" };
+            r.RemoveAt(i + 2);
+        }
+        return r;
     }
 
     // Leaves out what SQLite does not read: CLUSTERED, ASC/DESC in keys, WITH (options), ON [filegroup], ROWGUIDCOL.
@@ -1060,7 +1076,7 @@ sealed class Session : IDisposable
                 string type = list.Count > 1 ? list[1].Tok.Text : "";
                 int j = 2;
                 if (list.Count > 2 && list[2].IsParen) { type += "(" + Rewriter.Emit(list[2].Kids).Replace(" ", "").Replace("max", "1073741823", StringComparison.OrdinalIgnoreCase) + ")"; j = 3; }
-                var rest = list.Skip(j).ToList();
+                var rest = Defaults(list.Skip(j).ToList());
                 string def = Rewriter.EmitToken(list[0].Tok) + " " + type + (rest.Count > 0 ? " " + rw.Sql(rest) : "") + (CharType.IsMatch(type) ? " COLLATE NOCASE" : "");
                 try { Run("ALTER TABLE [" + table + "] ADD COLUMN " + def, scope); }
                 catch (SqlError e) when (e.Number == 2705) { throw new SqlError(2705, "Column names in each table must be unique. Column name '" + list[0].Tok.Text + "' in table '" + table + "' is specified more than once."); }
