@@ -242,6 +242,16 @@ sealed class Session : IDisposable
                     Count(r.Changes, scope, sink);
                     return;
                 }
+            case "WITH":
+                {
+                    // A common table expression before SELECT, INSERT, UPDATE or DELETE.
+                    var r = Run(rw.Sql(t), scope);
+                    if (r.Names.Length == 0) { Count(r.Changes, scope, sink); return; }
+                    rowCount = r.Rows.Count;
+                    var columns = Columns(r);
+                    sink.ResultSet(columns.Item1, columns.Item2, scope.InProc, !noCount);
+                    return;
+                }
             case "SET": SetStatement(t, scope); return;
             case "DECLARE": Declare(t, scope); return;
             case "EXEC": case "EXECUTE": ExecStatement(t, scope, sink, null); return;
