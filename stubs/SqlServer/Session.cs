@@ -1338,8 +1338,13 @@ sealed class Session : IDisposable
                     return v is long ? v : null;
                 case ColKind.Bit: return v is string bs ? (bs.Equals("true", StringComparison.OrdinalIgnoreCase) || bs == "1" ? 1L : 0L) : v is byte[] ? null : v;
                 case ColKind.Float: case ColKind.Real: case ColKind.Money: case ColKind.Decimal:
-                    if (v is string fs) return double.TryParse(fs, NumberStyles.Float, CultureInfo.InvariantCulture, out double f) ? f : null;
-                    return v is byte[] ? null : v;
+                    {
+                        double f = v is string fs ? (double.TryParse(fs, NumberStyles.Float, CultureInfo.InvariantCulture, out double parsed) ? parsed : double.NaN)
+                                 : v is byte[] ? double.NaN : Convert.ToDouble(v, CultureInfo.InvariantCulture);
+                        if (double.IsNaN(f) || double.IsInfinity(f)) return null;
+                        if ((c.Kind == ColKind.Money || c.Kind == ColKind.Decimal) && Math.Abs(f) > 7.9e27) return null;
+                        return v is long ? v : f;
+                    }
                 case ColKind.DateTime: return Functions.ParseDate(v);
                 case ColKind.Guid: return Guid.TryParse(Functions.Text(v), out var g) ? g : null;
                 case ColKind.VarBinary: case ColKind.VarBinaryMax: return v as byte[] ?? Encoding.Unicode.GetBytes(Functions.Text(v));
