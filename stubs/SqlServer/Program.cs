@@ -32,7 +32,8 @@ static class Program
                 }
             }
         }
-        // Started by a test run: the stand-in ends with the process that started it.
+        // Started by a test run: the stand-in ends with the process that started it, and removes the folders
+        // that the test run named in SQLSTANDIN_CLEANUP (its temp folder, whose database file it held).
         if (int.TryParse(Environment.GetEnvironmentVariable("SQLSTANDIN_PARENT"), out int parent))
         {
             new Thread(() =>
@@ -40,8 +41,15 @@ static class Program
                 while (true)
                 {
                     Thread.Sleep(2000);
-                    try { if (System.Diagnostics.Process.GetProcessById(parent).HasExited) Environment.Exit(0); }
-                    catch (ArgumentException) { Environment.Exit(0); }
+                    bool gone;
+                    try { gone = System.Diagnostics.Process.GetProcessById(parent).HasExited; }
+                    catch (ArgumentException) { gone = true; }
+                    if (!gone) continue;
+                    foreach (var folder in (Environment.GetEnvironmentVariable("SQLSTANDIN_CLEANUP") ?? "").Split(Path.PathSeparator, StringSplitOptions.RemoveEmptyEntries))
+                    {
+                        try { Directory.Delete(folder, true); } catch (IOException) { } catch (UnauthorizedAccessException) { }
+                    }
+                    Environment.Exit(0);
                 }
             }) { IsBackground = true }.Start();
         }
