@@ -68,6 +68,7 @@ sealed class Session : IDisposable
     readonly sqlite3 db;
     int tranCount;
     bool noCount;
+    readonly HashSet<string> savepoints = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
     long rowCount;
     public long TransactionId { get; private set; }
     public bool LastEndWasCommit { get; private set; }
@@ -138,6 +139,7 @@ sealed class Session : IDisposable
         if (--tranCount == 0)
         {
             Exec("COMMIT");
+            savepoints.Clear();
             LastEndWasCommit = true;
             TransactionId = 0;
         }
@@ -148,6 +150,7 @@ sealed class Session : IDisposable
         if (tranCount == 0) throw new SqlError(3903, "The ROLLBACK TRANSACTION request has no corresponding BEGIN TRANSACTION.");
         if (savepoint != null) { Exec("ROLLBACK TO [" + savepoint + "]"); return; }
         Exec("ROLLBACK");
+        savepoints.Clear();
         tranCount = 0;
         LastEndWasCommit = false;
         TransactionId = 0;
@@ -274,10 +277,14 @@ sealed class Session : IDisposable
                 return;
             case "COMMIT": Commit(); return;
             case "ROLLBACK":
-                Rollback(t.Count > 2 && !t[2].IsOp(";") && !t[1].Is("WORK") ? t[2].Text : null);
-                return;
+                {
+                    // ROLLBACK TRAN name undoes to a savepoint of that name, else the whole transaction.
+                    string name = t.Count > 2 && !t[1].Is("WORK") ? t[2].Text : null;
+                    Rollback(name != null && savepoints.Contains(name) ? name : null);
+                    return;
+                }
             case "SAVE":
-                if (t.Count > 2) Exec("SAVEPOINT [" + t[2].Text + "]");
+                if (t.Count > 2) { Exec("SAVEPOINT [" + t[2].Text + "]"); savepoints.Add(t[2].Text); }
                 return;
             case "PRINT":
                 sink.Info(Functions.Text(Scalar("SELECT " + rw.Sql(t.Skip(1).ToList()), scope)) ?? "");
