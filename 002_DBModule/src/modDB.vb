@@ -549,7 +549,7 @@ DoRetry:
             IFL = New FileInfo(filename)
             ' see if  last backup date stamp is greate than the created date of file
             ' Open cataloger file if set name same as existing file
-            strSQL = "Select ModifiedDate FROM Catalog WHERE File=""" + Replace(UCase(filename), """", """""") + """ AND SetNameID = " & lngSetID & " AND TrfResult = " & 0 & " ORDER BY DateStamp DESC;"
+            strSQL = "Select ModifiedDate FROM Catalog WHERE File='" + Replace(UCase(filename), "'", "''") + "' AND SetNameID = " & lngSetID & " AND TrfResult = " & 0 & " ORDER BY DateStamp DESC;"
             If bDBOpen = False Then OpenDB()
             rs = db.Execute(strSQL)
             'does record in break contain the file name and was last backup after last file modification date ( file change date
@@ -633,7 +633,7 @@ DoRetry:
         Dim PatchObj As New clsPatch
         Try
             Dim sQuery As String
-            sQuery = "SELECT CatalogID, BasePatchName, PatchCount FROM Patch WHERE FileName = """ + Replace(filename, """", """""") + """ AND SetNameID = " & lngSetID & " AND CatalogID>0;"
+            sQuery = "SELECT CatalogID, BasePatchName, PatchCount FROM Patch WHERE FileName = '" + Replace(filename, "'", "''") + "' AND SetNameID = " & lngSetID & " AND CatalogID>0;"
             'search for record with the same name and source set
             If bDBOpen = False Then OpenDB()
             rsPatch.Open(sQuery, db, 3, 3)
