@@ -115,7 +115,8 @@ Public Class ModDBTests
         db.TotalBytesPrepared = 77
         ' The store name is looked up by its file name alone.
         Assert.True(db.UpdateCatalogPrepSize(IO.Path.Combine(catalogue.Folder, "store", "prep.store"), 77, 3, 9), db.LastError)
-        Assert.Equal("77|9|1|3", catalogue.Scalar("SELECT CAST(PrepSize AS VARCHAR(9)) + '|' + CAST(PrepResult AS VARCHAR(9)) + '|' + CAST(Status AS VARCHAR(9)) + '|' + CAST(EncryptMethod AS VARCHAR(9)) FROM Catalog WHERE StoreName = 'prep.store'"))
+        Assert.Equal(77L, CLng(catalogue.Scalar("SELECT PrepSize FROM Catalog WHERE StoreName = 'prep.store'")))
+        Assert.Equal("9|1|3", catalogue.Scalar("SELECT CAST(PrepResult AS VARCHAR(9)) + '|' + CAST(Status AS VARCHAR(9)) + '|' + CAST(EncryptMethod AS VARCHAR(9)) FROM Catalog WHERE StoreName = 'prep.store'"))
         Assert.Equal("1|2|77", catalogue.Scalar("SELECT CAST(Prepared AS VARCHAR(9)) + '|' + CAST(NotStored AS VARCHAR(9)) + '|' + CAST(PreparedBytes AS VARCHAR(9)) FROM BackupAudit WHERE SetNameID = @p0", setId))
         Assert.False(db.UpdateCatalogPrepSize("no-such.store", 1, 0))
     End Sub
