@@ -230,7 +230,8 @@ CREATE TABLE Schedule (
     NETReady NVARCHAR(50) NULL,
     WindowsUserName NVARCHAR(255) NULL,
     WindowsPassword NVARCHAR(255) NULL,
-    Permanent NVARCHAR(10) NULL
+    Permanent NVARCHAR(10) NULL,
+    BackupLocation NVARCHAR(10) NULL
 )
 GO
 
