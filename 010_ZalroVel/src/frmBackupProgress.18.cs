@@ -41,7 +41,7 @@ namespace ZalroVel
                 // overwritten in place, so calling this twice would decrypt the value twice.
                 strWindowsUserName = WindowsIdentity.GetCurrent().Name;
 
-                DESBytes.clsDESBytes objDESBytes = (DESBytes.clsDESBytes)Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("30C48D25-2464-433A-9303-79C7F8A11E86")));
+                DESBytes.clsDESBytes objDESBytes = new DESBytes.clsDESBytes();
                 string sUser = Preferences.FtpUserName;
                 Preferences.FtpUserName = objDESBytes.DecryptBYTES(ref sUser);
             }

@@ -194,7 +194,7 @@ namespace ZalroVel
                 Preferences.TempPath = Column(r, "TempPath");
                 Preferences.EncryptPW = Column(r, "EncryptPW");
                 Preferences.PatchRefPath = Column(r, "PatchRefPath");
-                Preferences.FtpUserName = Column(r, "FTPLogin");
+                Preferences.FtpUserName = Column(r, "FTPUserName");
                 int method;
                 Preferences.EncryptMethod = int.TryParse(Column(r, "EncryptMethod"), out method) ? method : 0;
             }
