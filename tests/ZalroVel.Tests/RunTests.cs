@@ -11,12 +11,13 @@ namespace ZalroVel.Tests
 {
     /// <summary>
     /// A backup run as the client starts it: rbclient.exe with the command that 003 sends, on a set
-    /// of the catalogue in the SQL Server stand-in. The window's scan and status steps run; the
-    /// Jet-only batch catalogues are not here (see the README).
+    /// of the catalogue in the SQL Server stand-in, to the backup server stand-in. The window's scan,
+    /// transfer session and status steps run; the Jet-only batch catalogues are not here (see the README).
     /// </summary>
     public class RunTests : IDisposable
     {
         private readonly SqlServerStandIn sql = new SqlServerStandIn();
+        private readonly BackupServerStandIn server = new BackupServerStandIn();
         private readonly string data;
         private Process client;
 
@@ -29,13 +30,16 @@ namespace ZalroVel.Tests
             sql.Execute("INSERT INTO SetNames (Name, BUType, AutoSelect) VALUES (@p0, 1, 0)", "Daily");
             sql.Execute("INSERT INTO BackupSet (SetNameID, FilePath, FileName, Type, Status) VALUES (1, @p0, '', 0, 2)", data + "/");
             sql.Execute("INSERT INTO Schedule (SetNameID, BUType, FileSelection, EncryptMethod, StoreMethod, BackupLocation) VALUES (1, 1, 1, 0, 1, '1000')");
-            sql.Execute("UPDATE Preferences SET TempPath = @p0", Path.Combine(sql.Folder, "temp") + "/");
+            var prefs = server.PreferencesValues;
+            sql.Execute("UPDATE Preferences SET TempPath = @p0, FTPLogin = @p1, FTPPassword = @p2, ServerURL = @p3, FTPPort = @p4, Authentication = @p5",
+                Path.Combine(sql.Folder, "temp") + "/", prefs["FTPLogin"], prefs["FTPPassword"], prefs["ServerURL"], prefs["FTPPort"], prefs["Authentication"]);
         }
 
         public void Dispose()
         {
             if (client != null) KillTree(client.Id);
             sql.Dispose();
+            server.Dispose();
         }
 
         private void Start(string arguments)
@@ -100,6 +104,11 @@ namespace ZalroVel.Tests
             string scan = File.ReadAllText(Path.Combine(sql.Folder, "SessionLog.txt"));
             Assert.Contains("Filter_Data_Delimon() - " + Path.Combine(data, "a.txt"), scan);
             Assert.Contains("Filter_Data_Delimon() - " + Path.Combine(data, "b.txt"), scan);
+            // The transfer logged in to the backup server, made the session folder and sent the session info.
+            Assert.True(Directory.Exists(server.FileOf("/001")));
+            var session = new INIFile(server.FileOf("%session$info.ini"));
+            Assert.Equal("Daily", session.IniReadValue("Session", "SetName"));
+            Assert.Equal("001", session.IniReadValue("Session", "Ext"));
         }
 
         [Fact]
