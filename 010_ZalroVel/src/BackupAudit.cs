@@ -1,6 +1,6 @@
 namespace ZalroVel
 {
-    /// <summary>The file selection and patch settings of the session that the BackupAudit rows record.</summary>
+    /// <summary>The file selection and patch settings of the session (from its schedule) that the BackupAudit rows record.</summary>
     public class BackupAudit
     {
         public static int FileSelection;

@@ -352,6 +352,9 @@ namespace ZalroVel
                         Sch_Prop.PatchThreshold = Convert.ToInt16((dtSchedule.Rows[0]["PatchThreshold"] != System.DBNull.Value ? Convert.ToInt16(dtSchedule.Rows[0]["PatchThreshold"]) : 0));
                         Sch_Prop.PatchNumber = Convert.ToInt16((dtSchedule.Rows[0]["PatchNumber"] != System.DBNull.Value ? Convert.ToInt16(dtSchedule.Rows[0]["PatchNumber"]) : 0));
                         Sch_Prop.PatchMode = Convert.ToInt16((dtSchedule.Rows[0]["PatchMode"] != System.DBNull.Value ? Convert.ToInt16(dtSchedule.Rows[0]["PatchMode"]) : 0));
+                        BackupAudit.FileSelection = Sch_Prop.FileSelection;
+                        BackupAudit.PatchNumber = Sch_Prop.PatchNumber;
+                        BackupAudit.PatchThreshold = Sch_Prop.PatchThreshold;
 
 
                         //if local backup then clear the temp space threshold
