@@ -91,7 +91,7 @@ namespace VelreVel
 
         private bool DeleteLongPath256_MDB(string sConnString, long lngPathID)
         {
-            return ExecuteNonQuery_MDB(sConnString, "DELETE FROM [LongPaths256] WHERE [ID] = ?", lngPathID) >= 0;
+            return ExecuteNonQuery_MDB(sConnString, "DELETE FROM [LongPaths256] WHERE [LPathID] = ?", lngPathID) >= 0;
         }
 
         private bool DeleteLongPath256_SQL(long lngPathID)
@@ -99,7 +99,7 @@ namespace VelreVel
             try
             {
                 using (SqlConnection con = new SqlConnection(SQLConnString()))
-                using (SqlCommand cmd = new SqlCommand("DELETE FROM LongPaths256 WHERE ID = @ID", con))
+                using (SqlCommand cmd = new SqlCommand("DELETE FROM LongPaths256 WHERE LPathID = @ID", con))
                 {
                     cmd.Parameters.AddWithValue("@ID", lngPathID);
                     cmd.CommandTimeout = intCommandTimeOut;
@@ -121,7 +121,7 @@ namespace VelreVel
             try
             {
                 using (OleDbConnection con = new OleDbConnection(sConnString))
-                using (OleDbCommand cmd = new OleDbCommand("SELECT SourceFolder, SourceFile FROM [LongPaths256] WHERE [ID] = ?", con))
+                using (OleDbCommand cmd = new OleDbCommand("SELECT SourceFolder, SourceFile FROM [LongPaths256] WHERE [LPathID] = ?", con))
                 {
                     cmd.Parameters.AddWithValue("ID", lngPathID);
                     con.Open();
@@ -141,7 +141,7 @@ namespace VelreVel
             try
             {
                 using (SqlConnection con = new SqlConnection(SQLConnString()))
-                using (SqlCommand cmd = new SqlCommand("SELECT SourceFolder, SourceFile FROM LongPaths256 WHERE ID = @ID", con))
+                using (SqlCommand cmd = new SqlCommand("SELECT SourceFolder, SourceFile FROM LongPaths256 WHERE LPathID = @ID", con))
                 {
                     cmd.Parameters.AddWithValue("@ID", lngPathID);
                     con.Open();
