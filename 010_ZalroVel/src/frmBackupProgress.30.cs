@@ -254,16 +254,6 @@ namespace ZalroVel
             toolTip1.SetToolTip(btnPause, btnPause.Text);
         }
 
-        /// <summary>Closes the window once the run has ended and "close when finished" is ticked.</summary>
-        private void tmrExeExists_Tick(object sender, EventArgs e)
-        {
-            if (btnCancel.Text == "Close" && chkCloseBackupFinish.Checked)
-            {
-                tmrExeExists.Enabled = false;
-                Close();
-            }
-        }
-
         /// <summary>Pauses preparation while prepared data waiting for transfer exceeds the temp space threshold.</summary>
         private void tmrCheckTempDirectory_Tick(object sender, EventArgs e)
         {

@@ -70,7 +70,6 @@ namespace ZalroVel
             this.tmrSynch = new System.Windows.Forms.Timer(this.components) { Interval = 1000 };
             this.tmrSynch.Tick += new System.EventHandler(this.tmrSynch_Tick);
             this.tmrExeExists = new System.Windows.Forms.Timer(this.components) { Interval = 1000 };
-            this.tmrExeExists.Tick += new System.EventHandler(this.tmrExeExists_Tick);
             this.tmrCheckTempDirectory = new System.Windows.Forms.Timer(this.components) { Interval = 5000 };
             this.tmrCheckTempDirectory.Tick += new System.EventHandler(this.tmrCheckTempDirectory_Tick);
             this.toolStripStatuslblBackup = new System.Windows.Forms.ToolStripStatusLabel { Name = "toolStripStatuslblBackup", Text = "" };
