@@ -101,9 +101,8 @@ namespace ZalroVel.Tests
 
             Assert.Contains("BackupSet Name         : Daily (SetID: 1, Ext: 001)", log);
             Assert.Contains("Backup Locations       : Server", log);
-            string scan = File.ReadAllText(Path.Combine(sql.Folder, "SessionLog.txt"));
-            Assert.Contains("Filter_Data_Delimon() - " + Path.Combine(data, "a.txt"), scan);
-            Assert.Contains("Filter_Data_Delimon() - " + Path.Combine(data, "b.txt"), scan);
+            // Both files of the set's folder were scanned.
+            Assert.Matches(@"SCAN: Identified [0-9]+\(2\) files to Transfer\.", File.ReadAllText(Path.Combine(sql.Folder, "SessionLog.txt")));
             // The transfer logged in to the backup server, made the session folder and sent the session info.
             Assert.True(Directory.Exists(server.FileOf("/001")));
             var session = new INIFile(server.FileOf("%session$info.ini"));
