@@ -103,5 +103,20 @@ namespace VelreVel.Tests
             Assert.False(transfer.SendSessionInfo(local, "%session$info.ini"));
             Assert.False(File.Exists(server.FileOf("%session$info.ini")));
         }
+
+        [Fact]
+        public void SuspendedAccountIsReportedAndStoresNothing()
+        {
+            server.AddAccount("held", "heldpass", "Default", "suspended");
+            transfer.Username = "held";
+            transfer.Password = "heldpass";
+
+            transfer.ConnectFTP();
+
+            // The reason goes to the run's status (BCComplete.ini ServerQuotaError); the server takes nothing.
+            Assert.Equal("531 Account Suspended.", transfer.ST_ServerQuotaError);
+            transfer.DoMakeDirectory("A1F");
+            Assert.False(Directory.Exists(Path.Combine(server.Folder, "held", "A1F")));
+        }
     }
 }
