@@ -139,5 +139,15 @@ namespace ZalroVel.Tests
             Assert.Contains("Copy-to-Disk Path      : " + target, log);
             Assert.False(File.Exists(Path.Combine(sql.Folder, "C2D.ini")));
         }
+
+        [Fact]
+        public void RunOfAnUnknownSetOpensNoWindow()
+        {
+            Start("run Weekly");
+
+            Assert.True(client.WaitForExit(60000));
+            Assert.Equal(2, client.ExitCode);
+            Assert.False(File.Exists(Path.Combine(sql.Folder, "SessionLog.txt")));
+        }
     }
 }
