@@ -19,6 +19,20 @@ namespace rbclient
         [STAThread]
         private static int Main(string[] args)
         {
+            // 003 starts "<AppFolder>\rbclient.exe"; under Mono the folder of such a path is not
+            // where the runtime looks for the client's assemblies, so they are looked up beside
+            // this program.
+            AppDomain.CurrentDomain.AssemblyResolve += (s, e) =>
+            {
+                string file = Path.Combine(Path.GetDirectoryName(typeof(Program).Assembly.Location), new System.Reflection.AssemblyName(e.Name).Name + ".dll");
+                return File.Exists(file) ? System.Reflection.Assembly.LoadFrom(file) : null;
+            };
+            return Run(args);
+        }
+
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        private static int Run(string[] args)
+        {
             int id;
             if (args.Length == 2 && int.TryParse(args[0], out id))
             {
