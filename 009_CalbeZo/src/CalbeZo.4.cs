@@ -805,7 +805,7 @@ namespace CalbeZo
                 }
                 else if (Restore.UIControls.Manager.DBType == 1)
                 {
-                    sQuery = "SELECT [Filename] From [Catalog] Where [Restore]= 1";
+                    sQuery = "SELECT [Filename] From [Catalog] Where [Restore]= -1";
 
                     try
                     {

@@ -1,0 +1,33 @@
+using System;
+using System.Linq;
+using System.Windows.Forms;
+using Restore.UIControls;
+using Xunit;
+
+namespace CalbeZo.Tests
+{
+    [Collection("window")]
+    public class RestoreWindowTests
+    {
+        [Fact]
+        public void OpeningListsTheBackupSetsAndOffersToResumeMarkedFiles()
+        {
+            var sql = Host.Catalogue();
+            int docs = Host.AddSet(sql, "Documents");
+            Host.AddSet(sql, "Mail");
+            int marked = Host.AddFile(sql, docs, @"C:\Data\report.txt", "A1", 10, -1);
+
+            using (var boxes = new MessageBoxes(DialogResult.No))
+            using (var window = new calbeZo())
+            {
+                window.Show();
+                Host.Pump();
+                var sets = Host.Get<ComboBox>(Host.Get<RestoreUIControl>(window, "GarleVikUI"), "cmbBackupset");
+                Assert.Equal(new[] { "All", "Documents", "Mail" }, sets.Items.Cast<object>().Select(o => o.ToString()).ToArray());
+                Assert.Contains(boxes.Seen, text => text.Contains("You have some files marked for Restore"));
+            }
+            // Declining the offer clears the marks, so it is not made again.
+            Assert.Equal(0, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog] WHERE ID = @p0", marked)));
+        }
+    }
+}
