@@ -857,6 +857,9 @@ namespace CalbeZo
                     OleDbCommand cmdOleDB = new OleDbCommand();
                     try
                     {
+                        // The restore start closes the shared connection, so it is opened again here.
+                        if (oleDB == null || oleDB.State != ConnectionState.Open)
+                            InitiateConnection();
                         cmdOleDB.Connection = oleDB;
                         cmdOleDB.CommandText = sQuery;
                         cmdOleDB.ExecuteNonQuery();
@@ -874,6 +877,8 @@ namespace CalbeZo
                     SqlCommand cmdSQL = new SqlCommand();
                     try
                     {
+                        if (sqlConn == null || sqlConn.State != ConnectionState.Open)
+                            InitiateConnection();
                         cmdSQL.Connection = sqlConn;
                         cmdSQL.CommandText = sQuery;
                         cmdSQL.ExecuteNonQuery();

@@ -260,11 +260,12 @@ namespace CalbeZo
                 }
                 else if (Manager.DBType == 1)
                 {
-                    SqlConnection sqlDB = new SqlConnection();
+                    SqlConnection sqlDB = new SqlConnection(_ConnString);
                     try
                     {
                         SqlDataReader dbSQLDataReader;
                         SqlCommand oCmdCatalog = new SqlCommand(strSQLCatalog, sqlDB);
+                        sqlDB.Open();
 
                         // SQL Server path. It mirrors the Access branch field for field, so keep
                         // the two in step when columns change.

@@ -2,23 +2,37 @@
 // the COM host does, the answers to its message boxes, and the members of the forms that the tests reach.
 using System;
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Windows.Forms;
 using Microsoft.Win32;
 using TestSupport;
+using Xunit;
 
 namespace CalbeZo.Tests
 {
     static class Host
     {
+        public const string Key = "file-key-42";
+
         /// <summary>The SQL Server stand-in with an empty catalogue, and the settings that the window reads.</summary>
         public static SqlServerStandIn Catalogue(string culture = "English US")
         {
             SqlServerStandIn sql = SqlServerStandIn.Shared;
             sql.WriteSettings();
-            using (RegistryKey key = Registry.LocalMachine.CreateSubKey(SqlServerStandIn.SettingsKey))
-                key.SetValue("Culture", culture);
+            foreach (string path in new[] { SqlServerStandIn.SettingsKey, @"SOFTWARE\Wow6432Node\FennoVik, Inc.\QuadaVio\Settings" })
+                using (RegistryKey key = Registry.LocalMachine.CreateSubKey(path))
+                {
+                    key.SetValue("Culture", culture);
+                    key.SetValue("DLog", "False");
+                    key.SetValue("LocalTransfer", "False");
+                    key.SetValue("CS", "False");
+                    key.SetValue("DownloadRetryCount", "1");
+                    key.SetValue("LogFolder", sql.Folder);
+                    key.SetValue("LogLevel", "3");
+                    key.SetValue("RestoreFolder", sql.Folder);
+                }
             foreach (string table in new[] { "Catalog", "SetNames", "Patch", "LongPaths", "LongPaths256", "Schedules" })
                 sql.Execute("DELETE FROM [" + table + "]");
             return sql;
@@ -30,14 +44,42 @@ namespace CalbeZo.Tests
             return Convert.ToInt32(sql.Scalar("SELECT ID FROM SetNames WHERE [Name] = @p0", name));
         }
 
-        /// <summary>A backed-up file of a set, as the backup writes it into the catalogue (Status 2: on the server).</summary>
-        public static int AddFile(SqlServerStandIn sql, int setId, string path, string storeName, long size, int restore = 0)
+        /// <summary>
+        /// A backed-up file of a set as the backup writes it into the catalogue: on the server (Status 2) under
+        /// /&lt;subFolder&gt;/&lt;storeName&gt;, encrypted with Key, which Attributes keeps encrypted.
+        /// </summary>
+        public static int AddFile(SqlServerStandIn sql, int setId, string path, string subFolder, string storeName, long size, int restore = 0)
         {
             sql.Execute("INSERT INTO [Catalog] (DateStamp, SetNameID, Extension, [File], [Restore], [Status], Attributes, [Filename], StoreMethod, " +
                 "StoreName, LPathID, OrigSize, PrepSize, EncryptMethod, SubFolder, Patch, Plugin, ModifiedDate, BackupLocation, FileIndex) " +
-                "VALUES (@p0, @p1, '001', @p2, @p3, 2, '', @p4, 0, @p5, 0, @p6, @p6, 1, '', 0, '', @p0, '', @p7)",
-                DateTime.Today, setId, System.IO.Path.GetFileName(path), restore, path, storeName, size, path.LastIndexOf('\\'));
+                "VALUES (@p0, @p1, '001', @p2, @p3, 2, @p4, @p5, 1, @p6, 0, @p7, @p7, 0, @p8, 0, '', @p0, '', @p9)",
+                DateTime.Today, setId, Path.GetFileName(path), restore, BackupServerStandIn.Encrypt(Key), path, storeName, size, subFolder, path.LastIndexOf('\\'));
             return Convert.ToInt32(sql.Scalar("SELECT MAX(ID) FROM [Catalog]"));
+        }
+
+        /// <summary>Points the Preferences row at the server, with the folder where restores keep their work files.</summary>
+        public static void UseServer(SqlServerStandIn sql, BackupServerStandIn server, string workFolder)
+        {
+            IDictionary<string, string> values = server.PreferencesValues;
+            sql.Execute("UPDATE Preferences SET FTPLogin = @p0, FTPPassword = @p1, ServerURL = @p2, FTPPort = @p3, Authentication = @p4, TempPath = @p5, PatchRefPath = @p5",
+                values["FTPLogin"], values["FTPPassword"], values["ServerURL"], values["FTPPort"], values["Authentication"], workFolder);
+        }
+
+        /// <summary>Puts the stored copy of a file on the server as the backup makes it: zipped, then encrypted with Key.</summary>
+        public static long Store(BackupServerStandIn server, string remotePath, string fileName, string text)
+        {
+            string storedCopy = server.FileOf(remotePath);
+            Directory.CreateDirectory(Path.GetDirectoryName(storedCopy));
+            string zip = storedCopy + ".zip";
+            using (var archive = new Ionic.Zip.ZipFile())
+            {
+                archive.AddEntry(fileName, text);
+                archive.Save(zip);
+            }
+            string error = null;
+            Assert.Equal(0, new RBSysLibNet82.cCryptoSys().EncryptFile(zip, storedCopy, Key, ref error));
+            File.Delete(zip);
+            return new FileInfo(storedCopy).Length;
         }
 
         public static void Pump(int milliseconds = 200)
@@ -98,5 +140,27 @@ namespace CalbeZo.Tests
         }
 
         public void Dispose() => timer.Dispose();
+    }
+}
+
+namespace CalbeZo.Tests
+{
+    sealed class TempFolder : IDisposable
+    {
+        public readonly string Path = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "calbezo-" + Guid.NewGuid().ToString("N"));
+
+        public TempFolder() => Directory.CreateDirectory(Path);
+
+        public string Sub(string name)
+        {
+            string sub = System.IO.Path.Combine(Path, name);
+            Directory.CreateDirectory(sub);
+            return sub;
+        }
+
+        public void Dispose()
+        {
+            try { Directory.Delete(Path, true); } catch (IOException) { }
+        }
     }
 }

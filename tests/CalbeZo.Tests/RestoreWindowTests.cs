@@ -2,6 +2,8 @@ using System;
 using System.Linq;
 using System.Windows.Forms;
 using Restore.UIControls;
+using System.IO;
+using TestSupport;
 using Xunit;
 
 namespace CalbeZo.Tests
@@ -15,7 +17,7 @@ namespace CalbeZo.Tests
             var sql = Host.Catalogue();
             int docs = Host.AddSet(sql, "Documents");
             Host.AddSet(sql, "Mail");
-            int marked = Host.AddFile(sql, docs, @"C:\Data\report.txt", "A1", 10, -1);
+            int marked = Host.AddFile(sql, docs, @"C:\Data\report.txt", "Q0001", "A1", 10, -1);
 
             using (var boxes = new MessageBoxes(DialogResult.No))
             using (var window = new calbeZo())
@@ -28,6 +30,27 @@ namespace CalbeZo.Tests
             }
             // Declining the offer clears the marks, so it is not made again.
             Assert.Equal(0, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog] WHERE ID = @p0", marked)));
+        }
+
+        [Fact]
+        public void TheSilentFormRestoresTheMarkedFilesFromTheServerIntoTheFolder()
+        {
+            var sql = Host.Catalogue();
+            using (var server = new BackupServerStandIn())
+            using (var work = new TempFolder())
+            {
+                Host.UseServer(sql, server, work.Sub("ref"));
+                int docs = Host.AddSet(sql, "Documents");
+                long size = Host.Store(server, "/Q0001/ABC123.rbx", "report.txt", "quarterly figures");
+                int marked = Host.AddFile(sql, docs, @"C:\Data\report.txt", "Q0001", "ABC123.rbx", size, -1);
+
+                var restore = new calbeZo(true, work.Sub("dest"));
+                restore.Start_Restore();
+
+                Assert.Equal("quarterly figures", File.ReadAllText(Path.Combine(work.Sub("dest"), "Data", "report.txt")));
+                // The marks are cleared once the files are back.
+                Assert.Equal(0, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog] WHERE ID = @p0", marked)));
+            }
         }
     }
 }
