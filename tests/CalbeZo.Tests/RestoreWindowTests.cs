@@ -33,6 +33,26 @@ namespace CalbeZo.Tests
         }
 
         [Fact]
+        public void TheWindowShowsTheTextsOfTheUsersLanguage()
+        {
+            var sql = Host.Catalogue("Deutsch");
+            string folder = Path.Combine(sql.Folder, "Culture", "Deutsch");
+            Directory.CreateDirectory(folder);
+            File.WriteAllText(Path.Combine(folder, "Deutsch.ini"), "[restore]\r\nTitle=Dateien zum Wiederherstellen\r\n" +
+                "Msg4=Einige Dateien sind zum Wiederherstellen markiert. Laden?\r\nMsg5=Wiederherstellung fortsetzen\r\n");
+            Host.AddFile(sql, Host.AddSet(sql, "Dokumente"), @"C:\Daten\brief.txt", "Q0001", "A1", 10, -1);
+
+            using (var boxes = new MessageBoxes(DialogResult.No))
+            using (var window = new calbeZo())
+            {
+                window.Show();
+                Host.Pump();
+                Assert.Equal("Dateien zum Wiederherstellen", window.Text);
+                Assert.Contains(boxes.Seen, text => text.Contains("Wiederherstellung fortsetzen") && text.Contains("Einige Dateien sind zum Wiederherstellen markiert. Laden?"));
+            }
+        }
+
+        [Fact]
         public void TheSilentFormRestoresTheMarkedFilesFromTheServerIntoTheFolder()
         {
             var sql = Host.Catalogue();
