@@ -32,6 +32,95 @@ namespace CalbeZo.Tests
             Assert.Equal(0, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog] WHERE ID = @p0", marked)));
         }
 
+        /// <summary>The window as the COM host opens it, over the catalogue, with no files marked.</summary>
+        private static calbeZo Open()
+        {
+            var window = new calbeZo();
+            window.Show();
+            Host.Pump();
+            return window;
+        }
+
+        private static RestoreUIControl Control(calbeZo window) => Host.Get<RestoreUIControl>(window, "GarleVikUI");
+
+        private static TreeNode[] Tree(RestoreUIControl control)
+        {
+            var nodes = new System.Collections.Generic.List<TreeNode>();
+            void Walk(TreeNodeCollection level)
+            {
+                foreach (TreeNode node in level)
+                {
+                    nodes.Add(node);
+                    Walk(node.Nodes);
+                }
+            }
+            Walk(Host.Get<TreeView>(control, "tvwSelection").Nodes);
+            return nodes.ToArray();
+        }
+
+        [Fact]
+        public void ASearchFillsTheTreeWithTheMatchingFilesOfTheSet()
+        {
+            var sql = Host.Catalogue();
+            int docs = Host.AddSet(sql, "Documents");
+            Host.AddFile(sql, docs, @"C:\Data\report.txt", "Q0001", "A1", 10);
+            Host.AddFile(sql, docs, @"C:\Data\budget.xls", "Q0001", "A2", 10);
+            Host.AddFile(sql, Host.AddSet(sql, "Mail"), @"C:\Mail\report.pst", "Q0002", "A3", 10);
+
+            using (var window = Open())
+            {
+                RestoreUIControl control = Control(window);
+                Host.Get<ComboBox>(control, "cmbBackupset").SelectedItem = "Documents";
+                control.SearchFiles("report", 1);
+
+                string[] tree = Tree(control).Select(node => node.Text).ToArray();
+                Assert.Contains(tree, text => text.StartsWith("report.txt - "));
+                Assert.DoesNotContain(tree, text => text.StartsWith("budget.xls") || text.StartsWith("report.pst"));
+            }
+        }
+
+        [Fact]
+        public void TickingAFileMarksItForRestoreAndUntickingClearsIt()
+        {
+            var sql = Host.Catalogue();
+            int file = Host.AddFile(sql, Host.AddSet(sql, "Documents"), @"C:\Data\report.txt", "Q0001", "A1", 10);
+
+            using (var window = Open())
+            {
+                RestoreUIControl control = Control(window);
+                Host.Call(control, "OnChecked", new FileIDEventArgs { FileID = file, Checked = true });
+                Assert.Equal(-1, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog] WHERE ID = @p0", file)));
+
+                Host.Call(control, "OnChecked", new FileIDEventArgs { FileID = file, Checked = false });
+                Assert.Equal(0, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog] WHERE ID = @p0", file)));
+            }
+        }
+
+        [Fact]
+        public void TheDetailsOfAFileOfTheSqlServerPlugInCarryTheInstanceOfItsSet()
+        {
+            var sql = Host.Catalogue();
+            int set = Host.AddSet(sql, "Databases");
+            sql.Execute("UPDATE SetNames SET SQLInstance = 'SQLEXPRESS' WHERE ID = @p0", set);
+            int file = Host.AddFile(sql, set, @"C:\SQL\sales.bak", "Q0003", "A4", 10);
+            sql.Execute("UPDATE [Catalog] SET Plugin = 'SQL Server' WHERE ID = @p0", file);
+
+            using (var window = Open())
+            {
+                RestoreUIControl control = Control(window);
+                Host.Get<ComboBox>(control, "cmbBackupset").SelectedItem = "Databases";
+                control.SearchFiles("sales", 1);
+                // The file as the tree holds it, queued for restore as a tick does.
+                cRestore entry = (cRestore)Tree(control).Single(node => node.Text.StartsWith("SQL Server/sales - ")).Tag;
+                control.AddItemToRestore(entry);
+
+                Host.Call(control, "OnFileInfoRequested", new FileEventArgs(entry));
+
+                Assert.Equal(1, entry.HasFullInformation);
+                Assert.Equal("SQLEXPRESS", entry.SQLInstance);
+            }
+        }
+
         [Fact]
         public void TheWindowShowsTheTextsOfTheUsersLanguage()
         {
