@@ -38,6 +38,12 @@ namespace CalbeZo.Tests
             return sql;
         }
 
+        public static void SetSetting(string name, string value)
+        {
+            using (RegistryKey key = Registry.LocalMachine.CreateSubKey(SqlServerStandIn.SettingsKey))
+                key.SetValue(name, value);
+        }
+
         public static int AddSet(SqlServerStandIn sql, string name)
         {
             sql.Execute("INSERT INTO SetNames ([Name]) VALUES (@p0)", name);

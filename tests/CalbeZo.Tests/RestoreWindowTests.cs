@@ -122,6 +122,35 @@ namespace CalbeZo.Tests
         }
 
         [Fact]
+        public void AFoundFileIsRestoredFromTheServerIntoTheChosenFolder()
+        {
+            var sql = Host.Catalogue();
+            using (var server = new BackupServerStandIn())
+            using (var work = new TempFolder())
+            using (var boxes = new MessageBoxes(DialogResult.OK))
+            {
+                Host.UseServer(sql, server, work.Sub("ref"));
+                Host.SetSetting("RestoreFolder", work.Sub("dest"));
+                long size = Host.Store(server, "/Q0001/ABC123.rbx", "report.txt", "quarterly figures");
+                Host.AddFile(sql, Host.AddSet(sql, "Documents"), @"C:\Data\report.txt", "Q0001", "ABC123.rbx", size);
+
+                using (var window = Open())
+                {
+                    RestoreUIControl control = Control(window);
+                    control.SearchFiles("report", 1);
+                    // The found file queued as the user's tick queues it, then Restore.
+                    control.AddItemToRestore((cRestore)Tree(control).Single(node => node.Text.StartsWith("report.txt")).Tag);
+                    control.Restore_Start();
+
+                    string restored = Path.Combine(work.Sub("dest"), "Data", "report.txt");
+                    for (int i = 0; i < 100 && !File.Exists(restored); i++)
+                        Host.Pump(100);
+                    Assert.Equal("quarterly figures", File.ReadAllText(restored));
+                }
+            }
+        }
+
+        [Fact]
         public void TheWindowShowsTheTextsOfTheUsersLanguage()
         {
             var sql = Host.Catalogue("Deutsch");
