@@ -139,6 +139,7 @@ namespace JalriLin
             this.GarleVikUI.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle;
             resources.ApplyResources(this.GarleVikUI, "GarleVikUI");
             this.GarleVikUI.Name = "GarleVikUI";
+            this.GarleVikUI.DeleteMode = true;
             this.GarleVikUI.Load += new System.EventHandler(this.GarleVikUI_Load);
             this.GarleVikUI.Cancelled += new System.EventHandler(this.GarleVikUI_Cancel);
             this.GarleVikUI.RestoreFinished += new Restore.UIControls.RestoreDoneEventHandler(this.GarleVikUI_RestoreFinished);
@@ -722,7 +723,7 @@ namespace JalriLin
         public void Start_Restore()
         {
             Restore.UIControls.Manager.WriteLog("Calling - Start_Restore()...", 3);
-            this.GarleVikUI.Restore_Start();
+            this.GarleVikUI.Delete_Start();
         }
 
         /// <summary>

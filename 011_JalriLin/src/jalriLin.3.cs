@@ -68,8 +68,6 @@ namespace JalriLin
 
             DataTable dtLongPath = new DataTable();
 
-            // An empty machine name opens the local machine's registry hive through the remote-key
-            // API.
             RegistryKey HKLM = Registry.LocalMachine;
             RegistryKey HKLM_GRP_Settings;
 

@@ -728,7 +728,7 @@ namespace JalriLin
                     {
                         Manager.WriteLog("ERROR in DeleteQuery() - " + retException.Message.ToString());
 
-                        oleDB.Close();
+                        oleDB?.Close();
                     }
 
                 }
@@ -738,7 +738,7 @@ namespace JalriLin
                 Manager.WriteLog("ERROR in DeleteQuery() - " + retException.Message.ToString());
 
 
-                oleDB.Close();
+                oleDB?.Close();
             }
 
         }
