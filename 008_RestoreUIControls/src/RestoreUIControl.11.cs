@@ -14,13 +14,8 @@ using System.Timers;
 using Microsoft.Experimental.IO;
 using Microsoft.Win32;
 using Xceed.FileSystem;
-using RBSysLib;
 using Restore;
 using Restore.UIControls;
-using SharePointBackup;
-using VHDBackup;
-using SQLBackup;
-using ECR_ActivationNetLibrary;
 using System.Linq;
 
 namespace Restore.UIControls
@@ -331,8 +326,8 @@ namespace Restore.UIControls
                     // e.g. "D:\App\..." gives "D:RestoreControloverride". If that folder does not
                     // exist, or the registry read fails, C:\RestoreControloverride is used
                     // instead.
-                    RegistryKey OurBaseKey = RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
-                    RegistryKey OurKey = OurBaseKey.OpenSubKey("Software\\Example Vendor\\QuadaVio\\Settings");
+                    RegistryKey OurBaseKey = Registry.LocalMachine;
+                    RegistryKey OurKey = OurBaseKey.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Settings");
                     strPath = OurKey.GetValue("ApplicationFolder").ToString();
                     if (!string.IsNullOrEmpty(strPath))
                     {
@@ -369,8 +364,8 @@ namespace Restore.UIControls
                         strRedirect = fldrRestore.SelectedPath;
                         Manager.strVMBackupPath = strRedirect;
                         Manager.sDPathNew = strRedirect;
-                        RegistryKey OurBaseKey = RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
-                        RegistryKey OurKey = OurBaseKey.OpenSubKey("Software\\Example Vendor\\QuadaVio\\Settings", true);
+                        RegistryKey OurBaseKey = Registry.LocalMachine;
+                        RegistryKey OurKey = OurBaseKey.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Settings", true);
                         try
                         {
                             // The chosen folder is saved as RestoreFolder in the settings key;
@@ -643,8 +638,8 @@ namespace Restore.UIControls
                                     strRedirect = fldrRestore.SelectedPath;
                                     Manager.strVMBackupPath = strRedirect;
                                     Manager.sDPathNew = strRedirect;
-                                    RegistryKey OurBaseKey = RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
-                                    RegistryKey OurKey = OurBaseKey.OpenSubKey("Software\\Example Vendor\\QuadaVio\\Settings", true);
+                                    RegistryKey OurBaseKey = Registry.LocalMachine;
+                                    RegistryKey OurKey = OurBaseKey.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Settings", true);
                                     try
                                     {
                                         OurKey.SetValue("RestoreFolder", strRedirect);

@@ -10,13 +10,11 @@ using System.Collections.Generic;
 using System.Security.Cryptography; 
 using DESBytes;
 using RBSysLibNet82;
-using WaitingWin;
 using Microsoft.Win32;
 using System.Data.OleDb;
 using System.Data.SqlClient;
 using System.IO;
 using System.Globalization;
-using SQLBackupAgentNet;
 using Microsoft.VisualBasic;
 using Xceed.FileSystem;
 
@@ -38,7 +36,6 @@ namespace Restore.UIControls
             this.tmrRestore.Tick += new System.EventHandler(this.tmrRestore_Tick);
 
         }
-        private DESBytes.clsDESBytesClass desNEW = new DESBytesClass();
 		/// <summary>
 		/// en-US gives a fixed culture for formatting, independent of the user's locale.
 		/// </summary>
@@ -122,7 +119,7 @@ namespace Restore.UIControls
 
 			// An empty machine name opens the local machine's HKLM. All the settings below come
 			// from this key, not from rk above.
-			Microsoft.Win32.RegistryKey rLoc = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
+			Microsoft.Win32.RegistryKey rLoc = Microsoft.Win32.Registry.LocalMachine;
 			Microsoft.Win32.RegistryKey rOpen = rLoc.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Settings");
 			string strLogFolder = AppDomain.CurrentDomain.BaseDirectory;
 			int intLogLevel = 0;
@@ -314,7 +311,7 @@ namespace Restore.UIControls
                 Manager.Is64Bit = false;
             }
 
-            Microsoft.Win32.RegistryKey rLoc = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
+            Microsoft.Win32.RegistryKey rLoc = Microsoft.Win32.Registry.LocalMachine;
             Microsoft.Win32.RegistryKey rOpen = rLoc.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Settings");
             string strLogFolder = AppDomain.CurrentDomain.BaseDirectory;
             int intLogLevel = 0;
@@ -947,7 +944,7 @@ namespace Restore.UIControls
 			string cfgConnection = null;
 			string ctConnection = null;
 
-			Microsoft.Win32.RegistryKey rLoc = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
+			Microsoft.Win32.RegistryKey rLoc = Microsoft.Win32.Registry.LocalMachine;
 			Microsoft.Win32.RegistryKey rOpen = rLoc.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Settings");
 
 			string sDBPath;
