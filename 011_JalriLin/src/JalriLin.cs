@@ -221,6 +221,7 @@ namespace JalriLin
 
                 gCulture = Convert.ToString(SettingsKey.GetValue("Culture"));
 
+                Restore.UIControls.Manager.DBPath = _DBPath;
                 Restore.UIControls.Manager.DBName = sDBDatabase;
                 Restore.UIControls.Manager.DBServer = sDBServer;
                 Restore.UIControls.Manager.DBUser = sDBUser;
@@ -334,6 +335,7 @@ namespace JalriLin
                     sDBUser = SettingsKey.GetValue("DBUser").ToString();
                     sDBPass = SettingsKey.GetValue("DBPass").ToString();
 
+                    Restore.UIControls.Manager.DBPath = _DBPath;
                     Restore.UIControls.Manager.DBName = sDBDatabase;
                     Restore.UIControls.Manager.DBServer = sDBServer;
                     Restore.UIControls.Manager.DBUser = sDBUser;

@@ -45,9 +45,9 @@ namespace JalriLin
 		    }
 	    }
 	    /// <summary>
-	    /// Returns every FullCatalog row marked Delete = -1. On a failed query, or a DBType that is
-	    /// neither OLE DB nor SQL, the DataSet comes back empty rather than null and no exception
-	    /// is raised.
+	    /// Returns every FullCatalog row marked for delete (-1 in Access, 1 in SQL Server). On a
+	    /// failed query, or a DBType that is neither OLE DB nor SQL, the DataSet comes back empty
+	    /// rather than null and no exception is raised.
 	    /// </summary>
 	    public DataSet  DeleteQuery()
         {
@@ -56,7 +56,7 @@ namespace JalriLin
             
             string sCatalogquery = "";
 
-                sCatalogquery = "SELECT * FROM FullCatalog WHERE [Delete] = -1";
+                sCatalogquery = "SELECT * FROM FullCatalog WHERE [Delete] = -1 OR [Delete]=1";
             
             Manager.WriteLog("QUERY - " + sCatalogquery);
 
@@ -114,7 +114,7 @@ namespace JalriLin
         }
         
         /// <summary>
-        /// Adds one restore entry for each catalog row with Delete = -1, newest DateStamp first. It
+        /// Adds one restore entry for each catalog row marked for delete, newest DateStamp first. It
         /// reads through the form's already open oleDB or sqlConn connection and closes it at the
         /// end, so a later call needs that connection reopened. Errors are only logged. Entries
         /// added before a failing row stay in the restore list, and the remaining rows are skipped.
@@ -333,7 +333,7 @@ namespace JalriLin
 
                     FileCmd.Connection = this.sqlConn;
                     // [Delete] is bracketed here; the OLE DB query above leaves it bare.
-                    FileCmd.CommandText = "SELECT * From [Catalog] Where [Delete]=-1 Order By [DateStamp] DESC";
+                    FileCmd.CommandText = "SELECT * From [Catalog] Where ([Delete]=-1 OR [Delete]=1) Order By [DateStamp] DESC";
 
                     Manager.WriteLog("QUERY - " + FileCmd.CommandText);
 
