@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Data.OleDb;
 using System.Data.SqlClient;
+using System.Drawing;
 using System.IO;
 using System.Windows.Forms;
 using Dart.PowerTCP.Ftp;
@@ -18,34 +19,28 @@ namespace Restore.UIControls
     {
         private bool bDeleteMode;
 
+        /// <summary>Set by the delete window, once: the control then stays a delete control.</summary>
         public bool DeleteMode
         {
             get { return bDeleteMode; }
             set
             {
-                if (value == bDeleteMode)
+                if (!value || bDeleteMode)
                     return;
-                bDeleteMode = value;
-                if (value)
-                {
-                    btnSearch.Click -= btnSearch_Click;
-                    btnSearch.Click += btnSearchDelete_Click;
-                    tvwSelection.AfterCheck -= tvwSelection_AfterCheck;
-                    tvwSelection.AfterCheck += tvwSelection_AfterCheckDelete;
-                    btnRestore.Click -= btnRestore_Click;
-                    btnRestore.Click += btnDelete_Click;
-                    btnRestore.Text = "Delete";
-                }
-                else
-                {
-                    btnSearch.Click -= btnSearchDelete_Click;
-                    btnSearch.Click += btnSearch_Click;
-                    tvwSelection.AfterCheck -= tvwSelection_AfterCheckDelete;
-                    tvwSelection.AfterCheck += tvwSelection_AfterCheck;
-                    btnRestore.Click -= btnDelete_Click;
-                    btnRestore.Click += btnRestore_Click;
-                    btnRestore.Text = "Restore";
-                }
+                bDeleteMode = true;
+                btnSearch.Click -= btnSearch_Click;
+                btnSearch.Click += btnSearchDelete_Click;
+                tvwSelection.AfterCheck -= tvwSelection_AfterCheck;
+                tvwSelection.AfterCheck += tvwSelection_AfterCheckDelete;
+                btnRestore.Click -= btnRestore_Click;
+                btnRestore.Click += btnDelete_Click;
+                btnRestore.Text = "Delete";
+                // The search text goes to the host; Restore All has no delete counterpart.
+                chkRestoreAll.Visible = false;
+                lblSearch.Location = new Point(330, 46);
+                txtSearchString.Location = new Point(450, 43);
+                txtSearchString.Size = new Size(250, 20);
+                lblSearch.Visible = txtSearchString.Visible = true;
             }
         }
 
