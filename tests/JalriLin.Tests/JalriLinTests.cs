@@ -119,7 +119,7 @@ public class JalriLinTests
     }
 
     [Fact]
-    public void SilentDeleteRemovesTheMarkedFilesAndClearsTheMarks()
+    public void SilentDeleteRemovesTheMarkedFiles()
     {
         using (var store = new DeleteWindow())
         {
