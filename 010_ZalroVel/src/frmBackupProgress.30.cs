@@ -194,7 +194,7 @@ namespace ZalroVel
                 Preferences.TempPath = Column(r, "TempPath");
                 Preferences.EncryptPW = Column(r, "EncryptPW");
                 Preferences.PatchRefPath = Column(r, "PatchRefPath");
-                Preferences.FtpUserName = Column(r, "FTPLogin");
+                Preferences.FtpUserName = Column(r, "FTPUserName");
                 int method;
                 Preferences.EncryptMethod = int.TryParse(Column(r, "EncryptMethod"), out method) ? method : 0;
             }
@@ -252,16 +252,6 @@ namespace ZalroVel
             if (objTransfer != null) objTransfer.BackupProgressStatus = pause ? "Pause" : "Running";
             btnPause.Text = pause ? "Resume" : "Pause";
             toolTip1.SetToolTip(btnPause, btnPause.Text);
-        }
-
-        /// <summary>Closes the window once the run has ended and "close when finished" is ticked.</summary>
-        private void tmrExeExists_Tick(object sender, EventArgs e)
-        {
-            if (btnCancel.Text == "Close" && chkCloseBackupFinish.Checked)
-            {
-                tmrExeExists.Enabled = false;
-                Close();
-            }
         }
 
         /// <summary>Pauses preparation while prepared data waiting for transfer exceeds the temp space threshold.</summary>

@@ -32,6 +32,27 @@ static class Program
                 }
             }
         }
+        // Started by a test run: the stand-in ends with the process that started it, and removes the folders
+        // that the test run named in SQLSTANDIN_CLEANUP (its temp folder, whose database file it held).
+        if (int.TryParse(Environment.GetEnvironmentVariable("SQLSTANDIN_PARENT"), out int parent))
+        {
+            new Thread(() =>
+            {
+                while (true)
+                {
+                    Thread.Sleep(2000);
+                    bool gone;
+                    try { gone = System.Diagnostics.Process.GetProcessById(parent).HasExited; }
+                    catch (ArgumentException) { gone = true; }
+                    if (!gone) continue;
+                    foreach (var folder in (Environment.GetEnvironmentVariable("SQLSTANDIN_CLEANUP") ?? "").Split(Path.PathSeparator, StringSplitOptions.RemoveEmptyEntries))
+                    {
+                        try { Directory.Delete(folder, true); } catch (IOException) { } catch (UnauthorizedAccessException) { }
+                    }
+                    Environment.Exit(0);
+                }
+            }) { IsBackground = true }.Start();
+        }
         var listener = new TcpListener(IPAddress.Loopback, port);
         listener.Start();
         Console.WriteLine("SQL Server stand-in listening on 127.0.0.1," + port + " (database " + dbFile + ")");

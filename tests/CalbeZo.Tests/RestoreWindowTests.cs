@@ -1,0 +1,194 @@
+using System;
+using System.Linq;
+using System.Windows.Forms;
+using Restore.UIControls;
+using System.IO;
+using TestSupport;
+using Xunit;
+
+namespace CalbeZo.Tests
+{
+    [Collection("window")]
+    public class RestoreWindowTests
+    {
+        [Fact]
+        public void OpeningListsTheBackupSetsAndOffersToResumeMarkedFiles()
+        {
+            var sql = Host.Catalogue();
+            int docs = Host.AddSet(sql, "Documents");
+            Host.AddSet(sql, "Mail");
+            int marked = Host.AddFile(sql, docs, @"C:\Data\report.txt", "Q0001", "A1", 10, -1);
+
+            using (var boxes = new MessageBoxes(DialogResult.No))
+            using (var window = new calbeZo())
+            {
+                window.Show();
+                Host.Pump();
+                var sets = Host.Get<ComboBox>(Host.Get<RestoreUIControl>(window, "GarleVikUI"), "cmbBackupset");
+                Assert.Equal(new[] { "All", "Documents", "Mail" }, sets.Items.Cast<object>().Select(o => o.ToString()).ToArray());
+                Assert.Contains(boxes.Seen, text => text.Contains("You have some files marked for Restore"));
+            }
+            // Declining the offer clears the marks, so it is not made again.
+            Assert.Equal(0, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog] WHERE ID = @p0", marked)));
+        }
+
+        /// <summary>The window as the COM host opens it, over the catalogue, with no files marked.</summary>
+        private static calbeZo Open()
+        {
+            var window = new calbeZo();
+            window.Show();
+            Host.Pump();
+            return window;
+        }
+
+        private static RestoreUIControl Control(calbeZo window) => Host.Get<RestoreUIControl>(window, "GarleVikUI");
+
+        private static TreeNode[] Tree(RestoreUIControl control)
+        {
+            var nodes = new System.Collections.Generic.List<TreeNode>();
+            void Walk(TreeNodeCollection level)
+            {
+                foreach (TreeNode node in level)
+                {
+                    nodes.Add(node);
+                    Walk(node.Nodes);
+                }
+            }
+            Walk(Host.Get<TreeView>(control, "tvwSelection").Nodes);
+            return nodes.ToArray();
+        }
+
+        [Fact]
+        public void ASearchFillsTheTreeWithTheMatchingFilesOfTheSet()
+        {
+            var sql = Host.Catalogue();
+            int docs = Host.AddSet(sql, "Documents");
+            Host.AddFile(sql, docs, @"C:\Data\report.txt", "Q0001", "A1", 10);
+            Host.AddFile(sql, docs, @"C:\Data\budget.xls", "Q0001", "A2", 10);
+            Host.AddFile(sql, Host.AddSet(sql, "Mail"), @"C:\Mail\report.pst", "Q0002", "A3", 10);
+
+            using (var window = Open())
+            {
+                RestoreUIControl control = Control(window);
+                Host.Get<ComboBox>(control, "cmbBackupset").SelectedItem = "Documents";
+                control.SearchFiles("report", 1);
+
+                string[] tree = Tree(control).Select(node => node.Text).ToArray();
+                Assert.Contains(tree, text => text.StartsWith("report.txt - "));
+                Assert.DoesNotContain(tree, text => text.StartsWith("budget.xls") || text.StartsWith("report.pst"));
+            }
+        }
+
+        [Fact]
+        public void TickingAFileMarksItForRestoreAndUntickingClearsIt()
+        {
+            var sql = Host.Catalogue();
+            int file = Host.AddFile(sql, Host.AddSet(sql, "Documents"), @"C:\Data\report.txt", "Q0001", "A1", 10);
+
+            using (var window = Open())
+            {
+                RestoreUIControl control = Control(window);
+                Host.Call(control, "OnChecked", new FileIDEventArgs { FileID = file, Checked = true });
+                Assert.Equal(-1, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog] WHERE ID = @p0", file)));
+
+                Host.Call(control, "OnChecked", new FileIDEventArgs { FileID = file, Checked = false });
+                Assert.Equal(0, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog] WHERE ID = @p0", file)));
+            }
+        }
+
+        [Fact]
+        public void TheDetailsOfAFileOfTheSqlServerPlugInCarryTheInstanceOfItsSet()
+        {
+            var sql = Host.Catalogue();
+            int set = Host.AddSet(sql, "Databases");
+            sql.Execute("UPDATE SetNames SET SQLInstance = 'SQLEXPRESS' WHERE ID = @p0", set);
+            int file = Host.AddFile(sql, set, @"C:\SQL\sales.bak", "Q0003", "A4", 10);
+            sql.Execute("UPDATE [Catalog] SET Plugin = 'SQL Server' WHERE ID = @p0", file);
+
+            using (var window = Open())
+            {
+                RestoreUIControl control = Control(window);
+                Host.Get<ComboBox>(control, "cmbBackupset").SelectedItem = "Databases";
+                control.SearchFiles("sales", 1);
+                // The file as the tree holds it, queued for restore as a tick does.
+                cRestore entry = (cRestore)Tree(control).Single(node => node.Text.StartsWith("SQL Server/sales - ")).Tag;
+                control.AddItemToRestore(entry);
+
+                Host.Call(control, "OnFileInfoRequested", new FileEventArgs(entry));
+
+                Assert.Equal(1, entry.HasFullInformation);
+                Assert.Equal("SQLEXPRESS", entry.SQLInstance);
+            }
+        }
+
+        [Fact]
+        public void AFoundFileIsRestoredFromTheServerIntoTheChosenFolder()
+        {
+            var sql = Host.Catalogue();
+            using (var server = new BackupServerStandIn())
+            using (var work = new TempFolder())
+            using (var boxes = new MessageBoxes(DialogResult.OK))
+            {
+                Host.UseServer(sql, server, work.Sub("ref"));
+                Host.SetSetting("RestoreFolder", work.Sub("dest"));
+                long size = Host.Store(server, "/Q0001/ABC123.rbx", "report.txt", "quarterly figures");
+                Host.AddFile(sql, Host.AddSet(sql, "Documents"), @"C:\Data\report.txt", "Q0001", "ABC123.rbx", size);
+
+                using (var window = Open())
+                {
+                    RestoreUIControl control = Control(window);
+                    control.SearchFiles("report", 1);
+                    // The found file queued as the user's tick queues it, then Restore.
+                    control.AddItemToRestore((cRestore)Tree(control).Single(node => node.Text.StartsWith("report.txt")).Tag);
+                    control.Restore_Start();
+
+                    string restored = Path.Combine(work.Sub("dest"), "Data", "report.txt");
+                    for (int i = 0; i < 100 && !File.Exists(restored); i++)
+                        Host.Pump(100);
+                    Assert.Equal("quarterly figures", File.ReadAllText(restored));
+                }
+            }
+        }
+
+        [Fact]
+        public void TheWindowShowsTheTextsOfTheUsersLanguage()
+        {
+            var sql = Host.Catalogue("Deutsch");
+            string folder = Path.Combine(sql.Folder, "Culture", "Deutsch");
+            Directory.CreateDirectory(folder);
+            File.WriteAllText(Path.Combine(folder, "Deutsch.ini"), "[restore]\r\nTitle=Dateien zum Wiederherstellen\r\n" +
+                "Msg4=Einige Dateien sind zum Wiederherstellen markiert. Laden?\r\nMsg5=Wiederherstellung fortsetzen\r\n");
+            Host.AddFile(sql, Host.AddSet(sql, "Dokumente"), @"C:\Daten\brief.txt", "Q0001", "A1", 10, -1);
+
+            using (var boxes = new MessageBoxes(DialogResult.No))
+            using (var window = new calbeZo())
+            {
+                window.Show();
+                Host.Pump();
+                Assert.Equal("Dateien zum Wiederherstellen", window.Text);
+                Assert.Contains(boxes.Seen, text => text.Contains("Wiederherstellung fortsetzen") && text.Contains("Einige Dateien sind zum Wiederherstellen markiert. Laden?"));
+            }
+        }
+
+        [Fact]
+        public void TheSilentFormRestoresTheMarkedFilesFromTheServerIntoTheFolder()
+        {
+            var sql = Host.Catalogue();
+            using (var server = new BackupServerStandIn())
+            using (var work = new TempFolder())
+            {
+                Host.UseServer(sql, server, work.Sub("ref"));
+                int docs = Host.AddSet(sql, "Documents");
+                long size = Host.Store(server, "/Q0001/ABC123.rbx", "report.txt", "quarterly figures");
+                int marked = Host.AddFile(sql, docs, @"C:\Data\report.txt", "Q0001", "ABC123.rbx", size, -1);
+
+                var restore = new calbeZo(true, work.Sub("dest"));
+                restore.Start_Restore();
+
+                Assert.Equal("quarterly figures", File.ReadAllText(Path.Combine(work.Sub("dest"), "Data", "report.txt")));
+                // The marks are cleared once the files are back.
+                Assert.Equal(0, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog] WHERE ID = @p0", marked)));
+            }
+        }
+    }
+}
