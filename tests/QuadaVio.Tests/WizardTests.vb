@@ -22,7 +22,7 @@ Public Class WizardTests
     End Function
 
     <Fact>
-    Public Sub WizardCreatesASetWithItsFolderAndSchedule()
+    Public Sub WizardCreatesASetWithItsFolderAndScheduledTask()
         Dim source As String = Path.Combine(Path.GetTempPath(), "qv-src-" & Guid.NewGuid().ToString("N").Substring(0, 8))
         Directory.CreateDirectory(source)
         File.WriteAllText(Path.Combine(source, "a.txt"), "a")
@@ -37,6 +37,8 @@ Public Class WizardTests
             b.btnInclude.PerformClick()
             Click(b.lblNext)
             b.rbDaily.Checked = True
+            b.ddlStartTime.Text = "21:30"
+            b.ddlAttemptWindow.SelectedItem = "Unlimited"
             b.chkSystem.Checked = True
             Assert.True(b.pnlFinish.Enabled)
             Click(b.lblFinish)
@@ -47,6 +49,10 @@ Public Class WizardTests
         Assert.Equal(0, CInt(Sql.Scalar("SELECT Frequency FROM Schedule WHERE SetNameID = @p0", id)))
         Assert.Equal(2, CInt(Sql.Scalar("SELECT [Status] FROM BackupSet WHERE SetNameID = @p0 AND FilePath = @p1 AND [FileName] = @p2",
                                         id, Path.GetDirectoryName(source), Path.GetFileName(source))))
+        Dim task As String = File.ReadAllText(Path.Combine(TaskFolder, "rb-" & name & ".task"))
+        Assert.Contains("Application=" & AppFolder & "\rbclient.exe", task)
+        Assert.Contains("Parameters=run " & name, task)
+        Assert.Contains("Trigger=21:30 freq=0 ", task)
         Assert.True(client.Visible)
     End Sub
 
