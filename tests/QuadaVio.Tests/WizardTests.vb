@@ -88,4 +88,26 @@ Public Class WizardTests
         Assert.Equal(0, CInt(Sql.Scalar("SELECT COUNT(*) FROM SetNames WHERE ID = @p0", id)))
         b.Close()
     End Sub
+
+    <Fact>
+    Public Sub WizardCopiesASetToDiskThroughTheClient()
+        Dim name As String = NewSet("CopyToDisk")
+        Dim target As String = Path.Combine(Path.GetTempPath(), "qv-c2d")
+        Settings.SetValue("C2DPath", target)
+        Dim client = StartClient()
+        Dim b = OpenWizard(client)
+        Try
+            b.rbEditBackupSet.Checked = True
+            b.cmbBSName.SelectedIndex = b.cmbBSName.FindStringExact(name)
+            ProgramFolder.Pump(1000)
+            Using w As New DialogWatcher() With {.Answer = DialogResult.Yes}
+                b.btnCopyToDisk.PerformClick()
+                Assert.StartsWith("Copy-to-Disk: The Path you have choosen for the local backup is:: " & target, w.Messages.Single())
+            End Using
+            Assert.Equal("runc2d$$" & name & "$$" & target, RbclientArguments())
+        Finally
+            Settings.DeleteValue("C2DPath")
+            b.Close()
+        End Try
+    End Sub
 End Class
