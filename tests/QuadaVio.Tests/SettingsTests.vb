@@ -1,3 +1,4 @@
+Imports System.IO
 Imports System.Reflection
 Imports System.Windows.Forms
 Imports Xunit
@@ -111,6 +112,35 @@ Public Class SettingsTests
             Assert.NotEqual(key, stored)
             Assert.Equal(key, Global.QuadaVio.DESBytesNew.DecryptStringNew(stored))
             Assert.Equal("False", Settings.GetValue("NeedsKey"))
+        Finally
+            s.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub BackupOptionsMoveTheBitBackupFolder()
+        Dim root As String = Path.Combine(Path.GetTempPath(), "qv-bit-" & Guid.NewGuid().ToString("N").Substring(0, 8))
+        Dim oldFolder As String = Path.Combine(root, "old"), newFolder As String = Path.Combine(root, "new")
+        Directory.CreateDirectory(Path.Combine(oldFolder, "set1"))
+        File.WriteAllText(Path.Combine(oldFolder, "set1", "base.bit"), "patch")
+        Sql.Execute("UPDATE Preferences SET TempPath = @p0, PatchRefPath = @p1", Path.GetTempPath(), oldFolder)
+        Settings.SetValue("Priority", "2")
+        Dim client = StartClient()
+        Dim s = OpenUnlockedPreferences(client)
+        Try
+            Using w As New DialogWatcher(Sub(f)
+                                             Dim d = CType(f, Global.QuadaVio.frmBackupOptions)
+                                             d.chkQuietMode.Checked = True
+                                             d.txtBitBackupPath.Text = newFolder
+                                             d.btnApply.PerformClick()
+                                         End Sub)
+                s.mnuBackupOptions.PerformClick()
+                Assert.Equal({"Information: BitBackup Folder Moved Sucessfully From " & oldFolder & " To" & newFolder}, w.Messages)
+            End Using
+            Assert.Equal("patch", File.ReadAllText(Path.Combine(newFolder, "set1", "base.bit")))
+            Assert.False(Directory.Exists(oldFolder))
+            Assert.Equal(newFolder, Sql.Scalar("SELECT PatchRefPath FROM Preferences"))
+            Assert.Equal("True", Settings.GetValue("QuietMode"))
         Finally
             s.Close()
         End Try
