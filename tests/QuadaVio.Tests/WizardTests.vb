@@ -110,4 +110,40 @@ Public Class WizardTests
             b.Close()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub AdvancedSetOptionsNeedTheOverridePasswordAndAreSaved()
+        Sql.Execute("UPDATE Preferences SET OverridePW = @p0", Global.QuadaVio.DESBytesNew.EncryptStringNew("adv-pw"))
+        Dim name As String = "Advanced " & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Dim client = StartClient()
+        Dim b = OpenWizard(client)
+        Using w As New DialogWatcher(Sub(f)
+                                         If TypeOf f Is Global.QuadaVio.frmLogin Then
+                                             Dim login = CType(f, Global.QuadaVio.frmLogin)
+                                             login.txtPassword.Text = "adv-pw"
+                                             login.btnOK.PerformClick()
+                                         ElseIf TypeOf f Is Global.QuadaVio.QuadaVio.frmAdvanced Then
+                                             Dim a = CType(f, Global.QuadaVio.QuadaVio.frmAdvanced)
+                                             a.rbPurgeDays.Checked = True
+                                             a.nudPurgeDays.Value = 45
+                                             a.nudCompression.Value = 9
+                                             a.btnOK.PerformClick()
+                                         End If
+                                     End Sub)
+            b.rbCreateBackupSet.Checked = True
+            b.txtBSName.Text = name
+            Click(b.lblNext)
+            Click(b.lblNext)
+            b.rbOnDemand.Checked = True
+            b.ddlStartTime.Text = "12:00"
+            b.ddlAttemptWindow.SelectedItem = "Unlimited"
+            b.btnSAdvanced.PerformClick()
+            Click(b.lblFinish)
+            ProgramFolder.Pump(500)
+            Assert.Equal({"Save Set: Backup Set:" & name & " Saved Successfully"}, w.Messages)
+        End Using
+        Dim id As Integer = CInt(Sql.Scalar("SELECT ID FROM SetNames WHERE [Name] = @p0", name))
+        Assert.Equal(45, CInt(Sql.Scalar("SELECT PurgeDays FROM Schedule WHERE SetNameID = @p0", id)))
+        Assert.Equal(9, CInt(Sql.Scalar("SELECT CompLevel FROM Schedule WHERE SetNameID = @p0", id)))
+    End Sub
 End Class
