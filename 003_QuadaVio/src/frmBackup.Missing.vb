@@ -18,7 +18,8 @@ Partial Public Class frmBackup
 
     ''' <summary>
     ''' Makes "My Computer" with the drives the root of the folder tree, remembers the root for
-    ''' the selections that are loaded later and selects it, so that its drives are listed.
+    ''' the selections that are loaded later, selects it, so that its drives are listed, and adds
+    ''' the nodes of the plug-ins registered under the program's Plugins key.
     ''' </summary>
     Private Sub FolderViewSetup()
         If Me.InvokeRequired Then
@@ -28,5 +29,7 @@ Partial Public Class frmBackup
         Me.folderView.SetSpecialFolderAsRoot(LogicNP.FolderViewControl.SpecialFolders.Drives)
         clsBackup.RootNode = folderView.GetFirstNode.ID
         Me.folderView.SelectNode(Me.folderView.GetFirstNode.Path, True)
+        InitPlugIns()
+        LoadPlugins()
     End Sub
 End Class

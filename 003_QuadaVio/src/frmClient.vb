@@ -203,8 +203,11 @@ Public Class frmClient
     ' Shows the newest line of the client's log while a backup runs.
     Private Sub timerBackupLog_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles timerBackupLog.Tick
         Try
-            Dim lines As String() = File.ReadAllLines(ClientLog.LogFile)
-            If lines.Length > 0 Then lblBackupLog.Text = lines(lines.Length - 1)
+            Using log As New FileStream(ClientLog.LogFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+                log.Seek(Math.Max(0, log.Length - 4096), SeekOrigin.Begin)
+                Dim lines As String() = New StreamReader(log).ReadToEnd().Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                If lines.Length > 0 Then lblBackupLog.Text = lines(lines.Length - 1)
+            End Using
         Catch ex As Exception
         End Try
         If Not BackupRunning() Then timerBackupLog.Enabled = False
@@ -237,9 +240,5 @@ Public Class frmClient
         If dlgFolder.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
         frmModifyDateSetting.lblSourcePath.Text = dlgFolder.SelectedPath
         frmModifyDateSetting.ShowDialog(Me)
-    End Sub
-
-    Private Sub frmClient_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs) Handles Me.FormClosed
-        Application.Exit()
     End Sub
 End Class

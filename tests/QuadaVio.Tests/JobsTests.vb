@@ -35,6 +35,9 @@ Public Class JobsTests
         End Using
         Assert.Equal("runSIM " & name, RbclientArguments())
         Assert.True(client.Timer1.Enabled)
+        Assert.True(client.timerBackupLog.Enabled)
+        client.Timer1.Enabled = False
+        client.timerBackupLog.Enabled = False
     End Sub
 
     <Fact>

@@ -3,6 +3,19 @@ Imports Microsoft.Win32
 Imports TestSupport
 
 <Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+<Assembly: Xunit.TestCollectionOrderer("QuadaVio.Tests.WizardFirst", "QuadaVio.Tests")>
+
+''' <summary>
+''' Runs the wizard's tests before the others: opened in the same process after the other
+''' dialogs have run, the wizard's loading has been seen to stall here.
+''' </summary>
+Public Class WizardFirst
+    Implements Xunit.ITestCollectionOrderer
+
+    Public Function OrderTestCollections(ByVal collections As IEnumerable(Of Xunit.Abstractions.ITestCollection)) As IEnumerable(Of Xunit.Abstractions.ITestCollection) Implements Xunit.ITestCollectionOrderer.OrderTestCollections
+        Return collections.OrderBy(Function(c) If(c.DisplayName.Contains("WizardTests"), 0, 1)).ThenBy(Function(c) c.DisplayName).ToList()
+    End Function
+End Class
 
 ''' <summary>
 ''' What the program needs around it in a test: the catalogue on the SQL Server stand-in, its

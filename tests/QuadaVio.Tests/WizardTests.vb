@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Reflection
 Imports System.Windows.Forms
+Imports Microsoft.Win32
 Imports Xunit
 
 Public Class WizardTests
@@ -14,10 +15,12 @@ Public Class WizardTests
         client.btnBackupSet.PerformClick()
         Dim b = Global.QuadaVio.My.MyProject.Forms.frmBackup
         Dim until As DateTime = DateTime.Now.AddSeconds(30)
-        Do
-            ProgramFolder.Pump(200)
-        Loop Until (b.folderView.GetFirstNode() IsNot Nothing AndAlso Not b.prgLoading.Visible) OrElse DateTime.Now > until
-        ProgramFolder.Pump(500)
+        Using w As New DialogWatcher(Sub(f) f.Close())
+            Do
+                ProgramFolder.Pump(200)
+            Loop Until (b.folderView.GetFirstNode() IsNot Nothing AndAlso Not b.prgLoading.Visible) OrElse DateTime.Now > until
+            ProgramFolder.Pump(500)
+        End Using
         Return b
     End Function
 
@@ -97,10 +100,11 @@ Public Class WizardTests
         Dim client = StartClient()
         Dim b = OpenWizard(client)
         Try
-            b.rbEditBackupSet.Checked = True
-            b.cmbBSName.SelectedIndex = b.cmbBSName.FindStringExact(name)
-            ProgramFolder.Pump(1000)
             Using w As New DialogWatcher() With {.Answer = DialogResult.Yes}
+                b.rbEditBackupSet.Checked = True
+                b.cmbBSName.SelectedIndex = b.cmbBSName.FindStringExact(name)
+                ProgramFolder.Pump(1000)
+                w.Messages.Clear()
                 b.btnCopyToDisk.PerformClick()
                 Assert.StartsWith("Copy-to-Disk: The Path you have choosen for the local backup is:: " & target, w.Messages.Single())
             End Using
@@ -145,5 +149,45 @@ Public Class WizardTests
         Dim id As Integer = CInt(Sql.Scalar("SELECT ID FROM SetNames WHERE [Name] = @p0", name))
         Assert.Equal(45, CInt(Sql.Scalar("SELECT PurgeDays FROM Schedule WHERE SetNameID = @p0", id)))
         Assert.Equal(9, CInt(Sql.Scalar("SELECT CompLevel FROM Schedule WHERE SetNameID = @p0", id)))
+    End Sub
+
+    <Fact>
+    Public Sub SqlServerPluginConnectsAndIsSavedWithTheSet()
+        Registry.LocalMachine.CreateSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Plugins").SetValue("SQLBackupAgent", "SQL Server")
+        Settings.SetValue("OverrideSQL", "True")
+        Dim name As String = "Sql " & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Dim client = StartClient()
+        File.WriteAllText(Path.Combine(AppFolder, "SQLBackupAgent.DLL"), "")
+        Dim b = OpenWizard(client)
+        Using w As New DialogWatcher(Sub(f)
+                                         Dim login = CType(f, Global.QuadaVio.frmSQLServerLogin)
+                                         login.cmbInstances.Text = Sql.DBServer
+                                         login.cmbAuthentication.SelectedIndex = 1
+                                         login.txtUsername.Text = TestSupport.SqlServerStandIn.DBUser
+                                         login.txtPassword.Text = TestSupport.SqlServerStandIn.DBPass
+                                         login.btnConnect.PerformClick()
+                                     End Sub)
+            b.rbCreateBackupSet.Checked = True
+            b.txtBSName.Text = name
+            Click(b.lblNext)
+            b.folderView.SelectNode(b.folderView.GetFirstNode().Path, True)
+            Dim node = b.folderView.SelectChild("SQL Server")
+            Assert.NotNull(node)
+            GetType(TreeView).GetMethod("OnNodeMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(b.folderView, {New TreeNodeMouseClickEventArgs(node, MouseButtons.Left, 1, 0, 0)})
+            ' The stand-in holds no user database, so the server is chosen as a whole.
+            Assert.Equal(Sql.DBServer, Global.QuadaVio.SQLConn.SQLInstanceName)
+            b.folderView.SelectedNode = node
+            b.btnInclude.PerformClick()
+            Click(b.lblNext)
+            b.rbOnDemand.Checked = True
+            b.ddlStartTime.Text = "12:00"
+            b.ddlAttemptWindow.SelectedItem = "Unlimited"
+            Click(b.lblFinish)
+            ProgramFolder.Pump(500)
+            Assert.Equal({"Save Set: Backup Set:" & name & " Saved Successfully"}, w.Messages)
+        End Using
+        Dim id As Integer = CInt(Sql.Scalar("SELECT ID FROM SetNames WHERE [Name] = @p0", name))
+        Assert.Equal(Sql.DBServer, Sql.Scalar("SELECT SQLInstance FROM SetNames WHERE ID = @p0", id))
+        Assert.EndsWith("SQL Server", CStr(Sql.Scalar("SELECT [FileName] FROM BackupSet WHERE SetNameID = @p0 AND FilePath = 'ADDED_PLUGINS'", id)))
     End Sub
 End Class

@@ -1,5 +1,5 @@
 Namespace My
-    ' The application framework starts the program with frmClient as its main window.
+    ' The application framework starts the program with frmClient as its main window; closing it ends the program.
     Partial Friend Class MyApplication
         <Global.System.Diagnostics.DebuggerStepThrough()>
         Public Sub New()
@@ -7,7 +7,7 @@ Namespace My
             Me.IsSingleInstance = False
             Me.EnableVisualStyles = True
             Me.SaveMySettingsOnExit = False
-            Me.ShutdownStyle = Global.Microsoft.VisualBasic.ApplicationServices.ShutdownMode.AfterAllFormsClose
+            Me.ShutdownStyle = Global.Microsoft.VisualBasic.ApplicationServices.ShutdownMode.AfterMainFormCloses
         End Sub
 
         <Global.System.Diagnostics.DebuggerStepThrough()>
