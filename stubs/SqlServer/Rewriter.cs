@@ -120,6 +120,7 @@ sealed class Rewriter
         var nodes = Names(input);
         nodes = Calls(nodes);
         nodes = Top(nodes, statement || (nodes.Count > 0 && nodes[0].Is("SELECT")), out string limit);
+        nodes = Aliases(nodes);
         nodes = Values(nodes);
         nodes = Concatenation(nodes);
         if (limit != null) nodes.Add(Node.Raw("LIMIT " + limit));
@@ -238,6 +239,31 @@ sealed class Rewriter
         r.RemoveRange(at, remove);
         if (percent) return r;
         limit = count.IsGroup ? Emit(count.Kids) : EmitToken(count.Tok);
+        return r;
+    }
+
+    // SELECT t.col: SQLite may name such a column "col:1" when a join holds two of that name (as a RIGHT
+    // JOIN in parentheses does); SQL Server names it col, so the column gets that name as its alias.
+    static List<Node> Aliases(List<Node> n)
+    {
+        if (n.Count < 2 || !n[0].Is("SELECT")) return n;
+        int start = 1;
+        while (start < n.Count && (n[start].Is("DISTINCT") || n[start].Is("ALL"))) start++;
+        int end = start;
+        while (end < n.Count && !(n[end].Is("FROM") || n[end].Is("INTO") || n[end].Is("UNION") || n[end].Is("EXCEPT") || n[end].Is("INTERSECT") || n[end].Is("WHERE") || n[end].Is("GROUP") || n[end].Is("ORDER"))) end++;
+        var r = n.Take(start).ToList();
+        var items = SplitCommas(n.Skip(start).Take(end - start).ToList());
+        for (int i = 0; i < items.Count; i++)
+        {
+            var item = items[i];
+            if (i > 0) r.Add(new Node { Tok = new Token(TK.Op, ",", 0) });
+            r.AddRange(item);
+            bool qualified = item.Count >= 3 && item.Count % 2 == 1;
+            for (int k = 0; qualified && k < item.Count; k++)
+                qualified = k % 2 == 0 ? item[k].Tok != null && item[k].Tok.IsName : item[k].IsOp(".");
+            if (qualified) r.Add(Node.Raw("AS [" + item[item.Count - 1].Tok.Text.Replace("]", "]]") + "]"));
+        }
+        r.AddRange(n.Skip(end));
         return r;
     }
 
