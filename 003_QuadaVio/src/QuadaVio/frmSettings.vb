@@ -96,7 +96,7 @@ Public Class frmSettings
             ' Opened writable because the save and advanced-mode handlers write through root. If
             ' the key does not exist, root is Nothing and the next line throws. The Catch then
             ' skips the database load and lock setup.
-            root = Registry.LocalMachine.OpenSubKey("SOFTWARE\\FennoVik, Inc.\\QuadaVio\\Settings", True)
+            root = Registry.LocalMachine.OpenSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Settings", True)
             ' Trace "True" wins over LogLevel and maps to index 3. Otherwise LogLevel is the
             ' index, and it has to be 0-3 or SelectedIndex throws. Example: LogLevel "2" with
             ' Trace "False" selects index 2. When LogLevel is absent nothing is read and index 0
@@ -166,10 +166,10 @@ Public Class frmSettings
             ' bLocked True means the group is editable and the Admin menu is shown.
             bLocked = root.GetValue("OverrideLocks")
             If bLocked = False Then
-                unlockImage = Image.FromFile(Application.StartupPath & "\Img\Locked.jpg")
+                unlockImage = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\Locked.jpg"))
                 gbLoginInfo.Enabled = False
             Else
-                unlockImage = Image.FromFile(Application.StartupPath & "\Img\UnLocked.jpg")
+                unlockImage = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\UnLocked.jpg"))
                 bLocked = True
                 gbLoginInfo.Enabled = True
                 pbUnLock.Image = unlockImage
@@ -596,7 +596,7 @@ Public Class frmSettings
             Dim res As Windows.Forms.DialogResult = frmL.ShowDialog
             If res = Windows.Forms.DialogResult.OK Then
                 bLocked = True
-                Dim unlockImage As System.Drawing.Image = Image.FromFile(Application.StartupPath & "\Img\UnLocked.jpg")
+                Dim unlockImage As System.Drawing.Image = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\UnLocked.jpg"))
                 btnSaveSettings.Text = GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "btnCancel", "Cancel")
                 mnuAdmin.Visible = True
                 pbUnLock.Image = unlockImage
