@@ -1,3 +1,4 @@
+Imports Microsoft.Win32
 Imports TestSupport
 Imports Xunit
 
@@ -11,6 +12,21 @@ Public Class Catalogue
     Public ReadOnly Server As SqlServerStandIn = SqlServerStandIn.Shared
     Public ReadOnly Folder As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "DBModule.Tests-" & Guid.NewGuid().ToString("N"))).FullName
     Private lastSet As Integer = 100
+
+    ''' <summary>
+    ''' Points the client's settings at this stand-in just before a modDB reads them, as test assemblies
+    ''' that run side by side each point them at their own. The key is spelled as modDB spells it, so
+    ''' that Mono's registry hands both the same cached key.
+    ''' </summary>
+    Public Sub PointSettingsHere()
+        Using key = Registry.LocalMachine.CreateSubKey("SOFTWARE\\FennoVik, Inc.\\QuadaVio\\Settings")
+            key.SetValue("DBType", "1")
+            key.SetValue("DBServer", Server.DBServer)
+            key.SetValue("DBName", SqlServerStandIn.DBName)
+            key.SetValue("DBUser", SqlServerStandIn.DBUser)
+            key.SetValue("DBPass", SqlServerStandIn.DBPass)
+        End Using
+    End Sub
 
     Public Function NewSet() As Long
         Return Threading.Interlocked.Increment(lastSet)

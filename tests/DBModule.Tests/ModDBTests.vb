@@ -11,6 +11,7 @@ Public Class ModDBTests
     End Sub
 
     Private Function Open(setId As Long, Optional extension As String = "x0001") As modDB
+        catalogue.PointSettingsHere()
         Dim db As New modDB()
         db.SessionLog = IO.Path.Combine(catalogue.Folder, "session.log")
         db.SetID = setId
@@ -20,6 +21,7 @@ Public Class ModDBTests
 
     <Fact>
     Public Sub New_OpensTheCatalogueNamedInTheRegistry()
+        catalogue.PointSettingsHere()
         Dim db As New modDB()
         Assert.True(db.IsDBOpen, db.LastError)
         db.CloseDB()
@@ -28,16 +30,15 @@ Public Class ModDBTests
 
     <Fact>
     Public Sub New_WithAccessSettings_FailsAsWithoutTheAccessDriver()
-        ' Spelled as modDB spells it, so that Mono's registry hands both the same cached key.
+        catalogue.PointSettingsHere()
         Using key = Registry.LocalMachine.OpenSubKey("SOFTWARE\\FennoVik, Inc.\\QuadaVio\\Settings", True)
-            Dim dbType = key.GetValue("DBType")
             key.SetValue("DBType", 0)
             Try
                 Dim db As New modDB()
                 Assert.False(db.IsDBOpen)
                 Assert.Contains("no default driver specified in Initialize()", db.LastError)
             Finally
-                key.SetValue("DBType", dbType)
+                key.SetValue("DBType", "1")
             End Try
         End Using
     End Sub
