@@ -22,7 +22,7 @@ Public Class WizardTests
     End Function
 
     <Fact>
-    Public Sub WizardCreatesASetWithItsFolderAndSchedule()
+    Public Sub WizardCreatesASetWithItsFolderAndScheduledTask()
         Dim source As String = Path.Combine(Path.GetTempPath(), "qv-src-" & Guid.NewGuid().ToString("N").Substring(0, 8))
         Directory.CreateDirectory(source)
         File.WriteAllText(Path.Combine(source, "a.txt"), "a")
@@ -37,6 +37,8 @@ Public Class WizardTests
             b.btnInclude.PerformClick()
             Click(b.lblNext)
             b.rbDaily.Checked = True
+            b.ddlStartTime.Text = "21:30"
+            b.ddlAttemptWindow.SelectedItem = "Unlimited"
             b.chkSystem.Checked = True
             Assert.True(b.pnlFinish.Enabled)
             Click(b.lblFinish)
@@ -47,6 +49,65 @@ Public Class WizardTests
         Assert.Equal(0, CInt(Sql.Scalar("SELECT Frequency FROM Schedule WHERE SetNameID = @p0", id)))
         Assert.Equal(2, CInt(Sql.Scalar("SELECT [Status] FROM BackupSet WHERE SetNameID = @p0 AND FilePath = @p1 AND [FileName] = @p2",
                                         id, Path.GetDirectoryName(source), Path.GetFileName(source))))
+        Dim task As String = File.ReadAllText(Path.Combine(TaskFolder, "rb-" & name & ".task"))
+        Assert.Contains("Application=" & AppFolder & "\rbclient.exe", task)
+        Assert.Contains("Parameters=run " & name, task)
+        Assert.Contains("Trigger=21:30 freq=0 ", task)
         Assert.True(client.Visible)
+    End Sub
+
+    <Fact>
+    Public Sub WizardRenamesAndDeletesASet()
+        Dim name As String = NewSet("Rename")
+        NewSet("Other")
+        Dim newName As String = name & " new"
+        Dim client = StartClient()
+        Dim b = OpenWizard(client)
+        b.rbEditBackupSet.Checked = True
+        b.cmbBSName.SelectedIndex = b.cmbBSName.FindStringExact(name)
+        ProgramFolder.Pump(1000)
+        Using w As New DialogWatcher(Sub(f)
+                                         Dim d = CType(f, Global.QuadaVio.QuadaVio.frmEditSetName)
+                                         d.txtSetName.Text = "VMware"
+                                         d.btnApply.PerformClick()
+                                         d.txtSetName.Text = newName
+                                         d.btnApply.PerformClick()
+                                     End Sub)
+            b.btnRename.PerformClick()
+            Assert.Equal({"Backup Set: Reserved Backup Set Name", "Information: Backupset Renamed Successfully"}, w.Messages)
+        End Using
+        Dim id As Integer = CInt(Sql.Scalar("SELECT ID FROM SetNames WHERE [Name] = @p0", newName))
+        b.cmbBSName.SelectedIndex = b.cmbBSName.FindStringExact(newName)
+        ProgramFolder.Pump(1000)
+        Using w As New DialogWatcher() With {.Answer = DialogResult.Yes}
+            b.btnBSDelete.PerformClick()
+            Assert.Equal(2, w.Messages.Count)
+            Assert.StartsWith("Backup Set: Are you sure you want to delete this backup set - " & newName & " ?", w.Messages(0))
+            Assert.Equal("Backup Set: Backup Set - " & newName & " deleted", w.Messages(1))
+        End Using
+        Assert.Equal(0, CInt(Sql.Scalar("SELECT COUNT(*) FROM SetNames WHERE ID = @p0", id)))
+        b.Close()
+    End Sub
+
+    <Fact>
+    Public Sub WizardCopiesASetToDiskThroughTheClient()
+        Dim name As String = NewSet("CopyToDisk")
+        Dim target As String = Path.Combine(Path.GetTempPath(), "qv-c2d")
+        Settings.SetValue("C2DPath", target)
+        Dim client = StartClient()
+        Dim b = OpenWizard(client)
+        Try
+            b.rbEditBackupSet.Checked = True
+            b.cmbBSName.SelectedIndex = b.cmbBSName.FindStringExact(name)
+            ProgramFolder.Pump(1000)
+            Using w As New DialogWatcher() With {.Answer = DialogResult.Yes}
+                b.btnCopyToDisk.PerformClick()
+                Assert.StartsWith("Copy-to-Disk: The Path you have choosen for the local backup is:: " & target, w.Messages.Single())
+            End Using
+            Assert.Equal("runc2d$$" & name & "$$" & target, RbclientArguments())
+        Finally
+            Settings.DeleteValue("C2DPath")
+            b.Close()
+        End Try
     End Sub
 End Class
