@@ -44,7 +44,8 @@ namespace ZalroVel.Tests
 
         private void Start(string arguments)
         {
-            var start = new ProcessStartInfo("mono", "\"" + Path.Combine(SqlServerStandIn.FindRoot(), "out", "rbclient.exe") + "\" " + arguments)
+            // The path as 003 starts it: AppFolder & "\rbclient.exe".
+            var start = new ProcessStartInfo("mono", "\"" + Path.Combine(SqlServerStandIn.FindRoot(), "out") + "\\rbclient.exe\" " + arguments)
             {
                 UseShellExecute = false,
                 RedirectStandardOutput = true,
