@@ -1,10 +1,8 @@
 using System;
 using System.Collections.Generic;
-using System.Data;
 using System.Data.OleDb;
 using System.Data.SqlClient;
 using System.IO;
-using System.Text;
 using Dart.PowerTCP.Ftp;
 
 namespace VelreVel
