@@ -3,7 +3,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Threading;
-using Microsoft.Win32;
+using System.Xml.Linq;
 using TestSupport;
 using Xunit;
 
@@ -13,16 +13,20 @@ namespace ZalroVel.Tests
     /// A backup run as the client starts it: rbclient.exe with the command that 003 sends, on a set
     /// of the catalogue in the SQL Server stand-in, to the backup server stand-in. The window's scan,
     /// transfer session and status steps run; the Jet-only batch catalogues are not here (see the README).
+    /// The client's settings go to a registry of the run's own (MONO_REGISTRY_PATH of the started
+    /// program), so that test runs beside it do not read or change them.
     /// </summary>
     public class RunTests : IDisposable
     {
-        private readonly SqlServerStandIn sql = new SqlServerStandIn();
+        private readonly SqlServerStandIn sql = new SqlServerStandIn(writeSettings: false);
         private readonly BackupServerStandIn server = new BackupServerStandIn();
         private readonly string data;
+        private readonly string registry;
         private Process client;
 
         public RunTests()
         {
+            registry = Path.Combine(sql.Folder, "registry");
             data = Path.Combine(sql.Folder, "data");
             Directory.CreateDirectory(data);
             File.WriteAllText(Path.Combine(data, "a.txt"), "first");
@@ -52,6 +56,19 @@ namespace ZalroVel.Tests
                 RedirectStandardError = true
             };
             start.EnvironmentVariables["MONO_IOMAP"] = "all";
+            start.EnvironmentVariables["MONO_REGISTRY_PATH"] = registry;
+            // SqlClient's integrated-security login under Mono (see SqlServerStandIn.WriteSettings).
+            File.WriteAllText(Path.Combine(sql.Folder, "ntlm-users"), "WORKGROUP:" + SqlServerStandIn.DBUser + ":" + SqlServerStandIn.DBPass + "\n");
+            start.EnvironmentVariables["NTLM_USER_FILE"] = Path.Combine(sql.Folder, "ntlm-users");
+            var settings = new XElement("values",
+                Value("DBType", "1"), Value("DBServer", sql.DBServer), Value("DBName", SqlServerStandIn.DBName),
+                Value("DBUser", SqlServerStandIn.DBUser), Value("DBPass", SqlServerStandIn.DBPass),
+                Value("ClientDB", sql.Folder + "/"), Value("OverrideHS", "True"));
+            foreach (string key in new[] { "software/fennovik, inc./quadavio/settings", "software/wow6432node/fennovik, inc./quadavio/settings" })
+            {
+                Directory.CreateDirectory(Path.Combine(registry, "LocalMachine", key));
+                settings.Save(Path.Combine(registry, "LocalMachine", key, "values.xml"));
+            }
             client = Process.Start(start);
             client.OutputDataReceived += (s, e) => { };
             client.ErrorDataReceived += (s, e) => { };
@@ -72,13 +89,19 @@ namespace ZalroVel.Tests
             throw new TimeoutException("'" + text + "' not in " + file() + ":\n" + content);
         }
 
+        private static XElement Value(string name, string value) =>
+            new XElement("value", new XAttribute("name", name), new XAttribute("type", "string"), value);
+
+        /// <summary>The session's backup log, which the run names in its NP_BackupLog setting.</summary>
         private string BackupLog()
         {
-            using (var key = Registry.LocalMachine.OpenSubKey(SqlServerStandIn.SettingsKey))
+            string values = Path.Combine(registry, "LocalMachine", "software/fennovik, inc./quadavio/settings", "values.xml");
+            try
             {
-                string name = key?.GetValue("NP_BackupLog") as string;
+                string name = XDocument.Load(values).Root.Elements("value").Where(v => (string)v.Attribute("name") == "NP_BackupLog").Select(v => v.Value).FirstOrDefault();
                 return string.IsNullOrEmpty(name) ? null : Path.Combine(sql.Folder, name);
             }
+            catch (Exception) { return null; }
         }
 
         private static void KillTree(int pid)
@@ -95,7 +118,6 @@ namespace ZalroVel.Tests
         [Fact]
         public void RunOfASetScansItsFilesAndCompletes()
         {
-            using (var key = Registry.LocalMachine.CreateSubKey(SqlServerStandIn.SettingsKey)) key.SetValue("NP_BackupLog", "");
             Start("run Daily");
 
             string log = WaitFor(BackupLog, "BACKUP * Daily * COMPLETED");
@@ -131,7 +153,6 @@ namespace ZalroVel.Tests
         {
             string target = Path.Combine(sql.Folder, "disk");
             Directory.CreateDirectory(target);
-            using (var key = Registry.LocalMachine.CreateSubKey(SqlServerStandIn.SettingsKey)) key.SetValue("NP_BackupLog", "");
             Start("runc2d$$Daily$$" + target);
 
             string log = WaitFor(BackupLog, "Copy-to-Disk Path");
