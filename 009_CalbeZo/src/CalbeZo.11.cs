@@ -1,9 +1,7 @@
 using System;
 using System.Data;
-using System.Windows.Forms;
 using System.Data.OleDb;
 using System.IO;
-using System.Xml.XPath;
 
 namespace CalbeZo
 {

@@ -1,5 +1,4 @@
 using System;
-using System.Text;
 
 using Restore.UIControls;
 
@@ -9,8 +8,6 @@ using System.Data;
 using System.IO;
 using System.Data.OleDb;
 //Database Tables of connects to the SQL Databases
-using System.Xml.Serialization;
-using Microsoft.Experimental.IO;
 
 namespace CalbeZo
 {

@@ -1,7 +1,5 @@
 using System;
-using System.Data;
 using Microsoft.Win32;
-using System.ServiceProcess;
 using System.IO;
 using Restore.UIControls;
 

@@ -2,7 +2,6 @@ using System;
 using System.Data;
 using System.Data.SqlClient;
 using System.Collections;
-using System.Text;
 using System.Windows.Forms;
 using System.Data.OleDb;
 namespace CalbeZo

@@ -1,20 +1,10 @@
-using System.Linq;
-using System.Text;
 
 namespace CalbeZo
 {
     using System;
     using System.IO;
-    using System.Windows.Forms;
-    using Microsoft.Win32;
-    using System.Security.AccessControl;
-    using System.Security.Principal;
     using Restore.UIControls;
     using System.Data.SqlClient;
-    using System.Security.Cryptography;
-    using Dart.PowerTCP.Ftp;
-    using Microsoft.Experimental.IO;
-    using Microsoft.Win32.SafeHandles;
 
     public partial class calbeZo : System.Windows.Forms.Form
     {

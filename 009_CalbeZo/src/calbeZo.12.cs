@@ -1,5 +1,4 @@
 using System;
-using Dart.PowerTCP.Ftp;
 
 namespace CalbeZo
 {

@@ -1,6 +1,5 @@
 using System;
 using System.Data.OleDb;
-using System.Windows;
 using System.Windows.Forms;
 using Restore.UIControls;
 namespace CalbeZo

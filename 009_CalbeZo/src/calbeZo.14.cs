@@ -1,6 +1,5 @@
 using System;
 using System.Data;
-using System.Text;
 using System.Windows.Forms;
 using System.Data.SqlClient;
 using Restore.UIControls;

@@ -1,14 +1,9 @@
 using cRestore = Restore.UIControls.cRestore;
 using Manager = Restore.UIControls.Manager;
 using System;
-using System.Text;
-using System.Windows.Forms;
 using System.Data;
 using System.Data.SqlClient;
 using System.IO;
-using Microsoft.Experimental.IO;
-using System.Data.SqlTypes;
-using System.Security.Cryptography;
 
 namespace CalbeZo
 {

@@ -1,10 +1,7 @@
 using System;
 using System.Data;
 using System.Data.SqlClient;
-using System.Windows.Forms;
 using System.IO;
-using System.Collections;
-using System.Net.NetworkInformation;
 using Restore.UIControls;
 
 namespace CalbeZo

@@ -1,9 +1,7 @@
 using System;
 using System.Collections;
-using System.Linq;
 using System.Windows.Forms;
 
-using System.Data;
 using System.Data.OleDb;
 
 using Restore.UIControls;

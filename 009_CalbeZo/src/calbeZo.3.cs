@@ -1,16 +1,10 @@
 using System;
 using System.Collections;
-using System.Drawing;
 using System.IO;
 using System.Windows.Forms;
 using Restore.UIControls;
-using System.ComponentModel.Design;
-using Microsoft.Experimental.IO;
 using System.Data.OleDb;
 using System.Data.SqlClient;
-using System.Net.Sockets;
-using System.Security.Cryptography;
-using System.Drawing.Drawing2D;
 
 namespace CalbeZo
 {

@@ -1,8 +1,6 @@
 using System;
 using System.Data;
-using System.Security;
 using System.Windows.Forms;
-using Microsoft.Experimental.IO;
 using System.Data.SqlClient;
 using Restore.UIControls;
 

@@ -1,7 +1,5 @@
 using System;
 using System.Data;
-using System.Windows.Forms;
-using System.Timers;
 using System.IO;
 using System.Data.SqlClient;
 using Restore.UIControls;

@@ -6,7 +6,6 @@ using System.Data.OleDb;
 using Restore.UIControls;
 
 
-using Microsoft.Win32;
 
 
 namespace CalbeZo

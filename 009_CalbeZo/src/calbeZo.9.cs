@@ -1,13 +1,3 @@
-using System.Windows.Forms;
-using System.Data;
-using System.Data.OleDb;
-using System.Data.SqlClient;
-using System.Drawing.Design;
-using System.IO;
-using System.Drawing.Printing;
-using System.Globalization;
-using System.Resources;
-using Microsoft.Experimental.IO;
 using Restore.UIControls;
 
 
