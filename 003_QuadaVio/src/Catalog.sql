@@ -47,8 +47,8 @@ CREATE TABLE [Catalog] (
     StoreName NVARCHAR(MAX) NULL,
     LongPathID INT NULL,
     LPathID INT NULL DEFAULT 0,
-    OrigSize BIGINT NULL,
-    PrepSize BIGINT NULL,
+    OrigSize FLOAT NULL,
+    PrepSize FLOAT NULL,
     PrepResult INT NULL DEFAULT 0,
     TrfResult INT NULL DEFAULT 0,
     EncryptMethod INT NULL,
@@ -230,7 +230,8 @@ CREATE TABLE Schedule (
     NETReady NVARCHAR(50) NULL,
     WindowsUserName NVARCHAR(255) NULL,
     WindowsPassword NVARCHAR(255) NULL,
-    Permanent NVARCHAR(10) NULL
+    Permanent NVARCHAR(10) NULL,
+    BackupLocation NVARCHAR(10) NULL
 )
 GO
 

@@ -68,6 +68,7 @@ sealed class Session : IDisposable
     readonly sqlite3 db;
     int tranCount;
     bool noCount;
+    readonly HashSet<string> savepoints = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
     long rowCount;
     public long TransactionId { get; private set; }
     public bool LastEndWasCommit { get; private set; }
@@ -138,6 +139,7 @@ sealed class Session : IDisposable
         if (--tranCount == 0)
         {
             Exec("COMMIT");
+            savepoints.Clear();
             LastEndWasCommit = true;
             TransactionId = 0;
         }
@@ -148,6 +150,7 @@ sealed class Session : IDisposable
         if (tranCount == 0) throw new SqlError(3903, "The ROLLBACK TRANSACTION request has no corresponding BEGIN TRANSACTION.");
         if (savepoint != null) { Exec("ROLLBACK TO [" + savepoint + "]"); return; }
         Exec("ROLLBACK");
+        savepoints.Clear();
         tranCount = 0;
         LastEndWasCommit = false;
         TransactionId = 0;
@@ -237,26 +240,51 @@ sealed class Session : IDisposable
             case "INSERT": Insert(t, scope, sink); return;
             case "UPDATE": case "DELETE": case "MERGE":
                 {
-                    string sql = kind == "UPDATE" ? UpdateFrom(t, rw) : kind == "DELETE" ? DeleteFrom(t, rw) : null;
+                    string sql = kind == "UPDATE" ? UpdateFrom(t, rw) ?? UpdateView(t, rw, scope) : kind == "DELETE" ? DeleteFrom(t, rw) : null;
                     var r = Run(sql ?? (kind == "UPDATE" ? rw.Sql(Unqualified(Rewriter.Tree(t))) : rw.Sql(t)), scope);
                     Count(r.Changes, scope, sink);
+                    return;
+                }
+            case "WITH":
+                {
+                    // A common table expression before SELECT, INSERT, UPDATE or DELETE.
+                    var r = Run(rw.Sql(t), scope);
+                    if (r.Names.Length == 0) { Count(r.Changes, scope, sink); return; }
+                    rowCount = r.Rows.Count;
+                    var columns = Columns(r);
+                    sink.ResultSet(columns.Item1, columns.Item2, scope.InProc, !noCount);
                     return;
                 }
             case "SET": SetStatement(t, scope); return;
             case "DECLARE": Declare(t, scope); return;
             case "EXEC": case "EXECUTE": ExecStatement(t, scope, sink, null); return;
             case "CREATE": Create(t, scope, sink); return;
-            case "ALTER": AlterTable(t, scope); sink.Done(null, scope.InProc); return;
+            case "ALTER":
+                if (t.Count > 2 && t[1].Is("VIEW"))
+                {
+                    // ALTER VIEW: the view is made anew under the same name.
+                    string view = PlainName(t[2].Text);
+                    if ((long)Run("SELECT COUNT(*) FROM sqlite_master WHERE type = 'view' AND name = @n COLLATE NOCASE", Values(("@n", view))).Rows[0][0] == 0)
+                        throw new SqlError(208, "Invalid object name '" + view + "'.");
+                    Run("DROP VIEW [" + view + "]", scope);
+                    Create(new List<Token> { new Token(TK.Word, "CREATE", 0) }.Concat(t.Skip(1)).ToList(), scope, sink);
+                    return;
+                }
+                AlterTable(t, scope); sink.Done(null, scope.InProc); return;
             case "DROP": Drop(t, scope); sink.Done(null, scope.InProc); return;
             case "BEGIN":
                 BeginTransaction();
                 return;
             case "COMMIT": Commit(); return;
             case "ROLLBACK":
-                Rollback(t.Count > 2 && !t[2].IsOp(";") && !t[1].Is("WORK") ? t[2].Text : null);
-                return;
+                {
+                    // ROLLBACK TRAN name undoes to a savepoint of that name, else the whole transaction.
+                    string name = t.Count > 2 && !t[1].Is("WORK") ? t[2].Text : null;
+                    Rollback(name != null && savepoints.Contains(name) ? name : null);
+                    return;
+                }
             case "SAVE":
-                if (t.Count > 2) Exec("SAVEPOINT [" + t[2].Text + "]");
+                if (t.Count > 2) { Exec("SAVEPOINT [" + t[2].Text + "]"); savepoints.Add(t[2].Text); }
                 return;
             case "PRINT":
                 sink.Info(Functions.Text(Scalar("SELECT " + rw.Sql(t.Skip(1).ToList()), scope)) ?? "");
@@ -266,6 +294,9 @@ sealed class Session : IDisposable
                     var nodes = Rewriter.Tree(t.Skip(1).ToList());
                     var args = Rewriter.SplitCommas(nodes.Count > 0 && nodes[0].IsParen ? nodes[0].Kids : nodes);
                     string message = Functions.Text(Scalar("SELECT " + rw.Sql(args[0]), scope)) ?? "";
+                    // %d, %i, %s and %u take the arguments after severity and state.
+                    int next = 3;
+                    message = Regex.Replace(message, "%[-+ 0#]*[0-9]*[disuxX]", m => next < args.Count ? Functions.Text(Scalar("SELECT " + rw.Sql(args[next++]), scope)) ?? "(null)" : m.Value);
                     int severity = args.Count > 1 ? Convert.ToInt32(Scalar("SELECT " + rw.Sql(args[1]), scope)) : 16;
                     if (severity >= 11) throw new SqlError(50000, message, (byte)Math.Min(severity, 16));
                     sink.Info(message);
@@ -283,6 +314,8 @@ sealed class Session : IDisposable
                 if (tranCount == 0) Run("PRAGMA wal_checkpoint(PASSIVE)", scope);
                 return;
             case "DBCC": Dbcc(t, scope, sink); return;
+            case "BACKUP": Backup(t, scope, sink); return;
+            case "RESTORE": Restore(t, scope, sink); return;
             case "TRUNCATE":
                 Run("DELETE FROM " + rw.Sql(t.Skip(2).ToList()), scope);
                 return;
@@ -313,6 +346,111 @@ sealed class Session : IDisposable
                 }
         }
         throw new SqlError(2526, "Incorrect DBCC statement. Check the documentation for the correct DBCC syntax and options.");
+    }
+
+    // BACKUP DATABASE/LOG name TO DISK = file: a copy of the SQLite database (VACUUM INTO) that carries its
+    // backup header; log sequence numbers count the backups, so a differential names its full backup's.
+    void Backup(List<Token> t, Scope scope, IResultSink sink)
+    {
+        var nodes = Rewriter.Tree(t);
+        int to = nodes.FindIndex(n => n.Is("TO"));
+        if (nodes.Count < 4 || !(nodes[1].Is("DATABASE") || nodes[1].Is("LOG")) || to < 0 || to + 3 >= nodes.Count || !nodes[to + 1].Is("DISK"))
+            throw new SqlError(102, "Incorrect syntax near 'BACKUP'.");
+        string database = PlainName(nodes[2].Tok.Kind == TK.Var ? Functions.Text(scope.Get(nodes[2].Tok.Text)) : nodes[2].Tok.Text);
+        if (!database.Equals(DatabaseName, StringComparison.OrdinalIgnoreCase))
+            throw new SqlError(911, "Database '" + database + "' does not exist. Make sure that the name is entered correctly.");
+        if (tranCount > 0) throw new SqlError(3021, "Cannot perform a backup or restore operation within a transaction.");
+        int with = nodes.FindIndex(to, n => n.Is("WITH"));
+        var rw = new Rewriter(this, scope);
+        string file = Functions.Text(Scalar("SELECT " + rw.Sql(nodes.Skip(to + 3).Take((with < 0 ? nodes.Count : with) - to - 3).ToList()), scope));
+        bool differential = with > 0 && nodes.Skip(with).Any(n => n.Is("DIFFERENTIAL"));
+        int type = nodes[1].Is("LOG") ? 2 : differential ? 5 : 1;
+        var started = DateTime.Now;
+        Run("CREATE TABLE IF NOT EXISTS main.__backups (lsn INTEGER PRIMARY KEY AUTOINCREMENT, type INTEGER, file TEXT, date TEXT)", scope);
+        var lastFull = Run("SELECT MAX(lsn) FROM main.__backups WHERE type = 1", scope).Rows[0][0];
+        Run("INSERT INTO main.__backups (type, file, date) VALUES (@t, @f, @d)", Values(("@t", (long)type), ("@f", file), ("@d", Functions.Iso(started))));
+        long lsn = raw.sqlite3_last_insert_rowid(db);
+        if (File.Exists(file)) File.Delete(file);
+        Run("VACUUM INTO @f", Values(("@f", file)));
+        using (var copy = new SqliteConnection("Data Source=" + file + ";Pooling=False"))
+        {
+            copy.Open();
+            using var cmd = copy.CreateCommand();
+            cmd.CommandText = "DROP TABLE IF EXISTS __backup_header; CREATE TABLE __backup_header (BackupType INTEGER, DatabaseName TEXT, BackupStartDate TEXT, BackupFinishDate TEXT, FirstLSN INTEGER, LastLSN INTEGER, CheckpointLSN INTEGER, DatabaseBackupLSN INTEGER);" +
+                "INSERT INTO __backup_header VALUES (@t, @n, @s, @e, @l, @l + 1, @l, @b)";
+            cmd.Parameters.AddWithValue("@t", type);
+            cmd.Parameters.AddWithValue("@n", DatabaseName);
+            cmd.Parameters.AddWithValue("@s", Functions.Iso(started));
+            cmd.Parameters.AddWithValue("@e", Functions.Iso(DateTime.Now));
+            cmd.Parameters.AddWithValue("@l", lsn * 1000);
+            cmd.Parameters.AddWithValue("@b", lastFull is long full ? full * 1000 : 0L);
+            cmd.ExecuteNonQuery();
+        }
+        long pages = new FileInfo(file).Length / 4096;
+        sink.Info("Processed " + pages + " pages for database '" + DatabaseName + "', file '" + DatabaseName + "' on file 1.");
+    }
+
+    // RESTORE VERIFYONLY / HEADERONLY / FILELISTONLY FROM DISK = file read a backup that BACKUP wrote.
+    void Restore(List<Token> t, Scope scope, IResultSink sink)
+    {
+        var nodes = Rewriter.Tree(t);
+        int from = nodes.FindIndex(n => n.Is("FROM"));
+        if (nodes.Count < 2 || from < 0 || from + 3 >= nodes.Count || !nodes[from + 1].Is("DISK")) throw new SqlError(102, "Incorrect syntax near 'RESTORE'.");
+        string what = nodes[1].Tok.Upper;
+        if (what == "DATABASE" || what == "LOG") throw new SqlError(3101, "Exclusive access could not be obtained because the database is in use.");
+        int with = nodes.FindIndex(from, n => n.Is("WITH"));
+        var rw = new Rewriter(this, scope);
+        string file = Functions.Text(Scalar("SELECT " + rw.Sql(nodes.Skip(from + 3).Take((with < 0 ? nodes.Count : with) - from - 3).ToList()), scope));
+        var header = new List<object[]>();
+        try
+        {
+            if (!File.Exists(file)) throw new IOException();
+            using var copy = new SqliteConnection("Data Source=" + file + ";Mode=ReadOnly;Pooling=False");
+            copy.Open();
+            using var cmd = copy.CreateCommand();
+            cmd.CommandText = "PRAGMA integrity_check";
+            if (!"ok".Equals(cmd.ExecuteScalar())) throw new IOException();
+            cmd.CommandText = "SELECT BackupType, DatabaseName, BackupStartDate, BackupFinishDate, FirstLSN, LastLSN, CheckpointLSN, DatabaseBackupLSN FROM __backup_header";
+            using var reader = cmd.ExecuteReader();
+            while (reader.Read())
+            {
+                var row = new object[8];
+                reader.GetValues(row);
+                header.Add(row);
+            }
+        }
+        catch (Exception e) when (e is IOException || e is SqliteException || e is UnauthorizedAccessException)
+        {
+            throw new SqlError(3201, "Cannot open backup device '" + file + "'. Operating system error 2(The system cannot find the file specified.).");
+        }
+        if (header.Count == 0) throw new SqlError(3241, "The media family on device '" + file + "' is incorrectly formed. SQL Server cannot process this media family.");
+        switch (what)
+        {
+            case "VERIFYONLY":
+                sink.Info("The backup set on file 1 is valid.");
+                return;
+            case "HEADERONLY":
+                {
+                    var columns = new List<ColumnInfo>
+                    {
+                        new ColumnInfo("BackupName", ColKind.NVarChar), new ColumnInfo("BackupType", ColKind.SmallInt), new ColumnInfo("DatabaseName", ColKind.NVarChar),
+                        new ColumnInfo("BackupStartDate", ColKind.DateTime), new ColumnInfo("BackupFinishDate", ColKind.DateTime),
+                        new ColumnInfo("FirstLSN", ColKind.Decimal) { Precision = 25 }, new ColumnInfo("LastLSN", ColKind.Decimal) { Precision = 25 },
+                        new ColumnInfo("CheckpointLSN", ColKind.Decimal) { Precision = 25 }, new ColumnInfo("DatabaseBackupLSN", ColKind.Decimal) { Precision = 25 },
+                        new ColumnInfo("Position", ColKind.SmallInt),
+                    };
+                    var rows = header.Select(h => new object[] { null, h[0], h[1], Functions.ParseDate(h[2]), Functions.ParseDate(h[3]), h[4], h[5], h[6], h[7], 1L }).ToList();
+                    sink.ResultSet(columns, rows, scope.InProc, !noCount);
+                    return;
+                }
+            case "FILELISTONLY":
+                {
+                    var columns = new List<ColumnInfo> { new ColumnInfo("LogicalName", ColKind.NVarChar), new ColumnInfo("PhysicalName", ColKind.NVarChar), new ColumnInfo("Type", ColKind.NVarChar), new ColumnInfo("Size", ColKind.BigInt) };
+                    sink.ResultSet(columns, new List<object[]> { new object[] { (string)header[0][1], file, "D", new FileInfo(file).Length } }, scope.InProc, !noCount);
+                    return;
+                }
+        }
+        throw new SqlError(102, "Incorrect syntax near '" + what + "'.");
     }
 
     void Count(long changes, Scope scope, IResultSink sink)
@@ -386,8 +524,33 @@ sealed class Session : IDisposable
         }
         var result = Run(rw.Sql(nodes), scope);
         rowCount = result.Rows.Count;
+        AggregateTypes(nodes, listStart, from, rw, result);
         var columns = Columns(result);
         sink.ResultSet(columns.Item1, columns.Item2, scope.InProc, !noCount);
+    }
+
+    // SUM, MAX and MIN of a column answer in the column's type, as in SQL Server (SQLite declares no type for them).
+    void AggregateTypes(List<Node> nodes, int listStart, int from, Rewriter rw, RawResult result)
+    {
+        if (from < 0) return;
+        var items = Rewriter.SplitCommas(nodes.Skip(listStart).Take(from - listStart).ToList());
+        if (items.Count != result.DeclTypes.Length) return;
+        for (int i = 0; i < items.Count; i++)
+        {
+            var item = items[i];
+            if (result.DeclTypes[i] != null || item.Count < 2 || !(item[0].Is("SUM") || item[0].Is("MAX") || item[0].Is("MIN")) || !item[1].IsParen) continue;
+            var arg = item[1].Kids;
+            bool column = arg.Count == 1 && arg[0].Tok != null && arg[0].Tok.IsName || arg.Count == 3 && arg[1].IsOp(".");
+            if (!column) continue;
+            string probe = rw.Sql(new List<Node> { new Node { Tok = new Token(TK.Word, "SELECT", 0) } }.Concat(arg).Concat(nodes.Skip(from)).ToList());
+            if (raw.sqlite3_prepare_v2(db, probe, out sqlite3_stmt stmt) != raw.SQLITE_OK) continue;
+            using (stmt)
+            {
+                string decl = raw.sqlite3_column_decltype(stmt, 0).utf8_to_string();
+                if (decl != null && item[0].Is("SUM") && Regex.IsMatch(decl, "^(tiny|small)int", RegexOptions.IgnoreCase)) decl = "int";
+                result.DeclTypes[i] = decl == "INTEGER" ? "int" : decl;
+            }
+        }
     }
 
     // INSERT … VALUES / SELECT, and INSERT … EXEC (the procedure's first result set is inserted).
@@ -451,6 +614,53 @@ sealed class Session : IDisposable
             sets.Add("[" + column.Text + "] = (SELECT " + rw.Sql(item.Skip(eq + 1).ToList()) + " FROM " + source + " WHERE " + Rewriter.EmitToken(target) + ".rowid = __t.rowid" + filter + " LIMIT 1)");
         }
         return "UPDATE [" + table + "] AS __t SET " + string.Join(", ", sets) + " WHERE __t.rowid IN (SELECT " + Rewriter.EmitToken(target) + ".rowid FROM " + source + (whereNodes.Count > 0 ? " WHERE " + rw.Sql(whereNodes) : "") + ")";
+    }
+
+    // UPDATE view SET col = … WHERE …: as SQL Server does for a view over one table, the change goes to the
+    // table that the columns come from, for the rows whose key the view shows.
+    string UpdateView(List<Token> t, Rewriter rw, Scope scope)
+    {
+        if (t.Count < 4 || !t[1].IsName) return null;
+        string view = PlainName(t[1].Text);
+        if ((long)Run("SELECT COUNT(*) FROM sqlite_master WHERE type = 'view' AND name = @n COLLATE NOCASE", Values(("@n", view))).Rows[0][0] == 0) return null;
+        var nodes = Unqualified(Rewriter.Tree(t));
+        int set = nodes.FindIndex(n => n.Is("SET"));
+        int where = nodes.FindIndex(n => n.Is("WHERE"));
+        if (set != 2) return null;
+        var origins = Origins(view);
+        string table = null;
+        var sets = new List<string>();
+        foreach (var item in Rewriter.SplitCommas(nodes.Skip(3).Take((where < 0 ? nodes.Count : where) - 3).ToList()))
+        {
+            if (item.Count < 3 || !item[1].IsOp("=") || !origins.TryGetValue(item[0].Tok.Text, out var origin))
+                throw new SqlError(4406, "Update or insert of view or function '" + view + "' failed because it contains a derived or constant field.");
+            if (table != null && !table.Equals(origin.Item1, StringComparison.OrdinalIgnoreCase))
+                throw new SqlError(4405, "View or function '" + view + "' is not updatable because the modification affects multiple base tables.");
+            table = origin.Item1;
+            sets.Add("[" + origin.Item2 + "] = " + rw.Sql(item.Skip(2).ToList()));
+        }
+        var key = Run("SELECT name FROM pragma_table_info(@t) WHERE pk = 1", Values(("@t", table)));
+        string keyColumn = key.Rows.Count == 1 ? (string)key.Rows[0][0] : null;
+        string shown = keyColumn == null ? null : origins.FirstOrDefault(o => o.Value.Item1.Equals(table, StringComparison.OrdinalIgnoreCase) && o.Value.Item2.Equals(keyColumn, StringComparison.OrdinalIgnoreCase)).Key;
+        if (shown == null) throw new SqlError(4405, "View or function '" + view + "' is not updatable because it does not show the key of '" + table + "'.");
+        return "UPDATE [" + table + "] SET " + string.Join(", ", sets) + " WHERE [" + keyColumn + "] IN (SELECT [" + shown + "] FROM [" + view + "]" + (where < 0 ? "" : " WHERE " + rw.Sql(nodes.Skip(where + 1).ToList())) + ")";
+    }
+
+    // The table and column that each column of a view comes from.
+    Dictionary<string, (string, string)> Origins(string view)
+    {
+        var map = new Dictionary<string, (string, string)>(StringComparer.OrdinalIgnoreCase);
+        if (raw.sqlite3_prepare_v2(db, "SELECT * FROM [" + view + "]", out sqlite3_stmt stmt) != raw.SQLITE_OK) throw Map(raw.sqlite3_errmsg(db).utf8_to_string(), view);
+        using (stmt)
+        {
+            for (int i = 0; i < raw.sqlite3_column_count(stmt); i++)
+            {
+                string table = raw.sqlite3_column_table_name(stmt, i).utf8_to_string(), column = raw.sqlite3_column_origin_name(stmt, i).utf8_to_string();
+                string name = raw.sqlite3_column_name(stmt, i).utf8_to_string();
+                if (table != null && column != null && !map.ContainsKey(name)) map[name] = (table, column);
+            }
+        }
+        return map;
     }
 
     // UPDATE t SET t.col = …: SQLite names the column alone.
@@ -797,7 +1007,7 @@ sealed class Session : IDisposable
                 type += "(" + Rewriter.Emit(item[2].Kids).Replace(" ", "").Replace("max", "1073741823", StringComparison.OrdinalIgnoreCase) + ")";
                 k = 3;
             }
-            var rest = item.Skip(k).ToList();
+            var rest = Defaults(item.Skip(k).ToList());
             int collate = rest.FindIndex(n => n.Is("COLLATE"));
             if (collate >= 0) rest.RemoveRange(collate, 2);
             string def = column + " " + type + (rest.Count > 0 ? " " + rw.Sql(rest) : "");
@@ -806,6 +1016,19 @@ sealed class Session : IDisposable
         }
         Run("CREATE " + (temp ? "TEMP " : "") + "TABLE " + name + " (" + string.Join(", ", defs) + ")", scope);
         Normalizers(name.Trim('[', ']'), temp);
+    }
+
+    // DEFAULT GETDATE(): SQLite takes a function as a default only in parentheses.
+    static List<Node> Defaults(List<Node> item)
+    {
+        var r = new List<Node>(item);
+        for (int i = 0; i + 2 < r.Count; i++)
+        {
+            if (!r[i].Is("DEFAULT") || r[i + 1].Tok == null || r[i + 1].Tok.Kind != TK.Word || !r[i + 2].IsParen) continue;
+            r[i + 1] = new Node { Kids = new List<Node> { r[i + 1], r[i + 2] }, Open = "(", Close = ")" };
+            r.RemoveAt(i + 2);
+        }
+        return r;
     }
 
     // Leaves out what SQLite does not read: CLUSTERED, ASC/DESC in keys, WITH (options), ON [filegroup], ROWGUIDCOL.
@@ -870,7 +1093,7 @@ sealed class Session : IDisposable
                 string type = list.Count > 1 ? list[1].Tok.Text : "";
                 int j = 2;
                 if (list.Count > 2 && list[2].IsParen) { type += "(" + Rewriter.Emit(list[2].Kids).Replace(" ", "").Replace("max", "1073741823", StringComparison.OrdinalIgnoreCase) + ")"; j = 3; }
-                var rest = list.Skip(j).ToList();
+                var rest = Defaults(list.Skip(j).ToList());
                 string def = Rewriter.EmitToken(list[0].Tok) + " " + type + (rest.Count > 0 ? " " + rw.Sql(rest) : "") + (CharType.IsMatch(type) ? " COLLATE NOCASE" : "");
                 try { Run("ALTER TABLE [" + table + "] ADD COLUMN " + def, scope); }
                 catch (SqlError e) when (e.Number == 2705) { throw new SqlError(2705, "Column names in each table must be unique. Column name '" + list[0].Tok.Text + "' in table '" + table + "' is specified more than once."); }
@@ -1018,6 +1241,9 @@ sealed class Session : IDisposable
         if ((m = Regex.Match(message, @"NOT NULL constraint failed: (\w+)\.(\w+)")).Success) return new SqlError(515, "Cannot insert the value NULL into column '" + m.Groups[2].Value + "', table 'dbo." + m.Groups[1].Value + "'; column does not allow nulls. INSERT fails.");
         if ((m = Regex.Match(message, "near \"(.*)\": syntax error")).Success) return new SqlError(102, "Incorrect syntax near '" + m.Groups[1].Value + "'.");
         if ((m = Regex.Match(message, @"no such function: (\w+)")).Success) return new SqlError(195, "'" + m.Groups[1].Value + "' is not a recognized built-in function name.");
+        if (message.StartsWith("Conversion failed when converting date")) return new SqlError(241, message);
+        if (message.StartsWith("Conversion failed")) return new SqlError(245, message);
+        if (message.StartsWith("Invalid length parameter")) return new SqlError(536, message);
         if (message.Contains("duplicate column name")) return new SqlError(2705, message);
         if (message.Contains("database is locked") || message.Contains("busy")) return new SqlError(1222, "Lock request time out period exceeded.");
         return new SqlError(50000, message);
@@ -1032,7 +1258,7 @@ sealed class Session : IDisposable
         for (int i = 0; i < r.Names.Length; i++)
         {
             string name = r.Names[i] ?? "";
-            if (r.DeclTypes[i] == null && Regex.IsMatch(name, @"[()'+*/,]|^\s*$|^-?\d")) name = "";
+            if (Regex.IsMatch(name, @"[()'+*/,]|^\s*$|^-?\d")) name = ""; // an expression without alias has no name
             var col = new ColumnInfo(name, Kind(r.DeclTypes[i], r.Rows, i, out byte scale));
             col.Scale = scale;
             col.Identity = r.DeclTypes[i] == "INTEGER"; // the stand-in writes IDENTITY columns as INTEGER PRIMARY KEY AUTOINCREMENT
@@ -1119,8 +1345,13 @@ sealed class Session : IDisposable
                     return v is long ? v : null;
                 case ColKind.Bit: return v is string bs ? (bs.Equals("true", StringComparison.OrdinalIgnoreCase) || bs == "1" ? 1L : 0L) : v is byte[] ? null : v;
                 case ColKind.Float: case ColKind.Real: case ColKind.Money: case ColKind.Decimal:
-                    if (v is string fs) return double.TryParse(fs, NumberStyles.Float, CultureInfo.InvariantCulture, out double f) ? f : null;
-                    return v is byte[] ? null : v;
+                    {
+                        double f = v is string fs ? (double.TryParse(fs, NumberStyles.Float, CultureInfo.InvariantCulture, out double parsed) ? parsed : double.NaN)
+                                 : v is byte[] ? double.NaN : Convert.ToDouble(v, CultureInfo.InvariantCulture);
+                        if (double.IsNaN(f) || double.IsInfinity(f)) return null;
+                        if ((c.Kind == ColKind.Money || c.Kind == ColKind.Decimal) && Math.Abs(f) > 7.9e27) return null;
+                        return v is long ? v : f;
+                    }
                 case ColKind.DateTime: return Functions.ParseDate(v);
                 case ColKind.Guid: return Guid.TryParse(Functions.Text(v), out var g) ? g : null;
                 case ColKind.VarBinary: case ColKind.VarBinaryMax: return v as byte[] ?? Encoding.Unicode.GetBytes(Functions.Text(v));
