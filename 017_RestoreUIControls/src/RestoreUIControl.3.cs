@@ -196,8 +196,8 @@ namespace Restore.UIControls
 			try
 			{
 				// An empty machine name opens the local machine's hive.
-				RegistryKey regKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
-				RegistryKey rbSettings = regKey.OpenSubKey(@"Software\Quantum Tech, Inc.\QuadaVio\Settings");
+				RegistryKey regKey = Microsoft.Win32.Registry.LocalMachine;
+				RegistryKey rbSettings = regKey.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
 
 				try
 				{
@@ -233,8 +233,8 @@ namespace Restore.UIControls
 			string strReturn = null;
 			try
 			{
-				RegistryKey regKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
-				RegistryKey rbSettings = regKey.OpenSubKey(@"Software\Quantum Tech, Inc.\QuadaVio\Settings");
+				RegistryKey regKey = Microsoft.Win32.Registry.LocalMachine;
+				RegistryKey rbSettings = regKey.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
 
 				try
 				{
@@ -261,8 +261,8 @@ namespace Restore.UIControls
 		{
 			try
 			{
-				RegistryKey regKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
-				RegistryKey rbSettings = regKey.OpenSubKey(@"Software\Quantum Tech, Inc.\QuadaVio\Plugins\Exchange Server");
+				RegistryKey regKey = Microsoft.Win32.Registry.LocalMachine;
+				RegistryKey rbSettings = regKey.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Plugins\Exchange Server");
 				// Only "true" in any case counts. A missing value or subkey returns false.
 				string sExch = rbSettings.GetValue("64Bit").ToString();
 				if (sExch.ToLower() == "true")
@@ -285,8 +285,8 @@ namespace Restore.UIControls
 		{
 			try
 			{
-				RegistryKey regKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
-				RegistryKey rbSettings = regKey.OpenSubKey(@"Software\Quantum Tech, Inc.\QuadaVio\Plugins\Exchange Server");
+				RegistryKey regKey = Microsoft.Win32.Registry.LocalMachine;
+				RegistryKey rbSettings = regKey.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Plugins\Exchange Server");
 				// Any non-empty value counts as installed, and a missing value returns false.
 				// isExch2013 and isExch2016 follow the same rule.
 				string sExch = rbSettings.GetValue("exch2010").ToString();
@@ -310,8 +310,8 @@ namespace Restore.UIControls
 		{
 			try
 			{
-				RegistryKey regKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
-				RegistryKey rbSettings = regKey.OpenSubKey(@"Software\Quantum Tech, Inc.\QuadaVio\Plugins\Exchange Server");
+				RegistryKey regKey = Microsoft.Win32.Registry.LocalMachine;
+				RegistryKey rbSettings = regKey.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Plugins\Exchange Server");
 				string sExch = rbSettings.GetValue("exch2013").ToString();
 				if (sExch != "")
 				{
@@ -333,8 +333,8 @@ namespace Restore.UIControls
 		{
 			try
 			{
-				RegistryKey regKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
-				RegistryKey rbSettings = regKey.OpenSubKey(@"Software\Quantum Tech, Inc.\QuadaVio\Plugins\Exchange Server");
+				RegistryKey regKey = Microsoft.Win32.Registry.LocalMachine;
+				RegistryKey rbSettings = regKey.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Plugins\Exchange Server");
 				string sExch = rbSettings.GetValue("exch2016").ToString();
 				if (sExch != "")
 				{
@@ -371,8 +371,8 @@ namespace Restore.UIControls
 						// the empty catch then skips every later read. So if "64Bit" is absent,
 						// the exch keys are never checked and the restore falls through to
 						// ExchangeBackup.Session.
-						RegistryKey regKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, "");
-						RegistryKey rbSettings = regKey.OpenSubKey(@"Software\Quantum Tech, Inc.\QuadaVio\Plugins\Exchange Server");
+						RegistryKey regKey = Microsoft.Win32.Registry.LocalMachine;
+						RegistryKey rbSettings = regKey.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Plugins\Exchange Server");
 						string sExch = rbSettings.GetValue("64Bit").ToString();
 						
 						if (sExch.ToLower() == "true")

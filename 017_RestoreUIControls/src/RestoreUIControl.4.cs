@@ -66,8 +66,8 @@ namespace Restore.UIControls
 				if(this.cRestoreList.ExchRestoreCount() > 0) 
 				{
 					// Passing an empty machine name opens the local machine's registry.
-					RegistryKey LM = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
-					RegistryKey subkey = LM.OpenSubKey(@"Software\Quantum Tech, Inc.\QuadaVio\Plugins\Exchange Server");
+					RegistryKey LM = Registry.LocalMachine;
+					RegistryKey subkey = LM.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Plugins\Exchange Server");
 
 				
 
@@ -613,8 +613,8 @@ namespace Restore.UIControls
 
 			if(this.cRestoreList.ExchRestoreCount() > 0) 
 			{
-				RegistryKey LM = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
-				RegistryKey subkey = LM.OpenSubKey(@"Software\Quantum Tech, Inc.\QuadaVio\Plugins\Exchange Server");
+				RegistryKey LM = Registry.LocalMachine;
+				RegistryKey subkey = LM.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Plugins\Exchange Server");
 
 				
 

@@ -92,8 +92,8 @@ namespace Restore.UIControls
         {
             try
             {
-                RegistryKey HKLM = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
-                RegistryKey HKLMSub = HKLM.OpenSubKey(@"Software\Quantum Tech, Inc.\QuadaVio\Settings");
+                RegistryKey HKLM = Registry.LocalMachine;
+                RegistryKey HKLMSub = HKLM.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
 
                 string Path = HKLMSub.GetValue("ClientDB").ToString();
 
@@ -135,8 +135,8 @@ namespace Restore.UIControls
 
             try
             {
-                RegistryKey HKLM = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
-                RegistryKey HKLMSub = HKLM.OpenSubKey(@"Software\Quantum Tech, Inc.\QuadaVio\Settings");
+                RegistryKey HKLM = Registry.LocalMachine;
+                RegistryKey HKLMSub = HKLM.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
 
                 string Path = HKLMSub.GetValue("ClientDB").ToString();
 

@@ -80,6 +80,6 @@ namespace Restore.UIControls {
                 }
             }
         }
-        public static string QUADAVIO_VERSION = "Quantum Tech, Inc.\\Versions";
+        public static string QUADAVIO_VERSION = "FennoVik, Inc.\\Versions";
     }
 }
