@@ -2,10 +2,8 @@ using System;
 using System.Data;
 using System.Data.SqlClient;
 using System.Collections;
-using System.IO;
 using System.Text;
 using System.Windows.Forms;
-using System.Security.Cryptography;
 using System.Data.OleDb;
 namespace CalbeZo
 {
@@ -807,7 +805,7 @@ namespace CalbeZo
                 }
                 else if (Restore.UIControls.Manager.DBType == 1)
                 {
-                    sQuery = "SELECT [Filename] From [Catalog] Where [Restore]= 1";
+                    sQuery = "SELECT [Filename] From [Catalog] Where [Restore]= -1";
 
                     try
                     {
@@ -859,6 +857,9 @@ namespace CalbeZo
                     OleDbCommand cmdOleDB = new OleDbCommand();
                     try
                     {
+                        // The restore start closes the shared connection, so it is opened again here.
+                        if (oleDB == null || oleDB.State != ConnectionState.Open)
+                            InitiateConnection();
                         cmdOleDB.Connection = oleDB;
                         cmdOleDB.CommandText = sQuery;
                         cmdOleDB.ExecuteNonQuery();
@@ -876,6 +877,8 @@ namespace CalbeZo
                     SqlCommand cmdSQL = new SqlCommand();
                     try
                     {
+                        if (sqlConn == null || sqlConn.State != ConnectionState.Open)
+                            InitiateConnection();
                         cmdSQL.Connection = sqlConn;
                         cmdSQL.CommandText = sQuery;
                         cmdSQL.ExecuteNonQuery();

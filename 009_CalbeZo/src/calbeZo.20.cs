@@ -1,9 +1,7 @@
 using System;
-using System.Data;
 using System.Drawing;
 using System.Windows.Forms;
 using System.Data.SqlClient;
-using System.Data.Odbc;
 using System.IO;
 using System.Globalization;
 
@@ -42,7 +40,7 @@ namespace CalbeZo
             if (sMask == "-1")
             {
                 // Get Relink data
-                sSQL = "SELECT * FROM FullCatalog WHERE [Restore] = 1 AND [Status] = 2";
+                sSQL = "SELECT * FROM FullCatalog WHERE [Restore] = -1 AND [Status] = 2";
                 Restore.UIControls.Manager.WriteLog("QUERY 1 - " + sSQL);
                 try
                 {

@@ -15,19 +15,13 @@ using System.Security.Cryptography;
 using System.Data.Odbc;
 using System.Linq;
 
-using VSSControl;
-using Alphaleonis.Win32.Vss;
 
-using RBSecurity;
-using RBCore;
 using Microsoft.Win32;
 using System.Diagnostics;
-using retention;
 using Microsoft.VisualBasic;
 using Microsoft.Experimental.IO;
 
 using RBSysLibNet82;
-using SysLibDotNet;
 using Path = Delimon.Win32.IO.Path;
 
 namespace ZalroVel
@@ -47,7 +41,7 @@ namespace ZalroVel
                 // overwritten in place, so calling this twice would decrypt the value twice.
                 strWindowsUserName = WindowsIdentity.GetCurrent().Name;
 
-                DESBytes.clsDESBytes objDESBytes = (DESBytes.clsDESBytes)Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("30C48D25-2464-433A-9303-79C7F8A11E86")));
+                DESBytes.clsDESBytes objDESBytes = new DESBytes.clsDESBytes();
                 string sUser = Preferences.FtpUserName;
                 Preferences.FtpUserName = objDESBytes.DecryptBYTES(ref sUser);
             }
@@ -199,9 +193,9 @@ namespace ZalroVel
 
             // The INI is updated only when it already exists; this method never creates it.
             // Slashes are removed from Ext before it is written.
-            if (System.IO.File.Exists(this.AppendBS(gsClientPath) + "%session$info.ini"))
+            if (System.IO.File.Exists(AppendBS(gsClientPath) + "%session$info.ini"))
             {
-                INIFile sIni = new INIFile(this.AppendBS(gsClientPath) + "%session$info.ini");
+                INIFile sIni = new INIFile(AppendBS(gsClientPath) + "%session$info.ini");
                 sIni.IniWriteValue("Session", "SetName", BackupSet_Info.BackupSetName.ToString());
                 sIni.IniWriteValue("Session", "Ext", BackupSet_Info.Next_Extension.Replace("/", "").ToString());
                 sIni.IniWriteValue("Session", "BackupType", BackupSet_Info.BackupType.ToString());

@@ -9,10 +9,9 @@ using System.IO;
 using Microsoft.Win32;
 using System.Data.SqlClient;
 
-using Delete.UIControls;
+using Restore.UIControls;
 
 
-using Dart.PowerTCP.Ftp;
 
 namespace JalriLin
 {
@@ -69,9 +68,7 @@ namespace JalriLin
 
             DataTable dtLongPath = new DataTable();
 
-            // An empty machine name opens the local machine's registry hive through the remote-key
-            // API.
-            RegistryKey HKLM = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
+            RegistryKey HKLM = Registry.LocalMachine;
             RegistryKey HKLM_GRP_Settings;
 
             HKLM_GRP_Settings = HKLM.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
@@ -566,12 +563,12 @@ namespace JalriLin
                                 hvCache = "";
                             }
 
-                            Restore = new cRestore(PatchName, "");
+                            Restore = new cRestore();
                             Restore = new cRestore(BackupID, strLongPathName,
                                                     sFileName, sSubFolder, lngBackupID,
                                                     dtFileDateStamp, strAttributes, strLongPathName, lStoreMthd,
                                                     strStoreName, lEncryptMthd, strPlugIn, VMSourceName, OrigSize,
-                                                    lPrepSize, PatchID, "", false, "");
+                                                    lPrepSize, PatchID, "", false, "", 0);
 
                             // These fields are not constructor arguments. They are set after
                             // construction, before the item is handed to the UI.
@@ -1099,7 +1096,7 @@ namespace JalriLin
                                                     sFileName, sSubFolder, lngBackupID,
                                                     dtFileDateStamp, strAttributes, strLongPathName, lStoreMthd,
                                                     strStoreName, lEncryptMthd, strPlugIn, VMSourceName, OrigSize,
-                                                    lPrepSize, PatchID, "", false, "");
+                                                    lPrepSize, PatchID, "", false, "", 0);
 
                             Restore.bPathID = bLPPresent;
                             Restore.FullPFolder = strFullPFolder;
@@ -1303,7 +1300,7 @@ namespace JalriLin
                     {
                         // While a delete is being resumed, checking a file writes nothing, but
                         // unchecking still resets the mark.
-                        if (Manager.ResumeDelete == false)
+                        if (Manager.ResumeRestore == false)
                         {
                             // The ID is a long, so the concatenation can only insert digits. A
                             // Delete value of -1 is the true value in an Access Yes/No field.

@@ -9,8 +9,7 @@ using System.IO.Compression;
 using System.Resources;
 using System.Windows.Forms;
 
-using Dart.PowerTCP.Ftp;
-using Delete.UIControls;
+using Restore.UIControls;
 #endregion
 
 namespace JalriLin
@@ -729,7 +728,7 @@ namespace JalriLin
                     {
                         Manager.WriteLog("ERROR in DeleteQuery() - " + retException.Message.ToString());
 
-                        oleDB.Close();
+                        oleDB?.Close();
                     }
 
                 }
@@ -739,7 +738,7 @@ namespace JalriLin
                 Manager.WriteLog("ERROR in DeleteQuery() - " + retException.Message.ToString());
 
 
-                oleDB.Close();
+                oleDB?.Close();
             }
 
         }
