@@ -1,5 +1,9 @@
 using System;
+using System.Diagnostics;
 using System.IO;
+using System.Reflection;
+using System.Threading;
+using System.Windows.Forms;
 using System.IO.Compression;
 using Microsoft.Win32;
 using Restore.UIControls;
@@ -19,6 +23,8 @@ public sealed class Host : IDisposable
 
     public Host()
     {
+        // The catalogue: the SQL Server stand-in, which also gives this test process its own registry.
+        Catalogue = TestSupport.SqlServerStandIn.Shared;
         Folder = Path.Combine(Path.GetTempPath(), "restore-tests-" + Guid.NewGuid().ToString("N"));
         RefPath = Path.Combine(Folder, "ref");
         Destination = Path.Combine(Folder, "dest");
@@ -42,6 +48,7 @@ public sealed class Host : IDisposable
         Manager.CanClose = false;
     }
 
+    public TestSupport.SqlServerStandIn Catalogue { get; }
     public string Folder { get; }
     public string RefPath { get; }
     public string Destination { get; }
@@ -54,11 +61,48 @@ public sealed class Host : IDisposable
         return ui;
     }
 
+    /// <summary>The restore screen in a window, as the restore form shows it.</summary>
+    public RestoreUIControl ShownControl(TestSupport.BackupServerStandIn server, out Form form)
+    {
+        var ui = new RestoreUIControl();
+        Wire(ui, server);
+        form = new Form();
+        form.Controls.Add(ui);
+        form.Show();
+        Application.DoEvents();
+        return ui;
+    }
+
+    /// <summary>Clicks one of the control's buttons, as the user does.</summary>
+    public static void Click(RestoreUIControl ui, string button)
+    {
+        ((Button)typeof(RestoreUIControl).GetField(button, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(ui)).PerformClick();
+    }
+
+    /// <summary>Runs the window's message loop (the restore timers) until done() or a minute has passed.</summary>
+    public static void PumpUntil(Func<bool> done)
+    {
+        var clock = Stopwatch.StartNew();
+        while (!done() && clock.Elapsed < TimeSpan.FromSeconds(60))
+        {
+            Application.DoEvents();
+            Thread.Sleep(20);
+        }
+    }
+
     public void Wire(RestoreUIControl ui, TestSupport.BackupServerStandIn server)
     {
         ui.RestoreStarted += (s, e) => ui.FTPParameters(server?.User ?? "", server?.Password ?? "", server?.Host ?? "", (server?.Port ?? 21).ToString(),
             server?.Account ?? "", RefPath, RefPath, false, "");
         ui.FileInfoRequested += (s, e) => ui.UpdateFileInformation(e.RestoreList);
+    }
+
+    /// <summary>Runs a silent restore (Restore_Start), failing the test instead of hanging if it does not end.</summary>
+    public static void RunSilent(RestoreUIControl ui)
+    {
+        var run = new Thread(ui.Restore_Start) { IsBackground = true };
+        run.Start();
+        Assert.True(run.Join(TimeSpan.FromSeconds(60)), "The silent restore did not end.");
     }
 
     public static void SetSetting(string name, string value)

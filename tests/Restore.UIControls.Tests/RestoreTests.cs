@@ -15,7 +15,7 @@ public class RestoreTests
             var ui = host.SilentControl(server);
             ui.AddItemToRestore(Host.File(7, @"C:\Data\report.txt", "Q0001", "ABC123.rbx", size));
 
-            ui.Restore_Start();
+            Host.RunSilent(ui);
 
             Assert.Equal("quarterly figures", File.ReadAllText(host.Restored(@"Data/report.txt")));
         }
@@ -33,7 +33,7 @@ public class RestoreTests
             var ui = host.SilentControl(null);
             ui.AddItemToRestore(Host.File(8, @"C:\Data\notes.txt", "Q0002", "DEF456.rbx", size));
 
-            ui.Restore_Start();
+            Host.RunSilent(ui);
 
             Assert.Equal("kept on the local disk", File.ReadAllText(host.Restored("Data/notes.txt")));
         }
@@ -52,7 +52,7 @@ public class RestoreTests
             ui.AddItemToRestore(Host.File(1, @"C:\Data\good.txt", "Q0001", "GOOD01.rbx", size));
             ui.AddItemToRestore(Host.File(2, @"C:\Data\lost.txt", "Q0001", "LOST02.rbx", size));
 
-            ui.Restore_Start();
+            Host.RunSilent(ui);
 
             Assert.True(finished);
             Assert.True(File.Exists(host.Restored("Data/good.txt")));

@@ -1,0 +1,66 @@
+using System.Collections.Generic;
+using System.IO;
+using System.Windows.Forms;
+using Restore.UIControls;
+using TestSupport;
+using Xunit;
+
+public class ScreenTests
+{
+    [Fact]
+    public void RestoreButtonRetriesAFailedFileAndReportsItRestored()
+    {
+        using (var host = new Host())
+        using (var server = new BackupServerStandIn())
+        {
+            string stored = server.FileOf("/Q0003/LATE01.rbx");
+            string source = Path.Combine(host.Folder, "late.rbx");
+            long size = host.Store(source, "late.txt", "arrived for the retry");
+            var ui = host.ShownControl(server, out Form form);
+            var restored = new List<long>();
+            int finished = 0;
+            ui.FileRestoreFinished += (s, e) => restored.Add(e.FileID);
+            ui.RestoreFinished += (s, e) =>
+            {
+                // The first pass fails: the stored copy reaches the server only for the retry.
+                if (++finished == 1)
+                {
+                    Directory.CreateDirectory(Path.GetDirectoryName(stored));
+                    File.Copy(source, stored);
+                }
+            };
+            ui.AddItemToRestore(Host.File(31, @"C:\Data\late.txt", "Q0003", "LATE01.rbx", size));
+
+            Host.Click(ui, "btnRestore");
+            Host.PumpUntil(() => finished >= 2);
+            form.Close();
+
+            Assert.Equal(2, finished);
+            Assert.Equal("arrived for the retry", File.ReadAllText(host.Restored("Data/late.txt")));
+            Assert.Contains(31L, restored);
+        }
+    }
+
+    [Fact]
+    public void CancellingARunningRestoreTellsTheHostItMayClose()
+    {
+        using (var host = new Host())
+        using (var server = new BackupServerStandIn())
+        {
+            var ui = host.ShownControl(server, out Form form);
+            bool cancelled = false, finished = false;
+            ui.Cancelled += (s, e) => cancelled = true;
+            ui.RestoreFinished += (s, e) => finished = true;
+            ui.AddItemToRestore(Host.File(41, @"C:\Data\big.txt", "Q0004", "BIG001.rbx", 100));
+
+            Host.Click(ui, "btnRestore");
+            Manager.ProcessCancelled = true;
+            Host.PumpUntil(() => cancelled);
+            form.Close();
+
+            Assert.True(cancelled);
+            Assert.False(finished);
+            Assert.True(Manager.CanClose);
+        }
+    }
+}
