@@ -18,6 +18,7 @@ sealed class DeleteWindow : IDisposable
     public readonly SqlServerStandIn Sql = SqlServerStandIn.Shared;
     public readonly BackupServerStandIn Server = new BackupServerStandIn();
     public int SetID;
+    string localStore;
 
     public DeleteWindow()
     {
@@ -53,11 +54,30 @@ sealed class DeleteWindow : IDisposable
         return Convert.ToInt32(Sql.Scalar("SELECT ID FROM [Catalog] WHERE StoreName = @p0", storeName));
     }
 
+    /// <summary>Points the client's local transfer at a folder of its own, with a copy of the stored file there.</summary>
+    public string UseLocalStore(string storeName)
+    {
+        localStore = Path.Combine(Path.GetTempPath(), "jalrilin-local-" + Guid.NewGuid().ToString("N"));
+        string copy = Path.Combine(localStore, "A1F", storeName);
+        Directory.CreateDirectory(Path.GetDirectoryName(copy));
+        File.WriteAllText(copy, "stored");
+        using (RegistryKey key = Registry.LocalMachine.CreateSubKey(SqlServerStandIn.SettingsKey))
+        {
+            key.SetValue("LocalTransfer", "True");
+            key.SetValue("LocalTransferPath", localStore);
+        }
+        return copy;
+    }
+
     public bool Marked(int id) => Convert.ToInt32(Sql.Scalar("SELECT [Delete] FROM [Catalog] WHERE ID = @p0", id)) != 0;
     public bool InCatalogue(int id) => Convert.ToInt32(Sql.Scalar("SELECT COUNT(*) FROM [Catalog] WHERE ID = @p0", id)) == 1;
     public bool OnServer(string storeName) => File.Exists(Server.FileOf("/A1F/" + storeName));
 
-    public void Dispose() => Server.Dispose();
+    public void Dispose()
+    {
+        Server.Dispose();
+        if (localStore != null) Directory.Delete(localStore, true);
+    }
 
     /// <summary>Runs body on a window thread of its own; the next message box (the resume question) gets answer.</summary>
     public static void OnWindowThread(Action body, DialogResult answer = DialogResult.No)

@@ -134,6 +134,20 @@ public class JalriLinTests
     }
 
     [Fact]
+    public void SilentDeleteTakesTheCopyInTheLocalStore()
+    {
+        using (var store = new DeleteWindow())
+        {
+            int report = store.AddFile(@"C:\Data\report.txt", "00000001.A1F", marked: true);
+            string localCopy = store.UseLocalStore("00000001.A1F");
+            new jalriLin(true, "").Start_Restore();
+            Assert.False(File.Exists(localCopy));
+            Assert.True(store.OnServer("00000001.A1F"));
+            Assert.False(store.InCatalogue(report));
+        }
+    }
+
+    [Fact]
     public void AFileGoneFromTheServerIsStillTakenOutOfTheCatalogue()
     {
         using (var store = new DeleteWindow())
