@@ -4,6 +4,7 @@
 // catalogue rows and stored copies), marking budget.xls for delete; at the end it shows what is left.
 using System;
 using System.IO;
+using System.Linq;
 using System.Windows.Forms;
 using JalriLin;
 using Microsoft.Win32;
@@ -52,7 +53,7 @@ static class Program
 
             foreach (System.Data.DataRow row in sql.Query("SELECT [Filename], StoreName FROM [Catalog] ORDER BY ID").Rows)
                 Console.WriteLine("Catalogue: " + row[0] + (File.Exists(server.FileOf("/A1F/" + row[1])) ? " (on the server)" : " (not on the server)"));
-            Console.WriteLine("On the server: " + string.Join(", ", Directory.GetFiles(Path.Combine(server.Folder, server.User), "*", SearchOption.AllDirectories)));
+            Console.WriteLine("On the server: " + string.Join(", ", Directory.GetFiles(Path.Combine(server.Folder, server.User), "*", SearchOption.AllDirectories).Select(Path.GetFileName)));
         }
     }
 }
