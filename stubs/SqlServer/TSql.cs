@@ -131,8 +131,23 @@ sealed class Parser
     {
         "SELECT", "INSERT", "UPDATE", "DELETE", "SET", "DECLARE", "IF", "ELSE", "WHILE", "BEGIN", "END", "EXEC", "EXECUTE",
         "CREATE", "ALTER", "DROP", "PRINT", "RETURN", "USE", "TRUNCATE", "COMMIT", "ROLLBACK", "SAVE", "DBCC", "CHECKPOINT",
-        "RAISERROR", "BACKUP", "RESTORE", "GRANT", "REVOKE", "DENY", "BREAK", "CONTINUE", "GOTO", "WAITFOR", "OPEN", "FETCH", "CLOSE", "DEALLOCATE", "MERGE", "THROW"
+        "RAISERROR", "BACKUP", "RESTORE", "GRANT", "REVOKE", "DENY", "BREAK", "CONTINUE", "GOTO", "WAITFOR", "MERGE", "THROW"
     };
+    // Words that start a statement only before these (elsewhere they may name a column, as Restore does).
+    static readonly Dictionary<string, string[]> StartsBefore = new Dictionary<string, string[]>(StringComparer.OrdinalIgnoreCase)
+    {
+        ["BACKUP"] = new[] { "DATABASE", "LOG" },
+        ["RESTORE"] = new[] { "DATABASE", "LOG", "VERIFYONLY", "HEADERONLY", "FILELISTONLY", "LABELONLY" },
+        ["SAVE"] = new[] { "TRAN", "TRANSACTION" },
+        ["TRUNCATE"] = new[] { "TABLE" },
+    };
+
+    bool StartsStatement(int at)
+    {
+        if (!Starts.Contains(t[at].Text)) return false;
+        if (!StartsBefore.TryGetValue(t[at].Text, out var next)) return true;
+        return at + 1 < t.Count && next.Any(w => t[at + 1].Is(w));
+    }
 
     readonly List<Token> t;
     readonly string source;
@@ -266,7 +281,7 @@ sealed class Parser
             if (depth == 0 && caseDepth == 0)
             {
                 if (k.IsOp(";")) { if (simple) p++; break; }
-                if (k.Kind == TK.Word && Starts.Contains(k.Text))
+                if (k.Kind == TK.Word && StartsStatement(p))
                 {
                     string u = k.Upper;
                     Token prev = list.Count > 0 ? list[list.Count - 1] : null;
