@@ -61,7 +61,16 @@ sealed class RawResult
 
 sealed class Session : IDisposable
 {
-    static readonly bool Trace = Environment.GetEnvironmentVariable("SQLSTANDIN_TRACE") == "1";
+    // SQLSTANDIN_TRACE=1 traces each batch and SQLite statement to stderr; any other value names a file to append to.
+    static readonly string TraceTo = Environment.GetEnvironmentVariable("SQLSTANDIN_TRACE");
+    static readonly bool Trace = !string.IsNullOrEmpty(TraceTo);
+    static readonly object traceLock = new object();
+
+    static void TraceLine(string line)
+    {
+        if (TraceTo == "1") Console.Error.WriteLine(line);
+        else lock (traceLock) File.AppendAllText(TraceTo, line + Environment.NewLine);
+    }
     static long transactionCounter;
 
     readonly SqliteConnection connection;
@@ -161,7 +170,7 @@ sealed class Session : IDisposable
     {
         scope ??= new Scope();
         LastScope = scope;
-        if (Trace) Console.Error.WriteLine("[batch] " + sql);
+        if (Trace) TraceLine("[batch] " + sql);
         try
         {
             var statements = new Parser(Lexer.Lex(sql), sql).ParseAll();
@@ -171,7 +180,7 @@ sealed class Session : IDisposable
                 if (scope.Returned) break;
             }
         }
-        catch (SqlError e) when (!e.Reported) { if (Trace) Console.Error.WriteLine("[error] " + e.Message); e.Reported = true; sink.Fail(e); }
+        catch (SqlError e) when (!e.Reported) { if (Trace) TraceLine("[error] " + e.Message); e.Reported = true; sink.Fail(e); }
         catch (SqlError) { }
         finally
         {
@@ -1147,7 +1156,7 @@ sealed class Session : IDisposable
 
     public RawResult Run(string sql, Scope scope)
     {
-        if (Trace) Console.Error.WriteLine("[sqlite] " + sql);
+        if (Trace) TraceLine("[sqlite] " + sql);
         int rc = raw.sqlite3_prepare_v2(db, sql, out sqlite3_stmt stmt);
         if (rc != raw.SQLITE_OK) throw Map(raw.sqlite3_errmsg(db).utf8_to_string(), sql);
         using (stmt)
@@ -1232,7 +1241,7 @@ sealed class Session : IDisposable
 
     static SqlError Map(string message, string sql)
     {
-        if (Trace) Console.Error.WriteLine("[sqlite error] " + message);
+        if (Trace) TraceLine("[sqlite error] " + message);
         Match m;
         if ((m = Regex.Match(message, @"no such table: (?:\w+\.)?(.+)$")).Success) return new SqlError(208, "Invalid object name '" + m.Groups[1].Value + "'.");
         if ((m = Regex.Match(message, @"no such column: (?:.*\.)?(.+)$")).Success) return new SqlError(207, "Invalid column name '" + m.Groups[1].Value + "'.");
