@@ -5,7 +5,7 @@
 // the login against its accounts file. Then REST, PWD, SYST, MKD, PASV/PORT, binary STOR/APPE/RETR with REST,
 // SIZE, DELE, LIST.
 //
-// Usage: BackupServer <port, 0 for any> <folder> <accounts file>
+// Usage: BackupServer <port, 0 for any> <folder> <accounts file> [<pid>: stop when that process ends]
 // Accounts file (read at each login): one account a line, "<user> <password> [<group>] [active|suspended|quota|userquota|trial]".
 // Once listening it prints "Listening on 127.0.0.1:<port>".
 using System.Globalization;
@@ -26,6 +26,11 @@ static class Program
         {
             Console.Error.WriteLine("usage: BackupServer <port> <folder> <accounts file>");
             return 2;
+        }
+        if (args.Length > 3)
+        {
+            var parent = System.Diagnostics.Process.GetProcessById(int.Parse(args[3]));
+            new Thread(() => { parent.WaitForExit(); Environment.Exit(0); }) { IsBackground = true }.Start();
         }
         string root = Path.GetFullPath(args[1]);
         Directory.CreateDirectory(root);

@@ -1,8 +1,8 @@
 // Starts the backup server stand-in (stubs/BackupServer, a net10.0 FTP server) for a test: on 127.0.0.1 on a
-// free port, with a temporary folder and one account, and stops it on Dispose. It gives the test what points
-// the client at it: the Preferences row fields (FTPLogin, FTPPassword, ServerURL, Authentication stored
-// encrypted as the client's DecryptString reads them, FTPPort as text), and it sets OverrideHS=True in the
-// client's registry settings so that no fixed hot-site address is tried after it.
+// free port, with a temporary folder and one account, and stops it on Dispose (or when the test host ends).
+// It gives the test what points the client at it: the Preferences row fields (FTPLogin, FTPPassword, ServerURL,
+// Authentication stored encrypted as the client's DecryptString reads them, FTPPort as text), and it sets
+// OverrideHS=True in the client's registry settings so that no fixed hot-site address is tried after it.
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
@@ -30,7 +30,7 @@ namespace TestSupport
             AddAccount(user, password, account);
 
             string dll = Path.Combine(CheckoutRoot(), "stubs", "BackupServer", "bin", "BackupServer.dll");
-            var start = new ProcessStartInfo("dotnet", "\"" + dll + "\" 0 \"" + Folder + "\" \"" + accountsFile + "\"")
+            var start = new ProcessStartInfo("dotnet", "\"" + dll + "\" 0 \"" + Folder + "\" \"" + accountsFile + "\" " + Process.GetCurrentProcess().Id)
             {
                 UseShellExecute = false,
                 RedirectStandardOutput = true,
