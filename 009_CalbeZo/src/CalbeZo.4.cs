@@ -2,7 +2,6 @@ using System;
 using System.Data;
 using System.Data.SqlClient;
 using System.Collections;
-using System.Text;
 using System.Windows.Forms;
 using System.Data.OleDb;
 namespace CalbeZo
@@ -805,7 +804,7 @@ namespace CalbeZo
                 }
                 else if (Restore.UIControls.Manager.DBType == 1)
                 {
-                    sQuery = "SELECT [Filename] From [Catalog] Where [Restore]= 1";
+                    sQuery = "SELECT [Filename] From [Catalog] Where [Restore]= -1";
 
                     try
                     {
@@ -857,6 +856,9 @@ namespace CalbeZo
                     OleDbCommand cmdOleDB = new OleDbCommand();
                     try
                     {
+                        // The restore start closes the shared connection, so it is opened again here.
+                        if (oleDB == null || oleDB.State != ConnectionState.Open)
+                            InitiateConnection();
                         cmdOleDB.Connection = oleDB;
                         cmdOleDB.CommandText = sQuery;
                         cmdOleDB.ExecuteNonQuery();
@@ -874,6 +876,8 @@ namespace CalbeZo
                     SqlCommand cmdSQL = new SqlCommand();
                     try
                     {
+                        if (sqlConn == null || sqlConn.State != ConnectionState.Open)
+                            InitiateConnection();
                         cmdSQL.Connection = sqlConn;
                         cmdSQL.CommandText = sQuery;
                         cmdSQL.ExecuteNonQuery();

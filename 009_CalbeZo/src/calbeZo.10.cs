@@ -52,7 +52,7 @@ namespace CalbeZo
                 // place when items are queued.
                 GarleVikUI.setTempPathParams(this.getRefPath(), "");
                 strSQLCatalog = "SELECT * From [Catalog] Where Restore=-1";
-                strSQLCatalog = "SELECT * From [Catalog] Where Restore = -1 Or [Filename] Not Like 'C:\\Temp\\p@%'";
+                strSQLCatalog = "SELECT * From [Catalog] Where [Restore] = -1 Or [Filename] Not Like 'C:\\Temp\\p@%'";
 
                 Manager.WriteLog("QUERY - " + strSQLCatalog);
 
@@ -260,11 +260,12 @@ namespace CalbeZo
                 }
                 else if (Manager.DBType == 1)
                 {
-                    SqlConnection sqlDB = new SqlConnection();
+                    SqlConnection sqlDB = new SqlConnection(_ConnString);
                     try
                     {
                         SqlDataReader dbSQLDataReader;
                         SqlCommand oCmdCatalog = new SqlCommand(strSQLCatalog, sqlDB);
+                        sqlDB.Open();
 
                         // SQL Server path. It mirrors the Access branch field for field, so keep
                         // the two in step when columns change.

@@ -1,8 +1,6 @@
 using System;
-using System.Drawing;
 using System.Windows.Forms;
 using System.Data.SqlClient;
-using System.IO;
 using System.Globalization;
 
 namespace CalbeZo
@@ -40,7 +38,7 @@ namespace CalbeZo
             if (sMask == "-1")
             {
                 // Get Relink data
-                sSQL = "SELECT * FROM FullCatalog WHERE [Restore] = 1 AND [Status] = 2";
+                sSQL = "SELECT * FROM FullCatalog WHERE [Restore] = -1 AND [Status] = 2";
                 Restore.UIControls.Manager.WriteLog("QUERY 1 - " + sSQL);
                 try
                 {

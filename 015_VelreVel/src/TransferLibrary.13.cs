@@ -1,10 +1,8 @@
 using System;
 using System.Collections.Generic;
-using System.Data;
 using System.Data.OleDb;
 using System.Data.SqlClient;
 using System.IO;
-using System.Text;
 using Dart.PowerTCP.Ftp;
 
 namespace VelreVel
@@ -91,7 +89,7 @@ namespace VelreVel
 
         private bool DeleteLongPath256_MDB(string sConnString, long lngPathID)
         {
-            return ExecuteNonQuery_MDB(sConnString, "DELETE FROM [LongPaths256] WHERE [ID] = ?", lngPathID) >= 0;
+            return ExecuteNonQuery_MDB(sConnString, "DELETE FROM [LongPaths256] WHERE [LPathID] = ?", lngPathID) >= 0;
         }
 
         private bool DeleteLongPath256_SQL(long lngPathID)
@@ -99,7 +97,7 @@ namespace VelreVel
             try
             {
                 using (SqlConnection con = new SqlConnection(SQLConnString()))
-                using (SqlCommand cmd = new SqlCommand("DELETE FROM LongPaths256 WHERE ID = @ID", con))
+                using (SqlCommand cmd = new SqlCommand("DELETE FROM LongPaths256 WHERE LPathID = @ID", con))
                 {
                     cmd.Parameters.AddWithValue("@ID", lngPathID);
                     cmd.CommandTimeout = intCommandTimeOut;
@@ -121,7 +119,7 @@ namespace VelreVel
             try
             {
                 using (OleDbConnection con = new OleDbConnection(sConnString))
-                using (OleDbCommand cmd = new OleDbCommand("SELECT SourceFolder, SourceFile FROM [LongPaths256] WHERE [ID] = ?", con))
+                using (OleDbCommand cmd = new OleDbCommand("SELECT SourceFolder, SourceFile FROM [LongPaths256] WHERE [LPathID] = ?", con))
                 {
                     cmd.Parameters.AddWithValue("ID", lngPathID);
                     con.Open();
@@ -141,7 +139,7 @@ namespace VelreVel
             try
             {
                 using (SqlConnection con = new SqlConnection(SQLConnString()))
-                using (SqlCommand cmd = new SqlCommand("SELECT SourceFolder, SourceFile FROM LongPaths256 WHERE ID = @ID", con))
+                using (SqlCommand cmd = new SqlCommand("SELECT SourceFolder, SourceFile FROM LongPaths256 WHERE LPathID = @ID", con))
                 {
                     cmd.Parameters.AddWithValue("@ID", lngPathID);
                     con.Open();
