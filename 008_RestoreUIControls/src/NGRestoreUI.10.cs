@@ -4,7 +4,6 @@ using Microsoft.VisualBasic;
 using System.Data.SqlClient;
 using Xceed.FileSystem;
 using System.ServiceProcess;
-using Xceed.Compression.Formats;
 using System.Xml.Serialization;
 using Microsoft.Win32;
 using System.Data.SqlTypes;

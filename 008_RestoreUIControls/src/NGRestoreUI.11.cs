@@ -1,12 +1,7 @@
 using System;
 using System.Data.SqlClient;
 using System.Windows.Forms;
-using GlacialList;
 using Microsoft.Win32;
-using NGRestore.Restore;
-using Restore.Common;
-using Restore.Utilities;
-using Restore.Zip;
 
 namespace Restore.UIControls
 {

@@ -15,7 +15,6 @@ using System.Reflection;
 using System.Threading;
 
 using Microsoft.Win32;
-using RBSysLib;
 using RemoteExchClient;
 using System.Drawing.Printing;
 using RBExch2010;

@@ -6,7 +6,6 @@ using System.Drawing;
 using System.Threading;
 using System.Data.OleDb;
 using System.Data.SqlClient;
-using Restore.RestoreA.Plugin;
 using System.Collections.Generic;
 using System.Windows.Forms;
 

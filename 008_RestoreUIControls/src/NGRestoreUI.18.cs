@@ -1,8 +1,5 @@
 using Microsoft.Win32;
-using rbsSetting;
 using RBSysLibNet82;
-using Restore.Forms;
-using Restore.Utilities;
 using System;
 using System.Data;
 using System.Data.OleDb;

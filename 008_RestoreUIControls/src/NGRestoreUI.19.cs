@@ -9,7 +9,6 @@ using System.Windows.Forms;
 using System.Diagnostics;
 using RBSysLibNet82;
 using Microsoft.Win32;
-using rbsBMR;
 using System.Threading;
 using System.ComponentModel;
 using System.Drawing.Imaging;

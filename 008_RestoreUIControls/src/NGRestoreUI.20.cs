@@ -4,38 +4,21 @@ using System.Data;
 using System.Drawing;
 using System.Windows.Forms;
 using Microsoft.Win32;
-using SoltaVio.Classes;
 using System.Runtime.InteropServices;
 using RemoteExchClient;
 using System.ServiceProcess;
-using NGRestore.Classes;
 using Microsoft.Experimental.IO;
 using Microsoft.VisualBasic.CompilerServices;
 using System.Data.OleDb;
-using ZenraRia;
 namespace Restore.UIControls
 {
     public partial class NGRestoreUI : UserControl
     {
-        [DllImport("rdll.dll", EntryPoint = "Restore")]
-        public static extern bool Restore(string BackupPath);
 
         public colRestore cRestoreList = new colRestore();
-        public cRestore cRest;
         private string strRedirect;
 
-        string Exch2010RedirectLocation;
-        string langfile;
-        public bool hasExchangeRestoreErrors;
-        private bool bExch2010Redirect;
-        private bool bExchItemSelected;
-        private bool bBMRItemSelected;
-        private bool sVM = false;
-        private bool sHV = false;
         private string sMsg2;
-        public bool bLoadCustom;
-        private int intDownloadRetryCount = 0;
-        private int intPluginFiles = 0;
 
         /// <summary>
         /// Runs the pre-restore prompts in a fixed order: override folder, VMware redirect, image

@@ -2,27 +2,6 @@ namespace Restore.UIControls
 {
     using Microsoft.VisualBasic;
     using Microsoft.VisualBasic.CompilerServices;
-    using RBSysLibNet.DataBase;
-    using RBSysLibNet.Installer;
-    using RBSysLibNet.eFile;
-    using RBSysLibNet.License;
-    using RBSysLibNet.NetPackets;
-    using RBSysLibNet.General;
-    using RBSysLibNet.Schedule;
-    using RBSysLibNet.Exchange;
-    using RBSysLibNet.ProcessMonitor;
-    using RBSysLibNet.Persistence;
-    using RBSysLibNet.Folder;
-    using RBSysLibNet.Registry;
-    using RBSysLibNet.Message;
-    using RBSysLibNet.Backup;
-    using RBSysLibNet.Restore;
-    using RBS.Remote;
-    using RBS.Remote.Logging;
-    using RBS.Remote.Attribute;
-    using RBSysLibNet.Map;
-    using RBSysLibNet.Mail;
-    using RBSysLibNet.iSeries;
     using System;
     using System.Drawing;
     using System.IO;

@@ -6,12 +6,8 @@ using System.Data;
 using System.Drawing;
 using System.Data.OleDb;
 using System.Data.SqlClient;
-using RBCommon;
 using System.Linq;
 using System.ServiceProcess;
-using lanreroCat;
-using RBUtils;
-using lanreroSQLRestore;
 
 namespace Restore.UIControls
 {

@@ -1,22 +1,9 @@
 namespace Restore.UIControls
 {
-    using DiskAgentHandler;
-    using FileDynamics;
-    using FileDynamics.Hyperv;
-    using FileDynamics.Hyperv2012;
-    using FileDynamics.VMware;
     using GlacialComponents.Controls;
-    using GlacialList;
     using Microsoft.Experimental.IO;
     using Microsoft.Win32;
-    using Restore.Properties;
-    using RetrieveExchange;
-    using RetrieveExchange.X1.Admin.MailboxStore;
-    using RetrieveExchange.X1.Admin.Search;
-    using RetrieveExchange.X1.Admin.User;
-    using RetrieveExchange.X1.Framework;
     using SQLBackupAgent;
-    using RetrieveExchange.X1;
     using System;
     using System.Data;
     using System.Data.OleDb;

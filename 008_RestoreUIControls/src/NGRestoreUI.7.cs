@@ -9,8 +9,6 @@ using System.Xml.XPath;
 using System.Threading;
 using Microsoft.Win32;
 using RBExch2010;
-using RBCrsUtils;
-using RBCrsUtils.XmlUtils;
 
 
 namespace Restore.UIControls

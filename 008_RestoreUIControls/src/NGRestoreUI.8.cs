@@ -5,16 +5,13 @@ using System.IO;
 using System.Data;
 using System.Threading;
 using System.Windows.Forms;
-using Advanced;
 using Microsoft.Win32;
 using System.Security.Principal;
-using DartFtp;
 using System.Net.Sockets;
 using System.Security.AccessControl;
 using System.Data.SqlClient;
 
 // Reference Exchange
-using ComExchClient.RemoteExchClient;
 using Restore;
 using GlacialComponents.Controls;
 using System.Runtime.InteropServices.Expando;

@@ -3,8 +3,6 @@ using System.Data;
 using System.Windows.Forms;
 using System.Data.SqlClient;
 using System.Data.OleDb;
-using Microsoft.VisualBasic.PowerPacks.Printing.Compatibility.VB6;
-using Microsoft.VisualBasic.PowerPacks;
 using Microsoft.VisualBasic;
 using System.IO;
 using Microsoft.VisualBasic.CompilerServices;
