@@ -1,6 +1,7 @@
 // Stand-in for the maker's preparation engine (ScanLibrary.ScanEngine). The backup window hands
 // it the batch catalogue (DBPath_MDB + DBName_MDB, table Catalog_Temp) and the run's settings;
-// StartPreprationThread prepares every row at ProcessStage '0': the file is compressed (GZip) and,
+// StartPreprationThread prepares every row at ProcessStage '0': the file is zipped (one entry, as the restore
+// engine unzips it) and,
 // when the set has an encryption password, encrypted (AES-256, key from SHA-256 of SecureKey,
 // random IV written first) into <TempPathLocation>\Cache\<SubFolder>\<StoreName>, the row gets its
 // PrepSize and ProcessStage '2' (ready for transfer), and the counters move on. The batch
@@ -165,8 +166,9 @@ namespace ScanLibrary
                     encryptor = aes.CreateEncryptor();
                     sink = new CryptoStream(output, encryptor, CryptoStreamMode.Write);
                 }
-                using (GZipStream zip = new GZipStream(sink, CompressionLevel.Optimal, true))
-                    input.CopyTo(zip);
+                using (ZipArchive zip = new ZipArchive(sink, ZipArchiveMode.Create, true))
+                using (Stream entry = zip.CreateEntry(Path.GetFileName(source), CompressionLevel.Optimal).Open())
+                    input.CopyTo(entry);
                 if (sink is CryptoStream) ((CryptoStream)sink).FlushFinalBlock();
                 output.Flush();
                 return output.Length;
