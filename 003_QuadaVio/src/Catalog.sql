@@ -38,7 +38,7 @@ CREATE TABLE [Catalog] (
     SetNameID INT NULL,
     Extension NVARCHAR(255) NULL,
     [File] NVARCHAR(MAX) NULL,
-    [Restore] INT NULL DEFAULT 0,
+    [Restore] BIT NULL DEFAULT 0,
     [Delete] BIT NULL DEFAULT 0,
     [Status] INT NULL DEFAULT 0,
     Attributes NVARCHAR(255) NULL,

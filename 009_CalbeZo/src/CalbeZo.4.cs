@@ -804,7 +804,7 @@ namespace CalbeZo
                 }
                 else if (Restore.UIControls.Manager.DBType == 1)
                 {
-                    sQuery = "SELECT [Filename] From [Catalog] Where [Restore]= -1";
+                    sQuery = "SELECT [Filename] From [Catalog] Where [Restore]= 1";
 
                     try
                     {
@@ -847,7 +847,7 @@ namespace CalbeZo
             Restore.UIControls.Manager.WriteLog("CALLING ResetMarkedFiles()...");
             bool retVal = false;
             string sQuery = "";
-            sQuery = "UPDATE [Catalog] Set [Restore]=0 Where [Restore]=-1";
+            sQuery = "UPDATE [Catalog] Set [Restore]=0 Where [Restore]=-1 Or [Restore]=1";
             Restore.UIControls.Manager.WriteLog("QUERY - " + sQuery);
             try
             {

@@ -89,7 +89,7 @@ namespace CalbeZo.Tests
             {
                 RestoreUIControl control = Control(window);
                 Host.Call(control, "OnChecked", new FileIDEventArgs { FileID = file, Checked = true });
-                Assert.Equal(-1, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog] WHERE ID = @p0", file)));
+                Assert.Equal(1, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog] WHERE ID = @p0", file)));
 
                 Host.Call(control, "OnChecked", new FileIDEventArgs { FileID = file, Checked = false });
                 Assert.Equal(0, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog] WHERE ID = @p0", file)));
