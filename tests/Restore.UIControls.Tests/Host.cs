@@ -76,7 +76,7 @@ public sealed class Host : IDisposable
     /// <summary>Clicks one of the control's buttons, as the user does.</summary>
     public static void Click(RestoreUIControl ui, string button)
     {
-        ((Button)typeof(RestoreUIControl).GetField(button, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(ui)).PerformClick();
+        Control<Button>(ui, button).PerformClick();
     }
 
     /// <summary>Runs the window's message loop (the restore timers) until done() or a minute has passed.</summary>
@@ -95,6 +95,12 @@ public sealed class Host : IDisposable
         ui.RestoreStarted += (s, e) => ui.FTPParameters(server?.User ?? "", server?.Password ?? "", server?.Host ?? "", (server?.Port ?? 21).ToString(),
             server?.Account ?? "", RefPath, RefPath, false, "");
         ui.FileInfoRequested += (s, e) => ui.UpdateFileInformation(e.RestoreList);
+    }
+
+    /// <summary>A private control of the screen, as the user sees it.</summary>
+    public static T Control<T>(RestoreUIControl ui, string name)
+    {
+        return (T)typeof(RestoreUIControl).GetField(name, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(ui);
     }
 
     /// <summary>Runs a silent restore (Restore_Start), failing the test instead of hanging if it does not end.</summary>

@@ -59,4 +59,24 @@ public class RestoreTests
             Assert.False(File.Exists(host.Restored("Data/lost.txt")));
         }
     }
+
+    [Fact]
+    public void APlugInFileGoesToItsPlugInRestoreWhichReportsItsOutcomeOnTheFile()
+    {
+        using (var host = new Host())
+        using (var server = new BackupServerStandIn())
+        {
+            long size = host.Store(server.FileOf("/Q0006/SQL001.rbx"), "Sales.bak", "database backup");
+            var ui = host.SilentControl(server);
+            cRestore database = Host.File(61, @"C:\SQL\Sales.bak", "Q0006", "SQL001.rbx", size);
+            database.PlugIn = "SQL Server";
+            database.SQLInstance = "127.0.0.1,1";
+            ui.AddItemToRestore(database);
+
+            Host.RunSilent(ui);
+
+            Assert.Equal((int)Manager.RestoreStatus.RS_DOWNLOAD_FAILED, database.Status);
+            Assert.StartsWith("SQL Server", database.SubStatus);
+        }
+    }
 }
