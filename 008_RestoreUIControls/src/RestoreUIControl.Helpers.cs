@@ -41,34 +41,30 @@ namespace Restore.UIControls
 			}
 		}
 
-		/// <summary>The folder that restored NTFS permission files (p@&lt;number&gt;.&lt;ext&gt;) are written to.</summary>
-		private string PermissionFileFolder()
+		/// <summary>The restored NTFS permission files (p@&lt;number&gt;.&lt;ext&gt;) in the client's temp folder NTFS.</summary>
+		private string[] PermissionFiles(Manager mg)
 		{
 			if (string.IsNullOrEmpty(sClientTempPath))
 			{
 				GetClientTempPath();
 			}
-			return string.IsNullOrEmpty(sClientTempPath) ? "" : AppendBS(sClientTempPath) + "NTFS";
+			string sFolder = string.IsNullOrEmpty(sClientTempPath) ? "" : AppendBS(sClientTempPath) + "NTFS";
+			if (sFolder == "" || !Directory.Exists(sFolder))
+			{
+				return new string[0];
+			}
+			return Array.FindAll(Directory.GetFiles(sFolder, "p@*"), sFile => mg.CheckPermissionFileExist(FileNameOnly(sFile)));
 		}
 
 		/// <summary>Before the first restore, removes permission files left by an earlier one, so only the new ones are applied.</summary>
 		private void DeleteOldPermissionFiles()
 		{
 			bFirstRun = false;
-			Manager mg = new Manager();
 			try
 			{
-				string sFolder = PermissionFileFolder();
-				if (sFolder == "" || !Directory.Exists(sFolder))
+				foreach (string sFile in PermissionFiles(new Manager()))
 				{
-					return;
-				}
-				foreach (string sFile in Directory.GetFiles(sFolder, "p@*"))
-				{
-					if (mg.CheckPermissionFileExist(FileNameOnly(sFile)))
-					{
-						File.Delete(sFile);
-					}
+					File.Delete(sFile);
 				}
 			}
 			catch (Exception ex)
@@ -83,20 +79,12 @@ namespace Restore.UIControls
 			Manager mg = new Manager();
 			try
 			{
-				string sFolder = PermissionFileFolder();
-				if (sFolder == "" || !Directory.Exists(sFolder))
+				foreach (string sFile in PermissionFiles(mg))
 				{
-					return;
-				}
-				foreach (string sFile in Directory.GetFiles(sFolder, "p@*"))
-				{
-					if (mg.CheckPermissionFileExist(FileNameOnly(sFile)))
-					{
-						string sRoot = Path.GetPathRoot(string.IsNullOrEmpty(strRedirect) ? sFile : strRedirect);
-						Manager.WriteLog("Restoring NTFS permissions from " + sFile, 0);
-						mg.ExecuteCommandSync("icacls \"" + sRoot + "\" /restore \"" + sFile + "\" /c");
-						iPermAdd++;
-					}
+					string sRoot = Path.GetPathRoot(string.IsNullOrEmpty(strRedirect) ? sFile : strRedirect);
+					Manager.WriteLog("Restoring NTFS permissions from " + sFile, 0);
+					mg.ExecuteCommandSync("icacls \"" + sRoot + "\" /restore \"" + sFile + "\" /c");
+					iPermAdd++;
 				}
 			}
 			catch (Exception ex)
