@@ -269,7 +269,7 @@ namespace Restore.UIControls
 
 							// Overall progress across batches: this batch's done and failed plus
 							// earlier results, capped at the total selected.
-							var lngAllSuccessAndError = cRestoreList.RestoreDoneCount + cRestoreList.RestoreErrorCount + iFR_RestoredCount;
+							long lngAllSuccessAndError = cRestoreList.RestoreDoneCount + cRestoreList.RestoreErrorCount + iFR_RestoredCount;
 							Manager.WriteLog("lngAllSuccessAndError - " + lngAllSuccessAndError, 4);
 							if (lngAllSuccessAndError > Manager.ENH_Total_Files_Count)
 							{
@@ -423,7 +423,7 @@ namespace Restore.UIControls
 											Manager.RESTORE_COMPLETED = true;
 											Manager.WriteLog("---------------------------------------------------------------------------------------------", 0);
 											Manager.WriteLog("Files Selected      : " + Manager.ENH_Total_Files_Count + " file(s)", 0);
-											var lngRestoredCount = cRestoreList.RestoreDoneCount + Manager.RES_Restore_Done_Count;
+											long lngRestoredCount = cRestoreList.RestoreDoneCount + Manager.RES_Restore_Done_Count;
 
 											if (cRestoreList.RestoreDoneCount > 0)
 											{

@@ -528,7 +528,7 @@ namespace Restore.UIControls
                     sQuery = "UPDATE [CATALOG] SET [Restore] = " + sStatus + " WHERE [ID] IN (" + sSafeCatIDs + ")";
                 }
                 Manager.WriteLog("sQuery - " + sQuery);
-                if (Manager.DBType == Manager.SQL_VERSION.MSJET)
+                if (Manager.DBType == (int)Manager.dbType.ACCESS)
                 {
                     OleDbCommand cmd = new OleDbCommand();
                     try
@@ -554,7 +554,7 @@ namespace Restore.UIControls
                         Manager.WriteLog("Excp(GHEvents_MarkFiles) - " + ex.Message.ToString());
                     }
                 }
-                else if (Manager.DBType == Manager.SQL_VERSION.MSDE)
+                else if (Manager.DBType == (int)Manager.dbType.MSSQL)
                 {
                     try
                     {
@@ -694,7 +694,7 @@ namespace Restore.UIControls
                     string sQuery = "";
                     // The Access catalog stores the ticked state as -1 and SQL Server stores it as
                     // 1, so each query filters on its own value.
-                    if (Manager.DBType == Manager.SQL_VERSION.MSJET)
+                    if (Manager.DBType == (int)Manager.dbType.ACCESS)
                     {
                         sQuery = "SELECT [ID] AS CatID, [DateStamp], '' AS [Filename], [OrigName] AS FullPath, [FileIndex], [PlugIn], '' AS [Files] " +
                                     " FROM [FullCatalog] C " +
@@ -870,7 +870,7 @@ namespace Restore.UIControls
                 Application.DoEvents();
                 if (strMask.Contains("-1"))
                 {
-                    if (Manager.DBType == Manager.SQL_VERSION.MSJET)
+                    if (Manager.DBType == (int)Manager.dbType.ACCESS)
                     {
                         // FileIndex holds the length of the folder part of the file name, so Mid
                         // or SubString from 1 gives the folder. Both restore values, -1 and 1, are
@@ -878,7 +878,7 @@ namespace Restore.UIControls
                         sQuery = "SELECT DISTINCT(Mid([Filename], 1, [FileIndex])) as FolderName, [PlugIn] AS IsPlugIn " +
                         " FROM [Catalog] WHERE [Restore]= -1 or [Restore]= 1";
                     }
-                    else if (Manager.DBType == Manager.SQL_VERSION.MSDE)
+                    else if (Manager.DBType == (int)Manager.dbType.MSSQL)
                     {
                         sQuery = "SELECT DISTINCT(SubString([Filename], 1, [FileIndex])) as FolderName, [PlugIn] AS IsPlugIn " +
                     " FROM [Catalog] WHERE [Restore]= -1 or [Restore]= 1";
@@ -902,7 +902,7 @@ namespace Restore.UIControls
                     lblStatus.Text = CultureText.sFileindex_Update;
                     switch (Manager.DBType)
                     {
-                        case Manager.SQL_VERSION.MSJET:
+                        case (int)Manager.dbType.ACCESS:
                             // Update_FileIndex_MDB is called again until it leaves
                             // lngFileIndexCatID at 0, so the Access catalog is processed in
                             // batches while the UI stays responsive.
@@ -918,7 +918,7 @@ namespace Restore.UIControls
                             }
                             break;
 
-                        case Manager.SQL_VERSION.MSDE:
+                        case (int)Manager.dbType.MSSQL:
                             Update_FileIndex_BackEnd();
                             break;
                     }
@@ -932,7 +932,7 @@ namespace Restore.UIControls
                     sOrderByClause = " ORDER BY FolderName";
                     sWhereClause = "";
 
-                    if (Manager.DBType == Manager.SQL_VERSION.MSJET)
+                    if (Manager.DBType == (int)Manager.dbType.ACCESS)
                     {
                         sQuery = "SELECT DISTINCT(Mid([OrigName], 1, [FileIndex])) as FolderName, IsPlugIn " +
                         " FROM VW_FULL_CATALOG ";

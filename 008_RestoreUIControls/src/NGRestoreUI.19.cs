@@ -479,7 +479,7 @@ namespace Restore.UIControls
         /// DateStamp and "1000" for BackupLocation. The status line shows a running count. The
         /// reader is closed only when the loop finishes without an exception.
         /// </summary>
-        private void get_Million_Data(System.Data.OleDb.OleDbDataReader oleReader)
+        private void get_Million_Data(System.Data.Common.DbDataReader oleReader)
         {
 
             try

@@ -983,7 +983,7 @@ namespace Restore.UIControls
                 }
 
                 // The FTP session is closed only if it is still connected.
-                if (cRestoreList.IsFTPConnected())
+                if (cRestoreList.FTPConnected())
                 {
                     cRestoreList.Logout();
                 }

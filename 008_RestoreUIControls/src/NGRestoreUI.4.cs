@@ -170,7 +170,7 @@ namespace Restore.UIControls
             {
                 // Only the Access and SQL Server providers are handled. With any other DBType the
                 // table is left unfilled.
-                if (Manager.DBType == (int)DBProvider.eDBProvider.eMSAccess)
+                if (Manager.DBType == (int)Manager.dbType.ACCESS)
                 {
                     try
                     {
@@ -196,7 +196,7 @@ namespace Restore.UIControls
                         Manager.WriteLog("Excp(getBackupsets) - " + exx.Message.ToString());
                     }
                 }
-                else if (Manager.DBType == (int)DBProvider.eDBProvider.eMSSQL)
+                else if (Manager.DBType == (int)Manager.dbType.MSSQL)
                 {
                     try
                     {
@@ -280,14 +280,14 @@ namespace Restore.UIControls
                 string SetID = "";
                 if (Manager.ENH_ResumeRestore)
                 {
-                    if (Manager.DBType == (int)DBProvider.eDBProvider.eMSAccess)
+                    if (Manager.DBType == (int)Manager.dbType.ACCESS)
                     {
                         // The folder part is the first FileIndex characters of Filename. For
                         // example, "C:\Data\a.txt" with FileIndex 8 gives "C:\Data\". DISTINCT
                         // then leaves one row per folder and plugin.
                         sQuery_BindTree = "SELECT DISTINCT(Mid([Filename], 1, [FileIndex])) as FolderName, [PlugIn] AS IsPlugIn  FROM [Catalog] WHERE [Restore]= -1";
                     }
-                    else if (Manager.DBType == (int)DBProvider.eDBProvider.eMSSQL)
+                    else if (Manager.DBType == (int)Manager.dbType.MSSQL)
                     {
                         sQuery_BindTree = "SELECT DISTINCT(SubString([Filename], 1, [FileIndex])) as FolderName, [PlugIn] AS IsPlugIn  FROM [Catalog] " +
                                           "WHERE [Restore]= -1 or [Restore]= 1 ORDER BY FolderName ";
@@ -306,11 +306,11 @@ namespace Restore.UIControls
                     {
                         sQuery_BindTree = "SELECT DISTINCT([File]) as FolderName, [PlugIn] AS IsPlugIn  FROM [Catalog] ";
                     }
-                    else if (Manager.DBType == (int)DBProvider.eDBProvider.eMSAccess)
+                    else if (Manager.DBType == (int)Manager.dbType.ACCESS)
                     {
                         sQuery_BindTree = "SELECT " + SetID + " DISTINCT(Mid([Filename], 1, [FileIndex])) as FolderName, [PlugIn] AS IsPlugIn  FROM [Catalog] ";
                     }
-                    else if (Manager.DBType == (int)DBProvider.eDBProvider.eMSSQL)
+                    else if (Manager.DBType == (int)Manager.dbType.MSSQL)
                     {
                         sQuery_BindTree = "SELECT " + SetID + " DISTINCT(SubString([Filename], 1, [FileIndex])) as FolderName, [PlugIn] AS IsPlugIn  FROM [Catalog] ";
                     }
@@ -322,7 +322,7 @@ namespace Restore.UIControls
 
                     // ORDER BY is added only for SQL Server. The Access query returns folders in
                     // the order the provider gives them.
-                    if (Manager.DBType == (int)DBProvider.eDBProvider.eMSSQL)
+                    if (Manager.DBType == (int)Manager.dbType.MSSQL)
                         sQuery_BindTree = sQuery_BindTree + " ORDER BY FolderName";
 
                     // Removing the "FC." prefix lets filters written against an aliased table run
@@ -1021,7 +1021,7 @@ namespace Restore.UIControls
             try
             {
                 Manager.WriteLog("QUERY - " + sQuery);
-                if (Manager.DBType == (int)DBProvider.eDBProvider.eMSAccess)
+                if (Manager.DBType == (int)Manager.dbType.ACCESS)
                 {
                     try
                     {
@@ -1042,7 +1042,7 @@ namespace Restore.UIControls
                         Manager.WriteLog("Excp(get_Data(M)) - " + exx.Message.ToString());
                     }
                 }
-                else if (Manager.DBType == (int)DBProvider.eDBProvider.eMSSQL)
+                else if (Manager.DBType == (int)Manager.dbType.MSSQL)
                 {
                     try
                     {

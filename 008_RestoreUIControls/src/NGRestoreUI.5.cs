@@ -929,7 +929,7 @@ namespace Restore.UIControls
                     bool _blnEreturn = false;
                     // The login is retried every second with no limit, and the loop does not end
                     // until DoLogin succeeds.
-                    if (!cRestoreList.IsFTPConnected())
+                    if (!cRestoreList.FTPConnected())
                     {
                         do
                         {
@@ -987,7 +987,7 @@ namespace Restore.UIControls
                             bool _bReturn = false;
                             // The same unlimited reconnect as above runs on every poll, so a long
                             // outage holds this loop until login succeeds.
-                            if (!cRestoreList.IsFTPConnected())
+                            if (!cRestoreList.FTPConnected())
                             {
                                 do
                                 {

@@ -115,7 +115,7 @@ namespace Restore.UIControls
                                 }
                                 else
                                 {
-                                    this.cRestItem = this.cRestoreList.IEnumNextDownload();
+                                    this.cRestItem = this.cRestoreList.getNextDownload();
                                     if (this.cRestItem != null)
                                     {
                                         this.cRestoreList.DownloadinProgress = true;

@@ -48,7 +48,7 @@ namespace Restore.UIControls
 				Manager.WriteLog("CALLING UpdateDB_For_RestoreAll()...");
 				if (Manager.ENH_RestoreAll && Manager.ENH_Current_Batch == 0) {
 					// shrink backup database to optimize query resources
-					if (Manager.DBType == Manager.BackupDBType.SQLServer)
+					if (Manager.DBType == (int)Manager.dbType.MSSQL)
 						this.Shrink_DB();
 
 					AddStatus("Updating Database, Please wait...");
@@ -61,7 +61,7 @@ namespace Restore.UIControls
 					// Server update reads Catalog aliased C. The status prefix must use the
 					// matching alias or the subquery will not resolve.
 					if (!string.IsNullOrEmpty(sFilters.Trim())) {
-						if (Manager.DBType == Manager.BackupDBType.Access)
+						if (Manager.DBType == (int)Manager.dbType.ACCESS)
 							sFilters = " WHERE FC.[Status] = 2 AND " + sFilters;
 						else
 							sFilters = " WHERE C.[Status] = 2 AND " + sFilters;
@@ -81,7 +81,7 @@ namespace Restore.UIControls
 					// accepts both values for that reason. Access keeps Last(ID) per OrigName; SQL
 					// Server keeps the highest ID per Filename, so one row per file name is
 					// marked.
-					if (Manager.DBType == Manager.BackupDBType.Access) {
+					if (Manager.DBType == (int)Manager.dbType.ACCESS) {
 						qs = "UPDATE [CATALOG] SET [RESTORE] = -1 WHERE [ID] IN " +
 							" (SELECT Last(FC.ID) AS ID FROM FullCatalog FC " + sFilters + " GROUP BY FC.OrigName) ";
 					} else {
@@ -95,7 +95,7 @@ namespace Restore.UIControls
 					try {
 						Application.DoEvents();
 
-						if (Manager.DBType == Manager.BackupDBType.Access) {
+						if (Manager.DBType == (int)Manager.dbType.ACCESS) {
 							using (OleDbConnection connection = new OleDbConnection(_ConnString)) {
 								OleDbCommand command = new OleDbCommand(qs, connection);
 								connection.Open();
@@ -327,7 +327,7 @@ namespace Restore.UIControls
 						// Query to create View for Latest Backup Files only.
 						if (Manager.ENH_Current_Batch == 0) {
 							DeleteQuery(_SetForm);
-							if (intDBType == (int)Manager.BackupDBType.Access) {
+							if (intDBType == (int)Manager.dbType.ACCESS) {
 								s = "SELECT Last(FC.OrigName) AS OrigName, Last(FC.DateStamp) AS DateStamp, Last(FC.ID) AS ID, Last(FC.SetNameID) AS SetNameID, Last(FC.Extension) AS Extension, Last(FC.File) AS File, Last(FC.[Restore]) AS [Restore], Last(FC.OrigSize) AS OrigSize, Last(FC.Status) AS Status, Last(FC.PrepSize) AS PrepSize, Last(FC.Attributes) AS Attributes, Last(FC.Filename) AS Filename, Last(FC.StoreMethod) AS StoreMethod, Last(FC.StoreName) AS StoreName, Last(FC.LPathID) AS LPathID, Last(FC.SetName) AS SetName, Last(FC.SubFolder) AS SubFolder, Last(FC.FullPFolder) AS FullPFolder, Last(FC.[PLUGIN]) AS Plugin, Last(FC.PatchName) AS PatchName, Last(FC.DependentFolder) as DependentFolder, Last(FC.Patch) AS Patch, Last(FC.EncryptMethod) AS EncryptMethod FROM FullCatalog FC WHERE FC.Status = 2 ";
 							}
 							s += "GROUP BY FC.OrigName";

@@ -6,7 +6,7 @@ namespace Restore.UIControls
 	/// One file to restore: its catalogue row (and, for a patch, the row of its base file), where it is in the
 	/// restore (Status: Manager.RestoreStatus) and where its stored copy is read from.
 	/// </summary>
-	public class cRestore
+	public partial class cRestore
 	{
 		public cRestore()
 		{

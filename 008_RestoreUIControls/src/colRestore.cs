@@ -14,7 +14,7 @@ namespace Restore.UIControls
 	/// in place from the local store or the cloud folder where it lies there, else it is downloaded from the
 	/// backup server into RefPath\Cache\&lt;StoreName&gt;.zqx, where Manager reads it.
 	/// </summary>
-	public class colRestore
+	public partial class colRestore
 	{
 		/// <summary>The extension that Manager gives a downloaded store in the cache.</summary>
 		private const string CacheExtension = "zqx";
