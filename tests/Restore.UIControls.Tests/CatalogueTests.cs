@@ -31,7 +31,7 @@ public class CatalogueTests
 
             form.Close();
 
-            Assert.Equal(-1, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog] WHERE ID = @p0", id)));
+            Assert.Equal(1, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog] WHERE ID = @p0", id)));
         }
     }
 
