@@ -948,6 +948,15 @@ sealed class Session : IDisposable
                     int asAt = nodes.FindIndex(k, n => n.Is("AS"));
                     var name = Rewriter.Emit(rw.Process(nodes.Skip(k + 1).Take(asAt - k - 1).ToList(), false));
                     Run("CREATE VIEW " + name + " AS " + rw.Sql(nodes.Skip(asAt + 1).ToList()), scope);
+                    // SQL Server checks a view's tables and columns when it is made; SQLite only when it is read.
+                    if (raw.sqlite3_prepare_v2(db, "SELECT * FROM " + name, out sqlite3_stmt check) != raw.SQLITE_OK)
+                    {
+                        var error = Map(raw.sqlite3_errmsg(db).utf8_to_string(), name);
+                        check?.Dispose();
+                        Run("DROP VIEW " + name, scope);
+                        throw error;
+                    }
+                    check.Dispose();
                     break;
                 }
             case "INDEX":
