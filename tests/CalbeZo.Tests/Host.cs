@@ -51,7 +51,8 @@ namespace CalbeZo.Tests
         }
 
         /// <summary>
-        /// A backed-up file of a set as the backup writes it into the catalogue: on the server (Status 2) under
+        /// A backed-up file of a set as the backup writes it into the catalogue ([File] its path in capitals, [Filename]
+        /// as it is): on the server (Status 2) under
         /// /&lt;subFolder&gt;/&lt;storeName&gt;, encrypted with Key, which Attributes keeps encrypted.
         /// </summary>
         public static int AddFile(SqlServerStandIn sql, int setId, string path, string subFolder, string storeName, long size, int restore = 0)
@@ -59,7 +60,7 @@ namespace CalbeZo.Tests
             sql.Execute("INSERT INTO [Catalog] (DateStamp, SetNameID, Extension, [File], [Restore], [Status], Attributes, [Filename], StoreMethod, " +
                 "StoreName, LPathID, OrigSize, PrepSize, EncryptMethod, SubFolder, Patch, Plugin, ModifiedDate, BackupLocation, FileIndex) " +
                 "VALUES (@p0, @p1, '001', @p2, @p3, 2, @p4, @p5, 1, @p6, 0, @p7, @p7, 0, @p8, 0, '', @p0, '', @p9)",
-                DateTime.Today, setId, Path.GetFileName(path), restore, BackupServerStandIn.Encrypt(Key), path, storeName, size, subFolder, path.LastIndexOf('\\'));
+                DateTime.Today, setId, path.ToUpperInvariant(), restore, BackupServerStandIn.Encrypt(Key), path, storeName, size, subFolder, path.LastIndexOf('\\'));
             return Convert.ToInt32(sql.Scalar("SELECT MAX(ID) FROM [Catalog]"));
         }
 

@@ -151,6 +151,40 @@ namespace CalbeZo.Tests
         }
 
         [Fact]
+        public void TheUsersSearchTickAndRestoreButtonBringTheFileBackIntoTheChosenFolder()
+        {
+            var sql = Host.Catalogue();
+            using (var server = new BackupServerStandIn())
+            using (var work = new TempFolder())
+            using (var boxes = new MessageBoxes(DialogResult.OK))
+            {
+                Host.UseServer(sql, server, work.Sub("ref"));
+                Host.SetSetting("RestoreFolder", work.Sub("dest"));
+                long size = Host.Store(server, "/Q0001/ABC123.rbx", "report.txt", "quarterly figures");
+                Host.AddFile(sql, Host.AddSet(sql, "Documents"), @"C:\Data\report.txt", "Q0001", "ABC123.rbx", size);
+
+                using (var window = Open())
+                {
+                    RestoreUIControl control = Control(window);
+                    Host.Get<TextBox>(control, "txtSearchString").Text = "report";
+                    Host.Get<Button>(control, "btnSearch").PerformClick();
+                    Host.Pump();
+                    // The tree holds the found files' folders: ticking the file's folder marks the file.
+                    Tree(control).Single(node => node.FullPath == @"Data Files\C:\Data").Checked = true;
+                    Host.Pump();
+                    Assert.Equal(1, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog]")));
+                    Host.Get<Button>(control, "btnRestore").PerformClick();
+
+                    // The catalogue's [File] holds the path in capitals, as the backup writes it, and names the folder.
+                    string restored = Path.Combine(work.Sub("dest"), "DATA", "REPORT.TXT");
+                    for (int i = 0; i < 100 && !File.Exists(restored); i++)
+                        Host.Pump(100);
+                    Assert.Equal("quarterly figures", File.ReadAllText(restored));
+                }
+            }
+        }
+
+        [Fact]
         public void TheWindowShowsTheTextsOfTheUsersLanguage()
         {
             var sql = Host.Catalogue("Deutsch");
