@@ -57,7 +57,8 @@ static class Program
     }
 
     // A backed-up file: its stored copy (zipped, then encrypted with its key) on the server under /<sub>/<store
-    // name>, and its catalogue row (Status 2: on the server), with the key kept encrypted in Attributes.
+    // name>, and its catalogue row (Status 2: on the server; [File] the path in capitals, as the backup writes it),
+    // with the key kept encrypted in Attributes.
     static void Backup(SqlServerStandIn sql, BackupServerStandIn server, string set, string path, string sub, string storeName, string text)
     {
         string stored = server.FileOf("/" + sub + "/" + storeName);
@@ -78,6 +79,6 @@ static class Program
         sql.Execute("INSERT INTO [Catalog] (DateStamp, SetNameID, Extension, [File], [Restore], [Status], Attributes, [Filename], StoreMethod, " +
             "StoreName, LPathID, OrigSize, PrepSize, EncryptMethod, SubFolder, Patch, Plugin, ModifiedDate, BackupLocation, FileIndex) " +
             "VALUES (@p0, @p1, '001', @p2, 0, 2, @p3, @p4, 1, @p5, 0, @p6, @p7, 0, @p8, 0, '', @p0, '', @p9)",
-            DateTime.Today, setId, Path.GetFileName(path), BackupServerStandIn.Encrypt(Key), path, storeName, text.Length, size, sub, path.LastIndexOf('\\'));
+            DateTime.Today, setId, path.ToUpperInvariant(), BackupServerStandIn.Encrypt(Key), path, storeName, text.Length, size, sub, path.LastIndexOf('\\'));
     }
 }
