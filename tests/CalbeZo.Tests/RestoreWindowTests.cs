@@ -185,6 +185,37 @@ namespace CalbeZo.Tests
         }
 
         [Fact]
+        /// <summary>"Restore All" ticked, the Search button restores what it finds, with no tree in between.</summary>
+        public void RestoreAllWithTheSearchButtonBringsEveryFoundFileBack()
+        {
+            var sql = Host.Catalogue();
+            using (var server = new BackupServerStandIn())
+            using (var work = new TempFolder())
+            using (var boxes = new MessageBoxes(DialogResult.OK))
+            {
+                Host.UseServer(sql, server, work.Sub("ref"));
+                Host.SetSetting("RestoreFolder", work.Sub("dest"));
+                long size = Host.Store(server, "/Q0001/ABC123.rbx", "report.txt", "quarterly figures");
+                Host.AddFile(sql, Host.AddSet(sql, "Documents"), @"C:\Data\report.txt", "Q0001", "ABC123.rbx", size);
+
+                using (var window = Open())
+                {
+                    RestoreUIControl control = Control(window);
+                    Host.Get<TextBox>(control, "txtSearchString").Text = "report";
+                    Host.Get<CheckBox>(control, "chkRestoreAll").Checked = true;
+                    Host.Get<Button>(control, "btnSearch").PerformClick();
+
+                    string restored = Path.Combine(work.Sub("dest"), "DATA", "REPORT.TXT");
+                    for (int i = 0; i < 150 && !File.Exists(restored); i++)
+                        Host.Pump(100);
+                    // The process-wide switch stays on until the next Search button, which the other tests don't click.
+                    Manager.RestoreAll = false;
+                    Assert.Equal("quarterly figures", File.ReadAllText(restored));
+                }
+            }
+        }
+
+        [Fact]
         public void TheWindowShowsTheTextsOfTheUsersLanguage()
         {
             var sql = Host.Catalogue("Deutsch");
