@@ -184,8 +184,8 @@ namespace CalbeZo.Tests
             }
         }
 
-        [Fact]
         /// <summary>"Restore All" ticked, the Search button restores what it finds, with no tree in between.</summary>
+        [Fact]
         public void RestoreAllWithTheSearchButtonBringsEveryFoundFileBack()
         {
             var sql = Host.Catalogue();
@@ -210,6 +210,33 @@ namespace CalbeZo.Tests
                         Host.Pump(100);
                     // The process-wide switch stays on until the next Search button, which the other tests don't click.
                     Manager.RestoreAll = false;
+                    Assert.Equal("quarterly figures", File.ReadAllText(restored));
+                }
+            }
+        }
+
+        /// <summary>Accepting the offer to resume ticks the marked files' folders in the tree, and Restore brings them back.</summary>
+        [Fact]
+        public void ResumingTheMarkedFilesAndRestoreBringThemBack()
+        {
+            var sql = Host.Catalogue();
+            using (var server = new BackupServerStandIn())
+            using (var work = new TempFolder())
+            using (var boxes = new MessageBoxes(DialogResult.Yes))
+            {
+                Host.UseServer(sql, server, work.Sub("ref"));
+                Host.SetSetting("RestoreFolder", work.Sub("dest"));
+                long size = Host.Store(server, "/Q0001/ABC123.rbx", "report.txt", "quarterly figures");
+                Host.AddFile(sql, Host.AddSet(sql, "Documents"), @"C:\Data\report.txt", "Q0001", "ABC123.rbx", size, -1);
+
+                using (var window = Open())
+                {
+                    RestoreUIControl control = Control(window);
+                    Assert.True(Tree(control).Single(node => node.FullPath == @"Data Files\C:\Data").Checked);
+                    Host.Get<Button>(control, "btnRestore").PerformClick();
+                    string restored = Path.Combine(work.Sub("dest"), "DATA", "REPORT.TXT");
+                    for (int i = 0; i < 100 && !File.Exists(restored); i++)
+                        Host.Pump(100);
                     Assert.Equal("quarterly figures", File.ReadAllText(restored));
                 }
             }
