@@ -145,4 +145,27 @@ Public Class SettingsTests
             s.Close()
         End Try
     End Sub
+    <Fact>
+    Public Sub SwitchingToTheAdvancedInterfaceStartsTheClientAndExits()
+        Dim client = StartClient()
+        Dim s = OpenUnlockedPreferences(client)
+        ' The program's own Application.Exit is seen by the main window closing; cancelling that
+        ' close keeps the test host running.
+        Dim reasons As New List(Of CloseReason)
+        Dim onClosing As FormClosingEventHandler = Sub(sender, e)
+                                                       reasons.Add(e.CloseReason)
+                                                       e.Cancel = True
+                                                   End Sub
+        AddHandler client.FormClosing, onClosing
+        Try
+            s.btnSwitchAdvanced.PerformClick()
+        Finally
+            RemoveHandler client.FormClosing, onClosing
+            s.Close()
+        End Try
+        Assert.Equal("True", Settings.GetValue("AdvancedMode"))
+        Assert.Equal("", RbclientArguments())
+        Assert.Contains(CloseReason.ApplicationExitCall, reasons)
+        Settings.DeleteValue("AdvancedMode")
+    End Sub
 End Class
