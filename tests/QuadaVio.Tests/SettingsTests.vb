@@ -168,4 +168,32 @@ Public Class SettingsTests
         Assert.Contains(CloseReason.ApplicationExitCall, reasons)
         Settings.DeleteValue("AdvancedMode")
     End Sub
+    <Fact>
+    Public Sub ExclusionsTabShowsTheSetsWildcardAndVirtualExclusions()
+        Dim name As String = NewSet("Exclusions")
+        Dim id As Integer = CInt(Sql.Scalar("SELECT ID FROM SetNames WHERE Name = @p0", name))
+        For Each pattern In {"*.tmp", "?cache?", "%History%", "thumbs.db"}
+            Sql.Execute("INSERT INTO BackupSet (SetNameID, FilePath, FileName) VALUES (@p0, 'WILDCARDS', @p1)", id, pattern)
+        Next
+        Dim client = StartClient()
+        Dim s = OpenUnlockedPreferences(client)
+        Dim files As String = Nothing, folders As String = Nothing, virtuals As Integer() = Nothing
+        Try
+            Using w As New DialogWatcher(Sub(f)
+                                             Dim locks = CType(f, Global.QuadaVio.frmClientLocks)
+                                             locks.cmbBackupSetName.SelectedItem = name
+                                             files = locks.txtFileExclusions.Text
+                                             folders = locks.txtFolderExclusions.Text
+                                             virtuals = locks.chklistVirtualExclusions.CheckedIndices.Cast(Of Integer)().ToArray()
+                                             locks.Close()
+                                         End Sub)
+                s.mnuBackupExclusions.PerformClick()
+            End Using
+        Finally
+            s.Close()
+        End Try
+        Assert.Equal("*.tmp;thumbs.db", files)
+        Assert.Equal("?cache?", folders)
+        Assert.Equal({5}, virtuals)
+    End Sub
 End Class
