@@ -37,9 +37,15 @@ Public Class clsEscrow
         End Try
     End Function
 
-    ''' <summary>Shows the printable page with the encryption key, from which the user prints it.</summary>
+    ''' <summary>Shows the printable page with the encryption key and the account, from which the user prints it.</summary>
     Public Shared Sub ShowPrintForm()
         Dim f As New PrintForm
+        f.lblEncryptionMethod.Text = CStr(EncryptMethod)
+        f.lblEncryptionKey.Text = EncryptPW
+        f.lblHexadecimal.Text = InHexadecimal
+        f.lblUserName.Text = UserName
+        f.lblPassword.Text = Password
+        f.lblAccountGroup.Text = AccountGroup
         f.ShowDialog()
     End Sub
 End Class

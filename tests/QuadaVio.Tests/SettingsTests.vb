@@ -86,7 +86,7 @@ Public Class SettingsTests
     Public Sub EncryptionKeyIsGeneratedAndStoredEncrypted()
         Dim client = StartClient()
         Dim s = OpenUnlockedPreferences(client)
-        Dim key As String = Nothing
+        Dim key As String = Nothing, printed As String = Nothing
         Try
             Using w As New DialogWatcher(Sub(f)
                                              If TypeOf f Is Global.QuadaVio.frmEncryption Then
@@ -98,6 +98,9 @@ Public Class SettingsTests
                                                  key = d.txtEncryptionKey.Text
                                                  d.btnApply.PerformClick()
                                                  d.btnApply.PerformClick()
+                                             ElseIf TypeOf f Is Global.QuadaVio.PrintForm Then
+                                                 printed = CType(f, Global.QuadaVio.PrintForm).lblEncryptionKey.Text
+                                                 f.Close()
                                              Else
                                                  f.Close()
                                              End If
@@ -107,6 +110,7 @@ Public Class SettingsTests
                 Assert.StartsWith("Create Key File:", w.Messages(1))
             End Using
             Assert.Equal(32, key.Length)
+            Assert.Equal(key, printed)
             Assert.Equal(7, CInt(Sql.Scalar("SELECT EncryptMethod FROM Preferences")))
             Dim stored As String = CStr(Sql.Scalar("SELECT EncryptPW FROM Preferences"))
             Assert.NotEqual(key, stored)
