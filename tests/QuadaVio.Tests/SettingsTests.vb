@@ -86,7 +86,7 @@ Public Class SettingsTests
     Public Sub EncryptionKeyIsGeneratedAndStoredEncrypted()
         Dim client = StartClient()
         Dim s = OpenUnlockedPreferences(client)
-        Dim key As String = Nothing
+        Dim key As String = Nothing, printed As String = Nothing
         Try
             Using w As New DialogWatcher(Sub(f)
                                              If TypeOf f Is Global.QuadaVio.frmEncryption Then
@@ -98,6 +98,9 @@ Public Class SettingsTests
                                                  key = d.txtEncryptionKey.Text
                                                  d.btnApply.PerformClick()
                                                  d.btnApply.PerformClick()
+                                             ElseIf TypeOf f Is Global.QuadaVio.PrintForm Then
+                                                 printed = CType(f, Global.QuadaVio.PrintForm).lblEncryptionKey.Text
+                                                 f.Close()
                                              Else
                                                  f.Close()
                                              End If
@@ -107,6 +110,7 @@ Public Class SettingsTests
                 Assert.StartsWith("Create Key File:", w.Messages(1))
             End Using
             Assert.Equal(32, key.Length)
+            Assert.Equal(key, printed)
             Assert.Equal(7, CInt(Sql.Scalar("SELECT EncryptMethod FROM Preferences")))
             Dim stored As String = CStr(Sql.Scalar("SELECT EncryptPW FROM Preferences"))
             Assert.NotEqual(key, stored)
@@ -144,5 +148,56 @@ Public Class SettingsTests
         Finally
             s.Close()
         End Try
+    End Sub
+    <Fact>
+    Public Sub SwitchingToTheAdvancedInterfaceStartsTheClientAndExits()
+        Dim client = StartClient()
+        Dim s = OpenUnlockedPreferences(client)
+        ' The program's own Application.Exit is seen by the main window closing; cancelling that
+        ' close keeps the test host running.
+        Dim reasons As New List(Of CloseReason)
+        Dim onClosing As FormClosingEventHandler = Sub(sender, e)
+                                                       reasons.Add(e.CloseReason)
+                                                       e.Cancel = True
+                                                   End Sub
+        AddHandler client.FormClosing, onClosing
+        Try
+            s.btnSwitchAdvanced.PerformClick()
+        Finally
+            RemoveHandler client.FormClosing, onClosing
+            s.Close()
+        End Try
+        Assert.Equal("True", Settings.GetValue("AdvancedMode"))
+        Assert.Equal("", RbclientArguments())
+        Assert.Contains(CloseReason.ApplicationExitCall, reasons)
+        Settings.DeleteValue("AdvancedMode")
+    End Sub
+    <Fact>
+    Public Sub ExclusionsTabShowsTheSetsWildcardAndVirtualExclusions()
+        Dim name As String = NewSet("Exclusions")
+        Dim id As Integer = CInt(Sql.Scalar("SELECT ID FROM SetNames WHERE Name = @p0", name))
+        For Each pattern In {"*.tmp", "?cache?", "%History%", "thumbs.db"}
+            Sql.Execute("INSERT INTO BackupSet (SetNameID, FilePath, FileName) VALUES (@p0, 'WILDCARDS', @p1)", id, pattern)
+        Next
+        Dim client = StartClient()
+        Dim s = OpenUnlockedPreferences(client)
+        Dim files As String = Nothing, folders As String = Nothing, virtuals As Integer() = Nothing
+        Try
+            Using w As New DialogWatcher(Sub(f)
+                                             Dim locks = CType(f, Global.QuadaVio.frmClientLocks)
+                                             locks.cmbBackupSetName.SelectedItem = name
+                                             files = locks.txtFileExclusions.Text
+                                             folders = locks.txtFolderExclusions.Text
+                                             virtuals = locks.chklistVirtualExclusions.CheckedIndices.Cast(Of Integer)().ToArray()
+                                             locks.Close()
+                                         End Sub)
+                s.mnuBackupExclusions.PerformClick()
+            End Using
+        Finally
+            s.Close()
+        End Try
+        Assert.Equal("*.tmp;thumbs.db", files)
+        Assert.Equal("?cache?", folders)
+        Assert.Equal({5}, virtuals)
     End Sub
 End Class
