@@ -87,6 +87,9 @@ Public Class SettingsTests
         Dim client = StartClient()
         Dim s = OpenUnlockedPreferences(client)
         Dim key As String = Nothing, printed As String = Nothing
+        ' The printout goes to the machine's default printer: CI's is a CUPS PDF printer writing into ~/PDF.
+        Dim pdfs As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), "PDF")
+        Dim before As Integer = If(IO.Directory.Exists(pdfs), IO.Directory.GetFiles(pdfs).Length, 0)
         Try
             Using w As New DialogWatcher(Sub(f)
                                              If TypeOf f Is Global.QuadaVio.frmEncryption Then
@@ -100,7 +103,9 @@ Public Class SettingsTests
                                                  d.btnApply.PerformClick()
                                              ElseIf TypeOf f Is Global.QuadaVio.PrintForm Then
                                                  printed = CType(f, Global.QuadaVio.PrintForm).lblEncryptionKey.Text
-                                                 f.Close()
+                                                 CType(f, Global.QuadaVio.PrintForm).btnPrint.PerformClick()
+                                             ElseIf f.Text = "Print" Then
+                                                 f.DialogResult = DialogResult.OK
                                              Else
                                                  f.Close()
                                              End If
@@ -111,6 +116,11 @@ Public Class SettingsTests
             End Using
             Assert.Equal(32, key.Length)
             Assert.Equal(key, printed)
+            Dim until As DateTime = DateTime.Now.AddSeconds(30)
+            While (Not IO.Directory.Exists(pdfs) OrElse IO.Directory.GetFiles(pdfs).Length = before) AndAlso DateTime.Now < until
+                Threading.Thread.Sleep(200)
+            End While
+            Assert.True(IO.Directory.Exists(pdfs) AndAlso IO.Directory.GetFiles(pdfs).Length > before, "nothing was printed")
             Assert.Equal(7, CInt(Sql.Scalar("SELECT EncryptMethod FROM Preferences")))
             Dim stored As String = CStr(Sql.Scalar("SELECT EncryptPW FROM Preferences"))
             Assert.NotEqual(key, stored)
