@@ -162,7 +162,9 @@ CREATE TABLE BackupAudit (
     FileSelection INT NULL,
     PatchNumber INT NULL,
     PatchThreshold INT NULL,
-    HostRcdID INT NULL
+    HostRcdID INT NULL,
+    Permanent INT NULL DEFAULT 0,
+    ExchBackupType INT NULL DEFAULT 0
 )
 GO
 
