@@ -190,4 +190,27 @@ Public Class WizardTests
         Assert.Equal(Sql.DBServer, Sql.Scalar("SELECT SQLInstance FROM SetNames WHERE ID = @p0", id))
         Assert.EndsWith("SQL Server", CStr(Sql.Scalar("SELECT [FileName] FROM BackupSet WHERE SetNameID = @p0 AND FilePath = 'ADDED_PLUGINS'", id)))
     End Sub
+
+    <Fact>
+    Public Sub SystemStateAndExchangePluginsAppearInTheTree()
+        Dim plugins = Registry.LocalMachine.CreateSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Plugins")
+        plugins.SetValue("RDLL", "System State")
+        plugins.SetValue("RBS ExchangeBackup", "Exchange Server")
+        Settings.SetValue("OverrideExch", "True")
+        Dim client = StartClient()
+        File.WriteAllText(Path.Combine(AppFolder, "RDLL.DLL"), "")
+        File.WriteAllText(Path.Combine(AppFolder, "RBS ExchangeBackup.DLL"), "")
+        Dim b = OpenWizard(client)
+        Try
+            b.folderView.SelectNode(b.folderView.GetFirstNode().Path, True)
+            Assert.NotNull(b.folderView.SelectChild("System State"))
+            b.folderView.SelectNode(b.folderView.GetFirstNode().Path, True)
+            Assert.NotNull(b.folderView.SelectChild("Exchange Server"))
+        Finally
+            plugins.DeleteValue("RDLL", False)
+            plugins.DeleteValue("RBS ExchangeBackup", False)
+            Settings.DeleteValue("OverrideExch", False)
+            b.Close()
+        End Try
+    End Sub
 End Class
