@@ -168,7 +168,8 @@ namespace CalbeZo.Tests
                     RestoreUIControl control = Control(window);
                     Host.Get<TextBox>(control, "txtSearchString").Text = "report";
                     Host.Get<Button>(control, "btnSearch").PerformClick();
-                    Host.Pump();
+                    for (int i = 0; i < 100 && !Tree(control).Any(node => node.FullPath == @"Data Files\C:\Data"); i++)
+                        Host.Pump(100);
                     // The tree holds the found files' folders: ticking the file's folder marks the file.
                     Tree(control).Single(node => node.FullPath == @"Data Files\C:\Data").Checked = true;
                     Host.Pump();
@@ -232,6 +233,9 @@ namespace CalbeZo.Tests
                 using (var window = Open())
                 {
                     RestoreUIControl control = Control(window);
+                    // The resumed marks fill the tree after the answer: wait for it as a user would.
+                    for (int i = 0; i < 100 && !Tree(control).Any(node => node.FullPath == @"Data Files\C:\Data"); i++)
+                        Host.Pump(100);
                     Assert.True(Tree(control).Single(node => node.FullPath == @"Data Files\C:\Data").Checked);
                     Host.Get<Button>(control, "btnRestore").PerformClick();
                     string restored = Path.Combine(work.Sub("dest"), "DATA", "REPORT.TXT");
