@@ -89,6 +89,13 @@ namespace CalbeZo.Tests
             return new FileInfo(storedCopy).Length;
         }
 
+        /// <summary>Pumps the window's messages until done() holds, at most tries times 100 ms.</summary>
+        public static void PumpUntil(Func<bool> done, int tries = 100)
+        {
+            for (int i = 0; i < tries && !done(); i++)
+                Pump(100);
+        }
+
         public static void Pump(int milliseconds = 200)
         {
             DateTime end = DateTime.Now.AddMilliseconds(milliseconds);

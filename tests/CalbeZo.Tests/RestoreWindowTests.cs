@@ -143,8 +143,7 @@ namespace CalbeZo.Tests
                     control.Restore_Start();
 
                     string restored = Path.Combine(work.Sub("dest"), "Data", "report.txt");
-                    for (int i = 0; i < 100 && !File.Exists(restored); i++)
-                        Host.Pump(100);
+                    Host.PumpUntil(() => File.Exists(restored));
                     Assert.Equal("quarterly figures", File.ReadAllText(restored));
                 }
             }
@@ -168,8 +167,7 @@ namespace CalbeZo.Tests
                     RestoreUIControl control = Control(window);
                     Host.Get<TextBox>(control, "txtSearchString").Text = "report";
                     Host.Get<Button>(control, "btnSearch").PerformClick();
-                    for (int i = 0; i < 100 && !Tree(control).Any(node => node.FullPath == @"Data Files\C:\Data"); i++)
-                        Host.Pump(100);
+                    Host.PumpUntil(() => Tree(control).Any(node => node.FullPath == @"Data Files\C:\Data"));
                     // The tree holds the found files' folders: ticking the file's folder marks the file.
                     Tree(control).Single(node => node.FullPath == @"Data Files\C:\Data").Checked = true;
                     Host.Pump();
@@ -178,8 +176,7 @@ namespace CalbeZo.Tests
 
                     // The catalogue's [File] holds the path in capitals, as the backup writes it, and names the folder.
                     string restored = Path.Combine(work.Sub("dest"), "DATA", "REPORT.TXT");
-                    for (int i = 0; i < 100 && !File.Exists(restored); i++)
-                        Host.Pump(100);
+                    Host.PumpUntil(() => File.Exists(restored));
                     Assert.Equal("quarterly figures", File.ReadAllText(restored));
                 }
             }
@@ -207,8 +204,7 @@ namespace CalbeZo.Tests
                     Host.Get<Button>(control, "btnSearch").PerformClick();
 
                     string restored = Path.Combine(work.Sub("dest"), "DATA", "REPORT.TXT");
-                    for (int i = 0; i < 150 && !File.Exists(restored); i++)
-                        Host.Pump(100);
+                    Host.PumpUntil(() => File.Exists(restored), 150);
                     // The process-wide switch stays on until the next Search button, which the other tests don't click.
                     Manager.RestoreAll = false;
                     Assert.Equal("quarterly figures", File.ReadAllText(restored));
@@ -234,13 +230,11 @@ namespace CalbeZo.Tests
                 {
                     RestoreUIControl control = Control(window);
                     // The resumed marks fill the tree after the answer: wait for it as a user would.
-                    for (int i = 0; i < 100 && !Tree(control).Any(node => node.FullPath == @"Data Files\C:\Data"); i++)
-                        Host.Pump(100);
+                    Host.PumpUntil(() => Tree(control).Any(node => node.FullPath == @"Data Files\C:\Data"));
                     Assert.True(Tree(control).Single(node => node.FullPath == @"Data Files\C:\Data").Checked);
                     Host.Get<Button>(control, "btnRestore").PerformClick();
                     string restored = Path.Combine(work.Sub("dest"), "DATA", "REPORT.TXT");
-                    for (int i = 0; i < 100 && !File.Exists(restored); i++)
-                        Host.Pump(100);
+                    Host.PumpUntil(() => File.Exists(restored));
                     Assert.Equal("quarterly figures", File.ReadAllText(restored));
                 }
             }
