@@ -32,4 +32,49 @@ Partial Public Class frmBackup
         InitPlugIns()
         LoadPlugins()
     End Sub
+
+    ''' <summary>
+    ''' Carries out the item chosen from the tree's menu (folderView_PopupContextMenu) on the node
+    ''' it was opened on, through the wizard's own buttons, plug-in logins and helpers.
+    ''' </summary>
+    Private Sub folderView_CustomContextMenuItemSelect(ByVal sender As Object, ByVal e As LogicNP.FolderViewControl.FolderViewCustomContextMenuItemSelectEventArgs) Handles folderView.CustomContextMenuItemSelect
+        folderView.SelectedNode = e.Node
+        Select Case e.Caption
+            Case "Include" : btnInclude_Click(sender, e)
+            Case "Exclude" : btnExclude_Click(sender, e)
+            Case "Clear" : btnClear_Click(sender, e)
+            Case "Remove from Backup" : btnClearAll_Click(sender, e)
+            Case "Refresh Backup", "Backup Only when Edited"
+                ArchivePath = e.Node.Path
+                bArchive = (e.Caption = "Refresh Backup")
+                ChangeAttributes()
+            Case "Set Modified Date/Time"
+                frmModifyDateSetting.lblSourcePath.Text = e.Node.Path
+                frmModifyDateSetting.ShowDialog(Me)
+            Case "Connect SQL Server"
+                folderView_NodeClick(sender, e)
+            Case "Edit SQL Connection"
+                frmSQLServerLogin.ShowDialog(Me)
+            Case "Connect Exchange Server", "Edit Exchange Parameters"
+                ' A click connects only with the stored parameters; here they are typed in, and
+                ' the click then loads the mailbox roots once connected.
+                If bExch2010 Then frmExch2010Login.ShowDialog(Me) Else frmExchangeLogin.ShowDialog(Me)
+                folderView_NodeClick(sender, e)
+            Case "Disconnect"
+                If e.Node.DisplayName = "SQL Server" Then
+                    ClearSQLConnSettings()
+                Else
+                    gExchConnected = False
+                    gExch2010Connected = False
+                    ExchServer.IsNodeAdded = False
+                End If
+                While e.Node.GetChild(True) IsNot Nothing
+                    e.Node.GetChild(True).Delete()
+                End While
+            Case "Add Site"
+                SharePointPlugin.SpAskCustomSite("Please enter the SharePoint URL. " & vbNewLine & "for eg, http://spserver.example", "SharePoint", e.Node, folderView)
+            Case "Admin"
+                frmSharePointLogin.ShowDialog(Me)
+        End Select
+    End Sub
 End Class

@@ -98,6 +98,8 @@ Public Class WizardTests
         Dim target As String = Path.Combine(Path.GetTempPath(), "qv-c2d")
         Settings.SetValue("C2DPath", target)
         Dim client = StartClient()
+        ' The program reads its settings when it starts; it may have started in an earlier test.
+        Global.QuadaVio.QuadaVio.clsProperty.Load()
         Dim b = OpenWizard(client)
         Try
             Using w As New DialogWatcher() With {.Answer = DialogResult.Yes}
@@ -210,6 +212,151 @@ Public Class WizardTests
             plugins.DeleteValue("RDLL", False)
             plugins.DeleteValue("RBS ExchangeBackup", False)
             Settings.DeleteValue("OverrideExch", False)
+            b.Close()
+        End Try
+    End Sub
+
+    ''' <summary>Clicks a node of the wizard's folder tree with the left button, as a user would.</summary>
+    Private Shared Sub ClickNode(ByVal b As Global.QuadaVio.frmBackup, ByVal node As TreeNode)
+        GetType(TreeView).GetMethod("OnNodeMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(b.folderView, {New TreeNodeMouseClickEventArgs(node, MouseButtons.Left, 1, 0, 0)})
+    End Sub
+
+    <Fact>
+    Public Sub SharePointPluginAddsASiteAndKeepsTheAdminLogin()
+        Dim location As String = Path.Combine(Path.GetTempPath(), "qv-sp-" & Guid.NewGuid().ToString("N").Substring(0, 6))
+        Directory.CreateDirectory(Path.Combine(location, "BIN"))
+        Dim wss = Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\Shared Tools\Web Server Extensions\6.0")
+        wss.SetValue("SharePoint", "Installed")
+        wss.SetValue("Location", location)
+        Dim plugins = Registry.LocalMachine.CreateSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Plugins")
+        plugins.SetValue("SharePointBackup", "SharePoint")
+        Const spKey As String = "SOFTWARE\FennoVik, Inc.\QuadaVio\Plugins\SharePoint"
+        Registry.LocalMachine.CreateSubKey(spKey).SetValue("CustomSites", "")
+        Dim b = OpenWizard(StartClient())
+        Try
+            b.rbCreateBackupSet.Checked = True
+            b.txtBSName.Text = "SharePoint " & Guid.NewGuid().ToString("N").Substring(0, 6)
+            Click(b.lblNext)
+            b.folderView.SelectNode(b.folderView.GetFirstNode().Path, True)
+            Dim node = b.folderView.SelectChild("SharePoint")
+            Assert.NotNull(node)
+            ' WSS 2 with no site yet: a click asks for the site's address.
+            Using w As New DialogWatcher(Sub(f)
+                                             f.Controls.OfType(Of TextBox)().Single().Text = "http://spserver.test"
+                                             f.AcceptButton.PerformClick()
+                                         End Sub)
+                ClickNode(b, node)
+            End Using
+            Dim site = node.GetChild(True)
+            Assert.Equal("http://spserver.test", site.DisplayName)
+            Assert.Equal("Site Collections", site.UserData)
+            Assert.Equal("http://spserver.test", Registry.LocalMachine.OpenSubKey(spKey).GetValue("CustomSites"))
+            ' The node's menu: Admin keeps the account that runs the SharePoint backup.
+            Using w As New DialogWatcher(Sub(f)
+                                             Dim login = CType(f, Global.QuadaVio.frmSharePointLogin)
+                                             login.chkUseLoggedAccount.Checked = False
+                                             login.txtUsername.Text = "spadmin"
+                                             login.txtPassword.Text = "sp-pw"
+                                             login.txtDomain.Text = "CORP"
+                                             login.btnSave.PerformClick()
+                                         End Sub)
+                b.folderView.SelectMenuItem(node, "Admin")
+            End Using
+            Assert.NotEqual("spadmin", Registry.LocalMachine.OpenSubKey(spKey).GetValue("Username"))
+            Dim shown As String = Nothing
+            Using w As New DialogWatcher(Sub(f)
+                                             Dim login = CType(f, Global.QuadaVio.frmSharePointLogin)
+                                             shown = login.txtUsername.Text & " " & login.txtPassword.Text & " " & login.txtDomain.Text & " " & login.chkUseLoggedAccount.Checked
+                                             login.btnCancel.PerformClick()
+                                         End Sub)
+                b.folderView.SelectMenuItem(node, "Admin")
+            End Using
+            Assert.Equal("spadmin sp-pw CORP False", shown)
+        Finally
+            plugins.DeleteValue("SharePointBackup", False)
+            wss.DeleteValue("SharePoint", False)
+            b.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Exchange2010LoginShowsTheServersAnswerAndKeepsNothing()
+        Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\ExchangeServer\v14\Setup").SetValue("Services", "C:\Exchange\Bin")
+        Dim plugins = Registry.LocalMachine.CreateSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Plugins")
+        plugins.SetValue("RBS ExchangeBackup", "Exchange Server")
+        Registry.LocalMachine.CreateSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Plugins\Exchange Server").DeleteValue("ServerName", False)
+        Dim client = StartClient()
+        File.WriteAllText(Path.Combine(AppFolder, "RBS ExchangeBackup.DLL"), "")
+        Dim b = OpenWizard(client)
+        Try
+            Assert.True(Global.QuadaVio.modRBackup.bExch2010)
+            b.rbCreateBackupSet.Checked = True
+            b.txtBSName.Text = "Exchange " & Guid.NewGuid().ToString("N").Substring(0, 6)
+            Click(b.lblNext)
+            b.folderView.SelectNode(b.folderView.GetFirstNode().Path, True)
+            Dim node = b.folderView.SelectChild("Exchange Server")
+            Dim stayedOpen As Boolean
+            Using w As New DialogWatcher(Sub(f)
+                                             Dim login = CType(f, Global.QuadaVio.frmExch2010Login)
+                                             login.txtServerName.Text = "exch.test"
+                                             login.txtUsername.Text = "CORP\exadmin"
+                                             login.txtPassword.Text = "ex-pw"
+                                             login.btnConnect.PerformClick()
+                                             ' The form stays open after a failed connection, for another try.
+                                             stayedOpen = login.Visible
+                                             login.btnCancel.PerformClick()
+                                         End Sub)
+                b.folderView.SelectMenuItem(node, "Connect Exchange Server")
+                Assert.EndsWith(": Error: No Exchange server is reachable from this machine. (exch.test)", w.Messages.Single())
+            End Using
+            Assert.True(stayedOpen)
+            Assert.Null(node.GetChild(True))
+            Assert.Equal("True", Registry.LocalMachine.OpenSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Plugins\Exchange Server").GetValue("exch2010"))
+            Assert.Null(Registry.LocalMachine.OpenSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Plugins\Exchange Server").GetValue("ServerName"))
+        Finally
+            plugins.DeleteValue("RBS ExchangeBackup", False)
+            Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\ExchangeServer\v14\Setup", True).DeleteValue("Services", False)
+            Global.QuadaVio.modRBackup.bExch2010 = False
+            b.Close()
+        End Try
+    End Sub
+
+    ''' <summary>The plug-in's node under the tree's root, or Nothing.</summary>
+    Private Shared Function PluginNode(ByVal b As Global.QuadaVio.frmBackup, ByVal name As String) As TreeNode
+        b.folderView.SelectNode(b.folderView.GetFirstNode().Path, True)
+        Return b.folderView.SelectChild(name)
+    End Function
+
+    <Fact>
+    Public Sub ActiveDirectoryAndVssWriterNodesFollowTheirChecks()
+        Dim plugins = Registry.LocalMachine.CreateSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Plugins")
+        plugins.SetValue("ADDLL", "Active Directory")
+        plugins.SetValue("VssLibrary", "Exchange Server(VSS)")
+        Const vssKey As String = "SOFTWARE\FennoVik, Inc.\QuadaVio\Plugins\Exchange Server(VSS)"
+        Const writer As String = "{76fe1ac4-15f7-4bcd-987e-8e1acb462fb7}"
+        Dim vss = Registry.LocalMachine.CreateSubKey(vssKey)
+        vss.DeleteValue("WriterAvailable", False)
+        vss.SetValue("WriterId", writer)
+        Settings.SetValue("HasAD", "True")
+        Settings.SetValue("ServerOS", "True")
+        Dim client = StartClient()
+        File.WriteAllText(Path.Combine(AppFolder, "ADDLL.DLL"), "")
+        Dim b = OpenWizard(client)
+        Try
+            Assert.NotNull(PluginNode(b, "Active Directory"))
+            ' This machine has no VSS writers, so the writer's node is left out.
+            Assert.Null(PluginNode(b, "Exchange Server-Database Level"))
+            b.Close()
+            ' A writer once found stays available.
+            Registry.LocalMachine.OpenSubKey(vssKey, True).SetValue("WriterAvailable", "True")
+            b = OpenWizard(client)
+            Assert.NotNull(PluginNode(b, "Exchange Server-Database Level"))
+            Assert.Equal(writer, Global.QuadaVio.QuadaVio.clsProperty.ExchWriterId)
+        Finally
+            plugins.DeleteValue("ADDLL", False)
+            plugins.DeleteValue("VssLibrary", False)
+            Settings.DeleteValue("HasAD", False)
+            Settings.DeleteValue("ServerOS", False)
             b.Close()
         End Try
     End Sub
