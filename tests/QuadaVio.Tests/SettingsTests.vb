@@ -47,6 +47,7 @@ Public Class SettingsTests
         End Using
         Assert.Equal("2", Settings.GetValue("LogLevel"))
         Assert.Equal("False", Settings.GetValue("Trace"))
+        Assert.Equal("English US", Settings.GetValue("Culture"))
         Dim stored As String = CStr(Sql.Scalar("SELECT FTPLogin FROM Preferences"))
         Assert.NotEqual("backup-user", stored)
         Assert.Equal("backup-user", Global.QuadaVio.DESBytesNew.DecryptStringNew(stored))
