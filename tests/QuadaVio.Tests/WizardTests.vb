@@ -24,6 +24,17 @@ Public Class WizardTests
         Return b
     End Function
 
+    ''' <summary>Clicks a node of the wizard's folder tree with the left button, as a user would.</summary>
+    Private Shared Sub ClickNode(ByVal b As Global.QuadaVio.frmBackup, ByVal node As TreeNode)
+        GetType(TreeView).GetMethod("OnNodeMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(b.folderView, {New TreeNodeMouseClickEventArgs(node, MouseButtons.Left, 1, 0, 0)})
+    End Sub
+
+    ''' <summary>The plug-in's node under the tree's root, or Nothing.</summary>
+    Private Shared Function PluginNode(ByVal b As Global.QuadaVio.frmBackup, ByVal name As String) As LogicNP.FolderViewControl.FOVTreeNode
+        b.folderView.SelectNode(b.folderView.GetFirstNode().Path, True)
+        Return b.folderView.SelectChild(name)
+    End Function
+
     <Fact>
     Public Sub WizardCreatesASetWithItsFolderAndScheduledTask()
         Dim source As String = Path.Combine(Path.GetTempPath(), "qv-src-" & Guid.NewGuid().ToString("N").Substring(0, 8))
@@ -172,10 +183,9 @@ Public Class WizardTests
             b.rbCreateBackupSet.Checked = True
             b.txtBSName.Text = name
             Click(b.lblNext)
-            b.folderView.SelectNode(b.folderView.GetFirstNode().Path, True)
-            Dim node = b.folderView.SelectChild("SQL Server")
+            Dim node = PluginNode(b, "SQL Server")
             Assert.NotNull(node)
-            GetType(TreeView).GetMethod("OnNodeMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(b.folderView, {New TreeNodeMouseClickEventArgs(node, MouseButtons.Left, 1, 0, 0)})
+            ClickNode(b, node)
             ' The stand-in holds no user database, so the server is chosen as a whole.
             Assert.Equal(Sql.DBServer, Global.QuadaVio.SQLConn.SQLInstanceName)
             b.folderView.SelectedNode = node
@@ -204,21 +214,14 @@ Public Class WizardTests
         File.WriteAllText(Path.Combine(AppFolder, "RBS ExchangeBackup.DLL"), "")
         Dim b = OpenWizard(client)
         Try
-            b.folderView.SelectNode(b.folderView.GetFirstNode().Path, True)
-            Assert.NotNull(b.folderView.SelectChild("System State"))
-            b.folderView.SelectNode(b.folderView.GetFirstNode().Path, True)
-            Assert.NotNull(b.folderView.SelectChild("Exchange Server"))
+            Assert.NotNull(PluginNode(b, "System State"))
+            Assert.NotNull(PluginNode(b, "Exchange Server"))
         Finally
             plugins.DeleteValue("RDLL", False)
             plugins.DeleteValue("RBS ExchangeBackup", False)
             Settings.DeleteValue("OverrideExch", False)
             b.Close()
         End Try
-    End Sub
-
-    ''' <summary>Clicks a node of the wizard's folder tree with the left button, as a user would.</summary>
-    Private Shared Sub ClickNode(ByVal b As Global.QuadaVio.frmBackup, ByVal node As TreeNode)
-        GetType(TreeView).GetMethod("OnNodeMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(b.folderView, {New TreeNodeMouseClickEventArgs(node, MouseButtons.Left, 1, 0, 0)})
     End Sub
 
     <Fact>
@@ -237,8 +240,7 @@ Public Class WizardTests
             b.rbCreateBackupSet.Checked = True
             b.txtBSName.Text = "SharePoint " & Guid.NewGuid().ToString("N").Substring(0, 6)
             Click(b.lblNext)
-            b.folderView.SelectNode(b.folderView.GetFirstNode().Path, True)
-            Dim node = b.folderView.SelectChild("SharePoint")
+            Dim node = PluginNode(b, "SharePoint")
             Assert.NotNull(node)
             ' WSS 2 with no site yet: a click asks for the site's address.
             Using w As New DialogWatcher(Sub(f)
@@ -284,7 +286,8 @@ Public Class WizardTests
         Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\ExchangeServer\v14\Setup").SetValue("Services", "C:\Exchange\Bin")
         Dim plugins = Registry.LocalMachine.CreateSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Plugins")
         plugins.SetValue("RBS ExchangeBackup", "Exchange Server")
-        Registry.LocalMachine.CreateSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Plugins\Exchange Server").DeleteValue("ServerName", False)
+        Const exchKey As String = "SOFTWARE\FennoVik, Inc.\QuadaVio\Plugins\Exchange Server"
+        Registry.LocalMachine.CreateSubKey(exchKey).DeleteValue("ServerName", False)
         Dim client = StartClient()
         File.WriteAllText(Path.Combine(AppFolder, "RBS ExchangeBackup.DLL"), "")
         Dim b = OpenWizard(client)
@@ -293,8 +296,7 @@ Public Class WizardTests
             b.rbCreateBackupSet.Checked = True
             b.txtBSName.Text = "Exchange " & Guid.NewGuid().ToString("N").Substring(0, 6)
             Click(b.lblNext)
-            b.folderView.SelectNode(b.folderView.GetFirstNode().Path, True)
-            Dim node = b.folderView.SelectChild("Exchange Server")
+            Dim node = PluginNode(b, "Exchange Server")
             Dim stayedOpen As Boolean
             Using w As New DialogWatcher(Sub(f)
                                              Dim login = CType(f, Global.QuadaVio.frmExch2010Login)
@@ -311,8 +313,8 @@ Public Class WizardTests
             End Using
             Assert.True(stayedOpen)
             Assert.Null(node.GetChild(True))
-            Assert.Equal("True", Registry.LocalMachine.OpenSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Plugins\Exchange Server").GetValue("exch2010"))
-            Assert.Null(Registry.LocalMachine.OpenSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Plugins\Exchange Server").GetValue("ServerName"))
+            Assert.Equal("True", Registry.LocalMachine.OpenSubKey(exchKey).GetValue("exch2010"))
+            Assert.Null(Registry.LocalMachine.OpenSubKey(exchKey).GetValue("ServerName"))
         Finally
             plugins.DeleteValue("RBS ExchangeBackup", False)
             Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\ExchangeServer\v14\Setup", True).DeleteValue("Services", False)
@@ -320,12 +322,6 @@ Public Class WizardTests
             b.Close()
         End Try
     End Sub
-
-    ''' <summary>The plug-in's node under the tree's root, or Nothing.</summary>
-    Private Shared Function PluginNode(ByVal b As Global.QuadaVio.frmBackup, ByVal name As String) As TreeNode
-        b.folderView.SelectNode(b.folderView.GetFirstNode().Path, True)
-        Return b.folderView.SelectChild(name)
-    End Function
 
     <Fact>
     Public Sub ActiveDirectoryAndVssWriterNodesFollowTheirChecks()
