@@ -49,6 +49,13 @@ namespace Restore.UIControls
 		public const int ErrorsInSize = 7;
 	}
 
+	/// <summary>The outcome that an Exchange item's restore reports on its file (colRestore.UpdateExchItems).</summary>
+	public static class logUploadError
+	{
+		public const int SUCCESS = 4;
+		public const int ERR = 5;
+	}
+
 	public partial class Manager
 	{
 		/// <summary>cRestore.Status: where a file is in download, decrypt/unzip and write.</summary>

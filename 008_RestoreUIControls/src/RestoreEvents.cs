@@ -7,6 +7,12 @@ namespace Restore.UIControls
 	{
 		public long FileID;
 		public bool Checked;
+
+		public void SetSelection(long fileID, bool bChecked)
+		{
+			FileID = fileID;
+			Checked = bChecked;
+		}
 	}
 
 	/// <summary>A file whose full information the host is asked to fill in before it is restored.</summary>

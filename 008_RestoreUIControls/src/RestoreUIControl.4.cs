@@ -86,15 +86,6 @@ namespace Restore.UIControls
             // SearchFinished touches controls and the loading form.
             this.Invoke(new DelSearchFinished(SearchFinished));
         }
-        public void SearchFinished()
-        {
-            btnAdd.Enabled = true;
-            btnList.Enabled = true;
-            btnSearch.Enabled = true;
-            btnRestore.Enabled = true;
-            // Closing fLoading ends the ShowDialog call that SearchFiles is waiting on.
-            fLoading.Close();
-        }
         /// <summary>
         /// Recursively walks the whole subtree under tNode. It queues checked nodes whose tag is a
         /// cRestore with RealRestore set and a non-null FileName. Children of unchecked nodes are
@@ -184,87 +175,6 @@ namespace Restore.UIControls
             {
                 Manager.WriteLog("Error in StartRestore() - " + err.Message.ToString());
             }
-        }
-
-        private void UpdateRestoreLocation()
-        {
-            // The key is opened writable before the dialog is shown. If it cannot be opened, rKey
-            // is null, and the catch around SetValue swallows the resulting failure, so the chosen
-            // folder still applies for this session.
-            RegistryKey rKey = Registry.LocalMachine.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings", true);
-            DialogResult dr = default(DialogResult);
-            dr = fldrRestore.ShowDialog();
-            if (dr == DialogResult.OK)
-            {
-                strRedirect = fldrRestore.SelectedPath;
-                Manager.strVMBackupPath = strRedirect;
-                Manager.RestoreLocation = fldrRestore.SelectedPath;
-                try
-                {
-                    rKey.SetValue("RestoreFolder", strRedirect, RegistryValueKind.String);
-                }
-                catch (Exception)
-                {}
-            }
-            else
-            {
-                // Cancelling the dialog leaves the previous restore location and labels untouched.
-                return;
-            }
-            if (strRedirect == "")
-            {
-                if (bLoadCustom == true)
-                {
-                    string lang = GetIniFileString(langfile, "restore", "lblRedirect", "Restore to: Original Location");
-                    lblRedirect.Text = lang;
-                    txtRedirectLocation.Text = GetIniFileString(langfile, "restore", "txtRedirectLocation", "Original Location");
-                }
-                else
-                {
-                    lblRedirect.Text = "Restore to: Original Location";
-                    txtRedirectLocation.Text = "Original Location";
-                }
-
-            }
-            else
-            {
-                Manager.sDPathNew = strRedirect;
-                // Paths longer than 40 characters show only their first 19 characters in the
-                // label, with the full path in the tooltip and the text box. For example, a
-                // 50-character path shows "Restore to: " followed by its first 19 characters.
-                if (strRedirect.Length > 40)
-                {
-                    if (bLoadCustom == true)
-                    {
-                        lblRedirect.Text = GetIniFileString(langfile, "restore", "RestoreTo", "Restore to: ") + strRedirect.Substring(0, 19);
-                        lblRedirect.ToolTipText = strRedirect;
-                        txtRedirectLocation.Text = strRedirect;
-                    }
-                    else
-                    {
-                        lblRedirect.Text = "Restore to: " + strRedirect.Substring(0, 19);
-                        lblRedirect.ToolTipText = strRedirect;
-                        txtRedirectLocation.Text = strRedirect; 
-                    }
-
-                }
-                else
-                {
-                    if (bLoadCustom == true)
-                    {
-                        lblRedirect.Text = GetIniFileString(langfile, "restore", "RestoreTo", "Restore to: ") + strRedirect;
-                    }
-                    else
-                    {
-                        lblRedirect.Text = "Restore to: " + strRedirect;
-                    }
-                    txtRedirectLocation.Text = strRedirect;
-                }
-            }
-
-            this.label1.Visible = true;
-            this.label1.Text = this.lblRedirect.Text;
-            this.Refresh();
         }
         private void BindDateSearch()
         {

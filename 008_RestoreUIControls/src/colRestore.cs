@@ -50,6 +50,21 @@ namespace Restore.UIControls
 			}
 		}
 
+		/// <summary>Takes an unticked file out of the restore list.</summary>
+		public void Remove(cRestore cRest)
+		{
+			lock (sync)
+			{
+				if (items.Remove(cRest))
+					RestoreSize -= cRest.OrigSize + cRest.bOrigSize;
+			}
+		}
+
+		public cRestore EntryByIndex(int index)
+		{
+			lock (sync) return items[index];
+		}
+
 		public void Clear()
 		{
 			lock (sync)

@@ -199,6 +199,118 @@ namespace Restore.UIControls
         }
 
         /// <summary>
+        /// Undoes SearchStart and the disabling done by SearchFiles: re-enables the buttons and
+        /// controls and closes fLoading. It must run on the UI thread.
+        /// </summary>
+        public void SearchFinished()
+        {
+            btnAdd.Enabled = true;
+            btnList.Enabled = true;
+            btnSearch.Enabled = true;
+            btnRestore.Enabled = true;
+            EnableControls(true);
+            fLoading.Close();
+        }
+
+        /// <summary>
+        /// Toggles the restore target. With none set, it asks for a folder; with one set, it clears
+        /// back to the original location. A cancelled dialog returns before any label changes.
+        /// </summary>
+        void UpdateRestoreLocation()
+        {
+            if (strRedirect == "")
+            {
+                if (fldrRestore.ShowDialog() == DialogResult.OK)
+                {
+                    strRedirect = fldrRestore.SelectedPath;
+                    Manager.strVMBackupPath = strRedirect;
+                    Manager.RestoreLocation = fldrRestore.SelectedPath;
+
+                    // Store default restore folder in registry
+                    try
+                    {
+                        // OpenSubKey returns null when the key is missing, and writing under
+                        // LocalMachine needs write access. Either failure is swallowed, so the
+                        // chosen folder is still used for this session.
+                        RegistryKey objRegMainConfig = Registry.LocalMachine.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings", true);
+                        objRegMainConfig.SetValue("RestoreFolder", strRedirect);
+                    }
+                    catch (Exception)
+                    {
+                    }
+                }
+                else
+                {
+                    return;
+                }
+            }
+            else
+            {
+                // An empty RestoreFolder is stored, which stands for the original location.
+                strRedirect = "";
+
+                // Store default restore folder in registry
+                try
+                {
+                    RegistryKey objRegMainConfig = Registry.LocalMachine.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings", true);
+                    objRegMainConfig.SetValue("RestoreFolder", strRedirect);
+                }
+                catch (Exception)
+                {
+                }
+            }
+
+            if (strRedirect == "")
+            {
+                if (bLoadCustom)
+                {
+                    string sLbl = GetIniFileString(langfile, "restore", "lblRedirect", "Restore to: Original Location");
+                    lblRedirect.Text = sLbl;
+                    txtRedirectLocation.Text = GetIniFileString(langfile, "restore", "txtRedirectLocation", "Original Location");
+                }
+                else
+                {
+                    lblRedirect.Text = "Restore to: Original Location";
+                    txtRedirectLocation.Text = "Original Location";
+                }
+            }
+            else
+            {
+                Manager.sDPathNew = strRedirect;
+                // Paths over 40 characters show only their first 19 in the label; the full path
+                // goes to the tooltip and the text box. A 50-character path shows "Restore to: "
+                // plus 19 characters.
+                if (strRedirect.Length > 40)
+                {
+                    if (bLoadCustom)
+                    {
+                        lblRedirect.Text = GetIniFileString(langfile, "restore", "RestoreTo", "Restore to: ") + strRedirect.Substring(0, 19);
+                        lblRedirect.ToolTipText = strRedirect;
+                        txtRedirectLocation.Text = strRedirect;
+                    }
+                    else
+                    {
+                        lblRedirect.Text = "Restore to: " + strRedirect.Substring(0, 19);
+                        lblRedirect.ToolTipText = strRedirect;
+                        txtRedirectLocation.Text = strRedirect;
+                    }
+                }
+                else
+                {
+                    if (bLoadCustom)
+                    {
+                        lblRedirect.Text = GetIniFileString(langfile, "restore", "RestoreTo", "Restore to: ") + strRedirect;
+                    }
+                    else
+                    {
+                        lblRedirect.Text = "Restore to: " + strRedirect;
+                    }
+                    txtRedirectLocation.Text = strRedirect;
+                }
+            }
+        }
+
+        /// <summary>
         /// Returns the server to try from strFTPURL, a list separated by ';'. A call with bFailsafe
         /// false while miFailsafeIX is 0 splits the list and returns its first entry. bFailsafe
         /// true moves to the next entry. Any other call returns the entry at the current index from

@@ -217,5 +217,295 @@ namespace Restore.UIControls {
             }
         }
         #endregion
+
+        #region retry restore
+        private void tmrRetryRestore_Tick(object sender, System.EventArgs e)
+        {
+
+            //VARIABLES
+            string sSchedulesRestoreMessage = "The Machine has to be restarted for the System State Restore to take effect.";
+            string sSchedulesRestoreTitle = "System State Restore";
+
+            // Uses the same bOperationinProgress guard as tmrRestore_Tick, so the two timers never
+            // run their bodies at the same time.
+            if (!bOperationinProgress)
+            {
+                // Tells later steps that this pass retries files that failed before.
+                Manager.RetryFailedFiles = true;
+                bOperationinProgress = true;
+
+                if (!bLoginStatus) { bLoginStatus = DoLogin(true); }
+
+                cRestoreList.FTPConnected();
+
+                if (!Manager.bSReConnect)
+                {
+                    AddStatus("Failed to connect to server");
+
+                    cRestoreList.Logout();
+                    cRestoreList.ReleaseFTPComponent();
+
+                    UpdateAllItems();
+
+                    // On a connection failure this turns off tmrRestore, not this timer, so ticks
+                    // keep arriving and each one tries to log in again.
+                    tmrRestore.Enabled = false;
+                    bOperationinProgress = false;
+                    return;
+                }
+                try
+                {
+                    if (Manager.ProcessCancelled)
+                    {
+                        cRestoreList.Logout();
+
+                        Manager.CanClose = true;
+
+                        cRestoreList.ReleaseFTPComponent();
+
+                        OnCancelled(e);
+                    }
+                    else if (cRestoreList.Count > 0)
+                    {
+                        //Chk if all files not completed downloading
+                        if ((cRestoreList.DownloadDoneCount + cRestoreList.DownloadErrorCount < cRestoreList.Count)
+                                                       || (cRestoreList.BaseDownloadDoneCount + cRestoreList.BaseDownloadErrorCount < cRestoreList.BaseCount))
+                        {
+                            if (!cRestoreList.DownloadinProgress)
+                            {
+                                // getNextFile_Retry only feeds file details to listeners through
+                                // OnFileInfoRequested. The item that is actually downloaded comes
+                                // from getNextBaseDownload or getNextDownload_Retry below.
+                                cRestItem = cRestoreList.getNextFile_Retry();
+                                if (cRestItem != null)
+                                {
+                                    fArgs = new FileEventArgs(cRestItem);
+                                    OnFileInfoRequested(fArgs);
+                                }
+
+                                if (bLoadCustom)
+                                {
+                                    AddStatus(GetIniFileString(langfile, "restore", "Msg2", "Restore in Progress..."));
+                                }
+                                else
+                                {
+                                    AddStatus("Restore in Progress...");
+                                }
+
+                                // All base pieces must be fetched before any plain retry item. The
+                                // download sets DownloadinProgress, which holds back the next
+                                // selection until it completes.
+                                if (cRestoreList.BaseDownloadDoneCount + cRestoreList.BaseDownloadErrorCount < cRestoreList.BaseCount)
+                                {
+
+                                    cRestItem = cRestoreList.getNextBaseDownload();
+
+                                    if (cRestItem != null)
+                                    {
+                                        cRestoreList.DownloadinProgress = true;
+
+                                        cRestoreList.RestoreClass = cRestItem;
+
+                                        cRestoreList.UpdateLocations(cRestItem.SubFolder, cRestItem.StoreName);
+
+                                        // Local and cloud stores download with no server login.
+                                        // Otherwise the login is checked first, unless server
+                                        // authentication is skipped.
+                                        if (cRestoreList.bLocal || cRestoreList.bCloud)
+                                        {
+                                            System.Threading.ThreadPool.QueueUserWorkItem(new System.Threading.WaitCallback(cRestoreList.RestoreBaseFTP), state);
+                                        }
+                                        else if (!cRestoreList.bSkipServerAuth)
+                                        {
+                                            if (!bLoginStatus) { bLoginStatus = DoLogin(true); }
+
+                                            if (cRestoreList.FTPConnected())
+                                            {
+                                                System.Threading.ThreadPool.QueueUserWorkItem(new System.Threading.WaitCallback(cRestoreList.RestoreBaseFTP), state);
+                                            }
+                                            else
+                                            {
+                                                // The flag is cleared so that a later tick can pick
+                                                // another item, and the session is rebuilt by
+                                                // logging out and back in.
+                                                AddStatus("Unable to connect to server..");
+                                                cRestoreList.DownloadinProgress = false;
+                                                DoLogin(false);
+                                                DoLogin(true);
+                                                cRestoreList.FTPConnected();
+                                            }
+                                        }
+                                        Manager.WriteLog("Retrying - " + cRestItem.FileName);
+                                        UpdateProgressItem(cRestItem);
+                                    }
+                                }
+                                else
+                                {
+                                    cRestItem = cRestoreList.getNextDownload_Retry();
+
+                                    if (cRestItem != null)
+                                    {
+                                        cRestoreList.DownloadinProgress = true;
+
+                                        cRestoreList.RestoreClass = cRestItem;
+
+                                        cRestoreList.UpdateLocations(cRestItem.SubFolder, cRestItem.StoreName);
+
+                                        if (cRestoreList.bLocal || cRestoreList.bCloud)
+                                        {
+                                            System.Threading.ThreadPool.QueueUserWorkItem(new System.Threading.WaitCallback(cRestoreList.RestoreFTP), state);
+                                        }
+                                        else if (!cRestoreList.bSkipServerAuth)
+                                        {
+                                            if (!bLoginStatus) { bLoginStatus = DoLogin(true); }
+
+                                            if (cRestoreList.FTPConnected())
+                                            {
+                                                System.Threading.ThreadPool.QueueUserWorkItem(new System.Threading.WaitCallback(cRestoreList.RestoreFTP), state);
+                                            }
+                                            else
+                                            {
+                                                AddStatus("Unable to connect to server..");
+                                                cRestoreList.DownloadinProgress = false;
+                                                DoLogin(false);
+                                                DoLogin(true);
+                                                cRestoreList.FTPConnected();
+                                            }
+                                        }
+                                        Manager.WriteLog("Retrying - " + cRestItem.FileName);
+                                        // RetryDone marks this item as already retried, so
+                                        // getNextDownload_Retry can skip it next time.
+                                        cRestItem.RetryDone = true;
+                                        UpdateProgressItem(cRestItem);
+                                    }
+
+                                }
+                            }
+                        }
+
+                        if (cRestoreList.RestoreDoneCount + cRestoreList.RestoreErrorCount < cRestoreList.DownloadDoneCount + cRestoreList.DownloadErrorCount) //if all downloaded files are not complete
+                        {
+                            try
+                            {
+                                if (!Manager.bBlockingDecryption)
+                                {
+                                    cRestoreList.IncrementExtractCount();
+                                    StartRestore();
+                                }
+                            }
+                            catch (Exception ex1) { }
+                        }
+                        else if ((cRestoreList.RestoreDoneCount + cRestoreList.RestoreErrorCount > 0) && (cRestoreList.RestoreDoneCount + cRestoreList.RestoreErrorCount == cRestoreList.DownloadDoneCount + cRestoreList.DownloadErrorCount) && (cRestoreList.DownloadDoneCount + cRestoreList.DownloadErrorCount >= cRestoreList.Count))
+                        {
+                            Manager.WriteLog("Step 2");
+
+                            // All done loading and comparing files
+                            if (cRestoreList.ExchRestoreCount() > 0 && !bExchRestoreinProgress)
+                            {
+
+                                bExchRestoreinProgress = true;
+                                ExchangeRestore();
+                            }
+                            else if ((cRestoreList.ExchRestoreCount() == 0) && (!bExchRestoreinProgress) && (cRestoreList.DownloadDoneCount + cRestoreList.DownloadErrorCount >= cRestoreList.Count))
+                            {
+
+                                UpdateAllItems();
+
+                                if (!bSilentInterface) { tabRestoreProgress.Show(); }
+
+                                OnRestoreFinished();
+
+                                // The retry pass is the last one. Failures here are written to the
+                                // log and reported as a completed-with-errors status rather than
+                                // being queued again.
+                                if ((cRestoreList.RestoreErrorCount > 0) || (hasExchangeRestoreErrors == true))
+                                {
+                                    if (hasExchangeRestoreErrors == true)
+                                    {
+                                        Manager.WriteLog("ExchangeRestoreErrors - " + hasExchangeRestoreErrors.ToString(), 3);
+                                    }
+                                    Manager.WriteLog("---------------------------------------------------------------------------------------------", 0);
+                                    Manager.WriteLog("Files Selected      : " + cRestoreList.Count.ToString() + " file(s)", 0);
+                                    Manager.WriteLog("Files Restored      : " + cRestoreList.RestoreDoneCount.ToString() + " file(s)", 0);
+
+                                    if (cRestoreList.RestoreErrorCount > 0)
+                                    {
+                                        Manager.WriteLog("Files Failed        : " + cRestoreList.RestoreErrorCount.ToString() + " file(s)", 0);
+                                    }
+                                    if (cRestoreList.SizeMismatchCount > 0) { Manager.WriteLog("Files Size Mismatch : " + cRestoreList.SizeMismatchCount.ToString() + " file(s)", 0); }
+
+                                    Manager.WriteLog("---------------------------------------------------------------------------------------------", 0);
+
+
+                                    if (bLoadCustom)
+                                    {
+                                        AddStatus(GetIniFileString(langfile, "restore", "Msg3", "Restore Completed With Errors."));
+                                    }
+                                    else
+                                    {
+                                        AddStatus("Restore Completed With Errors.");
+                                    }
+
+                                    if (cRestoreList.FTPConnected() && !cRestoreList.DownloadinProgress) { cRestoreList.Logout(); }
+                                }
+                                else
+                                {
+                                    if (bLoadCustom)
+                                    {
+                                        AddStatus(GetIniFileString(langfile, "restore", "RestoreCompleted", "Restore Complete."));
+                                    }
+                                    else
+                                    {
+                                        AddStatus("Restore Complete.");
+                                    }
+
+                                    if (chkRestorePermissionFile.Checked)
+                                    {
+                                        RestorePermissionFiles();
+                                    }
+
+                                    if (cRestoreList.FTPConnected() && !cRestoreList.DownloadinProgress) { cRestoreList.Logout(); }
+                                }
+
+
+                                // This ends the whole run. Controls are enabled again on both the
+                                // success and the error path.
+                                tmrRetryRestore.Enabled = false;
+
+                                EnableControls(true);
+
+                                if (!bSilentInterface) { btnList.Enabled = true; btnRestore.Enabled = true; }
+
+
+                                #region Restore System State
+
+                                if (Manager.bSysStateRestoreCompleted)
+                                {
+
+
+                                    if (bSilentInterface) { Manager.WriteLog("The Machine has to be restarted for the System State Restore to take effect.", 0); }
+                                    else { MessageBox.Show(sSchedulesRestoreMessage, sSchedulesRestoreTitle, MessageBoxButtons.OK, MessageBoxIcon.Asterisk); }
+
+                                    Manager.bSysStateRestoreCompleted = false;
+                                }
+                                #endregion
+                            }
+
+                        }
+
+                        UpdateAllItems();
+                    }
+
+                    UpdateAllItems();
+
+                }
+                catch (Exception ex)
+                {
+                    Manager.WriteLog("Error in Timer_Event, Error: " + ex.Message, 0);
+                }
+                bOperationinProgress = false;
+            }
+        }
+        #endregion
     }
 }
