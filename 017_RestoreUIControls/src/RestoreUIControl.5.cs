@@ -110,7 +110,7 @@ namespace Restore.UIControls
             }
         }
 
-        private static string GetIniFileString(string iniFile, string category, string key, string defaultValue)
+        internal static string GetIniFileString(string iniFile, string category, string key, string defaultValue)
         {
             try
             {
