@@ -52,17 +52,7 @@ class Program
         }
         Console.WriteLine("asmith now holds: " + string.Join(", ", exec.GetMailBoxFolders("asmith").Select(f => f.Name)));
 
-        // Test users: the organisational unit through the directory module, then the users through the directory.
-        var creator = new UserBulkCreator(exec);
-        Console.WriteLine("OU ready: " + creator.CreateOUPS("TestUsers", "demo.local", 2, Console.Out));
-        try
-        {
-            creator.CreateUsers("TestUsers", "demo.local", 2, Console.Out);
-        }
-        catch (Exception e)
-        {
-            Console.WriteLine("Users not created, no directory here: " + e.Message);
-        }
+        // The directory helpers: no domain here.
         try
         {
             Console.WriteLine("Domains: " + ADStore.EnumerateDomains().Count);
