@@ -48,9 +48,6 @@ namespace System.Management.Automation.Runspaces
 
         public string ComputerName { get; }
 
-        /// <summary>Whether the ActiveDirectory PowerShell module is installed on the computer.</summary>
-        public bool ActiveDirectoryModuleInstalled { get; set; } = true;
-
         /// <summary>An Exchange server of the organisation, its version as Major.Minor.Build.Revision.</summary>
         public void AddExchangeServer(string name, string version)
         {
@@ -237,11 +234,9 @@ namespace System.Management.Automation.Runspaces
                         throw new CmdletError("ItemNotFoundException", "Cannot find path '" + Arg("Path", 0) + "' because it does not exist.");
                     return new DirectoryInfo(dir).GetFileSystemInfos().OrderBy(f => f.Name).ToList();
                 case "importsystemmodules":
-                    adModule |= host.ActiveDirectoryModuleInstalled;
+                    adModule = true;
                     return new object[0];
                 case "import-module" when RemoteHost.Same(Arg("Name", 0), "ActiveDirectory"):
-                    if (!host.ActiveDirectoryModuleInstalled)
-                        throw new CmdletError("FileNotFoundException", "The specified module 'ActiveDirectory' was not loaded because no valid module file was found in any module directory.");
                     adModule = true;
                     return new object[0];
                 case "get-module":

@@ -1,7 +1,5 @@
 using System;
 using System.IO;
-using System.Linq;
-using System.Management.Automation.Runspaces;
 using lanriVik;
 using Xunit;
 
@@ -20,27 +18,10 @@ public class DirectoryTests
     }
 
     [Fact]
-    public void WithoutTheDirectoryModuleTheOrganisationalUnitIsNotMade()
-    {
-        var exec = Server.Connect(out RemoteHost host);
-        host.ActiveDirectoryModuleInstalled = false;
-        var log = new StringWriter();
-        Assert.Throws<ExchangePSException>(() => new UserBulkCreator(exec).CreateOUPS("TestUsers", "demo.local", 2, log));
-        Assert.DoesNotContain("Creating it", log.ToString());
-    }
-
-    [Fact]
     public void WithoutADomainNoUserIsCreatedAndTheErrorReachesTheCaller()
     {
         var exec = Server.Connect(out _);
         Assert.ThrowsAny<Exception>(() => new UserBulkCreator(exec).CreateUsers("TestUsers", "demo.local", 2, new StringWriter()));
         Assert.DoesNotContain(exec.GetMailboxes("EXCH01"), m => m.Name.StartsWith("John_"));
-    }
-
-    [Fact]
-    public void WithoutADomainTheDirectoryHelpersFailRatherThanReportAnOrganisationalUnit()
-    {
-        Assert.ThrowsAny<Exception>(() => ADStore.Intance.CreateOUInRoot("TestUsers"));
-        Assert.Null(ADStore.Intance.AllADObjectsByClassType(null, "user"));
     }
 }

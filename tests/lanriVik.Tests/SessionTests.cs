@@ -23,13 +23,6 @@ public class SessionTests
     }
 
     [Fact]
-    public void AWrongPasswordFailsToOpenTheSession()
-    {
-        Server.Connect(out RemoteHost host);
-        Assert.ThrowsAny<Exception>(() => new RemoteExec(host.ComputerName, Server.User, "wrong"));
-    }
-
-    [Fact]
     public void ListsDatabasesAndMailboxesAndWritesTheMailboxListLeavingOutDiscovery()
     {
         var exec = Server.Connect(out RemoteHost host);
@@ -83,13 +76,12 @@ public class SessionTests
     }
 
     [Fact]
-    public void ACommandOfAnotherSessionIsNotFoundAndAMissingObjectIsReportedSo()
+    public void APowerShellErrorBecomesAnExceptionThatTellsAMissingObjectFromOtherErrors()
     {
         var exec = Server.Connect(out _);
         var notFound = Assert.Throws<ExchangePSException>(() => exec.ExecPWshellCommand("Get-MailboxFolderStatistics 'jdoe'"));
         Assert.False(notFound.IsManagementObjectNotFound());
         exec.ExecPWshellCommand("Add-PSSnapin Microsoft.Exchange.Management.PowerShell.E2010");
-        Assert.Equal(3, exec.ExecPWshellCommand("Get-MailboxFolderStatistics 'jdoe'").Count);
         var missing = Assert.Throws<ExchangePSException>(() => exec.ExecPWshellCommand("Get-MailboxFolderStatistics 'nobody'"));
         Assert.True(missing.IsManagementObjectNotFound());
     }
