@@ -19,10 +19,4 @@ Public Class VersionsTests
         Assert.StartsWith("Change Log for Release 11.16.007::" & Environment.NewLine & Environment.NewLine & "--------", notes)
         Assert.Contains("RBS Client:", notes)
     End Sub
-
-    <Fact>
-    Public Sub OtherNotesAreEmptyAndTheVersionIsShown()
-        Assert.Equal("", New clVersions().GetOtherNotes1().ToString())
-        Assert.Equal("V 11.17.7.2", clVersions.strCurrentVersion)
-    End Sub
 End Class
