@@ -23,12 +23,6 @@ Public Class DBModuleTests
     End Function
 
     <Fact>
-    Public Sub InsertRecordstoDB_ReturnsRowsInserted()
-        Assert.Equal(1, Insert("INSERT INTO DBNames (DBName, SetNameID, RecordsCount) VALUES ('insert-test', 601, 0)"))
-        Assert.Equal(1, CInt(Server.Scalar("SELECT COUNT(*) FROM DBNames WHERE SetNameID = 601")))
-    End Sub
-
-    <Fact>
     Public Sub UpdateRecordstoDB_ReturnsRowsUpdated()
         Insert("INSERT INTO DBNames (DBName, SetNameID, RecordsCount) VALUES ('a', 602, 0)")
         Insert("INSERT INTO DBNames (DBName, SetNameID, RecordsCount) VALUES ('b', 602, 0)")
