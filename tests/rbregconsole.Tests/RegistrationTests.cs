@@ -52,7 +52,10 @@ public class RegistrationTests
     [Fact]
     public void NoArgumentDoesNothing()
     {
+        // On a server, as for the install above: an install would mark it and write the log.
         var dir = InstalledCopy();
+        using (var key = Registry.LocalMachine.CreateSubKey(CurrentVersion))
+            key.SetValue("ProductName", "Windows Server 2016 Standard");
 
         Assert.Equal(0, ProgramRunner.Run(dir, "rbregconsole.exe", "", iomap: true));
 
