@@ -1,6 +1,8 @@
 // Stand-in for Xceed.FileSystem (Xceed Zip for .NET): disk files and folders, the copy events and the
-// exceptions that the restore engine handles.
+// exceptions that the restore engine handles. The component works only under a valid licence key; no key is
+// known here, so it accepts none, and a copy fails as the component fails under an invalid key.
 using System;
+using System.ComponentModel;
 using System.IO;
 
 namespace Xceed.FileSystem
@@ -8,6 +10,12 @@ namespace Xceed.FileSystem
     public static class Licenser
     {
         public static string LicenseKey { get; set; }
+
+        // The component's answer to its licence key: no key is valid here, so every key is refused.
+        internal static void Refuse(Type component, string key)
+        {
+            throw new LicenseException(component, null, "The license key '" + key + "' is not valid for " + component.FullName + ".");
+        }
     }
 
     public abstract class FileSystemItem
@@ -132,6 +140,7 @@ namespace Xceed.FileSystem
         // ItemException with ItemIsReadOnlyException; the handler's Retry copies again, Ignore skips the item.
         internal static void Copy(AbstractFile source, string target, FileSystemEvents events, object userData, bool replace)
         {
+            Licenser.Refuse(typeof(AbstractFile), Licenser.LicenseKey);
             var targetItem = new DiskFile(target);
             while (true)
             {

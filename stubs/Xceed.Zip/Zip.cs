@@ -1,5 +1,7 @@
 // Stand-in for Xceed.Zip (Xceed Zip for .NET): a zip archive on a file, read through DotNetZip (Ionic.Zip),
-// which decrypts ZipCrypto and WinZip AES entries with the archive's default decryption password.
+// which decrypts ZipCrypto and WinZip AES entries with the archive's default decryption password. The component
+// works only under a valid licence key; no key is known here, so it accepts none: a ZipArchive is refused with
+// the exception that the component throws under an invalid key.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -24,6 +26,7 @@ namespace Xceed.Zip
 
         public ZipArchive(AbstractFile zipFile)
         {
+            Xceed.FileSystem.Licenser.Refuse(typeof(ZipArchive), Licenser.LicenseKey);
             this.zipFile = zipFile;
         }
 
