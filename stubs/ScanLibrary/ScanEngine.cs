@@ -2,7 +2,7 @@
 // it the batch catalogue (DBPath_MDB + DBName_MDB, table Catalog_Temp) and the run's settings;
 // StartPreprationThread prepares every row at ProcessStage '0': the file is zipped (one entry, as the restore
 // engine unzips it) and,
-// when the set has an encryption password, encrypted (AES-256, key from SHA-256 of SecureKey,
+// when the set has an encryption password, encrypted (AES-256, key from SHA-256 of the plain key in SecureKey,
 // random IV written first) into <TempPathLocation>\Cache\<SubFolder>\<StoreName>, the row gets its
 // PrepSize and ProcessStage '2' (ready for transfer), and the counters move on. The batch
 // catalogue is a Jet database, opened through OleDb.
@@ -159,8 +159,12 @@ namespace ScanLibrary
                 ICryptoTransform encryptor = null;
                 if (EncryptMethod != 0 && !string.IsNullOrEmpty(SecureKey))
                 {
+                    // SecureKey is the key as the catalogue keeps it (Preferences.EncryptPW, DESBytes hex), which
+                    // the backup window hands on as it reads it; the restore reads the plain key back the same way.
+                    string key = SecureKey;
+                    key = new DESBytes.clsDESBytes().DecryptBYTES(ref key);
                     Aes aes = Aes.Create();
-                    using (SHA256 sha = SHA256.Create()) aes.Key = sha.ComputeHash(Encoding.UTF8.GetBytes(SecureKey));
+                    using (SHA256 sha = SHA256.Create()) aes.Key = sha.ComputeHash(Encoding.UTF8.GetBytes(key));
                     aes.GenerateIV();
                     output.Write(aes.IV, 0, aes.IV.Length);
                     encryptor = aes.CreateEncryptor();

@@ -1,10 +1,10 @@
 using System;
 using System.Diagnostics;
 using System.IO;
+using System.Linq;
 using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
-using System.IO.Compression;
 using Microsoft.Win32;
 using Restore.UIControls;
 using Xunit;
@@ -14,12 +14,14 @@ using Xunit;
 /// <summary>
 /// Plays the restore form's part (009 calbeZo) around the control: writes the client's settings, answers
 /// RestoreStarted with the server's login (FTPParameters) and FileInfoRequested with the file's information,
-/// and makes stored copies as the backup stores them (the file zipped, then encrypted with its key).
+/// and makes stored copies as the backup makes them (the preparation engine, handed the key as the catalogue keeps it).
 /// </summary>
 public sealed class Host : IDisposable
 {
     public const string SettingsKey = @"SOFTWARE\FennoVik, Inc.\QuadaVio\Settings";
-    public const string Key = "file-key-42";
+    // The key as the client keeps it for AES-256 (method 7): the user's short key padded to 32 characters with
+    // Chr(219), which sends the restore to the maker's unzip.
+    public static readonly string Key = "file-key-42".PadRight(32, (char)219);
 
     public Host()
     {
@@ -117,25 +119,26 @@ public sealed class Host : IDisposable
             settings.SetValue(name, value);
     }
 
-    /// <summary>Writes text as the stored copy of a backed-up file: zipped, then encrypted with Key (catalogue method 0).</summary>
-    public long Store(string storedCopy, string fileName, string text)
+    /// <summary>Backs up text as a file named fileName: its stored copy prepared by the preparation engine, handed
+    /// the key encrypted as the catalogue keeps it (Preferences.EncryptPW), with AES-256 (method 7).</summary>
+    public long Store(string storedCopy, string fileName, string text, string key = null)
     {
-        Directory.CreateDirectory(Path.GetDirectoryName(storedCopy));
-        string zip = Path.Combine(Folder, Guid.NewGuid().ToString("N") + ".zip");
-        using (ZipArchive archive = ZipFile.Open(zip, ZipArchiveMode.Create))
-        using (var writer = new StreamWriter(archive.CreateEntry(fileName).Open()))
-            writer.Write(text);
-        string error = null;
-        Assert.Equal(0, new RBSysLibNet82.cCryptoSys().EncryptFile(zip, storedCopy, Key, ref error));
-        return new FileInfo(storedCopy).Length;
+        string original = Path.Combine(Folder, Guid.NewGuid().ToString("N"), fileName);
+        Directory.CreateDirectory(Path.GetDirectoryName(original));
+        System.IO.File.WriteAllText(original, text);
+        var engine = new ScanLibrary.ScanEngine { EncryptMethod = (int)EncryptMethod.AES256, SecureKey = TestSupport.BackupServerStandIn.Encrypt(key ?? Key) };
+        return engine.PrepareFile(original, storedCopy);
     }
 
-    /// <summary>A catalogue file as the restore form hands it to the control.</summary>
-    public static cRestore File(long id, string fileName, string subFolder, string storeName, double prepSize)
+    /// <summary>A catalogue file as the restore form hands it to the control, its key decrypted.</summary>
+    public static cRestore File(long id, string fileName, string subFolder, string storeName, double prepSize, string key = null)
     {
-        return new cRestore(id, fileName, "txt", subFolder, 1, DateTime.Now, Key, fileName, 0, storeName,
-            (int)EncryptMethod.RBSEncryption, "", fileName, 10, prepSize, 0, "", false, "", 0);
+        return new cRestore(id, fileName, "txt", subFolder, 1, DateTime.Now, key ?? Key, fileName, 0, storeName,
+            (int)EncryptMethod.AES256, "", fileName, 10, prepSize, 0, "", false, "", 0);
     }
+
+    /// <summary>What the restore wrote into its log.</summary>
+    public string Log() => string.Concat(Directory.GetFiles(Folder, "RestoreLog*").Select(System.IO.File.ReadAllText));
 
     /// <summary>Where a file of the original path C:\Data\... is restored under Destination.</summary>
     public string Restored(string relative) => Path.Combine(Destination, relative);

@@ -5,29 +5,35 @@ using Xunit;
 
 public class RestoreTests
 {
+    /// <summary>A key of full length (the client pads none of it) unzips with Xceed, whose licence check refuses
+    /// every key here: the engine logs the refusal as its code does, then unzips with its own fallback, the maker's
+    /// library.</summary>
     [Fact]
-    public void RestoresAFileFromTheBackupServerToTheRedirectFolder()
+    public void WithAFullLengthKeyXceedRefusesItsLicenceAndTheEnginesFallbackUnzipsTheFile()
     {
+        const string key = "a-full-length-key-for-AES-256-32";
         using (var host = new Host())
         using (var server = new BackupServerStandIn())
         {
-            long size = host.Store(server.FileOf("/Q0001/ABC123.rbx"), "report.txt", "quarterly figures");
+            long size = host.Store(server.FileOf("/Q0001/ABC123.rbx"), "report.txt", "quarterly figures", key);
             var ui = host.SilentControl(server);
-            ui.AddItemToRestore(Host.File(7, @"C:\Data\report.txt", "Q0001", "ABC123.rbx", size));
+            ui.AddItemToRestore(Host.File(7, @"C:\Data\report.txt", "Q0001", "ABC123.rbx", size, key));
 
             Host.RunSilent(ui);
 
+            Assert.Contains("Error in ZipArchive_Decompress(),  File: C:\\Data\\report.txt Error: ", host.Log());
             Assert.Equal("quarterly figures", File.ReadAllText(host.Restored(@"Data/report.txt")));
         }
     }
 
+    /// <summary>The key as the client pads it takes the maker's unzip: the file comes back as it was backed up.</summary>
     [Fact]
     public void RestoresAFileFromTheLocalStoreWithoutTheServer()
     {
         using (var host = new Host())
         {
             string store = Path.Combine(host.Folder, "localstore");
-            long size = host.Store(Path.Combine(store, "Q0002", "DEF456.rbx"), "notes.txt", "kept on the local disk");
+            long size = host.Store(Path.Combine(store, "Q0002", "DEF456.rbx"), "notes.txt", "kept on the local disk: \u00e9\u00fc\u20ac");
             Host.SetSetting("LocalTransfer", "True");
             Host.SetSetting("LocalTransferPath", store);
             var ui = host.SilentControl(null);
@@ -35,7 +41,8 @@ public class RestoreTests
 
             Host.RunSilent(ui);
 
-            Assert.Equal("kept on the local disk", File.ReadAllText(host.Restored("Data/notes.txt")));
+            Assert.Equal(System.Text.Encoding.UTF8.GetBytes("kept on the local disk: \u00e9\u00fc\u20ac"), File.ReadAllBytes(host.Restored("Data/notes.txt")));
+            Assert.DoesNotContain("ZipArchive_Decompress", host.Log());
         }
     }
 
