@@ -14,7 +14,9 @@ namespace CalbeZo.Tests
 {
     static class Host
     {
-        public const string Key = "file-key-42";
+        // The key as the client keeps it for AES-256 (method 7): the user's short key padded to 32 characters with
+        // Chr(219), stored DES-encrypted (Preferences.EncryptPW), as the backup writes it into each row's Attributes.
+        public static readonly string Key = "file-key-42".PadRight(32, (char)219);
 
         /// <summary>The SQL Server stand-in with an empty catalogue, and the settings that the window reads.</summary>
         public static SqlServerStandIn Catalogue(string culture = "English US")
@@ -53,13 +55,13 @@ namespace CalbeZo.Tests
         /// <summary>
         /// A backed-up file of a set as the backup writes it into the catalogue ([File] its path in capitals, [Filename]
         /// as it is): on the server (Status 2) under
-        /// /&lt;subFolder&gt;/&lt;storeName&gt;, encrypted with Key, which Attributes keeps encrypted.
+        /// /&lt;subFolder&gt;/&lt;storeName&gt;, prepared with AES-256 under Key, which Attributes keeps encrypted.
         /// </summary>
         public static int AddFile(SqlServerStandIn sql, int setId, string path, string subFolder, string storeName, long size, int restore = 0)
         {
             sql.Execute("INSERT INTO [Catalog] (DateStamp, SetNameID, Extension, [File], [Restore], [Status], Attributes, [Filename], StoreMethod, " +
                 "StoreName, LPathID, OrigSize, PrepSize, EncryptMethod, SubFolder, Patch, Plugin, ModifiedDate, BackupLocation, FileIndex) " +
-                "VALUES (@p0, @p1, '001', @p2, @p3, 2, @p4, @p5, 1, @p6, 0, @p7, @p7, 0, @p8, 0, '', @p0, '', @p9)",
+                "VALUES (@p0, @p1, '001', @p2, @p3, 2, @p4, @p5, 1, @p6, 0, @p7, @p7, 7, @p8, 0, '', @p0, '', @p9)",
                 DateTime.Today, setId, path.ToUpperInvariant(), restore, BackupServerStandIn.Encrypt(Key), path, storeName, size, subFolder, path.LastIndexOf('\\'));
             return Convert.ToInt32(sql.Scalar("SELECT MAX(ID) FROM [Catalog]"));
         }
@@ -72,21 +74,15 @@ namespace CalbeZo.Tests
                 values["FTPLogin"], values["FTPPassword"], values["ServerURL"], values["FTPPort"], values["Authentication"], workFolder);
         }
 
-        /// <summary>Puts the stored copy of a file on the server as the backup makes it: zipped, then encrypted with Key.</summary>
+        /// <summary>Puts the stored copy of a file on the server as the backup makes it: prepared by the preparation
+        /// engine, handed the key as the catalogue keeps it.</summary>
         public static long Store(BackupServerStandIn server, string remotePath, string fileName, string text)
         {
-            string storedCopy = server.FileOf(remotePath);
-            Directory.CreateDirectory(Path.GetDirectoryName(storedCopy));
-            string zip = storedCopy + ".zip";
-            using (var archive = new Ionic.Zip.ZipFile())
-            {
-                archive.AddEntry(fileName, text);
-                archive.Save(zip);
-            }
-            string error = null;
-            Assert.Equal(0, new RBSysLibNet82.cCryptoSys().EncryptFile(zip, storedCopy, Key, ref error));
-            File.Delete(zip);
-            return new FileInfo(storedCopy).Length;
+            string original = Path.Combine(Path.GetDirectoryName(server.Folder), "originals", fileName);
+            Directory.CreateDirectory(Path.GetDirectoryName(original));
+            File.WriteAllText(original, text);
+            var engine = new ScanLibrary.ScanEngine { EncryptMethod = 7, SecureKey = BackupServerStandIn.Encrypt(Key) };
+            return engine.PrepareFile(original, server.FileOf(remotePath));
         }
 
         /// <summary>Pumps the window's messages until done() holds, at most tries times 100 ms.</summary>

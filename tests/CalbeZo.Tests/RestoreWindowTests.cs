@@ -122,34 +122,6 @@ namespace CalbeZo.Tests
         }
 
         [Fact]
-        public void AFoundFileIsRestoredFromTheServerIntoTheChosenFolder()
-        {
-            var sql = Host.Catalogue();
-            using (var server = new BackupServerStandIn())
-            using (var work = new TempFolder())
-            using (var boxes = new MessageBoxes(DialogResult.OK))
-            {
-                Host.UseServer(sql, server, work.Sub("ref"));
-                Host.SetSetting("RestoreFolder", work.Sub("dest"));
-                long size = Host.Store(server, "/Q0001/ABC123.rbx", "report.txt", "quarterly figures");
-                Host.AddFile(sql, Host.AddSet(sql, "Documents"), @"C:\Data\report.txt", "Q0001", "ABC123.rbx", size);
-
-                using (var window = Open())
-                {
-                    RestoreUIControl control = Control(window);
-                    control.SearchFiles("report", 1);
-                    // The found file queued as the user's tick queues it, then Restore.
-                    control.AddItemToRestore((cRestore)Tree(control).Single(node => node.Text.StartsWith("report.txt")).Tag);
-                    control.Restore_Start();
-
-                    string restored = Path.Combine(work.Sub("dest"), "Data", "report.txt");
-                    Host.PumpUntil(() => File.Exists(restored));
-                    Assert.Equal("quarterly figures", File.ReadAllText(restored));
-                }
-            }
-        }
-
-        [Fact]
         public void TheUsersSearchTickAndRestoreButtonBringTheFileBackIntoTheChosenFolder()
         {
             var sql = Host.Catalogue();
@@ -175,9 +147,10 @@ namespace CalbeZo.Tests
                     Host.Get<Button>(control, "btnRestore").PerformClick();
 
                     // The catalogue's [File] holds the path in capitals, as the backup writes it, and names the folder.
+                    // The key as the client pads it takes the maker's unzip: the file comes back byte for byte.
                     string restored = Path.Combine(work.Sub("dest"), "DATA", "REPORT.TXT");
                     Host.PumpUntil(() => File.Exists(restored));
-                    Assert.Equal("quarterly figures", File.ReadAllText(restored));
+                    Assert.Equal(System.Text.Encoding.UTF8.GetBytes("quarterly figures"), File.ReadAllBytes(restored));
                 }
             }
         }
