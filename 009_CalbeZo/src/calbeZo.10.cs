@@ -52,7 +52,7 @@ namespace CalbeZo
                 // place when items are queued.
                 GarleVikUI.setTempPathParams(this.getRefPath(), "");
                 strSQLCatalog = "SELECT * From [Catalog] Where Restore=-1";
-                strSQLCatalog = "SELECT * From [Catalog] Where [Restore] = -1 Or [Filename] Not Like 'C:\\Temp\\p@%'";
+                strSQLCatalog = "SELECT * From [Catalog] Where ([Restore] = -1 Or [Restore] = 1) And [Filename] Not Like 'C:\\Temp\\p@%'";
 
                 Manager.WriteLog("QUERY - " + strSQLCatalog);
 

@@ -234,7 +234,7 @@ namespace CalbeZo.Tests
         }
 
         [Fact]
-        public void TheSilentFormRestoresTheMarkedFilesFromTheServerIntoTheFolder()
+        public void TheSilentFormRestoresOnlyTheMarkedFilesFromTheServerIntoTheFolder()
         {
             var sql = Host.Catalogue();
             using (var server = new BackupServerStandIn())
@@ -244,11 +244,14 @@ namespace CalbeZo.Tests
                 int docs = Host.AddSet(sql, "Documents");
                 long size = Host.Store(server, "/Q0001/ABC123.rbx", "report.txt", "quarterly figures");
                 int marked = Host.AddFile(sql, docs, @"C:\Data\report.txt", "Q0001", "ABC123.rbx", size, -1);
+                size = Host.Store(server, "/Q0001/ABC124.rbx", "budget.txt", "next year's budget");
+                Host.AddFile(sql, docs, @"C:\Data\budget.txt", "Q0001", "ABC124.rbx", size);
 
                 var restore = new calbeZo(true, work.Sub("dest"));
                 restore.Start_Restore();
 
                 Assert.Equal("quarterly figures", File.ReadAllText(Path.Combine(work.Sub("dest"), "Data", "report.txt")));
+                Assert.False(File.Exists(Path.Combine(work.Sub("dest"), "Data", "budget.txt")));
                 // The marks are cleared once the files are back.
                 Assert.Equal(0, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog] WHERE ID = @p0", marked)));
             }
