@@ -27,17 +27,23 @@ static class Program
             }
             foreach (var field in server.PreferencesValues)
                 sql.Execute("UPDATE Preferences SET [" + field.Key + "] = @p0", field.Value);
+            // The key as the client keeps it (AES-256, method 7: padded to 32 characters, DES-encrypted), which the
+            // backup hands to its preparation engine and writes into each row's Attributes.
+            string encryptPW = BackupServerStandIn.Encrypt("example-key-42".PadRight(32, (char)219));
+            sql.Execute("UPDATE Preferences SET EncryptPW = @p0, EncryptMethod = 7", encryptPW);
             sql.Execute("INSERT INTO SetNames ([Name]) VALUES ('Documents')");
             int n = 0;
             foreach (string file in new[] { @"C:\Data\report.txt", @"C:\Data\notes.txt", @"C:\Data\budget.xls" })
             {
                 string storeName = (++n).ToString("00000000") + ".A1F";
+                string original = Path.Combine(sql.Folder, "originals", Path.GetFileName(file));
+                Directory.CreateDirectory(Path.GetDirectoryName(original));
+                File.WriteAllText(original, "the contents of " + file);
+                long size = new ScanLibrary.ScanEngine { EncryptMethod = 7, SecureKey = encryptPW }.PrepareFile(original, server.FileOf("/A1F/" + storeName));
                 sql.Execute("INSERT INTO [Catalog] (DateStamp, SetNameID, Extension, [File], [Status], Attributes, [Filename], StoreMethod, " +
                             "StoreName, SubFolder, OrigSize, PrepSize, EncryptMethod, Patch, BackupLocation, [Delete]) VALUES " +
-                            "(@p0, 1, 'A1F', @p1, 2, @p2, @p1, 1, @p3, 'A1F', 6, 6, 1, 0, '100', @p4)",
-                    DateTime.Today, file, BackupServerStandIn.Encrypt("A"), storeName, file.EndsWith(".xls") ? 1 : 0);
-                Directory.CreateDirectory(Path.GetDirectoryName(server.FileOf("/A1F/" + storeName)));
-                File.WriteAllText(server.FileOf("/A1F/" + storeName), "stored");
+                            "(@p0, 1, 'A1F', @p1, 2, @p2, @p3, 1, @p4, 'A1F', @p5, @p6, 7, 0, '100', @p7)",
+                    DateTime.Today, file.ToUpperInvariant(), encryptPW, file, storeName, new FileInfo(original).Length, size, file.EndsWith(".xls") ? 1 : 0);
             }
 
             if (args.Length > 0 && args[0] == "silent")
