@@ -41,16 +41,19 @@ sealed class DeleteWindow : IDisposable
         SetID = Convert.ToInt32(Sql.Scalar("SELECT ID FROM SetNames WHERE [Name] = 'Documents'"));
     }
 
-    /// <summary>A backed-up file: its catalogue row (Status 2, on the server) and its stored copy on the server.</summary>
+    /// <summary>A backed-up file: its stored copy on the server, prepared by the preparation engine with the key as the
+    /// catalogue keeps it, and its catalogue row (Status 2, on the server) with that key in Attributes.</summary>
     public int AddFile(string path, string storeName, bool marked = false)
     {
+        string original = Path.Combine(Sql.Folder, "originals", Path.GetFileName(path));
+        Directory.CreateDirectory(Path.GetDirectoryName(original));
+        File.WriteAllText(original, "the contents of " + path);
+        string encryptPW = BackupServerStandIn.Encrypt("file-key-42".PadRight(32, (char)219));
+        long size = new ScanLibrary.ScanEngine { EncryptMethod = 7, SecureKey = encryptPW }.PrepareFile(original, Server.FileOf("/A1F/" + storeName));
         Sql.Execute("INSERT INTO [Catalog] (DateStamp, SetNameID, Extension, [File], [Status], Attributes, [Filename], StoreMethod, StoreName, " +
                     "SubFolder, OrigSize, PrepSize, EncryptMethod, Patch, BackupLocation, [Delete]) " +
-                    "VALUES (@p0, @p1, 'A1F', @p2, 2, @p3, @p2, 1, @p4, 'A1F', 5, 5, 1, 0, '100', @p5)",
-            DateTime.Today.AddHours(9), SetID, path, BackupServerStandIn.Encrypt("A"), storeName, marked ? -1 : 0);
-        string stored = Server.FileOf("/A1F/" + storeName);
-        Directory.CreateDirectory(Path.GetDirectoryName(stored));
-        File.WriteAllText(stored, "stored");
+                    "VALUES (@p0, @p1, 'A1F', @p2, 2, @p3, @p2, 1, @p4, 'A1F', @p5, @p6, 7, 0, '100', @p7)",
+            DateTime.Today.AddHours(9), SetID, path, encryptPW, storeName, new FileInfo(original).Length, size, marked ? -1 : 0);
         return Convert.ToInt32(Sql.Scalar("SELECT ID FROM [Catalog] WHERE StoreName = @p0", storeName));
     }
 
@@ -60,7 +63,7 @@ sealed class DeleteWindow : IDisposable
         localStore = Path.Combine(Path.GetTempPath(), "jalrilin-local-" + Guid.NewGuid().ToString("N"));
         string copy = Path.Combine(localStore, "A1F", storeName);
         Directory.CreateDirectory(Path.GetDirectoryName(copy));
-        File.WriteAllText(copy, "stored");
+        File.Copy(Server.FileOf("/A1F/" + storeName), copy);
         using (RegistryKey key = Registry.LocalMachine.CreateSubKey(SqlServerStandIn.SettingsKey))
         {
             key.SetValue("LocalTransfer", "True");

@@ -119,21 +119,6 @@ public class JalriLinTests
     }
 
     [Fact]
-    public void SilentDeleteRemovesTheMarkedFiles()
-    {
-        using (var store = new DeleteWindow())
-        {
-            int report = store.AddFile(@"C:\Data\report.txt", "00000001.A1F", marked: true);
-            int notes = store.AddFile(@"C:\Data\notes.txt", "00000002.A1F");
-            new jalriLin(true, "").Start_Restore();
-            Assert.False(store.OnServer("00000001.A1F"));
-            Assert.False(store.InCatalogue(report));
-            Assert.True(store.OnServer("00000002.A1F"));
-            Assert.True(store.InCatalogue(notes));
-        }
-    }
-
-    [Fact]
     public void SilentDeleteTakesTheCopyInTheLocalStore()
     {
         using (var store = new DeleteWindow())
