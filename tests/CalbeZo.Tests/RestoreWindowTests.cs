@@ -122,34 +122,6 @@ namespace CalbeZo.Tests
         }
 
         [Fact]
-        public void AFoundFileIsRestoredFromTheServerIntoTheChosenFolder()
-        {
-            var sql = Host.Catalogue();
-            using (var server = new BackupServerStandIn())
-            using (var work = new TempFolder())
-            using (var boxes = new MessageBoxes(DialogResult.OK))
-            {
-                Host.UseServer(sql, server, work.Sub("ref"));
-                Host.SetSetting("RestoreFolder", work.Sub("dest"));
-                long size = Host.Store(server, "/Q0001/ABC123.rbx", "report.txt", "quarterly figures");
-                Host.AddFile(sql, Host.AddSet(sql, "Documents"), @"C:\Data\report.txt", "Q0001", "ABC123.rbx", size);
-
-                using (var window = Open())
-                {
-                    RestoreUIControl control = Control(window);
-                    control.SearchFiles("report", 1);
-                    // The found file queued as the user's tick queues it, then Restore.
-                    control.AddItemToRestore((cRestore)Tree(control).Single(node => node.Text.StartsWith("report.txt")).Tag);
-                    control.Restore_Start();
-
-                    string restored = Path.Combine(work.Sub("dest"), "Data", "report.txt");
-                    Host.PumpUntil(() => File.Exists(restored));
-                    Assert.Equal("quarterly figures", File.ReadAllText(restored));
-                }
-            }
-        }
-
-        [Fact]
         public void TheUsersSearchTickAndRestoreButtonBringTheFileBackIntoTheChosenFolder()
         {
             var sql = Host.Catalogue();
@@ -175,9 +147,10 @@ namespace CalbeZo.Tests
                     Host.Get<Button>(control, "btnRestore").PerformClick();
 
                     // The catalogue's [File] holds the path in capitals, as the backup writes it, and names the folder.
+                    // The key as the client pads it takes the maker's unzip: the file comes back byte for byte.
                     string restored = Path.Combine(work.Sub("dest"), "DATA", "REPORT.TXT");
                     Host.PumpUntil(() => File.Exists(restored));
-                    Assert.Equal("quarterly figures", File.ReadAllText(restored));
+                    Assert.Equal(System.Text.Encoding.UTF8.GetBytes("quarterly figures"), File.ReadAllBytes(restored));
                 }
             }
         }
@@ -261,7 +234,7 @@ namespace CalbeZo.Tests
         }
 
         [Fact]
-        public void TheSilentFormRestoresTheMarkedFilesFromTheServerIntoTheFolder()
+        public void TheSilentFormRestoresOnlyTheMarkedFilesFromTheServerIntoTheFolder()
         {
             var sql = Host.Catalogue();
             using (var server = new BackupServerStandIn())
@@ -271,11 +244,14 @@ namespace CalbeZo.Tests
                 int docs = Host.AddSet(sql, "Documents");
                 long size = Host.Store(server, "/Q0001/ABC123.rbx", "report.txt", "quarterly figures");
                 int marked = Host.AddFile(sql, docs, @"C:\Data\report.txt", "Q0001", "ABC123.rbx", size, -1);
+                size = Host.Store(server, "/Q0001/ABC124.rbx", "budget.txt", "next year's budget");
+                Host.AddFile(sql, docs, @"C:\Data\budget.txt", "Q0001", "ABC124.rbx", size);
 
                 var restore = new calbeZo(true, work.Sub("dest"));
                 restore.Start_Restore();
 
                 Assert.Equal("quarterly figures", File.ReadAllText(Path.Combine(work.Sub("dest"), "Data", "report.txt")));
+                Assert.False(File.Exists(Path.Combine(work.Sub("dest"), "Data", "budget.txt")));
                 // The marks are cleared once the files are back.
                 Assert.Equal(0, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog] WHERE ID = @p0", marked)));
             }
