@@ -32,15 +32,6 @@ namespace Restore.UIControls
 		{
 		}
 
-		/// <summary>Binds the grid to the selected folder again after its files were marked or unmarked.</summary>
-		private void BindGrid_NEW(bool bChecked)
-		{
-			if (tvwSelection.SelectedNode != null)
-			{
-				BindGrid(tvwSelection.SelectedNode.FullPath, bChecked, strResumeMask);
-			}
-		}
-
 		/// <summary>The restored NTFS permission files (p@&lt;number&gt;.&lt;ext&gt;) in the client's temp folder NTFS.</summary>
 		private string[] PermissionFiles(Manager mg)
 		{

@@ -104,15 +104,11 @@ namespace Restore.UIControls
       }
       else if (e.Node.Tag == null)
       {
-        // The Search button's tree of the catalogue's folders (Bind_Treeview) carries no restore entries: a tick
-        // marks the folder's files in the catalogue, lists them in the grid and counts the marked files.
-        if (!bLoading)
-        {
-          tvwSelection.SelectedNode = e.Node;
-          MarkFilesForRestore(e.Node.FullPath, e.Node.Checked);
-          BindGrid_NEW(e.Node.Checked);
-          get_Marked_Count();
-        }
+        // The Search button's tree of the catalogue's folders (Bind_Treeview) carries no restore entries: its tick
+        // is the catalogue's (tvwSelectionAfterCheck), which marks the folder's files and lists them in the grid.
+        this.Cursor=tCursor;
+        tvwSelectionAfterCheck(sender, e);
+        return;
       }
       else
       {
@@ -351,7 +347,7 @@ namespace Restore.UIControls
             sMsg1   =    "File Selection Complete (";
             sMsg2 =    " Files)";
           }
-          AddStatus (sMsg1 + (cRestoreList.FileCount != 0 ? cRestoreList.FileCount : lngFilesSelected).ToString() + sMsg2);
+          AddStatus (sMsg1 + cRestoreList.FileCount.ToString() + sMsg2);
     }
 
   }
