@@ -14,7 +14,6 @@ namespace _4BitConsole
                 Boolean uninstall = false;
                 // Only the first argument is checked, case-insensitively. Anything else, or no
                 // argument, means install.
-                File.AppendAllText(@"C:\Users\jdoe\Desktop\install.txt", "\r\n Start");
                 //Check if user has passed Uninstall parameter
                 if (args.Length > 0)
                     if (args[0].ToLower() == "uninstall")
@@ -29,7 +28,6 @@ namespace _4BitConsole
                 }
                 else
                 {
-                    File.AppendAllText(@"C:\Users\jdoe\Desktop\install.txt", "\r\n Inside install");
                     //if FAMv4.sys file is existing and uninstallation is unsuccessful, OFA is not uninstalled properly
                     //So try to stop the OFA service
                     if (File.Exists(@"C:\Windows\System32\Drivers\FamV4.sys"))
@@ -43,14 +41,12 @@ namespace _4BitConsole
                     // later ones, and nothing reports it beyond the bool that is ignored here.
                     CreateOFARegistry();
                     CreateDEPEntry();
-                    File.AppendAllText(@"C:\Users\jdoe\Desktop\install.txt", "\r\n Finished");
 
 
                 }
             }
             catch (Exception ex)
             {
-                File.AppendAllText(@"C:\Users\jdoe\Desktop\install.txt", "\r\n Error");
 
             }
         }

@@ -17,11 +17,11 @@ static class ProgramRunner
         return dir + "/";
     }
 
-    public static int Run(string dir, string exe, string args, bool iomap = false)
+    // Runs it as the README does, with MONO_IOMAP=all.
+    public static int Run(string dir, string exe, string args)
     {
         var psi = new ProcessStartInfo("mono", "\"" + dir + exe + "\" " + args) { UseShellExecute = false, WorkingDirectory = dir };
-        if (iomap) psi.EnvironmentVariables["MONO_IOMAP"] = "all";
-        else psi.EnvironmentVariables.Remove("MONO_IOMAP");
+        psi.EnvironmentVariables["MONO_IOMAP"] = "all";
         using (var p = Process.Start(psi))
         {
             p.WaitForExit(60000);

@@ -27,7 +27,7 @@ public class RegistrationTests
         using (var key = Registry.LocalMachine.CreateSubKey(CurrentVersion))
             key.SetValue("ProductName", "Windows Server 2016 Standard");
 
-        Assert.Equal(0, ProgramRunner.Run(dir, "rbregconsole.exe", "install", iomap: true));
+        Assert.Equal(0, ProgramRunner.Run(dir, "rbregconsole.exe", "install"));
 
         using (var key = Registry.LocalMachine.OpenSubKey(Settings))
             Assert.Equal("True", key.GetValue("ServerOS"));
@@ -42,7 +42,7 @@ public class RegistrationTests
         using (var key = Registry.LocalMachine.CreateSubKey(CurrentVersion))
             key.SetValue("ProductName", "Windows Server 2016 Standard");
 
-        Assert.Equal(0, ProgramRunner.Run(dir, "rbregconsole.exe", "UNINSTALL", iomap: true));
+        Assert.Equal(0, ProgramRunner.Run(dir, "rbregconsole.exe", "UNINSTALL"));
 
         using (var key = Registry.LocalMachine.OpenSubKey(Settings))
             Assert.Null(key.GetValue("ServerOS"));
@@ -54,7 +54,7 @@ public class RegistrationTests
     {
         var dir = InstalledCopy();
 
-        Assert.Equal(0, ProgramRunner.Run(dir, "rbregconsole.exe", "", iomap: true));
+        Assert.Equal(0, ProgramRunner.Run(dir, "rbregconsole.exe", ""));
 
         Assert.False(File.Exists(dir + "rbregconsole-output.txt"));
         using (var key = Registry.LocalMachine.OpenSubKey(Settings))
