@@ -567,8 +567,9 @@ DoRetry:
                 Else
                     dtModified = rs.Fields("ModifiedDate").Value
                     ' adjust for day light saving time??
-                    If dtModified <> IFL.LastAccessTimeUtc Then
-                        If dtModified <> IFL.LastAccessTime Then
+                    ' ModifiedDate is a DATETIME, kept to 1/300 s: the file's time is compared at that precision.
+                    If dtModified <> New SqlTypes.SqlDateTime(IFL.LastAccessTimeUtc).Value Then
+                        If dtModified <> New SqlTypes.SqlDateTime(IFL.LastAccessTime).Value Then
                             bFileReadyForBackup = True
                         Else
                             bFileReadyForBackup = False

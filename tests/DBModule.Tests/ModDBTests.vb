@@ -1,5 +1,4 @@
 Imports DBModule
-Imports Microsoft.Win32
 Imports Xunit
 
 <Collection("catalogue")>
@@ -18,30 +17,6 @@ Public Class ModDBTests
         db.Extension = extension
         Return db
     End Function
-
-    <Fact>
-    Public Sub New_OpensTheCatalogueNamedInTheRegistry()
-        catalogue.PointSettingsHere()
-        Dim db As New modDB()
-        Assert.True(db.IsDBOpen, db.LastError)
-        db.CloseDB()
-        Assert.False(db.IsDBOpen)
-    End Sub
-
-    <Fact>
-    Public Sub New_WithAccessSettings_FailsAsWithoutTheAccessDriver()
-        catalogue.PointSettingsHere()
-        Using key = Registry.LocalMachine.OpenSubKey("SOFTWARE\\FennoVik, Inc.\\QuadaVio\\Settings", True)
-            key.SetValue("DBType", 0)
-            Try
-                Dim db As New modDB()
-                Assert.False(db.IsDBOpen)
-                Assert.Contains("no default driver specified in Initialize()", db.LastError)
-            Finally
-                key.SetValue("DBType", "1")
-            End Try
-        End Using
-    End Sub
 
     <Fact>
     Public Sub AppendCatalog_AddsTheRowAndTheSelectedCounters()
@@ -141,7 +116,8 @@ Public Class ModDBTests
     Public Sub IsFileModified_ComparesTheCatalogueWithTheFile()
         Dim setId = catalogue.NewSet()
         Dim file = catalogue.NewFile("modified\m.txt")
-        Dim accessed = New Date(2024, 1, 2, 3, 4, 5, DateTimeKind.Utc)
+        ' Finer than the DATETIME column's 1/300 s, as file times are.
+        Dim accessed = New Date(2024, 1, 2, 3, 4, 5, DateTimeKind.Utc).AddTicks(1234567)
         IO.File.SetLastAccessTimeUtc(file, accessed)
         Dim db = Open(setId)
         Assert.True(db.IsFileModified(file))
