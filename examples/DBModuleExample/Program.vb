@@ -32,8 +32,9 @@ Module Program
         Console.WriteLine("Back up " & file & ": " & backUp & If(backUp, "", " (" & db.SkipReason & ")"))
         If backUp Then
             Dim storeName = db.Extension & "_" & IO.Path.GetFileName(file)
-            Console.WriteLine("Catalogued: " & db.AppendCatalog(file, storeName, "", IO.File.GetLastAccessTime(file)))
-            Console.WriteLine("Prepared size recorded: " & db.UpdateCatalogPrepSize(storeName, New IO.FileInfo(file).Length, 0))
+            Dim catalogued = db.AppendCatalog(file, storeName, "", IO.File.GetLastAccessTime(file))
+            Console.WriteLine("Catalogued: " & catalogued & If(catalogued, "", " (" & db.LastError & ")"))
+            If catalogued Then Console.WriteLine("Prepared size recorded: " & db.UpdateCatalogPrepSize(storeName, New IO.FileInfo(file).Length, 0))
         End If
         db.CloseDB()
     End Sub
