@@ -6,6 +6,7 @@
 // random IV written first) into <TempPathLocation>\Cache\<SubFolder>\<StoreName>, the row gets its
 // PrepSize and ProcessStage '2' (ready for transfer), and the counters move on. The batch
 // catalogue is a Jet database, opened through OleDb.
+// A copy-to-disk run (TempPathLocation_C2D set) prepares into that folder instead of <TempPathLocation>\Cache.
 using System;
 using System.Data;
 using System.Data.OleDb;
@@ -111,7 +112,7 @@ namespace ScanLibrary
                         while (PausePrepration && BackupProgressStatus != "Cancel") Thread.Sleep(500);
                         if (BackupProgressStatus == "Cancel") break;
                         string source = Convert.ToString(r["FileName"]);
-                        string target = Path.Combine(Path.Combine(Path.Combine(TempPathLocation ?? "", "Cache"), Convert.ToString(r["SubFolder"]).Trim('/', '\\')), Convert.ToString(r["StoreName"]));
+                        string target = Path.Combine(Path.Combine(string.IsNullOrEmpty(TempPathLocation_C2D) ? Path.Combine(TempPathLocation ?? "", "Cache") : TempPathLocation_C2D, Convert.ToString(r["SubFolder"]).Trim('/', '\\')), Convert.ToString(r["StoreName"]));
                         PrepareProgress = "Preparing " + source;
                         string stage = "2";
                         long prepSize = 0;
