@@ -429,6 +429,7 @@ namespace Restore.UIControls
 			string sComponentID = null;
 			bool bIs64Bit = false;
 			Session vmgr = new Session();
+			VssClient vmgr64 = null;
 			cCurrRestore.SubStatus = "UnPacking " + sPlugin + " Files...";
 			try
 			{
@@ -524,7 +525,7 @@ namespace Restore.UIControls
 			}
 			if (bIs64Bit == true)
 			{
-				VssClient vmgr64 = new VssClient();
+				vmgr64 = new VssClient();
 				foreach (PluginItem pItem in sFiles)
 				{
 					vmgr64.AddtoRestoreList(pItem.Folder, pItem.BackupType, pItem.HasMoreRestore, pItem.ComponentMode);
@@ -574,7 +575,7 @@ namespace Restore.UIControls
 			}
 			else
 			{
-				cCurrRestore.SubStatus = sPlugin + " restore failed. Error: " + vmgr.GetSessionError() + ".Check the EventLog for more information.";
+				cCurrRestore.SubStatus = sPlugin + " restore failed. Error: " + (bIs64Bit ? vmgr64.GetSessionError() : vmgr.GetSessionError()) + ".Check the EventLog for more information.";
 			}
 			return bReturn;
 		}
