@@ -150,10 +150,10 @@ Public Class frmClient
         End Try
     End Sub
 
+    ''' <summary>BackupAudit.Status as the backup run writes it: 6 finished, 7 recovered; 1 and 4 a run that never finished.</summary>
     Private Function StatusText(ByVal status As Integer) As String
         Select Case status
-            Case 0 : Return GetLanguageValues(strLangPath, "SimpleInterface", "Successful", "Successful")
-            Case 1 : Return GetLanguageValues(strLangPath, "SimpleInterface", "Warnings", "Completed with warnings")
+            Case 6, 7 : Return GetLanguageValues(strLangPath, "SimpleInterface", "Successful", "Successful")
             Case -1 : Return ""
             Case Else : Return GetLanguageValues(strLangPath, "SimpleInterface", "Failed", "Failed")
         End Select

@@ -5,7 +5,8 @@ Public Class ClientTests
     Public Sub MainWindowOpensWithTheRecentBackupFromTheCatalogue()
         Dim name As String = NewSet("Recent")
         Dim id As Integer = CInt(Sql.Scalar("SELECT ID FROM SetNames WHERE [Name] = @p0", name))
-        Sql.Execute("INSERT INTO BackupAudit (SetNameID, Extension, [Status], DateStamp, Selected, Transferred) VALUES (@p0, '1', 0, @p1, 12, 11)",
+        ' Status 6: a finished backup, as the backup run (010) leaves it.
+        Sql.Execute("INSERT INTO BackupAudit (SetNameID, Extension, [Status], DateStamp, Selected, Transferred) VALUES (@p0, '1', 6, @p1, 12, 11)",
                     id, New DateTime(2099, 1, 2, 3, 4, 0))
         Dim f = StartClient()
         f.RefreshDB()
