@@ -170,8 +170,12 @@ Public Class WizardTests
         Settings.SetValue("OverrideSQL", "True")
         Dim name As String = "Sql " & Guid.NewGuid().ToString("N").Substring(0, 6)
         Dim client = StartClient()
-        File.WriteAllText(Path.Combine(AppFolder, "SQLBackupAgent.DLL"), "")
+        ' The plug-in is found with only what the build put beside the program.
+        Settings.SetValue("ApplicationFolder", AppDomain.CurrentDomain.BaseDirectory)
+        Global.QuadaVio.QuadaVio.clsProperty.Load()
         Dim b = OpenWizard(client)
+        Settings.SetValue("ApplicationFolder", AppFolder)
+        Global.QuadaVio.QuadaVio.clsProperty.Load()
         Using w As New DialogWatcher(Sub(f)
                                          Dim login = CType(f, Global.QuadaVio.frmSQLServerLogin)
                                          login.cmbInstances.Text = Sql.DBServer
