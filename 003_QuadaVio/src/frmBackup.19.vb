@@ -48,12 +48,7 @@ Partial Public Class frmBackup
             ' index 23.
             For i = 23 To 1 Step -1
                 Dim val As String = i.ToString & " " & GetLanguageValues(strLangPath.ToString, "SimpleInterface", "ddlAttemptHour", "Hour")
-                ' Single-digit hours are zero-padded so entries line up, e.g. 5 gives "05 Hour".
-                If i.ToString.Length = 1 Then
-                    ddlAttemptWindow.Items.Add("0" & val)
-                Else
-                    ddlAttemptWindow.Items.Add(val)
-                End If
+                ddlAttemptWindow.Items.Add(val)
             Next
             ddlAttemptWindow.Items.Add(GetLanguageValues(strLangPath.ToString, "SimpleInterface", "ddlUnlimited", "Unlimited"))
         Catch ex As Exception

@@ -52,7 +52,6 @@ Public Class WizardTests
             Click(b.lblNext)
             b.rbDaily.Checked = True
             b.ddlStartTime.Text = "21:30"
-            b.ddlAttemptWindow.SelectedItem = "Unlimited"
             b.chkSystem.Checked = True
             Assert.True(b.pnlFinish.Enabled)
             Click(b.lblFinish)
@@ -60,7 +59,8 @@ Public Class WizardTests
             Assert.Equal({"Save Set: Backup Set:" & name & " Saved Successfully"}, w.Messages)
         End Using
         Dim id As Integer = CInt(Sql.Scalar("SELECT ID FROM SetNames WHERE [Name] = @p0", name))
-        Assert.Equal(0, CInt(Sql.Scalar("SELECT Frequency FROM Schedule WHERE SetNameID = @p0", id)))
+        ' The default attempt window, 6 hours.
+        Assert.Equal(6, CInt(Sql.Scalar("SELECT [Window] FROM Schedule WHERE SetNameID = @p0 AND Frequency = 0", id)))
         Assert.Equal(2, CInt(Sql.Scalar("SELECT [Status] FROM BackupSet WHERE SetNameID = @p0 AND FilePath = @p1 AND [FileName] = @p2",
                                         id, Path.GetDirectoryName(source), Path.GetFileName(source))))
         Dim task As String = File.ReadAllText(Path.Combine(TaskFolder, "rb-" & name & ".task"))
