@@ -210,7 +210,7 @@ CREATE TABLE Schedule (
     SetNameID INT NULL,
     BUType INT NULL,
     Frequency INT NULL,
-    StartTime NVARCHAR(50) NULL,
+    StartTime DATETIME NULL,
     SetDate NVARCHAR(50) NULL,
     [Window] INT NULL,
     Suspended BIT NULL,
@@ -232,7 +232,7 @@ CREATE TABLE Schedule (
     NETReady NVARCHAR(50) NULL,
     WindowsUserName NVARCHAR(255) NULL,
     WindowsPassword NVARCHAR(255) NULL,
-    Permanent NVARCHAR(10) NULL,
+    Permanent BIT NULL,
     BackupLocation NVARCHAR(10) NULL
 )
 GO

@@ -250,19 +250,19 @@ namespace RBackupDAL
             + "EncryptMethod, CompLevel, StoreMethod, FileSelection, PatchMode, PatchNumber, PatchThreshold, PurgeDays, PurgeDeleted, "
             + "SetsOnServer, SizeLimit, SchedulerFlags, ShutDown, NETReady, WindowsUserName, WindowsPassword, Permanent";
 
-        private static object[] ScheduleValues(int frequency, int[] day, int[] week, DateTime startDate, string startTime, int window,
+        private object[] ScheduleValues(int setId, int frequency, int[] day, int[] week, DateTime startDate, string startTime, int window,
             int storeMethod, int keepLatestOnline, int purgeDays, int sessionQuota, int setsOnServer, int compression, int encryption,
             int patchNumber, int patchThreshold, string userName, string password, string powerOptions, int fileSelection,
             int purgeIfDeleted, int patchMode, int logoffOrShutDown, string netReady, string suspended)
         {
-            // day: 0 "Every", 1-5 First to Fifth; week: Sunday to Saturday.
+            // day: 0 "Every", 1-5 First to Fifth; week: Sunday to Saturday. BUType is the set's backup type, as SaveSet wrote it.
             Func<int[], int, bool> at = (a, i) => a != null && i < a.Length && a[i] != 0;
             return new object[] {
-                storeMethod, frequency, startTime, startDate.ToShortDateString(), window, suspended == "True",
+                Scalar("SELECT BUType FROM SetNames WHERE ID = @p0", setId), frequency, startTime, startDate.ToShortDateString(), window, suspended == "True",
                 at(day, 1), at(day, 2), at(day, 3), at(day, 4), at(day, 5),
                 at(week, 1), at(week, 2), at(week, 3), at(week, 4), at(week, 5), at(week, 6), at(week, 0),
                 encryption, compression, storeMethod, fileSelection, patchMode, patchNumber, patchThreshold, purgeDays, purgeIfDeleted != 0,
-                setsOnServer, sessionQuota, powerOptions, logoffOrShutDown != 0, netReady, userName, password, keepLatestOnline.ToString() };
+                setsOnServer, sessionQuota, powerOptions, logoffOrShutDown != 0, netReady, userName, password, keepLatestOnline != 0 };
         }
 
         public void InsertSchedule(int setId, int frequency, int[] day, int[] week, DateTime startDate, string startTime, DateTime serverTime,
@@ -271,7 +271,7 @@ namespace RBackupDAL
             string powerOptions, int fileSelection, int purgeIfDeleted, int patchMode, int logoffOrShutDown, string netReady, string suspended)
         {
             var values = new List<object> { setId };
-            values.AddRange(ScheduleValues(frequency, day, week, startDate, startTime, window, storeMethod, keepLatestOnline, purgeDays,
+            values.AddRange(ScheduleValues(setId, frequency, day, week, startDate, startTime, window, storeMethod, keepLatestOnline, purgeDays,
                 sessionQuota, setsOnServer, compression, encryption, patchNumber, patchThreshold, userName, password, powerOptions,
                 fileSelection, purgeIfDeleted, patchMode, logoffOrShutDown, netReady, suspended));
             var names = new List<string>();
@@ -284,7 +284,7 @@ namespace RBackupDAL
             int encryption, int patchNumber, int patchThreshold, int useTaskScheduler, string userName, string password,
             string powerOptions, int fileSelection, int purgeIfDeleted, int patchMode, int logoffOrShutDown, string netReady, string suspended)
         {
-            var values = new List<object>(ScheduleValues(frequency, day, week, startDate, startTime, window, storeMethod, keepLatestOnline,
+            var values = new List<object>(ScheduleValues(setId, frequency, day, week, startDate, startTime, window, storeMethod, keepLatestOnline,
                 purgeDays, sessionQuota, setsOnServer, compression, encryption, patchNumber, patchThreshold, userName, password,
                 powerOptions, fileSelection, purgeIfDeleted, patchMode, logoffOrShutDown, netReady, suspended));
             var sets = new List<string>();

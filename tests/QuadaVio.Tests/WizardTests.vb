@@ -35,12 +35,22 @@ Public Class WizardTests
         Return b.folderView.SelectChild(name)
     End Function
 
+    ''' <summary>Opens a set in the wizard and goes to its schedule page.</summary>
+    Private Shared Sub EditSchedule(ByVal b As Global.QuadaVio.frmBackup, ByVal name As String)
+        b.rbEditBackupSet.Checked = True
+        b.cmbBSName.SelectedIndex = b.cmbBSName.FindStringExact(name)
+        ProgramFolder.Pump(1000)
+        Click(b.lblNext)
+        Click(b.lblNext)
+    End Sub
+
     <Fact>
     Public Sub WizardCreatesASetWithItsFolderAndScheduledTask()
         Dim source As String = Path.Combine(Path.GetTempPath(), "qv-src-" & Guid.NewGuid().ToString("N").Substring(0, 8))
         Directory.CreateDirectory(source)
         File.WriteAllText(Path.Combine(source, "a.txt"), "a")
         Dim name As String = "Wizard " & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Dim taskFile As String = Path.Combine(TaskFolder, "rb-" & name & ".task")
         Dim client = StartClient()
         Dim b = OpenWizard(client)
         Using w As New DialogWatcher()
@@ -50,6 +60,7 @@ Public Class WizardTests
             Assert.NotNull(b.folderView.SelectNode(source, True))
             b.btnInclude.PerformClick()
             Click(b.lblNext)
+            b.rbDifferential.Checked = True
             b.rbDaily.Checked = True
             b.ddlStartTime.Text = "21:30"
             b.chkSystem.Checked = True
@@ -63,11 +74,37 @@ Public Class WizardTests
         Assert.Equal(6, CInt(Sql.Scalar("SELECT [Window] FROM Schedule WHERE SetNameID = @p0 AND Frequency = 0", id)))
         Assert.Equal(2, CInt(Sql.Scalar("SELECT [Status] FROM BackupSet WHERE SetNameID = @p0 AND FilePath = @p1 AND [FileName] = @p2",
                                         id, Path.GetDirectoryName(source), Path.GetFileName(source))))
-        Dim task As String = File.ReadAllText(Path.Combine(TaskFolder, "rb-" & name & ".task"))
+        Dim task As String = File.ReadAllText(taskFile)
         Assert.Contains("Application=" & AppFolder & "\rbclient.exe", task)
         Assert.Contains("Parameters=run " & name, task)
         Assert.Contains("Trigger=21:30 freq=0 ", task)
         Assert.True(client.Visible)
+
+        ' Changed to weekly on Mondays: the set shows its time and backup type as saved.
+        b = OpenWizard(client)
+        Using w As New DialogWatcher()
+            EditSchedule(b, name)
+            Assert.Equal("21:30", b.ddlStartTime.Text)
+            Assert.True(b.rbDifferential.Checked)
+            b.rbWeekly.Checked = True
+            b.chkMonday.Checked = True
+            Click(b.lblFinish)
+            ProgramFolder.Pump(500)
+            Assert.Equal({"Save Set: Backup Set:" & name & " Updated Successfully"}, w.Messages)
+        End Using
+        Assert.Equal(2, CInt(Sql.Scalar("SELECT BUType FROM Schedule WHERE SetNameID = @p0 AND Frequency = 1 AND Mon = 1", id)))
+        Assert.Contains("Trigger=21:30 freq=1 days=0100000 ", File.ReadAllText(taskFile))
+
+        ' On demand removes the task.
+        b = OpenWizard(client)
+        Using w As New DialogWatcher()
+            EditSchedule(b, name)
+            b.rbOnDemand.Checked = True
+            Click(b.lblFinish)
+            ProgramFolder.Pump(500)
+        End Using
+        Assert.Equal(4, CInt(Sql.Scalar("SELECT Frequency FROM Schedule WHERE SetNameID = @p0", id)))
+        Assert.False(File.Exists(taskFile))
     End Sub
 
     <Fact>
