@@ -33,8 +33,8 @@ Partial Public Class frmBackup
                 txtBSName.Text = ""
                 txtBSName.Visible = True
                 cmbBSName.Visible = False
-                ' BUSetName is cleared here but BUSetID is not; btnFinish_Click looks the ID up
-                ' again by name in create mode.
+                ' Clearing BUSetName leaves the set shown before (its ID becomes 0), so the form
+                ' is cleared without writing into it; btnFinish_Click looks the new ID up by name.
                 RDAL.BUSetName = ""
                 btnRunNow.Visible = False
                 btnCopyToDisk.Visible = False

@@ -359,6 +359,8 @@ Partial Public Class frmBackup
             Me.Cursor = Cursors.WaitCursor
             Dim fnName As String = "Load Settings"
             bBSLoaded = False
+            ' The set shown before is left first, so that clearing the form writes nothing into it.
+            RDAL.BUSetName = ""
             If bClearForms Then
                 ClearForms()
             End If

@@ -31,7 +31,9 @@ namespace RBackupDAL
         public EnumProviders Provider { get; set; } = EnumProviders.SQL;
         public string RBackupDALVersion { get; set; }
         public int BUSetID { get; set; }
-        public string BUSetName { get; set; } = "";
+        private string buSetName = "";
+        /// <summary>The set being edited: naming another set, or none (""), moves BUSetID with it, so nothing is written for the set left.</summary>
+        public string BUSetName { get => buSetName; set { buSetName = value ?? ""; BUSetID = buSetName == "" ? 0 : GetSetID(buSetName); } }
 
         /// <summary>The plug-in sources (SQL Server, Exchange, ...) chosen for the set: BackupSet rows whose FilePath is ADDED_PLUGINS.</summary>
         public DataTable dtPlugin { get; } = NewBackupSetTable();
@@ -173,6 +175,7 @@ namespace RBackupDAL
         /// Folders are Type 2, files Type 3, drive roots FilePath DISKDRIVE.</summary>
         public void IncludeExcludeFile(int id, string setName, ArrayList selection)
         {
+            if (id <= 0) return;
             foreach (FileSelection fs in selection)
             {
                 if (string.IsNullOrEmpty(fs.FilePath)) continue;
@@ -194,17 +197,21 @@ namespace RBackupDAL
                 }
                 Execute("DELETE FROM BackupSet WHERE SetNameID = @p0 AND FilePath = @p1 AND [FileName] = @p2 AND ([Type] = 2 OR [Type] = 3)", id, folder, name);
                 if (fs.IEStatus == 1 || fs.IEStatus == 2)
-                    Execute("INSERT INTO BackupSet (SetNameID, FilePath, [FileName], FileExt, [Type], [Status], Permanent, Temp_Status) VALUES (@p0, @p1, @p2, '', @p3, @p4, 'Y', @p4)",
+                    Execute("INSERT INTO BackupSet (SetNameID, FilePath, [FileName], FileExt, [Type], [Status], Permanent, Temp_Status) SELECT @p0, @p1, @p2, '', @p3, @p4, 'Y', @p4 FROM SetNames WHERE ID = @p0",
                         id, folder, name, type, fs.IEStatus == 1 ? 2 : 3);
             }
         }
 
         public void DeleteFileExt(int id) => Execute("DELETE FROM BackupSet WHERE SetNameID = @p0 AND [Type] = 1", id);
 
-        /// <summary>One file type of the set (Type 1): FilePath HKEY_CLASSES_ROOT for a registered type, else the user's own.</summary>
+        /// <summary>One file type of the set (Type 1), one row a type: FilePath HKEY_CLASSES_ROOT for a registered type, else the user's own.</summary>
         public void IncludeExcludeFileExt(int id, string filePath, string fileName, string fileExt, object status)
-            => Execute("INSERT INTO BackupSet (SetNameID, FilePath, [FileName], FileExt, [Type], [Status], Permanent, Temp_Status) VALUES (@p0, @p1, @p2, @p3, 1, @p4, 'Y', @p4)",
+        {
+            if (id <= 0) return;
+            Execute("DELETE FROM BackupSet WHERE SetNameID = @p0 AND [Type] = 1 AND FileExt = @p1", id, fileExt);
+            Execute("INSERT INTO BackupSet (SetNameID, FilePath, [FileName], FileExt, [Type], [Status], Permanent, Temp_Status) SELECT @p0, @p1, @p2, @p3, 1, @p4, 'Y', @p4 FROM SetNames WHERE ID = @p0",
                 id, filePath, fileName, fileExt, Convert.ToInt32(status));
+        }
 
         /// <summary>Auto-select is on for a set that has file types chosen.</summary>
         public void SetAutoSelect(int id)

@@ -35,6 +35,12 @@ Public Class WizardTests
         Return b.folderView.SelectChild(name)
     End Function
 
+    ''' <summary>A set's selection rows as the catalogue holds them.</summary>
+    Private Shared Function SetRows(ByVal id As Integer) As String()
+        Return Sql.Query("SELECT FilePath, FileExt, [Type], [Status] FROM BackupSet WHERE SetNameID = @p0 ORDER BY FilePath, FileExt", id).
+            Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", r.ItemArray)).ToArray()
+    End Function
+
     ''' <summary>Opens a set in the wizard and goes to its schedule page.</summary>
     Private Shared Sub EditSchedule(ByVal b As Global.QuadaVio.frmBackup, ByVal name As String)
         b.rbEditBackupSet.Checked = True
@@ -49,11 +55,23 @@ Public Class WizardTests
         Dim source As String = Path.Combine(Path.GetTempPath(), "qv-src-" & Guid.NewGuid().ToString("N").Substring(0, 8))
         Directory.CreateDirectory(source)
         File.WriteAllText(Path.Combine(source, "a.txt"), "a")
+        ' Another set, with a folder and the Pictures file set, is showing when the new set is made.
+        Dim other As String = NewSet("Photos")
+        Dim otherId As Integer = CInt(Sql.Scalar("SELECT ID FROM SetNames WHERE [Name] = @p0", other))
+        Sql.Execute("INSERT INTO BackupSet (SetNameID, FilePath, [FileName], FileExt, [Type], [Status]) VALUES (@p0, @p1, 'Pictures', '', 2, 2)", otherId, Path.GetTempPath())
+        For Each ext In {".jpg", ".png", ".gif"}
+            Sql.Execute("INSERT INTO BackupSet (SetNameID, FilePath, [FileName], FileExt, [Type], [Status]) VALUES (@p0, 'HKEY_CLASSES_ROOT', @p1, @p1, 1, 2)", otherId, ext)
+        Next
+        Dim otherRows As String() = SetRows(otherId)
         Dim name As String = "Wizard " & Guid.NewGuid().ToString("N").Substring(0, 6)
         Dim taskFile As String = Path.Combine(TaskFolder, "rb-" & name & ".task")
         Dim client = StartClient()
         Dim b = OpenWizard(client)
         Using w As New DialogWatcher()
+            b.rbEditBackupSet.Checked = True
+            b.cmbBSName.SelectedIndex = b.cmbBSName.FindStringExact(other)
+            ProgramFolder.Pump(1000)
+            Assert.Equal(other, b.cmbBSName.Text)
             b.rbCreateBackupSet.Checked = True
             b.txtBSName.Text = name
             Click(b.lblNext)
@@ -69,6 +87,7 @@ Public Class WizardTests
             ProgramFolder.Pump(500)
             Assert.Equal({"Save Set: Backup Set:" & name & " Saved Successfully"}, w.Messages)
         End Using
+        Assert.Equal(otherRows, SetRows(otherId))
         Dim id As Integer = CInt(Sql.Scalar("SELECT ID FROM SetNames WHERE [Name] = @p0", name))
         ' The default attempt window, 6 hours.
         Assert.Equal(6, CInt(Sql.Scalar("SELECT [Window] FROM Schedule WHERE SetNameID = @p0 AND Frequency = 0", id)))
