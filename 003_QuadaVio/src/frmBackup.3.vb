@@ -298,6 +298,9 @@ Partial Public Class frmBackup
             ' next already contains it.
             ForPersonalEdition()
             PopulateBackupSet()
+            ' Under Mono the panels' windows stack in the order they were made, pnlMain over
+            ' PnlStep1; showing the step-1 panel again puts it on top, as Back does.
+            PnlStep1.Hide() : PnlStep1.Show()
         Catch ex As Exception
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in frmBackup_Load() method :: " & ex.Message.ToString)
         Finally
