@@ -188,7 +188,7 @@ Public Class PrintForm
     End Sub
 
     Private Sub btnClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnClose.Click
-        Me.Dispose(True)
+        Me.Close()
     End Sub
 
     Private Sub ChangeCulture()
