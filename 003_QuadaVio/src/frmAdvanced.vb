@@ -41,7 +41,7 @@ Namespace QuadaVio
 
         Private Sub btnOK_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnOK.Click
             ScheduleOptions.PurgeMethod = If(rbPurgeDays.Checked, PurgeMethod.Days, PurgeMethod.Sets)
-            ScheduleOptions.PurgeDays = CInt(nudPurgeDays.Value)
+            ScheduleOptions.PurgeDays = If(rbPurgeDays.Checked, CInt(nudPurgeDays.Value), 0)
             ScheduleOptions.NumberOfBackupSetsToKeepOnline = CInt(nudPurgeSets.Value)
             ScheduleOptions.KeepLatestVersionOnline = If(chkKeepOnline.Checked, -1, 0)
             ScheduleOptions.PurgeIfDeleted = If(chkPurgeDeleted.Checked, 1, 0)

@@ -197,8 +197,8 @@ Public Class WizardTests
                                              login.btnOK.PerformClick()
                                          ElseIf TypeOf f Is Global.QuadaVio.QuadaVio.frmAdvanced Then
                                              Dim a = CType(f, Global.QuadaVio.QuadaVio.frmAdvanced)
-                                             a.rbPurgeDays.Checked = True
-                                             a.nudPurgeDays.Value = 45
+                                             a.rbPurgeSets.Checked = True
+                                             a.nudPurgeSets.Value = 5
                                              a.nudCompression.Value = 9
                                              a.btnOK.PerformClick()
                                          End If
@@ -216,7 +216,8 @@ Public Class WizardTests
             Assert.Equal({"Save Set: Backup Set:" & name & " Saved Successfully"}, w.Messages)
         End Using
         Dim id As Integer = CInt(Sql.Scalar("SELECT ID FROM SetNames WHERE [Name] = @p0", name))
-        Assert.Equal(45, CInt(Sql.Scalar("SELECT PurgeDays FROM Schedule WHERE SetNameID = @p0", id)))
+        ' Keep 5 sets: no purge days, which the wizard would read back as purge-by-days.
+        Assert.Equal(5, CInt(Sql.Scalar("SELECT SetsOnServer FROM Schedule WHERE SetNameID = @p0 AND PurgeDays = 0", id)))
         Assert.Equal(9, CInt(Sql.Scalar("SELECT CompLevel FROM Schedule WHERE SetNameID = @p0", id)))
     End Sub
 
