@@ -52,8 +52,9 @@ Public Class frmExchangeLogin
                                 ByVal bSaveSettings As Boolean, ByVal bSupressErrors As Boolean) As Boolean
         Try
             If gExchSession Is Nothing Then gExchSession = New RemoteExchClient.ExchangeClient()
+            gExchSession.CreateConn()
             gExchSession.Open(fqdn, domain, user, password)
-            gExchConnected = gExchSession.isConnected
+            gExchConnected = gExchSession.isOpened
         Catch ex As Exception
             gExchConnected = False
             cLog.WriteLog(Date.Now.ToString, QuadaVio.clsProperty.ProductVersion, "Error in connecting to Exchange Server. Error: " & ex.Message)
