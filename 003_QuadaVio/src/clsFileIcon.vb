@@ -28,8 +28,9 @@ Public Class clsFileIcon
         Return ext
     End Function
 
-    ''' <summary>The icon of a file type; the system's plain document icon where the type has none here.</summary>
+    ''' <summary>The icon of a file type: the file's own associated icon where its path is given, else the system's plain document icon.</summary>
     Public Shared Function GetDefaultIcon(ByVal ext As String, ByVal size As IconSize, ByVal path As String) As Icon
+        If path <> "" AndAlso IO.File.Exists(path) Then Return Icon.ExtractAssociatedIcon(path)
         Return SystemIcons.WinLogo
     End Function
 End Class
