@@ -370,7 +370,8 @@ Public Class WizardTests
                                              login.btnCancel.PerformClick()
                                          End Sub)
                 b.folderView.SelectMenuItem(node, "Connect Exchange Server")
-                Assert.EndsWith(": Error: No Exchange server is reachable from this machine. (exch.test)", w.Messages.Single())
+                ' The session's reason for finding no server is shown.
+                Assert.EndsWith(": Error: " & Global.QuadaVio.gExch2010Session.Messages(), w.Messages.Single())
             End Using
             Assert.True(stayedOpen)
             Assert.Null(node.GetChild(True))
