@@ -31,7 +31,9 @@ namespace RBackupDAL
         public EnumProviders Provider { get; set; } = EnumProviders.SQL;
         public string RBackupDALVersion { get; set; }
         public int BUSetID { get; set; }
-        public string BUSetName { get; set; } = "";
+        private string buSetName = "";
+        /// <summary>The set being edited: naming another set, or none (""), moves BUSetID with it, so nothing is written for the set left.</summary>
+        public string BUSetName { get => buSetName; set { buSetName = value ?? ""; BUSetID = buSetName == "" ? 0 : GetSetID(buSetName); } }
 
         /// <summary>The plug-in sources (SQL Server, Exchange, ...) chosen for the set: BackupSet rows whose FilePath is ADDED_PLUGINS.</summary>
         public DataTable dtPlugin { get; } = NewBackupSetTable();
@@ -173,6 +175,7 @@ namespace RBackupDAL
         /// Folders are Type 2, files Type 3, drive roots FilePath DISKDRIVE.</summary>
         public void IncludeExcludeFile(int id, string setName, ArrayList selection)
         {
+            if (id <= 0) return;
             foreach (FileSelection fs in selection)
             {
                 if (string.IsNullOrEmpty(fs.FilePath)) continue;
@@ -194,17 +197,21 @@ namespace RBackupDAL
                 }
                 Execute("DELETE FROM BackupSet WHERE SetNameID = @p0 AND FilePath = @p1 AND [FileName] = @p2 AND ([Type] = 2 OR [Type] = 3)", id, folder, name);
                 if (fs.IEStatus == 1 || fs.IEStatus == 2)
-                    Execute("INSERT INTO BackupSet (SetNameID, FilePath, [FileName], FileExt, [Type], [Status], Permanent, Temp_Status) VALUES (@p0, @p1, @p2, '', @p3, @p4, 'Y', @p4)",
+                    Execute("INSERT INTO BackupSet (SetNameID, FilePath, [FileName], FileExt, [Type], [Status], Permanent, Temp_Status) SELECT @p0, @p1, @p2, '', @p3, @p4, 'Y', @p4 FROM SetNames WHERE ID = @p0",
                         id, folder, name, type, fs.IEStatus == 1 ? 2 : 3);
             }
         }
 
         public void DeleteFileExt(int id) => Execute("DELETE FROM BackupSet WHERE SetNameID = @p0 AND [Type] = 1", id);
 
-        /// <summary>One file type of the set (Type 1): FilePath HKEY_CLASSES_ROOT for a registered type, else the user's own.</summary>
+        /// <summary>One file type of the set (Type 1), one row a type: FilePath HKEY_CLASSES_ROOT for a registered type, else the user's own.</summary>
         public void IncludeExcludeFileExt(int id, string filePath, string fileName, string fileExt, object status)
-            => Execute("INSERT INTO BackupSet (SetNameID, FilePath, [FileName], FileExt, [Type], [Status], Permanent, Temp_Status) VALUES (@p0, @p1, @p2, @p3, 1, @p4, 'Y', @p4)",
+        {
+            if (id <= 0) return;
+            Execute("DELETE FROM BackupSet WHERE SetNameID = @p0 AND [Type] = 1 AND FileExt = @p1", id, fileExt);
+            Execute("INSERT INTO BackupSet (SetNameID, FilePath, [FileName], FileExt, [Type], [Status], Permanent, Temp_Status) SELECT @p0, @p1, @p2, @p3, 1, @p4, 'Y', @p4 FROM SetNames WHERE ID = @p0",
                 id, filePath, fileName, fileExt, Convert.ToInt32(status));
+        }
 
         /// <summary>Auto-select is on for a set that has file types chosen.</summary>
         public void SetAutoSelect(int id)
@@ -250,19 +257,19 @@ namespace RBackupDAL
             + "EncryptMethod, CompLevel, StoreMethod, FileSelection, PatchMode, PatchNumber, PatchThreshold, PurgeDays, PurgeDeleted, "
             + "SetsOnServer, SizeLimit, SchedulerFlags, ShutDown, NETReady, WindowsUserName, WindowsPassword, Permanent";
 
-        private static object[] ScheduleValues(int frequency, int[] day, int[] week, DateTime startDate, string startTime, int window,
+        private object[] ScheduleValues(int setId, int frequency, int[] day, int[] week, DateTime startDate, string startTime, int window,
             int storeMethod, int keepLatestOnline, int purgeDays, int sessionQuota, int setsOnServer, int compression, int encryption,
             int patchNumber, int patchThreshold, string userName, string password, string powerOptions, int fileSelection,
             int purgeIfDeleted, int patchMode, int logoffOrShutDown, string netReady, string suspended)
         {
-            // day: 0 "Every", 1-5 First to Fifth; week: Sunday to Saturday.
+            // day: 0 "Every", 1-5 First to Fifth; week: Sunday to Saturday. BUType is the set's backup type, as SaveSet wrote it.
             Func<int[], int, bool> at = (a, i) => a != null && i < a.Length && a[i] != 0;
             return new object[] {
-                storeMethod, frequency, startTime, startDate.ToShortDateString(), window, suspended == "True",
+                Scalar("SELECT BUType FROM SetNames WHERE ID = @p0", setId), frequency, startTime, startDate.ToShortDateString(), window, suspended == "True",
                 at(day, 1), at(day, 2), at(day, 3), at(day, 4), at(day, 5),
                 at(week, 1), at(week, 2), at(week, 3), at(week, 4), at(week, 5), at(week, 6), at(week, 0),
                 encryption, compression, storeMethod, fileSelection, patchMode, patchNumber, patchThreshold, purgeDays, purgeIfDeleted != 0,
-                setsOnServer, sessionQuota, powerOptions, logoffOrShutDown != 0, netReady, userName, password, keepLatestOnline.ToString() };
+                setsOnServer, sessionQuota, powerOptions, logoffOrShutDown != 0, netReady, userName, password, keepLatestOnline != 0 };
         }
 
         public void InsertSchedule(int setId, int frequency, int[] day, int[] week, DateTime startDate, string startTime, DateTime serverTime,
@@ -271,7 +278,7 @@ namespace RBackupDAL
             string powerOptions, int fileSelection, int purgeIfDeleted, int patchMode, int logoffOrShutDown, string netReady, string suspended)
         {
             var values = new List<object> { setId };
-            values.AddRange(ScheduleValues(frequency, day, week, startDate, startTime, window, storeMethod, keepLatestOnline, purgeDays,
+            values.AddRange(ScheduleValues(setId, frequency, day, week, startDate, startTime, window, storeMethod, keepLatestOnline, purgeDays,
                 sessionQuota, setsOnServer, compression, encryption, patchNumber, patchThreshold, userName, password, powerOptions,
                 fileSelection, purgeIfDeleted, patchMode, logoffOrShutDown, netReady, suspended));
             var names = new List<string>();
@@ -284,7 +291,7 @@ namespace RBackupDAL
             int encryption, int patchNumber, int patchThreshold, int useTaskScheduler, string userName, string password,
             string powerOptions, int fileSelection, int purgeIfDeleted, int patchMode, int logoffOrShutDown, string netReady, string suspended)
         {
-            var values = new List<object>(ScheduleValues(frequency, day, week, startDate, startTime, window, storeMethod, keepLatestOnline,
+            var values = new List<object>(ScheduleValues(setId, frequency, day, week, startDate, startTime, window, storeMethod, keepLatestOnline,
                 purgeDays, sessionQuota, setsOnServer, compression, encryption, patchNumber, patchThreshold, userName, password,
                 powerOptions, fileSelection, purgeIfDeleted, patchMode, logoffOrShutDown, netReady, suspended));
             var sets = new List<string>();

@@ -35,39 +35,95 @@ Public Class WizardTests
         Return b.folderView.SelectChild(name)
     End Function
 
+    ''' <summary>A set's selection rows as the catalogue holds them.</summary>
+    Private Shared Function SetRows(ByVal id As Integer) As String()
+        Return Sql.Query("SELECT FilePath, FileExt, [Type], [Status] FROM BackupSet WHERE SetNameID = @p0 ORDER BY FilePath, FileExt", id).
+            Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", r.ItemArray)).ToArray()
+    End Function
+
+    ''' <summary>Opens a set in the wizard and goes to its schedule page.</summary>
+    Private Shared Sub EditSchedule(ByVal b As Global.QuadaVio.frmBackup, ByVal name As String)
+        b.rbEditBackupSet.Checked = True
+        b.cmbBSName.SelectedIndex = b.cmbBSName.FindStringExact(name)
+        ProgramFolder.Pump(1000)
+        Click(b.lblNext)
+        Click(b.lblNext)
+    End Sub
+
     <Fact>
     Public Sub WizardCreatesASetWithItsFolderAndScheduledTask()
         Dim source As String = Path.Combine(Path.GetTempPath(), "qv-src-" & Guid.NewGuid().ToString("N").Substring(0, 8))
         Directory.CreateDirectory(source)
         File.WriteAllText(Path.Combine(source, "a.txt"), "a")
+        ' Another set, with a folder and the Pictures file set, is showing when the new set is made.
+        Dim other As String = NewSet("Photos")
+        Dim otherId As Integer = CInt(Sql.Scalar("SELECT ID FROM SetNames WHERE [Name] = @p0", other))
+        Sql.Execute("INSERT INTO BackupSet (SetNameID, FilePath, [FileName], FileExt, [Type], [Status]) VALUES (@p0, @p1, 'Pictures', '', 2, 2)", otherId, Path.GetTempPath())
+        For Each ext In {".jpg", ".png", ".gif"}
+            Sql.Execute("INSERT INTO BackupSet (SetNameID, FilePath, [FileName], FileExt, [Type], [Status]) VALUES (@p0, 'HKEY_CLASSES_ROOT', @p1, @p1, 1, 2)", otherId, ext)
+        Next
+        Dim otherRows As String() = SetRows(otherId)
         Dim name As String = "Wizard " & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Dim taskFile As String = Path.Combine(TaskFolder, "rb-" & name & ".task")
         Dim client = StartClient()
         Dim b = OpenWizard(client)
         Using w As New DialogWatcher()
+            b.rbEditBackupSet.Checked = True
+            b.cmbBSName.SelectedIndex = b.cmbBSName.FindStringExact(other)
+            ProgramFolder.Pump(1000)
+            Assert.Equal(other, b.cmbBSName.Text)
             b.rbCreateBackupSet.Checked = True
             b.txtBSName.Text = name
             Click(b.lblNext)
             Assert.NotNull(b.folderView.SelectNode(source, True))
             b.btnInclude.PerformClick()
             Click(b.lblNext)
+            b.rbDifferential.Checked = True
             b.rbDaily.Checked = True
             b.ddlStartTime.Text = "21:30"
-            b.ddlAttemptWindow.SelectedItem = "Unlimited"
             b.chkSystem.Checked = True
             Assert.True(b.pnlFinish.Enabled)
             Click(b.lblFinish)
             ProgramFolder.Pump(500)
             Assert.Equal({"Save Set: Backup Set:" & name & " Saved Successfully"}, w.Messages)
         End Using
+        Assert.Equal(otherRows, SetRows(otherId))
         Dim id As Integer = CInt(Sql.Scalar("SELECT ID FROM SetNames WHERE [Name] = @p0", name))
-        Assert.Equal(0, CInt(Sql.Scalar("SELECT Frequency FROM Schedule WHERE SetNameID = @p0", id)))
+        ' The default attempt window, 6 hours.
+        Assert.Equal(6, CInt(Sql.Scalar("SELECT [Window] FROM Schedule WHERE SetNameID = @p0 AND Frequency = 0", id)))
         Assert.Equal(2, CInt(Sql.Scalar("SELECT [Status] FROM BackupSet WHERE SetNameID = @p0 AND FilePath = @p1 AND [FileName] = @p2",
                                         id, Path.GetDirectoryName(source), Path.GetFileName(source))))
-        Dim task As String = File.ReadAllText(Path.Combine(TaskFolder, "rb-" & name & ".task"))
+        Dim task As String = File.ReadAllText(taskFile)
         Assert.Contains("Application=" & AppFolder & "\rbclient.exe", task)
         Assert.Contains("Parameters=run " & name, task)
         Assert.Contains("Trigger=21:30 freq=0 ", task)
         Assert.True(client.Visible)
+
+        ' Changed to weekly on Mondays: the set shows its time and backup type as saved.
+        b = OpenWizard(client)
+        Using w As New DialogWatcher()
+            EditSchedule(b, name)
+            Assert.Equal("21:30", b.ddlStartTime.Text)
+            Assert.True(b.rbDifferential.Checked)
+            b.rbWeekly.Checked = True
+            b.chkMonday.Checked = True
+            Click(b.lblFinish)
+            ProgramFolder.Pump(500)
+            Assert.Equal({"Save Set: Backup Set:" & name & " Updated Successfully"}, w.Messages)
+        End Using
+        Assert.Equal(2, CInt(Sql.Scalar("SELECT BUType FROM Schedule WHERE SetNameID = @p0 AND Frequency = 1 AND Mon = 1", id)))
+        Assert.Contains("Trigger=21:30 freq=1 days=0100000 ", File.ReadAllText(taskFile))
+
+        ' On demand removes the task.
+        b = OpenWizard(client)
+        Using w As New DialogWatcher()
+            EditSchedule(b, name)
+            b.rbOnDemand.Checked = True
+            Click(b.lblFinish)
+            ProgramFolder.Pump(500)
+        End Using
+        Assert.Equal(4, CInt(Sql.Scalar("SELECT Frequency FROM Schedule WHERE SetNameID = @p0", id)))
+        Assert.False(File.Exists(taskFile))
     End Sub
 
     <Fact>
@@ -141,8 +197,8 @@ Public Class WizardTests
                                              login.btnOK.PerformClick()
                                          ElseIf TypeOf f Is Global.QuadaVio.QuadaVio.frmAdvanced Then
                                              Dim a = CType(f, Global.QuadaVio.QuadaVio.frmAdvanced)
-                                             a.rbPurgeDays.Checked = True
-                                             a.nudPurgeDays.Value = 45
+                                             a.rbPurgeSets.Checked = True
+                                             a.nudPurgeSets.Value = 5
                                              a.nudCompression.Value = 9
                                              a.btnOK.PerformClick()
                                          End If
@@ -160,7 +216,8 @@ Public Class WizardTests
             Assert.Equal({"Save Set: Backup Set:" & name & " Saved Successfully"}, w.Messages)
         End Using
         Dim id As Integer = CInt(Sql.Scalar("SELECT ID FROM SetNames WHERE [Name] = @p0", name))
-        Assert.Equal(45, CInt(Sql.Scalar("SELECT PurgeDays FROM Schedule WHERE SetNameID = @p0", id)))
+        ' Keep 5 sets: no purge days, which the wizard would read back as purge-by-days.
+        Assert.Equal(5, CInt(Sql.Scalar("SELECT SetsOnServer FROM Schedule WHERE SetNameID = @p0 AND PurgeDays = 0", id)))
         Assert.Equal(9, CInt(Sql.Scalar("SELECT CompLevel FROM Schedule WHERE SetNameID = @p0", id)))
     End Sub
 
@@ -170,8 +227,12 @@ Public Class WizardTests
         Settings.SetValue("OverrideSQL", "True")
         Dim name As String = "Sql " & Guid.NewGuid().ToString("N").Substring(0, 6)
         Dim client = StartClient()
-        File.WriteAllText(Path.Combine(AppFolder, "SQLBackupAgent.DLL"), "")
+        ' The plug-in is found with only what the build put beside the program.
+        Settings.SetValue("ApplicationFolder", AppDomain.CurrentDomain.BaseDirectory)
+        Global.QuadaVio.QuadaVio.clsProperty.Load()
         Dim b = OpenWizard(client)
+        Settings.SetValue("ApplicationFolder", AppFolder)
+        Global.QuadaVio.QuadaVio.clsProperty.Load()
         Using w As New DialogWatcher(Sub(f)
                                          Dim login = CType(f, Global.QuadaVio.frmSQLServerLogin)
                                          login.cmbInstances.Text = Sql.DBServer
@@ -309,7 +370,8 @@ Public Class WizardTests
                                              login.btnCancel.PerformClick()
                                          End Sub)
                 b.folderView.SelectMenuItem(node, "Connect Exchange Server")
-                Assert.EndsWith(": Error: No Exchange server is reachable from this machine. (exch.test)", w.Messages.Single())
+                ' The session's reason for finding no server is shown.
+                Assert.EndsWith(": Error: " & Global.QuadaVio.gExch2010Session.Messages(), w.Messages.Single())
             End Using
             Assert.True(stayedOpen)
             Assert.Null(node.GetChild(True))
