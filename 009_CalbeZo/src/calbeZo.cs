@@ -309,17 +309,15 @@ namespace CalbeZo
                     sMsg1 = "You have some files marked for Restore, Do you want to load those files?";
                     sMsg2 = "Resume Restore";
                 }
-                // On Yes, the loading dialog runs on its own thread while the tree is bound on
-                // this one. The thread is aborted once binding returns, which closes the modal
-                // dialog together with the thread.
+                // On Yes, the loading window shows while the tree is bound, and closes once binding
+                // returns.
                 if (MessageBox.Show(sMsg1, sMsg2, MessageBoxButtons.YesNo) == DialogResult.Yes)
                 {
                     colRestore.SChecked = true;
-                    Thread LoadFiles = new Thread(new ThreadStart(StartFileLoading));
-                    LoadFiles.Start();
+                    frmLoading LoadFiles = new frmLoading();
+                    LoadFiles.Show();
                     GarleVikUI.Bind_Treeview(0, false, "", DateTime.Now, DateTime.Now, false, true, "", "", "-1");
-                    if (LoadFiles.IsAlive)
-                        LoadFiles.Abort();
+                    LoadFiles.Close();
                 }
                 else
                 {
