@@ -650,14 +650,14 @@ namespace Restore.UIControls
             {
                 this.InitiateConnection();
                 this.Reset_Marked_Files();
-                this.AddView_FullCatalog();
-                this.check_View_Marked_Count();
                 chkRestoreAll.Enabled = false;
                 tvwSelection.Enabled = true;
                 // The pickers' dates are round-tripped through the English culture, so only the
                 // date part is kept and the time of day is dropped.
                 dtFrom = Convert.ToDateTime(dtpFrom.Value.Date.ToString(cEnglishCulture), cEnglishCulture.DateTimeFormat);
                 dtTo = Convert.ToDateTime(dtpTo.Value.Date.ToString(cEnglishCulture), cEnglishCulture.DateTimeFormat);
+                this.AddView_FullCatalog();
+                this.check_View_Marked_Count();
                 bAllDate = false;
                 bAllSets = false;
                 // "All" leaves lngSetID unchanged here; its value of 0 comes from the reset in
@@ -1028,12 +1028,11 @@ namespace Restore.UIControls
                             this.sgFiles.Columns[2].DefaultCellStyle.Format = "MM/dd/yyyy hh:mm:ss tt";
                             this.sgFiles.Columns[2].ReadOnly = true;
                             this.sgFiles.Columns[2].Visible = true;
-                            this.sgFiles.Columns[3].Visible = false;
-                            this.sgFiles.Columns[4].Visible = true;
-                            this.sgFiles.Columns[4].ReadOnly = true;
+                            this.sgFiles.Columns[3].Visible = true;
+                            this.sgFiles.Columns[3].ReadOnly = true;
                             // The file-name column takes whatever width is left after the checkbox
                             // and date columns.
-                            this.sgFiles.Columns[4].Width = (this.sgFiles.Width - this.sgFiles.Columns[2].Width) - this.sgFiles.Columns[0].Width;
+                            this.sgFiles.Columns[3].Width = (this.sgFiles.Width - this.sgFiles.Columns[2].Width) - this.sgFiles.Columns[0].Width;
                             this.sgFiles.Visible = true;
                             this.lblStatusMessage.Visible = false;
                         }

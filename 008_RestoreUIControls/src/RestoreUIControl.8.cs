@@ -38,11 +38,11 @@ namespace Restore.UIControls
                         // Latest mode on Access keeps one row per OrigName with the highest ID.
                         // First() takes the other columns from the first row of each group, so
                         // they need not come from the same row as MAX(ID).
-                        strQuery = " SELECT MAX(FC.[ID]) AS CatID, First(FC.[DATESTAMP]) AS [DATESTAMP], First(FC.[Restore]) AS [Restore],  FC.OrigName, First(FileIndex) AS FileIndex  FROM [FullCatalog] FC ";
+                        strQuery = " SELECT MAX(FC.[ID]) AS CatID, First(FC.[DATESTAMP]) AS [DATESTAMP], First(FC.[Restore]) AS [Restore],  FC.OrigName, FC.OrigName AS [Filename], First(FC.SetNameID) AS SetNameID, First(FileIndex) AS FileIndex  FROM [FullCatalog] FC ";
                     }
                     else
                     {
-                        strQuery = " SELECT FC.[ID] AS CatID, FC.[DATESTAMP] AS [DATESTAMP], FC.[Restore], FC.OrigName, FileIndex  FROM [FullCatalog] FC ";
+                        strQuery = " SELECT FC.[ID] AS CatID, FC.[DATESTAMP] AS [DATESTAMP], FC.[Restore], FC.OrigName, FC.OrigName AS [Filename], FC.SetNameID, FileIndex  FROM [FullCatalog] FC ";
                     }
                 }
                 else
@@ -56,11 +56,11 @@ namespace Restore.UIControls
                         // SQL Server has no First(), so Min() is used and Restore is added to
                         // GROUP BY below. A name whose rows differ in Restore can then appear once
                         // for each Restore value.
-                        strQuery = " SELECT MAX(FC.[ID]) AS CatID, Min(FC.[DATESTAMP]) AS [DATESTAMP], FC.[Restore], FC.OrigName, Min(FC.FileIndex) AS FileIndex  FROM [FullCatalog] FC ";
+                        strQuery = " SELECT MAX(FC.[ID]) AS CatID, Min(FC.[DATESTAMP]) AS [DATESTAMP], FC.[Restore], FC.OrigName, FC.OrigName AS [Filename], Min(FC.SetNameID) AS SetNameID, Min(FC.FileIndex) AS FileIndex  FROM [FullCatalog] FC ";
                     }
                     else
                     {
-                        strQuery = " SELECT FC.[ID] AS CatID, FC.[DATESTAMP] AS [DATESTAMP], FC.[Restore], FC.OrigName, FileIndex  FROM [FullCatalog] FC ";
+                        strQuery = " SELECT FC.[ID] AS CatID, FC.[DATESTAMP] AS [DATESTAMP], FC.[Restore], FC.OrigName, FC.OrigName AS [Filename], FC.SetNameID, FileIndex  FROM [FullCatalog] FC ";
                     }
                 }
                 string strFrom;
@@ -116,6 +116,7 @@ namespace Restore.UIControls
                         break;
                 }
 
+                sWhereClause = strWherePath;
                 // A result of 0 means no set matched the name or the lookup failed, and then no
                 // set filter is added.
                 lngSetID = getBackupSetID(cmbBackupset.Text.Trim());
@@ -744,7 +745,7 @@ namespace Restore.UIControls
                 Manager.WriteLog("Error in get_Data() - " + Excp.Message.ToString());
             }
 
-            return dsTemp.Tables[0];
+            return dsTemp.Tables.Count > 0 ? dsTemp.Tables[0] : new System.Data.DataTable();
         }
 
 

@@ -123,12 +123,7 @@ namespace Restore.UIControls
 		public cRestore getNextDownload()
 		{
 			lock (sync)
-			{
-				cRestore cRest = items.Find(c => c.Status == (int)Manager.RestoreStatus.RS_NONE && infoRequested.Contains(c));
-				if (cRest != null)
-					cRest.Status = (int)Manager.RestoreStatus.RS_DOWNLOADING;
-				return cRest;
-			}
+				return items.Find(c => c.Status == (int)Manager.RestoreStatus.RS_NONE && infoRequested.Contains(c));
 		}
 
 		/// <summary>The next failed file that has not been retried: it is downloaded and restored again.</summary>

@@ -123,6 +123,21 @@ namespace CalbeZo.Tests
         }
     }
 
+    /// <summary>
+    /// Keeps the exceptions that no thread caught while it lives: the test host survives them, a real process (the
+    /// example) does not.
+    /// </summary>
+    sealed class UncaughtExceptions : IDisposable
+    {
+        public readonly List<string> Seen = new List<string>();
+
+        public UncaughtExceptions() => AppDomain.CurrentDomain.UnhandledException += Record;
+
+        private void Record(object sender, UnhandledExceptionEventArgs e) => Seen.Add(e.ExceptionObject.ToString());
+
+        public void Dispose() => AppDomain.CurrentDomain.UnhandledException -= Record;
+    }
+
     /// <summary>Answers the message boxes that come up while it lives, and keeps their texts.</summary>
     sealed class MessageBoxes : IDisposable
     {

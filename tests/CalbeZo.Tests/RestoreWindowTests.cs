@@ -121,39 +121,63 @@ namespace CalbeZo.Tests
             }
         }
 
+        /// <summary>
+        /// The user's path through the window: the Search button, a tick of a folder (its files marked and listed), a
+        /// name search in the listed files, the Restore button; then a second folder and Restore again.
+        /// </summary>
         [Fact]
-        public void TheUsersSearchTickAndRestoreButtonBringTheFileBackIntoTheChosenFolder()
+        public void TheUsersSearchTicksNameSearchAndTwoRestoresBringTheFilesBackIntoTheChosenFolder()
         {
             var sql = Host.Catalogue();
+            using (var uncaught = new UncaughtExceptions())
             using (var server = new BackupServerStandIn())
             using (var work = new TempFolder())
             using (var boxes = new MessageBoxes(DialogResult.OK))
             {
                 Host.UseServer(sql, server, work.Sub("ref"));
                 Host.SetSetting("RestoreFolder", work.Sub("dest"));
-                long size = Host.Store(server, "/Q0001/ABC123.rbx", "report.txt", "quarterly figures");
-                Host.AddFile(sql, Host.AddSet(sql, "Documents"), @"C:\Data\report.txt", "Q0001", "ABC123.rbx", size);
+                int docs = Host.AddSet(sql, "Documents");
+                Host.AddFile(sql, docs, @"C:\Data\report.txt", "Q0001", "ABC123.rbx", Host.Store(server, "/Q0001/ABC123.rbx", "report.txt", "quarterly figures"));
+                Host.AddFile(sql, docs, @"C:\Data\budget.txt", "Q0001", "ABC124.rbx", Host.Store(server, "/Q0001/ABC124.rbx", "budget.txt", "next year's budget"));
+                Host.AddFile(sql, Host.AddSet(sql, "Mail"), @"C:\Mail\letter.txt", "Q0002", "DEF200.rbx", Host.Store(server, "/Q0002/DEF200.rbx", "letter.txt", "dear customer"));
 
                 using (var window = Open())
                 {
                     RestoreUIControl control = Control(window);
-                    Host.Get<TextBox>(control, "txtSearchString").Text = "report";
                     Host.Get<Button>(control, "btnSearch").PerformClick();
                     Host.PumpUntil(() => Tree(control).Any(node => node.FullPath == @"Data Files\C:\Data"));
-                    // The tree holds the found files' folders: ticking the file's folder marks the file.
+                    // The tree holds the files' folders: ticking a folder marks its files and lists them.
                     Tree(control).Single(node => node.FullPath == @"Data Files\C:\Data").Checked = true;
                     Host.Pump();
-                    Assert.Equal(1, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog]")));
-                    Host.Get<Button>(control, "btnRestore").PerformClick();
+                    Assert.Equal(2, Convert.ToInt32(sql.Scalar("SELECT COUNT(*) FROM [Catalog] WHERE [Restore] = 1")));
+                    Assert.Equal(new[] { "budget.txt", "report.txt" }, Listed(control));
+
+                    TextBox searchFile = Host.Get<TextBox>(control, "txtSearchFile");
+                    searchFile.Text = "bud";
+                    Host.Call(control, "txtSearchFile_KeyDown", searchFile, new KeyEventArgs(Keys.Return));
+                    Assert.Equal(new[] { "budget.txt" }, Listed(control));
 
                     // The catalogue's [File] holds the path in capitals, as the backup writes it, and names the folder.
                     // The key as the client pads it takes the maker's unzip: the file comes back byte for byte.
-                    string restored = Path.Combine(work.Sub("dest"), "DATA", "REPORT.TXT");
-                    Host.PumpUntil(() => File.Exists(restored));
-                    Assert.Equal(System.Text.Encoding.UTF8.GetBytes("quarterly figures"), File.ReadAllBytes(restored));
+                    Host.Get<Button>(control, "btnRestore").PerformClick();
+                    string report = Path.Combine(work.Sub("dest"), "DATA", "REPORT.TXT");
+                    Host.PumpUntil(() => File.Exists(report) && File.Exists(Path.Combine(work.Sub("dest"), "DATA", "BUDGET.TXT")));
+                    Assert.Equal(System.Text.Encoding.UTF8.GetBytes("quarterly figures"), File.ReadAllBytes(report));
+
+                    Tree(control).Single(node => node.FullPath == @"Data Files\C:\Mail").Checked = true;
+                    Host.PumpUntil(() => Host.Get<Button>(control, "btnRestore").Enabled);
+                    Host.Get<Button>(control, "btnRestore").PerformClick();
+                    string letter = Path.Combine(work.Sub("dest"), "MAIL", "LETTER.TXT");
+                    Host.PumpUntil(() => File.Exists(letter));
+                    Assert.Equal("dear customer", File.ReadAllText(letter));
                 }
+                Assert.Empty(uncaught.Seen);
             }
         }
+
+        /// <summary>The names of the files that the window's grid lists.</summary>
+        private static string[] Listed(RestoreUIControl control) =>
+            Host.Get<DataGridView>(control, "sgFiles").Rows.Cast<DataGridViewRow>().Where(row => !row.IsNewRow).Select(row => Convert.ToString(row.Cells[3].Value)).OrderBy(name => name).ToArray();
 
         /// <summary>"Restore All" ticked, the Search button restores what it finds, with no tree in between.</summary>
         [Fact]
@@ -185,11 +209,15 @@ namespace CalbeZo.Tests
             }
         }
 
-        /// <summary>Accepting the offer to resume ticks the marked files' folders in the tree, and Restore brings them back.</summary>
+        /// <summary>
+        /// Files ticked in the window and left unrestored are offered again when it is next opened: accepting ticks
+        /// their folders, lists them, and Restore brings them back.
+        /// </summary>
         [Fact]
-        public void ResumingTheMarkedFilesAndRestoreBringThemBack()
+        public void ResumingTheMarkedFilesListsThemAndRestoreBringsThemBack()
         {
             var sql = Host.Catalogue();
+            using (var uncaught = new UncaughtExceptions())
             using (var server = new BackupServerStandIn())
             using (var work = new TempFolder())
             using (var boxes = new MessageBoxes(DialogResult.Yes))
@@ -197,19 +225,30 @@ namespace CalbeZo.Tests
                 Host.UseServer(sql, server, work.Sub("ref"));
                 Host.SetSetting("RestoreFolder", work.Sub("dest"));
                 long size = Host.Store(server, "/Q0001/ABC123.rbx", "report.txt", "quarterly figures");
-                Host.AddFile(sql, Host.AddSet(sql, "Documents"), @"C:\Data\report.txt", "Q0001", "ABC123.rbx", size, -1);
+                Host.AddFile(sql, Host.AddSet(sql, "Documents"), @"C:\Data\report.txt", "Q0001", "ABC123.rbx", size);
+                using (var window = Open())
+                {
+                    RestoreUIControl control = Control(window);
+                    Host.Get<Button>(control, "btnSearch").PerformClick();
+                    Host.PumpUntil(() => Tree(control).Any(node => node.FullPath == @"Data Files\C:\Data"));
+                    Tree(control).Single(node => node.FullPath == @"Data Files\C:\Data").Checked = true;
+                    Host.Pump();
+                }
 
                 using (var window = Open())
                 {
                     RestoreUIControl control = Control(window);
+                    Assert.Contains(boxes.Seen, text => text.Contains("You have some files marked for Restore"));
                     // The resumed marks fill the tree after the answer: wait for it as a user would.
                     Host.PumpUntil(() => Tree(control).Any(node => node.FullPath == @"Data Files\C:\Data"));
                     Assert.True(Tree(control).Single(node => node.FullPath == @"Data Files\C:\Data").Checked);
+                    Assert.Equal(new[] { "report.txt" }, Listed(control));
                     Host.Get<Button>(control, "btnRestore").PerformClick();
                     string restored = Path.Combine(work.Sub("dest"), "DATA", "REPORT.TXT");
                     Host.PumpUntil(() => File.Exists(restored));
                     Assert.Equal("quarterly figures", File.ReadAllText(restored));
                 }
+                Assert.Empty(uncaught.Seen);
             }
         }
 
