@@ -144,10 +144,8 @@ namespace CalbeZo.Tests
                 using (var window = Open())
                 {
                     RestoreUIControl control = Control(window);
-                    Host.Get<Button>(control, "btnSearch").PerformClick();
-                    Host.PumpUntil(() => Tree(control).Any(node => node.FullPath == @"Data Files\C:\Data"));
                     // The tree holds the files' folders: ticking a folder marks its files and lists them.
-                    Tree(control).Single(node => node.FullPath == @"Data Files\C:\Data").Checked = true;
+                    SearchAndTickTheDataFolder(control);
                     Host.Pump();
                     Assert.Equal(2, Convert.ToInt32(sql.Scalar("SELECT COUNT(*) FROM [Catalog] WHERE [Restore] = 1")));
                     Assert.Equal(new[] { "budget.txt", "report.txt" }, Listed(control));
@@ -176,6 +174,14 @@ namespace CalbeZo.Tests
         }
 
         /// <summary>The names of the files that the window's grid lists.</summary>
+        /// <summary>The user's Search button, then a tick of the files' folder C:\Data once the tree shows it.</summary>
+        private static void SearchAndTickTheDataFolder(RestoreUIControl control)
+        {
+            Host.Get<Button>(control, "btnSearch").PerformClick();
+            Host.PumpUntil(() => Tree(control).Any(node => node.FullPath == @"Data Files\C:\Data"));
+            Tree(control).Single(node => node.FullPath == @"Data Files\C:\Data").Checked = true;
+        }
+
         private static string[] Listed(RestoreUIControl control) =>
             Host.Get<DataGridView>(control, "sgFiles").Rows.Cast<DataGridViewRow>().Where(row => !row.IsNewRow).Select(row => Convert.ToString(row.Cells[3].Value)).OrderBy(name => name).ToArray();
 
@@ -229,9 +235,7 @@ namespace CalbeZo.Tests
                 using (var window = Open())
                 {
                     RestoreUIControl control = Control(window);
-                    Host.Get<Button>(control, "btnSearch").PerformClick();
-                    Host.PumpUntil(() => Tree(control).Any(node => node.FullPath == @"Data Files\C:\Data"));
-                    Tree(control).Single(node => node.FullPath == @"Data Files\C:\Data").Checked = true;
+                    SearchAndTickTheDataFolder(control);
                     Host.Pump();
                 }
 
