@@ -297,7 +297,8 @@ namespace ZalroVel
 
             int iPath;
             iPath = strOrigName.IndexOf(":");
-            string sDrive = strOrigName.Substring(0, iPath).ToUpper();
+            // A path with no drive (a share, or a path outside Windows) gives the code of its first character.
+            string sDrive = strOrigName.Substring(0, Math.Max(iPath, 1)).ToUpper();
             string sDrive1 = Strings.Asc(sDrive).ToString();
 
             sBkupType = BackupTypeDescription(BackupType);

@@ -19,9 +19,10 @@ namespace DESBytes
             return hex.ToString();
         }
 
-        /// <summary>Decrypts the hex that <see cref="EncryptBYTES"/> made.</summary>
+        /// <summary>Decrypts the hex that <see cref="EncryptBYTES"/> made; no text (a key never set) gives no text.</summary>
         public string DecryptBYTES(ref string hex)
         {
+            if (string.IsNullOrEmpty(hex)) return "";
             var data = new byte[hex.Length / 2];
             for (int i = 0; i < data.Length; i++) data[i] = System.Convert.ToByte(hex.Substring(2 * i, 2), 16);
             return Encoding.UTF8.GetString(Run(false, data));

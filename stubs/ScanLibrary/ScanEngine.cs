@@ -1,11 +1,12 @@
 // Stand-in for the maker's preparation engine (ScanLibrary.ScanEngine). The backup window hands
-// it the batch catalogue (DBPath_MDB + DBName_MDB, table Catalog_Temp) and the run's settings;
-// StartPreprationThread prepares every row at ProcessStage '0': the file is zipped (one entry, as the restore
-// engine unzips it) and,
+// it the batch catalogue (DBPath_MDB + DBName_MDB) and the run's settings; StartPreprationThread
+// takes up to BatchCount of the set's rows that the scan left in [Catalog] into [Catalog_Temp] at
+// ProcessStage '0' (removing them from [Catalog]), then prepares every row at ProcessStage '0': the
+// file is zipped (one entry, as the restore engine unzips it) and,
 // when the set has an encryption password, encrypted (AES-256, key from SHA-256 of the plain key in SecureKey,
 // random IV written first) into <TempPathLocation>\Cache\<SubFolder>\<StoreName>, the row gets its
 // PrepSize and ProcessStage '2' (ready for transfer), and the counters move on. The batch
-// catalogue is a Jet database, opened through OleDb.
+// catalogue is a Jet database, opened through OleDb (stubs/OleDb outside Windows).
 // A copy-to-disk run (TempPathLocation_C2D set) prepares into that folder instead of <TempPathLocation>\Cache.
 using System;
 using System.Data;
@@ -104,6 +105,7 @@ namespace ScanLibrary
                 using (OleDbConnection con = new OleDbConnection(connection))
                 {
                     con.Open();
+                    TakeScannedRows(con);
                     using (OleDbDataAdapter da = new OleDbDataAdapter("SELECT * FROM [Catalog_Temp] WHERE ProcessStage = '0' AND SetNameID = " + SetID, con))
                         da.Fill(rows);
                     schFilesToProcess = rows.Rows.Count;
@@ -147,6 +149,38 @@ namespace ScanLibrary
             }
             PrepareProgress = "";
             PreprationStatus = "Ready";
+        }
+
+        /// <summary>Moves the next BatchCount of the set's scanned rows from [Catalog] into [Catalog_Temp] at ProcessStage '0'.</summary>
+        private void TakeScannedRows(OleDbConnection con)
+        {
+            DataTable scanned = new DataTable();
+            using (OleDbCommand select = new OleDbCommand("SELECT " + (BatchCount > 0 ? "TOP " + BatchCount + " " : "") + "* FROM [Catalog] WHERE [SetNameID] = ? ORDER BY [ID]", con))
+            {
+                select.Parameters.AddWithValue("SetNameID", SetID);
+                new OleDbDataAdapter(select).Fill(scanned);
+            }
+            foreach (DataRow r in scanned.Rows)
+            {
+                var columns = new StringBuilder();
+                using (OleDbCommand insert = new OleDbCommand("", con))
+                {
+                    foreach (DataColumn c in scanned.Columns)
+                    {
+                        if (c.ColumnName == "ID" || c.ColumnName == "ProcessStage") continue;
+                        columns.Append("[" + c.ColumnName + "], ");
+                        insert.Parameters.AddWithValue(c.ColumnName, r[c]);
+                    }
+                    insert.CommandText = "INSERT INTO [Catalog_Temp] (" + columns + "[ProcessStage]) VALUES (" +
+                        string.Join(", ", new string[insert.Parameters.Count + 1]).Replace(",", "?,") + "'0')";
+                    insert.ExecuteNonQuery();
+                }
+                using (OleDbCommand delete = new OleDbCommand("DELETE FROM [Catalog] WHERE [ID] = ?", con))
+                {
+                    delete.Parameters.AddWithValue("ID", r["ID"]);
+                    delete.ExecuteNonQuery();
+                }
+            }
         }
 
         /// <summary>Compresses, and with a password encrypts, one file; returns the prepared size.</summary>
