@@ -3,7 +3,7 @@
 // characters; the client encrypts its login with that key (RBSysLibNet82.LoginCipher, linked in), sends
 // USER (331), PASS (332, or 230 for a login without a version) and ACCT (230), and the server decrypts and checks
 // the login against its accounts file. Then REST, PWD, SYST, MKD, PASV/PORT, binary STOR/APPE/RETR with REST,
-// SIZE, DELE, LIST.
+// SIZE, DELE, LIST. A store file sent as "<name>.rbx1" is kept as "<name>.rbx" (see Local).
 //
 // Usage: BackupServer <port, 0 for any> <folder> <accounts file> [<pid>: stop when that process ends]
 // Accounts file (read at each login): one account a line, "<user> <password> [<group>] [active|suspended|quota|userquota|trial]".
@@ -238,7 +238,9 @@ class Session
         return "/" + string.Join("/", parts);
     }
 
-    string Local(string path) => Path.Combine(home, Remote(path).TrimStart('/'));
+    // The client sends a store file's name with "1" after its extension (its NewExt setting: "x.rbx1"), and
+    // then looks it up without it ("x.rbx"): the server keeps it under the name without the "1".
+    string Local(string path) => Path.Combine(home, System.Text.RegularExpressions.Regex.Replace(Remote(path).TrimStart('/'), @"(\.(rbx|vhd))1$", "$1", System.Text.RegularExpressions.RegexOptions.IgnoreCase));
 
     void ChangeDir(string arg)
     {
