@@ -7,7 +7,8 @@
 // random IV written first) into <TempPathLocation>\Cache\<SubFolder>\<StoreName>, the row gets its
 // PrepSize and ProcessStage '2' (ready for transfer), and the counters move on. The batch
 // catalogue is a Jet database, opened through OleDb (stubs/OleDb outside Windows).
-// A copy-to-disk run (TempPathLocation_C2D set) prepares into that folder instead of <TempPathLocation>\Cache.
+// A copy-to-disk run (TempPathLocation_C2D set) prepares into that folder instead of <TempPathLocation>\Cache,
+// where the copy is stored: its rows get ProcessStage '4' (stored, nothing to transfer), which the batch copy reads.
 using System;
 using System.Data;
 using System.Data.OleDb;
@@ -116,7 +117,7 @@ namespace ScanLibrary
                         string source = Convert.ToString(r["FileName"]);
                         string target = Path.Combine(Path.Combine(string.IsNullOrEmpty(TempPathLocation_C2D) ? Path.Combine(TempPathLocation ?? "", "Cache") : TempPathLocation_C2D, Convert.ToString(r["SubFolder"]).Trim('/', '\\')), Convert.ToString(r["StoreName"]));
                         PrepareProgress = "Preparing " + source;
-                        string stage = "2";
+                        string stage = string.IsNullOrEmpty(TempPathLocation_C2D) ? "2" : "4";
                         long prepSize = 0;
                         try
                         {
