@@ -106,9 +106,10 @@ namespace ZalroVel
                 get_Schedule_Info();
                 get_Next_SubFolder_For_ResumeLast();
                 // The transfer timer is enabled here even if the sub-folder lookup fails.
-                // get_Next_SubFolder_For_ResumeLast sets the same flags as well.
+                // get_Next_SubFolder_For_ResumeLast sets the same flags as well. This runs on the
+                // resume thread, so the timer is started on the window's thread, where it ticks.
                 bPrepTmr = true;
-                tmrTransfer.Enabled = true;
+                BeginInvoke((MethodInvoker)(() => tmrTransfer.Enabled = true));
             }
             catch (Exception ex)
             {
@@ -187,7 +188,7 @@ namespace ZalroVel
                 IsScanCompleted = true;
                 log.WriteLog("tmrPrep_Tick-Check bPrepTmr =True - 1", LOG3, SESSION_LOG, "P");
                 bPrepTmr = true;
-                tmrTransfer.Enabled = true;
+                BeginInvoke((MethodInvoker)(() => tmrTransfer.Enabled = true));
             }
             catch (Exception ex)
             {
