@@ -58,15 +58,16 @@ namespace VelreVel.Tests
             File.WriteAllBytes(local, prepared);
 
             // An earlier session broke off after the first 100000 bytes (marked here, so that a
-            // resumed upload keeps them and a fresh one would not).
-            string stored = server.FileOf("/A1F/doc_201901011200.rbx1");
+            // resumed upload keeps them and a fresh one would not). The client sends the name with
+            // its NewExt mark ("….rbx1"), which the server keeps without it.
+            string stored = server.FileOf("/A1F/doc_201901011200.rbx");
             Directory.CreateDirectory(Path.GetDirectoryName(stored));
             byte[] sent = new byte[100000];
             using (var partial = File.Create(stored)) partial.Write(sent, 0, sent.Length);
 
             // The steps StartTransfer takes for each prepared row: put with restart, then SIZE.
             Assert.True((bool)Call("FileTransfer", local, "A1F", "doc_201901011200.rbx", "C:\\Data\\doc.txt", (long)prepared.Length, false));
-            long size = (long)Call("VerifyServer", "/A1F/doc_201901011200.rbx1", 0L);
+            long size = (long)Call("VerifyServer", "/A1F/doc_201901011200.rbx", 0L);
 
             Assert.Equal(prepared.Length, size);
             byte[] held = File.ReadAllBytes(stored);

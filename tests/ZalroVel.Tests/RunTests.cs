@@ -11,8 +11,8 @@ namespace ZalroVel.Tests
 {
     /// <summary>
     /// A backup run as the client starts it: rbclient.exe with the command that 003 sends, on a set
-    /// of the catalogue in the SQL Server stand-in, to the backup server stand-in. The window's scan,
-    /// transfer session and status steps run; the Jet-only batch catalogues are not here (see the README).
+    /// of the catalogue in the SQL Server stand-in, to the backup server stand-in, with the batch
+    /// databases that the build makes (TempDB) in the client folder, as installed.
     /// The client's settings go to a registry of the run's own (MONO_REGISTRY_PATH of the started
     /// program), so that test runs beside it do not read or change them.
     /// </summary>
@@ -29,10 +29,18 @@ namespace ZalroVel.Tests
             registry = Path.Combine(sql.Folder, "registry");
             data = Path.Combine(sql.Folder, "data");
             Directory.CreateDirectory(data);
+            Directory.CreateDirectory(Path.Combine(data, "sub"));
             File.WriteAllText(Path.Combine(data, "a.txt"), "first");
-            File.WriteAllText(Path.Combine(data, "b.txt"), "second");
+            File.WriteAllText(Path.Combine(data, "sub", "b.txt"), "second");
+            var big = new byte[1200000];
+            new Random(5).NextBytes(big);
+            File.WriteAllBytes(Path.Combine(data, "big.bin"), big);
+            Directory.CreateDirectory(Path.Combine(sql.Folder, "TempDB"));
+            foreach (string template in new[] { "tempDB.mdb", "DBTemp.mdb" })
+                File.Copy(Path.Combine(SqlServerStandIn.FindRoot(), "out", "TempDB", template), Path.Combine(sql.Folder, "TempDB", template));
             sql.Execute("INSERT INTO SetNames (Name, BUType, AutoSelect) VALUES (@p0, 1, 0)", "Daily");
-            sql.Execute("INSERT INTO BackupSet (SetNameID, FilePath, FileName, Type, Status) VALUES (1, @p0, '', 0, 2)", data + "/");
+            // The folder as the wizard keeps it: its parent and its name.
+            sql.Execute("INSERT INTO BackupSet (SetNameID, FilePath, FileName, Type, Status) VALUES (1, @p0, 'data', 2, 2)", sql.Folder);
             sql.Execute("INSERT INTO Schedule (SetNameID, BUType, FileSelection, EncryptMethod, StoreMethod, BackupLocation) VALUES (1, 1, 1, 0, 1, '1000')");
             var prefs = server.PreferencesValues;
             sql.Execute("UPDATE Preferences SET TempPath = @p0, FTPLogin = @p1, FTPPassword = @p2, ServerURL = @p3, FTPPort = @p4, Authentication = @p5",
@@ -46,12 +54,14 @@ namespace ZalroVel.Tests
             server.Dispose();
         }
 
-        private void Start(string arguments)
+        /// <summary>Starts rbclient.exe; a <paramref name="bufferSize"/> (bytes a second) slows the transfer down.</summary>
+        private void Start(string arguments, string bufferSize = "6553600")
         {
             // The path as 003 starts it: AppFolder & "\rbclient.exe".
             var start = new ProcessStartInfo("mono", "\"" + Path.Combine(SqlServerStandIn.FindRoot(), "out") + "\\rbclient.exe\" " + arguments)
             {
                 UseShellExecute = false,
+                WorkingDirectory = sql.Folder,
                 RedirectStandardOutput = true,
                 RedirectStandardError = true
             };
@@ -63,7 +73,7 @@ namespace ZalroVel.Tests
             var settings = new XElement("values",
                 Value("DBType", "1"), Value("DBServer", sql.DBServer), Value("DBName", SqlServerStandIn.DBName),
                 Value("DBUser", SqlServerStandIn.DBUser), Value("DBPass", SqlServerStandIn.DBPass),
-                Value("ClientDB", sql.Folder + "/"), Value("OverrideHS", "True"));
+                Value("ClientDB", sql.Folder + "/"), Value("OverrideHS", "True"), Value("BufferSize", bufferSize));
             foreach (string key in new[] { "software/fennovik, inc./quadavio/settings", "software/wow6432node/fennovik, inc./quadavio/settings" })
             {
                 Directory.CreateDirectory(Path.Combine(registry, "LocalMachine", key));
@@ -74,19 +84,6 @@ namespace ZalroVel.Tests
             client.ErrorDataReceived += (s, e) => { };
             client.BeginOutputReadLine();
             client.BeginErrorReadLine();
-        }
-
-        /// <summary>Waits until the client folder's file holds the text; returns the file's text.</summary>
-        private string WaitFor(Func<string> file, string text)
-        {
-            string content = "";
-            for (var deadline = DateTime.UtcNow.AddSeconds(120); DateTime.UtcNow < deadline; Thread.Sleep(500))
-            {
-                string path = file();
-                try { content = path != null && File.Exists(path) ? File.ReadAllText(path) : ""; } catch (IOException) { }
-                if (content.Contains(text)) return content;
-            }
-            throw new TimeoutException("'" + text + "' not in " + file() + ":\n" + content);
         }
 
         private static XElement Value(string name, string value) =>
@@ -115,50 +112,72 @@ namespace ZalroVel.Tests
             catch (Exception) { }
         }
 
+        /// <summary>Waits until the set's session is finished (BackupAudit status 6).</summary>
+        private void WaitForFinishedSession()
+        {
+            for (var deadline = DateTime.UtcNow.AddSeconds(120); DateTime.UtcNow < deadline; Thread.Sleep(500))
+                if (Convert.ToString(sql.Scalar("SELECT Status FROM BackupAudit WHERE SetNameID = 1")) == "6") return;
+            throw new TimeoutException("The session did not finish:\n" + File.ReadAllText(BackupLog() ?? Path.Combine(sql.Folder, "SessionLog.txt")));
+        }
+
+        /// <summary>
+        /// The set's three files are catalogued under session 001, each with its stored copy, of its
+        /// prepared size, in <paramref name="folder"/> (the server's session folder, or the copy-to-disk one).
+        /// </summary>
+        private void AssertStored(Func<string, string> folder)
+        {
+            var rows = sql.Query("SELECT Filename, StoreName, SubFolder, PrepSize FROM Catalog WHERE SetNameID = 1 AND Extension = '001' ORDER BY Filename").Rows.Cast<System.Data.DataRow>().ToList();
+            Assert.Equal(new[] { "a.txt", "big.bin", "sub/b.txt" }, rows.Select(r => ((string)r["Filename"]).Substring(data.Length + 1)));
+            foreach (var r in rows)
+            {
+                var stored = new FileInfo(Path.Combine(folder((string)r["SubFolder"]), (string)r["StoreName"]));
+                Assert.True(stored.Exists, stored.FullName);
+                Assert.Equal(Convert.ToInt64(r["PrepSize"]), stored.Length);
+            }
+            var audit = sql.Query("SELECT Selected, Transferred FROM BackupAudit WHERE SetNameID = 1").Rows[0];
+            Assert.Equal(3, Convert.ToInt32(audit["Selected"]));
+            Assert.Equal(3, Convert.ToInt32(audit["Transferred"]));
+        }
+
         [Fact]
-        public void RunOfASetScansItsFilesAndCompletes()
+        public void RunOfASetStoresItsFilesOnTheServerAndCataloguesThem()
         {
             Start("run Daily");
 
-            string log = WaitFor(BackupLog, "BACKUP * Daily * COMPLETED");
+            WaitForFinishedSession();
 
-            Assert.Contains("BackupSet Name         : Daily (SetID: 1, Ext: 001)", log);
-            Assert.Contains("Backup Locations       : Server", log);
-            // Both files of the set's folder were scanned.
-            Assert.Matches(@"SCAN: Identified [0-9]+\(2\) files to Transfer\.", File.ReadAllText(Path.Combine(sql.Folder, "SessionLog.txt")));
-            // The transfer logged in to the backup server, made the session folder and sent the session info.
-            Assert.True(Directory.Exists(server.FileOf("/001")));
-            var session = new INIFile(server.FileOf("%session$info.ini"));
-            Assert.Equal("Daily", session.IniReadValue("Session", "SetName"));
-            Assert.Equal("001", session.IniReadValue("Session", "Ext"));
+            AssertStored(sub => server.FileOf(sub));
+            Assert.Contains("BackupSet Name         : Daily (SetID: 1, Ext: 001)", File.ReadAllText(BackupLog()));
+            Assert.Equal("Daily", new INIFile(server.FileOf("%session$info.ini")).IniReadValue("Session", "SetName"));
         }
 
         [Fact]
-        public void ResumeGoesOnWithTheSessionThatWasLeft()
+        public void ResumeSendsWhatARunEndedDuringTheTransferLeft()
         {
-            // The leftover transaction catalogue of session 00A of set 1.
-            Directory.CreateDirectory(Path.Combine(sql.Folder, "TempDB"));
-            File.WriteAllText(Path.Combine(sql.Folder, "TempDB", "1_00A_backup_1.mdb"), "");
+            // At 100 KB a second the large file takes seconds; the run is ended while it is sent.
+            Start("run Daily", "100000");
+            for (var deadline = DateTime.UtcNow.AddSeconds(120); !Directory.Exists(server.FileOf("/001")) || Directory.GetFiles(server.FileOf("/001")).Length < 2; Thread.Sleep(200))
+                if (DateTime.UtcNow > deadline) throw new TimeoutException("Nothing was sent.");
+            KillTree(client.Id);
+            Assert.NotEqual("6", Convert.ToString(sql.Scalar("SELECT Status FROM BackupAudit WHERE SetNameID = 1")));
+
             Start("1 R");
 
-            WaitFor(() => Path.Combine(sql.Folder, "%session$info.ini"), "Ext=");
-
-            var session = new INIFile(Path.Combine(sql.Folder, "%session$info.ini"));
-            Assert.Equal("00A", session.IniReadValue("Session", "Ext"));
-            Assert.Equal("Daily", session.IniReadValue("Session", "SetName"));
+            WaitForFinishedSession();
+            AssertStored(sub => server.FileOf(sub));
         }
 
         [Fact]
-        public void CopyToDiskRunGoesToThePathGiven()
+        public void CopyToDiskRunLeavesThePreparedCopiesInThePathGiven()
         {
             string target = Path.Combine(sql.Folder, "disk");
             Directory.CreateDirectory(target);
             Start("runc2d$$Daily$$" + target);
 
-            string log = WaitFor(BackupLog, "Copy-to-Disk Path");
+            WaitForFinishedSession();
 
-            Assert.Contains("Backup Locations       : Copy-to-disk", log);
-            Assert.Contains("Copy-to-Disk Path      : " + target, log);
+            AssertStored(sub => Path.Combine(target, sub.Trim('/')));
+            Assert.Contains("Copy-to-Disk Path      : " + target, File.ReadAllText(BackupLog()));
             Assert.False(File.Exists(Path.Combine(sql.Folder, "C2D.ini")));
         }
 
