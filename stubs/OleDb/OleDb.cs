@@ -106,7 +106,7 @@ namespace System.Data.OleDb
             if (names.Count > parameters.Count)
                 throw new OleDbException("No value given for one or more required parameters.");
             for (int i = 0; i < names.Count; i++)
-                command.Parameters.Add(new SqliteParameter(names[i], Jet.ToSqlite(parameters[i].Value)));
+                command.Parameters.Add(new SqliteParameter(names[i], parameters[i].Value ?? DBNull.Value));
             return command;
         }
 
@@ -257,8 +257,6 @@ namespace System.Data.OleDb
             try { return step(); }
             catch (SqliteException ex) { throw new OleDbException(ex.Message, ex); }
         }
-
-        internal static object ToSqlite(object value) => value ?? DBNull.Value;
 
         /// <summary>
         /// Jet's SQL as SQLite reads it: SELECT TOP n … becomes SELECT … LIMIT n, and each parameter

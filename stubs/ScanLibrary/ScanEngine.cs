@@ -14,6 +14,7 @@ using System.Data;
 using System.Data.OleDb;
 using System.IO;
 using System.IO.Compression;
+using System.Linq;
 using System.Security.Cryptography;
 using System.Text;
 using System.Threading;
@@ -173,7 +174,7 @@ namespace ScanLibrary
                         insert.Parameters.AddWithValue(c.ColumnName, r[c]);
                     }
                     insert.CommandText = "INSERT INTO [Catalog_Temp] (" + columns + "[ProcessStage]) VALUES (" +
-                        string.Join(", ", new string[insert.Parameters.Count + 1]).Replace(",", "?,") + "'0')";
+                        string.Concat(Enumerable.Repeat("?, ", insert.Parameters.Count)) + "'0')";
                     insert.ExecuteNonQuery();
                 }
                 using (OleDbCommand delete = new OleDbCommand("DELETE FROM [Catalog] WHERE [ID] = ?", con))
