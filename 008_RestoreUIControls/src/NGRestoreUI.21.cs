@@ -505,29 +505,30 @@ namespace Restore.UIControls
                         // str14 as a suffix that begins with AND. They are added to the final
                         // WHERE clause later instead of being stored in a view.
                         strTarget = "FullCatalog";
+                        string sDateDelim = (intDBType == 1) ? "'" : "#";
                         if (!bAllDate)
                         {
                             if (sDateSearch == "Before Date")
                             {
-                                str14 = " AND FullCatalog.DateStamp <= #" + dtFrom.ToString(cultureInfo) + "# ";
+                                str14 = " AND FullCatalog.DateStamp <= " + sDateDelim + dtFrom.ToString(cultureInfo) + sDateDelim + " ";
                             }
                             else
                             {
                                 if (dtFrom.ToString() != null)
                                 {
-                                    str14 = " AND FullCatalog.DateStamp >= #" + dtFrom.ToString(cultureInfo) + "# ";
+                                    str14 = " AND FullCatalog.DateStamp >= " + sDateDelim + dtFrom.ToString(cultureInfo) + sDateDelim + " ";
                                 }
                                 if (sDateSearch == "Between Dates")
                                 {
                                     if (dtTo.ToString() != null)
                                     {
-                                        str14 = str14 + " AND FullCatalog.DateStamp <= #" + dtTo.ToString(cultureInfo) + "# ";
+                                        str14 = str14 + " AND FullCatalog.DateStamp <= " + sDateDelim + dtTo.ToString(cultureInfo) + sDateDelim + " ";
                                     }
                                 }
                                 else if (sDateSearch == "On Date")
                                 {
                                     dtTo = dtFrom.AddDays(1.0);
-                                    str14 = str14 + " AND FullCatalog.DateStamp <= #" + dtTo.ToString(cultureInfo) + "# ";
+                                    str14 = str14 + " AND FullCatalog.DateStamp <= " + sDateDelim + dtTo.ToString(cultureInfo) + sDateDelim + " ";
                                 }
                             }
                         }
@@ -630,11 +631,11 @@ namespace Restore.UIControls
                             // "(null AND ...)" would produce invalid SQL.
                             if (sMask == "" || sMask == "*.*" || sMask == "*")
                             {
-                                strSql_UpdateAll = strSql_UpdateAll + " WHERE " + str17;
+                                strSql_UpdateAll = strSql_UpdateAll + " WHERE (" + strTarget + ".[ID] Is Not Null)";
                             }
                             else
                             {
-                                strSql_UpdateAll = strSql_UpdateAll + " WHERE (" + str9 + " AND " + str17 + ")";
+                                strSql_UpdateAll = strSql_UpdateAll + " WHERE (" + str9 + ")";
                             }
                             if (str14 != null)
                             {
@@ -658,9 +659,9 @@ namespace Restore.UIControls
                             {
                                 strSql_UpdateAll = strSql_UpdateAll + " AND " + str9;
                             }
-                            // str17 is always the [Restore] = -1 condition, so this UPDATE only
-                            // touches rows that already pass that condition within the view.
-                            strSql_UpdateAll = strSql_UpdateAll + " AND " + str17;
+                            // The [Restore] = -1 condition is not applied here, so this UPDATE
+                            // marks every row in the view that passes the other filters.
+                            strSql_UpdateAll = strSql_UpdateAll + " AND (" + strTarget + ".[ID] Is Not Null)";
                             if (str14 != null)
                             {
                                 strSql_UpdateAll = strSql_UpdateAll + str14;
@@ -737,8 +738,8 @@ namespace Restore.UIControls
                         }
                         str3 = str3 + strTarget + ".* from " + strTarget;
 
-                        // This builds the same WHERE clause as the first-batch UPDATE, so the
-                        // listing and the marked rows line up.
+                        // This builds the WHERE clause of the first-batch UPDATE plus the
+                        // [Restore] = -1 condition, so the listing and the marked rows line up.
                         if (sMask == "" || sMask == "*.*" || sMask == "*")
                         {
                             str3 = str3 + " WHERE " + str17;
