@@ -48,6 +48,7 @@ namespace Restore.UIControls
             {
                 try
                 {
+                    gExch2010Connected = false;
                     rExch2010 = new session();
                     rExch2010.IsRestore = true;
                     rExch2010.RestoreLog = Manager.LogFile;
@@ -106,8 +107,8 @@ namespace Restore.UIControls
 
                     try
                     {
-                        // gExch2010Connected is a field, so once a connect succeeds, later calls
-                        // reuse the session and skip this block.
+                        // gExch2010Connected is a field. It is reset when a new session is
+                        // created, so each new session is set up and connected here.
                         if (!gExch2010Connected)
                         {
                             this.Invoke(new NGRestoreUI.UpdateStatus(AddThreadStatus), new object[] { getcultureText(langfile, "NGRestore", "sMsg47", "Connecting to Exchange Server") });
@@ -272,7 +273,6 @@ namespace Restore.UIControls
                                     this.Invoke(new NGRestoreUI.UpdateStatus(AddThreadStatus), new object[] { getcultureText(langfile, "NGRestore", "sMsg54", "Update Successful, ") + sSourceExch });
                                     cRestoreList.RemoveExchangeItem(sSourceExch);
                                     cRestoreList.RemoveExchangeItem(strOrignalExC2010);
-                                    bIsexpetionoccured = false;
                                     rExch2010.hasRestoreErrors = false;
                                     // This assignment is overwritten by the final check at the end
                                     // of the method.
@@ -478,8 +478,9 @@ namespace Restore.UIControls
                             try
                             {
                                 Manager.WriteLog("Phase 0 ");
-                                // A missing source folder copies nothing and sets no failure flag,
-                                // so the success check below can still report the item as copied.
+                                bool bItemFailed = false;
+                                // A missing source folder copies nothing and marks the item as
+                                // failed.
                                 if (Directory.Exists(sCurItem))
                                 {
                                     string[] ExchFiles = Directory.GetFiles(sCurItem);
@@ -590,6 +591,7 @@ namespace Restore.UIControls
                                                 Manager.WriteLog("Removing ExchangeItem - " + sSourceExch, 0);
                                                 cRestoreList.RemoveExchangeItem(sSourceExch);
                                                 cRestoreList.RemoveExchangeItem(strOrignalExC2010);
+                                                bItemFailed = true;
                                                 bIsexpetionoccured = true;
                                                 hasExchangeRestoreErrors = true;
                                             }
@@ -601,6 +603,7 @@ namespace Restore.UIControls
                                             Manager.WriteLog("Removing ExchangeItem - " + sSourceExch, 0);
                                             cRestoreList.RemoveExchangeItem(sSourceExch);
                                             cRestoreList.RemoveExchangeItem(strOrignalExC2010);
+                                            bItemFailed = true;
                                             bIsexpetionoccured = true;
                                             hasExchangeRestoreErrors = true;
                                         }
@@ -610,11 +613,16 @@ namespace Restore.UIControls
                                 else
                                 {
                                     Manager.WriteLog("Path not exists - " + sCurItem, 0);
+                                    cRestoreList.UpdateExchItems(sSourceExch, "Exchange Item restore failed. Source path does not exist.", 5);
+                                    cRestoreList.RemoveExchangeItem(sSourceExch);
+                                    cRestoreList.RemoveExchangeItem(strOrignalExC2010);
+                                    bItemFailed = true;
+                                    bIsexpetionoccured = true;
                                 }
                                 Manager.WriteLog("Phase 5 ");
-                                // This reads the method-wide flag, not a per-item one. Any earlier
-                                // failure in this run stops the success message for later items.
-                                if (!bIsexpetionoccured)
+                                // This reads the per-item flag, so an earlier failure in this run
+                                // does not stop the success message for later items.
+                                if (!bItemFailed)
                                 {
                                     cRestoreList.UpdateExchItems(sSourceExch, "Exchange Server Folder Restore Finished Successfully.", 4);
                                     NGRestoreUI.UpdateStatus UpdateDelegate3 = new NGRestoreUI.UpdateStatus(AddThreadStatus);
@@ -624,7 +632,6 @@ namespace Restore.UIControls
                                     // cRestoreList.RemoveExchangeItem as the other paths do.
                                     RemoveExchangeItem(sSourceExch);
                                     cRestoreList.RemoveExchangeItem(strOrignalExC2010);
-                                    bIsexpetionoccured = false;
                                 }
 
                             }
