@@ -127,9 +127,8 @@ namespace CalbeZo
                         //(if there is an exact match, move on; else, keep cycling throuh untill the end)
                         if (iReader.HasRows)
                         {
-                            // Every row is visited and bBase is overwritten each time, so the
-                            // result reflects only the last row read. A match on an earlier row is
-                            // cleared by a later non-matching row.
+                            // Rows are read until one matches the catalog ID; the loop stops
+                            // there, so that row decides bBase.
                             while (iReader.Read())
                             {
                                 // A Patch row belongs to this file only when its CatalogID equals
@@ -145,6 +144,7 @@ namespace CalbeZo
                                         bBase = true;
                                     else
                                         bBase = false;
+                                    break;
                                 }
                                 else
                                     bBase = false;
@@ -208,9 +208,8 @@ namespace CalbeZo
                     System.Data.SqlClient.SqlDataReader iReader = iCmd.ExecuteReader();
                     try
                     {
-                        // When rows exist the reader is left open here and is only closed in the
-                        // catch block; executing query 3 on the same connection then depends on
-                        // that reader being closed.
+                        // When rows exist the reader is closed without changing script, so query 3
+                        // runs the same query again.
                         if (!iReader.HasRows) 
                         {
                             //we need to create the path that is dependent upon the current object being processed 
@@ -245,6 +244,8 @@ namespace CalbeZo
                             //we do not need to read the information - only to see if any rows exist
                             iReader.Close();
                         }
+                        else
+                            iReader.Close();
                     }
                     catch (Exception iEx)
                     {
@@ -338,11 +339,10 @@ namespace CalbeZo
                                     rPrepSize = Convert.ToDouble(iReader["PrepSize"]);
 
 
-                                // lPath is taken from rName before the LongPaths lookup, so the
-                                // Patch query below uses the short or cut name, not the long path.
-                                // If Filename was null, rName is still null here and this line
-                                // throws; that lands in the catch, which closes the reader.
-                                if (rName.Length > 255)
+                                // lPath is taken from rName here; if Filename was null, rName is
+                                // still null and lPath is set from the long path after the
+                                // LongPaths lookup below.
+                                if (rName != null && rName.Length > 255)
                                     lPath = rName.Substring(0, 250);
                                 else
                                     lPath = rName;
@@ -364,6 +364,7 @@ namespace CalbeZo
                                         if (kReader.Read())
                                         {
                                             rName = kReader.GetString(kReader.GetOrdinal("LongPath"));
+                                            lPath = rName.Length > 255 ? rName.Substring(0, 250) : rName;
                                         }
 
                                         kReader.Close();
@@ -387,7 +388,7 @@ namespace CalbeZo
                                 {
                                     if (pReader.HasRows)
                                     {
-                                        // As in query 1, the last row decides bBase.
+                                        // As in query 1, the matching row decides bBase.
                                         while (pReader.Read())
                                         {
                                             if (catalogID == pReader.GetInt32(pReader.GetOrdinal("CatalogID")))
@@ -398,6 +399,7 @@ namespace CalbeZo
                                                     bBase = true;
                                                 else
                                                     bBase = false;
+                                                break;
                                             }
                                             else
                                                 bBase = false;
@@ -514,6 +516,8 @@ namespace CalbeZo
                             /*We do not need to read anything from the record becuase we already have this information - we are using the information to see if ANY rows return*/
                             iReader.Close();
                         }
+                        else
+                            iReader.Close();
                     }
                     catch (Exception iEx)
                     {
@@ -602,8 +606,8 @@ namespace CalbeZo
                                 lPatch = iReader.GetInt32(iReader.GetOrdinal("Patch"));
                             }
 
-                            // As above, a null Filename leaves rName null, and this line throws
-                            // into the catch.
+                            // A null Filename leaves rName null here, and this line throws into
+                            // the catch.
                             if (rName.Length > 255)
                                 lPath = rName.Substring(0, 250);
                             else
@@ -644,10 +648,9 @@ namespace CalbeZo
                                     {
                                         rPath2 = GarleVikUI.AppendBS(getPatchRefPath()) + pReader.GetString(pReader.GetOrdinal("BasePatchName"));
 
-                                        // The existence result is discarded and rPath2 is not used
-                                        // afterwards, so this lookup does not change the returned
-                                        // record.
-                                        File.Exists(rPath2);
+                                        // The existence result decides bBase, which is passed to
+                                        // AddBaseInfo.
+                                        bBase = File.Exists(rPath2);
                                     }
                                 }
                             }
