@@ -148,9 +148,8 @@ namespace CalbeZo
 					  Manager.WriteLog("sqlReader1.HasRows - " + sqlReader1.HasRows.ToString());
 					  if (sqlReader1.HasRows)
 					  {
-						  // firstbaseexist is overwritten on every row, so it reflects the last
-						  // row read. A matching row followed by a non-matching row leaves it
-						  // false.
+						  // Rows are read until the one of this catalog entry, which decides
+						  // firstbaseexist.
 						  while (sqlReader1.Read())
 						  {
 							  Manager.WriteLog("step 1 - " + catalogid.ToString());
@@ -182,6 +181,7 @@ namespace CalbeZo
 								  {
 									  firstbaseexist = false;
 								  }
+								  break;
 							  }
 							  else
 							  {
@@ -544,6 +544,7 @@ namespace CalbeZo
 											  {
 												  firstbaseexist = false;
 											  }
+											  break;
 										  }
 										  else
 										  {
@@ -686,6 +687,10 @@ namespace CalbeZo
 								" WHERE Filename = '" + filename.Replace("'", "''") + "' AND SetNameID = " + setnameid + " AND SubFolder = '" + testPath.Replace("'", "''") + "' ORDER BY DateStamp DESC";
 						  }
 
+						  sqlReader1.Close();
+					  }
+					  else
+					  {
 						  sqlReader1.Close();
 					  }
 				  }
@@ -876,7 +881,7 @@ namespace CalbeZo
 								  if (flpid == Convert.ToInt32(sqlReader1["CatalogID"]))
 								  {
 									  basepatchpath2 = GarleVikUI.AppendBS(this.getPatchRefPath()) + sqlReader1.GetString(sqlReader1.GetOrdinal("BasePatchName"));
-									  System.IO.File.Exists(basepatchpath2);
+									  firstbaseexist = System.IO.File.Exists(basepatchpath2);
 
 								  }
 							  }
