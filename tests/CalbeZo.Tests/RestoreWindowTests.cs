@@ -121,6 +121,56 @@ namespace CalbeZo.Tests
             }
         }
 
+        /// <summary>The details of the file report.txt of the set, as a tick asks for them.</summary>
+        private static cRestore Details(SqlServerStandIn sql, int set)
+        {
+            using (var window = Open())
+            {
+                RestoreUIControl control = Control(window);
+                Host.Get<ComboBox>(control, "cmbBackupset").SelectedItem = "Documents";
+                control.SearchFiles("report", 1);
+                cRestore entry = (cRestore)Tree(control).Single(node => node.Text.StartsWith("report.txt - ")).Tag;
+                control.AddItemToRestore(entry);
+                Host.Call(control, "OnFileInfoRequested", new FileEventArgs(entry));
+                return entry;
+            }
+        }
+
+        [Fact]
+        public void TheDetailsOfAPatchedFileFindItsBaseWhenALaterVersionsPatchRowFollowsItsOwn()
+        {
+            var sql = Host.Catalogue();
+            using (var work = new TempFolder())
+            {
+                sql.Execute("UPDATE Preferences SET PatchRefPath = @p0", work.Path);
+                File.WriteAllText(Path.Combine(work.Sub("BitBackup"), "report.base"), "base");
+                int set = Host.AddSet(sql, "Documents");
+                int file = Host.AddFile(sql, set, @"C:\Data\report.txt", "Q0001", "A1", 10);
+                sql.Execute("UPDATE [Catalog] SET Patch = 1 WHERE ID = @p0", file);
+                sql.Execute("INSERT INTO Patch (SetNameID, CatalogID, [FileName], BasePatchName, PatchStatus) VALUES (@p0, @p1, @p2, 'report.base', 0)", set, file, @"C:\Data\report.txt");
+                sql.Execute("INSERT INTO Patch (SetNameID, CatalogID, [FileName], BasePatchName, PatchStatus) VALUES (@p0, @p1, @p2, 'later.base', 0)", set, file + 1, @"C:\Data\report.txt");
+
+                cRestore entry = Details(sql, set);
+                Assert.Equal(1, entry.HasFullInformation);
+                Assert.True(entry.bBaseExists);
+            }
+        }
+
+        [Fact]
+        public void TheDetailsOfAFileOfADependentFolderCarryItsParentsRow()
+        {
+            var sql = Host.Catalogue();
+            int set = Host.AddSet(sql, "Documents");
+            int parent = Host.AddFile(sql, set, @"C:\Data\report.txt", "Q0001", "A1", 10);
+            int file = Host.AddFile(sql, set, @"C:\Data\report.txt", "Q0002", "A2", 10);
+            sql.Execute("UPDATE [Catalog] SET DependentFolder = 'Q0001', DateStamp = @p1 WHERE ID = @p0", file, DateTime.Today.AddDays(1));
+
+            cRestore entry = Details(sql, set);
+            Assert.Equal(1, entry.HasFullInformation);
+            Assert.True(entry.HasDependentFile);
+            Assert.Equal(parent, entry.bRcdID);
+        }
+
         /// <summary>
         /// The user's path through the window: the Search button, a tick of a folder (its files marked and listed), a
         /// name search in the listed files, the Restore button; then a second folder and Restore again.
