@@ -46,6 +46,7 @@ namespace Restore.UIControls
 
 				try
 				{
+					gExch2010Connected = false;
 					rExch2010 = new RBExch2010.session();
 					rExch2010.IsRestore = true;
 					rExch2010.RestoreLog = Manager.LogFile;
@@ -129,8 +130,8 @@ namespace Restore.UIControls
 				
 					try
 					{
-						// gExch2010Connected is a field, so once it is set a later call skips the
-						// connect step and reuses the existing session settings.
+						// gExch2010Connected is reset when a new session is created above, so each
+						// new session is set up and connected here.
 						if(!gExch2010Connected)
 						{
 							UpdateStatus uStatus = new UpdateStatus(AddThreadStatus);
@@ -270,9 +271,6 @@ namespace Restore.UIControls
 									UpdateStatus uStatus2 = new UpdateStatus(AddThreadStatus);
 									this.Invoke(uStatus2,new Object[]{"Update Successful, " + sExchItem} );
 									this.cRestoreList.RemoveExchangeItem(sExchItem);
-									// Success resets the method-wide flag, so the final
-									// hasExchangeRestoreErrors reflects the most recent item.
-									hasRestoreErrors = false;
 									rExch2010.hasRestoreErrors = false;
 									this.hasExchangeRestoreErrors = true;
 									try
@@ -418,6 +416,7 @@ namespace Restore.UIControls
 
 							Manager.WriteLog("Item path(2) : " + sCurItem,0);
 							
+							bool itemFailed = false;
 							try
 							{
 								Manager.WriteLog("Phase 0 " );
@@ -500,6 +499,7 @@ namespace Restore.UIControls
 											this.Invoke(uStatus3,new Object[]{"Copy Failed, " +sExchItem} );	
 											this.cRestoreList.UpdateExchItems(sExchItem,"Exchange Item Copy Failed." ,5);
 											this.cRestoreList.RemoveExchangeItem(sExchItem);
+											itemFailed = true;
 											hasRestoreErrors = true;											
 											this.hasExchangeRestoreErrors = true;
 										}
@@ -509,6 +509,7 @@ namespace Restore.UIControls
 										this.cRestoreList.UpdateExchItems(sExchItem,"Exchange Item restore failed. Redirected path does not exist." ,5);
 										Manager.WriteLog("Exchange Redirected path does not exist.",0);
 										this.cRestoreList.RemoveExchangeItem(sExchItem);
+										itemFailed = true;
 										hasRestoreErrors = true;
 										this.hasExchangeRestoreErrors = true;
 									}
@@ -517,17 +518,15 @@ namespace Restore.UIControls
 
 								Manager.WriteLog("Phase 5 " );
                                 
-								// hasRestoreErrors is shared by all items in this method, so
-								// success is reported here only while no earlier file or item has
-								// failed.
-								if(!hasRestoreErrors)
+								// itemFailed is this item's own flag, so an earlier failure in this
+								// run does not stop the success of later items.
+								if(!itemFailed)
 								{	
 									this.cRestoreList.UpdateExchItems(sExchItem, "Exchange Server Folder Restore Finished Successfully.",4);
 						
 									UpdateStatus uStatus2 = new UpdateStatus(AddThreadStatus);
 									this.Invoke(uStatus2,new Object[]{"Copy Successful, " + sExchItem} );
 									this.cRestoreList.RemoveExchangeItem(sExchItem);
-									hasRestoreErrors = false;	
 								}
 							}
 							catch(Exception update)
