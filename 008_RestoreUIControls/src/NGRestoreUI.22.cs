@@ -291,8 +291,8 @@ namespace Restore.UIControls
 					maskFilter = "(" + maskFilter + ")";
 				}
 				restoreFilter = "(" + viewName + ".[Restore] = 1) ";
-				// On the first batch of a new restore-all, every matching row marked 1 is set to
-				// -1, so those rows drop out of the Restore = 1 filter from then on.
+				// On the first batch of a new restore-all, every row that passes the other filters
+				// is marked for restore, so later batches and the count below see the full selection.
 				if (Manager.IsRestoreAll && !Manager.IsResumeRestoreAll && Manager.SelectedBatch.Replace("Batch ", "") == "1")
 				{
 					string updateSql = "";
@@ -302,13 +302,13 @@ namespace Restore.UIControls
 						updateSql = updateSql + viewName + ".[ID] from " + viewName;
 						if (sMask == "" || sMask == "*.*" || sMask == "*")
 						{
-							updateSql = updateSql + " WHERE " + restoreFilter;
+							updateSql = updateSql + " WHERE (" + viewName + ".[ID] Is Not Null)";
 						}
 						else
 						{
 							// A mask of only empty items, such as ";", leaves maskFilter null.
 							// This concatenation then produces an empty predicate.
-							updateSql = updateSql + " WHERE (" + maskFilter + " AND " + restoreFilter + ")";
+							updateSql = updateSql + " WHERE (" + maskFilter + ")";
 						}
 						if (dateFilter != null)
 						{
@@ -328,7 +328,7 @@ namespace Restore.UIControls
 						{
 							updateSql = updateSql + " AND " + maskFilter;
 						}
-						updateSql = updateSql + " AND " + restoreFilter;
+						updateSql = updateSql + " AND (" + viewName + ".[ID] Is Not Null)";
 						if (dateFilter != null)
 						{
 							updateSql += dateFilter;
