@@ -146,9 +146,8 @@ namespace CalbeZo
                     {
                         while (myOleReader.Read())
                         {
-                            // Several patch rows can share one file name. bBaseFullInfo is set
-                            // again for every row, so only the last row read decides it. A match
-                            // found earlier is lost if a non-matching row comes after it.
+                            // Several patch rows can share one file name. Rows are read until the
+                            // one whose CatalogID matches, and that row decides bBaseFullInfo.
                             if(nRcdID==myOleReader.GetInt32(myOleReader.GetOrdinal("CatalogID")))
                             {
                                 sFullBaseName = GarleVikUI.AppendBS(getPatchRefPath()) + myOleReader.GetString(myOleReader.GetOrdinal("BasePatchName"));
@@ -156,6 +155,7 @@ namespace CalbeZo
                                     bBaseFullInfo = true;
                                 else
                                     bBaseFullInfo = false;
+                                break;
                             }
                             else
                                 bBaseFullInfo = false;
@@ -402,6 +402,7 @@ namespace CalbeZo
                                             bBaseFullInfo = true;
                                         else
                                             bBaseFullInfo = false;
+                                        break;
                                     }
                                     else
                                         bBaseFullInfo = false;
