@@ -228,8 +228,8 @@ namespace CalbeZo
                         while (oleRead.Read())
                         {
                             // Only the patch row whose CatalogID equals this entry's ID yields a
-                            // patch file. A row for another entry with the same name means no
-                            // patch is applied.
+                            // patch file, and the loop stops at that row; rows for other entries
+                            // with the same name yield none.
                             if (iCatalogID == oleRead.GetInt32(oleRead.GetOrdinal("CatalogID")))
                             { // The ID of the file is the one to restore otherwise a patch does not need to be done on this file
                                 PatchName = GarleVikUI.AppendBS(getPatchRefPath()) + oleRead.GetString(oleRead.GetOrdinal("BasePatchName"));
@@ -241,6 +241,7 @@ namespace CalbeZo
                                 { // Patch file does not exist, So it should download the whole file anyways...
                                     llAddFlag = false;
                                 }
+                                break;
                             }
                             else
                             {
@@ -483,6 +484,7 @@ namespace CalbeZo
                                         { // Patch file does not exist, So it should download the whole file anyways...
                                             llAddFlag = false;
                                         }
+                                        break;
                                     }
                                     else
                                     {
