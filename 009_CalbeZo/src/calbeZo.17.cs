@@ -111,15 +111,15 @@ namespace CalbeZo
 					System.Data.OleDb.OleDbDataReader oleRd1 = oleCmd.ExecuteReader();
 					if ((oleRd1.HasRows))
 					{
-						// Every row is visited and baseExists is overwritten each time, so it
-						// reflects only the last row read. A non-matching row after the matching
-						// one sets it back to false.
+						// Rows are read until the one whose CatalogID matches; the loop stops
+						// there, so that row decides baseExists.
 						while (oleRd1.Read())
 						{
 							if ((rcdID == oleRd1.GetInt32(oleRd1.GetOrdinal("CatalogID"))))
 							{
 								basePatchName = GarleVikUI.AppendBS(getPatchRefPath()) + oleRd1.GetString(oleRd1.GetOrdinal("BasePatchName"));
                                 baseExists = System.IO.File.Exists(basePatchName);                              
+								break;
 							}
 							else
 								baseExists = false;
@@ -226,9 +226,10 @@ namespace CalbeZo
 								basePrepSize = 0.0;
 							else
 								basePrepSize = Convert.ToDouble(oleRd1["PrepSize"]);
-							// nameNow is taken from the base name before any long-path lookup, so
-							// the Patch query below uses the catalog Filename.
-							if ((baseName.Length > 255))
+							// nameNow is taken from the base name here; if Filename was null,
+							// baseName is still null and nameNow is set from the long path after
+							// the LongPaths lookup below.
+							if ((baseName != null && baseName.Length > 255))
 								nameNow = baseName.Substring(0, 250);
 							else
 								nameNow = baseName;
@@ -249,6 +250,7 @@ namespace CalbeZo
 								if (oleRd2.Read())
 									baseName = oleRd2.GetString(oleRd2.GetOrdinal("LongPath"));
 								oleRd2.Close();
+								nameNow = baseName.Length > 255 ? baseName.Substring(0, 250) : baseName;
 							}
 
 							sqlQuery = "SELECT * FROM Patch WHERE FileName = '" + nameNow.Replace("'", "''") + "' AND SetNameID = " + snID + " AND PatchStatus = 0";
@@ -268,6 +270,7 @@ namespace CalbeZo
 									{
 										basePatchName = GarleVikUI.AppendBS(getPatchRefPath()) + oleRd.GetString(oleRd.GetOrdinal("BasePatchName"));
 										baseExists = System.IO.File.Exists(basePatchName);
+										break;
 									}
 									else
 										baseExists = false;
