@@ -158,6 +158,7 @@ namespace CalbeZo
                                 {
                                     bPatchExistsInBase = false;
                                 }
+                                break;
                             }
                             else
                             {
@@ -325,11 +326,10 @@ namespace CalbeZo
                             else
                                 dBasePrepSize = Convert.ToDouble(sqlReader1["PrepSize"]);
 
-                            // The patch lookup name is cut from the catalog Filename here, before
-                            // the LongPaths query below can replace sBaseFile with the long path.
-                            // Moving this after that query would make the Patch search use the
-                            // long path instead.
-                            if (sBaseFile.Length > 255)
+                            // The patch lookup name is cut from the catalog Filename here; if
+                            // Filename was null, sBaseFile is still null and the name is cut from
+                            // the long path after the LongPaths query below.
+                            if (sBaseFile != null && sBaseFile.Length > 255)
                                 sPatchFileName = sBaseFile.Substring(0, 250);
                             else
                                 sPatchFileName = sBaseFile;
@@ -352,6 +352,7 @@ namespace CalbeZo
                                     sBaseFile = sqlReader3.GetString(sqlReader3.GetOrdinal("LongPath"));
 
                                 sqlReader3.Close();
+                                sPatchFileName = sBaseFile.Length > 255 ? sBaseFile.Substring(0, 250) : sBaseFile;
                             }
 
                             sqlComm.CommandText = "SELECT * FROM Patch WHERE FileName = '" +
@@ -385,6 +386,7 @@ namespace CalbeZo
                                         {
                                             bPatchExistsInBase = false;
                                         }
+                                        break;
                                     }
                                     else
                                     {
@@ -588,7 +590,7 @@ namespace CalbeZo
                                 {
                                     sDependentPatchFile = GarleVikUI.AppendBS(getPatchRefPath()) + sqlReader9.GetString(sqlReader9.GetOrdinal("BasePatchName"));
 
-                                    System.IO.File.Exists(sDependentPatchFile);
+                                    bPatchExistsInBase = System.IO.File.Exists(sDependentPatchFile);
                                 }
                             }
                         }
