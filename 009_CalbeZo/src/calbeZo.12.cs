@@ -123,13 +123,13 @@ namespace CalbeZo
                     {
 						if (oRead.HasRows)
 						{
-							// Every row overwrites bBaseExists, so only the last row read decides
-							// it; a match followed by a non-matching row ends as false.
+							// Rows are read until the one whose CatalogID matches; the loop stops
+							// there, so that row decides bBaseExists.
 							while (oRead.Read())
 							{
 								if (RcdID == oRead.GetInt32(oRead.GetOrdinal("CatalogID")))
 								{
-									// PathToBase is kept from the last matching row even when the
+									// PathToBase is kept from the matching row even when the
 									// file is missing, and is passed on to the restore record.
 									PathToBase = GarleVikUI.AppendBS(getPatchRefPath()) + oRead.GetString(oRead.GetOrdinal("BasePatchName"));
 									if (System.IO.File.Exists(PathToBase))
@@ -139,6 +139,7 @@ namespace CalbeZo
                                     {
 										bBaseExists = false;
 									}
+									break;
 								}
 								else
 								{
@@ -407,7 +408,7 @@ namespace CalbeZo
 										while (oRead2.Read())
 										{
 											// The patch row must point at the base catalog row
-											// (PID). As in the first loop, the last row read
+											// (PID). As in the first loop, the matching row
 											// decides bBaseExists.
 											if (PID == oRead2.GetInt32(oRead2.GetOrdinal("CatalogID")))
 											{
@@ -420,6 +421,7 @@ namespace CalbeZo
 												{
 													bBaseExists = false;
 												}
+												break;
 											}
 											else
 											{
@@ -704,10 +706,9 @@ namespace CalbeZo
 									if (PID == oRead.GetInt32(oRead.GetOrdinal("CatalogID")))
 									{
 										BaseFilePath = GarleVikUI.AppendBS(getPatchRefPath()) + oRead.GetString(oRead.GetOrdinal("BasePatchName"));
-										// The result of this existence check is discarded and
-										// BaseFilePath is not put into the record, so bBaseExists
-										// is left unchanged on this path.
-										System.IO.File.Exists(BaseFilePath);
+										// The existence result decides bBaseExists, which is passed
+										// to AddBaseInfo; BaseFilePath is not put into the record.
+										bBaseExists = System.IO.File.Exists(BaseFilePath);
 									}
 								}
 							}
