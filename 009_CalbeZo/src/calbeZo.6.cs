@@ -122,8 +122,8 @@ namespace CalbeZo
                     reader = command.ExecuteReader();
                     if (reader.HasRows)
                     {
-                        // bPatchExists is reassigned for every row, so its final value comes from
-                        // the last row the query returns, not from any earlier match.
+                        // Rows are read until the one whose CatalogID matches; the loop stops
+                        // there, so that row decides bPatchExists.
                         while (reader.Read())
                         {
                             if (RecID == reader.GetInt32(reader.GetOrdinal("CatalogID")))
@@ -139,6 +139,7 @@ namespace CalbeZo
                                 {
                                     bPatchExists = false;
                                 }
+                                break;
                             }
                             else
                             {
@@ -321,7 +322,7 @@ namespace CalbeZo
                             }
 
                             //demand check...
-                            if (baseFileName.Length > 255)
+                            if (baseFileName != null && baseFileName.Length > 255)
                             {
                                 PICheck = baseFileName.Substring(0, 250);
                             }
@@ -347,13 +348,14 @@ namespace CalbeZo
                                 if (reader2.Read())
                                 {
                                     baseFileName = reader2.GetString(reader2.GetOrdinal("LongPath"));
+                                    PICheck = baseFileName.Length > 255 ? baseFileName.Substring(0, 250) : baseFileName;
                                 }
 
                                 reader2.Close();
                             }
 
                             // This Patch lookup is keyed by the base entry's catalog ID, lCatID,
-                            // not by RecID. As above, only the last row decides bPatchExists.
+                            // not by RecID. As above, the matching row decides bPatchExists.
                             command.Parameters.Clear();
                             command.Parameters.AddWithValue("@FileName", PICheck);
                             command.CommandText = "SELECT * FROM Patch WHERE FileName = @FileName AND SetNameID = " + SetNameID + " AND PatchStatus = 0";
@@ -376,6 +378,7 @@ namespace CalbeZo
                                         {
                                             bPatchExists = false;
                                         }
+                                        break;
                                     }
                                     else
                                     {
@@ -609,7 +612,7 @@ namespace CalbeZo
                                     if (lCatID == reader.GetInt32(reader.GetOrdinal("CatalogID")))
                                     {
                                         depPatchPath = GarleVikUI.AppendBS(getPatchRefPath()) + reader.GetString(reader.GetOrdinal("BasePatchName"));
-                                        File.Exists(depPatchPath);
+                                        bPatchExists = File.Exists(depPatchPath);
                                     }
                                 }
                             }
