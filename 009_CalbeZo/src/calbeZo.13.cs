@@ -124,9 +124,8 @@ namespace CalbeZo
 
                         if (oleReader.HasRows)
                         {
-                            // Every row overwrites tempBase, so the result reflects only the last
-                            // row read; a matching CatalogID followed by a non-matching row ends
-                            // as false.
+                            // Rows are read until the one whose CatalogID matches; the loop stops
+                            // there, so that row decides tempBase.
                             while (oleReader.Read())
                             {
                                 Restore.UIControls.Manager.WriteLog("step 1");
@@ -146,6 +145,7 @@ namespace CalbeZo
                                     {
                                         tempBase = false;
                                     }
+                                    break;
                                 }
                                 else
                                 {
@@ -448,7 +448,7 @@ namespace CalbeZo
                                     while (oleReader2.Read())
                                     {
                                         // The patch row must belong to the base catalog ID found
-                                        // above; as with QUERY 1, the last row read decides
+                                        // above; as with QUERY 1, the matching row decides
                                         // tempBase.
                                         if (baseCatalogID == System.Convert.ToInt32(oleReader2["CatalogID"]))
                                         {
@@ -461,6 +461,7 @@ namespace CalbeZo
                                             {
                                                 tempBase = false;
                                             }
+                                            break;
                                         }
                                         else
                                         {
@@ -750,9 +751,9 @@ namespace CalbeZo
                                 if (baseCatalogID == System.Convert.ToInt32(oleReader["CatalogID"]))
                                 {
                                     tempFilename = GarleVikUI.AppendBS(getPatchRefPath()) + oleReader.GetString(oleReader.GetOrdinal("BasePatchName"));
-                                    // The result of this existence check is discarded, so tempBase
-                                    // is left unchanged for dependent files.
-                                    System.IO.File.Exists(tempFilename);
+                                    // The existence result decides tempBase, which is passed to
+                                    // AddBaseInfo for dependent files.
+                                    tempBase = System.IO.File.Exists(tempFilename);
                                 }
                             }
                         }
