@@ -230,6 +230,7 @@ public partial class calbeZo : System.Windows.Forms.Form
 								{
 									PBaseExists = false;
 								}
+								break;
 							}
 							else
 							{
@@ -502,6 +503,7 @@ public partial class calbeZo : System.Windows.Forms.Form
 										{
 											PBaseExists = false;
 										}
+										break;
 									}
 									else
 									{
