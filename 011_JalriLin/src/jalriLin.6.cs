@@ -821,9 +821,8 @@ namespace JalriLin
 
                     if (oleBaseReader.HasRows)
                     {
-                        // Every row read overwrites blnBaseExists, so only the last row decides. A
-                        // row whose CatalogID matches this file, followed by one that does not,
-                        // ends as false.
+                        // Rows are read until the one whose CatalogID matches this file; the loop
+                        // stops there, so that row decides blnBaseExists.
                         while (oleBaseReader.Read())
                         {
                             // determine if base record is found....?!
@@ -840,6 +839,7 @@ namespace JalriLin
                                     blnBaseExists = true;
                                 else
                                     blnBaseExists = false;
+                                break;
                             }
                             else
                             {
@@ -1066,7 +1066,7 @@ namespace JalriLin
 
                             if (olePatchReader.HasRows)
                             {
-                                // Same last-row-decides rule as for patch 1 entries. Here
+                                // Same matching-row rule as for patch 1 entries. Here
                                 // CatalogID must equal the base entry's ID held in lngPatchID.
                                 while (olePatchReader.Read())
                                 {
@@ -1081,6 +1081,7 @@ namespace JalriLin
                                             blnBaseExists = true;
                                         else
                                             blnBaseExists = false;
+                                        break;
                                     }
                                     else
                                     {
