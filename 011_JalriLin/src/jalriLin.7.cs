@@ -187,6 +187,7 @@ namespace JalriLin
                                 }
                                 else
                                     basepatchexists = false;
+                                break;
                             }
                             else
                                 basepatchexists = false;
@@ -371,6 +372,7 @@ namespace JalriLin
                                         }
                                         else
                                             basepatchexists = false;
+                                        break;
                                     }
                                     else
                                         basepatchexists = false;
