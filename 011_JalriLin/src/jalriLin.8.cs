@@ -106,8 +106,7 @@ namespace JalriLin
                         while (oleReader1.Read())
                         {
                             // Only the Patch row whose CatalogID is this copy's own RcdID counts.
-                            // Because bFlag is set on every row, it ends up reflecting the last
-                            // row read, not any earlier match.
+                            // The loop stops at that row, so it decides bFlag.
                             if (lRcdID == oleReader1.GetInt32(oleReader1.GetOrdinal("CatalogID")))
                             {
                                 sBasePatchName = GarleVikUI.AppendBS(getPatchRefPath()) + oleReader1.GetString(oleReader1.GetOrdinal("BasePatchName"));
@@ -115,6 +114,7 @@ namespace JalriLin
                                     bFlag = true;
                                 else
                                     bFlag = false;
+                                break;
                             }
                             else
                                 bFlag = false;
@@ -268,7 +268,7 @@ namespace JalriLin
                                     dPrepSize2 = 0;
                                 else
                                     dPrepSize2 = Convert.ToDouble(oleReader1["PrepSize"]);
-                                if (sLongPath.Length > 255)
+                                if (sLongPath != null && sLongPath.Length > 255)
                                     sFN = sLongPath.Substring(0, 250);
                                 else
                                     sFN = sLongPath;
@@ -285,6 +285,7 @@ namespace JalriLin
                                     if (oleReader2.Read())
                                         sLongPath = oleReader2.GetString(oleReader2.GetOrdinal("LongPath"));
                                     oleReader2.Close();
+                                    sFN = sLongPath.Length > 255 ? sLongPath.Substring(0, 250) : sLongPath;
                                 }
                                 sPath = "SELECT * FROM Patch WHERE FileName = '" + sFN.Replace("'", "''") + "' AND SetNameID = " + lSNID + " AND PatchStatus = 0";
                                 oCmd.CommandText = sPath;
@@ -307,6 +308,7 @@ namespace JalriLin
                                                 bFlag = true;
                                             else
                                                 bFlag = false;
+                                            break;
                                         }
                                         else
                                             bFlag = false;
@@ -484,7 +486,7 @@ namespace JalriLin
                                 if (nID == oleReader1.GetInt32(oleReader1.GetOrdinal("CatalogID")))
                                 {
                                     sDependentPatch = GarleVikUI.AppendBS(getPatchRefPath()) + oleReader1.GetString(oleReader1.GetOrdinal("BasePatchName"));
-                                    File.Exists(sDependentPatch);
+                                    bFlag = File.Exists(sDependentPatch);
                                 }
                             }
                         }
