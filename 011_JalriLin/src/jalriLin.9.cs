@@ -117,9 +117,8 @@ namespace JalriLin
                     SqlDataReader mdbReader = cmd.ExecuteReader();
                     if (mdbReader.HasRows)
                     {
-                        // Every row is visited and the flag is overwritten each time, so only the
-                        // last row decides bBasePatchExists; a matching CatalogID followed by a
-                        // non-matching row ends as false.
+                        // Rows are read until the one whose CatalogID matches; the loop stops
+                        // there, so that row decides bBasePatchExists.
                         while (mdbReader.Read())
                         {
                             // lPatchStatus is reused here to hold CatalogID, not the PatchStatus
@@ -135,6 +134,7 @@ namespace JalriLin
                                 {
                                     bBasePatchExists = false;
                                 }
+                                break;
                             }
                             else
                             {
@@ -298,9 +298,9 @@ namespace JalriLin
                                 dbPrepSize2 = Convert.ToDouble(mdbReader["PrepSize"]);
                             }
 
-                            // strFilename is still null here when Filename was null in the row, so
-                            // this line throws and the catch returns HasFullInformation = 2.
-                            if (strFilename.Length > 255)
+                            // strFilename is still null here when Filename was null in the row;
+                            // longPath2 is then cut from the long path after the LongPaths query.
+                            if (strFilename != null && strFilename.Length > 255)
                             {
                                 longPath2 = strFilename.Substring(0, 250);
                             }
@@ -312,8 +312,8 @@ namespace JalriLin
                             // The reader is closed before the LongPaths query because the shared
                             // connection can hold only one open reader.
                             mdbReader.Close();
-                            // Replaces strFilename with the full long path; longPath2 was already
-                            // built from the earlier value and is what the Patch lookup uses.
+                            // Replaces strFilename with the full long path, and longPath2, which the
+                            // Patch lookup uses, is cut from it.
                             if (lLongPathID1 > 0)
                             {
                                 strCmd = @"SELECT * FROM LongPaths WHERE PathID = " + lLongPathID1;
@@ -324,6 +324,7 @@ namespace JalriLin
                                 if (mdbReader2.Read())
                                 {
                                     strFilename = mdbReader2.GetString(mdbReader2.GetOrdinal("LongPath"));
+                                    longPath2 = strFilename.Length > 255 ? strFilename.Substring(0, 250) : strFilename;
                                 }
                                 mdbReader2.Close();
                             }
@@ -349,6 +350,7 @@ namespace JalriLin
                                         {
                                             bBasePatchExists = false;
                                         }
+                                        break;
                                     }
                                     else
                                     {
@@ -555,7 +557,7 @@ namespace JalriLin
                                 if (lLongPathID == mdbReader2.GetInt32(mdbReader2.GetOrdinal("CatalogID")))
                                 {
                                     strPatchFile = GarleVikUI.AppendBS(getPatchRefPath()) + mdbReader2.GetString(mdbReader2.GetOrdinal("BasePatchName"));
-                                    File.Exists(strPatchFile);
+                                    bBasePatchExists = File.Exists(strPatchFile);
                                 }
                             }
 
