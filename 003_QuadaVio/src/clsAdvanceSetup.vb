@@ -22,6 +22,6 @@ Public Class clsAdvanceSetup
     Public Shared WildCardFileExclusions As String = ""
     Public Shared WildCardFolderExclusions As String = ""
     Public Shared WildCardVirtualExclusions As String = ""
-    ''' <summary>Seven 0/1 flags, one per virtual exclusion of frmBackup.12.</summary>
+    ''' <summary>Seven 0/1 flags, one per virtual exclusion of frmBackup.SaveBackupExclusions.</summary>
     Public Shared VirtualExclusionsIndex As String = "0000000"
 End Class
