@@ -248,10 +248,8 @@ Public Class PrintForm
     'accepts 4 parameters ;EX. Culture\English US\English US.ini   Section   Key   DefaultValue
     Public Function GetLanguageValues(ByVal FilePath As String, ByVal Section As String, ByVal Key As String, ByVal DefaultValue As String) As String
         'begin reading values from ini
-        Dim functionReturnValue As String
         Dim ini As New clsINIReadWrite
-        functionReturnValue = ini.INIRead(FilePath, Section, Key, DefaultValue)
-        Return functionReturnValue
+        Return ini.INIRead(FilePath, Section, Key, DefaultValue)
         'end reading
         'v2.5.13.1 Enables custom language file. 
     End Function

@@ -63,10 +63,7 @@ Partial Public Class frmBackup
     End Sub
 
     Public Function GetLanguageValues(ByVal FilePath As String, ByVal Section As String, ByVal Key As String, ByVal DefaultValue As String) As String
-        Dim obj As clsINIReadWrite = New clsINIReadWrite
-        Dim str As String
-        str = obj.INIRead(FilePath, Section, Key, DefaultValue)
-        Return str
+        Return New clsINIReadWrite().INIRead(FilePath, Section, Key, DefaultValue)
     End Function
 
     Private Sub rbNetReady_CheckedChanged(sender As Object, e As EventArgs) Handles rbNetReady.CheckedChanged

@@ -299,8 +299,7 @@ Partial Public Class frmBackupOptions
     ''' </summary>
     Public Function GetLanguageValues(ByVal FilePath As String, ByVal Section As String, ByVal Key As String, ByVal DefaultValue As String) As String
         Dim clsLangPack As New clsINIReadWrite
-        Dim strReadKey As String = clsLangPack.INIRead(FilePath, Section, Key, DefaultValue)
-        Return strReadKey
+        Return clsLangPack.INIRead(FilePath, Section, Key, DefaultValue)
     End Function
 
 End Class

@@ -1167,8 +1167,7 @@ Public Class frmClientLocks
     ''' </summary>
     Public Function GetLanguageValues(ByVal FilePath As String, ByVal Section As String, ByVal Key As String, ByVal DefaultValue As String) As String
         Dim cINIAccess As New clsINIReadWrite
-        Dim retval As String = cINIAccess.INIRead(FilePath, Section, Key, DefaultValue)
-        Return retval
+        Return cINIAccess.INIRead(FilePath, Section, Key, DefaultValue)
     End Function
 
 End Class

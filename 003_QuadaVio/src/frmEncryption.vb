@@ -470,8 +470,7 @@ Public Class frmEncryption
     Public Function GetLanguageValues(ByVal FilePath As String, ByVal Section As String, ByVal Key As String, ByVal DefaultValue As String) As String
         'instantiate the clsINIReadWrite class
         Dim ini As New clsINIReadWrite
-        Dim tmp As String = ini.INIRead(FilePath, Section, Key, DefaultValue)
-        Return tmp
+        Return ini.INIRead(FilePath, Section, Key, DefaultValue)
     End Function
 
 End Class

@@ -207,7 +207,6 @@ L0:
                                       ByVal Key As String, _
                                       ByVal DefaultValue As String) As String
         Dim objINI As clsINIReadWrite = New clsINIReadWrite
-        Dim strReturn As String = objINI.INIRead(FilePath, Section, Key, DefaultValue)
-        Return strReturn
+        Return objINI.INIRead(FilePath, Section, Key, DefaultValue)
     End Function
 End Class

@@ -103,9 +103,6 @@ Public Class frmModifyDateSetting
     End Sub
 
     Public Function GetLanguageValues(ByVal FilePath As String, ByVal Section As String, ByVal Key As String, ByVal DefaultValue As String) As String
-        Dim clsINIReadWrite As New clsINIReadWrite()
-        Dim CultureCode As String
-        CultureCode = clsINIReadWrite.INIRead(FilePath, Section, Key, DefaultValue)
-        Return CultureCode
+        Return New clsINIReadWrite().INIRead(FilePath, Section, Key, DefaultValue)
     End Function
 End Class

@@ -131,9 +131,7 @@ Public Class frmSQLServerLogin
     End Sub
     Function GetLanguageValues(ByVal FilePath As String, ByVal Section As String, ByVal Key As String, ByVal DefaultValue As String) As String
         Dim objRBINIRW As New clsINIReadWrite
-        Dim LangValue As String
-        LangValue = objRBINIRW.INIRead(FilePath, Section, Key, DefaultValue)
-        Return LangValue
+        Return objRBINIRW.INIRead(FilePath, Section, Key, DefaultValue)
     End Function
     ''' <summary>
     ''' The username and password are encrypted separately. An empty field is stored as an empty

@@ -136,9 +136,7 @@ Public Class frmEditSetName
     Public Function GetLanguageValues(ByVal FilePath As String, ByVal Section As String, ByVal Key As String, ByVal DefaultValue As String) As String
         Dim objINIRead As clsINIReadWrite
         objINIRead = New clsINIReadWrite
-        Dim strVauePath As String
-        strVauePath = objINIRead.INIRead(FilePath, Section, Key, DefaultValue)
-        Return strVauePath
+        Return objINIRead.INIRead(FilePath, Section, Key, DefaultValue)
     End Function
 End Class
 End Namespace

@@ -670,10 +670,8 @@ Public Class frmSettings
 
     ''To get the language values
     Public Function GetLanguageValues(ByVal FilePath As String, ByVal Section As String, ByVal Key As String, ByVal DefaultValue As String) As String
-        Dim strReturnString As String
         Dim objRW As New clsINIReadWrite
-        strReturnString = objRW.INIRead(FilePath, Section, Key, DefaultValue)
-        Return strReturnString
+        Return objRW.INIRead(FilePath, Section, Key, DefaultValue)
     End Function
 
 End Class
