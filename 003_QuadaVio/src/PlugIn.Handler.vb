@@ -199,7 +199,7 @@ PluginObject_Error:
         Dim TranslationStr As String
         Dim b() As Byte
         Dim VariantInfo() As String
-        Dim dledata As Long
+        Dim lLangCodePage As Long
         Dim UnManagedData() As Byte
         Dim l As Long
 
@@ -238,8 +238,8 @@ PluginObject_Error:
         ' The translation entry is a language word followed by a code page word; this puts the
         ' language in the high 16 bits, as the StringFileInfo key expects. Bytes 09 04 B0 04 give
         ' &H040904B0.
-        dledata = b(2) + b(3) * 256 + b(0) * 256 * 256 + b(1) * 256 * 256 * 256
-        TranslationStr = Hex(dledata)
+        lLangCodePage = b(2) + b(3) * 256 + b(0) * 256 * 256 + b(1) * 256 * 256 * 256
+        TranslationStr = Hex(lLangCodePage)
         ' Hex drops leading zeros, so the key is padded to eight digits, e.g. "4B0" becomes
         ' "000004B0".
         Do While Len(TranslationStr) < 8

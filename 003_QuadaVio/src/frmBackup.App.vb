@@ -318,14 +318,14 @@ Partial Public Class frmBackup
 
                 'Check Whether Any backupsets exist with ScheduleName "True" ,if no schedulenames found make all backupset to be deleted off
                 ChangeSetSch("True")
-                Dim btn1(4) As String
-                btn1(0) = GetLanguageValues(strLangPath.ToString, "SimpleInterface", "BackupSet", "Backup Set")
-                btn1(1) = " - "
-                btn1(2) = BSName
-                btn1(3) = " "
-                btn1(4) = GetLanguageValues(strLangPath.ToString, "SimpleInterface", "deleted", "deleted")
+                Dim msgParts(4) As String
+                msgParts(0) = GetLanguageValues(strLangPath.ToString, "SimpleInterface", "BackupSet", "Backup Set")
+                msgParts(1) = " - "
+                msgParts(2) = BSName
+                msgParts(3) = " "
+                msgParts(4) = GetLanguageValues(strLangPath.ToString, "SimpleInterface", "deleted", "deleted")
                 ' The parts join as, for example, "Backup Set - Daily deleted".
-                MessageBox.Show(String.Concat(btn1), GetLanguageValues(strLangPath.ToString, "SimpleInterface", "BackupSet", "Backup Set"), MessageBoxButtons.OK, MessageBoxIcon.Information)
+                MessageBox.Show(String.Concat(msgParts), GetLanguageValues(strLangPath.ToString, "SimpleInterface", "BackupSet", "Backup Set"), MessageBoxButtons.OK, MessageBoxIcon.Information)
             End If
         Catch ex As Exception
             cLog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & moduleName & " : " & ex.Message.ToString)

@@ -59,7 +59,7 @@ Partial Public Class frmBackup
         Try
 
             If Not clsProperty.OverrideLOCKS Then
-                Dim ld As frmLogin
+                Dim loginForm As frmLogin
                 Dim rdr As IDataReader = Nothing
                 Dim strPW As String = Nothing
 
@@ -69,7 +69,6 @@ Partial Public Class frmBackup
                 rdr = RDAL.ExecReader("OverridePW", "Preferences", "")
                 While rdr.Read()
                     txtOverridePW.Text = DESBytesNew.DecryptStringNew(CType(rdr.Item("OverridePW"), String))
-                    strPW = ""
                     strPW = txtOverridePW.Text
                 End While
                 If Not rdr Is Nothing Then
@@ -80,8 +79,8 @@ Partial Public Class frmBackup
 
                 ' frmLogin is given the stored override password. Only an OK result unlocks the
                 ' advanced options.
-                ld = New frmLogin(strPW, "")
-                If ld.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
+                loginForm = New frmLogin(strPW, "")
+                If loginForm.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
                     ' OverrideLOCKS is shared, so after one successful login every later click
                     ' opens frmAdvanced without asking again.
                     clsProperty.OverrideLOCKS = True

@@ -487,14 +487,14 @@ Partial Public Class frmBackup
 
     Private Function ValidateOK() As Boolean
         On Error Resume Next
-        Dim tempBool As Boolean = False
+        Dim bValid As Boolean = False
         ' Weekly needs at least one weekday. Monthly needs a week of the month and a weekday.
         ' Failing groups are painted red, and IsNormal paints passing groups black.
         If Me.rbWeekly.Checked = True Then
             If Me.chkSunday.Checked = True Or Me.chkMonday.Checked = True Or Me.chkTuesday.Checked = True _
                 Or Me.chkWednesday.Checked = True Or Me.chkThursday.Checked = True Or Me.chkFriday.Checked = True _
                 Or Me.chkSaturday.Checked = True Then
-                tempBool = True
+                bValid = True
                 Me.IsNormal(False)
             Else
 
@@ -505,13 +505,13 @@ Partial Public Class frmBackup
                 Me.chkThursday.ForeColor = Color.Red
                 Me.chkFriday.ForeColor = Color.Red
                 Me.chkSaturday.ForeColor = Color.Red
-                tempBool = False
+                bValid = False
             End If
-            Return tempBool
+            Return bValid
         ElseIf Me.rbMonthly.Checked = True Then
             If Me.chkFirst.Checked = True Or Me.chkSecond.Checked = True Or Me.chkThird.Checked = True _
                 Or Me.chkFourth.Checked = True Or Me.chkFifth.Checked Then
-                tempBool = True
+                bValid = True
                 Me.IsNormal(True)
             Else
 
@@ -520,12 +520,12 @@ Partial Public Class frmBackup
                 Me.chkThird.ForeColor = Color.Red
                 Me.chkFourth.ForeColor = Color.Red
                 Me.chkFifth.ForeColor = Color.Red
-                tempBool = False
+                bValid = False
             End If
             If Me.chkSunday.Checked = True Or Me.chkMonday.Checked = True Or Me.chkTuesday.Checked = True _
                Or Me.chkWednesday.Checked = True Or Me.chkThursday.Checked = True Or Me.chkFriday.Checked = True _
                Or Me.chkSaturday.Checked = True Then
-                tempBool = True
+                bValid = True
                 Me.IsNormal(False)
             Else
 
@@ -536,11 +536,11 @@ Partial Public Class frmBackup
                 Me.chkThursday.ForeColor = Color.Red
                 Me.chkFriday.ForeColor = Color.Red
                 Me.chkSaturday.ForeColor = Color.Red
-                tempBool = False
+                bValid = False
             End If
             ' With neither radio button checked, the function falls through and returns False, the
             ' Boolean default.
-            Return tempBool
+            Return bValid
         Else
 
         End If

@@ -272,18 +272,18 @@ Partial Public Class frmBackup
                         If clsProperty.AutoSelectLOCK = False Then
                             Dim sFType As String = arrPreBackupSet(IdxCount).ToString
                             Dim n As Integer = arrPreBackupSet(IdxCount).IndexOf("/")
-                            Dim dummy As String = arrPreBackupSet(IdxCount).Substring(n + 1).ToString
+                            Dim sExtensions As String = arrPreBackupSet(IdxCount).Substring(n + 1).ToString
                             Dim val As String
-                            If (InStr(dummy, ",") <> 0) Then
-                                val = dummy.Substring(0, arrPreBackupSet(IdxCount).Substring(n + 1).IndexOf(","))
+                            If (InStr(sExtensions, ",") <> 0) Then
+                                val = sExtensions.Substring(0, arrPreBackupSet(IdxCount).Substring(n + 1).IndexOf(","))
                             Else
-                                val = dummy
+                                val = sExtensions
                             End If
                             Dim fIcon As Icon = clsFileIcon.GetDefaultIcon(val, clsFileIcon.IconSize.LargeIcon, "")
                             ImgIconList2.Images.Add(fIcon)
                             Dim itemX As ListViewItem = New ListViewItem(arrPreBackupSet(IdxCount).Substring(0, n), Index)
                             Index += 1
-                            Dim arr() As String = dummy.Split(New [Char]() {","c})
+                            Dim arr() As String = sExtensions.Split(New [Char]() {","c})
                             For i As Integer = 0 To arr.Length - 1
                                 Dim fs As FileSet = New FileSet()
                                 With fs

@@ -484,7 +484,7 @@ L1:
 
     Private Sub lblNext_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles pnlNext.Click, lblNext.Click
 
-        Dim Etrad As Integer
+        Dim iSetID As Integer
         Dim l As ListViewItem
 
         ' Name checks run only while the flag is False. A refused name hides Next rather than
@@ -493,12 +493,12 @@ L1:
 
             If Not Trim(txtBSName.Text) = "" Then
                 isBackupSetVerfied = True
-                Etrad = 0
+                iSetID = 0
 
                 ' A non-zero ID means a set with this trimmed name already exists.
-                Etrad = RDAL.GetSetID(Trim(txtBSName.Text))
+                iSetID = RDAL.GetSetID(Trim(txtBSName.Text))
 
-                If Etrad <> 0 Then
+                If iSetID <> 0 Then
                     MessageBox.Show(GetLanguageValues(strLangPath.ToString, "SimpleInterface", "BackupSetAlreadyExistMsg", "Backup Set Name Already Exist, Duplicates Not Allowed"), GetLanguageValues(strLangPath.ToString, "SimpleInterface", "BackupSet", "Backup Set"), MessageBoxButtons.OK)
                     pnlNext.Visible = False
                     Exit Sub

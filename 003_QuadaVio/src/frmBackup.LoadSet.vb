@@ -26,8 +26,8 @@ Partial Public Class frmBackup
         Dim dr As DataRow
         Dim iBUType As Integer
         Dim iFrequency As Integer
-        Dim sPWLDP As Boolean
-        Dim sPWPW As Boolean
+        Dim bNoUserName As Boolean
+        Dim bNoPassword As Boolean
         Dim iLoop As Integer
         Dim strSuspended As String
         Dim regkey As RegistryKey
@@ -323,25 +323,25 @@ Partial Public Class frmBackup
 
             ' Both flags stay True only when the stored user name and password are each null or
             ' empty. In that case the system account is checked and the finish panel is enabled.
-            sPWLDP = True
-            sPWPW = True
+            bNoUserName = True
+            bNoPassword = True
 
             If Not IsDBNull(dr.Item("WindowsUserName")) Then
                 If dr.Item("WindowsUserName") <> "" Then
                     ' Stored credentials are decrypted with clsBackup.sKey before they are shown.
                     txtUserName.Text = cCrypto.stringDecrypt(CStr(dr.Item("WindowsUserName")), clsBackup.sKey)
-                    sPWLDP = False
+                    bNoUserName = False
                 End If
             End If
 
             If Not IsDBNull(dr.Item("WindowsPassword")) Then
                 If dr.Item("WindowsPassword") <> "" Then
                     txtPassword.Text = cCrypto.stringDecrypt(CStr(dr.Item("WindowsPassword")), clsBackup.sKey)
-                    sPWPW = False
+                    bNoPassword = False
                 End If
             End If
 
-            If sPWLDP = True And sPWPW = True Then
+            If bNoUserName = True And bNoPassword = True Then
                 chkSystem.Checked = True
                 pnlFinish.Enabled = True
             Else
@@ -375,7 +375,7 @@ Err_Handler:
         Dim bExistStatus As Boolean
         Dim iArrayIndex As Integer
         Dim IsDrives As Boolean
-        Dim tn3 As FOVTreeNode
+        Dim selNode As FOVTreeNode
 
         Try
             BoldList = New ArrayList
@@ -436,20 +436,20 @@ Err_Handler:
                     If InStr(sPath, "pagefile.sys") Then GoTo NextSelectedPath
 
                     If IsDrives Then
-                        ' The root node is selected before the drive is looked up. tn3 is read
+                        ' The root node is selected before the drive is looked up. selNode is read
                         ' again after SelectNode and is Nothing when no node was selected.
                         folderView.GetNodeFromID(clsBackup.RootNode).Selected = True
-                        tn3 = folderView.SelectedNode
+                        selNode = folderView.SelectedNode
                         folderView.SelectNode(sPath, True)
-                        tn3 = folderView.SelectedNode
-                        If Not tn3 Is Nothing Then
-                            changeIcon(tn3, iStatus)
+                        selNode = folderView.SelectedNode
+                        If Not selNode Is Nothing Then
+                            changeIcon(selNode, iStatus)
 
                             If (iStatus = 1) Or (iStatus = 2) Then
-                                tn3.Bold = True
-                                boldParent(tn3, True, False)
+                                selNode.Bold = True
+                                boldParent(selNode, True, False)
                             Else
-                                tn3.Bold = False
+                                selNode.Bold = False
                             End If
                         End If
                     Else

@@ -43,21 +43,21 @@ Partial Public Class frmBackup
                 ' A shell node passes the status to its children only when it is expanded. A
                 ' custom node always does.
                 If currNode.Expanded Then
-                    Dim nn As LogicNP.FolderViewControl.FOVTreeNode = CType(currNode.GetChild(True), LogicNP.FolderViewControl.FOVTreeNode)
-                    If Not IsNothing(nn) Then
+                    Dim childNode As LogicNP.FolderViewControl.FOVTreeNode = CType(currNode.GetChild(True), LogicNP.FolderViewControl.FOVTreeNode)
+                    If Not IsNothing(childNode) Then
                         ' OverlayIcon takes its start node and status from clsNode, so both are
                         ' set just before the call. Nested calls overwrite clsNode.fNode, but
                         ' OverlayIcon has already copied it into a local. cStatus is set to the
                         ' same CheckStatus at every level.
-                        clsNode.fNode = nn
+                        clsNode.fNode = childNode
                         clsNode.cStatus = CheckStatus
                         OverlayIcon()
                     End If
                 End If
             Else
-                Dim nn As LogicNP.FolderViewControl.FOVTreeNode = CType(currNode.GetChild(True), LogicNP.FolderViewControl.FOVTreeNode)
-                If Not IsNothing(nn) Then
-                    clsNode.fNode = nn
+                Dim childNode As LogicNP.FolderViewControl.FOVTreeNode = CType(currNode.GetChild(True), LogicNP.FolderViewControl.FOVTreeNode)
+                If Not IsNothing(childNode) Then
+                    clsNode.fNode = childNode
                     clsNode.cStatus = CheckStatus
                     OverlayIcon()
                 End If
@@ -70,18 +70,18 @@ Partial Public Class frmBackup
     Private Sub OverlayIcon()
         Const PROCNAME As String = "QuadaVio.frmBackup.OverlayIcon"
 
-        Dim nn As LogicNP.FolderViewControl.FOVTreeNode = clsNode.fNode
+        Dim childNode As LogicNP.FolderViewControl.FOVTreeNode = clsNode.fNode
         Try
             ' Status 0 means there is nothing to apply, so the sibling walk is skipped.
-            If (nn Is Nothing) Or clsNode.cStatus = 0 Then Exit Sub
-            While Not nn Is Nothing
-                If Not nn Is Nothing Then
-                    changeIcon(nn, clsNode.cStatus)
+            If (childNode Is Nothing) Or clsNode.cStatus = 0 Then Exit Sub
+            While Not childNode Is Nothing
+                If Not childNode Is Nothing Then
+                    changeIcon(childNode, clsNode.cStatus)
                 End If
                 ' The walk covers the first child and all its siblings. Each changeIcon call
                 ' recurses into that node's own children, so the status spreads down the subtree
                 ' as far as changeIcon allows.
-                nn = CType(nn.NextSibling, LogicNP.FolderViewControl.FOVTreeNode)
+                childNode = CType(childNode.NextSibling, LogicNP.FolderViewControl.FOVTreeNode)
             End While
         Catch ex As Exception
             cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Procedure: " & PROCNAME & " : " + ex.Message)
@@ -202,16 +202,16 @@ Partial Public Class frmBackup
 
     End Sub
 
-    Private Sub DisableAll(ByVal IsEnable As Boolean, Optional ByVal flag As Integer = 1)
+    Private Sub DisableAll(ByVal IsEnable As Boolean, Optional ByVal scope As Integer = 1)
         ' ''Set the sections on the screen so that they are disabled for the screen is loaded.
-        '' flag : 1 for Disable all
-        '' flag : 2 for Disable only selected.
+        '' scope : 1 for Disable all
+        '' scope : 2 for Disable only selected.
         On Error Resume Next
 
-        ' Any flag other than 2 sets every check box below. Flag 2 sets only chkFirst to chkFifth
+        ' Any scope other than 2 sets every check box below. Scope 2 sets only chkFirst to chkFifth
         ' and leaves chkEvery and the day boxes as they are. On Error Resume Next lets the
         ' remaining boxes still be set if one fails.
-        If flag <> 2 Then
+        If scope <> 2 Then
             chkEvery.Enabled = IsEnable
             chkFirst.Enabled = IsEnable
             chkSecond.Enabled = IsEnable
@@ -226,7 +226,7 @@ Partial Public Class frmBackup
             chkFriday.Enabled = IsEnable
             chkSaturday.Enabled = IsEnable
 
-        ElseIf flag = 2 Then
+        ElseIf scope = 2 Then
             chkFirst.Enabled = IsEnable
             chkSecond.Enabled = IsEnable
             chkThird.Enabled = IsEnable
@@ -445,7 +445,7 @@ PROC_ERR:
 
         Dim tempParentPath As String
         Dim ParentNode As LogicNP.FolderViewControl.FOVTreeNode
-        Dim bi As String
+        Dim sBoldPath As String
         Try
             ''checks if he is really a backup source.
             If Not System.IO.File.Exists(currNode.Path) And Not System.IO.Directory.Exists(currNode.Path) Then
@@ -463,16 +463,16 @@ PROC_ERR:
                 ' that node and its ancestors are done, so the climb stops. The comparison is
                 ' exact and case-sensitive.
                 If Not BoldList Is Nothing Then
-                    For Each bi In BoldList
-                        If Convert.ToString(bi) = tempParentPath Then
+                    For Each sBoldPath In BoldList
+                        If Convert.ToString(sBoldPath) = tempParentPath Then
                             Exit Sub
                         End If
                     Next
                 End If
                 currNode.Parent.Bold = True
                 ParentNode = currNode.Parent
-                bi = ParentNode.Path
-                BoldList.Add(bi)
+                sBoldPath = ParentNode.Path
+                BoldList.Add(sBoldPath)
                 ' The recursion goes by path, so each level selects its node in the tree again
                 ' before bolding the next parent.
                 boldParent(ParentNode.Path)

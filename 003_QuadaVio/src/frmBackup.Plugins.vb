@@ -449,9 +449,9 @@ Partial Public Class frmBackup
         ' Each call replaces dtClearedItems with an empty table that has a single string column,
         ' "FilePath".
         Try
-            Dim dcBkupName As DataColumn = New DataColumn("FilePath")
-            dcBkupName.DataType = System.Type.GetType("System.String")
-            dtClearedItems.Columns.Add(dcBkupName)
+            Dim dcFilePath As DataColumn = New DataColumn("FilePath")
+            dcFilePath.DataType = System.Type.GetType("System.String")
+            dtClearedItems.Columns.Add(dcFilePath)
 
         Catch ex As Exception
         End Try

@@ -32,7 +32,7 @@ Partial Public Class frmBackup
         Dim int_Week(6) As Integer
         Dim istatus As Integer
         Dim iRet As Integer
-        Dim blnDat As Boolean
+        Dim bWeekChecked As Boolean
         Dim mTime As String
         Dim nthDayWeek As String = ""
         Dim dayWeeks As String = ""
@@ -299,11 +299,11 @@ Partial Public Class frmBackup
                     For count As Integer = 1 To int_Day.Length - 1
                         If int_Day(count) <> 0 Then
                             nthDayWeek = nthDayWeek & "1"
-                            blnDat = True
+                            bWeekChecked = True
                         Else
                             nthDayWeek = nthDayWeek & "0"
                         End If
-                        If blnDat Then
+                        If bWeekChecked Then
                             sWeeks = padstr(nthDayWeek, "0", count, True)
                             Dim sTaskName2 As String = "rb-" & strBackupSetName
                             iRet = CreateTrigger(sTaskName2, Hour(mTime), Minute(mTime), CStr(istatus), dayWeeks, sWeeks, Year(dtStartDate), Month(dtStartDate), dtStartDate.Day)
@@ -316,7 +316,7 @@ Partial Public Class frmBackup
                             ' Rebuilt from an empty string, so the "1" just used is not carried
                             ' into the next week's string.
                             nthDayWeek = padstr("", "0", count, True)
-                            blnDat = False
+                            bWeekChecked = False
                         End If
                     Next
                     ' ChangeUser runs unless both user name and password are empty.

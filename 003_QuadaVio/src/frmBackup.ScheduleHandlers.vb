@@ -60,7 +60,7 @@ Partial Public Class frmBackup
     End Sub
 
     Private Sub rbEditBackupSet_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles rbEditBackupSet.CheckedChanged
-        Dim redemption As String = "QuadaVio.rbEditBackupSet_CheckedChanged"
+        Dim sProcName As String = "QuadaVio.rbEditBackupSet_CheckedChanged"
         Try
             If rbEditBackupSet.Checked Then
                 Me.Cursor = Cursors.WaitCursor
@@ -107,7 +107,7 @@ Partial Public Class frmBackup
                 msg = msg & currentEx.Message & System.Environment.NewLine & System.Environment.NewLine
                 currentEx = currentEx.InnerException
             Loop
-            cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & redemption & " : " & msg.ToString)
+            cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & sProcName & " : " & msg.ToString)
         End Try
     End Sub
 
@@ -118,7 +118,7 @@ Partial Public Class frmBackup
     ''' </summary>
     Private Sub btnFinish_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Dim StrHeader As String
-        Dim redemption As String = "QuadaVio.btnFinish_Click"
+        Dim sProcName As String = "QuadaVio.btnFinish_Click"
         ' Any error from here on is logged and ends the method through ExitProc. Steps already
         ' done, such as SaveSet, stay saved, while later ones, such as the file types or plugins,
         ' are skipped.
@@ -227,7 +227,7 @@ ExitProc:
         Exit Sub
 
 ErrorHandler:
-        cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & redemption & " : " & Err.Description)
+        cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & sProcName & " : " & Err.Description)
         Resume ExitProc
         Resume
     End Sub

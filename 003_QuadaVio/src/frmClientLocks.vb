@@ -396,12 +396,12 @@ Public Class frmClientLocks
 
         Dim ProcName As String = "QuadaVio.frmClientLocks.SaveAdminOptions"
         Dim Val As Boolean
-        Dim DatFun As New RBackupDAL.DataAccess
+        Dim dal As New RBackupDAL.DataAccess
 
         Try
-            DatFun.ConnectionString = clsProperty.ConnectionString
-            DatFun.Provider = clsProperty.Provider
-            Val = DatFun.SaveClientLocks(GetClientLocksValue)
+            dal.ConnectionString = clsProperty.ConnectionString
+            dal.Provider = clsProperty.Provider
+            Val = dal.SaveClientLocks(GetClientLocksValue)
 
             root.SetValue("QueueLimit", txtQueueLimit.Text.ToString)
             root.SetValue("SubfolderLimit", txtSubFolderLimit.Text.ToString)
@@ -708,9 +708,9 @@ Public Class frmClientLocks
         Dim bVal As Boolean
         Dim strDatabase As String
         Dim NewCol As New Collection
-        Dim Cnobk As ADODB.Connection = New ADODB.Connection
+        Dim cnBackupDB As ADODB.Connection = New ADODB.Connection
         Dim rsBk As ADODB.Recordset
-        Dim bVoid As Boolean
+        Dim bNoExclusions As Boolean
 
         Try
             RDAL.ConnectionString = clsProperty.ConnectionString
@@ -720,7 +720,7 @@ Public Class frmClientLocks
             ' An empty box means no file exclusions. Every kind-1 row of the set is deleted and
             ' the handler returns before the add pass.
             If strVal = "" Then
-                bVoid = True
+                bNoExclusions = True
             Else
                 strSplit = Split(strVal, ";")
             End If
@@ -729,9 +729,9 @@ Public Class frmClientLocks
             ' the application folder, not through RDAL. The Jet 4.0 OLE DB provider is 32-bit
             ' only, so this needs a 32-bit process.
             strDatabase = AppendBS(clsProperty.AppFolder) & "backup.mdb"
-            Cnobk = New ADODB.Connection
-            Cnobk.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Persist Security Info=False;Data Source=" & strDatabase
-            Cnobk.Open()
+            cnBackupDB = New ADODB.Connection
+            cnBackupDB.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Persist Security Info=False;Data Source=" & strDatabase
+            cnBackupDB.Open()
             rsBk = New ADODB.Recordset
             ' A dynamic cursor with optimistic locking lets Delete, AddNew and Update act on this
             ' open recordset.
@@ -740,8 +740,8 @@ Public Class frmClientLocks
 
             strSQL = "SELECT * FROM BackupSet WHERE SetNameID = " & BackupSetID & " AND FilePath = 'WILDCARDS'"
 
-            rsBk.Open(strSQL, Cnobk, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic)
-            If bVoid = True Then
+            rsBk.Open(strSQL, cnBackupDB, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic)
+            If bNoExclusions = True Then
                 Do Until rsBk.EOF
                     If TypeOfWildCard(rsBk.Fields("FileName").Value) = 1 Then
                         rsBk.Delete(AffectEnum.adAffectCurrent)
@@ -819,8 +819,8 @@ Public Class frmClientLocks
         Try
             rsBk.Close()
             rsBk = Nothing
-            Cnobk.Close()
-            Cnobk = Nothing
+            cnBackupDB.Close()
+            cnBackupDB = Nothing
         Catch ex As Exception
 
         End Try
@@ -878,29 +878,29 @@ Public Class frmClientLocks
         Dim bValid As Boolean
         Dim bVal As Boolean
         Dim strDatabase As String
-        Dim Cnobk As ADODB.Connection = New ADODB.Connection
+        Dim cnBackupDB As ADODB.Connection = New ADODB.Connection
         Dim rsBk As ADODB.Recordset
         Dim NewCol As New Collection
-        Dim bVoid As Boolean
+        Dim bNoExclusions As Boolean
 
         Try
             strVal = txtFolderExclusions.Text
             If strVal = "" Then
-                bVoid = True
+                bNoExclusions = True
             Else
                 strSplit = Split(strVal, ";")
             End If
             strDatabase = AppendBS(clsProperty.AppFolder) & "backup.mdb"
-            Cnobk = New ADODB.Connection
-            Cnobk.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Persist Security Info=False;Data Source=" & strDatabase
-            Cnobk.Open()
+            cnBackupDB = New ADODB.Connection
+            cnBackupDB.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Persist Security Info=False;Data Source=" & strDatabase
+            cnBackupDB.Open()
             rsBk = New ADODB.Recordset
             rsBk.CursorType = CursorTypeEnum.adOpenDynamic
             rsBk.LockType = LockTypeEnum.adLockOptimistic
 
             strSQL = "SELECT * FROM BackupSet WHERE SetNameID = " & BackupSetID & " AND FilePath = 'WILDCARDS'"
-            rsBk.Open(strSQL, Cnobk, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic)
-            If bVoid = True Then
+            rsBk.Open(strSQL, cnBackupDB, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic)
+            If bNoExclusions = True Then
                 Do Until rsBk.EOF
                     If TypeOfWildCard(rsBk.Fields("FileName").Value) = 2 Then
                         rsBk.Delete(AffectEnum.adAffectCurrent)

@@ -346,7 +346,7 @@ Public Class frmEncryption
     End Function
 
     Private Sub SaveBackupOptions()
-        Dim blah As Integer
+        Dim nAffected As Integer
         Dim strSQL As String = String.Empty
 
         ' -- In this block it is assumed that the user has clicked the
@@ -370,7 +370,7 @@ Public Class frmEncryption
             ' -- Update the schedule with the new option to try and decrypt --
             strSQL = "Update Schedule Set EncryptMethod=" & clsEscrow.EncryptMethod
             ' This applies to every Schedule row, not one schedule.
-            blah = RDAL.UpdateCommand(strSQL)
+            nAffected = RDAL.UpdateCommand(strSQL)
 
             ' -- Commit the changes --
             strSQL = "Update Preferences Set EncryptPW='" & DESBytesNew.EncryptStringNew(clsEscrow.EncryptPW).Replace("'", "''") & "',EncryptMethod=" & clsEscrow.EncryptMethod
@@ -379,7 +379,7 @@ Public Class frmEncryption
             '   the ASCII key to be 32 chars for aes-256, 24 chars for 192,
             '   or 16 chars for 128
             clsEscrow.EncryptPW = RemovePadString(clsEscrow.EncryptPW)
-            blah = RDAL.UpdateCommand(strSQL)
+            nAffected = RDAL.UpdateCommand(strSQL)
 
             ' The Preferences update has already run by this point. If a registry step throws, the
             ' save stays in the database, but the button remains in Apply mode.

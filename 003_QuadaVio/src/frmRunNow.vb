@@ -107,8 +107,7 @@ Public Class frmRunNow
     Private Sub StartBackupNow()
         ' The set name is appended without quotes. For example, set Daily gives the arguments
         ' "runSIM Daily".
-        Dim mystr As String = "runSIM " & lstBSname.Text
-        Process.Start(clsProperty.AppFolder & "\rbclient.exe", mystr)
+        Process.Start(clsProperty.AppFolder & "\rbclient.exe", "runSIM " & lstBSname.Text)
     End Sub
 
     Public Function GetLanguageValues(ByVal FilePath As String, ByVal Section As String, ByVal Key As String, ByVal DefaultValue As String) As String

@@ -29,15 +29,15 @@ Public Class frmSQLServerLogin
         clsProperty.LanguagePath = Application.StartupPath & "\Culture\" & clsProperty.Language & "\" & clsProperty.Language & ".ini"
         strLangPath = clsProperty.LanguagePath
         Dim sName As String
-        Dim computer As rbInstances.Instances
+        Dim sqlInstances As rbInstances.Instances
         Dim settingsKey As RegistryKey
-        computer = New rbInstances.Instances
-        Dim case1 As String() = computer.GetInstances()
+        sqlInstances = New rbInstances.Instances
+        Dim instanceNames As String() = sqlInstances.GetInstances()
         cmbInstances.Items.Clear()
         ' The first instance found is preselected. A saved instance name below replaces this
         ' choice.
-        If case1.Length > 0 Then
-            For Each sName In case1
+        If instanceNames.Length > 0 Then
+            For Each sName In instanceNames
                 cmbInstances.Items.Add(sName)
             Next
             cmbInstances.SelectedIndex = 0
