@@ -265,7 +265,7 @@ Public Class modDB
     ''' audit update, 3 patch lookup, 4 patch insert.
     ''' </summary>
     Public Function AppendCatalog(ByVal sfn As String, ByVal sStoreFN As String, ByVal sSubFolder As String, ByVal modDate As Date, Optional ByVal strPlugname As String = "", Optional ByVal strDepFolder As String = "", Optional ByVal strBackupStamp As String = "", Optional ByVal sBasePatch As String = "", Optional ByVal lngPatchCount As Long = 0, Optional ByVal lngBaseRes As Long = 0, Optional ByVal lngPatchResult As Long = 0, Optional ByVal sPatchName As String = "", Optional ByVal strFullPFolder As String = "Full") As Boolean
-        Dim lngResult As Integer = 0
+        Dim lngPhase As Integer = 0
         Dim cmd As ADODB.Command
         Dim IFL As FileInfo
         Dim lngID As Integer
@@ -277,14 +277,14 @@ Public Class modDB
             IFL = New FileInfo(sfn)
             ' sfn must exist; reading Length throws for a missing file, before any row is written.
             lFileSize = IFL.Length
-            lngResult = 1
+            lngPhase = 1
             If bDBOpen = False Then OpenDB()
             cmd = New ADODB.Command
             rsID = New ADODB.Recordset
             rs = New ADODB.Recordset
             sQuery = "SELECT * FROM Catalog"
             'insert record into the file catalog
-            rs.Open(sQuery, db, 3, 3)
+            rs.Open(sQuery, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockOptimistic)
             rs.AddNew()
             With rs
                 .Fields("DateStamp").Value = Now
@@ -337,7 +337,7 @@ Public Class modDB
                 'add the record
                 .Update()
             End With
-            lngResult = 2
+            lngPhase = 2
             ' Single quotes in the extension are doubled to keep the SQL literal intact. The
             ' counts come from FilesSelected and BytesSelected as set by the caller. If no audit
             ' row matches, nothing is updated and no error is raised.
@@ -345,7 +345,7 @@ Public Class modDB
             'then update the backup Audit file
             db.Execute(sQuery)
             AppendCatalog = True
-            lngResult = 3
+            lngPhase = 3
             'update patch file if this file is patched
             If lngPatchResult <> 0 Then
                 ' Long paths are keyed in Patch by their first 250 characters, so long paths that
@@ -356,7 +356,7 @@ Public Class modDB
                     strPath = sfn
                 End If
                 sQuery = "SELECT * FROM Patch WHERE (Patch.Filename = '" & Replace(strPath, "'", "''") & "' AND Patch.SetNameID = " & lngSetID & ")"
-                rsID.Open(sQuery, db, 3, 3)
+                rsID.Open(sQuery, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockOptimistic)
                 If rsID.RecordCount > 0 Then
                     ' update the patch record
                     If lngPatchCount = 0 Then
@@ -368,7 +368,7 @@ Public Class modDB
                     End If
                     rsID.Update()
                 Else
-                    lngResult = 4
+                    lngPhase = 4
                     lngID = 0
                     ' The second value, CatalogID, is always 0.
                     sQuery = "INSERT INTO Patch (SetNameID, CatalogID, FileName, BasePatchName, PatchCount, PatchStatus) Values (" & lngSetID & "," & lngID & ",'" & Replace(strPath, "'", "''") & "','" & Replace(sBasePatch, "'", "''") & "'," & lngPatchCount & "," & lngBaseRes & ")"
@@ -377,7 +377,7 @@ Public Class modDB
             End If
             AppendCatalog = True
         Catch ex As Exception
-            strLastErrMsg = ex.Message + " in AppendCatalog() Phase: " + Str(lngResult)
+            strLastErrMsg = ex.Message + " in AppendCatalog() Phase: " + Str(lngPhase)
             WriteLog(strLastErrMsg)
             AppendCatalog = False
         End Try
@@ -394,7 +394,7 @@ Public Class modDB
             Dim sQuery As String
             sQuery = "SELECT * FROM LongPaths WHERE ((LongPaths.LongPath) = '" & Replace(strPath, "'", "''") & "')"
             If bDBOpen = False Then OpenDB()
-            rs.Open(sQuery, db, 3, 3)
+            rs.Open(sQuery, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockOptimistic)
             If rs.EOF Then
                 rs.AddNew
                 rs.Fields("LongPath").Value = strPath
@@ -409,7 +409,7 @@ Public Class modDB
             If AddNew Then
                 sQuery = "SELECT * FROM LongPaths WHERE ((LongPaths.LongPath) = '" & Replace(strPath, "'", "''") & "')"
                 If bDBOpen = False Then OpenDB()
-                rs.Open(sQuery, db, 3, 3)
+                rs.Open(sQuery, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockOptimistic)
                 SaveLongPath = rs.Fields("PathID").Value
                 rs.Close()
             End If
@@ -442,7 +442,7 @@ DoRetry:
             strSQL = "Select PrepSize, PrepResult, Status, EncryptMethod, ModifiedDate from Catalog WHERE ((Catalog.StoreName) = '" & Replace(sFN, "'", "''") & "')"
             db1.ConnectionString = connstring
             db1.Open()
-            rs.Open(strSQL, db1, 3, 3)
+            rs.Open(strSQL, db1, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockOptimistic)
 
             ' Only the first matching row is updated.
             If rs.RecordCount > 0 Then
@@ -498,7 +498,7 @@ DoRetry:
             sSQL = "SELECT * FROM BackupAuditLog"
             db1.ConnectionString = connstring
             db1.Open()
-            rs.Open(sSQL, db1, 3, 3)
+            rs.Open(sSQL, db1, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockOptimistic)
             With rs
                 .AddNew()
                 .Fields("DateStamp").Value = Now
@@ -606,7 +606,7 @@ DoRetry:
             sQuery = "SELECT ID, FilePath, FileName, FileExt, Type FROM Backupset WHERE Type = 2 AND Status = 1 AND SetNameID = " & lngSetID & " ORDER BY FilePath, FileName, FileExt"
             ' get a recordset with the records with the folder selected
             If bDBOpen = False Then OpenDB()
-            rsFilters.Open(sQuery, db, 3, 3)
+            rsFilters.Open(sQuery, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockOptimistic)
             If rsFilters.RecordCount > 0 Then
                 rsFilters.MoveFirst()
                 While Not rsFilters.EOF
@@ -637,7 +637,7 @@ DoRetry:
             sQuery = "SELECT CatalogID, BasePatchName, PatchCount FROM Patch WHERE FileName = '" + Replace(filename, "'", "''") + "' AND SetNameID = " & lngSetID & " AND CatalogID>0;"
             'search for record with the same name and source set
             If bDBOpen = False Then OpenDB()
-            rsPatch.Open(sQuery, db, 3, 3)
+            rsPatch.Open(sQuery, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockOptimistic)
             'found a record return the base patch name
             If rsPatch.RecordCount > 0 Then
                 PatchObj.RecordExists = True
@@ -695,15 +695,15 @@ DoRetry:
         Dim strSubFolder2 As String = ""
         Dim iFInd1, iFInd2 As New Integer
         iFInd1 = 0
-        Dim strLNSerial, strEFName, strPath As String
+        Dim strRelPath, strEFName, strPath As String
         ' Binary compare: the folder must match case exactly, and every occurrence is removed, not
         ' only the leading one.
-        strLNSerial = Replace(sfile, AppendBS(strExchTempFolder), "", , , CompareMethod.Binary)
-        If strLNSerial <> "" Then
+        strRelPath = Replace(sfile, AppendBS(strExchTempFolder), "", , , CompareMethod.Binary)
+        If strRelPath <> "" Then
             'locate the second BS
-            iFInd2 = InStr(iFInd1 + 1, strLNSerial, "\")
+            iFInd2 = InStr(iFInd1 + 1, strRelPath, "\")
             Do While iFInd2 <> 0
-                strEFName = Mid(strLNSerial, iFInd1 + 1, iFInd2 - iFInd1 - 1)
+                strEFName = Mid(strRelPath, iFInd1 + 1, iFInd2 - iFInd1 - 1)
                 iFInd1 = iFInd2
                 If strEFName = "MailBoxes" Or strEFName = "Address Lists" Or strEFName = "Public Folders" Then
                     strSubFolder2 = strEFName
@@ -713,7 +713,7 @@ DoRetry:
                 End If
 
                 'find the second backslash
-                iFInd2 = InStr(iFInd1 + 1, strLNSerial, "\")
+                iFInd2 = InStr(iFInd1 + 1, strRelPath, "\")
             Loop
         End If
 L0:
