@@ -543,14 +543,14 @@ PROC_ERR:
                                         ' so an exclude from an earlier matching entry stays,
                                         ' while include and clear can be overwritten by later
                                         ' entries.
-                                        If fileTypes.FileTypeStatus = 2 Then
+                                        If fileTypes.FileTypeStatus = FileTypeStatus.Exclude Then
                                             currChildNode.OverlayIconIndex = includeIconIndex
-                                        ElseIf fileTypes.FileTypeStatus = 1 Then
+                                        ElseIf fileTypes.FileTypeStatus = FileTypeStatus.Include Then
                                             currChildNode.OverlayIconIndex = excludeIconIndex
                                         ElseIf fileTypes.FileTypeStatus = 3 Then
                                             currChildNode.OverlayIconIndex = 0
                                         End If
-                                        If fileTypes.FileTypeStatus = 2 Then
+                                        If fileTypes.FileTypeStatus = FileTypeStatus.Exclude Then
                                             currChildNode.Bold = True
                                             boldParent(currChildNode, True)
                                         Else
@@ -603,15 +603,15 @@ PROC_ERR:
                         For Each fileTypes In arrFileTypes1
                             If tempExt.ToUpper = fileTypes.FileTypeExt.ToUpper Then
                                 If CType(currChildNode.OverlayIconIndex, Integer) <> excludeIconIndex Then
-                                    If fileTypes.FileTypeStatus = 2 Then
+                                    If fileTypes.FileTypeStatus = FileTypeStatus.Exclude Then
                                         currChildNode.OverlayIconIndex = includeIconIndex
-                                    ElseIf fileTypes.FileTypeStatus = 1 Then
+                                    ElseIf fileTypes.FileTypeStatus = FileTypeStatus.Include Then
                                         currChildNode.OverlayIconIndex = excludeIconIndex
                                     ElseIf fileTypes.FileTypeStatus = 3 Then
                                         currChildNode.OverlayIconIndex = 0
                                     End If
 
-                                    If fileTypes.FileTypeStatus = 2 Then
+                                    If fileTypes.FileTypeStatus = FileTypeStatus.Exclude Then
                                         currChildNode.Bold = True
                                         boldParent(currChildNode, True)
                                     Else
