@@ -13,7 +13,7 @@ Public Class vmwaretasks
     Public strLogFile As String = System.AppDomain.CurrentDomain.BaseDirectory
     Private dt As Object = New DataTable
     Private objDT As New DataTable
-    Private Coleccion() As String
+    Private arrMachines() As String
     Private strVMStatus As String = "Ready"
     Private strVMError As String = ""
     Private intVMProgress As Integer = 0
@@ -81,19 +81,19 @@ Public Class vmwaretasks
             virtualHost.Disconnect()
             ' With no running machines this makes an empty array. If an exception is caught, the
             ' array from the previous call is returned, or Nothing before any call has succeeded.
-            ReDim Coleccion(dt.Rows.Count - 1)
+            ReDim arrMachines(dt.Rows.Count - 1)
             If Not dt Is Nothing And dt.Rows.Count > 0 Then
                 ' The x + 1 offset still fills indexes 0 to Count - 1, e.g. 3 rows give x = -1, 0,
                 ' 1 and fill 0, 1, 2.
                 For x As Integer = -1 To (dt.Rows.Count - 2)
-                    Coleccion(x + 1) = dt.Rows(x + 1).ItemArray(1).ToString
+                    arrMachines(x + 1) = dt.Rows(x + 1).ItemArray(1).ToString
                 Next
             End If
         Catch x As Exception
             strLastErrMsg = x.Message & " in GetRunningVirtualMachines()"
             WriteLog(strLastErrMsg)
         End Try
-        Return Coleccion
+        Return arrMachines
     End Function
     ''' <summary>
     ''' This only takes a snapshot on a host connection of its own. No clone is made.
@@ -155,7 +155,7 @@ Public Class vmwaretasks
         Dim dtReturn As New DataTable()
         Dim oPropertyInfo() As PropertyInfo = Nothing
         If varlist Is Nothing Then Return dtReturn
-        Dim rpast As DataRow = Nothing
+        Dim newRow As DataRow = Nothing
         For Each rec As T In varlist
             If oPropertyInfo Is Nothing Then
                 ' Columns come from the runtime type of the first element. An empty or Nothing
@@ -171,11 +171,11 @@ Public Class vmwaretasks
                     dtReturn.Columns.Add(New DataColumn(pi.Name, ColType))
                 Next
             End If
-            rpast = dtReturn.NewRow()
+            newRow = dtReturn.NewRow()
             For Each pi As PropertyInfo In oPropertyInfo
-                rpast(pi.Name) = If(pi.GetValue(rec, Nothing) Is Nothing, DBNull.Value, pi.GetValue(rec, Nothing))
+                newRow(pi.Name) = If(pi.GetValue(rec, Nothing) Is Nothing, DBNull.Value, pi.GetValue(rec, Nothing))
             Next
-            dtReturn.Rows.Add(rpast)
+            dtReturn.Rows.Add(newRow)
         Next
         Return dtReturn
     End Function
@@ -465,17 +465,17 @@ Public Class vmwaretasks
                 i += 1
             Next
             virtualHost.Disconnect()
-            ReDim Coleccion(dt.Rows.Count - 1)
+            ReDim arrMachines(dt.Rows.Count - 1)
             If Not dt Is Nothing And dt.Rows.Count > 0 Then
                 For x As Integer = -1 To (dt.Rows.Count - 2)
-                    Coleccion(x + 1) = dt.Rows(x + 1).ItemArray(1).ToString
+                    arrMachines(x + 1) = dt.Rows(x + 1).ItemArray(1).ToString
                 Next
             End If
         Catch x As Exception
             strLastErrMsg = x.Message & " in GetRunningVirtualMachinesDisplayName()"
             WriteLog(strLastErrMsg)
         End Try
-        Return Coleccion
+        Return arrMachines
     End Function
     Public Function GeneratePath(ByVal VMTempPath As String) As String
         GeneratePath = ""
