@@ -14,7 +14,7 @@ Public Class DBModule
         ' interrupts the database call.
         On Error Resume Next
         Dim strModuleLogFile As String = AppendBS(My.Application.Info.DirectoryPath) & "DBModule.log"
-        Dim sLinetest As String
+        Dim sLogLine As String
         Dim strInsFileNo As String
 
 
@@ -28,9 +28,9 @@ Public Class DBModule
 
 
         ' Each line is date, tab, time, tab, ":", tab, then the message.
-        sLinetest = (Today & vbTab & TimeOfDay & vbTab & ":" & vbTab) + sLine
+        sLogLine = (Today & vbTab & TimeOfDay & vbTab & ":" & vbTab) + sLine
 
-        PrintLine(strInsFileNo, sLinetest)
+        PrintLine(strInsFileNo, sLogLine)
 
 
         FileClose(strInsFileNo)
