@@ -9,25 +9,25 @@ Public Class SQLConn
     ''' changes only on success.
     ''' </summary>
     Public Shared Function GetSQLDatabaseName() As String()
-        Dim ds As RBackupDAL.DataAccess
+        Dim dal As RBackupDAL.DataAccess
         Dim dr As IDataReader
         Dim strdb() As String = Nothing
-        ds = New RBackupDAL.DataAccess
+        dal = New RBackupDAL.DataAccess
         dr = Nothing
-        Dim intDealercnt As Integer = 0
+        Dim intDBCount As Integer = 0
         Try
-            ds.Provider = RBackupDAL.EnumProviders.SQL
+            dal.Provider = RBackupDAL.EnumProviders.SQL
             ' A non-empty SQLUserName selects SQL login. Otherwise Windows authentication is used.
             If SQLUserName <> "" Then
-                ds.ConnectionString = "Data Source=" & SQLInstanceName & ";Initial Catalog=Master;User ID=" & SQLUserName & ";Password=" & SQLPassword
+                dal.ConnectionString = "Data Source=" & SQLInstanceName & ";Initial Catalog=Master;User ID=" & SQLUserName & ";Password=" & SQLPassword
             Else
-                ds.ConnectionString = "Data Source=" & SQLInstanceName & ";Initial Catalog=Master;Integrated Security=SSPI"
+                dal.ConnectionString = "Data Source=" & SQLInstanceName & ";Initial Catalog=Master;Integrated Security=SSPI"
             End If
-            dr = ds.GetReader("SELECT Name FROM SYSDATABASES Where Name <> 'tempdb' AND Name <> 'master' AND Name <> 'model' AND Name <> 'RBBACKUP' AND Name <> 'msdb' order by Name")
+            dr = dal.GetReader("SELECT Name FROM SYSDATABASES Where Name <> 'tempdb' AND Name <> 'master' AND Name <> 'model' AND Name <> 'RBBACKUP' AND Name <> 'msdb' order by Name")
             Do While dr.Read()
-                ReDim Preserve strdb(intDealercnt)
-                strdb(intDealercnt) = dr("Name")
-                intDealercnt = intDealercnt + 1
+                ReDim Preserve strdb(intDBCount)
+                strdb(intDBCount) = dr("Name")
+                intDBCount = intDBCount + 1
             Loop
             dr.Close()
             SQLDB = strdb

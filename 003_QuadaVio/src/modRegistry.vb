@@ -90,7 +90,7 @@ Module modRegistry
 
         ' sDefault is the result unless both queries below succeed.
         Get64LocalMachineRegSetting = sDefault
-        ret = RegOpenKeyEx(HKEY_LOCAL_MACHINE, Key, 0, 983359, hKey)
+        ret = RegOpenKeyEx(HKEY_LOCAL_MACHINE, Key, 0, KEY_ALL_ACCESS Or KEY_WOW64_64KEY, hKey)
         If ret = 0 Then
             sValue = 1
             ' This first call only learns the data size; the second call fills a buffer of that
