@@ -587,9 +587,9 @@ Partial Public Class frmBackup
     End Function
 
     ''' <summary>
-    ''' Weekday colours are always reset; the week-of-month boxes only when gflag is True.
+    ''' Weekday colours are always reset; the week-of-month boxes only when bResetWeeks is True.
     ''' </summary>
-    Private Sub IsNormal(ByVal gflag As Boolean)
+    Private Sub IsNormal(ByVal bResetWeeks As Boolean)
         Me.chkSunday.ForeColor = Color.Black
         Me.chkMonday.ForeColor = Color.Black
         Me.chkTuesday.ForeColor = Color.Black
@@ -597,7 +597,7 @@ Partial Public Class frmBackup
         Me.chkThursday.ForeColor = Color.Black
         Me.chkFriday.ForeColor = Color.Black
         Me.chkSaturday.ForeColor = Color.Black
-        If gflag = True Then
+        If bResetWeeks = True Then
             Me.chkFirst.ForeColor = Color.Black
             Me.chkSecond.ForeColor = Color.Black
             Me.chkThird.ForeColor = Color.Black

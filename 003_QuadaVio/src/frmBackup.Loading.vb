@@ -193,7 +193,7 @@ Partial Public Class frmBackup
             FolderViewSetup()
             CreateDtCleared()
 
-            Dim vers As RegistryKey = Nothing
+            Dim settingsKey As RegistryKey = Nothing
             If is64BitOperatingSystem() Then
                 clsProperty.Is64BitOS = True
             Else
@@ -201,10 +201,10 @@ Partial Public Class frmBackup
             End If
             ' The key is opened with write access. If it is absent or cannot be opened, the
             ' exception is caught below and EditBackupSet is skipped.
-            vers = Registry.LocalMachine.OpenSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Settings", True)
+            settingsKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Settings", True)
             ' A missing value defaults to 10000. A non-numeric value makes Convert.ToInt32 throw,
             ' which also skips EditBackupSet.
-            iToolTipDuration = Convert.ToInt32(vers.GetValue("TooltipDuration", "10000"))
+            iToolTipDuration = Convert.ToInt32(settingsKey.GetValue("TooltipDuration", "10000"))
             EditBackupSet()
         Catch ex As Exception
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in Init2() method :: " & ex.Message.ToString)
@@ -354,12 +354,12 @@ Partial Public Class frmBackup
 
                 recSet.Open(strSql, ADOCn, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                 Dim adoBackupSetDataAdapter As OleDb.OleDbDataAdapter = New OleDb.OleDbDataAdapter
-                Dim oraBackupSetDataSet As DataSet = New DataSet
-                adoBackupSetDataAdapter.Fill(oraBackupSetDataSet, recSet, "BackupSet")
+                Dim backupSetDataSet As DataSet = New DataSet
+                adoBackupSetDataAdapter.Fill(backupSetDataSet, recSet, "BackupSet")
 
                 ' No matching row means the default entry is missing, so it is inserted with the
                 ' same SetNameID, FileName and FilePath the query filters on.
-                If (oraBackupSetDataSet.Tables(0).Rows.Count < 1) Then
+                If (backupSetDataSet.Tables(0).Rows.Count < 1) Then
                     recSet.Open(strSql, ADOCn, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                     recSet.AddNew()
                     recSet.Fields("SetNameID").Value = 1

@@ -117,7 +117,7 @@ Partial Public Class frmBackup
     ''' frmClient.
     ''' </summary>
     Private Sub btnFinish_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        Dim StrHeader As String
+        Dim strSavedMsg As String
         Dim sProcName As String = "QuadaVio.btnFinish_Click"
         ' Any error from here on is logged and ends the method through ExitProc. Steps already
         ' done, such as SaveSet, stay saved, while later ones, such as the file types or plugins,
@@ -211,11 +211,11 @@ Partial Public Class frmBackup
         ' Create mode reports "Saved", edit mode "Updated"; both name the set held in
         ' BSlastselected.
         If rbCreateBackupSet.Checked = True Then
-            StrHeader = GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "BackupSet", "Backup Set") & ": " & BSlastselected & " " & GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "SavedMsg", "Saved Successfully")
+            strSavedMsg = GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "BackupSet", "Backup Set") & ": " & BSlastselected & " " & GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "SavedMsg", "Saved Successfully")
         Else
-            StrHeader = GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "BackupSet", "Backup Set") & ": " & BSlastselected & " " & GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "UpdatedMsg", "Updated Successfully")
+            strSavedMsg = GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "BackupSet", "Backup Set") & ": " & BSlastselected & " " & GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "UpdatedMsg", "Updated Successfully")
         End If
-        MsgBox(StrHeader, MsgBoxStyle.OkOnly, GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "SaveSet", "Save Set"))
+        MsgBox(strSavedMsg, MsgBoxStyle.OkOnly, GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "SaveSet", "Save Set"))
         cCrypto = Nothing
 
         ' The client form is shown before this form is disposed, so nothing after Dispose may
