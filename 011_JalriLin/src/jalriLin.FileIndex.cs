@@ -21,20 +21,20 @@ namespace JalriLin
 
         private void AddColumnToDB()
         {
-            int num = 0;
+            int deleteColumnCount = 0;
             Manager.WriteLog("Calling - AddColumnToDB()...", 3);
             if (Manager.DBType == 0)
             {
                 try
                 {
-                    OleDbCommand command = new OleDbCommand();
+                    OleDbCommand alterCommand = new OleDbCommand();
                     if (this.oleDB.State != ConnectionState.Open)
                     {
                         this.oleDB.Open();
                     }
-                    using (OleDbCommand command2 = new OleDbCommand("select * from [Catalog]", this.oleDB))
+                    using (OleDbCommand schemaCommand = new OleDbCommand("select * from [Catalog]", this.oleDB))
                     {
-                        using (OleDbDataReader reader = command2.ExecuteReader(CommandBehavior.SchemaOnly))
+                        using (OleDbDataReader reader = schemaCommand.ExecuteReader(CommandBehavior.SchemaOnly))
                         {
                             // A schema-only read returns the column list of [Catalog] without
                             // reading any rows.
@@ -50,7 +50,7 @@ namespace JalriLin
                                         // TABLE is then attempted.
                                         if (row[column].ToString() == "Delete")
                                         {
-                                            num++;
+                                            deleteColumnCount++;
                                         }
                                     }
                                 }
@@ -59,18 +59,18 @@ namespace JalriLin
                     }
                     // The column is added only when it is missing, so repeated calls leave an
                     // existing column unchanged.
-                    if (num == 0)
+                    if (deleteColumnCount == 0)
                     {
                         // Access needs ADD COLUMN, while the SQL Server branch below uses plain
                         // ADD. Both add a nullable BIT flag.
                         string cmdText = "ALTER TABLE [Catalog] ADD COLUMN [Delete] BIT";
-                        command.Connection = this.oleDB;
+                        alterCommand.Connection = this.oleDB;
                         if (this.oleDB.State != ConnectionState.Open)
                         {
                             this.oleDB.Open();
                         }
-                        command.CommandText = cmdText;
-                        command.ExecuteNonQuery();
+                        alterCommand.CommandText = cmdText;
+                        alterCommand.ExecuteNonQuery();
                     }
                     return;
                 }
@@ -82,46 +82,46 @@ namespace JalriLin
             }
             try
             {
-                SqlCommand command3 = new SqlCommand();
+                SqlCommand alterCommand = new SqlCommand();
                 if (this.sqlConn.State != ConnectionState.Open)
                 {
                     this.sqlConn.Open();
                 }
-                using (SqlCommand command4 = new SqlCommand("select * from [Catalog]", this.sqlConn))
+                using (SqlCommand schemaCommand = new SqlCommand("select * from [Catalog]", this.sqlConn))
                 {
-                    using (SqlDataReader reader2 = command4.ExecuteReader(CommandBehavior.SchemaOnly))
+                    using (SqlDataReader reader = schemaCommand.ExecuteReader(CommandBehavior.SchemaOnly))
                     {
-                        DataTable table2 = reader2.GetSchemaTable();
-                        foreach (DataRow row2 in table2.Rows)
+                        DataTable schemaTable = reader.GetSchemaTable();
+                        foreach (DataRow row in schemaTable.Rows)
                         {
-                            foreach (DataColumn column2 in table2.Columns)
+                            foreach (DataColumn column in schemaTable.Columns)
                             {
-                                if (column2.ColumnName == "ColumnName")
+                                if (column.ColumnName == "ColumnName")
                                 {
-                                    if (row2[column2].ToString() == "Delete")
+                                    if (row[column].ToString() == "Delete")
                                     {
-                                        num++;
+                                        deleteColumnCount++;
                                     }
                                 }
                             }
                         }
                     }
                 }
-                if (num == 0)
+                if (deleteColumnCount == 0)
                 {
-                    string text2 = "ALTER TABLE [Catalog] ADD [Delete] BIT";
-                    command3.Connection = this.sqlConn;
+                    string cmdText = "ALTER TABLE [Catalog] ADD [Delete] BIT";
+                    alterCommand.Connection = this.sqlConn;
                     if (this.sqlConn.State != ConnectionState.Open)
                     {
                         this.sqlConn.Open();
                     }
-                    command3.CommandText = text2;
-                    command3.ExecuteNonQuery();
+                    alterCommand.CommandText = cmdText;
+                    alterCommand.ExecuteNonQuery();
                 }
             }
-            catch (Exception exception2)
+            catch (Exception exception)
             {
-                Manager.WriteLog("ERROR in AddColumnToDB() - " + exception2.Message.ToString());
+                Manager.WriteLog("ERROR in AddColumnToDB() - " + exception.Message.ToString());
             }
         }
 
@@ -147,12 +147,12 @@ namespace JalriLin
 
         private void update_FileIndex()
         {
-            string str;
-            DataTable table = new DataTable();
-            string text1 = "";
-            string text2 = "";
-            int num = 0;
-            int num2 = 0;
+            string updateQuery;
+            DataTable catalogTable = new DataTable();
+            string selectQuery = "";
+            string fileName = "";
+            int catalogID = 0;
+            int fileIndex = 0;
             Manager.WriteLog("Calling - update_FileIndex()...", 3);
             try
             {
@@ -160,7 +160,7 @@ namespace JalriLin
                 {
                     // In Access, + propagates Null, so a missing folder or file part in
                     // LongPaths256 falls back to the catalog's own Filename.
-                    text1 =
+                    selectQuery =
                         "SELECT C.[ID], IIf(IsNull(L.[SourceFolder] + '\\' + L.[SourceFile]), C.[Filename], L.[SourceFolder] + '\\' + L.[SourceFile]) AS [Filename] " +
                         "From SetNames INNER JOIN (LongPaths256 L RIGHT JOIN [Catalog] C ON L.LPathID = C.LPathID) ON SetNames.ID = C.SetNameID " +
                         "Where C.FileIndex = 0 OR C.FileIndex Is Null ";
@@ -169,41 +169,41 @@ namespace JalriLin
                 {
                     // The long path is used only when the extension and set also match the catalog
                     // row. Otherwise the catalog's own Filename is used.
-                    text1 =
+                    selectQuery =
                         "Select Catalog.[ID], CASE WHEN Catalog.LPathID > 0 AND Catalog.Extension = L.Extension " +
                         "AND Catalog.SetNameID = L.SetNameID THEN (L.SourceFolder + '\\' + L.SourceFile) ELSE Catalog.Filename END AS [FileName] " +
                         "From SetNames INNER JOIN (LongPaths256 L RIGHT JOIN [Catalog] ON L.LPathID = Catalog.LPathID) ON SetNames.ID = Catalog.SetNameID " +
                         "Where Catalog.FileIndex = 0 OR Catalog.FileIndex Is Null ";
                 }
-                table = this.get_Data(text1);
-                if ((table != null) && (table.Rows.Count > 0))
+                catalogTable = this.get_Data(selectQuery);
+                if ((catalogTable != null) && (catalogTable.Rows.Count > 0))
                 {
-                    for (int i = 0; i < table.Rows.Count; i++)
+                    for (int i = 0; i < catalogTable.Rows.Count; i++)
                     {
-                        text2 = "";
-                        num = 0;
-                        num2 = 0;
+                        fileName = "";
+                        catalogID = 0;
+                        fileIndex = 0;
                         // Each row has its own try, so one bad row is logged and the remaining
                         // rows are still updated.
                         try
                         {
-                            text2 = Convert.ToString(table.Rows[i]["FileName"]);
-                            if (!string.IsNullOrEmpty(text2))
+                            fileName = Convert.ToString(catalogTable.Rows[i]["FileName"]);
+                            if (!string.IsNullOrEmpty(fileName))
                             {
-                                if (text2.Contains(@"\"))
+                                if (fileName.Contains(@"\"))
                                 {
                                     // FileIndex is the 0-based position of the last backslash, so
                                     // the file name starts at FileIndex + 1. For 'C:\dir\a.txt' it
                                     // is 6.
-                                    num2 = text2.LastIndexOf(@"\");
+                                    fileIndex = fileName.LastIndexOf(@"\");
                                 }
-                                num = Convert.ToInt32(table.Rows[i]["ID"] == DBNull.Value ? 0 : Convert.ToInt32(table.Rows[i]["ID"]));
+                                catalogID = Convert.ToInt32(catalogTable.Rows[i]["ID"] == DBNull.Value ? 0 : Convert.ToInt32(catalogTable.Rows[i]["ID"]));
                                 // A name with no backslash, or with one only at position 0, is
                                 // left at 0 and is selected again on the next run.
-                                if ((num > 0) && (num2 > 0))
+                                if ((catalogID > 0) && (fileIndex > 0))
                                 {
-                                    str = "UPDATE [CATALOG] SET FileIndex = " + num2 + " WHERE [ID] = " + num;
-                                    this.set_Data(str);
+                                    updateQuery = "UPDATE [CATALOG] SET FileIndex = " + fileIndex + " WHERE [ID] = " + catalogID;
+                                    this.set_Data(updateQuery);
                                 }
                             }
                         }
@@ -214,9 +214,9 @@ namespace JalriLin
                     }
                 }
             }
-            catch (Exception exception2)
+            catch (Exception exception)
             {
-                Manager.WriteLog("Excp(add_FileIndex) - " + exception2.Message.ToString(), 0);
+                Manager.WriteLog("Excp(add_FileIndex) - " + exception.Message.ToString(), 0);
             }
         }
 
@@ -247,7 +247,7 @@ namespace JalriLin
             try
             {
                 Stopwatch sw = new Stopwatch();
-                DataSet set = new DataSet();
+                DataSet catalogSet = new DataSet();
                 sw.Start();
                 // Works in batches of up to 200000 rows, starting after the ID stored in
                 // lngFileIndexCatID.
@@ -264,48 +264,48 @@ namespace JalriLin
                 Manager.WriteLog("Phase - 1 - " + lngFileIndexCatID);
                 try
                 {
-                    adap.Fill(set, "Catlog");
+                    adap.Fill(catalogSet, "Catlog");
                 }
                 catch (Exception exc)
                 {
                     throw exc;
                 }
                 Manager.WriteLog("Phase - 2");
-                string text1 = "";
-                int num = 0;
-                if ((set != null) && (set.Tables[0].Rows.Count > 0))
+                string fileName = "";
+                int fileIndex = 0;
+                if ((catalogSet != null) && (catalogSet.Tables[0].Rows.Count > 0))
                 {
                     int i = 0;
                     while (true)
                     {
-                        if (i >= set.Tables[0].Rows.Count)
+                        if (i >= catalogSet.Tables[0].Rows.Count)
                         {
                             Manager.WriteLog("Phase - 3");
                             // The command builder derives the UPDATE from the select, which
                             // includes ID as the row key. Only rows changed in the loop below are
                             // written back.
-                            OleDbCommandBuilder oleDB = new OleDbCommandBuilder(adap);
-                            oleDB.QuotePrefix = " [";
-                            oleDB.QuoteSuffix = "] ";
-                            adap.UpdateCommand = oleDB.GetUpdateCommand();
-                            adap.Update(set, "Catlog");
+                            OleDbCommandBuilder commandBuilder = new OleDbCommandBuilder(adap);
+                            commandBuilder.QuotePrefix = " [";
+                            commandBuilder.QuoteSuffix = "] ";
+                            adap.UpdateCommand = commandBuilder.GetUpdateCommand();
+                            adap.Update(catalogSet, "Catlog");
                             break;
                         }
-                        text1 = Convert.ToString(set.Tables[0].Rows[i]["FileName"]);
-                        if ((!string.IsNullOrEmpty(text1)) && text1.Contains("\\"))
+                        fileName = Convert.ToString(catalogSet.Tables[0].Rows[i]["FileName"]);
+                        if ((!string.IsNullOrEmpty(fileName)) && fileName.Contains("\\"))
                         {
                             try
                             {
                                 // The batch position moves forward only when the last row of the
                                 // batch has a path with a backslash.
-                                if (i == (set.Tables[0].Rows.Count - 1))
+                                if (i == (catalogSet.Tables[0].Rows.Count - 1))
                                 {
-                                    this.lngFileIndexCatID = Convert.ToInt32(set.Tables[0].Rows[i]["ID"]);
+                                    this.lngFileIndexCatID = Convert.ToInt32(catalogSet.Tables[0].Rows[i]["ID"]);
                                 }
-                                num = text1.LastIndexOf("\\");
+                                fileIndex = fileName.LastIndexOf("\\");
                                 // The string is converted to the FileIndex column's type by the
                                 // DataRow.
-                                set.Tables[0].Rows[i]["FileIndex"] = num.ToString();
+                                catalogSet.Tables[0].Rows[i]["FileIndex"] = fileIndex.ToString();
                             }
                             catch
                             {
