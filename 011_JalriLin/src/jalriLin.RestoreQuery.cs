@@ -35,7 +35,7 @@ namespace JalriLin
             string sTable;
             OleDbCommand oleDBCommand1 = new OleDbCommand();
             OleDbDataReader oleDBReader = null;
-            string sZSQL = null;		// I know - no better name !!!!
+            string sGetLatestSQL = null;
             string sExtraSQLQuery = null;
             string sAppend = " WHERE";
             string sMaskIndividual = null;
@@ -43,7 +43,7 @@ namespace JalriLin
             // Dates are written in en-US form so the literal always has month before day. For
             // example, 3 April 2021 becomes "4/3/2021 12:00:00 AM" whatever the machine's culture
             // is.
-            CultureInfo ci = new CultureInfo("en-US");  //-109
+            CultureInfo ci = new CultureInfo("en-US");
             Manager.WriteLog("If only Most recent Version is Checked or not" + bLatestOnly.ToString(), 3);
 
             if (sMask == "-1")
@@ -56,7 +56,7 @@ namespace JalriLin
                     // Deleted files are rows with [Delete] = -1, the true value of a Yes/No
                     // column, that also have Status 2. Status 2 is the same value every other
                     // restore query here requires.
-                    oleDBCommand1.CommandText = "SELECT * FROM [FullCatalog] WHERE [Delete]=-1 AND [Status] = 2";   //- 105
+                    oleDBCommand1.CommandText = "SELECT * FROM [FullCatalog] WHERE [Delete]=-1 AND [Status] = 2";
                     Manager.WriteLog("RestoreQuery -> QUERY(1) - " + oleDBCommand1.CommandText, 3);
                     // The connection is opened only when needed and is left open, because the
                     // returned reader still reads through it.
@@ -82,7 +82,7 @@ namespace JalriLin
                     // These stored queries are dropped before they are recreated, because CREATE
                     // PROC fails when the name already exists. A failed drop is only logged.
                     DeleteQuery("qryGetLatestBySet");
-                    DeleteQuery("qryGetLatest");//Added -150
+                    DeleteQuery("qryGetLatest");
                 }
                 catch (Exception e)
                 {
@@ -129,7 +129,7 @@ namespace JalriLin
                     }
 
                     // query to get based on Sets
-                    sZSQL = "CREATE PROC qryGetLatest AS SELECT FullCatalog.OrigName AS OrigName, Max(FullCatalog.DateStamp) AS DateStamp, Max(FullCatalog.ID) AS ID FROM FullCatalog ";
+                    sGetLatestSQL = "CREATE PROC qryGetLatest AS SELECT FullCatalog.OrigName AS OrigName, Max(FullCatalog.DateStamp) AS DateStamp, Max(FullCatalog.ID) AS ID FROM FullCatalog ";
                     // ***  Date Filter - will be default option if no Date has been entered
                     if (bAllDate == false)
                     {
@@ -139,9 +139,9 @@ namespace JalriLin
                             // Type 0 takes date literals wrapped in #...#, and type 1 takes them
                             // in quotes. Any other type adds no date condition at all.
                             if (intDBType == 0)
-                            { sZSQL = sZSQL + sAppend + " FullCatalog.DateStamp <= #" + dtFrom.ToString(ci) + "# "; }
+                            { sGetLatestSQL = sGetLatestSQL + sAppend + " FullCatalog.DateStamp <= #" + dtFrom.ToString(ci) + "# "; }
                             else if (intDBType == 1)
-                            { sZSQL = sZSQL + sAppend + " FullCatalog.DateStamp <= '" + dtFrom.ToString(ci) + "' "; }
+                            { sGetLatestSQL = sGetLatestSQL + sAppend + " FullCatalog.DateStamp <= '" + dtFrom.ToString(ci) + "' "; }
                             sAppend = " AND";
                         }
                         else
@@ -149,9 +149,9 @@ namespace JalriLin
                             if (dtFrom.ToString() != null)
                             {
                                 if (intDBType == 0)
-                                { sZSQL = sZSQL + sAppend + " FullCatalog.DateStamp >= #" + dtFrom.ToString(ci) + "# "; }
+                                { sGetLatestSQL = sGetLatestSQL + sAppend + " FullCatalog.DateStamp >= #" + dtFrom.ToString(ci) + "# "; }
                                 else if (intDBType == 1)
-                                { sZSQL = sZSQL + sAppend + " FullCatalog.DateStamp >= '" + dtFrom.ToString(ci) + "' "; }
+                                { sGetLatestSQL = sGetLatestSQL + sAppend + " FullCatalog.DateStamp >= '" + dtFrom.ToString(ci) + "' "; }
                                 sAppend = " AND";
                             }
                             if (sDateSearch == "Between Dates")
@@ -159,9 +159,9 @@ namespace JalriLin
                                 if (dtTo.ToString() != null)
                                 {
                                     if (intDBType == 0)
-                                    { sZSQL = sZSQL + sAppend + " FullCatalog.DateStamp <= #" + dtTo.ToString(ci) + "# "; }
+                                    { sGetLatestSQL = sGetLatestSQL + sAppend + " FullCatalog.DateStamp <= #" + dtTo.ToString(ci) + "# "; }
                                     else if (intDBType == 1)
-                                    { sZSQL = sZSQL + sAppend + " FullCatalog.DateStamp <= '" + dtTo.ToString(ci) + "' "; }
+                                    { sGetLatestSQL = sGetLatestSQL + sAppend + " FullCatalog.DateStamp <= '" + dtTo.ToString(ci) + "' "; }
                                 }
                             }
                             else if (sDateSearch == "On Date")
@@ -171,14 +171,14 @@ namespace JalriLin
                                 // 00:00 to 4/4 00:00 inclusive.
                                 dtTo = dtFrom.AddDays(1);
                                 if (intDBType == 0)
-                                { sZSQL = sZSQL + sAppend + " FullCatalog.DateStamp <= #" + dtTo.ToString(ci) + "# "; }
+                                { sGetLatestSQL = sGetLatestSQL + sAppend + " FullCatalog.DateStamp <= #" + dtTo.ToString(ci) + "# "; }
                                 else if (intDBType == 1)
-                                { sZSQL = sZSQL + sAppend + " FullCatalog.DateStamp <= '" + dtTo.ToString(ci) + "' "; }
+                                { sGetLatestSQL = sGetLatestSQL + sAppend + " FullCatalog.DateStamp <= '" + dtTo.ToString(ci) + "' "; }
                                 sAppend = " AND";
                             }
                         }
                     }
-                    if (sBackupLocation != null)						//B89580 - 105 - Filter Files based On BackupLocation
+                    if (sBackupLocation != null)						// Filter Files based On BackupLocation
                     {
                         if (intDBType == 0)
                         {
@@ -187,20 +187,20 @@ namespace JalriLin
                             // of "011" matches both Local and Cloud but not Server. Any other
                             // location text adds no condition.
                             if (sBackupLocation == "Local")
-                            {sZSQL = sZSQL + sAppend + " Mid(FullCatalog.BackupLocation,2,1)='1' ";}
+                            {sGetLatestSQL = sGetLatestSQL + sAppend + " Mid(FullCatalog.BackupLocation,2,1)='1' ";}
                             else if (sBackupLocation == "Cloud")
-                            { sZSQL = sZSQL + sAppend + " Mid(FullCatalog.BackupLocation,3,1)='1' ";}
+                            { sGetLatestSQL = sGetLatestSQL + sAppend + " Mid(FullCatalog.BackupLocation,3,1)='1' ";}
                             else if (sBackupLocation == "Server")
-                            {sZSQL = sZSQL + sAppend + " Mid(FullCatalog.BackupLocation,1,1)='1' ";}
+                            {sGetLatestSQL = sGetLatestSQL + sAppend + " Mid(FullCatalog.BackupLocation,1,1)='1' ";}
                         }
                         sAppend = " AND";
                     }
                     // Grouping by OrigName is what collapses every version of a file to one row.
-                    sZSQL = sZSQL + " GROUP BY FullCatalog.OrigName";		//M90129	- 105  - OrigName value was not fetched from Table
+                    sGetLatestSQL = sGetLatestSQL + " GROUP BY FullCatalog.OrigName";		// OrigName value was not fetched from Table
                     // store the command
                     try
                     {
-                        oleDBCommand1.CommandText = sZSQL;
+                        oleDBCommand1.CommandText = sGetLatestSQL;
                         Manager.WriteLog("RestoreQuery QUERY(4) - " + oleDBCommand1.CommandText, 3);
                         if (oleDBCommand1.Connection.State != ConnectionState.Open)
                         { oleDBCommand1.Connection.Open(); }
@@ -250,7 +250,7 @@ namespace JalriLin
                                         sSQL = sSQL + "AND FullCatalog.DateStamp <= #" + dtTo.ToString(ci) + "# ";
                                     }
                                 }
-                                if (sBackupLocation != null)						//B89580 - 105 - Filter Files based On BackupLocation
+                                if (sBackupLocation != null)						// Filter Files based On BackupLocation
                                 {
                                     if (intDBType == 0)
                                     {
@@ -265,7 +265,7 @@ namespace JalriLin
                             }
                             else 
                             {
-                                if (sBackupLocation != null)						//B89580 - 105 - Filter Files based On BackupLocation
+                                if (sBackupLocation != null)						// Filter Files based On BackupLocation
                                 {
                                     if (intDBType == 0)
                                     {
@@ -307,7 +307,7 @@ namespace JalriLin
                             // appended. The check guards the case of a ';' at position 0 by taking
                             // the whole text.
                             intPos = sSQL.IndexOf(';');
-                            if (intPos == 0)		//Added While Running above Query - //M88574 - 105
+                            if (intPos == 0)		//Added While Running above Query
                             { intPos = sSQL.Length; }
                             if (sExtQuery != null)
                             { sSQL = sSQL.Substring(0, intPos) + " WHERE FullCatalog.Extension " + sExtQuery; }
@@ -335,7 +335,7 @@ namespace JalriLin
                                     }
                                 }
                             }
-                            if (sBackupLocation != null)						//B89580 - 105 - Filter Files based On BackupLocation
+                            if (sBackupLocation != null)						// Filter Files based On BackupLocation
                             {
                                 if (intDBType == 0)
                                 {
@@ -414,7 +414,7 @@ namespace JalriLin
                                 }
                             }
                         }
-                        if (sBackupLocation != null)						//B89580 - 105 - Filter Files based On BackupLocation
+                        if (sBackupLocation != null)						// Filter Files based On BackupLocation
                         {
                             if (intDBType == 0)
                             {
