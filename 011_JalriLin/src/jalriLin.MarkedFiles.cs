@@ -300,10 +300,6 @@ namespace JalriLin
                                 cRestored.bPatchExists = bPatchExists;
 
                                 // Send it to Restore object.
-                                string a = cRestored.FileName;
-                                DateTime b = cRestored.DateStamp;
-                                string c = cRestored.PlugIn;
-
                                 GarleVikUI.AddItemToRestore(cRestored);
 
                                 // This counts only the entries added. The total is not returned or
@@ -453,10 +449,6 @@ namespace JalriLin
                                 cRestored.bPatchExists = bPatchExists;
 
                                 // Send it to Restore object.
-                                string a = cRestored.FileName;
-                                DateTime b = cRestored.DateStamp;
-                                string c = cRestored.PlugIn;
-
                                 GarleVikUI.AddItemToRestore(cRestored);
 
                                 lTotalNumFilesInDBQuery++;
@@ -491,7 +483,7 @@ namespace JalriLin
 		    return true;
 	    }
 
-	    private void GetLongPaths(string lngSetID, string lngCatID)
+	    private void GetLongPaths(string sSetIDs, string sCatIDs)
 	    {
 		    Manager.WriteLog("CALLING GetLongPaths()...");
 		    string sLPquery = "";
@@ -501,7 +493,7 @@ namespace JalriLin
 			    // This check runs before either list is pasted into the SQL text, so a query is
 			    // only built from lists made of those characters. On failure it logs, returns, and
 			    // leaves dsLongPaths as it was.
-			    if (!IsIdList(lngSetID) || !IsIdList(lngCatID))
+			    if (!IsIdList(sSetIDs) || !IsIdList(sCatIDs))
 			    {
 				    Manager.WriteLog("ERROR in GetLongPaths() - invalid ID list");
 				    return;
@@ -509,19 +501,19 @@ namespace JalriLin
 
 			    // An empty string means "no filter on this column". The four branches cover each
 			    // mix of set filter and catalog filter.
-			    if (lngSetID == "")
+			    if (sSetIDs == "")
 			    {
-				    if (lngCatID == "")
+				    if (sCatIDs == "")
 					    sLPquery = "Select Cat.LPathID, SourceFolder, SourceFile, DestFolder, DestFile, [File], StoreName, SubFolder, Cat.ID from [Catalog] Cat INNER JOIN LongPaths256 LP On Cat.LPathID = LP.LPathID Where Cat.LPathID > 0";
 				    else
-					    sLPquery = "Select Cat.LPathID, SourceFolder, SourceFile, DestFolder, DestFile, [File], StoreName, SubFolder, Cat.ID from [Catalog] Cat INNER JOIN LongPaths256 LP On Cat.LPathID = LP.LPathID Where Cat.LPathID > 0 And Cat.ID in (" + lngCatID + ")";
+					    sLPquery = "Select Cat.LPathID, SourceFolder, SourceFile, DestFolder, DestFile, [File], StoreName, SubFolder, Cat.ID from [Catalog] Cat INNER JOIN LongPaths256 LP On Cat.LPathID = LP.LPathID Where Cat.LPathID > 0 And Cat.ID in (" + sCatIDs + ")";
 			    }
 			    else
 			    {
-				    if (lngCatID == "")
-					    sLPquery = "Select Cat.LPathID, SourceFolder, SourceFile, DestFolder, DestFile, [File], StoreName, SubFolder, Cat.ID from [Catalog] Cat INNER JOIN LongPaths256 LP On Cat.LPathID = LP.LPathID Where Cat.LPathID > 0 And Cat.SetNameID = " + lngSetID;
+				    if (sCatIDs == "")
+					    sLPquery = "Select Cat.LPathID, SourceFolder, SourceFile, DestFolder, DestFile, [File], StoreName, SubFolder, Cat.ID from [Catalog] Cat INNER JOIN LongPaths256 LP On Cat.LPathID = LP.LPathID Where Cat.LPathID > 0 And Cat.SetNameID = " + sSetIDs;
 				    else
-					    sLPquery = "Select Cat.LPathID, SourceFolder, SourceFile, DestFolder, DestFile, [File], StoreName, SubFolder, Cat.ID from [Catalog] Cat INNER JOIN LongPaths256 LP On Cat.LPathID = LP.LPathID Where Cat.LPathID > 0 And Cat.SetNameID = " + lngSetID + " And Cat.ID in (" + lngCatID + ")";
+					    sLPquery = "Select Cat.LPathID, SourceFolder, SourceFile, DestFolder, DestFile, [File], StoreName, SubFolder, Cat.ID from [Catalog] Cat INNER JOIN LongPaths256 LP On Cat.LPathID = LP.LPathID Where Cat.LPathID > 0 And Cat.SetNameID = " + sSetIDs + " And Cat.ID in (" + sCatIDs + ")";
 			    }
 
 			    Manager.WriteLog("QUERY - " + sLPquery);
