@@ -684,7 +684,7 @@ namespace JalriLin
         {
             Manager.WriteLog("Calling - CheckColumnExists()...", 3);
 
-            string fRtn = null;
+            string sResult = null;
 
             int iExist = 0;
             try
@@ -697,7 +697,7 @@ namespace JalriLin
                     {
                         if (ocol.ColumnName == colName)
                         {
-                            fRtn = "Exists";
+                            sResult = "Exists";
                             iExist = 1;
                         }
                     }
@@ -707,21 +707,21 @@ namespace JalriLin
                 // "failed".
                 if (iExist == 0)
                 {
-                    fRtn = null;
+                    sResult = null;
                 }
             }
             catch (Exception)
             {
-                fRtn = null;
+                sResult = null;
                 Manager.WriteLog("Error in  CheckColumnExists()...", 0);
             }
-            return fRtn;
+            return sResult;
         }
 
         // Add new fields to tables in a version upgrade - Will have a default value
         private int AddFieldsWithDefault(string TableName, string FieldName, string MDBType, string SQLType)
         {
-            int rTn = 0;
+            int iResult = 0;
             string cAlter = "";
             try
             {
@@ -741,7 +741,7 @@ namespace JalriLin
                             // here and leave the result at 0.
                             OleDbCommand cCmd = new OleDbCommand(cAlter, cConn);
                             cConn.Open();
-                            rTn = cCmd.ExecuteNonQuery();
+                            iResult = cCmd.ExecuteNonQuery();
 
                             cConn.Close();
                             cCmd = null;
@@ -765,7 +765,7 @@ namespace JalriLin
                             // large tables are not cut off.
                             cCmd.CommandTimeout = 0;
                             cConn.Open();
-                            rTn = cCmd.ExecuteNonQuery();
+                            iResult = cCmd.ExecuteNonQuery();
 
                             cConn.Close();
                             cCmd = null;
@@ -783,14 +783,14 @@ namespace JalriLin
                 Manager.WriteLog("Excp(AddFieldsWithDefault) - " + ex.Message.ToString(), 0);
                 if (ex.Message == "")
                 {
-                    rTn = 0;
+                    iResult = 0;
                 }
                 else
                 {
-                    rTn = 1;
+                    iResult = 1;
                 }
             }
-            return rTn;
+            return iResult;
         }
 
         // Update new fields on tables in a version upgrade - Will have a default value
@@ -798,7 +798,7 @@ namespace JalriLin
         {
             Manager.WriteLog("Calling - UpdateFieldsWithDefault()...", 3);
 
-            int rTn = 0;
+            int iResult = 0;
             string cUpdate = "";
             try
             {
@@ -814,7 +814,7 @@ namespace JalriLin
                         {
                             OleDbCommand cCmd = new OleDbCommand(cUpdate, cConn);
                             cConn.Open();
-                            rTn = cCmd.ExecuteNonQuery();
+                            iResult = cCmd.ExecuteNonQuery();
 
                             cConn.Close();
                             cCmd = null;
@@ -836,7 +836,7 @@ namespace JalriLin
                             SqlCommand cCmd = new SqlCommand(cUpdate, cConn);
                             cCmd.CommandTimeout = 0;
                             cConn.Open();
-                            rTn = cCmd.ExecuteNonQuery();
+                            iResult = cCmd.ExecuteNonQuery();
 
                             cConn.Close();
                             cCmd = null;
@@ -852,7 +852,7 @@ namespace JalriLin
             catch (Exception)
             {
             }
-            return rTn;
+            return iResult;
         }
 
         /* ************************************************************ */
@@ -926,7 +926,7 @@ namespace JalriLin
             private int set_Data(string sQuery)
             {
                 Manager.WriteLog("CALLING - set_Data()...", 3);
-                int RtN = 0;
+                int iRowsAffected = 0;
 
                 try
                 {
@@ -940,7 +940,7 @@ namespace JalriLin
                             {
                                 OleDbCommand cAccessCmd = new OleDbCommand(sQuery, cConn);
                                 cConn.Open();
-                                RtN = cAccessCmd.ExecuteNonQuery();
+                                iRowsAffected = cAccessCmd.ExecuteNonQuery();
                                 cConn.Close();
                                 cAccessCmd = null;
                             }
@@ -959,7 +959,7 @@ namespace JalriLin
                                 SqlCommand cSQLCmd = new SqlCommand(sQuery, cConn);
                                 cSQLCmd.CommandTimeout = 0;
                                 cConn.Open();
-                                RtN = cSQLCmd.ExecuteNonQuery();
+                                iRowsAffected = cSQLCmd.ExecuteNonQuery();
                                 cConn.Close();
                                 cSQLCmd = null;
                             }
@@ -976,11 +976,11 @@ namespace JalriLin
                 }
                 // ExecuteNonQuery returns -1 for statements that report no row count; that is
                 // changed to 1 so callers see success rather than a negative value.
-                if (RtN == -1)
+                if (iRowsAffected == -1)
                 {
-                    RtN = 1;
+                    iRowsAffected = 1;
                 }
-                return RtN;
+                return iRowsAffected;
             }
         #endregion
         }

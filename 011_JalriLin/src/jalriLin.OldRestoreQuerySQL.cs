@@ -772,7 +772,7 @@ namespace JalriLin
                             System.Data.OleDb.OleDbDataReader objReader = cmd.ExecuteReader();
                             while (objReader.Read())
                             {
-                                intBackupSetID = Convert.ToInt32(objReader.GetInt32(0));
+                                intBackupSetID = objReader.GetInt32(0);
                             }
                             objReader.Close();
                             conn.Close();
@@ -799,7 +799,7 @@ namespace JalriLin
                             System.Data.SqlClient.SqlDataReader objReader = cmd.ExecuteReader();
                             while (objReader.Read())
                             {
-                                intBackupSetID = Convert.ToInt32(objReader.GetInt32(0));
+                                intBackupSetID = objReader.GetInt32(0);
                             }
                             objReader.Close();
                             conn.Close();

@@ -35,12 +35,12 @@ namespace JalriLin
             bool bPathCheck = false;
             long lngBackupID = 0;
             string TypeName = "";
-            string FillName = "";
+            string GroupName = "";
 
             string sFileName = "";
             long lngCount = 0;
             DateTime dtFileDateStamp;
-            cRestore Restore;
+            cRestore cRestoreItem;
             string strLongPathName = null;
             string PatchName = null;
             long BackupID;
@@ -60,7 +60,7 @@ namespace JalriLin
             ArrayList vmPlugins = new ArrayList();
 
             bool bPatchExists = false;
-            string str;
+            string sPatchName;
             string strPatchName = null;
             ArrayList HvPath = new ArrayList();
 
@@ -330,7 +330,7 @@ namespace JalriLin
                             }
 
                             // At this point sFileName holds the Extension column. It is
-                            // overwritten later from Restore.FileName.
+                            // overwritten later from cRestoreItem.FileName.
                             sFileName = drBackupSet.GetString(drBackupSet.GetOrdinal("Extension"));
                             lngBackupID = drBackupSet.GetInt32(drBackupSet.GetOrdinal("SetNameID"));
                             dtFileDateStamp = drBackupSet.GetDateTime(drBackupSet.GetOrdinal("DateStamp"));
@@ -433,12 +433,12 @@ namespace JalriLin
                             }
                             else
                             {                                
-                                str = drBackupSet.GetString(drBackupSet.GetOrdinal("PatchName"));
-                                if (str != null || str != "" || str != " ")
+                                sPatchName = drBackupSet.GetString(drBackupSet.GetOrdinal("PatchName"));
+                                if (sPatchName != null || sPatchName != "" || sPatchName != " ")
                                 {
                                     // A patch name is resolved against the patch reference path,
                                     // and AppendBS adds the separator between them.
-                                    PatchName = GarleVikUI.AppendBS(getPatchRefPath()) + str;
+                                    PatchName = GarleVikUI.AppendBS(getPatchRefPath()) + sPatchName;
                                 }
                             }
                             if (PatchName != null && File.Exists(PatchName))
@@ -563,8 +563,7 @@ namespace JalriLin
                                 hvCache = "";
                             }
 
-                            Restore = new cRestore();
-                            Restore = new cRestore(BackupID, strLongPathName,
+                            cRestoreItem = new cRestore(BackupID, strLongPathName,
                                                     sFileName, sSubFolder, lngBackupID,
                                                     dtFileDateStamp, strAttributes, strLongPathName, lStoreMthd,
                                                     strStoreName, lEncryptMthd, strPlugIn, VMSourceName, OrigSize,
@@ -572,20 +571,20 @@ namespace JalriLin
 
                             // These fields are not constructor arguments. They are set after
                             // construction, before the item is handed to the UI.
-                            Restore.bPathID = bLPPresent;
-                            Restore.FullPFolder = strFullPFolder;
-                            Restore.PatchName = PatchName;
-                            Restore.bPatchExists = bPatchExists;
-                            Restore.DependentFolder = strDepFolder;
+                            cRestoreItem.bPathID = bLPPresent;
+                            cRestoreItem.FullPFolder = strFullPFolder;
+                            cRestoreItem.PatchName = PatchName;
+                            cRestoreItem.bPatchExists = bPatchExists;
+                            cRestoreItem.DependentFolder = strDepFolder;
 
 
 
                             // The display name, date and type are read back from the cRestore
                             // object. Grouping below therefore uses its properties, not the raw
                             // columns.
-                            sFileName = Restore.FileName;
-                            dtFileDateStamp = Restore.DateStamp;
-                            TypeName = Restore.PlugIn;
+                            sFileName = cRestoreItem.FileName;
+                            dtFileDateStamp = cRestoreItem.DateStamp;
+                            TypeName = cRestoreItem.PlugIn;
 
                             if (TypeName != "")
                             {
@@ -595,16 +594,16 @@ namespace JalriLin
                                     || TypeName == "Exchange Server(VSS)" || TypeName == "Exchange Server-Database Level"
                                     || TypeName == "Active Directory(VSS)")
                                 {
-                                    FillName = TypeName;
+                                    GroupName = TypeName;
                                     sFileName = TypeName;
                                 }
                                 else if (TypeName == "SQL Server")
                                 {
-                                    FillName = TypeName;
+                                    GroupName = TypeName;
                                 }
                                 else if (TypeName == "SharePoint")
                                 {
-                                    FillName = TypeName;
+                                    GroupName = TypeName;
                                     // A SharePoint file whose folder sits under "Site Collections"
                                     // is shown by its converted site name. Any other SharePoint
                                     // file shows as "SharePoint\SharePoint (Full)".
@@ -613,23 +612,23 @@ namespace JalriLin
                                     if (sUpOneFolder == "Site Collections")
                                     {
                                         string sNameOnly = Path.GetFileNameWithoutExtension(sFileName);
-                                        sFileName = FillName + @"\" + Manager.ConvertSPWebsite(sNameOnly, true);
+                                        sFileName = GroupName + @"\" + Manager.ConvertSPWebsite(sNameOnly, true);
                                     }
                                     else
                                     {
-                                        sFileName = FillName + @"\" + TypeName + " (Full)";
+                                        sFileName = GroupName + @"\" + TypeName + " (Full)";
                                     }
                                 }
                                 else if (TypeName == "Exchange Server")
                                 {
                                     // Exchange and full image items are named from the File
                                     // column, not from the type.
-                                    FillName = @"Exchange Server";
+                                    GroupName = @"Exchange Server";
                                     sFileName = drBackupSet.GetString(drBackupSet.GetOrdinal("File"));
                                 }
                                 else if (TypeName == "Full Image Backup")
                                 {
-                                    FillName = @"Full Image Backup";
+                                    GroupName = @"Full Image Backup";
                                     sFileName = drBackupSet.GetString(drBackupSet.GetOrdinal("File"));
                                 }
                                 else if (TypeName.Length > 15)
@@ -640,34 +639,34 @@ namespace JalriLin
                                     // within bounds.
                                     if (TypeName.Substring(1, 15) == @"Exchange Server")
                                     {
-                                        FillName = @"Exchange Server";
+                                        GroupName = @"Exchange Server";
                                         sFileName = drBackupSet.GetString(drBackupSet.GetOrdinal("File"));
                                     }
                                     else
                                     {
-                                        FillName = TypeName;
+                                        GroupName = TypeName;
                                         sFileName = TypeName;
                                     }
                                 }
                                 else
                                 {
-                                    FillName = TypeName;
+                                    GroupName = TypeName;
                                     sFileName = TypeName;
                                 }
-                                if (FillName == @"SQL Server")
+                                if (GroupName == @"SQL Server")
                                 {
                                     // SQL Server items show as "SQL Server\<name>", where the name
                                     // is the bare file name with its extension removed.
-                                    sFileName = System.IO.Path.Combine(FillName, GarleVikUI.OnlyFileName(GarleVikUI.FileNameOnly(sFileName)));
+                                    sFileName = System.IO.Path.Combine(GroupName, GarleVikUI.OnlyFileName(GarleVikUI.FileNameOnly(sFileName)));
                                 }
                                 else if (TypeName == "System State" || TypeName == "Active Directory"
                                     || TypeName == "Exchange Server(VSS)" || TypeName == "Exchange Server-Database Level"
                                     || TypeName == "Active Directory(VSS)")
                                 {
-                                    // FillName already equals TypeName here, so the result is the
+                                    // GroupName already equals TypeName here, so the result is the
                                     // type twice. For example, "System State\System State".
-                                    TypeName = FillName;
-                                    sFileName = FillName + "\\" + TypeName;
+                                    TypeName = GroupName;
+                                    sFileName = GroupName + "\\" + TypeName;
                                 }
 
                             }
@@ -677,12 +676,12 @@ namespace JalriLin
                                 // which is the drive root. For example, "C:\Data\a.txt" gives
                                 // "C:\". A name shorter than three characters throws, and the
                                 // outer catch then ends the listing.
-                                FillName = sFileName.Substring(0, 3);
+                                GroupName = sFileName.Substring(0, 3);
                             }
                             // Exchange items are added without the date suffix.
-                            if (FillName == @"Exchange Server")
+                            if (GroupName == @"Exchange Server")
                             {
-                                GarleVikUI.DelegateAddItem(FillName, sFileName, Restore);
+                                GarleVikUI.DelegateAddItem(GroupName, sFileName, cRestoreItem);
                             }
                             else
                             {
@@ -693,7 +692,7 @@ namespace JalriLin
                                 {
                                     if (bVMAdd)
                                     {
-                                        GarleVikUI.DelegateAddItem(strVmSrtPath, sFileName, Restore);
+                                        GarleVikUI.DelegateAddItem(strVmSrtPath, sFileName, cRestoreItem);
                                     }
                                     else
                                     {
@@ -708,7 +707,7 @@ namespace JalriLin
                                     {
                                         if (bHVAdd)
                                         {
-                                            GarleVikUI.DelegateAddItem(hvSrc, sFileName, Restore);
+                                            GarleVikUI.DelegateAddItem(hvSrc, sFileName, cRestoreItem);
                                         }
                                         else
                                         {
@@ -717,7 +716,7 @@ namespace JalriLin
                                     }
                                     else
                                     {
-                                        GarleVikUI.DelegateAddItem(FillName, sFileName, Restore);
+                                        GarleVikUI.DelegateAddItem(GroupName, sFileName, cRestoreItem);
                                     }
                                 }                             
                             }
@@ -1092,21 +1091,21 @@ namespace JalriLin
 
                             // Unlike the Access branch, this branch constructs the cRestore object
                             // only once.
-                            Restore = new cRestore(BackupID, strLongPathName,
+                            cRestoreItem = new cRestore(BackupID, strLongPathName,
                                                     sFileName, sSubFolder, lngBackupID,
                                                     dtFileDateStamp, strAttributes, strLongPathName, lStoreMthd,
                                                     strStoreName, lEncryptMthd, strPlugIn, VMSourceName, OrigSize,
                                                     lPrepSize, PatchID, "", false, "", 0);
 
-                            Restore.bPathID = bLPPresent;
-                            Restore.FullPFolder = strFullPFolder;
-                            Restore.PatchName = PatchName;
-                            Restore.bPatchExists = bPatchExists;
-                            Restore.DependentFolder = strDepFolder;
+                            cRestoreItem.bPathID = bLPPresent;
+                            cRestoreItem.FullPFolder = strFullPFolder;
+                            cRestoreItem.PatchName = PatchName;
+                            cRestoreItem.bPatchExists = bPatchExists;
+                            cRestoreItem.DependentFolder = strDepFolder;
 
-                            sFileName = Restore.FileName;
-                            dtFileDateStamp = Restore.DateStamp;
-                            TypeName = Restore.PlugIn;
+                            sFileName = cRestoreItem.FileName;
+                            dtFileDateStamp = cRestoreItem.DateStamp;
+                            TypeName = cRestoreItem.PlugIn;
 
                             if (TypeName != "")
                             {
@@ -1114,77 +1113,77 @@ namespace JalriLin
                                     || TypeName == "Exchange Server(VSS)" || TypeName == "Exchange Server-Database Level"
                                     || TypeName == "Active Directory(VSS)")
                                 {
-                                    FillName = TypeName;
+                                    GroupName = TypeName;
                                     sFileName = TypeName;
                                 }
                                 else if (TypeName == "SQL Server")
                                 {
-                                    FillName = TypeName;
+                                    GroupName = TypeName;
                                 }
                                 else if (TypeName == "SharePoint")
                                 {
-                                    FillName = TypeName;
+                                    GroupName = TypeName;
                                     string sDirectoryName = Path.GetDirectoryName(sFileName);
                                     string sUpOneFolder = Manager.GetUpOneFolderLevel(sDirectoryName);
                                     if (sUpOneFolder == "Site Collections")
                                     {
                                         string sNameOnly = Path.GetFileNameWithoutExtension(sFileName);
-                                        sFileName = FillName + @"\" + Manager.ConvertSPWebsite(sNameOnly,true);
+                                        sFileName = GroupName + @"\" + Manager.ConvertSPWebsite(sNameOnly,true);
                                     }
                                     else
                                     {
-                                        sFileName = FillName + @"\" + TypeName + " (Full)";
+                                        sFileName = GroupName + @"\" + TypeName + " (Full)";
                                     }
                                 }
                                 else if (TypeName == "Exchange Server")
                                 {
-                                    FillName = @"Exchange Server";
+                                    GroupName = @"Exchange Server";
                                     sFileName = drBackupSetSQL.GetString(drBackupSetSQL.GetOrdinal("File"));
                                 }
                                 else if (TypeName == "Full Image Backup")
                                 {
-                                    FillName = @"Full Image Backup";
+                                    GroupName = @"Full Image Backup";
                                     sFileName = drBackupSetSQL.GetString(drBackupSetSQL.GetOrdinal("File"));
                                 }
                                 else if (TypeName.Length > 15)
                                 {
                                     if (TypeName.Substring(1, 15) == @"Exchange Server")
                                     {
-                                        FillName = @"Exchange Server";
+                                        GroupName = @"Exchange Server";
                                         sFileName = drBackupSetSQL.GetString(drBackupSetSQL.GetOrdinal("File"));
                                     }
                                     else
                                     {
-                                        FillName = TypeName;
+                                        GroupName = TypeName;
                                         sFileName = TypeName;
                                     }
                                 }
                                 else
                                 {
-                                    FillName = TypeName;
+                                    GroupName = TypeName;
                                     sFileName = TypeName;
                                 }
-                                if (FillName == @"SQL Server")
+                                if (GroupName == @"SQL Server")
                                 {
-                                    sFileName = System.IO.Path.Combine(FillName, GarleVikUI.OnlyFileName(GarleVikUI.FileNameOnly(sFileName)));
+                                    sFileName = System.IO.Path.Combine(GroupName, GarleVikUI.OnlyFileName(GarleVikUI.FileNameOnly(sFileName)));
                                 }
                                 else if (TypeName == "System State" || TypeName == "Active Directory"
                                     || TypeName == "Exchange Server(VSS)" || TypeName == "Exchange Server-Database Level"
                                     || TypeName == "Active Directory(VSS)")
                                 {
-                                    TypeName = FillName;
-                                    sFileName = FillName + "\\" + TypeName;
+                                    TypeName = GroupName;
+                                    sFileName = GroupName + "\\" + TypeName;
                                 }
                             }
                             else
                             {
-                                FillName = sFileName.Substring(0, 3);
+                                GroupName = sFileName.Substring(0, 3);
                             }
 
                             // The grouping and add rules below are identical to the Access branch.
-                            if (FillName == @"Exchange Server")
+                            if (GroupName == @"Exchange Server")
                             {
-                                GarleVikUI.DelegateAddItem(FillName, sFileName, Restore);
+                                GarleVikUI.DelegateAddItem(GroupName, sFileName, cRestoreItem);
                             }
                             else
                             {
@@ -1194,7 +1193,7 @@ namespace JalriLin
                                 {
                                     if (bVMAdd)
                                     {
-                                        GarleVikUI.DelegateAddItem(strVmSrtPath, sFileName, Restore);
+                                        GarleVikUI.DelegateAddItem(strVmSrtPath, sFileName, cRestoreItem);
                                     }
                                     else
                                     {
@@ -1207,7 +1206,7 @@ namespace JalriLin
                                     {
                                         if (bHVAdd)
                                         {
-                                            GarleVikUI.DelegateAddItem(hvSrc, sFileName, Restore);
+                                            GarleVikUI.DelegateAddItem(hvSrc, sFileName, cRestoreItem);
                                         }
                                         else
                                         {
@@ -1216,7 +1215,7 @@ namespace JalriLin
                                     }
                                     else
                                     {
-                                        GarleVikUI.DelegateAddItem(FillName, sFileName, Restore);
+                                        GarleVikUI.DelegateAddItem(GroupName, sFileName, cRestoreItem);
                                     }
                                 }
                                 
@@ -1288,7 +1287,7 @@ namespace JalriLin
         {
             Manager.WriteLog("CALLING - GarleVikUI_Checked()...", 3);
             long lngFileID = 0;
-            string str1 = "";
+            string sUpdateQuery = "";
 
             try
             {
@@ -1304,8 +1303,8 @@ namespace JalriLin
                         {
                             // The ID is a long, so the concatenation can only insert digits. A
                             // Delete value of -1 is the true value in an Access Yes/No field.
-                            str1 = "UPDATE [Catalog] Set [Delete] = -1 Where [ID] = " + lngFileID;
-                            Manager.WriteLog("QUERY - " + str1, 3);
+                            sUpdateQuery = "UPDATE [Catalog] Set [Delete] = -1 Where [ID] = " + lngFileID;
+                            Manager.WriteLog("QUERY - " + sUpdateQuery, 3);
 
                             if (Manager.DBType == 0)
                             {
@@ -1321,7 +1320,7 @@ namespace JalriLin
                                         InitiateConnection();
                                     }
                                     cmdDBCommand.Connection = oleDB;
-                                    cmdDBCommand.CommandText = str1;
+                                    cmdDBCommand.CommandText = sUpdateQuery;
                                     // A CommandTimeout of 0 means the update waits with no time
                                     // limit.
                                     cmdDBCommand.CommandTimeout = 0;
@@ -1350,7 +1349,7 @@ namespace JalriLin
                                         InitiateConnection();
                                     }
                                     cmdDBCommand.Connection = sqlConn;
-                                    cmdDBCommand.CommandText = str1;
+                                    cmdDBCommand.CommandText = sUpdateQuery;
                                     cmdDBCommand.CommandTimeout = 0;
                                     cmdDBCommand.ExecuteNonQuery();
                                     sqlConn.Close();
