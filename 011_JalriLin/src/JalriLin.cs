@@ -79,7 +79,7 @@ namespace JalriLin
 
         private long lngFileIndexCatID = 0;
 
-        private int intDBType = 0;
+        private int intDBType = Manager.eDataBaseType.MDB;
         private string sDBDatabase = "";
         private string sDBServer = "";
         private string sDBUser = "";
@@ -212,7 +212,7 @@ namespace JalriLin
                 }
                 catch (Exception)
                 {
-                    intDBType = 0;
+                    intDBType = Manager.eDataBaseType.MDB;
                 }
                 sDBDatabase = Convert.ToString(SettingsKey.GetValue("DBName"));
                 sDBServer = Convert.ToString(SettingsKey.GetValue("DBServer"));
@@ -326,7 +326,7 @@ namespace JalriLin
                     }
                     catch (Exception)
                     {
-                        intDBType = 0;
+                        intDBType = Manager.eDataBaseType.MDB;
                     }
                     // These reads use ToString, so one missing value aborts the rest, including
                     // copying the settings to Manager.
@@ -416,7 +416,7 @@ namespace JalriLin
             Restore.UIControls.cRestore newRestore = e.RestoreList;
             if (newRestore != null)
             {
-                if (Restore.UIControls.Manager.DBType == 0)
+                if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                 {
                     selRestore = PopulateRestore(newRestore);
                 }
@@ -512,7 +512,7 @@ namespace JalriLin
                     Restore.UIControls.colRestore.SChecked = true;
                     Restore.UIControls.Manager.WriteLog("Resuming Delete Operation.....", 3);
                     getBackupSetNameWhileResume();
-                    if (Restore.UIControls.Manager.DBType == 0)
+                    if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                     {
                         // The flag value passed differs by backend: "-1" for the Jet database and
                         // "1" for SQL Server. This matches how the [Delete] column is tested for
@@ -520,7 +520,7 @@ namespace JalriLin
                         GarleVikUI.SearchFiles("-1", 0);
                         Restore.UIControls.Manager.WriteLog("Resuming Delete Operation(1).....", 3);
                     }
-                    else if (Restore.UIControls.Manager.DBType == 1)
+                    else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                     {
                         GarleVikUI.SearchFiles("1", 0);
                         Restore.UIControls.Manager.WriteLog("Resuming Delete Operation(2).....", 3);
@@ -561,7 +561,7 @@ namespace JalriLin
                 // The [Delete] flag is matched as -1 or 1 because a Jet boolean stores true as -1
                 // while SQL Server stores it as 1.
                 string cmdText = "SELECT Distinct(SetName) FROM FullCatalog WHERE [Delete] = -1 OR [Delete]=1";
-                if (Restore.UIControls.Manager.DBType == 0)
+                if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -581,7 +581,7 @@ namespace JalriLin
                         Manager.WriteLog("Excp(getBackupSetNameWhileResume) - " + exc.Message.ToString());
                     }
                 }
-                else if (Restore.UIControls.Manager.DBType == 1)
+                else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -685,11 +685,11 @@ namespace JalriLin
                     // one.
                     if (_DBPath == null)
                         _DBPath = @"C:\Program Files\QuadaVio\backup.mdb";
-                    if (intDBType == 0)
+                    if (intDBType == Manager.eDataBaseType.MDB)
                     {
                         _ConnString = "Provider=Microsoft.Jet.OLEDB.4.0;User ID=Admin;Data Source=" + _DBPath;
                     }
-                    else if (intDBType == 1)
+                    else if (intDBType == Manager.eDataBaseType.MSSQL)
                     {
                         // A non-empty user name selects SQL login. Otherwise Windows integrated
                         // security is used.
@@ -1010,7 +1010,7 @@ namespace JalriLin
                     Restore.UIControls.Manager.WriteLog("sDBUser - " + sDBUser);
                     Restore.UIControls.Manager.WriteLog("sDBPass - " + (string.IsNullOrEmpty(sDBPass) ? "" : "****"));
                     Restore.UIControls.Manager.WriteLog("_DBPath - " + _DBPath);
-                    if (Restore.UIControls.Manager.DBType == 1)
+                    if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                     {
                         // Integrated security is the default. A configured user name replaces the
                         // whole string with SQL credentials and drops MultipleActiveResultSets.
@@ -1024,7 +1024,7 @@ namespace JalriLin
                     {
                         if (_DBPath == null)
                             _DBPath = @"C:\Program Files\QuadaVio\backup.mdb";
-                        if (intDBType == 0)
+                        if (intDBType == Manager.eDataBaseType.MDB)
                         {
                             _ConnString = "Provider=Microsoft.Jet.OLEDB.4.0;User ID=Admin;Data Source=" + _DBPath;
                         }
@@ -1045,7 +1045,7 @@ namespace JalriLin
                 {
                     if (_DBPath == null)
                         _DBPath = @"C:\Program Files\QuadaVio\backup.mdb";
-                    if (intDBType == 0)
+                    if (intDBType == Manager.eDataBaseType.MDB)
                     {
                         _ConnString = "Provider=Microsoft.Jet.OLEDB.4.0;User ID=Admin;Data Source=" + _DBPath;
                     }
@@ -1058,13 +1058,13 @@ namespace JalriLin
                     sLogConnString = sLogConnString.Replace(sDBPass, "****");
                 }
                 Restore.UIControls.Manager.WriteLog("ConnString - " + sLogConnString);
-                if (Restore.UIControls.Manager.DBType == 0)
+                if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                 {
                     oleDB = new OleDbConnection(_ConnString);
                     oleDB.Open();
                     Restore.UIControls.Manager.WriteLog("oleDB opened.");
                 }
-                else if (Restore.UIControls.Manager.DBType == 1)
+                else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                 {
                     sqlConn = new SqlConnection(_ConnString);
                     sqlConn.Open();

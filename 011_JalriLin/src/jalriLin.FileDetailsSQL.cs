@@ -730,7 +730,7 @@ namespace JalriLin
                 // both databases.
                 string y = "ALTER TABLE [" + TableName + "] ADD " + FieldName + " " + MDBType;
 
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -753,7 +753,7 @@ namespace JalriLin
                         Manager.WriteLog("Excp(AddFieldsWithDefault) - " + ex.Message.ToString(), 0);
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -805,7 +805,7 @@ namespace JalriLin
                 // Format the Update Query
                 cUpdate = "UPDATE [" + TableName + "] " + "SET [" + FieldName + "] = '" + (Value ?? "").Replace("'", "''") + "'";
 
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -826,7 +826,7 @@ namespace JalriLin
                         Manager.WriteLog("Excp(UpdateFieldsWithDefault) - " + ex.Message.ToString(), 0);
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -867,7 +867,7 @@ namespace JalriLin
             {
                 Manager.WriteLog("QUERY get_Data() - " + sQuery, 3);
                 // Run the query against MSAccess DB - Need to create a new connection
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -888,7 +888,7 @@ namespace JalriLin
                         Manager.WriteLog("Error in get_Data() - " + ex.Message.ToString(), 0);
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -932,7 +932,7 @@ namespace JalriLin
                 {
                     Manager.WriteLog("set_Data QUERY - " + sQuery, 3);
                     // Run the query against MSAccess DB - Need to create a new connection
-                    if (Manager.DBType == 0)
+                    if (Manager.DBType == Manager.eDataBaseType.MDB)
                     {
                         try
                         {
@@ -950,7 +950,7 @@ namespace JalriLin
                             Manager.WriteLog("Error in set_Data() - " + ex.Message.ToString(), 0);
                         }
                     }
-                    else if (Manager.DBType == 1)
+                    else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                     {
                         try
                         {

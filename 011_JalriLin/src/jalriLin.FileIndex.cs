@@ -23,7 +23,7 @@ namespace JalriLin
         {
             int deleteColumnCount = 0;
             Manager.WriteLog("Calling - AddColumnToDB()...", 3);
-            if (Manager.DBType == 0)
+            if (Manager.DBType == Manager.eDataBaseType.MDB)
             {
                 try
                 {
@@ -156,7 +156,7 @@ namespace JalriLin
             Manager.WriteLog("Calling - update_FileIndex()...", 3);
             try
             {
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     // In Access, + propagates Null, so a missing folder or file part in
                     // LongPaths256 falls back to the catalog's own Filename.

@@ -403,7 +403,7 @@ namespace JalriLin
                                 // intDBType picks the SQL dialect for the location test. Value 0
                                 // uses Access's Mid, and value 1 uses SQL Server's Substring. Both
                                 // are 1-based with the same flag positions.
-                                if (intDBType == 0)
+                                if (intDBType == Manager.eDataBaseType.MDB)
                                 {
                                     if (sBackupLocation  == "Local")
                                     {
@@ -418,7 +418,7 @@ namespace JalriLin
                                         sQuery += "AND Mid(FullCatalog.BackupLocation,1,1)='1' ";
                                     }
                                 }
-                                else if (intDBType == 1)
+                                else if (intDBType == Manager.eDataBaseType.MSSQL)
                                 {
                                     if (sBackupLocation == "Local")
                                     {
@@ -684,7 +684,7 @@ namespace JalriLin
 
                 // Manager.DBType selects the provider: 0 is Access through OleDb, and 1 is SQL
                 // Server through SqlClient. Any other value does nothing.
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {// Access
 
                     try
@@ -709,7 +709,7 @@ namespace JalriLin
                     }
 
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 { // SQL
                     SqlCommand delCommand = new SqlCommand();
                     try
@@ -756,7 +756,7 @@ namespace JalriLin
 
             try
             {
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -786,7 +786,7 @@ namespace JalriLin
                     }
 
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 { // SQL
 
                     try
@@ -835,7 +835,7 @@ namespace JalriLin
 
             try
             {
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     System.Data.OleDb.OleDbCommand myCommand = new OleDbCommand();
                     try
@@ -860,7 +860,7 @@ namespace JalriLin
                     }
 
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 { // SQL
                     System.Data.SqlClient.SqlCommand myCommand = new System.Data.SqlClient.SqlCommand();
                     try

@@ -39,7 +39,7 @@ namespace JalriLin
             Manager.WriteLog("QUERY - " + sQryPrefs);
             // DBType 0 reads through OleDb and 1 through SqlClient. Any other value passes no
             // settings at all.
-            if (Manager.DBType==0)
+            if (Manager.DBType==Manager.eDataBaseType.MDB)
             {
                 try
                 {
@@ -72,7 +72,7 @@ namespace JalriLin
                     Manager.WriteLog("ERROR in GarleVikUI_RestoreStarted() - " + error.Message.ToString());
                 }
             }
-            else if (Manager.DBType == 1)
+            else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
             {
                 try
                 {
@@ -252,11 +252,11 @@ namespace JalriLin
                         // uses dtFrom as a lower bound.
                         if (sDateSearch == "Before Date")
                         {
-                            if (intDBType == 0)
+                            if (intDBType == Manager.eDataBaseType.MDB)
                             {
                                 sQueryName = sQueryName + sFilterWhere + " FullCatalog.DateStamp <= #" + dtFrom.ToString(MyCultureInfo) + "# ";
                             }
-                            else if (intDBType == 1)
+                            else if (intDBType == Manager.eDataBaseType.MSSQL)
                             {
                                 sQueryName = sQueryName + sFilterWhere + " FullCatalog.DateStamp <= '" + dtFrom.ToString(MyCultureInfo) + "' ";
                             }
@@ -269,11 +269,11 @@ namespace JalriLin
                             // null. dtFrom is therefore always applied in these modes.
                             if (dtFrom.ToString() != null)
                             {
-                                if (intDBType == 0)
+                                if (intDBType == Manager.eDataBaseType.MDB)
                                 {
                                     sQueryName = sQueryName + sFilterWhere + " FullCatalog.DateStamp >= #" + dtFrom.ToString(MyCultureInfo) + "# ";
                                 }
-                                else if (intDBType == 1)
+                                else if (intDBType == Manager.eDataBaseType.MSSQL)
                                 {
                                     sQueryName = sQueryName + sFilterWhere + " FullCatalog.DateStamp >= '" + dtFrom.ToString(MyCultureInfo) + "' ";
                                 }
@@ -284,11 +284,11 @@ namespace JalriLin
                             {
                                 if (dtTo.ToString() != null)
                                 {
-                                    if (intDBType == 0)
+                                    if (intDBType == Manager.eDataBaseType.MDB)
                                     {
                                         sQueryName = sQueryName + sFilterWhere + " FullCatalog.DateStamp <= #" + dtTo.ToString(MyCultureInfo) + "# ";
                                     }
-                                    else if (intDBType == 1)
+                                    else if (intDBType == Manager.eDataBaseType.MSSQL)
                                     {
                                         sQueryName = sQueryName + sFilterWhere + " FullCatalog.DateStamp <= '" + dtTo.ToString(MyCultureInfo) + "' ";
                                     }
@@ -300,11 +300,11 @@ namespace JalriLin
                                 // a dtFrom of 3/5 at 00:00 gives the range 3/5 00:00 to 3/6 00:00,
                                 // with both ends inclusive.
                                 dtTo = dtFrom.AddDays(1.0);
-                                if (intDBType == 0)
+                                if (intDBType == Manager.eDataBaseType.MDB)
                                 {
                                     sQueryName = sQueryName + sFilterWhere + " FullCatalog.DateStamp <= #" + dtTo.ToString(MyCultureInfo) + "# ";
                                 }
-                                else if (intDBType == 1)
+                                else if (intDBType == Manager.eDataBaseType.MSSQL)
                                 {
                                     sQueryName = sQueryName + sFilterWhere + " FullCatalog.DateStamp <= '" + dtTo.ToString(MyCultureInfo) + "' ";
                                 }
@@ -322,7 +322,7 @@ namespace JalriLin
                         // BackupLocation is read as a string of flags by position: position 1 for
                         // Server, 2 for Local, 3 for Cloud, with '1' meaning present. Mid is
                         // Access syntax, so this filter is added only when intDBType is 0.
-                        if (intDBType == 0)
+                        if (intDBType == Manager.eDataBaseType.MDB)
                         {
                             if (sBackupLocation == "Local")
                             {
@@ -372,7 +372,7 @@ namespace JalriLin
                             // First() is Access-only, so the SELECT is built only for intDBType 0.
                             // With any other value sSetQry still holds the FullCatalogBySet text
                             // from above, and the conditions below are appended to that.
-                            if (intDBType == 0)
+                            if (intDBType == Manager.eDataBaseType.MDB)
                             {
                                 sSetQry = "SELECT FullCatalog.OrigName AS OrigName, Max(FullCatalog.DateStamp) AS DateStamp, ";
                                 sSetQry = sSetQry + "First(FullCatalog.ID) AS ID, First(FullCatalog.SetNameID) AS SetNameID, First(FullCatalog.Extension) AS Extension, ";
@@ -414,7 +414,7 @@ namespace JalriLin
                                     }
                                 }
 
-                                if (sBackupLocation != null && intDBType == 0)
+                                if (sBackupLocation != null && intDBType == Manager.eDataBaseType.MDB)
                                 {
                                     if (sBackupLocation == "Local")
                                     {
@@ -432,7 +432,7 @@ namespace JalriLin
                             }
                             else
                             {
-                                if (sBackupLocation != null && intDBType == 0)
+                                if (sBackupLocation != null && intDBType == Manager.eDataBaseType.MDB)
                                 {
                                     if (sBackupLocation == "Local")
                                     {
@@ -520,7 +520,7 @@ namespace JalriLin
                             }
                             // The location conditions here start with "AND" and no leading space.
                             // They depend on the trailing space left by the previous condition.
-                            if (sBackupLocation != null && intDBType == 0)
+                            if (sBackupLocation != null && intDBType == Manager.eDataBaseType.MDB)
                             {
                                 if (sBackupLocation == "Local")
                                 {
@@ -553,7 +553,7 @@ namespace JalriLin
                             // qryGetLatestBySet groups FullCatalogBySet, which is now filtered to
                             // this set. Joining back on ID keeps one row per OrigName within the
                             // set.
-                            if (intDBType == 0)
+                            if (intDBType == Manager.eDataBaseType.MDB)
                             {
                                 sSetQry = "SELECT FullCatalogBySet.OrigName AS OrigName, Max(FullCatalogBySet.DateStamp) AS DateStamp, ";
                                 sSetQry = sSetQry + "First(FullCatalogBySet.ID) AS ID, First(FullCatalogBySet.SetNameID) AS SetNameID, ";
@@ -621,7 +621,7 @@ namespace JalriLin
                         }
                         if (sBackupLocation != null)
                         {
-                            if (intDBType == 0)
+                            if (intDBType == Manager.eDataBaseType.MDB)
                             {
                                 if (sBackupLocation == "Local")
                                 {

@@ -138,9 +138,9 @@ namespace JalriLin
                         {
                             // Type 0 takes date literals wrapped in #...#, and type 1 takes them
                             // in quotes. Any other type adds no date condition at all.
-                            if (intDBType == 0)
+                            if (intDBType == Manager.eDataBaseType.MDB)
                             { sGetLatestSQL = sGetLatestSQL + sAppend + " FullCatalog.DateStamp <= #" + dtFrom.ToString(ci) + "# "; }
-                            else if (intDBType == 1)
+                            else if (intDBType == Manager.eDataBaseType.MSSQL)
                             { sGetLatestSQL = sGetLatestSQL + sAppend + " FullCatalog.DateStamp <= '" + dtFrom.ToString(ci) + "' "; }
                             sAppend = " AND";
                         }
@@ -148,9 +148,9 @@ namespace JalriLin
                         {
                             if (dtFrom.ToString() != null)
                             {
-                                if (intDBType == 0)
+                                if (intDBType == Manager.eDataBaseType.MDB)
                                 { sGetLatestSQL = sGetLatestSQL + sAppend + " FullCatalog.DateStamp >= #" + dtFrom.ToString(ci) + "# "; }
-                                else if (intDBType == 1)
+                                else if (intDBType == Manager.eDataBaseType.MSSQL)
                                 { sGetLatestSQL = sGetLatestSQL + sAppend + " FullCatalog.DateStamp >= '" + dtFrom.ToString(ci) + "' "; }
                                 sAppend = " AND";
                             }
@@ -158,9 +158,9 @@ namespace JalriLin
                             {
                                 if (dtTo.ToString() != null)
                                 {
-                                    if (intDBType == 0)
+                                    if (intDBType == Manager.eDataBaseType.MDB)
                                     { sGetLatestSQL = sGetLatestSQL + sAppend + " FullCatalog.DateStamp <= #" + dtTo.ToString(ci) + "# "; }
-                                    else if (intDBType == 1)
+                                    else if (intDBType == Manager.eDataBaseType.MSSQL)
                                     { sGetLatestSQL = sGetLatestSQL + sAppend + " FullCatalog.DateStamp <= '" + dtTo.ToString(ci) + "' "; }
                                 }
                             }
@@ -170,9 +170,9 @@ namespace JalriLin
                                 // same time as the upper bound. A From of 4/3 00:00 gives 4/3
                                 // 00:00 to 4/4 00:00 inclusive.
                                 dtTo = dtFrom.AddDays(1);
-                                if (intDBType == 0)
+                                if (intDBType == Manager.eDataBaseType.MDB)
                                 { sGetLatestSQL = sGetLatestSQL + sAppend + " FullCatalog.DateStamp <= #" + dtTo.ToString(ci) + "# "; }
-                                else if (intDBType == 1)
+                                else if (intDBType == Manager.eDataBaseType.MSSQL)
                                 { sGetLatestSQL = sGetLatestSQL + sAppend + " FullCatalog.DateStamp <= '" + dtTo.ToString(ci) + "' "; }
                                 sAppend = " AND";
                             }
@@ -180,7 +180,7 @@ namespace JalriLin
                     }
                     if (sBackupLocation != null)						// Filter Files based On BackupLocation
                     {
-                        if (intDBType == 0)
+                        if (intDBType == Manager.eDataBaseType.MDB)
                         {
                             // BackupLocation is read as a string of flags with 1-based Mid
                             // positions: character 1 is Server, 2 is Local and 3 is Cloud. A value
@@ -221,7 +221,7 @@ namespace JalriLin
                             sTable = "FullCatalogLatest";
                             DeleteQuery(sTable);
                             // Needed to add "First(FullCatalog.FullPFolder) AS FullPFolder" 
-                            if (intDBType == 0)
+                            if (intDBType == Manager.eDataBaseType.MDB)
                             {
                                 // Joining on qryGetLatest.ID keeps only the highest-ID row of each
                                 // file, so the First() aggregates each read that single row. Only
@@ -252,7 +252,7 @@ namespace JalriLin
                                 }
                                 if (sBackupLocation != null)						// Filter Files based On BackupLocation
                                 {
-                                    if (intDBType == 0)
+                                    if (intDBType == Manager.eDataBaseType.MDB)
                                     {
                                         if (sBackupLocation == "Local")
                                         { sSQL = sSQL + "AND Mid(FullCatalog.BackupLocation,2,1)='1' "; }
@@ -267,7 +267,7 @@ namespace JalriLin
                             {
                                 if (sBackupLocation != null)						// Filter Files based On BackupLocation
                                 {
-                                    if (intDBType == 0)
+                                    if (intDBType == Manager.eDataBaseType.MDB)
                                     {
                                         if (sBackupLocation == "Local")
                                         { sSQL = sSQL + "AND Mid(FullCatalog.BackupLocation,2,1)='1' "; }
@@ -337,7 +337,7 @@ namespace JalriLin
                             }
                             if (sBackupLocation != null)						// Filter Files based On BackupLocation
                             {
-                                if (intDBType == 0)
+                                if (intDBType == Manager.eDataBaseType.MDB)
                                 {
                                     if (sBackupLocation == "Local")
                                     { sSQL = sSQL + "AND Mid(FullCatalog.BackupLocation,2,1)='1' "; }
@@ -363,7 +363,7 @@ namespace JalriLin
                             // on ID, so it returns one row per file name in the set, restricted to
                             // Status 2.
                             sTable = "FullCatalogLatestBySet";
-                            if (intDBType == 0)
+                            if (intDBType == Manager.eDataBaseType.MDB)
                             {
                                 // Needed to add "First(FullCatalog.FullPFolder) AS FullPFolder" - added DependentFolder
                                 sSQL = "SELECT FullCatalogBySet.OrigName AS OrigName, Max(FullCatalogBySet.DateStamp) AS DateStamp, First(FullCatalogBySet.ID) AS ID, First(FullCatalogBySet.SetNameID) AS SetNameID, First(FullCatalogBySet.Extension) AS Extension, First(FullCatalogBySet.OrigSize) AS OrigSize, First(FullCatalogBySet.File) AS File, First(FullCatalogBySet.PrepSize) AS PrepSize,First(FullCatalogBySet.Restore) AS Restore, First(FullCatalogBySet.Status) AS Status, First(FullCatalogBySet.Attributes) AS Attributes, First(FullCatalogBySet.Filename) AS Filename, First(FullCatalogBySet.StoreMethod) AS StoreMethod, First(FullCatalogBySet.StoreName) AS StoreName, First(FullCatalogBySet.LPathID) AS LPathID, First(FullCatalogBySet.SetName) AS SetName, First(FullCatalogBySet.FullPFolder) AS FullPFolder, First(FullCatalogBySet.Plugin) AS Plugin, First(FullCatalogBySet.PatchName) AS PatchName, First(FullCatalogBySet.DependentFolder) as DependentFolder, First(FullCatalogBySet.Patch) AS Patch, First(FullCatalogBySet.SubFolder) AS SubFolder, First(FullCatalogBySet.EncryptMethod) AS EncryptMethod, First(FullCatalogBySet.[Delete]) AS [Delete], First(FullCatalogBySet.[FileIndex]) AS [FileIndex], First(FullCatalogBySet.[SourceFolder]) As [SourceFolder], First(FullCatalogBySet.[SourceFile]) As [SourceFile] From FullCatalogBySet INNER JOIN qryGetLatestBySet ON FullCatalogBySet.ID = qryGetLatestBySet.ID WHERE FullCatalogBySet.Status = 2 ";
@@ -416,7 +416,7 @@ namespace JalriLin
                         }
                         if (sBackupLocation != null)						// Filter Files based On BackupLocation
                         {
-                            if (intDBType == 0)
+                            if (intDBType == Manager.eDataBaseType.MDB)
                             {
                                 if (sBackupLocation == "Local")
                                 { sFilterQuery = sFilterQuery + " And Mid(FullCatalog.BackupLocation,2,1)='1' "; }

@@ -380,7 +380,7 @@ namespace JalriLin
                             {
                                 // intDBType 0 uses Mid, which is Access syntax, and 1 uses SQL
                                 // Server's Substring. Both read the same flag positions.
-                                if (intDBType == 0)
+                                if (intDBType == Manager.eDataBaseType.MDB)
                                 {
                                     if (sBackupLocation == "Local")
                                     {
@@ -395,7 +395,7 @@ namespace JalriLin
                                         sSQL += "AND Mid(FullCatalog.BackupLocation,1,1)='1' ";
                                     }
                                 }
-                                else if (intDBType == 1)
+                                else if (intDBType == Manager.eDataBaseType.MSSQL)
                                 {
                                     if (sBackupLocation == "Local")
                                     {

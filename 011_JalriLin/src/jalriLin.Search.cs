@@ -117,7 +117,7 @@ namespace JalriLin
             {
                 // The connection is reopened when it is missing or not open. A failure here is
                 // only logged, so the query below can still run and fail inside its own try block.
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     if (oleDB == null)
                     {
@@ -128,7 +128,7 @@ namespace JalriLin
                         InitiateConnection();
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     if (sqlConn == null)
                     {
@@ -157,7 +157,7 @@ namespace JalriLin
 
                 FileIndex_Reset();
 
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     // The Access fill is repeated until lngFileIndexCatID is back to 0 after a
                     // call. Each call must eventually leave it at 0, or this loop never ends.
@@ -175,7 +175,7 @@ namespace JalriLin
                   
                 }
                 // The SQL Server back end fills the index in a single call, with no loop.
-                if (Manager.DBType == 1)
+                if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     Update_FileIndex_BackEnd();
                 }
@@ -221,7 +221,7 @@ namespace JalriLin
 
             Manager.WriteLog("Manager.DBType - " + Manager.DBType.ToString());
 
-            if (Manager.DBType == 0)
+            if (Manager.DBType == Manager.eDataBaseType.MDB)
             {
                 try
                 {
@@ -783,7 +783,7 @@ namespace JalriLin
                     oleDB.Close();
                 }
             }
-            else if (Manager.DBType == 1)
+            else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
             {             
                 try
                 {
@@ -1306,7 +1306,7 @@ namespace JalriLin
                             sUpdateQuery = "UPDATE [Catalog] Set [Delete] = -1 Where [ID] = " + lngFileID;
                             Manager.WriteLog("QUERY - " + sUpdateQuery, 3);
 
-                            if (Manager.DBType == 0)
+                            if (Manager.DBType == Manager.eDataBaseType.MDB)
                             {
                                 OleDbCommand cmdDBCommand = new OleDbCommand();
                                 try
@@ -1335,7 +1335,7 @@ namespace JalriLin
                                     cmdDBCommand = null;
                                 }
                             }
-                            else if (Manager.DBType == 1)
+                            else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                             {
                                 SqlCommand cmdDBCommand = new SqlCommand();
                                 try
