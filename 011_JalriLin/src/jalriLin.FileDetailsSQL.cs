@@ -114,20 +114,20 @@ namespace JalriLin
                     strCmd = @"SELECT * FROM Patch WHERE [FileName] = N'" + longPath2.Replace("'", "''") + "' AND SetNameID = " + lSetNameID + " AND PatchStatus = 0";
                     cmd.CommandText = strCmd;
                     Manager.WriteLog("Query(1) - " + cmd.CommandText);
-                    SqlDataReader mdbReader = cmd.ExecuteReader();
-                    if (mdbReader.HasRows)
+                    SqlDataReader sqlReader = cmd.ExecuteReader();
+                    if (sqlReader.HasRows)
                     {
                         // Rows are read until the one whose CatalogID matches; the loop stops
                         // there, so that row decides bBasePatchExists.
-                        while (mdbReader.Read())
+                        while (sqlReader.Read())
                         {
                             // lPatchStatus is reused here to hold CatalogID, not the PatchStatus
                             // column.
-                            lPatchStatus = mdbReader.GetInt64(mdbReader.GetOrdinal("CatalogID"));
+                            lPatchStatus = sqlReader.GetInt64(sqlReader.GetOrdinal("CatalogID"));
 
                             if (lID == lPatchStatus)
                             {
-                                strBasePatchPath = GarleVikUI.AppendBS(getPatchRefPath()) + mdbReader.GetString(mdbReader.GetOrdinal("BasePatchName"));
+                                strBasePatchPath = GarleVikUI.AppendBS(getPatchRefPath()) + sqlReader.GetString(sqlReader.GetOrdinal("BasePatchName"));
 
                                 if (File.Exists(strBasePatchPath)) { bBasePatchExists = true; }
                                 else
@@ -146,7 +146,7 @@ namespace JalriLin
                     {
                         bBasePatchExists = false;
                     }
-                    mdbReader.Close();
+                    sqlReader.Close();
                 }
                 // This is a separate if, not else-if, so the dependent-folder branch below runs
                 // only when PatchType is not 2, even when PatchType is 1.
@@ -176,12 +176,12 @@ namespace JalriLin
                     }
                     cmd.CommandText = strCmd;
                     Manager.WriteLog("Query(2) - " + cmd.CommandText);
-                    SqlDataReader mdbReader = cmd.ExecuteReader();
+                    SqlDataReader sqlReader = cmd.ExecuteReader();
                     // Fallback query: retry with FirstSlash applied to the folder, or repeat the
                     // ID < lID search when no folder is set. The first reader must be closed
                     // before the next ExecuteReader because one connection allows only one open
                     // reader.
-                    if (!mdbReader.HasRows)
+                    if (!sqlReader.HasRows)
                     {
                         if (!string.IsNullOrEmpty(strFullPFolder))
                         {
@@ -207,50 +207,50 @@ namespace JalriLin
                                 strCmd = @"SELECT * FROM FullCatalog WHERE [Filename] = N'" + fName.Replace("'", "''") + "' AND SetNameID = " + lSetNameID + " AND ID < " + lID + " AND Patch = 1 ORDER BY DateStamp DESC";
                             }
                         }
-                        mdbReader.Close();
+                        sqlReader.Close();
                         cmd.CommandText = strCmd;
                         Manager.WriteLog("Query(3) - " + cmd.CommandText);
-                        mdbReader = cmd.ExecuteReader();
+                        sqlReader = cmd.ExecuteReader();
                     }
                     // Only the first, newest row is used as the base.
-                    if (mdbReader.HasRows)
+                    if (sqlReader.HasRows)
                     {
-                        if (mdbReader.Read())
+                        if (sqlReader.Read())
                         {
                             lLongPathID1 = 0;
-                            lLongPathID = mdbReader.GetInt64(mdbReader.GetOrdinal("ID"));
+                            lLongPathID = sqlReader.GetInt64(sqlReader.GetOrdinal("ID"));
                             Manager.WriteLog("PopulateRestore_SQLDB(1)" + lLongPathID.ToString());
                             // A null Filename means the name is stored in LongPaths; LongpathID is
                             // kept so the full path can be read after this reader closes.
-                            if (mdbReader.GetValue(mdbReader.GetOrdinal("Filename")) == System.DBNull.Value)
+                            if (sqlReader.GetValue(sqlReader.GetOrdinal("Filename")) == System.DBNull.Value)
                             {
                                 Manager.WriteLog("PopulateRestore_SQLDB(2)" + lLongPathID.ToString());
 
-                                lLongPathID1 = mdbReader.GetInt64(mdbReader.GetOrdinal("LongpathID"));
+                                lLongPathID1 = sqlReader.GetInt64(sqlReader.GetOrdinal("LongpathID"));
                                 Manager.WriteLog("PopulateRestore_SQLDB(3)" + lLongPathID1.ToString());
                             }
                             else
                             {
                                 Manager.WriteLog("PopulateRestore_SQLDB(4)" + lLongPathID1.ToString());
-                                strFilename = mdbReader.GetString(mdbReader.GetOrdinal("Filename"));
+                                strFilename = sqlReader.GetString(sqlReader.GetOrdinal("Filename"));
                                 Manager.WriteLog("PopulateRestore_SQLDB(5)" + strFilename.ToString());
                             }
-                            fExtension2 = mdbReader.GetString(mdbReader.GetOrdinal("Extension"));
+                            fExtension2 = sqlReader.GetString(sqlReader.GetOrdinal("Extension"));
                             Manager.WriteLog("PopulateRestore_SQLDB(6)" + fExtension2.ToString());
-                            iSetNameID = mdbReader.GetInt32(mdbReader.GetOrdinal("SetNameID"));
+                            iSetNameID = sqlReader.GetInt32(sqlReader.GetOrdinal("SetNameID"));
                             Manager.WriteLog("PopulateRestore_SQLDB(7)" + iSetNameID.ToString());
-                            dtDatestamp2 = mdbReader.GetDateTime(mdbReader.GetOrdinal("DateStamp"));
+                            dtDatestamp2 = sqlReader.GetDateTime(sqlReader.GetOrdinal("DateStamp"));
                             Manager.WriteLog("PopulateRestore_SQLDB(8)" + dtDatestamp2.ToString());
-                            strAttrib2 = GarleVikUI.DecryptString(mdbReader.GetString(mdbReader.GetOrdinal("Attributes")));
+                            strAttrib2 = GarleVikUI.DecryptString(sqlReader.GetString(sqlReader.GetOrdinal("Attributes")));
 
                             Manager.WriteLog("PopulateRestore_SQLDB(9)" + strAttrib2.ToString());
-                            if (mdbReader.GetValue(mdbReader.GetOrdinal("StoreMethod")) == System.DBNull.Value)
+                            if (sqlReader.GetValue(sqlReader.GetOrdinal("StoreMethod")) == System.DBNull.Value)
                             {
                                 iStoreMethod2 = 0;
                             }
                             else
                             {
-                                iStoreMethod2 = mdbReader.GetInt32(mdbReader.GetOrdinal("StoreMethod"));
+                                iStoreMethod2 = sqlReader.GetInt32(sqlReader.GetOrdinal("StoreMethod"));
                             }
                             Manager.WriteLog("PopulateRestore_SQLDB(5)" + iStoreMethod2.ToString());
                             if (iStoreMethod2 == 0)
@@ -258,44 +258,44 @@ namespace JalriLin
                                 // StoreMethod 0 stores the file under its own name plus the
                                 // restore item's extension, e.g. "report" and "doc" give
                                 // "report.doc". This needs Filename to be non-null.
-                                strStoreName2 = mdbReader.GetString(mdbReader.GetOrdinal("Filename")) + "." + fExtension;
+                                strStoreName2 = sqlReader.GetString(sqlReader.GetOrdinal("Filename")) + "." + fExtension;
                             }
                             else
                             {
-                                strStoreName2 = mdbReader.GetString(mdbReader.GetOrdinal("StoreName"));
+                                strStoreName2 = sqlReader.GetString(sqlReader.GetOrdinal("StoreName"));
                             }
                             Manager.WriteLog("PopulateRestore_SQLDB(6)" + strStoreName2.ToString());
-                            if (mdbReader.GetValue(mdbReader.GetOrdinal("EncryptMethod")) == System.DBNull.Value)
+                            if (sqlReader.GetValue(sqlReader.GetOrdinal("EncryptMethod")) == System.DBNull.Value)
                             {
                                 iEncryptMethod2 = 0;
                             }
                             else
                             {
-                                iEncryptMethod2 = mdbReader.GetInt32(mdbReader.GetOrdinal("EncryptMethod"));
+                                iEncryptMethod2 = sqlReader.GetInt32(sqlReader.GetOrdinal("EncryptMethod"));
                             }
-                            if (mdbReader.GetValue(mdbReader.GetOrdinal("SubFolder")) == System.DBNull.Value)
+                            if (sqlReader.GetValue(sqlReader.GetOrdinal("SubFolder")) == System.DBNull.Value)
                             {
                                 strSSubFolder = "";
                             }
                             else
                             {
-                                strSSubFolder = mdbReader.GetString(mdbReader.GetOrdinal("SubFolder"));
+                                strSSubFolder = sqlReader.GetString(sqlReader.GetOrdinal("SubFolder"));
                             }
-                            if ((mdbReader["OrigSize"] == null) || mdbReader["OrigSize"] == System.DBNull.Value)
+                            if ((sqlReader["OrigSize"] == null) || sqlReader["OrigSize"] == System.DBNull.Value)
                             {
                                 dbOrigSize2 = 0;
                             }
                             else
                             {
-                                dbOrigSize2 = Convert.ToDouble(mdbReader["OrigSize"]);
+                                dbOrigSize2 = Convert.ToDouble(sqlReader["OrigSize"]);
                             }
-                            if ((mdbReader["PrepSize"] == null) || mdbReader["PrepSize"] == System.DBNull.Value)
+                            if ((sqlReader["PrepSize"] == null) || sqlReader["PrepSize"] == System.DBNull.Value)
                             {
                                 dbPrepSize2 = 0;
                             }
                             else
                             {
-                                dbPrepSize2 = Convert.ToDouble(mdbReader["PrepSize"]);
+                                dbPrepSize2 = Convert.ToDouble(sqlReader["PrepSize"]);
                             }
 
                             // strFilename is still null here when Filename was null in the row;
@@ -311,7 +311,7 @@ namespace JalriLin
 
                             // The reader is closed before the LongPaths query because the shared
                             // connection can hold only one open reader.
-                            mdbReader.Close();
+                            sqlReader.Close();
                             // Replaces strFilename with the full long path, and longPath2, which the
                             // Patch lookup uses, is cut from it.
                             if (lLongPathID1 > 0)
@@ -319,28 +319,28 @@ namespace JalriLin
                                 strCmd = @"SELECT * FROM LongPaths WHERE PathID = " + lLongPathID1;
                                 cmd.CommandText = strCmd;
                                 Manager.WriteLog("Query(4) - " + cmd.CommandText);
-                                SqlDataReader mdbReader2 = cmd.ExecuteReader();
+                                SqlDataReader sqlReader2 = cmd.ExecuteReader();
 
-                                if (mdbReader2.Read())
+                                if (sqlReader2.Read())
                                 {
-                                    strFilename = mdbReader2.GetString(mdbReader2.GetOrdinal("LongPath"));
+                                    strFilename = sqlReader2.GetString(sqlReader2.GetOrdinal("LongPath"));
                                     longPath2 = strFilename.Length > 255 ? strFilename.Substring(0, 250) : strFilename;
                                 }
-                                mdbReader2.Close();
+                                sqlReader2.Close();
                             }
                             // The Patch table is looked up by the base file name, and a row counts
                             // only if its CatalogID equals the base row's ID.
                             strCmd = @"SELECT * FROM Patch WHERE [FileName] = N'" + longPath2.Replace("'", "''") + "' AND SetNameID = " + lSetNameID + " AND PatchStatus = 0";
                             cmd.CommandText = strCmd;
                             Manager.WriteLog("Query(5) - " + cmd.CommandText);
-                            SqlDataReader mdbReader3 = cmd.ExecuteReader();
-                            if (mdbReader3.HasRows)
+                            SqlDataReader sqlReader3 = cmd.ExecuteReader();
+                            if (sqlReader3.HasRows)
                             {
-                                while (mdbReader3.Read())
+                                while (sqlReader3.Read())
                                 {
-                                    if (lLongPathID == mdbReader3.GetInt64(mdbReader3.GetOrdinal("CatalogID")))
+                                    if (lLongPathID == sqlReader3.GetInt64(sqlReader3.GetOrdinal("CatalogID")))
                                     {
-                                        strBasePatchPath = GarleVikUI.AppendBS(getPatchRefPath()) + mdbReader3.GetString(mdbReader3.GetOrdinal("BasePatchName"));
+                                        strBasePatchPath = GarleVikUI.AppendBS(getPatchRefPath()) + sqlReader3.GetString(sqlReader3.GetOrdinal("BasePatchName"));
 
                                         if (File.Exists(strBasePatchPath))
                                         {
@@ -362,18 +362,18 @@ namespace JalriLin
                             {
                                 bBasePatchExists = false;
                             }
-                            mdbReader3.Close();
+                            sqlReader3.Close();
                         }
                         else
                         {
-                            mdbReader.Close();
+                            sqlReader.Close();
                         }
                     }
                     else
                     {
                         // No base row exists; the FullPatch item's own name is looked up in Patch
                         // and only the first row is checked, without comparing CatalogID.
-                        mdbReader.Close();
+                        sqlReader.Close();
 
                         if (fName.Length > 255)
                         {
@@ -386,12 +386,12 @@ namespace JalriLin
                         strCmd = @"SELECT * FROM Patch WHERE [FileName] = N'" + longPath2.Replace("'", "''") + "' AND SetNameID = " + lSetNameID + " AND PatchStatus = 0";
                         cmd.CommandText = strCmd;
                         Manager.WriteLog("Query(6) - " + cmd.CommandText);
-                        SqlDataReader mdbReader2 = cmd.ExecuteReader();
-                        if (mdbReader2.HasRows)
+                        SqlDataReader sqlReader2 = cmd.ExecuteReader();
+                        if (sqlReader2.HasRows)
                         {
-                            if (mdbReader2.Read())
+                            if (sqlReader2.Read())
                             {
-                                strBasePatchPath = GarleVikUI.AppendBS(getPatchRefPath()) + mdbReader2.GetString(mdbReader2.GetOrdinal("BasePatchName"));
+                                strBasePatchPath = GarleVikUI.AppendBS(getPatchRefPath()) + sqlReader2.GetString(sqlReader2.GetOrdinal("BasePatchName"));
 
                                 if (File.Exists(strBasePatchPath)) { bBasePatchExists = true; }
                                 else
@@ -408,7 +408,7 @@ namespace JalriLin
                         {
                             bBasePatchExists = false;
                         }
-                        mdbReader2.Close();
+                        sqlReader2.Close();
                     }
                 }
                 else if ((strDependentFolder != "") && (strDependentFolder != null) && (strDependentFolder != "Full"))
@@ -425,8 +425,8 @@ namespace JalriLin
 
                     cmd.CommandText = strCmd;
                     Manager.WriteLog("Query(7) - " + cmd.CommandText);
-                    SqlDataReader mdbReader = cmd.ExecuteReader();
-                    if (!mdbReader.HasRows)
+                    SqlDataReader sqlReader = cmd.ExecuteReader();
+                    if (!sqlReader.HasRows)
                     {
                         // If the dependent folder finds nothing, the search repeats with
                         // FirstSlash of FullPFolder. FullPFolder is not null-checked on this path.
@@ -442,85 +442,85 @@ namespace JalriLin
                             strCmd = @"SELECT * FROM FullCatalog WHERE [Filename] = N'" + fName.Replace("'", "''") + "' AND SetNameID = " + lSetNameID + " AND SubFolder = '" + strSubFolder.Replace("'", "''") + "' ORDER BY DateStamp DESC";
 
                         }
-                        mdbReader.Close();
+                        sqlReader.Close();
                         cmd.CommandText = strCmd;
                         Manager.WriteLog("Query(8) - " + cmd.CommandText);
-                        mdbReader = cmd.ExecuteReader();
+                        sqlReader = cmd.ExecuteReader();
                     }
                     // When no row is found lPatch stays 0, the patch lookup is skipped, and this
                     // reader is left open.
-                    if (mdbReader.Read())
+                    if (sqlReader.Read())
                     {
                         lLongPathID1 = 0;
-                        lLongPathID = mdbReader.GetInt64(mdbReader.GetOrdinal("ID"));
-                        if (mdbReader.GetValue(mdbReader.GetOrdinal("Filename")) == System.DBNull.Value)
+                        lLongPathID = sqlReader.GetInt64(sqlReader.GetOrdinal("ID"));
+                        if (sqlReader.GetValue(sqlReader.GetOrdinal("Filename")) == System.DBNull.Value)
                         {
-                            lLongPathID1 = mdbReader.GetInt64(mdbReader.GetOrdinal("LongpathID"));
+                            lLongPathID1 = sqlReader.GetInt64(sqlReader.GetOrdinal("LongpathID"));
                         }
                         else
                         {
-                            strFilename = mdbReader.GetString(mdbReader.GetOrdinal("Filename"));
+                            strFilename = sqlReader.GetString(sqlReader.GetOrdinal("Filename"));
                         }
-                        fExtension2 = mdbReader.GetString(mdbReader.GetOrdinal("Extension"));
-                        iSetNameID = mdbReader.GetInt32(mdbReader.GetOrdinal("SetNameID"));
-                        dtDatestamp2 = mdbReader.GetDateTime(mdbReader.GetOrdinal("DateStamp"));
-                        strAttrib2 = GarleVikUI.DecryptString(mdbReader.GetString(mdbReader.GetOrdinal("Attributes")));
+                        fExtension2 = sqlReader.GetString(sqlReader.GetOrdinal("Extension"));
+                        iSetNameID = sqlReader.GetInt32(sqlReader.GetOrdinal("SetNameID"));
+                        dtDatestamp2 = sqlReader.GetDateTime(sqlReader.GetOrdinal("DateStamp"));
+                        strAttrib2 = GarleVikUI.DecryptString(sqlReader.GetString(sqlReader.GetOrdinal("Attributes")));
 
-                        if (mdbReader.GetValue(mdbReader.GetOrdinal("StoreMethod")) == System.DBNull.Value)
+                        if (sqlReader.GetValue(sqlReader.GetOrdinal("StoreMethod")) == System.DBNull.Value)
                         {
                             iStoreMethod2 = 0;
                         }
                         else
                         {
-                            iStoreMethod2 = mdbReader.GetInt32(mdbReader.GetOrdinal("StoreMethod"));
+                            iStoreMethod2 = sqlReader.GetInt32(sqlReader.GetOrdinal("StoreMethod"));
                         }
                         if (iStoreMethod2 == 0)
                         {
-                            strStoreName2 = mdbReader.GetString(mdbReader.GetOrdinal("Filename")) + "." + fExtension;
+                            strStoreName2 = sqlReader.GetString(sqlReader.GetOrdinal("Filename")) + "." + fExtension;
                         }
                         else
                         {
-                            strStoreName2 = mdbReader.GetString(mdbReader.GetOrdinal("StoreName"));
+                            strStoreName2 = sqlReader.GetString(sqlReader.GetOrdinal("StoreName"));
                         }
-                        if (mdbReader.GetValue(mdbReader.GetOrdinal("EncryptMethod")) == System.DBNull.Value)
+                        if (sqlReader.GetValue(sqlReader.GetOrdinal("EncryptMethod")) == System.DBNull.Value)
                         {
                             iEncryptMethod2 = 0;
                         }
                         else
                         {
-                            iEncryptMethod2 = mdbReader.GetInt32(mdbReader.GetOrdinal("EncryptMethod"));
+                            iEncryptMethod2 = sqlReader.GetInt32(sqlReader.GetOrdinal("EncryptMethod"));
                         }
-                        if (mdbReader.GetValue(mdbReader.GetOrdinal("SubFolder")) == System.DBNull.Value)
+                        if (sqlReader.GetValue(sqlReader.GetOrdinal("SubFolder")) == System.DBNull.Value)
                         {
                             strSSubFolder = "";
                         }
                         else
                         {
-                            strSSubFolder = mdbReader.GetString(mdbReader.GetOrdinal("SubFolder"));
+                            strSSubFolder = sqlReader.GetString(sqlReader.GetOrdinal("SubFolder"));
                         }
-                        if ((mdbReader["OrigSize"] == null) || mdbReader["OrigSize"] == System.DBNull.Value)
+                        if ((sqlReader["OrigSize"] == null) || sqlReader["OrigSize"] == System.DBNull.Value)
                         {
                             dbOrigSize2 = 0;
                         }
                         else
                         {
-                            dbOrigSize2 = Convert.ToDouble(mdbReader["OrigSize"]);
+                            dbOrigSize2 = Convert.ToDouble(sqlReader["OrigSize"]);
                         }
-                        if ((mdbReader["PrepSize"] == null) || mdbReader["PrepSize"] == System.DBNull.Value)
+                        if ((sqlReader["PrepSize"] == null) || sqlReader["PrepSize"] == System.DBNull.Value)
                         {
                             dbPrepSize2 = 0;
                         }
                         else
                         {
-                            dbPrepSize2 = Convert.ToDouble(mdbReader["PrepSize"]);
+                            dbPrepSize2 = Convert.ToDouble(sqlReader["PrepSize"]);
                         }
-                        if (mdbReader.GetValue(mdbReader.GetOrdinal("Patch")) == System.DBNull.Value)
+                        if (sqlReader.GetValue(sqlReader.GetOrdinal("Patch")) == System.DBNull.Value)
                         {
                             lPatch = 0;
                         }
                         else
                         {
-                            lPatch = mdbReader.GetInt64(mdbReader.GetOrdinal("Patch"));
+                            lPatch = sqlReader.GetInt64(sqlReader.GetOrdinal("Patch"));
                         }
                         if (strFilename.Length > 255)
                         {
@@ -530,7 +530,7 @@ namespace JalriLin
                         {
                             longPath2 = strFilename;
                         }
-                        mdbReader.Close();
+                        sqlReader.Close();
                     }
                     // Only a base row flagged Patch = 1 leads to this lookup, which uses the
                     // restore item's own name.
@@ -547,22 +547,22 @@ namespace JalriLin
                         strCmd = @"SELECT * FROM Patch WHERE [FileName] = N'" + longPath2.Replace("'", "''") + "' AND SetNameID = " + lSetNameID + " AND PatchStatus = 0";
                         cmd.CommandText = strCmd;
                         Manager.WriteLog("Query(9) - " + cmd.CommandText);
-                        SqlDataReader mdbReader2 = cmd.ExecuteReader();
-                        if (mdbReader2.HasRows)
+                        SqlDataReader sqlReader2 = cmd.ExecuteReader();
+                        if (sqlReader2.HasRows)
                         {
-                            while (mdbReader2.Read())
+                            while (sqlReader2.Read())
                             {
                                 // CatalogID is read as Int32 here but as Int64 in the other Patch
                                 // lookups; the column type decides which one succeeds.
-                                if (lLongPathID == mdbReader2.GetInt32(mdbReader2.GetOrdinal("CatalogID")))
+                                if (lLongPathID == sqlReader2.GetInt32(sqlReader2.GetOrdinal("CatalogID")))
                                 {
-                                    strPatchFile = GarleVikUI.AppendBS(getPatchRefPath()) + mdbReader2.GetString(mdbReader2.GetOrdinal("BasePatchName"));
+                                    strPatchFile = GarleVikUI.AppendBS(getPatchRefPath()) + sqlReader2.GetString(sqlReader2.GetOrdinal("BasePatchName"));
                                     bBasePatchExists = File.Exists(strPatchFile);
                                 }
                             }
 
                         }
-                        mdbReader2.Close();
+                        sqlReader2.Close();
                     }
 
                 }
@@ -582,40 +582,40 @@ namespace JalriLin
                     // here. Null columns become empty strings.
                     cmd.CommandText = @"SELECT * FROM SetNames WHERE ID = " + lSetNameID;
                     Manager.WriteLog("Query(10) - " + cmd.CommandText);
-                    SqlDataReader mdbReader = cmd.ExecuteReader();
-                    if (mdbReader.HasRows)
+                    SqlDataReader sqlReader = cmd.ExecuteReader();
+                    if (sqlReader.HasRows)
                     {
-                        if (mdbReader.Read())
+                        if (sqlReader.Read())
                         {
-                            if (mdbReader.GetValue(mdbReader.GetOrdinal("SQLInstance")) == System.DBNull.Value)
+                            if (sqlReader.GetValue(sqlReader.GetOrdinal("SQLInstance")) == System.DBNull.Value)
                             {
                                 dbInstance = "";
                             }
                             else
                             {
-                                dbInstance = mdbReader.GetString(mdbReader.GetOrdinal("SQLInstance"));
+                                dbInstance = sqlReader.GetString(sqlReader.GetOrdinal("SQLInstance"));
                             }
 
-                            if (mdbReader.GetValue(mdbReader.GetOrdinal("SQLUser")) == System.DBNull.Value)
+                            if (sqlReader.GetValue(sqlReader.GetOrdinal("SQLUser")) == System.DBNull.Value)
                             {
                                 dbUsername = "";
                             }
                             else
                             {
-                                dbUsername = GarleVikUI.DecryptString(mdbReader.GetString(mdbReader.GetOrdinal("SQLUser")));
+                                dbUsername = GarleVikUI.DecryptString(sqlReader.GetString(sqlReader.GetOrdinal("SQLUser")));
                             }
-                            if (mdbReader.GetValue(mdbReader.GetOrdinal("SQLPass")) == System.DBNull.Value)
+                            if (sqlReader.GetValue(sqlReader.GetOrdinal("SQLPass")) == System.DBNull.Value)
                             {
                                 dbPassword = "";
                             }
                             else
                             {
-                                dbPassword = GarleVikUI.DecryptString(mdbReader.GetString(mdbReader.GetOrdinal("SQLPass")));
+                                dbPassword = GarleVikUI.DecryptString(sqlReader.GetString(sqlReader.GetOrdinal("SQLPass")));
                             }
 
                         }
                     }
-                    mdbReader.Close();
+                    sqlReader.Close();
 
                 }
                 #endregion
