@@ -16,7 +16,7 @@ namespace rbregconsole
     class Program
     {
         static string sBasePath = null;
-        static string strFramework;
+        static string strRegAsmPath;
         static string strRegSvr32Path;
         static bool is64Bit = false;
         static string strFilePath32RBS = @"C:\Program Files\Common Files\RBS\";
@@ -32,7 +32,7 @@ namespace rbregconsole
         {
             try
             {
-                bool bFramework = false;
+                bool bRegAsmExists = false;
                 if (args.Length > 0)
                 {
                     if (args[0].ToLower() == "uninstall") //uninstall
@@ -62,26 +62,26 @@ namespace rbregconsole
 
                     // regasm is looked for first in the 32-bit v2.0.50727 folder, then in the
                     // 64-bit one, then in the directory of the runtime this process is using.
-                    // bFramework stays false if all three are missing.
-                    strFramework = windir + @"\microsoft.net\Framework\v2.0.50727\regasm.exe";
-                    if (File.Exists(strFramework))
+                    // bRegAsmExists stays false if all three are missing.
+                    strRegAsmPath = windir + @"\microsoft.net\Framework\v2.0.50727\regasm.exe";
+                    if (File.Exists(strRegAsmPath))
                     {
-                        bFramework = true;
+                        bRegAsmExists = true;
                     }
                     else
                     {
-                        strFramework = windir + @"\microsoft.net\Framework64\v2.0.50727\regasm.exe";
-                        if (File.Exists(strFramework))
+                        strRegAsmPath = windir + @"\microsoft.net\Framework64\v2.0.50727\regasm.exe";
+                        if (File.Exists(strRegAsmPath))
                         {
-                            bFramework = true;
+                            bRegAsmExists = true;
                         }
                         else
                         {
                             string frameworkDir = RuntimeEnvironment.GetRuntimeDirectory();
-                            strFramework = AppendBS(frameworkDir) + "regasm.exe";
-                            if (File.Exists(strFramework))
+                            strRegAsmPath = AppendBS(frameworkDir) + "regasm.exe";
+                            if (File.Exists(strRegAsmPath))
                             {
-                                bFramework = true;
+                                bRegAsmExists = true;
                             }
                         }
                     }
@@ -166,11 +166,11 @@ namespace rbregconsole
                     }
 
                     File.AppendAllText(sBasePath + "rbregconsole-output.txt", "\r\n Start");
-                    File.AppendAllText(sBasePath + "rbregconsole-output.txt", "\r\n Framework:" + strFramework);
+                    File.AppendAllText(sBasePath + "rbregconsole-output.txt", "\r\n Framework:" + strRegAsmPath);
 
                     // Without regasm the .NET libraries are neither registered nor unregistered,
                     // and only the framework path is logged.
-                    if (bFramework)
+                    if (bRegAsmExists)
                     {                        
                         RunReg("ScanLibrary.dll", "ScanLibrary.tlb", bUninstall);
                         RunReg("VssLibrary.dll", "VssLibrary.tlb", bUninstall);
@@ -209,14 +209,14 @@ namespace rbregconsole
         {
             try
             {
-                string attributes;
+                string arguments;
                 if (!bUninstall)//install
-                {attributes = @"""" + sBasePath + dllname + @""" /tlb: """ + sBasePath + tlbname + @""" /codebase"; }
+                {arguments = @"""" + sBasePath + dllname + @""" /tlb: """ + sBasePath + tlbname + @""" /codebase"; }
                 else//uninstall
-                {attributes = @"""" + sBasePath + dllname + @""" /unregister";}
+                {arguments = @"""" + sBasePath + dllname + @""" /unregister";}
                                
-                File.AppendAllText(sBasePath + "rbregconsole-output.txt", "\r\n Attributes: " + attributes);
-                ProcessStartInfo processStartInfo = new ProcessStartInfo(strFramework, attributes);
+                File.AppendAllText(sBasePath + "rbregconsole-output.txt", "\r\n Attributes: " + arguments);
+                ProcessStartInfo processStartInfo = new ProcessStartInfo(strRegAsmPath, arguments);
                 processStartInfo.CreateNoWindow = true;
                 processStartInfo.RedirectStandardOutput = true;
                 processStartInfo.UseShellExecute = false;
@@ -300,18 +300,18 @@ namespace rbregconsole
             string strpath = null;
             try
             {
-                RegistryKey maindir = null;
-                maindir = Registry.LocalMachine.OpenSubKey("SOFTWARE\\FennoVik, Inc.\\QuadaVio\\Settings", true);
-                if (maindir == null)
+                RegistryKey settingsKey = null;
+                settingsKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\FennoVik, Inc.\\QuadaVio\\Settings", true);
+                if (settingsKey == null)
                 {
-                    maindir = Registry.LocalMachine.OpenSubKey("SOFTWARE\\Wow6432Node\\FennoVik, Inc.\\QuadaVio\\Settings", true);
+                    settingsKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\Wow6432Node\\FennoVik, Inc.\\QuadaVio\\Settings", true);
                     // is64Bit is set whenever the native key is missing, even if the Wow6432Node
                     // key is missing too.
                     is64Bit = true;
                 }
-                if (maindir != null)
+                if (settingsKey != null)
                 {
-                    strpath = (string)maindir.GetValue("ClientDB");
+                    strpath = (string)settingsKey.GetValue("ClientDB");
                 }
             }
             catch (Exception)
@@ -369,7 +369,7 @@ namespace rbregconsole
 
             try
             {
-                Process taskmanager = new Process();
+                Process batchProcess = new Process();
 
                 //Update Service Description
                 string commandline = @"sc description " + @"""" + ServiceName + @""" " + @"""" + Description + @"""";
@@ -383,17 +383,17 @@ namespace rbregconsole
                 sw.Close();
                 sw.Dispose();
 
-                taskmanager.StartInfo.UseShellExecute = false;
-                taskmanager.StartInfo.RedirectStandardOutput = true;
-                taskmanager.StartInfo.CreateNoWindow = true;
-                taskmanager.StartInfo.FileName = AppendBS(sBasePath) + strBatchFileName;
-                taskmanager.Start();
+                batchProcess.StartInfo.UseShellExecute = false;
+                batchProcess.StartInfo.RedirectStandardOutput = true;
+                batchProcess.StartInfo.CreateNoWindow = true;
+                batchProcess.StartInfo.FileName = AppendBS(sBasePath) + strBatchFileName;
+                batchProcess.Start();
                 // Output is read before WaitForExit so a full output pipe cannot stall the batch
                 // while this waits for it to exit.
-                string result = taskmanager.StandardOutput.ReadToEnd();
+                string result = batchProcess.StandardOutput.ReadToEnd();
 
                 /////// wait until the process is finished before continuing
-                taskmanager.WaitForExit();
+                batchProcess.WaitForExit();
                 File.AppendAllText(sBasePath + "rbregconsole-output.txt", "\r\n UpdateServiceDesc Result: " + result);
 
                 try
@@ -449,14 +449,14 @@ namespace rbregconsole
         {
             try
             {
-                string attributes="";
+                string arguments="";
                 if (bUninstall == false)
-                {attributes = "/s" + " " + @"""" + sFilePath + sFileName + @"""";}
+                {arguments = "/s" + " " + @"""" + sFilePath + sFileName + @"""";}
                 else
-                { attributes = "/s" + " " + "/u" + " " + @"""" + sFilePath + sFileName + @""""; }
+                { arguments = "/s" + " " + "/u" + " " + @"""" + sFilePath + sFileName + @""""; }
                 
-                File.AppendAllText(sBasePath + "rbregconsole-output.txt", "\r\n CommadLine: " + attributes);
-                ProcessStartInfo processStartInfo = new ProcessStartInfo(strRegSvr32Path, attributes);
+                File.AppendAllText(sBasePath + "rbregconsole-output.txt", "\r\n CommadLine: " + arguments);
+                ProcessStartInfo processStartInfo = new ProcessStartInfo(strRegSvr32Path, arguments);
                 processStartInfo.CreateNoWindow = true;
                 processStartInfo.RedirectStandardOutput = true;
                 processStartInfo.UseShellExecute = false;
