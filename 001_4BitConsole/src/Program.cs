@@ -90,7 +90,7 @@ namespace _4BitConsole
         /// </summary>
         public static bool StopOFA()
         {
-            bool uninstall = false;
+            bool stopped = false;
             try
             {
                 Process p = new Process();
@@ -104,7 +104,7 @@ namespace _4BitConsole
             }
             catch (Exception ex)
             { }
-            return uninstall;
+            return stopped;
         }
 
         /// <summary>
@@ -142,7 +142,7 @@ namespace _4BitConsole
         /// </summary>
         public static bool CreateDEPEntry()
         {
-            bool Create = false;
+            bool created = false;
             try
             {
                 RegistryKey regKey = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Microsoft\Windows NT\CurrentVersion\AppCompatFlags\Layers", true);
@@ -152,11 +152,11 @@ namespace _4BitConsole
                 regKey.SetValue(AppDomain.CurrentDomain.BaseDirectory + "rbackup.exe", "DisableNXShowUI");
                 regKey.SetValue(AppDomain.CurrentDomain.BaseDirectory + "rbsupdate.exe", "DisableNXShowUI");
                 
-                Create = true;
+                created = true;
             }
             catch (Exception ex)
             { }
-            return Create;
+            return created;
         }
 
         /// <summary>
@@ -164,7 +164,7 @@ namespace _4BitConsole
         /// </summary>
         public static bool RemoveDEPEntry()
         {
-            bool Create = false;
+            bool removed = false;
             try
             {
                 RegistryKey regKey = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Microsoft\Windows NT\CurrentVersion\AppCompatFlags\Layers", true);
@@ -173,11 +173,11 @@ namespace _4BitConsole
                 regKey.DeleteValue(AppDomain.CurrentDomain.BaseDirectory + "rbclient.exe");
                 regKey.DeleteValue(AppDomain.CurrentDomain.BaseDirectory + "rbackup.exe");
                 regKey.DeleteValue(AppDomain.CurrentDomain.BaseDirectory + "rbsupdate.exe");
-                Create = true;
+                removed = true;
             }
             catch (Exception ex)
             { }
-            return Create;
+            return removed;
         }
 
         /// <summary>
@@ -186,7 +186,7 @@ namespace _4BitConsole
         /// </summary>
         public static bool CreateOFARegistry()
         {
-            bool Create = false;
+            bool created = false;
             try
             {
                 string[] proc = { AppDomain.CurrentDomain.BaseDirectory + @"rbclient.exe", AppDomain.CurrentDomain.BaseDirectory + @"rbackup.exe" };
@@ -200,11 +200,11 @@ namespace _4BitConsole
                 // MultiString stores each full program path as its own entry.
                 regKey.SetValue("FriendProcesses", proc, RegistryValueKind.MultiString);
                 regKey.SetValue("IgnoreCompletelyFolders", ignoreFolder, RegistryValueKind.MultiString);
-                Create = true;
+                created = true;
             }
             catch (Exception ex)
             { }
-            return Create;
+            return created;
         }
     }
 }
