@@ -586,14 +586,14 @@ namespace RemoteExchClient
             ADODB.Connection cn = new ADODB.Connection();
             ADODB.Recordset rs = new ADODB.Recordset();
             String strSQL = null;
-            Int32 iCnt1 = 0;
+            Int32 iCount = 0;
             Int32 iLimit = 0;
 
-            String incFile = filepath.Replace("Backup.mdb", "");
-            string iniFileName = Path.Combine(incFile, "ExchIncremental.ini");
-            string backupMdb = Path.Combine(incFile, "backup.mdb");
+            String incFolder = filepath.Replace("Backup.mdb", "");
+            string iniFileName = Path.Combine(incFolder, "ExchIncremental.ini");
+            string backupMdb = Path.Combine(incFolder, "backup.mdb");
 
-            object def = iCnt1;
+            object def = iCount;
 
 			try
 			{
@@ -615,7 +615,7 @@ namespace RemoteExchClient
                 cn.Open(ConnString, "", "", 0);
                 strSQL = "select DISTINCT File AS OrgFile from [Catalog] where [File] LIKE '" + EscapeQuote(SearchStr, "'") + "%' AND TrfResult=0 AND SetNameID=" + lngSetID + " AND Filename NOT LIKE '%.EML.item.rbexag'";
                 rs.Open(strSQL, cn, ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockUnspecified, 0);
-                String sREdit = null;
+                String sOrgFile = null;
                 try
                 {
                     File.Delete(iniFileName);
@@ -626,8 +626,8 @@ namespace RemoteExchClient
                 }
                 while (!rs.EOF)
                 {
-                    sREdit = rs.Fields[0].Value.ToString();
-                    colMDBFiles.Add(sREdit);
+                    sOrgFile = rs.Fields[0].Value.ToString();
+                    colMDBFiles.Add(sOrgFile);
                     rs.MoveNext();
                 }
                 rs.Close();
@@ -637,14 +637,14 @@ namespace RemoteExchClient
                     rs.Open(strSQL, cn, ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockUnspecified, 0);
                     while (!rs.EOF)
                     {
-                        iCnt1 = iCnt1 + 1;
-                        if (iCnt1 == iLimit)
+                        iCount = iCount + 1;
+                        if (iCount == iLimit)
                             break;
                         String val = GetDateFromFile(rs.Fields[1].Value.ToString());
-                        sREdit = rs.Fields[0].Value.ToString();
+                        sOrgFile = rs.Fields[0].Value.ToString();
                         if (val != null)
                         {
-                            WritePrivateProfileString(sREdit, "Date", val, iniFileName);
+                            WritePrivateProfileString(sOrgFile, "Date", val, iniFileName);
                             break;
                         }
                         rs.MoveNext();
@@ -664,14 +664,14 @@ namespace RemoteExchClient
             ADODB.Connection cn = new ADODB.Connection();
             ADODB.Recordset rs = new ADODB.Recordset();
             String strSQL = null;
-            Int32 iCnt1 = 0;
+            Int32 iCount = 0;
             Int32 iLimit = 0;
 
-            String incFile = filepath.Replace("Backup.mdb", "");
-            string iniFileName = Path.Combine(incFile, "ExchIncremental.ini");
-            string backupMdb = Path.Combine(incFile, "backup.mdb");
+            String incFolder = filepath.Replace("Backup.mdb", "");
+            string iniFileName = Path.Combine(incFolder, "ExchIncremental.ini");
+            string backupMdb = Path.Combine(incFolder, "backup.mdb");
 
-            object def = iCnt1;
+            object def = iCount;
 
             try
             {
@@ -715,7 +715,7 @@ namespace RemoteExchClient
                 }
                 WriteLog("IncrementalFromMDB() - strSQL : " + strSQL, 0);
                 rs.Open(strSQL, cn, ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockUnspecified, 0);
-                String sREdit = null;
+                String sOrgFile = null;
                 try
                 {
                     File.Delete(iniFileName);
@@ -726,8 +726,8 @@ namespace RemoteExchClient
                 }
                 while (!rs.EOF)
                 {
-                    sREdit = rs.Fields[0].Value.ToString();
-                    colMDBFiles.Add(sREdit);
+                    sOrgFile = rs.Fields[0].Value.ToString();
+                    colMDBFiles.Add(sOrgFile);
                     rs.MoveNext();
                 }
                 rs.Close();
@@ -745,8 +745,8 @@ namespace RemoteExchClient
                     rs.Open(strSQL, cn, ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockUnspecified, 0);
                     while (!rs.EOF)
                     {
-                        iCnt1 = iCnt1 + 1;
-                        if (iCnt1 == iLimit)
+                        iCount = iCount + 1;
+                        if (iCount == iLimit)
                             break;
                         String val = GetDateFromFile(rs.Fields[1].Value.ToString());
                         if (val != null)
@@ -754,10 +754,10 @@ namespace RemoteExchClient
                             if (!String.IsNullOrEmpty(val))
                             {
                                 WriteLog("IncrementalFromMDB() - strDt : " + val, 0);
-                                sREdit = rs.Fields[0].Value.ToString();
-                                WriteLog("IncrementalFromMDB() - strFile : " + sREdit, 0);
+                                sOrgFile = rs.Fields[0].Value.ToString();
+                                WriteLog("IncrementalFromMDB() - strFile : " + sOrgFile, 0);
                             }
-                            WritePrivateProfileString(sREdit, "Date", val, iniFileName);
+                            WritePrivateProfileString(sOrgFile, "Date", val, iniFileName);
                             break;
                         }
                         rs.MoveNext();
@@ -774,34 +774,34 @@ namespace RemoteExchClient
 
         public String GetDateFromFile_OLD(String strFile)
         {
-            String getdt = null;
+            String strDt = null;
             String strAft = strFile.Substring(strFile.LastIndexOf("\\") + 1);
             String strName = strAft.Substring(strAft.LastIndexOf("@") + 1);
             String strDtPrev = strName.Replace(".rbexag", "");
             if (strDtPrev.IndexOf("&#45") >= 0 & strDtPrev.IndexOf("&#58") >= 0)
             {
-                String TestStrr = strDtPrev.Replace("&#45","-");
-                getdt = TestStrr.Replace("&#58", ":");
+                String strDtDashes = strDtPrev.Replace("&#45","-");
+                strDt = strDtDashes.Replace("&#58", ":");
                 try
                 {
-                    Convert.ToDateTime(getdt);
+                    Convert.ToDateTime(strDt);
                 }
                 catch (Exception)
                 {
-                    getdt = null;
+                    strDt = null;
                 }
             }
             else
             {
-                getdt = null;
+                strDt = null;
             }
-            return getdt;
+            return strDt;
         }
 
         public String GetDateFromFile(String strFile)
         {
             WriteLog("GetDateFromFile() strFile : " + strFile, 0);
-            String getdt = null;
+            String strDt = null;
             String strAft = strFile.Substring(strFile.LastIndexOf("\\") + 1);
             WriteLog("GetDateFromFile() strName : " + strAft, 0);
             String strName = strAft.Substring(strAft.LastIndexOf("@") + 1);
@@ -810,25 +810,25 @@ namespace RemoteExchClient
             WriteLog("GetDateFromFile() strDtPrev : " + strDtPrev, 0);
             if (strDtPrev.IndexOf("&#45") >= 0 & strDtPrev.IndexOf("&#58") >= 0)
             {
-                String TestStrr = strDtPrev.Replace("&#45", "-");
-                getdt = TestStrr.Replace("&#58", ":");
-                WriteLog("GetDateFromFile() strDt : " + getdt, 0);
+                String strDtDashes = strDtPrev.Replace("&#45", "-");
+                strDt = strDtDashes.Replace("&#58", ":");
+                WriteLog("GetDateFromFile() strDt : " + strDt, 0);
                 try
                 {
-                    DateTime dtRet = Convert.ToDateTime(getdt);
+                    DateTime dtRet = Convert.ToDateTime(strDt);
                     WriteLog("GetDateFromFile() dtRet : " + dtRet, 0);
                 }
                 catch (Exception ex)
                 {
                     WriteLog("GetDateFromFile() Error : " + ex.Message.ToString(), 0);
-                    getdt = null;
+                    strDt = null;
                 }
             }
             else
             {
-                getdt = null;
+                strDt = null;
             }
-            return getdt;
+            return strDt;
         }
 
         public bool startRestore(String strRestorePath, bool rOverwrite)
