@@ -39,8 +39,8 @@ Public Class PrintForm
     Private Sub PrintForm_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim strFuncName As String = "QuadaVio.frmBackup_Load"
         Try
-            'v3.3.32.3 solved XP Print Form had empty username and password (issue # 824)
-            'This will fix it in relation to issue # 821 (a) in POP3 the Password got lost)
+            'v3.3.32.3 solved XP Print Form had empty username and password
+            'This also fixes the password that got lost in POP3
             'allows controls to resize accordingly
 
             ' validate the form's fields
@@ -86,7 +86,7 @@ Public Class PrintForm
                 Me.lblEmail.Visible = False
             End If
 
-            'v3.1.19.0 Issue # 639 gathers UI language
+            'v3.1.19.0 gathers UI language
             clsProperty.LanguagePath = Application.StartupPath & "\Culture\" & clsProperty.Language & "\" & clsProperty.Language & ".ini"
             strLangPath = clsProperty.LanguagePath
             rm = New Resources.ResourceManager("QuadaVio.resource", System.Reflection.Assembly.GetExecutingAssembly())

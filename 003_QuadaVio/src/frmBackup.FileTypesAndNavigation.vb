@@ -510,7 +510,7 @@ L1:
                         pnlNext.Visible = False
                         Exit Sub
                     End If
-                    'Bug #41017 - The name "BMR" should not be allowed as a set name.
+                    'The name "BMR" should not be allowed as a set name.
                     If txtBSName.Text.Trim.ToLower = LCase(BMR_SET_NAME) Then
                         MessageBox.Show(GetLanguageValues(strLangPath.ToString, "SimpleInterface", "Reserved", "Reserved") & " " & GetLanguageValues(strLangPath.ToString, "SimpleInterface", "lblBSName", "Backup Set Name"), GetLanguageValues(strLangPath.ToString, "SimpleInterface", "BackupSet", "Backup Set"), MessageBoxButtons.OK)
                         pnlNext.Visible = False
