@@ -95,7 +95,7 @@ namespace ZalroVel
         {
             try
             {
-                using (System.Data.Common.DbConnection conn = DBConn.DB_Type == 0 ? (System.Data.Common.DbConnection)new OleDbConnection(DBConn.ConnectionString) : new SqlConnection(DBConn.ConnectionString))
+                using (System.Data.Common.DbConnection conn = DBConn.DB_Type == 0 ? new OleDbConnection(DBConn.ConnectionString) : new SqlConnection(DBConn.ConnectionString))
                 using (System.Data.Common.DbCommand cmd = conn.CreateCommand())
                 {
                     cmd.CommandText = sQuery;

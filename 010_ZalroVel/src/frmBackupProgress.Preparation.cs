@@ -192,7 +192,7 @@ namespace ZalroVel
                     objPrepSet.BackupProgressStatus = sBackupProgressStatus;
                     objPrepSet.iLogLevel = Convert.ToInt32(gsLevel);
                     objPrepSet.sNPLog = strNpLog;
-                    objPrepSet.BatchCount = (long)BackupSetUp_INI_Info.BackupThreshold;
+                    objPrepSet.BatchCount = BackupSetUp_INI_Info.BackupThreshold;
                     objPrepSet.TempSpaces = BackupSetUp_INI_Info.TempSpaceThreshold_Bytes;
                     objPrepSet.IsResumeLast = IsResumeLast;
                 }
@@ -221,7 +221,7 @@ namespace ZalroVel
                         objPrepSet.SetID = BackupSet_Info.SetNameID;
                         objPrepSet.Extension = BackupSet_Info.Next_Extension;
                         objPrepSet.SecureKey = Preferences.EncryptPW;
-                        objPrepSet.EncryptMethod = (int)Preferences.EncryptMethod;
+                        objPrepSet.EncryptMethod = Preferences.EncryptMethod;
                         objPrepSet.schType = BackupSet_Info.BackupType;
                         objPrepSet.TempPathLocation = Preferences.TempPath;
                         objPrepSet.BitBackupTemp = Preferences.PatchRefPath;
@@ -345,7 +345,7 @@ namespace ZalroVel
                     objPrepSet.SetID = BackupSet_Info.SetNameID;
                     objPrepSet.Extension = BackupSet_Info.Next_Extension;
                     objPrepSet.SecureKey = Preferences.EncryptPW;
-                    objPrepSet.EncryptMethod = (int)Preferences.EncryptMethod;
+                    objPrepSet.EncryptMethod = Preferences.EncryptMethod;
                     objPrepSet.schType = BackupSet_Info.BackupType;
                     objPrepSet.TempPathLocation = Preferences.TempPath;
                     objPrepSet.BitBackupTemp = Preferences.PatchRefPath;
@@ -391,7 +391,7 @@ namespace ZalroVel
                         objPrepSet.SetID = BackupSet_Info.SetNameID;
                         objPrepSet.Extension = BackupSet_Info.Next_Extension;
                         objPrepSet.SecureKey = Preferences.EncryptPW;
-                        objPrepSet.EncryptMethod = (int)Preferences.EncryptMethod;
+                        objPrepSet.EncryptMethod = Preferences.EncryptMethod;
                         objPrepSet.schType = BackupSet_Info.BackupType;
                         objPrepSet.TempPathLocation = Preferences.TempPath;
                         objPrepSet.BitBackupTemp = Preferences.PatchRefPath;
@@ -426,7 +426,7 @@ namespace ZalroVel
                         objPrepSet.SetID = BackupSet_Info.SetNameID;
                         objPrepSet.Extension = BackupSet_Info.Next_Extension;
                         objPrepSet.SecureKey = Preferences.EncryptPW;
-                        objPrepSet.EncryptMethod = (int)Preferences.EncryptMethod;
+                        objPrepSet.EncryptMethod = Preferences.EncryptMethod;
                         objPrepSet.schType = BackupSet_Info.BackupType;
                         objPrepSet.TempPathLocation = Preferences.TempPath;
                         objPrepSet.BitBackupTemp = Preferences.PatchRefPath;
@@ -524,7 +524,7 @@ namespace ZalroVel
                     objPrepSet.sNPLog = strNpLog;
                     // BatchCount is reset from the INI threshold on every tick. A batch that
                     // starts further down overrides it with 10 or QueueLimit.
-                    objPrepSet.BatchCount = (long)BackupSetUp_INI_Info.BackupThreshold;
+                    objPrepSet.BatchCount = BackupSetUp_INI_Info.BackupThreshold;
                     objPrepSet.TempSpaces = BackupSetUp_INI_Info.TempSpaceThreshold_Bytes;
                     objPrepSet.IsResumeLast = IsResumeLast;
                 }
@@ -586,7 +586,7 @@ namespace ZalroVel
                                 objPrepSet.SetID = BackupSet_Info.SetNameID;
                                 objPrepSet.Extension = BackupSet_Info.Next_Extension;
                                 objPrepSet.SecureKey = Preferences.EncryptPW;
-                                objPrepSet.EncryptMethod = (int)Preferences.EncryptMethod;
+                                objPrepSet.EncryptMethod = Preferences.EncryptMethod;
                                 objPrepSet.schType = BackupSet_Info.BackupType;
                                 objPrepSet.TempPathLocation = Preferences.TempPath;
                                 objPrepSet.BitBackupTemp = Preferences.PatchRefPath;

@@ -515,7 +515,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(getData_OLDB(ds)). Ex -- " + ex.Message.ToString(), (int)LOG0, SESSION_LOG, "S");
+                    log.WriteLog("Excp(getData_OLDB(ds)). Ex -- " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
                     dt = null;
                 }
                 try
@@ -571,7 +571,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(GetData_MDB(ds)). Ex -- " + ex.Message.ToString(), (int)LOG0, SESSION_LOG, "S");
+                    log.WriteLog("Excp(GetData_MDB(ds)). Ex -- " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
                     dt = null;
                 }
                 try
@@ -709,7 +709,7 @@ namespace ZalroVel
                                         Interlocked.Increment(ref Counter.Files_Inserted);
                                         Counter.Bytes_Inserted += oFile.FileSize;
                                     }
-                                    log.WriteLog("Inserted File(" + Counter.Files_Inserted.ToString() + ") - " + oFile.Filepath, (int)LOG0, 0, "");
+                                    log.WriteLog("Inserted File(" + Counter.Files_Inserted.ToString() + ") - " + oFile.Filepath, LOG0, 0, "");
                                 }
                                 catch (Exception ex)
                                 {

@@ -153,7 +153,7 @@ namespace ZalroVel
                                    // The sequence number is Files_Inserted + 1, so the first file
                                    // is number 1. It only grows on a successful insert, so a
                                    // failed file's number is given to the next file.
-                                   string sStore = obj_GetStore.StoreNameCreate(sName, BackupSet_Info.Next_Extension.ToUpper().ToString(), (int)(Counter.Files_Inserted + 1), BackupSet_Info.BackupType, 0, "File");
+                                   string sStore = obj_GetStore.StoreNameCreate(sName, BackupSet_Info.Next_Extension.ToUpper().ToString(), Counter.Files_Inserted + 1, BackupSet_Info.BackupType, 0, "File");
                                    cmd.Parameters.AddWithValue("@StoreName", sStore);
                                    cmd.Parameters.AddWithValue("@OrigSize", obj_BB_Prop.FileSize);
                                    cmd.Parameters.AddWithValue("@EncryptMethod", Sch_Prop.EncryptMethod);

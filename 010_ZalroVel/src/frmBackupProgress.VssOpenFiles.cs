@@ -124,7 +124,7 @@ namespace ZalroVel
                                     try
                                     {
                                         iPhase = 54;
-                                        cFile Vssfile = (cFile)(eFile.Value);
+                                        cFile Vssfile = eFile.Value;
                                         // Error number 528 is the only value treated as a failed
                                         // snapshot copy. Every other value, zero included, is
                                         // counted as a success and queued in lstVSSCompletedFiles.
@@ -199,7 +199,7 @@ namespace ZalroVel
                                     try
                                     {
                                         iPhase = 63;
-                                        cFile Vssfile = (cFile)(eFile.Value);
+                                        cFile Vssfile = eFile.Value;
                                         if (Vssfile.ErrorNumber == 528)
                                         {
                                             iPhase = 64;
@@ -289,7 +289,7 @@ namespace ZalroVel
                             {
                                 try
                                 {
-                                    cFile openFile = (cFile)(eFile.Value);
+                                    cFile openFile = eFile.Value;
                                     // The slot index is one less than the running counter, so the
                                     // first file goes to index 0. If a file throws, the counter
                                     // does not advance and the next file reuses its slot.
@@ -466,7 +466,7 @@ namespace ZalroVel
                                     try
                                     {
                                         iPhase = 54;
-                                        cFile Vssfile = (cFile)(eFile.Value);
+                                        cFile Vssfile = eFile.Value;
                                         if (Vssfile.ErrorNumber == 528)
                                         {
                                             iPhase = 55;
@@ -530,7 +530,7 @@ namespace ZalroVel
                                     try
                                     {
                                         iPhase = 63;
-                                        cFile Vssfile = (cFile)(eFile.Value);
+                                        cFile Vssfile = eFile.Value;
                                         if (Vssfile.ErrorNumber == 528)
                                         {
                                             iPhase = 64;
@@ -620,7 +620,7 @@ namespace ZalroVel
                             {
                                 try
                                 {
-                                    cFile openFile = (cFile)(eFile.Value);
+                                    cFile openFile = eFile.Value;
                                     sFiles[iVssLoopCount - 1] = openFile.OriginalName;
                                     log.WriteLog("[Open File] File added for VSS Snapshot backup - " + Convert.ToString(iVssLoopCount) + "-" + openFile.OriginalName + " (Orig.Size: " + openFile.OriginalSize.ToString("N0") + " Bytes)", LOG1, BACKUP_LOG, "S");
                                     iVssLoopCount++;

@@ -128,7 +128,7 @@ namespace ZalroVel
         string sQuery = "";
         public string strThreadStatus = "BBReady";
         private string strPrepareProgress = string.Empty;
-        int numThreads = (int)3;
+        int numThreads = 3;
         BMR_Info BMR_Prop = new BMR_Info();
         #endregion
 

@@ -112,7 +112,7 @@ namespace VelreVel
                         // further effect.
                         if (cmd != null)
                         {
-                            ((IDisposable)cmd).Dispose();
+                            cmd.Dispose();
                         }
                     }
                 }
@@ -440,7 +440,7 @@ namespace VelreVel
 
                                     // Restore is always written as 0 for every transferred record,
                                     // whatever the temp row held.
-                                    cmd.Parameters.AddWithValue("@Restore", (int)0);
+                                    cmd.Parameters.AddWithValue("@Restore", 0);
                                     if (dsData.Rows[i]["Status"].ToString() == "")
                                     {
                                         cmd.Parameters.AddWithValue("@Status", 0);
