@@ -1253,13 +1253,12 @@ namespace ZalroVel
             try
             {
                 string rVal = fname;
-                string tStr = rVal;
 
-                for (int iCount = Strings.Len(tStr); iCount > 1; iCount--)
+                for (int iCount = Strings.Len(fname); iCount > 1; iCount--)
                 {
-                    if (Strings.Mid(tStr, iCount, 1) == ".")
+                    if (Strings.Mid(fname, iCount, 1) == ".")
                     {
-                        rVal = Strings.Left(tStr, iCount - 1);
+                        rVal = Strings.Left(fname, iCount - 1);
                         break;
                     }
                 }
@@ -1378,7 +1377,7 @@ namespace ZalroVel
             string rVal = "";
             Int64 lVal;
             int iLen;
-            string tCr = "";
+            string sPadding = "";
 
             if (String.IsNullOrEmpty(strHex))
             {
@@ -1387,36 +1386,36 @@ namespace ZalroVel
             else
             {
                 lVal = Convert.ToInt32(strHex, 16) + 1;
-                int i2;
-                string sJunk = lVal.ToString("X");
-                iLen = sJunk.Length;
+                int i;
+                string sHexValue = lVal.ToString("X");
+                iLen = sHexValue.Length;
 
                 // Below 4095 the result is the last three digits of "00" plus the value, e.g.
                 // "0FF" -> "100".
                 if (lVal < 4095)
                 {
-                    tCr = "00";
-                    sJunk = tCr + sJunk;
-                    rVal = sJunk.Substring(sJunk.Length - 3);
+                    sPadding = "00";
+                    sHexValue = sPadding + sHexValue;
+                    rVal = sHexValue.Substring(sHexValue.Length - 3);
                 }
                 else
                 {
-                    for (i2 = 1; i2 <= iLen - 1; i2++)
+                    for (i = 1; i <= iLen - 1; i++)
                     {
-                        tCr = tCr + "0";
+                        sPadding = sPadding + "0";
                     }
 
-                    sJunk = tCr + sJunk;
+                    sHexValue = sPadding + sHexValue;
                     try
                     {
                         // From 4095 up, the full digit count is kept, e.g. "FFFE" -> "FFFF". When
                         // the start index and length run past the end, the catch takes the last
                         // iLen digits instead.
-                        rVal = sJunk.Substring(sJunk.Length - 3, iLen);
+                        rVal = sHexValue.Substring(sHexValue.Length - 3, iLen);
                     }
                     catch (Exception)
                     {
-                        rVal = sJunk.Substring(sJunk.Length - iLen, iLen);
+                        rVal = sHexValue.Substring(sHexValue.Length - iLen, iLen);
                     }
                 }
             }

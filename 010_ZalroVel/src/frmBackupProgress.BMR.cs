@@ -685,36 +685,36 @@ namespace ZalroVel
 
 										#endregion
 
-										string sSourcex = AppendBS(sDestPath) + AppendBS(BackupSet_Info.Next_SubFolder);
+										string sTargetFolder = AppendBS(sDestPath) + AppendBS(BackupSet_Info.Next_SubFolder);
 
 										if (BMR_Prop.BMR_INIFType.ToUpper() == "VHDX")
 										{
 											if (RKey.LOG_LEVEL == 1)
 											{
-												log.WriteLog("COPIED: " + sFilepath.Replace("vhd", "vhdx") + " to " + sSourcex + "  -  (Orig.Size: " + lFileSize.ToString("N0") + " Bytes)", LOG1, BACKUP_LOG, "S");
+												log.WriteLog("COPIED: " + sFilepath.Replace("vhd", "vhdx") + " to " + sTargetFolder + "  -  (Orig.Size: " + lFileSize.ToString("N0") + " Bytes)", LOG1, BACKUP_LOG, "S");
 											}
 											else if (RKey.LOG_LEVEL == 2)
 											{
-												log.WriteLog("COPIED: " + sFilepath.Replace("vhd", "vhdx") + " to " + sSourcex + "  -  (Comp.Size: " + lPrepSize.ToString("N0") + " Bytes)", LOG2, BACKUP_LOG, "S");
+												log.WriteLog("COPIED: " + sFilepath.Replace("vhd", "vhdx") + " to " + sTargetFolder + "  -  (Comp.Size: " + lPrepSize.ToString("N0") + " Bytes)", LOG2, BACKUP_LOG, "S");
 											}
 											else if (RKey.LOG_LEVEL == 3)
 											{
-												log.WriteLog("COPIED: " + sFilepath.Replace("vhd", "vhdx") + " to " + sSourcex + "  -  (Comp.Size: " + lPrepSize.ToString("N0") + " Bytes)", LOG3, BACKUP_LOG, "S");
+												log.WriteLog("COPIED: " + sFilepath.Replace("vhd", "vhdx") + " to " + sTargetFolder + "  -  (Comp.Size: " + lPrepSize.ToString("N0") + " Bytes)", LOG3, BACKUP_LOG, "S");
 											}
 										}
 										else
 										{
 											if (RKey.LOG_LEVEL == 1)
 											{
-												log.WriteLog("COPIED: " + sFilepath + " to " + sSourcex + "  -  (Orig.Size: " + lFileSize.ToString("N0") + " Bytes)", LOG1, BACKUP_LOG, "S");
+												log.WriteLog("COPIED: " + sFilepath + " to " + sTargetFolder + "  -  (Orig.Size: " + lFileSize.ToString("N0") + " Bytes)", LOG1, BACKUP_LOG, "S");
 											}
 											else if (RKey.LOG_LEVEL == 2)
 											{
-												log.WriteLog("COPIED: " + sFilepath + " to " + sSourcex + "  -  (Comp.Size: " + lPrepSize.ToString("N0") + " Bytes)", LOG2, BACKUP_LOG, "S");
+												log.WriteLog("COPIED: " + sFilepath + " to " + sTargetFolder + "  -  (Comp.Size: " + lPrepSize.ToString("N0") + " Bytes)", LOG2, BACKUP_LOG, "S");
 											}
 											else if (RKey.LOG_LEVEL == 3)
 											{
-												log.WriteLog("COPIED: " + sFilepath + " to " + sSourcex + "  -  (Comp.Size: " + lPrepSize.ToString("N0") + " Bytes)", LOG3, BACKUP_LOG, "S");
+												log.WriteLog("COPIED: " + sFilepath + " to " + sTargetFolder + "  -  (Comp.Size: " + lPrepSize.ToString("N0") + " Bytes)", LOG3, BACKUP_LOG, "S");
 											}
 										}
 									}

@@ -534,9 +534,9 @@ namespace ZalroVel
                 string sWFile = "";
                 string sWFold = "";
                 string sWVirt = "";
-                string sTyp = " AND (FilePath = 'USER_TYPE' Or FilePath = 'HKEY_CLASSES_ROOT' Or FilePath = 'WILDCARDS') ";
+                string sTypeFilter = " AND (FilePath = 'USER_TYPE' Or FilePath = 'HKEY_CLASSES_ROOT' Or FilePath = 'WILDCARDS') ";
 
-                string sQuery = "SELECT ID, FilePath, FileName, FileExt, Type, Status FROM BackupSet WHERE SetNameID = " + BackupSet_Info.SetNameID + sTyp + " ORDER BY FilePath, FileName, Type";
+                string sQuery = "SELECT ID, FilePath, FileName, FileExt, Type, Status FROM BackupSet WHERE SetNameID = " + BackupSet_Info.SetNameID + sTypeFilter + " ORDER BY FilePath, FileName, Type";
                 dtOtherTypes = TeldeLioDAL.get_Data(sQuery, "Others");
                 // The AutoSelect test here already gates every row, so the AutoSelect check inside
                 // the loop can never reach its disabled branch.

@@ -368,9 +368,7 @@ namespace ZalroVel
 
         public bool checkPluginExt(string filename)
         {
-            bool _msgbox = false;
-
-            return _msgbox;
+            return false;
         }
 
         #region ' ===================  Catalog Database insertion method ===================

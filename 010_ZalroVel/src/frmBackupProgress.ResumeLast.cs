@@ -213,7 +213,7 @@ namespace ZalroVel
                 var directory = new System.IO.DirectoryInfo(AppendBS(DBConn.DB_Path) + sTrans_DB_Folder);
                 // GetFiles patterns with a three-letter extension also match longer extensions
                 // such as ".mdbx", so the EndsWith filter keeps only true .mdb files.
-                var files_2 = directory.GetFiles(BackupSet_Info.SetNameID.ToString() + "_" + BackupSet_Info.Next_Extension + "_backup_" + "*.mdb")
+                var batchDBNames = directory.GetFiles(BackupSet_Info.SetNameID.ToString() + "_" + BackupSet_Info.Next_Extension + "_backup_" + "*.mdb")
                 .Where(file => file.Name.EndsWith(".mdb"))
                 .Select(file => file.Name)
                 .ToList();
@@ -239,7 +239,7 @@ namespace ZalroVel
                 long lnCPrepOrigSize_Temp = 0;
                 long lnCPrepSize_Temp = 0;
 
-                foreach (var item in files_2)
+                foreach (var item in batchDBNames)
                 {
                     // Every matched catalog file raises iTrans_DB_Count, and Active_TransDB_Name
                     // ends up holding the last file read.

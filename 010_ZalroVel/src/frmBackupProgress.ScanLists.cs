@@ -66,19 +66,19 @@ namespace ZalroVel
                 if (dt_Final != null && dt_Final.Rows.Count > 0)
                 {
                     double lpathid = 0;
-                    String sft = "";
-                    String lstatus = dt_Final.Rows[0]["LPathID"].ToString();
+                    String sFullName = "";
+                    String sLPathID = dt_Final.Rows[0]["LPathID"].ToString();
                     // An empty LPathID counts as 0, which makes the row read as an ordinary entry
                     // and take its name from the Filename column.
-                    if (!string.IsNullOrEmpty(lstatus))
-                        lpathid = Convert.ToDouble(lstatus);
+                    if (!string.IsNullOrEmpty(sLPathID))
+                        lpathid = Convert.ToDouble(sLPathID);
                     // A positive LPathID marks a long-path row. Its name is rebuilt from
                     // SourceFolder and SourceFile, because the query returns an empty Filename for
                     // it.
                     if (lpathid > 0)
-                        sft = dt_Final.Rows[0]["SourceFolder"].ToString() + "\\" + dt_Final.Rows[0]["SourceFile"].ToString();
+                        sFullName = dt_Final.Rows[0]["SourceFolder"].ToString() + "\\" + dt_Final.Rows[0]["SourceFile"].ToString();
                     else
-                        sft = dt_Final.Rows[0]["Filename"].ToString();
+                        sFullName = dt_Final.Rows[0]["Filename"].ToString();
 
                     // Catalog dates earlier than 1 January 1900 11:59 AM are raised to that value
                     // before the entry is built, so every returned date is at least that value.
@@ -87,7 +87,7 @@ namespace ZalroVel
 
                     // The size is recorded as 0 and the long-path flag as true for every entry,
                     // whichever branch found the row.
-                    lstModifiedDate.Add(new Included_Files(sft, "", Convert.ToDateTime(dt_Final.Rows[0]["ModifiedDate"].ToString()), 0, true));
+                    lstModifiedDate.Add(new Included_Files(sFullName, "", Convert.ToDateTime(dt_Final.Rows[0]["ModifiedDate"].ToString()), 0, true));
                 }
 
                 try
@@ -256,7 +256,7 @@ namespace ZalroVel
         /// </summary>
         private void get_InclList_ForLogs()
         {
-            DataTable reader;
+            DataTable dtInclList;
             var cleanFolders = new List<string>();      // New Collection to strore required fields without \DISKDRIVE and \USERPROFILE
             var cleanFiles = new List<string>();        // New Collection to strore required fields without \DISKDRIVE and \USERPROFILE
             try
@@ -272,27 +272,27 @@ namespace ZalroVel
                         + " ORDER BY FilePath, FileName, Type"
                         ;
 
-                    reader = TeldeLioDAL.get_Data(sqry, "InclList");
+                    dtInclList = TeldeLioDAL.get_Data(sqry, "InclList");
 
                     // Read all includes.
-                    if (reader != null && reader.Rows.Count > 0)
+                    if (dtInclList != null && dtInclList.Rows.Count > 0)
                     {
-                        for (int i = 0; i < reader.Rows.Count; i++)
+                        for (int i = 0; i < dtInclList.Rows.Count; i++)
                         {
                             try
                             {
                                 // Type 2 rows ending in .rbsql are listed as files by FileName
                                 // alone. Other Type 2 rows are folders built as FilePath\FileName.
                                 // Every other type is a file built as FilePath plus FileName.
-                                if (Convert.ToInt16(reader.Rows[i]["Type"]) == 2)           // SQL Long File (RBSQL/MSSQL)
+                                if (Convert.ToInt16(dtInclList.Rows[i]["Type"]) == 2)           // SQL Long File (RBSQL/MSSQL)
                                 {
-                                    if (Convert.ToString(reader.Rows[i]["FileExt"]).ToLower() == ".rbsql")    // MSSQL
-                                        cleanFiles.Add(AppendBS(Convert.ToString(reader.Rows[i]["FileName"])));    // FileName
+                                    if (Convert.ToString(dtInclList.Rows[i]["FileExt"]).ToLower() == ".rbsql")    // MSSQL
+                                        cleanFiles.Add(AppendBS(Convert.ToString(dtInclList.Rows[i]["FileName"])));    // FileName
                                     else
-                                        cleanFolders.Add(Convert.ToString(reader.Rows[i]["FilePath"]) + "\\" + Convert.ToString(reader.Rows[i]["FileName"]));    // FilePath + FileName
+                                        cleanFolders.Add(Convert.ToString(dtInclList.Rows[i]["FilePath"]) + "\\" + Convert.ToString(dtInclList.Rows[i]["FileName"]));    // FilePath + FileName
                                 }
                                 else
-                                    cleanFiles.Add(AppendBS(Convert.ToString(reader.Rows[i]["FilePath"])) + Convert.ToString(reader.Rows[i]["FileName"]));       // FilePath + FileName
+                                    cleanFiles.Add(AppendBS(Convert.ToString(dtInclList.Rows[i]["FilePath"])) + Convert.ToString(dtInclList.Rows[i]["FileName"]));       // FilePath + FileName
                             }
                             catch (Exception ex)
                             {
@@ -313,11 +313,11 @@ namespace ZalroVel
                     {
                         log.WriteLog("SCAN: Include Folder(s): " + cleanFolders.Count.ToString(), LOG0, BACKUP_LOG, "S");
                         Disp_Include_Str = "";
-                        foreach (string list1_item in cleanFolders)
+                        foreach (string sIncludeFolder in cleanFolders)
                         {
                             try
                             {
-                                Disp_Include_Str = list1_item;
+                                Disp_Include_Str = sIncludeFolder;
                                 // The DISKDRIVE\ prefix is removed before the existence check, so
                                 // the real drive path is tested.
                                 if (Disp_Include_Str.StartsWith("DISKDRIVE")) Disp_Include_Str = Disp_Include_Str.Replace("DISKDRIVE\\", "");
@@ -361,26 +361,26 @@ namespace ZalroVel
                         // The count written here also includes lstIncSQLPFiles, although only the
                         // entries in cleanFiles are listed below.
                         log.WriteLog("SCAN: Include File(s): " + (cleanFiles.Count + lstIncSQLPFiles.Count).ToString(), LOG0, BACKUP_LOG, "S");
-                        foreach (string list_item7 in cleanFiles)
+                        foreach (string sIncludeFile in cleanFiles)
                         {
                             try
                             {
                                 // .rbsql entries are not looked up on disk. The trailing backslash
                                 // added by AppendBS is removed for display only.
-                                if (list_item7.EndsWith(".rbsql\\") || list_item7.EndsWith(".rbsql"))
+                                if (sIncludeFile.EndsWith(".rbsql\\") || sIncludeFile.EndsWith(".rbsql"))
                                 {
-                                    Disp_Fi_Include_Str = list_item7;
+                                    Disp_Fi_Include_Str = sIncludeFile;
                                     if (Disp_Fi_Include_Str.EndsWith(".rbsql\\"))
                                         Disp_Fi_Include_Str = Disp_Fi_Include_Str.Replace(".rbsql\\", ".rbsql");
                                     log.WriteLog(Disp_Fi_Include_Str, LOG0, BACKUP_LOG, "S");
                                 }
-                                else if (System.IO.File.Exists(list_item7))
+                                else if (System.IO.File.Exists(sIncludeFile))
                                 {
-                                    log.WriteLog(list_item7, LOG0, BACKUP_LOG, "S");
+                                    log.WriteLog(sIncludeFile, LOG0, BACKUP_LOG, "S");
                                 }
                                 else
                                 {
-                                    log.WriteLog("WARN: Either this File/Folder cannot be accessed, or has been deleted. " + list_item7.ToString(), LOG0, BACKUP_LOG, "S");
+                                    log.WriteLog("WARN: Either this File/Folder cannot be accessed, or has been deleted. " + sIncludeFile.ToString(), LOG0, BACKUP_LOG, "S");
                                     intScanWarningCount++;
                                 }
                             }
@@ -408,7 +408,7 @@ namespace ZalroVel
         /// </summary>
         private void get_ExclList_ForLogs()
         {
-            DataTable reader;
+            DataTable dtExclList;
             var cleanFolders = new List<string>();      // New Collection to strore required fields without \DISKDRIVE and \USERPROFILE
             var cleanFiles = new List<string>();        // New Collection to strore required fields without \DISKDRIVE and \USERPROFILE
             try
@@ -469,24 +469,24 @@ namespace ZalroVel
                         + " ORDER BY FilePath, FileName, Type"
                         ;
 
-                    reader = TeldeLioDAL.get_Data(sqry, "ExclList");
+                    dtExclList = TeldeLioDAL.get_Data(sqry, "ExclList");
 
                     // Read all excludes.
-                    if (reader != null && reader.Rows.Count > 0)
+                    if (dtExclList != null && dtExclList.Rows.Count > 0)
                     {
-                        for (int i = 0; i < reader.Rows.Count; i++)
+                        for (int i = 0; i < dtExclList.Rows.Count; i++)
                         {
                             try
                             {
-                                if (Convert.ToInt16(reader.Rows[i]["Type"]) == 2)           // SQL Long File (RBSQL/MSSQL)
+                                if (Convert.ToInt16(dtExclList.Rows[i]["Type"]) == 2)           // SQL Long File (RBSQL/MSSQL)
                                 {
-                                    if (Convert.ToString(reader.Rows[i]["FileExt"]).ToLower() == ".rbsql")    // MSSQL
-                                        cleanFiles.Add(AppendBS(Convert.ToString(reader.Rows[i]["FileName"])));    // FileName
+                                    if (Convert.ToString(dtExclList.Rows[i]["FileExt"]).ToLower() == ".rbsql")    // MSSQL
+                                        cleanFiles.Add(AppendBS(Convert.ToString(dtExclList.Rows[i]["FileName"])));    // FileName
                                     else
-                                        cleanFolders.Add(Convert.ToString(reader.Rows[i]["FilePath"]) + "\\" + Convert.ToString(reader.Rows[i]["FileName"]));    // FilePath + FileName
+                                        cleanFolders.Add(Convert.ToString(dtExclList.Rows[i]["FilePath"]) + "\\" + Convert.ToString(dtExclList.Rows[i]["FileName"]));    // FilePath + FileName
                                 }
                                 else
-                                    cleanFiles.Add(AppendBS(Convert.ToString(reader.Rows[i]["FilePath"])) + Convert.ToString(reader.Rows[i]["FileName"]));       // FilePath + FileName
+                                    cleanFiles.Add(AppendBS(Convert.ToString(dtExclList.Rows[i]["FilePath"])) + Convert.ToString(dtExclList.Rows[i]["FileName"]));       // FilePath + FileName
                             }
                             catch (Exception ex)
                             {
@@ -507,11 +507,11 @@ namespace ZalroVel
                     {
                         log.WriteLog("SCAN: Exclude Folder(s): " + cleanFolders.Count.ToString(), LOG0, BACKUP_LOG, "S");
                         Disp_Exclude_Str = "";
-                        foreach (string list1_item in cleanFolders)
+                        foreach (string sExcludeFolder in cleanFolders)
                         {
                             try
                             {
-                                Disp_Exclude_Str = list1_item;
+                                Disp_Exclude_Str = sExcludeFolder;
                                 if (Disp_Exclude_Str.StartsWith("DISKDRIVE")) Disp_Exclude_Str = Disp_Exclude_Str.Replace("DISKDRIVE\\", "");    // New Line added for backward compatiblility
                                 if (Disp_Exclude_Str.StartsWith("ADDED_PLUGINS"))
                                 {
@@ -547,24 +547,24 @@ namespace ZalroVel
                     if (cleanFiles.Count > 0)
                     {
                         log.WriteLog("SCAN: Exclude  File(s): " + cleanFiles.Count.ToString(), LOG0, BACKUP_LOG, "S");
-                        foreach (string list1_item in cleanFiles)
+                        foreach (string sExcludeFile in cleanFiles)
                         {
                             try
                             {
-                                if (list1_item.EndsWith(".rbsql\\") || list1_item.EndsWith(".rbsql"))
+                                if (sExcludeFile.EndsWith(".rbsql\\") || sExcludeFile.EndsWith(".rbsql"))
                                 {
-                                    Disp_Fi_Exclude_Str = list1_item;
+                                    Disp_Fi_Exclude_Str = sExcludeFile;
                                     if (Disp_Fi_Exclude_Str.EndsWith(".rbsql\\"))
                                         Disp_Fi_Exclude_Str = Disp_Fi_Exclude_Str.Replace(".rbsql\\", ".rbsql");
                                     log.WriteLog(Disp_Fi_Exclude_Str, LOG0, BACKUP_LOG, "S");
                                 }
-                                else if (System.IO.File.Exists(list1_item))
+                                else if (System.IO.File.Exists(sExcludeFile))
                                 {
-                                    log.WriteLog(list1_item, LOG0, BACKUP_LOG, "S");
+                                    log.WriteLog(sExcludeFile, LOG0, BACKUP_LOG, "S");
                                 }
                                 else
                                 {
-                                    log.WriteLog("WARN: Either this File/Folder cannot be accessed, or has been deleted. " + list1_item.ToString(), LOG0, BACKUP_LOG, "S");
+                                    log.WriteLog("WARN: Either this File/Folder cannot be accessed, or has been deleted. " + sExcludeFile.ToString(), LOG0, BACKUP_LOG, "S");
                                     intScanWarningCount++;
                                 }
                             }
@@ -709,11 +709,11 @@ namespace ZalroVel
                             // The Delimon FileInfo is used for these entries. Paths longer than
                             // 255 characters are flagged as long paths on the entry.
                             Delimon.Win32.IO.FileInfo di = new Delimon.Win32.IO.FileInfo(line);
-                            DateTime dt1 = di.LastWriteTimeUtc;
-                            dt1 = dt1.ToUniversalTime();
+                            DateTime dtModified = di.LastWriteTimeUtc;
+                            dtModified = dtModified.ToUniversalTime();
                             bool isbiglpath = false;
                             if (di.FullName.Length > 255) isbiglpath = true;
-                            lstFinalList.Add(new Included_Files(di.FullName, di.Extension, dt1, di.Length, isbiglpath));
+                            lstFinalList.Add(new Included_Files(di.FullName, di.Extension, dtModified, di.Length, isbiglpath));
                         }
                         catch (Exception ex1)
                         {
@@ -837,7 +837,6 @@ namespace ZalroVel
         /// </summary>
         private bool IsShortcut_Link(string shortcutFilename)
         {
-            bool flag1;
             try
             {
                 FileInfo fi = new FileInfo(shortcutFilename);
@@ -847,13 +846,13 @@ namespace ZalroVel
                 if ((isfileexist == true) || (isdir == true))
                 {
 
-                    string filename = Path.GetDirectoryName(shortcutFilename);
-                    string path = Path.GetFileName(shortcutFilename);
+                    string directoryName = Path.GetDirectoryName(shortcutFilename);
+                    string fileName = Path.GetFileName(shortcutFilename);
 
                     Shell32.Shell shell = new Shell32.Shell();
 
-                    Shell32.Folder folder = shell.NameSpace(filename);
-                    Shell32.FolderItem folderItem = folder.ParseName(path);
+                    Shell32.Folder folder = shell.NameSpace(directoryName);
+                    Shell32.FolderItem folderItem = folder.ParseName(fileName);
 
                     if (folderItem != null)
                     {
@@ -877,8 +876,7 @@ namespace ZalroVel
             catch (Exception ex)
             {
                 log.WriteLog("SKIPPED(IsShortcut_Link) - " + shortcutFilename, LOG0, BACKUP_LOG, "S");
-                flag1 = false;
-                return flag1;
+                return false;
             }
         }
 

@@ -511,27 +511,27 @@ namespace ZalroVel
                         log.WriteLog("ConnectServerFTP() -- strURL : " + strURL.ToString(), LOG3, SESSION_LOG, "T");
 
                         //[16-May-2017] : Logging Colon Separation
-                        string[] sFinalURL11 = strURL.Split(':');
-                        for (int i = 0; i < sFinalURL11.Length; i++)
+                        string[] sHostAndPort = strURL.Split(':');
+                        for (int i = 0; i < sHostAndPort.Length; i++)
                         {
-                            if (sFinalURL11 != null && sFinalURL11.Length > 1)
+                            if (sHostAndPort != null && sHostAndPort.Length > 1)
                             {
-                                log.WriteLog("ConnectServerFTP() -- sFinalURL.Length : " + sFinalURL11.Length, LOG3, SESSION_LOG, "T");              //[26-02-2018 : Handling NullRef Exp] : Defaulting Debugging Logs
-                                log.WriteLog("ConnectServerFTP() -- ServerURL : " + sFinalURL11[0].ToString(), LOG3, SESSION_LOG, "T");             //[26-02-2018 : Handling NullRef Exp] : Defaulting Debugging Logs
-                                log.WriteLog("ConnectServerFTP() -- ServerPort : " + sFinalURL11[1].ToString(), LOG3, SESSION_LOG, "T");            //[26-02-2018 : Handling NullRef Exp] : Defaulting Debugging Logs
+                                log.WriteLog("ConnectServerFTP() -- sFinalURL.Length : " + sHostAndPort.Length, LOG3, SESSION_LOG, "T");              //[26-02-2018 : Handling NullRef Exp] : Defaulting Debugging Logs
+                                log.WriteLog("ConnectServerFTP() -- ServerURL : " + sHostAndPort[0].ToString(), LOG3, SESSION_LOG, "T");             //[26-02-2018 : Handling NullRef Exp] : Defaulting Debugging Logs
+                                log.WriteLog("ConnectServerFTP() -- ServerPort : " + sHostAndPort[1].ToString(), LOG3, SESSION_LOG, "T");            //[26-02-2018 : Handling NullRef Exp] : Defaulting Debugging Logs
 
-                                objTransfer.serverURL = sFinalURL11[0].ToString();
-                                objTransfer.ServerPort = sFinalURL11[1].ToString();
+                                objTransfer.serverURL = sHostAndPort[0].ToString();
+                                objTransfer.ServerPort = sHostAndPort[1].ToString();
                                 break;
                             }
                             else
                             {
-                                log.WriteLog("ConnectServerFTP() -- sFinalURL.Length. : " + sFinalURL11.Length, LOG3, SESSION_LOG, "T");
-                                log.WriteLog("ConnectServerFTP() -- ServerURL : " + sFinalURL11[0].ToString(), LOG3, SESSION_LOG, "T");
+                                log.WriteLog("ConnectServerFTP() -- sFinalURL.Length. : " + sHostAndPort.Length, LOG3, SESSION_LOG, "T");
+                                log.WriteLog("ConnectServerFTP() -- ServerURL : " + sHostAndPort[0].ToString(), LOG3, SESSION_LOG, "T");
                                 log.WriteLog("ConnectServerFTP() -- ServerPort : " + sServerPort.ToString(), LOG3, SESSION_LOG, "T");
 
                                 //since it all kinds of child may be created with their local installation for testing so using this variable
-                                objTransfer.serverURL = sFinalURL11[0].ToString();
+                                objTransfer.serverURL = sHostAndPort[0].ToString();
                                 objTransfer.ServerPort = sServerPort.ToString();
                                 break;
                             }
@@ -539,7 +539,7 @@ namespace ZalroVel
 
                         // An empty entry is skipped without trying to connect; it still re-enables
                         // both timers and leaves isConnected false.
-                        if (sFinalURL11[0].ToString() != "")
+                        if (sHostAndPort[0].ToString() != "")
                         {
                             //Start Connection with FTP server
                             if (objTransfer.ConnectFTP())

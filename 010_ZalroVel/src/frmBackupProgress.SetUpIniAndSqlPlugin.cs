@@ -224,14 +224,14 @@ namespace ZalroVel
                             // free-space check off.
                             if (!string.IsNullOrEmpty(sTemp))
                             {
-                                int intfst = 0;
-                                if (int.TryParse(sTemp, out intfst))
+                                int intFreeSpaceMB = 0;
+                                if (int.TryParse(sTemp, out intFreeSpaceMB))
                                 {
-                                    if (intfst != 0)
+                                    if (intFreeSpaceMB != 0)
                                     {
                                         // The multiplication uses long arithmetic through the
                                         // 1024L factors, so large MB values do not wrap as int.
-                                        lngMAXFreeSpaceThreshold = Convert.ToInt64(intfst * 1024L * 1024L);
+                                        lngMAXFreeSpaceThreshold = Convert.ToInt64(intFreeSpaceMB * 1024L * 1024L);
                                         BackupSetUp_INI_Info.FreeSpaceThreshold = Convert.ToInt32(sTemp); //MB
                                         BackupSetUp_INI_Info.FreeSpaceThreshold_Bytes = BackupSetUp_INI_Info.FreeSpaceThreshold * 1024d * 1024d; //bytes
                                     }
@@ -580,7 +580,7 @@ namespace ZalroVel
 
                 // The JRO engine is created late-bound by ProgID, so only the COM registration on
                 // the machine is needed at run time.
-                object obj = Activator.CreateInstance(Type.GetTypeFromProgID("JRO.JetEngine"));
+                object jetEngine = Activator.CreateInstance(Type.GetTypeFromProgID("JRO.JetEngine"));
 
                 object[] args = new object[]
                     { 
@@ -588,14 +588,14 @@ namespace ZalroVel
                         "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=C:\\tempdb.mdb;Jet OLEDB:Engine Type=5"
                     };
 
-                obj.GetType().InvokeMember("CompactDatabase", BindingFlags.InvokeMethod, null, obj, args);
+                jetEngine.GetType().InvokeMember("CompactDatabase", BindingFlags.InvokeMethod, null, jetEngine, args);
                 // The original is deleted before the move because File.Move will not overwrite an
                 // existing file.
                 File.Delete(mdwfilename);
                 File.Move("C:\\tempdb.mdb", mdwfilename);
 
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(obj);
-                obj = null;
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(jetEngine);
+                jetEngine = null;
                 log.WriteLog("Compacting DB completed.", 0, 0, "");
 
                 System.IO.FileInfo fi2 = new FileInfo(mdwfilename);                 
@@ -615,7 +615,7 @@ namespace ZalroVel
         private void Process_SQL_Plugin_Files(string sFilepath)
         {
             SQLBackupAgent.SQLBackup a = new SQLBackupAgent.SQLBackup();
-            SQLPlugin cL = new SQLPlugin();
+            SQLPlugin objSQLPlugin = new SQLPlugin();
 
             string sDepFolder = "";
             string sFullBackupStamp = "";
@@ -630,13 +630,13 @@ namespace ZalroVel
                 // name.
                 sFilepath = AppendBS(Preferences.TempPath) + AppendBS("SQL Server") + System.IO.Path.GetFileName(sFilepath);
                
-                cL.FilePath = sFilepath;
-                cL.FileName = System.IO.Path.GetFileName(cL.FilePath);
-                cL.FileExt = new System.IO.FileInfo(cL.FilePath).Extension.ToString();
+                objSQLPlugin.FilePath = sFilepath;
+                objSQLPlugin.FileName = System.IO.Path.GetFileName(objSQLPlugin.FilePath);
+                objSQLPlugin.FileExt = new System.IO.FileInfo(objSQLPlugin.FilePath).Extension.ToString();
                 // Replace removes every occurrence of the extension text, not only the trailing
                 // one.
-                cL.FileName = cL.FileName.Replace(cL.FileExt, "");
-                cL.FirstFull = bFirstFull;
+                objSQLPlugin.FileName = objSQLPlugin.FileName.Replace(objSQLPlugin.FileExt, "");
+                objSQLPlugin.FirstFull = bFirstFull;
 
                 #region "Create Connection"
                 ADODB.Connection adoConn = new ADODB.Connection();
@@ -741,17 +741,17 @@ namespace ZalroVel
                     // bFirstFull keeps its initial true.
                     if (BackupSet_Info.BackupType == 3)
                     {
-                        cL.DepFolder = "Full";
-                        cL.PluginBkupType = "Full";
-                        cL.FullBackupStamp = sFullBackupStamp;
-                        cL.SQLBackupType = 0;
+                        objSQLPlugin.DepFolder = "Full";
+                        objSQLPlugin.PluginBkupType = "Full";
+                        objSQLPlugin.FullBackupStamp = sFullBackupStamp;
+                        objSQLPlugin.SQLBackupType = 0;
                     }
                     else
                     {
-                        cL.PluginBkupType = get_Plugin_Backup_Type(cL.FilePath, out sDepFolder, out sFullBackupStamp, out bFirstFull);
-                        cL.DepFolder = sDepFolder;
-                        cL.FullBackupStamp = sFullBackupStamp;
-                        cL.FirstFull = bFirstFull;
+                        objSQLPlugin.PluginBkupType = get_Plugin_Backup_Type(objSQLPlugin.FilePath, out sDepFolder, out sFullBackupStamp, out bFirstFull);
+                        objSQLPlugin.DepFolder = sDepFolder;
+                        objSQLPlugin.FullBackupStamp = sFullBackupStamp;
+                        objSQLPlugin.FirstFull = bFirstFull;
                     }
 
                     // Settings override the computed type: differentials disabled, or a forced
@@ -763,40 +763,40 @@ namespace ZalroVel
                         if (RKey.SQL_ForceFull)
                             log.WriteLog("Full Backup Routine(ForceFull - True)", LOG0, SESSION_LOG, "S");
 
-                        cL.DepFolder = "Full";
-                        cL.PluginBkupType = "Full";
-                        cL.FullBackupStamp = sFullBackupStamp;
-                        cL.SQLBackupType = 0;                       
+                        objSQLPlugin.DepFolder = "Full";
+                        objSQLPlugin.PluginBkupType = "Full";
+                        objSQLPlugin.FullBackupStamp = sFullBackupStamp;
+                        objSQLPlugin.SQLBackupType = 0;                       
                     }
                     else
                     {
-                        if (cL.PluginBkupType == "Full")
+                        if (objSQLPlugin.PluginBkupType == "Full")
                         {
-                            cL.DepFolder = "Full"; 
-                            cL.PluginBkupType = "Full"; 
-                            cL.SQLBackupType = 0;
+                            objSQLPlugin.DepFolder = "Full"; 
+                            objSQLPlugin.PluginBkupType = "Full"; 
+                            objSQLPlugin.SQLBackupType = 0;
                         }
-                        else if (cL.PluginBkupType == "Differential")
+                        else if (objSQLPlugin.PluginBkupType == "Differential")
                         {
                             // A differential needs the stamp of its base full. Without one, the
                             // run is downgraded to a full backup before any attempt is made.
                             if (!string.IsNullOrEmpty(sFullBackupStamp))
                             {
                                 log.WriteLog("Differential Backup Routine(FullBackupStamp - (" + sFullBackupStamp + ")", LOG0, SESSION_LOG, "S");
-                                cL.SQLBackupType = 1;   //diff
+                                objSQLPlugin.SQLBackupType = 1;   //diff
                             }
                             else
                             {
                                 log.WriteLog("Checkpoint log sequence not found for the sql database, Perform full backup", LOG0, SESSION_LOG, "S");
-                                cL.SQLBackupType = 0; // If failed full backup initiate again
-                                cL.DepFolder = "Full"; // If failed full backup initiate again
-                                cL.PluginBkupType = "Full"; // If failed full backup initiate again
+                                objSQLPlugin.SQLBackupType = 0; // If failed full backup initiate again
+                                objSQLPlugin.DepFolder = "Full"; // If failed full backup initiate again
+                                objSQLPlugin.PluginBkupType = "Full"; // If failed full backup initiate again
                             }
                         }
                         else
                         {
                             log.WriteLog("Differential Backup Routine", LOG0, SESSION_LOG, "S");
-                            cL.SQLBackupType = 1;   //diff
+                            objSQLPlugin.SQLBackupType = 1;   //diff
                         }
                     }
                     #endregion
@@ -810,17 +810,17 @@ namespace ZalroVel
 
                 while (true)
                 {
-                    log.WriteLog("Performing Backup - Database: " + cL.FileName, LOG3, SESSION_LOG, "S");
-                    log.WriteLog("SQL - step 1 - " + cL.SQLBackupType, LOG3, SESSION_LOG, "S");
+                    log.WriteLog("Performing Backup - Database: " + objSQLPlugin.FileName, LOG3, SESSION_LOG, "S");
+                    log.WriteLog("SQL - step 1 - " + objSQLPlugin.SQLBackupType, LOG3, SESSION_LOG, "S");
 
                     #region "Delete temp backup files"
                     // Any leftover file at the target path is removed first, so the backup and the
                     // later size and date reads refer only to this attempt.
                     try
                     {
-                        if (System.IO.File.Exists(cL.FilePath))
+                        if (System.IO.File.Exists(objSQLPlugin.FilePath))
                         {
-                            System.IO.File.Delete(cL.FilePath);
+                            System.IO.File.Delete(objSQLPlugin.FilePath);
                         }
                     }
                     catch
@@ -833,27 +833,27 @@ namespace ZalroVel
                     // The backup type is picked by position in the BackupTypes enum's value list,
                     // so SQLBackupType 0 and 1 must stay the first two members in declaration
                     // order; reordering that enum silently changes which kind of backup runs.
-                    if ((a.BackupDatabase(cL.FileName, cL.FilePath, (BackupTypes)Enum.GetValues(typeof(BackupTypes)).GetValue(cL.SQLBackupType))))
+                    if ((a.BackupDatabase(objSQLPlugin.FileName, objSQLPlugin.FilePath, (BackupTypes)Enum.GetValues(typeof(BackupTypes)).GetValue(objSQLPlugin.SQLBackupType))))
                     {   
-                        log.WriteLog("Verifying SQL Server Backup. Database: " + cL.FileName, LOG1, BACKUP_LOG, "S");
+                        log.WriteLog("Verifying SQL Server Backup. Database: " + objSQLPlugin.FileName, LOG1, BACKUP_LOG, "S");
                         // When verification fails on a Full backup, control falls through to the
                         // catalog step below with FullBackupStamp left as it was. Only a
                         // differential gets retried as full.
-                        if (!(a.VerifyBackup(cL.FilePath)))
+                        if (!(a.VerifyBackup(objSQLPlugin.FilePath)))
                         {
-                            log.WriteLog("SQL Server Backup Verfication Failed. Database: " + cL.FileName + " The Backup may still be Successful", LOG0, BACKUP_LOG, "S");
-                            if (cL.PluginBkupType == "Differential")
+                            log.WriteLog("SQL Server Backup Verfication Failed. Database: " + objSQLPlugin.FileName + " The Backup may still be Successful", LOG0, BACKUP_LOG, "S");
+                            if (objSQLPlugin.PluginBkupType == "Differential")
                             {
                                 log.WriteLog("Retry full backup", LOG3, SESSION_LOG, "S");
-                                cL.FullBackupStamp = "";
-                                cL.DepFolder = "Full";
-                                cL.PluginBkupType = "Full";
+                                objSQLPlugin.FullBackupStamp = "";
+                                objSQLPlugin.DepFolder = "Full";
+                                objSQLPlugin.PluginBkupType = "Full";
                                 #region "Delete temp backup files"
                                 try
                                 {
-                                    if (System.IO.File.Exists(cL.FilePath))
+                                    if (System.IO.File.Exists(objSQLPlugin.FilePath))
                                     {
-                                        System.IO.File.Delete(cL.FilePath);
+                                        System.IO.File.Delete(objSQLPlugin.FilePath);
                                     }
                                 }
                                 catch
@@ -861,32 +861,32 @@ namespace ZalroVel
                                 }
 
                                 #endregion
-                                cL.SQLBackupType = 0;
+                                objSQLPlugin.SQLBackupType = 0;
                                 continue; // try to reinitiate backup once more with full backup
                             }
                         }
                         else
                         {
                             log.WriteLog("SQL - step 2 - Successfully verified.", LOG3, SESSION_LOG, "S");
-                            if (cL.PluginBkupType == "Differential")
+                            if (objSQLPlugin.PluginBkupType == "Differential")
                             {
                                 // A differential is only usable against the full backup it was
                                 // based on. If the last-full LSN recorded in the new file differs
                                 // from the stamp saved with our full, the chain is broken and a
                                 // fresh full is taken instead.
-                                sMasterFile = (a.GetBackupFileProperty(cL.FilePath, BackupFileProperties.sbkLastFullBackupLSN));
+                                sMasterFile = (a.GetBackupFileProperty(objSQLPlugin.FilePath, BackupFileProperties.sbkLastFullBackupLSN));
                                 if (sMasterFile != sFullBackupStamp)
                                 {
                                     log.WriteLog("Differential integrity of the database failed, Perform full backup", LOG0, BACKUP_LOG, "S");
-                                    cL.FullBackupStamp = "";                                    
-                                    cL.DepFolder = ""; // If failed full backup initiate again
-                                    cL.PluginBkupType = "Full"; // If failed full backup initiate again
+                                    objSQLPlugin.FullBackupStamp = "";                                    
+                                    objSQLPlugin.DepFolder = ""; // If failed full backup initiate again
+                                    objSQLPlugin.PluginBkupType = "Full"; // If failed full backup initiate again
                                     #region "Delete temp backup files"
                                     try
                                     {
-                                        if (System.IO.File.Exists(cL.FilePath))
+                                        if (System.IO.File.Exists(objSQLPlugin.FilePath))
                                         {
-                                            System.IO.File.Delete(cL.FilePath);
+                                            System.IO.File.Delete(objSQLPlugin.FilePath);
                                         }
                                     }
                                     catch
@@ -894,13 +894,13 @@ namespace ZalroVel
                                     }
 
                                     #endregion
-                                    cL.SQLBackupType = 0;
+                                    objSQLPlugin.SQLBackupType = 0;
                                     continue; // try to reinitiate backup once more with full backup
                                 }
                                 log.WriteLog("SQL - step 2.1 ", LOG3, SESSION_LOG, "S");
                                 // The stamp is cleared after a good differential, so only a full
                                 // backup carries a stamp into the catalog.
-                                cL.FullBackupStamp = "";
+                                objSQLPlugin.FullBackupStamp = "";
                             }
                             else
                             {
@@ -908,33 +908,33 @@ namespace ZalroVel
                                 // After a full backup, its checkpoint LSN becomes the stamp that
                                 // later differentials are compared against at the differential
                                 // integrity check.
-                                cL.FullBackupStamp = (a.GetBackupFileProperty(cL.FilePath, BackupFileProperties.sbkCheckPointLSN));
+                                objSQLPlugin.FullBackupStamp = (a.GetBackupFileProperty(objSQLPlugin.FilePath, BackupFileProperties.sbkCheckPointLSN));
                             }
                         }
 
-                        log.WriteLog("SQL - step 3 - " + cL.FilePath, LOG3, SESSION_LOG, "S");
-                        log.WriteLog("FullBackupStamp - " + cL.FullBackupStamp, LOG3, SESSION_LOG, "S");
+                        log.WriteLog("SQL - step 3 - " + objSQLPlugin.FilePath, LOG3, SESSION_LOG, "S");
+                        log.WriteLog("FullBackupStamp - " + objSQLPlugin.FullBackupStamp, LOG3, SESSION_LOG, "S");
 
                         // Size and modified time are read from sFilepath, which at this point is
                         // the same temp path as cL.FilePath.
-                        cL.FileSize = (new FileInfo(sFilepath).Length);
-                        cL.ModifiedDate = System.IO.File.GetLastWriteTimeUtc(sFilepath);
+                        objSQLPlugin.FileSize = (new FileInfo(sFilepath).Length);
+                        objSQLPlugin.ModifiedDate = System.IO.File.GetLastWriteTimeUtc(sFilepath);
 
                         // BackupType 4 hands the file to process_BB_Plugins with a flag that is
                         // true for full backups. Every other type appends it to the catalog.
                         if (BackupSet_Info.BackupType != 4)
                         {
-                            Append_Catalog_SQL_Plugin(cL);
+                            Append_Catalog_SQL_Plugin(objSQLPlugin);
                         }
                         else
                         {
-                            if (cL.SQLBackupType == 0)
+                            if (objSQLPlugin.SQLBackupType == 0)
                             {
-                                process_BB_Plugins(sFilepath, cL.DepFolder, true, cL.FirstFull);
+                                process_BB_Plugins(sFilepath, objSQLPlugin.DepFolder, true, objSQLPlugin.FirstFull);
                             }
                             else
                             {
-                                process_BB_Plugins(sFilepath, cL.DepFolder, false, cL.FirstFull);
+                                process_BB_Plugins(sFilepath, objSQLPlugin.DepFolder, false, objSQLPlugin.FirstFull);
                             }
 
                         }
@@ -944,27 +944,27 @@ namespace ZalroVel
                     else
                     {
                         log.WriteLog("SQL - step 4 ", LOG3, SESSION_LOG, "S");
-                        if (cL.PluginBkupType == "Differential")
+                        if (objSQLPlugin.PluginBkupType == "Differential")
                         {
                             bCheckpoint_ERROR = a.GetErrors(true);
-                            log.WriteLog("SQL Server Backup Failed. Database: " + cL.FileName + ", Reason: " + bCheckpoint_ERROR, LOG0, BACKUP_LOG, "S");
+                            log.WriteLog("SQL Server Backup Failed. Database: " + objSQLPlugin.FileName + ", Reason: " + bCheckpoint_ERROR, LOG0, BACKUP_LOG, "S");
                             log.WriteLog("Retry full backup", LOG3, SESSION_LOG, "S");
-                            cL.FullBackupStamp = "";                            
-                            cL.DepFolder = "Full";
-                            cL.PluginBkupType = "Full";
+                            objSQLPlugin.FullBackupStamp = "";                            
+                            objSQLPlugin.DepFolder = "Full";
+                            objSQLPlugin.PluginBkupType = "Full";
                             #region "Delete temp backup files"
                             try
                             {
-                                if (System.IO.File.Exists(cL.FilePath))
+                                if (System.IO.File.Exists(objSQLPlugin.FilePath))
                                 {
-                                    System.IO.File.Delete(cL.FilePath);
+                                    System.IO.File.Delete(objSQLPlugin.FilePath);
                                 }
                             }
                             catch//try to prevent exceptions for missing private backup file
                             {
                             }
                             #endregion
-                            cL.SQLBackupType = 0;
+                            objSQLPlugin.SQLBackupType = 0;
                             continue; // try to reinitiate backup once more with full backup
                         }
                     }
@@ -973,7 +973,7 @@ namespace ZalroVel
                     // This point is reached only when a non-differential backup fails; it counts
                     // as a file exception and ends the loop.
                     Counter.Files_Inserted_Excp++;
-                    log.WriteLog("SQL Server Backup Failed. Database: " + cL.FileName + ", Reason: " + bCheckpoint_ERROR, LOG0, BACKUP_LOG, "S");
+                    log.WriteLog("SQL Server Backup Failed. Database: " + objSQLPlugin.FileName + ", Reason: " + bCheckpoint_ERROR, LOG0, BACKUP_LOG, "S");
                     break;
                 }
                 #endregion

@@ -299,14 +299,14 @@ namespace ZalroVel
                if (!(string.IsNullOrEmpty(DBConn.DB_Path))) {
                    DirectoryInfo objDir = new DirectoryInfo(AppendBS(DBConn.DB_Path) + AppendBS(sTrans_DB_Folder));
                    if (!(string.IsNullOrEmpty(sTrans_DB_Folder))) {
-                       foreach (FileInfo obj in objDir.GetFiles(BackupSet_Info.SetNameID + "_" + BackupSet_Info.Next_Extension.ToString() + "_backup_*.mdb")) {
-                           if (obj.Name.ToLower() != sTempDBName.ToLower() && obj.Name.ToLower() != "tempdb.mdb" && obj.Name.ToLower() != "dbtemp.mdb" && obj.Name.ToLower() != sPrepTempDBName.ToLower() && obj.Name.ToLower() != sT_TempDBName.ToLower()) {
+                       foreach (FileInfo fiTempDB in objDir.GetFiles(BackupSet_Info.SetNameID + "_" + BackupSet_Info.Next_Extension.ToString() + "_backup_*.mdb")) {
+                           if (fiTempDB.Name.ToLower() != sTempDBName.ToLower() && fiTempDB.Name.ToLower() != "tempdb.mdb" && fiTempDB.Name.ToLower() != "dbtemp.mdb" && fiTempDB.Name.ToLower() != sPrepTempDBName.ToLower() && fiTempDB.Name.ToLower() != sT_TempDBName.ToLower()) {
                                //maintaining dbTemp.mdb & TempDB.mdb files
-                               string sFileExtn = System.IO.Path.GetExtension(obj.Name.ToLower());
+                               string sFileExtn = System.IO.Path.GetExtension(fiTempDB.Name.ToLower());
                                // A file with the .ldb extension is never deleted.
                                if (sFileExtn != ".ldb") {
-                                   obj.Delete();
-                                   log.WriteLog("TempDB - " + obj.Name.ToString() + " deleted.", LOG2, SESSION_LOG, "S");
+                                   fiTempDB.Delete();
+                                   log.WriteLog("TempDB - " + fiTempDB.Name.ToString() + " deleted.", LOG2, SESSION_LOG, "S");
                                }
                            }
                        }
