@@ -48,21 +48,21 @@ namespace ZalroVel
                 // row is read below.
                 String sQry = "SELECT [ID], [SubFolder], DependentSN, OrigSize FROM [Catalog]  WHERE [Filename] LIKE '%" + System.IO.Path.GetFileName(sFilepath).Replace("'", "''") + "' AND DependentFolder='Full' AND  SetNameID = " + BackupSet_Info.SetNameID + " AND TrfResult = 0  ORDER BY [ID] Desc;";
                 log.WriteLog("sQry - " + sQry, LOG3, SESSION_LOG, "S");
-                DataTable dt1 = TeldeLioDAL.get_Data(sQry, "dtDependentSN");
+                DataTable dtFullEntry = TeldeLioDAL.get_Data(sQry, "dtDependentSN");
                 string sPreviousSubFolder = "";
                 double iOrigSize = 0;
                 long iCatID = 0;
-                if (dt1 != null && dt1.Rows.Count > 0)
+                if (dtFullEntry != null && dtFullEntry.Rows.Count > 0)
                 {
                     // Every column is null-checked because DBNull cannot be converted directly. A
                     // null SubFolder becomes "", and an empty SubFolder later keeps the result
                     // "Full" even when a full entry exists.
-                    sPreviousSubFolder = Convert.ToString(dt1.Rows[0]["SubFolder"] == DBNull.Value ? "" : Convert.ToString(dt1.Rows[0]["SubFolder"]));
-                    sDependentSN = Convert.ToString(dt1.Rows[0]["DependentSN"] == DBNull.Value ? "" : Convert.ToString(dt1.Rows[0]["DependentSN"]));
-                    iOrigSize = Convert.ToDouble(dt1.Rows[0]["OrigSize"] == DBNull.Value ? 0 : Convert.ToDouble(dt1.Rows[0]["OrigSize"]));
+                    sPreviousSubFolder = Convert.ToString(dtFullEntry.Rows[0]["SubFolder"] == DBNull.Value ? "" : Convert.ToString(dtFullEntry.Rows[0]["SubFolder"]));
+                    sDependentSN = Convert.ToString(dtFullEntry.Rows[0]["DependentSN"] == DBNull.Value ? "" : Convert.ToString(dtFullEntry.Rows[0]["DependentSN"]));
+                    iOrigSize = Convert.ToDouble(dtFullEntry.Rows[0]["OrigSize"] == DBNull.Value ? 0 : Convert.ToDouble(dtFullEntry.Rows[0]["OrigSize"]));
                     // iCatID stays 0 when no row matched or the ID was null. Zero is treated the
                     // same as "no full entry yet" and forces a first-time full backup.
-                    iCatID = Convert.ToInt32(dt1.Rows[0]["ID"] == DBNull.Value ? 0 : Convert.ToInt32(dt1.Rows[0]["ID"]));
+                    iCatID = Convert.ToInt32(dtFullEntry.Rows[0]["ID"] == DBNull.Value ? 0 : Convert.ToInt32(dtFullEntry.Rows[0]["ID"]));
                 }
                 // Differentials are only counted against a full entry that already exists. Only
                 // rows with a larger ID, written after that full, count toward the limits.
@@ -77,10 +77,10 @@ namespace ZalroVel
                         // next run is forced to be a full backup.
                         sQry = "SELECT Count([ID]) as NoOfDiffs FROM [Catalog]  WHERE [Filename] LIKE '%" + System.IO.Path.GetFileName(sFilepath).Replace("'", "''") + "' AND DependentFolder <> 'Full' AND  SetNameID = " + BackupSet_Info.SetNameID + " AND TrfResult = 0 AND [ID] > " + iCatID;
                         log.WriteLog("sQry - " + sQry, LOG3, SESSION_LOG, "S");
-                        DataTable dt2 = TeldeLioDAL.get_Data(sQry, "dtNoOfDiFF");
-                        if (dt2 != null && dt2.Rows.Count > 0)
+                        DataTable dtNoOfDiff = TeldeLioDAL.get_Data(sQry, "dtNoOfDiFF");
+                        if (dtNoOfDiff != null && dtNoOfDiff.Rows.Count > 0)
                         {
-                            iDiffCount = Convert.ToInt32(dt2.Rows[0]["NoOfDiffs"] == DBNull.Value ? 0 : Convert.ToInt32(dt2.Rows[0]["NoOfDiffs"]));
+                            iDiffCount = Convert.ToInt32(dtNoOfDiff.Rows[0]["NoOfDiffs"] == DBNull.Value ? 0 : Convert.ToInt32(dtNoOfDiff.Rows[0]["NoOfDiffs"]));
                             if (iDiffCount >= RKey.SQL_DiffMaxCount)
                             {
                                 // The decision is written both to the registry and to the
@@ -105,12 +105,12 @@ namespace ZalroVel
                         // guaranteed to belong to the highest ID.
                         sQry = "SELECT Max([ID]), OrigSize FROM [Catalog]  WHERE [Filename] LIKE '%" + System.IO.Path.GetFileName(sFilepath).Replace("'", "''") + "' AND DependentFolder <> 'Full' AND  SetNameID = " + BackupSet_Info.SetNameID + " AND TrfResult = 0 AND [ID] > " + iCatID + " GROUP BY OrigSize;";
                         log.WriteLog("sQry - " + sQry, LOG3, SESSION_LOG, "S");
-                        DataTable dt2 = TeldeLioDAL.get_Data(sQry, "dtNoOfDiFF");
-                        if (dt2 != null && dt2.Rows.Count > 0)
+                        DataTable dtNoOfDiff = TeldeLioDAL.get_Data(sQry, "dtNoOfDiFF");
+                        if (dtNoOfDiff != null && dtNoOfDiff.Rows.Count > 0)
                         {
                             // When a later differential exists, its OrigSize replaces the size of
                             // the full entry as the base for the percentage.
-                            iOrigSize = Convert.ToDouble(dt2.Rows[0]["OrigSize"] == DBNull.Value ? 0 : Convert.ToDouble(dt2.Rows[0]["OrigSize"]));
+                            iOrigSize = Convert.ToDouble(dtNoOfDiff.Rows[0]["OrigSize"] == DBNull.Value ? 0 : Convert.ToDouble(dtNoOfDiff.Rows[0]["OrigSize"]));
                         }
 
                         // All three values must be positive. The check on iOrigSize also prevents

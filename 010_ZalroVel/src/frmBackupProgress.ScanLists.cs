@@ -172,7 +172,7 @@ namespace ZalroVel
             Int32 iCurr_Incr = 0, i_Incr = 0;
             string ch = null, folder = null;
             byte[] byte_arr = null;
-            int Num = 3;
+            int iLetterPos = 3;
             try
             {
                 if (sCurrFolder.LastIndexOf("\\",0) > 0)
@@ -201,15 +201,15 @@ namespace ZalroVel
                 }
                 else
                 {                   
-                    // Num is the position of the letter: 3 for 6-character names and 4 for
+                    // iLetterPos is the position of the letter: 3 for 6-character names and 4 for
                     // 7-character names. Any other length keeps the default of 3.
                     if ((sCurrFolder.Length == 3) || (sCurrFolder.Length == 6))
                     {
-                        Num = 3;
+                        iLetterPos = 3;
                     }
                     else if ((sCurrFolder.Length == 4 )|| (sCurrFolder.Length == 7))
                     {
-                        Num = 4;
+                        iLetterPos = 4;
                     }
 
                     try
@@ -226,16 +226,16 @@ namespace ZalroVel
 
                     if (iCurr_Incr > 99)
                     {                       
-                        ch = sCurrFolder.Substring(Num, 1);
+                        ch = sCurrFolder.Substring(iLetterPos, 1);
                         byte_arr = System.Text.Encoding.ASCII.GetBytes(ch);
                         i_Incr = System.Convert.ToInt16(byte_arr[0]);
                         i_Incr = i_Incr + 1;
                         
-                        sCurrFolder = Microsoft.VisualBasic.Strings.Left(sCurrFolder, Num) + (Strings.Chr(i_Incr).ToString()) + "01";
+                        sCurrFolder = Microsoft.VisualBasic.Strings.Left(sCurrFolder, iLetterPos) + (Strings.Chr(i_Incr).ToString()) + "01";
                     }
                     else
                     {
-                        sCurrFolder = Strings.Left(sCurrFolder, Num + 1) + String.Format("{0:00}", iCurr_Incr);
+                        sCurrFolder = Strings.Left(sCurrFolder, iLetterPos + 1) + String.Format("{0:00}", iCurr_Incr);
                     }
                 }
 

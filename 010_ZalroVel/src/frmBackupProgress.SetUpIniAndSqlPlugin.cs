@@ -916,7 +916,7 @@ namespace ZalroVel
                         log.WriteLog("FullBackupStamp - " + objSQLPlugin.FullBackupStamp, LOG3, SESSION_LOG, "S");
 
                         // Size and modified time are read from sFilepath, which at this point is
-                        // the same temp path as cL.FilePath.
+                        // the same temp path as objSQLPlugin.FilePath.
                         objSQLPlugin.FileSize = (new FileInfo(sFilepath).Length);
                         objSQLPlugin.ModifiedDate = System.IO.File.GetLastWriteTimeUtc(sFilepath);
 
