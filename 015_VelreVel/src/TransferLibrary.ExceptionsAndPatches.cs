@@ -37,14 +37,14 @@ namespace VelreVel
                         // if "trace(1).log" and "trace(2).log" already exist, the log is renamed
                         // to "trace(3).log".
                         int i = 0;
-                        string iStr;
+                        string sSuffix;
                         do
                         {
                             i++;
-                            iStr = "(" + i + ")";
-                        } while (File.Exists(fileLocation + "\\" + backupFileName + iStr + fileExtension));
+                            sSuffix = "(" + i + ")";
+                        } while (File.Exists(fileLocation + "\\" + backupFileName + sSuffix + fileExtension));
 
-                        backupFileName += iStr;
+                        backupFileName += sSuffix;
                     }
                     // The move frees the original name. The caller's next write therefore creates
                     // a fresh log file instead of appending to the oversized one.
@@ -289,7 +289,7 @@ namespace VelreVel
                             WriteLogFile("CheckFileExist_MDB() --> query : " + query, 0, 1);
                         }
 
-                        DataSet dataset_Seting_D = new DataSet();
+                        DataSet dsFileCount = new DataSet();
                         System.Data.OleDb.OleDbCommand oc_DataSetCommand = new System.Data.OleDb.OleDbCommand(query, object_connection);
                         object_connection.Open();
                         oc_DataSetCommand.CommandTimeout = intCommandTimeOut;
@@ -298,11 +298,11 @@ namespace VelreVel
                         {
                             // COUNT always yields exactly one row, so Rows[0] is present whenever
                             // the query succeeds.
-                            dataAdapterCommon.Fill(dataset_Seting_D, "[Catalog]");
+                            dataAdapterCommon.Fill(dsFileCount, "[Catalog]");
 
-                            if (dataset_Seting_D != null && dataset_Seting_D.Tables.Count > 0)
+                            if (dsFileCount != null && dsFileCount.Tables.Count > 0)
                             {
-                                int intCount = Convert.ToInt32(dataset_Seting_D.Tables[0].Rows[0].ItemArray[0].ToString());
+                                int intCount = Convert.ToInt32(dsFileCount.Tables[0].Rows[0].ItemArray[0].ToString());
                                 if (intCount > 0)
                                 {
                                     blnStatus = true;
@@ -326,7 +326,7 @@ namespace VelreVel
                             dataAdapterCommon.Dispose();
                             object_connection.Close();
                             object_connection.Dispose();
-                            try { dataset_Seting_D.Dispose(); }
+                            try { dsFileCount.Dispose(); }
                             catch (Exception ex) {/*Surpress*/}
                         }
                     }
@@ -370,13 +370,13 @@ namespace VelreVel
                     }
 
                     //Get the result in data table
-                    DataTable dt_Seting_D = new DataTable();
-                    dt_Seting_D = GetData_SQL(query, SQLServerName, SQLUserName, SQLPassword, "RBBACKUP", "Catalog");
+                    DataTable dtFileCount = new DataTable();
+                    dtFileCount = GetData_SQL(query, SQLServerName, SQLUserName, SQLPassword, "RBBACKUP", "Catalog");
 
                     // Both an empty result and a null table from GetData_SQL count as "not found".
-                    if (dt_Seting_D != null && dt_Seting_D.Rows.Count > 0)
+                    if (dtFileCount != null && dtFileCount.Rows.Count > 0)
                     {
-                        int intCount = Convert.ToInt32(dt_Seting_D.Rows[0].ItemArray[0].ToString());
+                        int intCount = Convert.ToInt32(dtFileCount.Rows[0].ItemArray[0].ToString());
                         if (intCount > 0)
                         {
                             blnStatus = true;
@@ -389,7 +389,7 @@ namespace VelreVel
                     else
                         blnStatus = false;
 
-                    try { dt_Seting_D.Dispose(); }
+                    try { dtFileCount.Dispose(); }
                     catch (Exception ex) {/*Surpress*/}
 
                     return blnStatus;
@@ -532,7 +532,7 @@ namespace VelreVel
         /// </summary>
         private long GetCatalogID_MDB(string sConnString, int intSetNameID, string sFileName, string sExtension)
         {
-            DataSet dataset_Seting_D = new DataSet();
+            DataSet dsCatalogID = new DataSet();
             long intCatalogID = 0;
             sFileName = sFileName.Replace("'", "''");
             sExtension = (sExtension ?? "").Replace("'", "''");
@@ -560,13 +560,13 @@ namespace VelreVel
                         System.Data.OleDb.OleDbDataAdapter dataAdapterCommon = new System.Data.OleDb.OleDbDataAdapter(oc_DataSetCommand);
                         try
                         {
-                            dataAdapterCommon.Fill(dataset_Seting_D, "[Catalog]");
+                            dataAdapterCommon.Fill(dsCatalogID, "[Catalog]");
 
-                            if (dataset_Seting_D != null && dataset_Seting_D.Tables.Count > 0)
+                            if (dsCatalogID != null && dsCatalogID.Tables.Count > 0)
                             {
                                 // With no matching rows, Rows[0] throws. The inner catch logs it
                                 // and the method returns 0, so 0 doubles as "not found".
-                                intCatalogID = Convert.ToInt64(dataset_Seting_D.Tables[0].Rows[0].ItemArray[0].ToString());
+                                intCatalogID = Convert.ToInt64(dsCatalogID.Tables[0].Rows[0].ItemArray[0].ToString());
                             }
                         }
                         catch (Exception ex)
@@ -579,7 +579,7 @@ namespace VelreVel
                             dataAdapterCommon.Dispose();
                             object_connection.Close();
                             object_connection.Dispose();
-                            try { dataset_Seting_D.Dispose(); }
+                            try { dsCatalogID.Dispose(); }
                             catch (Exception ex) {/*Surpress*/}
                         }
                     }
@@ -624,14 +624,14 @@ namespace VelreVel
                      WriteLogFile("GetCatalogID_SQL(). --> query : " + query, 0, 1);
                  }
 
-                DataTable dt_Seting_D = new DataTable();
-                dt_Seting_D = GetData_SQL(query, SQLServerName, SQLUserName, SQLPassword, "RBBACKUP", "Catalog");
+                DataTable dtCatalogID = new DataTable();
+                dtCatalogID = GetData_SQL(query, SQLServerName, SQLUserName, SQLPassword, "RBBACKUP", "Catalog");
 
                   // A null or empty result leaves the ID at 0, which is the same value returned on
                   // error.
-                  if (dt_Seting_D != null && dt_Seting_D.Rows.Count > 0)
+                  if (dtCatalogID != null && dtCatalogID.Rows.Count > 0)
                 {
-                      intCatalogID = Convert.ToInt64(dt_Seting_D.Rows[0].ItemArray[0].ToString());
+                      intCatalogID = Convert.ToInt64(dtCatalogID.Rows[0].ItemArray[0].ToString());
                 }
                 return intCatalogID;
              }
@@ -830,7 +830,7 @@ namespace VelreVel
         /// </summary>
         private string GetPatchName_MDB(string sConnString, int intSetNameID, string sFileName, string sExtension, long intCatalogID)
         {
-            DataSet dataset_Seting_D = new DataSet();
+            DataSet dsPatchName = new DataSet();
             string strPatchName = "";
             if (strNpLog == "True" || strNpLog == "Trans")
             {
@@ -858,14 +858,14 @@ namespace VelreVel
                     System.Data.OleDb.OleDbDataAdapter dataAdapterCommon = new System.Data.OleDb.OleDbDataAdapter(oc_DataSetCommand);
                     try
                     {
-                        dataAdapterCommon.Fill(dataset_Seting_D, "[Catalog]");
+                        dataAdapterCommon.Fill(dsPatchName, "[Catalog]");
 
-                        if (dataset_Seting_D != null && dataset_Seting_D.Tables.Count > 0)
+                        if (dsPatchName != null && dsPatchName.Tables.Count > 0)
                         {
                             // A NULL PatchName arrives as DBNull, which Convert.ToString turns
                             // into "". An empty result makes Rows[0] throw, and the catch leaves
                             // the name as "".
-                            strPatchName = Convert.ToString(dataset_Seting_D.Tables[0].Rows[0]["PatchName"]??"");
+                            strPatchName = Convert.ToString(dsPatchName.Tables[0].Rows[0]["PatchName"]??"");
                         }
                     }
                     catch (Exception ex)
@@ -878,7 +878,7 @@ namespace VelreVel
                         dataAdapterCommon.Dispose();
                         object_connection.Close();
                         object_connection.Dispose();
-                        try { dataset_Seting_D.Dispose(); }
+                        try { dsPatchName.Dispose(); }
                         catch (Exception ex) {/*Surpress*/}
                     }
                 }
@@ -914,14 +914,14 @@ namespace VelreVel
                     WriteLogFile("GetPatchName_SQL(). --> query : " + query, 0, 1);
                 }
 
-                DataTable dt_Seting_D = new DataTable();
-                dt_Seting_D = GetData_SQL(query, SQLServerName, SQLUserName, SQLPassword, "RBBACKUP", "Catalog");
+                DataTable dtPatchName = new DataTable();
+                dtPatchName = GetData_SQL(query, SQLServerName, SQLUserName, SQLPassword, "RBBACKUP", "Catalog");
 
-                if (dt_Seting_D != null && dt_Seting_D.Rows.Count > 0)
+                if (dtPatchName != null && dtPatchName.Rows.Count > 0)
                 {
-                    strPatchName = Convert.ToString(dt_Seting_D.Rows[0]["PatchName"]??"");
+                    strPatchName = Convert.ToString(dtPatchName.Rows[0]["PatchName"]??"");
                 }
-                try { dt_Seting_D.Dispose(); }
+                try { dtPatchName.Dispose(); }
                 catch (Exception ex) {/*Surpress*/}
 
                 return strPatchName;

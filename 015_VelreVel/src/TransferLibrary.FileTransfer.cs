@@ -472,7 +472,7 @@ namespace VelreVel
             OriTransferStatus = "Started";
             TransferProgress = 0;
 
-            bool b = false;
+            bool bTransferred = false;
 
             try
             {
@@ -493,11 +493,11 @@ namespace VelreVel
                     //Use Old Transfer routines and process files retried for Integrity
                     if (RetryIntegrityFailedFileswithOldClient(sSourcePath, sSubFolder, sDestFileName, Throttle, Timeout, sOrgFilename, lngTraPrepSize))
                     {
-                        b = true;
+                        bTransferred = true;
                     }
                     else
                     {
-                        b = false;
+                        bTransferred = false;
                     }
                 }
                 else
@@ -509,11 +509,11 @@ namespace VelreVel
                         {
                             if (RetryIntegrityFailedFiles(sSourcePath, sSubFolder, sDestFileName, Throttle, Timeout, sOrgFilename, lngTraPrepSize))
                             {
-                                b = true;
+                                bTransferred = true;
                             }
                             else
                             {
-                                b = false;
+                                bTransferred = false;
                             }
                         }
                         else
@@ -521,11 +521,11 @@ namespace VelreVel
                             bTransferwithOldClient = true;
                             if (RetryIntegrityFailedFileswithOldClient(sSourcePath, sSubFolder, sDestFileName, Throttle, Timeout, sOrgFilename, lngTraPrepSize))
                             {
-                                b = true;
+                                bTransferred = true;
                             }
                             else
                             {
-                                b = false;
+                                bTransferred = false;
                             }
                         }
                     }
@@ -534,11 +534,11 @@ namespace VelreVel
                         //Use new transfer routines and process normal files
                         if (TransferFiletoServer(sSourcePath, sSubFolder, sDestFileName, Throttle, Timeout, sOrgFilename, lngTraPrepSize))
                         {
-                            b = true;
+                            bTransferred = true;
                         }
                         else
                         {
-                            b = false;
+                            bTransferred = false;
                         }
                     }
                 }
@@ -570,7 +570,7 @@ namespace VelreVel
 
                 TransferProgress = 0;
 
-                b = false;
+                bTransferred = false;
                 TransferError = Ex.Message.ToString();
 
                 WriteLogFile("Excp(FileTransfer()). Ex -- " + Ex.Message.ToString(), 0, 1);
@@ -579,7 +579,7 @@ namespace VelreVel
                 WriteLogFile("FileTransfer(). --> Dest. FileName : " + sDestFileName, 0, 1);
             }
 
-            return b;
+            return bTransferred;
         }
 
         public bool TransferBatchProcess(string Batch_MDBPath, string Batch_MDBName)
@@ -882,7 +882,7 @@ namespace VelreVel
 
         public bool DoMakeDirectory(string sSubFolder)
         {
-            bool b=false;
+            bool bCreated=false;
             if (strNpLog=="True" || strNpLog=="Trans")
             {
                 WriteLogFile("Calling DoMakeDirectory().", 0, 1);
@@ -892,17 +892,17 @@ namespace VelreVel
             try
             {
                 DoMkdir(sSubFolder);
-                b = true;
+                bCreated = true;
             }
             catch (Exception Exc1)
             {
-                b = false;
+                bCreated = false;
                 WriteLogFile("Unable to create the folder for server backup. Exc1 : " + Exc1.Message.ToString(), 0, 1);
                 WriteLogFile("DoMakeDirectory(). --> Sub Folder : " + sSubFolder, 0, 1);
             }
             
 
-            return b;
+            return bCreated;
         }
 
         private DataTable GetTransDetails(int NoofFiles)
@@ -1048,9 +1048,9 @@ namespace VelreVel
             return sResult;
         }
 
-        private bool OnlyHexInString(string test)
+        private bool OnlyHexInString(string sValue)
         {
-            return Regex.IsMatch(test, @"\A\b[0-9a-fA-F]+\b\Z");
+            return Regex.IsMatch(sValue, @"\A\b[0-9a-fA-F]+\b\Z");
         }
 
         private void UpdatedTransferredRecords(string sValue)

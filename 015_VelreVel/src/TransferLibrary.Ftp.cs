@@ -1029,11 +1029,11 @@ namespace VelreVel
             try
             {
                 char[] strdata = strKey.ToCharArray();
-                int x;
+                int iCharCode;
                 foreach (char ch in strdata)
                 {
-                    x = System.Convert.ToInt32(ch);
-                    if (x > 125)
+                    iCharCode = System.Convert.ToInt32(ch);
+                    if (iCharCode > 125)
                     {
                         return true;
                     }

@@ -156,8 +156,8 @@ namespace VelreVel
         {
             try
             {
-                string s;
-                string st;
+                string sBackupLine;
+                string sDebugLine;
                 System.DateTime DT;
                 DT = System.DateTime.Now;
 
@@ -165,21 +165,21 @@ namespace VelreVel
                 {
                     // Backup log lines carry only a timestamp. Debug lines also carry strVersion
                     // and a " : T : " marker.
-                    s = " " + DT.ToShortDateString() + " " + DT.ToLongTimeString() + " " + strmessage;
-                    st = DT.ToShortDateString() + " " + DT.ToLongTimeString() + " " + strVersion + " : T : " + strmessage;
+                    sBackupLine = " " + DT.ToShortDateString() + " " + DT.ToLongTimeString() + " " + strmessage;
+                    sDebugLine = DT.ToShortDateString() + " " + DT.ToLongTimeString() + " " + strVersion + " : T : " + strmessage;
                     if (LogType == BACKUP_LOG)
                     {
                         // The file is opened, appended to and closed for every line. This releases
                         // it before Split_Logfile checks its size.
                         StreamWriter objfile = new StreamWriter(strBackupLog, true, Encoding.UTF8);
-                        objfile.WriteLine(s);
+                        objfile.WriteLine(sBackupLine);
                         objfile.Close();
                         Split_Logfile(strBackupLog);//Call Log Split
                     }
                     else if (LogType == DEBUG_LOG)
                     {
                         StreamWriter objfile = new StreamWriter(strLog, true, Encoding.UTF8);
-                        objfile.WriteLine(st);
+                        objfile.WriteLine(sDebugLine);
                         objfile.Close();
                         Split_Logfile(strLog);//Call Log Split
                     }
@@ -363,12 +363,11 @@ namespace VelreVel
             string tempStr = "";
 
             tempStr = sIn;
-            string t = tempStr;
-            for (cLoop = t.Length - 1; cLoop >= 1; --cLoop)
+            for (cLoop = sIn.Length - 1; cLoop >= 1; --cLoop)
             {
-                if (t.Substring(cLoop, 1) == ".")
+                if (sIn.Substring(cLoop, 1) == ".")
                 {
-                    tempStr = t.Substring(0, cLoop);
+                    tempStr = sIn.Substring(0, cLoop);
                     break;
                 }
             }
@@ -426,8 +425,8 @@ namespace VelreVel
         private static DateTime timeStampfromFilename(string sIn)
         {
             int iPos;
-            string hr = "";
-            string dt = "";
+            string sTime = "";
+            string sDate = "";
             // This fallback value is parsed with the current culture's date format.
             DateTime sampleDate = Convert.ToDateTime("1/1/2000 1:00:00 PM");
 
@@ -437,14 +436,14 @@ namespace VelreVel
                 if (iPos >= 0)
                 {
                     //Get Date from File
-                    dt = sIn.Substring(iPos - 8, 2) + sIn.Substring(iPos - 6, 2) +
+                    sDate = sIn.Substring(iPos - 8, 2) + sIn.Substring(iPos - 6, 2) +
                         sIn.Substring(iPos - 12, 4);
 
                     //Get Time from File
-                    hr = sIn.Substring(iPos - 4, 2) + sIn.Substring(iPos - 2, 2);
+                    sTime = sIn.Substring(iPos - 4, 2) + sIn.Substring(iPos - 2, 2);
                     try
                     {
-                        sampleDate = Convert.ToDateTime(dt + " " + hr);
+                        sampleDate = Convert.ToDateTime(sDate + " " + sTime);
                     }
                     catch (Exception e2)
                     {
