@@ -212,13 +212,13 @@ namespace ZalroVel
 
             try
             {
-                log.WriteLog("AD - step 1", 0, 0, "");
+                log.WriteLog("AD - step 1", LOG0, SESSION_LOG, "");
 
                 string sADFolder = AppendBS(BackupSet_Info.Temp_Folder) + @"RBackup\Active Directory";
 
                 if (ADBackup(strServerName, sFilepath))
                 {
-                    log.WriteLog("AD - step 2", 0, 0, "");
+                    log.WriteLog("AD - step 2", LOG0, SESSION_LOG, "");
 
                     // The zip uses sFilepath as its base path and as its output name, with all
                     // subfolders included.
@@ -233,7 +233,7 @@ namespace ZalroVel
 
                     if (ziped == XceedZipLib.xcdError.xerSuccess)
                     {
-                        log.WriteLog("AD - step 3", 0, 0, "");
+                        log.WriteLog("AD - step 3", LOG0, SESSION_LOG, "");
 
                         // - Delete ADSystemData.zip file after transfer.
                         if (File.Exists(sFilepath))
@@ -256,16 +256,16 @@ namespace ZalroVel
                     }
                     else
                     {
-                        log.WriteLog("AD - step 4", 0, 0, "");
+                        log.WriteLog("AD - step 4", LOG0, SESSION_LOG, "");
 
                         // The numeric zip error code is turned into readable text for the log.
                         log.WriteLog("Error in creating zip files - Active Directory Backup. " +
-                            zipObject.GetErrorDescription(XceedZipLib.xcdValueType.xvtError, Convert.ToInt32(ziped)).ToString(), 0, 0, "");
+                            zipObject.GetErrorDescription(XceedZipLib.xcdValueType.xvtError, Convert.ToInt32(ziped)).ToString(), LOG0, SESSION_LOG, "");
                     }
                 }
                 else
                 {
-                    log.WriteLog("AD - step 5", 0, 0, "");
+                    log.WriteLog("AD - step 5", LOG0, SESSION_LOG, "");
                 }
             }
             catch (Exception ex)
@@ -283,14 +283,14 @@ namespace ZalroVel
 
             try
             {
-                log.WriteLog("AD - step 1", 0, 0, "");
+                log.WriteLog("AD - step 1", LOG0, SESSION_LOG, "");
 
                 string sADFolder = AppendBS(BackupSet_Info.Temp_Folder) + @"RBackup\Active Directory";
 
                 // - '1' for success, '0' for failed
                 if (ADBackup(strServerName, sFilepath))
                 {
-                    log.WriteLog("AD - step 2", 0, 0, "");
+                    log.WriteLog("AD - step 2", LOG0, SESSION_LOG, "");
 
                     XceedZipLib.XceedZip zipObject = new XceedZipLib.XceedZip();
                     zipObject.ProcessSubfolders = true;
@@ -303,7 +303,7 @@ namespace ZalroVel
 
                     if (ziped == XceedZipLib.xcdError.xerSuccess)
                     {
-                        log.WriteLog("AD - step 3", 0, 0, "");
+                        log.WriteLog("AD - step 3", LOG0, SESSION_LOG, "");
 
                         // - Delete ADSystemData.zip file after transfer.
                         if (File.Exists(sFilepath))
@@ -322,15 +322,15 @@ namespace ZalroVel
                     }
                     else
                     {
-                        log.WriteLog("AD - step 4", 0, 0, "");
+                        log.WriteLog("AD - step 4", LOG0, SESSION_LOG, "");
 
                         log.WriteLog("Error in creating zip files - Active Directory Backup. " +
-                            zipObject.GetErrorDescription(XceedZipLib.xcdValueType.xvtError, Convert.ToInt32(ziped)).ToString(), 0, 0, "");
+                            zipObject.GetErrorDescription(XceedZipLib.xcdValueType.xvtError, Convert.ToInt32(ziped)).ToString(), LOG0, SESSION_LOG, "");
                     }
                 }
                 else
                 {
-                    log.WriteLog("AD - step 5", 0, 0, "");
+                    log.WriteLog("AD - step 5", LOG0, SESSION_LOG, "");
                 }
             }
             catch (Exception ex)
@@ -455,7 +455,7 @@ namespace ZalroVel
                                         Counter.Bytes_Inserted = Counter.Bytes_Inserted + lFileSize;
 
                                         // The logged number is the count after this row was added.
-                                        log.WriteLog("Inserting File(" + Counter.Files_Inserted.ToString() + ") - " + sFilepath, 0, 0, "");
+                                        log.WriteLog("Inserting File(" + Counter.Files_Inserted.ToString() + ") - " + sFilepath, LOG0, SESSION_LOG, "");
                                     }
                                     catch (Exception ex)
                                     {
@@ -534,7 +534,7 @@ namespace ZalroVel
                                         // - Counter for calculating total catalog transferred size
                                         Counter.Bytes_Inserted = Counter.Bytes_Inserted + lFileSize;
 
-                                        log.WriteLog("Inserting File(" + Counter.Files_Inserted.ToString() + ") - " + sFilepath, 0, 0, "");
+                                        log.WriteLog("Inserting File(" + Counter.Files_Inserted.ToString() + ") - " + sFilepath, LOG0, SESSION_LOG, "");
                                     }
                                     catch (Exception ex)
                                     {

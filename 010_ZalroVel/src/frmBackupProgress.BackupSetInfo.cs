@@ -240,34 +240,34 @@ namespace ZalroVel
                 {
                     if (lstExcludedFiles.Count > 0)
                     {
-                        log.WriteLog("", 0, 0, "");
-                        log.WriteLog("Excluded File(s)...", 0, 0, "");
-                        log.WriteLog("-------------------", 0, 0, "");
+                        log.WriteLog("", LOG0, SESSION_LOG, "");
+                        log.WriteLog("Excluded File(s)...", LOG0, SESSION_LOG, "");
+                        log.WriteLog("-------------------", LOG0, SESSION_LOG, "");
                         foreach (Excluded_Files sExcFile in lstExcludedFiles)
                         {
-                            log.WriteLog(sExcFile.Filepath.ToString(), 0, 0, "");
+                            log.WriteLog(sExcFile.Filepath.ToString(), LOG0, SESSION_LOG, "");
                         }
                     }
 
                     if (lstFileExclusions.Count > 0)
                     {
-                        log.WriteLog("", 0, 0, "");
-                        log.WriteLog("Auto-Select Exclusion(s)...", 0, 0, "");
-                        log.WriteLog("---------------------------", 0, 0, "");
+                        log.WriteLog("", LOG0, SESSION_LOG, "");
+                        log.WriteLog("Auto-Select Exclusion(s)...", LOG0, SESSION_LOG, "");
+                        log.WriteLog("---------------------------", LOG0, SESSION_LOG, "");
                         foreach (String sExcFile in lstFileExclusions)
                         {
-                            log.WriteLog(sExcFile.ToString(), 0, 0, "");
+                            log.WriteLog(sExcFile.ToString(), LOG0, SESSION_LOG, "");
                         }
                     }
 
                     if (lstWILDCARD_VIRTUAL.Count > 0)
                     {
-                        log.WriteLog("", 0, 0, "");
-                        log.WriteLog("WILDCARD Virtual Folder(s)...", 0, 0, "");
-                        log.WriteLog("-----------------------------", 0, 0, "");
+                        log.WriteLog("", LOG0, SESSION_LOG, "");
+                        log.WriteLog("WILDCARD Virtual Folder(s)...", LOG0, SESSION_LOG, "");
+                        log.WriteLog("-----------------------------", LOG0, SESSION_LOG, "");
                         foreach (String sVirtFolder in lstWILDCARD_VIRTUAL)
                         {
-                            log.WriteLog(sVirtFolder.ToString(), 0, 0, "");
+                            log.WriteLog(sVirtFolder.ToString(), LOG0, SESSION_LOG, "");
                         }
                     }
                 }
@@ -451,11 +451,11 @@ namespace ZalroVel
                                 // string in another date format throws and takes the first-time
                                 // path in the catch.
                                 BackupSet_Info.FastPickDate = Convert.ToDateTime(sDateStamp);
-                                log.WriteLog("FastPict Date - " + BackupSet_Info.FastPickDate.ToString(), 0, 0, "");
+                                log.WriteLog("FastPict Date - " + BackupSet_Info.FastPickDate.ToString(), LOG0, SESSION_LOG, "");
                             }
                             else
                             {
-                                log.WriteLog("Unable to get FastPick date.", 0, 0, "");
+                                log.WriteLog("Unable to get FastPick date.", LOG0, SESSION_LOG, "");
                                 BackupSet_Info.Incremental_FirstTime = true;
                             }
                         }
@@ -477,7 +477,7 @@ namespace ZalroVel
                         BackupSet_Info.Incremental_FirstTime = true;
                 }
 
-                if (BackupSet_Info.Incremental_FirstTime) { log.WriteLog("Incremental/Differential FirstTime - True", 0, 0, ""); }
+                if (BackupSet_Info.Incremental_FirstTime) { log.WriteLog("Incremental/Differential FirstTime - True", LOG0, SESSION_LOG, ""); }
                 // On the no-row paths FastPickDate keeps whatever value it already held. The lines
                 // after this block log that value.
                 try { dtModifiedDate.Dispose(); } catch (Exception exDT) { }
@@ -527,7 +527,7 @@ namespace ZalroVel
         {
             try
             {
-                log.WriteLog("Process Other types...", 0, 0, "");
+                log.WriteLog("Process Other types...", LOG0, SESSION_LOG, "");
                 DataTable dtOtherTypes = new DataTable();
                 string sInc = "";
                 string sExc = "";
@@ -551,7 +551,7 @@ namespace ZalroVel
                             {
                                 if (BackupSet_Info.AutoSelect)
                                 {
-                                    log.WriteLog("AutoSelect : Enabled.", 0, 0, "");
+                                    log.WriteLog("AutoSelect : Enabled.", LOG0, SESSION_LOG, "");
                                     // Status "2" marks an included extension. Any other status,
                                     // empty included, counts as an exclusion.
                                     if (Convert.ToString(dtOtherTypes.Rows[c]["Status"]) == "2")
@@ -574,7 +574,7 @@ namespace ZalroVel
                                 }
                                 else
                                 {
-                                    log.WriteLog("AutoSelect is disabled.", 0, 0, "");
+                                    log.WriteLog("AutoSelect is disabled.", LOG0, SESSION_LOG, "");
                                 }
                             }
                             else if (Convert.ToString(dtOtherTypes.Rows[c]["FilePath"]) == "WILDCARDS")
@@ -633,7 +633,7 @@ namespace ZalroVel
                 if (!string.IsNullOrEmpty(sWVirt))
                     lstWILDCARD_VIRTUAL = (sWVirt.Split('*')).ToList();
 
-                log.WriteLog("Prepared Other types list.", 0, 0, "");
+                log.WriteLog("Prepared Other types list.", LOG0, SESSION_LOG, "");
 
                 try { dtOtherTypes.Dispose(); } catch (Exception exDT) { }
                 dtOtherTypes = null;
@@ -676,7 +676,7 @@ namespace ZalroVel
                         {
                             log.WriteLog("Error(add_ProcessStage) - " + exUp.Message.ToString(), LOG3, SESSION_LOG, "S");
                         }
-                        log.WriteLog("Column ProcessStage added successfully to Catalog table.", 0, 0, "");
+                        log.WriteLog("Column ProcessStage added successfully to Catalog table.", LOG0, SESSION_LOG, "");
                     }
                 }
                 try { dtCatalog.Dispose(); } catch (Exception exDT) { }

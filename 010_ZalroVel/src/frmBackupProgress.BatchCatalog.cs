@@ -226,7 +226,7 @@ namespace ZalroVel
                                     {
                                         // The failure is logged and the loop moves on to the next
                                         // row. The caller is not told that this row was lost.
-                                        log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_MDB(ExecuteNonQuery)). Err --- " + ex.Message.ToString(), 0, 0, "");
+                                        log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_MDB(ExecuteNonQuery)). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
                                     }
 
                                     cmd.Dispose();
@@ -237,7 +237,7 @@ namespace ZalroVel
                         {
                             // This catches failures outside a single row, such as building the
                             // statement. Any rows inserted before the failure are kept.
-                            log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_MDB(command)). Err --- " + ex.Message.ToString(), 0, 0, "");
+                            log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_MDB(command)). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
                         }
                         finally
                         {
@@ -263,7 +263,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_MDB()). Err --- " + ex.Message.ToString(), 0, 0, "");
+                log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_MDB()). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
                 return false;
             }
         }
@@ -456,7 +456,7 @@ namespace ZalroVel
                                     {
                                         // The failure is logged and the loop continues with the
                                         // next row.
-                                        log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_SQL(ExecuteNonQuery)) - " + ex.Message.ToString(), 0, 0, "");
+                                        log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_SQL(ExecuteNonQuery)) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
                                     }
 
                                     cmd.Dispose();
@@ -466,7 +466,7 @@ namespace ZalroVel
                         }
                         catch (Exception ex)
                         {
-                            log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_SQL(command)). Err --- " + ex.Message.ToString(), 0, 0, "");
+                            log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_SQL(command)). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
                         }
                         finally
                         {
@@ -489,7 +489,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_SQL()). Err --- " + ex.Message.ToString(), 0, 0, "");
+                log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_SQL()). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
                 return false;
             }
         }
@@ -542,7 +542,7 @@ namespace ZalroVel
                             {
                                 if (objTransfer == null)
                                 {
-                                    log.WriteLog("objTransfer : null", 0, 0, "");
+                                    log.WriteLog("objTransfer : null", LOG0, SESSION_LOG, "");
                                     objTransfer = new VelreVel.TransferLibrary();
                                 }
 
@@ -707,7 +707,7 @@ namespace ZalroVel
                                 // folder can still be made when nothing was transferred.
                                 if (objTransfer == null)
                                 {
-                                    log.WriteLog("objTransfer : null", 0, 0, "");
+                                    log.WriteLog("objTransfer : null", LOG0, SESSION_LOG, "");
                                     objTransfer = new VelreVel.TransferLibrary();
                                 }
 
@@ -845,7 +845,7 @@ namespace ZalroVel
             }
             catch (Exception exp)
             {
-                log.WriteLog("Error in CallSyncProcess(). Err --- " + exp.Message.ToString(), 0, 0, "");
+                log.WriteLog("Error in CallSyncProcess(). Err --- " + exp.Message.ToString(), LOG0, SESSION_LOG, "");
             }
 		}
 	}

@@ -366,7 +366,7 @@ namespace ZalroVel
                         }
                         catch (Exception oledb_fill_ex)
                         {
-                            log.WriteLog("Excp(getDataforBatch_OLDB(adapter)). Err --- " + oledb_fill_ex.Message.ToString(), 0, 0, "");
+                            log.WriteLog("Excp(getDataforBatch_OLDB(adapter)). Err --- " + oledb_fill_ex.Message.ToString(), LOG0, SESSION_LOG, "");
                         }
                         try
                         {
@@ -389,7 +389,7 @@ namespace ZalroVel
                         }
                         catch (Exception dsd_ex)
                         {
-                            log.WriteLog("Excp(getDataforBatch_OLDB(dsData)). Err --- " + dsd_ex.Message.ToString(), 0, 0, "");
+                            log.WriteLog("Excp(getDataforBatch_OLDB(dsData)). Err --- " + dsd_ex.Message.ToString(), LOG0, SESSION_LOG, "");
                             dtResult = null;
                         }
                     }
@@ -406,7 +406,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(getDataforBatch_OLDB()). Err --- " + ex.Message.ToString(), 0, 0, "");
+                    log.WriteLog("Excp(getDataforBatch_OLDB()). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
                     return dtResult;
                 }
             }
@@ -433,25 +433,25 @@ namespace ZalroVel
                     dtCatalogTemp = getDataforBatch_OLDB(sQuery, "Catalog", sConnString);
                     if (dtCatalogTemp != null && dtCatalogTemp.Rows.Count > 0)
                     {
-                        log.WriteLog("GetCatalogRecordsforBatch () --> dtCatTemp.Rows.Count - " + dtCatalogTemp.Rows.Count.ToString(), 0, 0, "");
+                        log.WriteLog("GetCatalogRecordsforBatch () --> dtCatTemp.Rows.Count - " + dtCatalogTemp.Rows.Count.ToString(), LOG0, SESSION_LOG, "");
                     }
                     else
                     {
                         // An empty batch means this database is used up, and the branch below may
                         // delete its file.
-                        log.WriteLog("GetCatalogRecordsforBatch () --> dtCatTemp.Rows.Count - 0", 0, 0, "");
+                        log.WriteLog("GetCatalogRecordsforBatch () --> dtCatTemp.Rows.Count - 0", LOG0, SESSION_LOG, "");
 
                         if (string.IsNullOrEmpty(DBConn.Active_TransDB_Name))
                         {
-                            log.WriteLog("GetCatalogRecordsforBatch () --> DBConn.Active_TransDB_Name - Empty", 0, 0, "");
+                            log.WriteLog("GetCatalogRecordsforBatch () --> DBConn.Active_TransDB_Name - Empty", LOG0, SESSION_LOG, "");
                         }
                         else if (string.IsNullOrEmpty(sTempDBName))
                         {
-                            log.WriteLog("GetCatalogRecordsforBatch () --> sTempDBName - Empty", 0, 0, "");
+                            log.WriteLog("GetCatalogRecordsforBatch () --> sTempDBName - Empty", LOG0, SESSION_LOG, "");
                         }
                         else
                         {
-                            log.WriteLog("GetCatalogRecordsforBatch () --> sTempDBName - " + sTempDBName, 0, 0, "");
+                            log.WriteLog("GetCatalogRecordsforBatch () --> sTempDBName - " + sTempDBName, LOG0, SESSION_LOG, "");
 
                             // The active transfer database is deleted only after scanning has
                             // finished, because the scan may still be adding rows to it. Any other
@@ -486,7 +486,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(GetCatalogRecordsforBatch()). Err --- " + ex.Message.ToString(), 0, 0, "");
+                    log.WriteLog("Excp(GetCatalogRecordsforBatch()). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
                     return dtCatalogTemp;
                 }
             }
@@ -519,7 +519,7 @@ namespace ZalroVel
 
                             try
                             {
-                                log.WriteLog("Calling InsertCatalogforPerpBatch_MDB() --> Insertion in progress.", 0, 0, "");
+                                log.WriteLog("Calling InsertCatalogforPerpBatch_MDB() --> Insertion in progress.", LOG0, SESSION_LOG, "");
                                 for (int cntCat = 0; cntCat < dtCatTemp.Rows.Count; cntCat++)
                                 {
                                     sql = "";
@@ -723,7 +723,7 @@ namespace ZalroVel
                                         }
                                         catch (Exception exe_ex)
                                         {
-                                            log.WriteLog("Excp(InsertCatalogforPerpBatch_MDB(ExecuteNonQuery)). Err --- " + exe_ex.Message.ToString(), 0, 0, "");
+                                            log.WriteLog("Excp(InsertCatalogforPerpBatch_MDB(ExecuteNonQuery)). Err --- " + exe_ex.Message.ToString(), LOG0, SESSION_LOG, "");
                                         }
                                         myCmd.Dispose();
                                     }
@@ -731,7 +731,7 @@ namespace ZalroVel
                             }
                             catch (Exception exe_ex)
                             {
-                                log.WriteLog("Excp(InsertCatalogforPerpBatch_MDB(command)). Err --- " + exe_ex.Message.ToString(), 0, 0, "");
+                                log.WriteLog("Excp(InsertCatalogforPerpBatch_MDB(command)). Err --- " + exe_ex.Message.ToString(), LOG0, SESSION_LOG, "");
                             }
                             finally
                             {
@@ -740,7 +740,7 @@ namespace ZalroVel
                                 myConn.Dispose();
                             }
 
-                            log.WriteLog("InsertCatalogforPerpBatch_MDB() --> Insertion completed.", 0, 0, "");
+                            log.WriteLog("InsertCatalogforPerpBatch_MDB() --> Insertion completed.", LOG0, SESSION_LOG, "");
 
                             try
                             {
@@ -755,7 +755,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(InsertCatalogforPerpBatch_MDB()). Err --- " + ex.Message.ToString(), 0, 0, "");
+                    log.WriteLog("Excp(InsertCatalogforPerpBatch_MDB()). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
                     return false;
                 }
             }
@@ -790,14 +790,14 @@ namespace ZalroVel
                                 }
                                 catch (Exception exe_ex)
                                 {
-                                    log.WriteLog("Excp(ClearCatalogforPerpBatch_MDB(ExecuteNonQuery)). Err --- " + exe_ex.Message.ToString(), 0, 0, "");
+                                    log.WriteLog("Excp(ClearCatalogforPerpBatch_MDB(ExecuteNonQuery)). Err --- " + exe_ex.Message.ToString(), LOG0, SESSION_LOG, "");
                                 }
                                 myCmd.Dispose();
                             }
                         }
                         catch (Exception exe_ex)
                         {
-                            log.WriteLog("Excp(ClearCatalogforPerpBatch_MDB(command)). Err --- " + exe_ex.Message.ToString(), 0, 0, "");
+                            log.WriteLog("Excp(ClearCatalogforPerpBatch_MDB(command)). Err --- " + exe_ex.Message.ToString(), LOG0, SESSION_LOG, "");
                         }
                         finally
                         {
@@ -805,13 +805,13 @@ namespace ZalroVel
                             myConn.Dispose();
                         }
                     }
-                    log.WriteLog("ClearCatalogforPerpBatch_MDB() --> Deletion completed.", 0, 0, "");
+                    log.WriteLog("ClearCatalogforPerpBatch_MDB() --> Deletion completed.", LOG0, SESSION_LOG, "");
 
                     return true;
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(ClearCatalogforPerpBatch_MDB()). Err --- " + ex.Message.ToString(), 0, 0, "");
+                    log.WriteLog("Excp(ClearCatalogforPerpBatch_MDB()). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
                     return false;
                 }
             }
@@ -833,17 +833,17 @@ namespace ZalroVel
                     dtCatalogTemp = getDataforBatch_OLDB(sQuery, "Catalog_Temp", sConnString);
                     if (dtCatalogTemp != null && dtCatalogTemp.Rows.Count > 0)
                     {
-                        log.WriteLog("GetCatalogTempRecordsforBatch () --> dtCatTemp.Rows.Count - " + dtCatalogTemp.Rows.Count.ToString(), 0, 0, "");
+                        log.WriteLog("GetCatalogTempRecordsforBatch () --> dtCatTemp.Rows.Count - " + dtCatalogTemp.Rows.Count.ToString(), LOG0, SESSION_LOG, "");
                     }
                     else
                     {
-                        log.WriteLog("GetCatalogTempRecordsforBatch () --> dtCatTemp.Rows.Count - 0", 0, 0, "");
+                        log.WriteLog("GetCatalogTempRecordsforBatch () --> dtCatTemp.Rows.Count - 0", LOG0, SESSION_LOG, "");
                     }
                     return dtCatalogTemp;
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Error in GetCatalogTempRecordsforBatch(). Err --- " + ex.Message.ToString(), 0, 0, "");
+                    log.WriteLog("Error in GetCatalogTempRecordsforBatch(). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
                     return dtCatalogTemp;
                 }
             }
@@ -873,14 +873,14 @@ namespace ZalroVel
                                 }
                                 catch (Exception exe_ex)
                                 {
-                                    log.WriteLog("Excp(ClearCatalogTempforTranspBatch_MDB(ExecuteNonQuery)). Err --- " + exe_ex.Message.ToString(), 0, 0, "");
+                                    log.WriteLog("Excp(ClearCatalogTempforTranspBatch_MDB(ExecuteNonQuery)). Err --- " + exe_ex.Message.ToString(), LOG0, SESSION_LOG, "");
                                 }
                                 myCmd.Dispose();
                             }
                         }
                         catch (Exception exe_ex)
                         {
-                            log.WriteLog("Excp(ClearCatalogTempforTranspBatch_MDB(command)). Err --- " + exe_ex.Message.ToString(), 0, 0, "");
+                            log.WriteLog("Excp(ClearCatalogTempforTranspBatch_MDB(command)). Err --- " + exe_ex.Message.ToString(), LOG0, SESSION_LOG, "");
                         }
                         finally
                         {
@@ -892,7 +892,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(ClearCatalogTempforTranspBatch_MDB()). Err --- " + ex.Message.ToString(), 0, 0, "");
+                    log.WriteLog("Excp(ClearCatalogTempforTranspBatch_MDB()). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
                     return false;
                 }
             }

@@ -177,7 +177,7 @@ namespace ZalroVel
                                     }
                                     catch (Exception e)
                                     {
-                                        log.WriteLog("Excp(InsertCatalogfromTemp(ExecuteNonQuery)). Err --- " + e.Message.ToString(), 0, 0, "");
+                                        log.WriteLog("Excp(InsertCatalogfromTemp(ExecuteNonQuery)). Err --- " + e.Message.ToString(), LOG0, SESSION_LOG, "");
                                     } // catch (Exception e)
                                     command.Dispose();
                                 }
@@ -185,7 +185,7 @@ namespace ZalroVel
                         }
                         catch (Exception e)
                         {
-                            log.WriteLog("Excp(InsertCatalogfromTemp(command)). Err --- " + e.Message.ToString(), 0, 0, "");
+                            log.WriteLog("Excp(InsertCatalogfromTemp(command)). Err --- " + e.Message.ToString(), LOG0, SESSION_LOG, "");
                         }
                         finally
                         {
@@ -206,7 +206,7 @@ namespace ZalroVel
             }
             catch (Exception e)
             {
-                log.WriteLog("Excp(InsertCatalogfromTemp()). Err --- " + e.Message.ToString(), 0, 0, "");
+                log.WriteLog("Excp(InsertCatalogfromTemp()). Err --- " + e.Message.ToString(), LOG0, SESSION_LOG, "");
                 return false;
             }
         }
@@ -289,7 +289,7 @@ namespace ZalroVel
                     }
                     if (objTransfer == null)
                     {
-                        log.WriteLog("objTransfer : null", 0, 0, "");
+                        log.WriteLog("objTransfer : null", LOG0, SESSION_LOG, "");
                         objTransfer = new VelreVel.TransferLibrary();
                     }
                     if (intRCDID == 0 && !string.IsNullOrEmpty(objTransfer.ST_LoginRcdID))
@@ -303,7 +303,7 @@ namespace ZalroVel
                         sLoginRcdID = objTransfer.ST_LoginRcdID;
                        
                         BA_HostRcdID = intRCDID; 
-                        log.WriteLog("RCDProcess(..) --> intRCDID : " + intRCDID.ToString(), 0, 0, "");
+                        log.WriteLog("RCDProcess(..) --> intRCDID : " + intRCDID.ToString(), LOG0, SESSION_LOG, "");
                         
                         if (intRCDID > 0)
                         {
@@ -460,7 +460,7 @@ namespace ZalroVel
             }
             catch (Exception e)
             {
-                log.WriteLog("Excp(TransferC2D()). Err --- " + e.Message.ToString(), 0, 0, "");
+                log.WriteLog("Excp(TransferC2D()). Err --- " + e.Message.ToString(), LOG0, SESSION_LOG, "");
             }
         }//end TransferC2D
 
@@ -475,7 +475,7 @@ namespace ZalroVel
 
                 if (objTransfer == null)
                 {
-                    log.WriteLog("objTransfer : null", 0, 0, "");
+                    log.WriteLog("objTransfer : null", LOG0, SESSION_LOG, "");
                     objTransfer = new VelreVel.TransferLibrary();
                 }
 
@@ -491,7 +491,7 @@ namespace ZalroVel
                     
                    
                     BA_HostRcdID = intRCDID;
-                    log.WriteLog("RCDProcess(..) --> intRCDID : " + intRCDID.ToString(), 0, 0, "");
+                    log.WriteLog("RCDProcess(..) --> intRCDID : " + intRCDID.ToString(), LOG0, SESSION_LOG, "");
                 }
 
                 log.WriteLog("ServerTransfer() --> HostRcdID : " + sLoginRcdID, LOG3, SESSION_LOG, "");
@@ -719,7 +719,7 @@ namespace ZalroVel
             }
             catch (Exception e)
             {
-                log.WriteLog("Excp(ServerTransfer()). Err --- " + e.Message.ToString(), 0, 0, "");
+                log.WriteLog("Excp(ServerTransfer()). Err --- " + e.Message.ToString(), LOG0, SESSION_LOG, "");
             }
         } // Trasfer to Server
         #endregion "Client to Server"

@@ -666,7 +666,7 @@ namespace ZalroVel
         {
             try
             {
-                log.WriteLog("Process Excluded files...", 0, 0, "");
+                log.WriteLog("Process Excluded files...", LOG0, SESSION_LOG, "");
                 DataTable dt = new DataTable();
                 string sQry = "SELECT ID, FilePath, FileName, FileExt, Type FROM BackupSet " +
                               "WHERE Status = 1 AND SetNameID = " + BackupSet_Info.SetNameID + " " +
@@ -678,7 +678,7 @@ namespace ZalroVel
                 {
                     lstExcludedFiles = Process_Excluded_Files(dt);
                 }
-                log.WriteLog("Prepared Excluded list - " + lstExcludedFiles.Count, 0, 0, "");
+                log.WriteLog("Prepared Excluded list - " + lstExcludedFiles.Count, LOG0, SESSION_LOG, "");
 
                 try
                 {

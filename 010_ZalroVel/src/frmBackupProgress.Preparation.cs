@@ -46,13 +46,13 @@ namespace ZalroVel
                         // lngTraTotOrigSize.
                         intTotalFilesTransferred++;
                         lngTraTotOrigSize += ifile.FileSize;
-                        log.WriteLog("NoEnc_NoComp - FilePath : " + ifile.Filepath.ToString(), 0, 0, "");
+                        log.WriteLog("NoEnc_NoComp - FilePath : " + ifile.Filepath.ToString(), LOG0, SESSION_LOG, "");
                         ResetArchieveBit(ifile.Filepath.ToString());
                     }
                     catch (Exception ex)
                     {
                         string completionTime = "";
-                        log.WriteLog("Error(NoEnc_NoComp) - " + ex.Message.ToString(), 0, 0, "");
+                        log.WriteLog("Error(NoEnc_NoComp) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
                         // DB_Type 1 sends the failed-stage update to the SQL store. Any other
                         // value sends it to the OLE DB store.
                         if (DBConn.DB_Type == 1)

@@ -67,14 +67,14 @@ namespace ZalroVel
                             }
                             catch (Exception ex)
                             {
-                                log.WriteLog("Error in Scan_Update_BackupAudit_SQL(). Err. : " + ex.Message.ToString(), 0, 0, "");
+                                log.WriteLog("Error in Scan_Update_BackupAudit_SQL(). Err. : " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
                             }
                             cmd.Dispose();
                         }
                     }
                     catch (Exception e)
                     {
-                        log.WriteLog("Excp(Scan_Update_BackupAudit_SQL(command)). Ex. : " + e.Message.ToString(), 0, 0, "");
+                        log.WriteLog("Excp(Scan_Update_BackupAudit_SQL(command)). Ex. : " + e.Message.ToString(), LOG0, SESSION_LOG, "");
                     }
                     
                     finally
@@ -87,7 +87,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error in Scan_Update_BackupAudit_SQL(). Err --- " + ex.Message.ToString(), 0, 0, "");
+                log.WriteLog("Error in Scan_Update_BackupAudit_SQL(). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
             }
         }
 
@@ -113,7 +113,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error in ResumeLast(). Err --- " + ex.Message.ToString(), 0, 0, "");
+                log.WriteLog("Error in ResumeLast(). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
             }
         }
 
@@ -192,7 +192,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error(get_Next_SubFolder_For_ResumeLast) - " +ex.Message.ToString(), 0, 0, "");
+                log.WriteLog("Error(get_Next_SubFolder_For_ResumeLast) - " +ex.Message.ToString(), LOG0, SESSION_LOG, "");
             }
         }
 
@@ -587,12 +587,12 @@ namespace ZalroVel
                 log.WriteLog("ResumeLast_ScannedFileSize() : Total Bytes Transferred: " + lngTraTotPrepSize.ToString(), LOG3, SESSION_LOG, "TC");
                 log.WriteLog("ResumeLast_ScannedFileSize() : Total Bytes Prepared: " + objPrepSet.BA_CBytesPrepared.ToString(), LOG3, SESSION_LOG, "TC");
 
-                log.WriteLog("ResumeLast_ScannedFileSize. --> objTransfer.BytesTransferred : " + objTransfer.BytesTransferred.ToString(), 0, 0,"");
-                log.WriteLog("ResumeLast_ScannedFileSize. --> objPrepSet.BA_BytesPrepared : " + objPrepSet.BA_BytesPrepared.ToString(), 0, 0, "");
+                log.WriteLog("ResumeLast_ScannedFileSize. --> objTransfer.BytesTransferred : " + objTransfer.BytesTransferred.ToString(), LOG0, SESSION_LOG,"");
+                log.WriteLog("ResumeLast_ScannedFileSize. --> objPrepSet.BA_BytesPrepared : " + objPrepSet.BA_BytesPrepared.ToString(), LOG0, SESSION_LOG, "");
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error(ResumeLast_ScannedFileSize.) - " +ex.Message.ToString(), 0, 0, "");
+                log.WriteLog("Error(ResumeLast_ScannedFileSize.) - " +ex.Message.ToString(), LOG0, SESSION_LOG, "");
             }            
         }
         #endregion
@@ -653,7 +653,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error in CompactTheDatabase_MDB(). Err --- " + ex.Message.ToString(), 0, 0, "");
+                log.WriteLog("Error in CompactTheDatabase_MDB(). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
             }
         }
 
@@ -687,13 +687,13 @@ namespace ZalroVel
             // covers only "".
             if (strServerName.ToString() == "")
             {
-                log.WriteLog("Must Provide Servername", 0, 0, "");
+                log.WriteLog("Must Provide Servername", LOG0, SESSION_LOG, "");
                 blnError = true;
             }
             log.WriteLog("ShrinkLog(). --> STEP 2.", LOG3, SESSION_LOG, "T");
             if (strDatabase.ToString() == "")
             {
-                log.WriteLog("Must Provide Database", 0, 0, "");
+                log.WriteLog("Must Provide Database", LOG0, SESSION_LOG, "");
                 blnError = true;
             }
             log.WriteLog("ShrinkLog(). --> STEP 3.", LOG3, SESSION_LOG, "T");

@@ -123,7 +123,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(get_Drives_Info) - " + ex.Message.ToString(), 0, 0, "");
+                log.WriteLog("Excp(get_Drives_Info) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
             }
         }
         /// <summary>

@@ -709,7 +709,7 @@ namespace ZalroVel
                                         Interlocked.Increment(ref Counter.Files_Inserted);
                                         Counter.Bytes_Inserted += oFile.FileSize;
                                     }
-                                    log.WriteLog("Inserted File(" + Counter.Files_Inserted.ToString() + ") - " + oFile.Filepath, LOG0, 0, "");
+                                    log.WriteLog("Inserted File(" + Counter.Files_Inserted.ToString() + ") - " + oFile.Filepath, LOG0, SESSION_LOG, "");
                                 }
                                 catch (Exception ex)
                                 {

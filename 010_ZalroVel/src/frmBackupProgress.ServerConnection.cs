@@ -25,7 +25,7 @@ namespace ZalroVel
 
                 if (objTransfer == null)
                 {
-                    log.WriteLog("objTransfer : null", 0, 0, "");
+                    log.WriteLog("objTransfer : null", LOG0, SESSION_LOG, "");
                     objTransfer = new VelreVel.TransferLibrary();
 
                 }
@@ -159,7 +159,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error in ConnectFTPforBatch(). Err --- " + ex.Message.ToString(), 0, 0, "");
+                log.WriteLog("Error in ConnectFTPforBatch(). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
                 tmr_Progress.Enabled = true;
             }
         }
@@ -171,7 +171,7 @@ namespace ZalroVel
         /// </summary>
         private bool ConnectServerFTP_Old()
         {
-            log.WriteLog("Calling ConnectServerFTP()...", 0, 0, "");
+            log.WriteLog("Calling ConnectServerFTP()...", LOG0, SESSION_LOG, "");
 
             tmrTransfer.Enabled = false;
             try
@@ -181,7 +181,7 @@ namespace ZalroVel
 
                 if (objTransfer == null)
                 {
-                    log.WriteLog("objTransfer : null", 0, 0, "");
+                    log.WriteLog("objTransfer : null", LOG0, SESSION_LOG, "");
                     objTransfer = new VelreVel.TransferLibrary();
 
                 }
@@ -309,7 +309,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error in ConnectServerFTP(). Err --- " + ex.Message.ToString(), 0, 0, "");
+                log.WriteLog("Error in ConnectServerFTP(). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
                 //Added On for Batch
                 tmr_Progress.Enabled = true;
                 tmrTransfer.Enabled = true;
@@ -334,7 +334,7 @@ namespace ZalroVel
 
                 if (objTransfer == null)
                 {
-                    log.WriteLog("objTransfer : null", 0, 0, "");
+                    log.WriteLog("objTransfer : null", LOG0, SESSION_LOG, "");
                     objTransfer = new VelreVel.TransferLibrary();
 
                 }
@@ -601,7 +601,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(ConnectServerFTP()). Ex --- " + ex.Message.ToString(), 0, 0, "");
+                log.WriteLog("Excp(ConnectServerFTP()). Ex --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
                 tmr_Progress.Enabled = true;
                 tmrTransfer.Enabled = true;
                 return false;
@@ -622,7 +622,7 @@ namespace ZalroVel
                 {
                     if (objTransfer == null)
                     {
-                        log.WriteLog("objTransfer : null", 0, 0, "");
+                        log.WriteLog("objTransfer : null", LOG0, SESSION_LOG, "");
                         objTransfer = new VelreVel.TransferLibrary();
 
                     }
@@ -666,14 +666,14 @@ namespace ZalroVel
                 }
                 else
                 {
-                    log.WriteLog("%session$info.ini is not exist in application directory.", 0, 0, "");
+                    log.WriteLog("%session$info.ini is not exist in application directory.", LOG0, SESSION_LOG, "");
 
                 }
 
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error in RCDProcess_LoadEvent(). Err --- " + ex.Message.ToString(), 0, 0, "");
+                log.WriteLog("Error in RCDProcess_LoadEvent(). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
                 tmr_Progress.Enabled = true;
             }
         }

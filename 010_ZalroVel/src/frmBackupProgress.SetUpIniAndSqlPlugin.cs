@@ -576,7 +576,7 @@ namespace ZalroVel
             try
             {                
                 System.IO.FileInfo fi = new FileInfo(mdwfilename);                 
-                log.WriteLog("Compacting Access DB... (Actual Size - " + fi.Length + " Bytes).", 0, 0, ""); 
+                log.WriteLog("Compacting Access DB... (Actual Size - " + fi.Length + " Bytes).", LOG0, SESSION_LOG, ""); 
 
                 // The JRO engine is created late-bound by ProgID, so only the COM registration on
                 // the machine is needed at run time.
@@ -596,16 +596,16 @@ namespace ZalroVel
 
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(jetEngine);
                 jetEngine = null;
-                log.WriteLog("Compacting DB completed.", 0, 0, "");
+                log.WriteLog("Compacting DB completed.", LOG0, SESSION_LOG, "");
 
                 System.IO.FileInfo fi2 = new FileInfo(mdwfilename);                 
-                log.WriteLog("Compacting Access DB... (Size after Compact - " + fi2.Length + " Bytes).", 0, 0, ""); 
+                log.WriteLog("Compacting Access DB... (Size after Compact - " + fi2.Length + " Bytes).", LOG0, SESSION_LOG, ""); 
             }
             catch (Exception ex)
             {
                 // COM errors raised through InvokeMember arrive wrapped in
                 // TargetInvocationException, so the inner message is the useful one.
-                log.WriteLog("Error(CompactAccessDB) - " + (ex.InnerException ?? ex).Message.ToString(), 0, 0, "");
+                log.WriteLog("Error(CompactAccessDB) - " + (ex.InnerException ?? ex).Message.ToString(), LOG0, SESSION_LOG, "");
             }
         }
         #endregion

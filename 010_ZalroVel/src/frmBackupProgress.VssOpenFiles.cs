@@ -315,7 +315,7 @@ namespace ZalroVel
                         // as one semicolon-joined list. For example, two files A and B are written
                         // as "A;B".
                         strFileNames.WriteSection("OFA", VSSFileFilter);
-                        log.WriteLog("[Open File] Starting VSS Snapshot Backup.", 1, BACKUP_LOG, "S");
+                        log.WriteLog("[Open File] Starting VSS Snapshot Backup.", LOG1, BACKUP_LOG, "S");
 
                         bOpenFilesBackupInProgress = true;
 
@@ -790,13 +790,13 @@ namespace ZalroVel
                     }
                     else
                     {
-                        log.WriteLog("DeleteFile() - File Removed - " + target_file.ToString(), 3, SESSION_LOG, "S");
+                        log.WriteLog("DeleteFile() - File Removed - " + target_file.ToString(), LOG3, SESSION_LOG, "S");
                     }
                 }
             }
             catch (System.Exception exc)
             {
-                log.WriteLog("Excp(DeleteFile()) - " + exc.Message.ToString(), 3, SESSION_LOG, "S");
+                log.WriteLog("Excp(DeleteFile()) - " + exc.Message.ToString(), LOG3, SESSION_LOG, "S");
             }
 
         }
@@ -837,7 +837,7 @@ namespace ZalroVel
             }
             catch (System.Exception exc)
             {
-                log.WriteLog("Excp(GetVssStatus()) - " + exc.Message.ToString(), 3, SESSION_LOG, "S");
+                log.WriteLog("Excp(GetVssStatus()) - " + exc.Message.ToString(), LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -884,7 +884,7 @@ namespace ZalroVel
         /// </summary>
         public bool isServiceRunning(string servicename)
         {
-            log.WriteLog("[Debug Prep] - isServiceRunning: Begin", 3, DEBUG_LOG, "S");
+            log.WriteLog("[Debug Prep] - isServiceRunning: Begin", LOG3, DEBUG_LOG, "S");
             try
             {
                 System.ServiceProcess.ServiceController sc = new System.ServiceProcess.ServiceController(servicename);

@@ -689,7 +689,7 @@ namespace ZalroVel
                     {
                         isTransCompleted = true;
                     }
-                    log.WriteLog("tmr_Progress Disabled...", 0, 0, "");
+                    log.WriteLog("tmr_Progress Disabled...", LOG0, SESSION_LOG, "");
                     tmr_Progress.Enabled = false;
                 }
 
