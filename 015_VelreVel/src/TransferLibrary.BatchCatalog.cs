@@ -17,7 +17,7 @@ namespace VelreVel
         {
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling UpdatePreparedFiles_OLDB().", 0, 1);
+                WriteLogFile("Calling UpdatePreparedFiles_OLDB().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             string sConnString = null;
@@ -30,7 +30,7 @@ namespace VelreVel
                 sConnString = "Provider=Microsoft.Jet.Oledb.4.0;Data Source=" + AppendBS(strDBPath) + strDBName + "; Mode=16";
                 if (strNpLog == "True" || strNpLog == "Trans")
                 {
-                    WriteLogFile("UpdatePreparedFiles_OLDB() --> dbConn : " + sConnString.ToString(), 0, 1);
+                    WriteLogFile("UpdatePreparedFiles_OLDB() --> dbConn : " + sConnString.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 }
 
                 using (OleDbConnection con = new OleDbConnection(sConnString))
@@ -56,7 +56,7 @@ namespace VelreVel
                     }
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("UpdatePreparedFiles_OLDB() --> query : " + sQuery.ToString(), 0, 1);
+                        WriteLogFile("UpdatePreparedFiles_OLDB() --> query : " + sQuery.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
 
                     con.Open();
@@ -69,7 +69,7 @@ namespace VelreVel
                         intAffectedRows = cmd.ExecuteNonQuery();
                         if (strNpLog == "True" || strNpLog == "Trans")
                         {
-                            WriteLogFile("UpdatePreparedFiles_OLDB() --> AffectedRows : " + intAffectedRows.ToString(), 0, 1);
+                            WriteLogFile("UpdatePreparedFiles_OLDB() --> AffectedRows : " + intAffectedRows.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
 
                         try
@@ -80,7 +80,7 @@ namespace VelreVel
                         }
                         catch (Exception ex)
                         {
-                            WriteLogFile("Excp(UpdatePreparedFiles_OLDB(con.Close())). Exx -- " + ex.Message.ToString(), 0, 1);
+                            WriteLogFile("Excp(UpdatePreparedFiles_OLDB(con.Close())). Exx -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
 
                         // Both the success and failure paths return the row count; 0 means no
@@ -89,9 +89,9 @@ namespace VelreVel
                     }
                     catch (Exception ex)
                     {
-                        WriteLogFile("Excp(UpdatePreparedFiles_OLDB()). Ex -- " + ex.Message.ToString(), 0, 1);
-                        WriteLogFile("UpdatePreparedFiles_OLDB(). --> Query : " + sQuery.ToString(), 0, 1);
-                        WriteLogFile("UpdatePreparedFiles_OLDB(). --> Connectionstring : " + sConnString.ToString(), 0, 1);
+                        WriteLogFile("Excp(UpdatePreparedFiles_OLDB()). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("UpdatePreparedFiles_OLDB(). --> Query : " + sQuery.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("UpdatePreparedFiles_OLDB(). --> Connectionstring : " + sConnString.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
 
                         try
                         {
@@ -101,7 +101,7 @@ namespace VelreVel
                         }
                         catch (Exception exc)
                         {
-                            WriteLogFile("Excp(UpdatePreparedFiles_OLDB(con.Close())).. Exx -- " + exc.Message.ToString(), 0, 1);
+                            WriteLogFile("Excp(UpdatePreparedFiles_OLDB(con.Close())).. Exx -- " + exc.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
 
                         return intAffectedRows;
@@ -120,7 +120,7 @@ namespace VelreVel
             }
             catch (Exception ex)
             {
-                WriteLogFile("Excp(UpdatePreparedFiles_OLDB()).. Ex -- " + ex.Message.ToString(), 0, 1);
+                WriteLogFile("Excp(UpdatePreparedFiles_OLDB()).. Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 return intAffectedRows;
             }
 
@@ -134,7 +134,7 @@ namespace VelreVel
         {
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling getDataforBatch_OLDB().", 0, 1);
+                WriteLogFile("Calling getDataforBatch_OLDB().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             System.Data.DataTable dt = null;
@@ -146,9 +146,9 @@ namespace VelreVel
                 {
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("getDataforBatch_OLDB() --> sQuery : " + sQuery, 0, 1);
-                        WriteLogFile("getDataforBatch_OLDB() --> sourceConnection : " + sourceConnection, 0, 1);
-                        WriteLogFile("getDataforBatch_OLDB() --> sConnString : " + sConnString, 0, 1);
+                        WriteLogFile("getDataforBatch_OLDB() --> sQuery : " + sQuery, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("getDataforBatch_OLDB() --> sourceConnection : " + sourceConnection, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("getDataforBatch_OLDB() --> sConnString : " + sConnString, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
 
                     // Define the Select command to query the source data.
@@ -170,9 +170,9 @@ namespace VelreVel
                     }
                     catch (Exception ex)
                     {
-                        WriteLogFile("Excp(getDataforBatch_OLDB(adapter.Fill)). Ex -- " + ex.Message.ToString(), 0, 1);
-                        WriteLogFile("getDataforBatch_OLDB() --> sQuery : " + sQuery, 0, 1);
-                        WriteLogFile("getDataforBatch_OLDB() --> sConnString : " + sConnString, 0, 1);
+                        WriteLogFile("Excp(getDataforBatch_OLDB(adapter.Fill)). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("getDataforBatch_OLDB() --> sQuery : " + sQuery, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("getDataforBatch_OLDB() --> sConnString : " + sConnString, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
 
                     try
@@ -184,7 +184,7 @@ namespace VelreVel
                     }
                     catch (Exception exc)
                     {
-                        WriteLogFile("Excp(getDataforBatch_OLDB(adapter.Dispose)). Ex -- " + exc.Message.ToString(), 0, 1);
+                        WriteLogFile("Excp(getDataforBatch_OLDB(adapter.Dispose)). Ex -- " + exc.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                 }
 
@@ -198,7 +198,7 @@ namespace VelreVel
                 }
                 catch (Exception eee)
                 {
-                    WriteLogFile("Excp(getDataforBatch_OLDB(dsData)). Ex -- " + eee.Message.ToString(), 0, 1);
+                    WriteLogFile("Excp(getDataforBatch_OLDB(dsData)). Ex -- " + eee.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     dt = null;
                 }
 
@@ -212,7 +212,7 @@ namespace VelreVel
             }
             catch (Exception ex)
             {
-                WriteLogFile("Excp(getDataforBatch_OLDB()).. Ex -- " + ex.Message.ToString(), 0, 1);
+                WriteLogFile("Excp(getDataforBatch_OLDB()).. Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 return dt;
             }
         }
@@ -225,7 +225,7 @@ namespace VelreVel
         {
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling GetCatalogTempRecordsforBatch().", 0, 1);
+                WriteLogFile("Calling GetCatalogTempRecordsforBatch().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             System.Data.DataTable dtCatTemp = new System.Data.DataTable();
@@ -243,7 +243,7 @@ namespace VelreVel
                 {
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("GetCatalogTempRecordsforBatch() --> dtCatTemp.Rows.Count - " + dtCatTemp.Rows.Count.ToString(), 0, 1);
+                        WriteLogFile("GetCatalogTempRecordsforBatch() --> dtCatTemp.Rows.Count - " + dtCatTemp.Rows.Count.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                 }
                 else
@@ -274,15 +274,15 @@ namespace VelreVel
 
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("GetCatalogTempRecordsforBatch() --> dtCatTemp.Rows.Count - 0", 0, 1);
+                        WriteLogFile("GetCatalogTempRecordsforBatch() --> dtCatTemp.Rows.Count - 0", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                 }
                 return dtCatTemp;
             }
             catch (Exception ex)
             {
-                WriteLogFile("Excp(GetCatalogTempRecordsforBatch()). Ex -- " + ex.Message.ToString(), 0, 1);
-                WriteLogFile("GetCatalogTempRecordsforBatch() --> sQuery : " + sQuery.ToString(), 0, 1);
+                WriteLogFile("Excp(GetCatalogTempRecordsforBatch()). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("GetCatalogTempRecordsforBatch() --> sQuery : " + sQuery.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 return dtCatTemp;
             }
 
@@ -295,7 +295,7 @@ namespace VelreVel
         {
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling ClearCatalogTempforTranspBatch_MDB().", 0, 1);
+                WriteLogFile("Calling ClearCatalogTempforTranspBatch_MDB().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             string sQuery = "";
@@ -308,8 +308,8 @@ namespace VelreVel
 
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("ClearCatalogTempforTranspBatch_MDB() --> sConnString : " + sConnString, 0, 1);
-                        WriteLogFile("ClearCatalogTempforTranspBatch_MDB() --> query : " + sQuery, 0, 1);
+                        WriteLogFile("ClearCatalogTempforTranspBatch_MDB() --> sConnString : " + sConnString, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("ClearCatalogTempforTranspBatch_MDB() --> query : " + sQuery, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
 
                     con.Open();
@@ -317,7 +317,7 @@ namespace VelreVel
                     {
                         cmd.CommandTimeout = intCommandTimeOut;
                         int introws = cmd.ExecuteNonQuery();
-                        WriteLogFile("ClearCatalogTempforTranspBatch_MDB() --> affectedrows : " + introws.ToString(), 0, 1);
+                        WriteLogFile("ClearCatalogTempforTranspBatch_MDB() --> affectedrows : " + introws.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         // Lets the form process pending messages after a possibly long delete so
                         // the window stays responsive.
                         Application.DoEvents();
@@ -330,16 +330,16 @@ namespace VelreVel
                     }
                     catch (Exception ex)
                     {
-                        WriteLogFile("Excp(ClearCatalogTempforTranspBatch_MDB(con.Close)). Exx -- " + ex.Message.ToString(), 0, 1);
+                        WriteLogFile("Excp(ClearCatalogTempforTranspBatch_MDB(con.Close)). Exx -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                 }
                 return true;
             }
             catch (Exception ex)
             {
-                WriteLogFile("Excp(ClearCatalogTempforTranspBatch_MDB()). Ex -- " + ex.Message.ToString(), 0, 1);
-                WriteLogFile("ClearCatalogTempforTranspBatch_MDB() --> sConnString : " + sConnString, 0, 1);
-                WriteLogFile("ClearCatalogTempforTranspBatch_MDB() --> query : " + sQuery, 0, 1);
+                WriteLogFile("Excp(ClearCatalogTempforTranspBatch_MDB()). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("ClearCatalogTempforTranspBatch_MDB() --> sConnString : " + sConnString, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("ClearCatalogTempforTranspBatch_MDB() --> query : " + sQuery, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 return false;
             }
 
@@ -353,9 +353,9 @@ namespace VelreVel
         {
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling InsertPrimaryCatalogforTransBatch_MDB().", 0, 1);
-                WriteLogFile("InsertPrimaryCatalogforTransBatch_MDB() --> sTransConnString : " + sTransConnString, 0, 1);
-                WriteLogFile("InsertPrimaryCatalogforTransBatch_MDB() --> sBatchConnString : " + sBatchConnString, 0, 1);
+                WriteLogFile("Calling InsertPrimaryCatalogforTransBatch_MDB().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("InsertPrimaryCatalogforTransBatch_MDB() --> sTransConnString : " + sTransConnString, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("InsertPrimaryCatalogforTransBatch_MDB() --> sBatchConnString : " + sBatchConnString, gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             System.Data.DataTable dsData;
@@ -414,7 +414,7 @@ namespace VelreVel
 
                             if (strNpLog == "True" || strNpLog == "Trans")
                             {
-                                WriteLogFile("InsertPrimaryCatalogforTransBatch_MDB() --> query : " + sQuery, 0, 1);
+                                WriteLogFile("InsertPrimaryCatalogforTransBatch_MDB() --> query : " + sQuery, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             }
 
                             using (OleDbCommand cmd = new OleDbCommand(sQuery, conn))
@@ -593,7 +593,7 @@ namespace VelreVel
                                     }
                                     catch (Exception exc)
                                     {
-                                        WriteLogFile("Excp(InsertPrimaryCatalogforTransBatch_MDB(command.Dispose)). Exx -- " + exc.Message.ToString(), 0, 1);
+                                        WriteLogFile("Excp(InsertPrimaryCatalogforTransBatch_MDB(command.Dispose)). Exx -- " + exc.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                                     }
                                 }
                                 catch (Exception ex)
@@ -601,10 +601,10 @@ namespace VelreVel
                                     // A failed insert is only logged; the loop still goes on to
                                     // delete the temp record for this row, so a row that fails
                                     // here leaves neither a catalog copy nor a temp record.
-                                    WriteLogFile("Excp(InsertPrimaryCatalogforTransBatch_MDB()). Ex -- " + ex.Message.ToString(), 0, 1);
-                                    WriteLogFile("InsertPrimaryCatalogforTransBatch_MDB() --> Trans ConnString : " + sTransConnString, 0, 1);
-                                    WriteLogFile("InsertPrimaryCatalogforTransBatch_MDB() --> Batch ConnString : " + sBatchConnString, 0, 1);
-                                    WriteLogFile("InsertPrimaryCatalogforTransBatch_MDB() --> Query : " + sQuery, 0, 1);
+                                    WriteLogFile("Excp(InsertPrimaryCatalogforTransBatch_MDB()). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                                    WriteLogFile("InsertPrimaryCatalogforTransBatch_MDB() --> Trans ConnString : " + sTransConnString, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                                    WriteLogFile("InsertPrimaryCatalogforTransBatch_MDB() --> Batch ConnString : " + sBatchConnString, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                                    WriteLogFile("InsertPrimaryCatalogforTransBatch_MDB() --> Query : " + sQuery, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                                 }
                             }
                             try
@@ -613,7 +613,7 @@ namespace VelreVel
                             }
                             catch (Exception ex)
                             {
-                                WriteLogFile("Excp(InsertPrimaryCatalogforTransBatch_MDB(con.Close)). Exx -- " + ex.Message.ToString(), 0, 1);
+                                WriteLogFile("Excp(InsertPrimaryCatalogforTransBatch_MDB(con.Close)). Exx -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             }
 
                             //delete the processing catalog_temp record 
@@ -640,9 +640,9 @@ namespace VelreVel
             }
             catch (Exception ex)
             {
-                WriteLogFile("Excp(InsertPrimaryCatalogforTransBatch_MDB()).. Ex -- " + ex.Message.ToString(), 0, 1);
-                WriteLogFile("InsertPrimaryCatalogforTransBatch_MDB() --> Trans ConnString : " + sTransConnString, 0, 1);
-                WriteLogFile("InsertPrimaryCatalogforTransBatch_MDB() --> Batch ConnString : " + sBatchConnString, 0, 1);
+                WriteLogFile("Excp(InsertPrimaryCatalogforTransBatch_MDB()).. Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("InsertPrimaryCatalogforTransBatch_MDB() --> Trans ConnString : " + sTransConnString, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("InsertPrimaryCatalogforTransBatch_MDB() --> Batch ConnString : " + sBatchConnString, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 return false;
             }
 

@@ -87,9 +87,9 @@ namespace VelreVel
             {
                 if(strNpLog == "True" || strNpLog == "Trans")
                 {
-                    WriteLogFile("Calling CurrentServer().", 0, 1);
-                    WriteLogFile("CurrentServer() --> bFailsafe : " + bFailsafe.ToString(), 0, 1);
-                    WriteLogFile("CurrentServer() --> strFTPURL : " + strFTPURL.ToString(), 0, 1);
+                    WriteLogFile("Calling CurrentServer().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("CurrentServer() --> bFailsafe : " + bFailsafe.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("CurrentServer() --> strFTPURL : " + strFTPURL.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 }
 
                 if(miFailsafeIX == 0 && bFailsafe == false)
@@ -150,10 +150,10 @@ namespace VelreVel
             string lsLine;
             if(strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling ReadString().", 0, 1);
-                WriteLogFile("ReadString() --> sSection : " + sSection.ToString(), 0, 1);
-                WriteLogFile("ReadString() --> sKey : " + sKey.ToString(), 0, 1);
-                WriteLogFile("ReadString() --> sFile : " + sFile.ToString(), 0, 1);
+                WriteLogFile("Calling ReadString().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("ReadString() --> sSection : " + sSection.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("ReadString() --> sKey : " + sKey.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("ReadString() --> sFile : " + sFile.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
             try
             {
@@ -181,10 +181,10 @@ namespace VelreVel
             catch(Exception excp)
             {
                 sGetLine = null;
-                WriteLogFile("Excp(ReadString()). Ex -- " + excp.Message.ToString(), 0, 1);
-                WriteLogFile("ReadString() --> sSection : " + sSection.ToString(), 0, 1);
-                WriteLogFile("ReadString() --> sKey : " + sKey.ToString(), 0, 1);
-                WriteLogFile("ReadString() --> sFile : " + sFile.ToString(), 0, 1);
+                WriteLogFile("Excp(ReadString()). Ex -- " + excp.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("ReadString() --> sSection : " + sSection.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("ReadString() --> sKey : " + sKey.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("ReadString() --> sFile : " + sFile.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 return sGetLine;
             }
         }
@@ -230,7 +230,7 @@ namespace VelreVel
             ftpClnt.Timeout = gFTPTimeout;
             if(strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Connecting to server...", 0, 1);
+                WriteLogFile("Connecting to server...", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             strTempURL = CurrentServer(false);
@@ -266,15 +266,15 @@ namespace VelreVel
                 }
                 if(strNpLog == "True" || strNpLog == "Trans")
                 {
-                    WriteLogFile("DoLogin() --> strURL : " + strURL, 0, 1);
-                    WriteLogFile("Connecting to Server, Address : " + strURL + " ,Port : " + strPort, 0, 1);
+                    WriteLogFile("DoLogin() --> strURL : " + strURL, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("Connecting to Server, Address : " + strURL + " ,Port : " + strPort, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 }
 
                 // Convert.ToInt32 gives 0 for a null port and throws on a port that is not a
                 // number. The exception is not caught in this method.
                 bLogin = ConnectToServer(strURL, Convert.ToInt32(strPort), ref bOKToRun);
-                WriteLogFile("Connected to server, Result : " + bLogin, 0, 1);
-                WriteLogFile("Connected to server, Result : " + bLogin, 2, 0);
+                WriteLogFile("Connected to server, Result : " + bLogin, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("Connected to server, Result : " + bLogin, gCATEGORY_VERBOSE, gLOGMODE_DEFAULT);
 
                 if(bLogin == false)
                 {
@@ -289,7 +289,7 @@ namespace VelreVel
                     {
                         if(strNpLog == "True" || strNpLog == "Trans")
                         {
-                            WriteLogFile("DoLogin() --> sFTPError : " + sFTPError.ToString(), 0, 1);
+                            WriteLogFile("DoLogin() --> sFTPError : " + sFTPError.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
 
                         break;
@@ -308,12 +308,12 @@ namespace VelreVel
                         {
                             if(strNpLog == "True" || strNpLog == "Trans")
                             {
-                                WriteLogFile("Failed to establish connection to the server, Error: " + sFTPError.ToString(), 0, 1);
+                                WriteLogFile("Failed to establish connection to the server, Error: " + sFTPError.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             }
                         }
                         else
                         {
-                            WriteLogFile("Failed to establish connection to the server, Error: " + sFTPError.ToString(), 0, 1);
+                            WriteLogFile("Failed to establish connection to the server, Error: " + sFTPError.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             // Only this assignment moves the loop to a new server. The next pass
                             // reconnects to strNextURL.
                             strTempURL = strNextURL;
@@ -329,12 +329,12 @@ namespace VelreVel
                         sMessage += "Would you like to try the connection again? \n";
                         if(aFail == true)
                         {
-                            WriteLogFile("Failed to establish connection to the server, Error: " + sFTPError.ToString(), 0, 1);
+                            WriteLogFile("Failed to establish connection to the server, Error: " + sFTPError.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             break;
                         }
                         else
                         {
-                            WriteLogFile("Failed to establish connection to the server, Error: " + sFTPError.ToString(), 0, 1);
+                            WriteLogFile("Failed to establish connection to the server, Error: " + sFTPError.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
                     }
                 }
@@ -342,14 +342,14 @@ namespace VelreVel
 
             if(bLogin == true)
             {
-                WriteLogFile("Connected to server.", 0, 1);
+                WriteLogFile("Connected to server.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 // Restart support is only probed after a successful login, so bRestartSupported
                 // keeps its old value when login fails.
                 bRestartSupported = DoCheckRestart();
             }
             else
             {
-                WriteLogFile("Failed to connect to server.", 0, 1);
+                WriteLogFile("Failed to connect to server.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             return bLogin;
@@ -367,9 +367,9 @@ namespace VelreVel
         {
             if(strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling InsertPrimaryCatalogforTransBatch_SQL().", 0, 1);
-                WriteLogFile("InsertPrimaryCatalogforTransBatch_SQL() --> sBatchConnString : " + MaskConnStringForLog(sBatchConnString), 0, 1);
-                WriteLogFile("InsertPrimaryCatalogforTransBatch_SQL() --> sTransConnectionString : " + MaskConnStringForLog(sTransConnectionString), 0, 1);
+                WriteLogFile("Calling InsertPrimaryCatalogforTransBatch_SQL().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("InsertPrimaryCatalogforTransBatch_SQL() --> sBatchConnString : " + MaskConnStringForLog(sBatchConnString), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("InsertPrimaryCatalogforTransBatch_SQL() --> sTransConnectionString : " + MaskConnStringForLog(sTransConnectionString), gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             try
@@ -418,7 +418,7 @@ namespace VelreVel
 
                                 if(strNpLog == "True" || strNpLog == "Trans")
                                 {
-                                    WriteLogFile("InsertPrimaryCatalogforTransBatch_SQL() --> query : " + strQry, 0, 1);
+                                    WriteLogFile("InsertPrimaryCatalogforTransBatch_SQL() --> query : " + strQry, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                                 }
 
                                 using(SqlCommand command = new SqlCommand(strQry, con))
@@ -589,15 +589,15 @@ namespace VelreVel
                                         }
                                         catch(Exception excp)
                                         {
-                                            WriteLogFile("Excp(InsertPrimaryCatalogforTransBatch_SQL(command.Dispose)). Exx -- " + excp.Message.ToString(), 0, 1);
+                                            WriteLogFile("Excp(InsertPrimaryCatalogforTransBatch_SQL(command.Dispose)). Exx -- " + excp.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                                         }
                                     }
                                     catch(System.Exception Ex)
                                     {
-                                        WriteLogFile("Excp(InsertPrimaryCatalogforTransBatch_SQL()). Ex -- " + Ex.Message.ToString(), 0, 1);
-                                        WriteLogFile("InsertPrimaryCatalogforTransBatch_SQL() --> Trans ConnString : " + MaskConnStringForLog(sTransConnectionString), 0, 1);
-                                        WriteLogFile("InsertPrimaryCatalogforTransBatch_SQL() --> Batch ConnString : " + MaskConnStringForLog(sBatchConnString), 0, 1);
-                                        WriteLogFile("InsertPrimaryCatalogforTransBatch_SQL() --> Query : " + strQry, 0, 1);
+                                        WriteLogFile("Excp(InsertPrimaryCatalogforTransBatch_SQL()). Ex -- " + Ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                                        WriteLogFile("InsertPrimaryCatalogforTransBatch_SQL() --> Trans ConnString : " + MaskConnStringForLog(sTransConnectionString), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                                        WriteLogFile("InsertPrimaryCatalogforTransBatch_SQL() --> Batch ConnString : " + MaskConnStringForLog(sBatchConnString), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                                        WriteLogFile("InsertPrimaryCatalogforTransBatch_SQL() --> Query : " + strQry, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                                     }
                                 }
 
@@ -607,7 +607,7 @@ namespace VelreVel
                                 }
                                 catch(Exception excp)
                                 {
-                                    WriteLogFile("Excp(InsertPrimaryCatalogforTransBatch_SQL(con.Close)). Exx -- " + excp.Message.ToString(), 0, 1);
+                                    WriteLogFile("Excp(InsertPrimaryCatalogforTransBatch_SQL(con.Close)). Exx -- " + excp.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                                 }
 
                                 // The batch row is deleted once after a failed insert as well. If
@@ -641,9 +641,9 @@ namespace VelreVel
             }
             catch(Exception Ex)
             {
-                WriteLogFile("Excp(InsertPrimaryCatalogforTransBatch_SQL()).. Ex -- " + Ex.Message.ToString(), 0, 1);
-                WriteLogFile("InsertPrimaryCatalogforTransBatch_SQL() --> Trans ConnString : " + MaskConnStringForLog(sTransConnectionString), 0, 1);
-                WriteLogFile("InsertPrimaryCatalogforTransBatch_SQL() --> Batch ConnString : " + MaskConnStringForLog(sBatchConnString), 0, 1);
+                WriteLogFile("Excp(InsertPrimaryCatalogforTransBatch_SQL()).. Ex -- " + Ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("InsertPrimaryCatalogforTransBatch_SQL() --> Trans ConnString : " + MaskConnStringForLog(sTransConnectionString), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("InsertPrimaryCatalogforTransBatch_SQL() --> Batch ConnString : " + MaskConnStringForLog(sBatchConnString), gCATEGORY_OFF, gLOGMODE_VERBOSE);
 
                 return false;
             }

@@ -75,7 +75,7 @@ namespace VelreVel
             // comparison is case-sensitive.
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling WriteException_MDB().", 0, 1);
+                WriteLogFile("Calling WriteException_MDB().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
                 string query = ""; 
@@ -103,8 +103,8 @@ namespace VelreVel
                         {
                             // The connection string is logged only through MaskConnStringPassword,
                             // so password keys show as asterisks.
-                            WriteLogFile("WriteException_MDB() --> sConnString : " + MaskConnStringPassword(sConnString), 0, 1);
-                            WriteLogFile("WriteException_MDB() --> query : " + query, 0, 1);
+                            WriteLogFile("WriteException_MDB() --> sConnString : " + MaskConnStringPassword(sConnString), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("WriteException_MDB() --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
                         object_connection.Open();
                         try
@@ -138,7 +138,7 @@ namespace VelreVel
                             // A failed insert is logged here and the method still returns true. A
                             // true result only means no exception escaped outside the insert
                             // itself.
-                            WriteLogFile("Excp(WriteException_MDB(ExecuteNonQuery)). Ex -- " + ex.Message.ToString(), 0, 1);
+                            WriteLogFile("Excp(WriteException_MDB(ExecuteNonQuery)). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
 
                         try
@@ -148,7 +148,7 @@ namespace VelreVel
                         }
                         catch (Exception ex)
                         {
-                            WriteLogFile("Excp(WriteException_MDB(con.Close)). Ex -- " + ex.Message.ToString(), 0, 1);
+                            WriteLogFile("Excp(WriteException_MDB(con.Close)). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
                     }
 
@@ -158,9 +158,9 @@ namespace VelreVel
                 }
                 catch (Exception ex)
                 {
-                    WriteLogFile("Excp(WriteException_MDB()). Ex -- " + ex.Message.ToString(), 0, 1);
-                    WriteLogFile("WriteException_MDB() --> sConnString : " + MaskConnStringPassword(sConnString), 0, 1);
-                    WriteLogFile("WriteException_MDB() --> query : " + query, 0, 1);
+                    WriteLogFile("Excp(WriteException_MDB()). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("WriteException_MDB() --> sConnString : " + MaskConnStringPassword(sConnString), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("WriteException_MDB() --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     return false;
                 }            
         }
@@ -182,7 +182,7 @@ namespace VelreVel
         {
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling WriteException_SQL().", 0, 1);
+                WriteLogFile("Calling WriteException_SQL().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
           
                 string query = "";
@@ -202,8 +202,8 @@ namespace VelreVel
 
                         if (strNpLog == "True" || strNpLog == "Trans")
                         {
-                            WriteLogFile("WriteException_SQL() --> sConnString : " + MaskConnStringPassword(sConnString), 0, 1);
-                            WriteLogFile("WriteException_SQL() --> query : " + query, 0, 1);
+                            WriteLogFile("WriteException_SQL() --> sConnString : " + MaskConnStringPassword(sConnString), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("WriteException_SQL() --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
                         object_connection.Open();
                         try
@@ -233,7 +233,7 @@ namespace VelreVel
                         }
                         catch (Exception ex)
                         {
-                            WriteLogFile("Excp(WriteException_SQL(ExecuteNonQuery)). Ex -- " + ex.Message.ToString(), 0, 1);
+                            WriteLogFile("Excp(WriteException_SQL(ExecuteNonQuery)). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
 
                         try
@@ -243,7 +243,7 @@ namespace VelreVel
                         }
                         catch (Exception ex)
                         {
-                            WriteLogFile("Excp(WriteException_SQL(con.Close)). Ex -- " + ex.Message.ToString(), 0, 1);
+                            WriteLogFile("Excp(WriteException_SQL(con.Close)). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
                     }
 
@@ -251,9 +251,9 @@ namespace VelreVel
                 }
                 catch (Exception ex)
                 {
-                    WriteLogFile("Excp(WriteException_SQL()). Ex -- " + ex.Message.ToString(), 0, 1);
-                    WriteLogFile("WriteException_SQL() --> sConnString : " + MaskConnStringPassword(sConnString), 0, 1);
-                    WriteLogFile("WriteException_SQL() --> query : " + query, 0, 1);
+                    WriteLogFile("Excp(WriteException_SQL()). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("WriteException_SQL() --> sConnString : " + MaskConnStringPassword(sConnString), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("WriteException_SQL() --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     return false;
                 }            
         }
@@ -273,7 +273,7 @@ namespace VelreVel
             sExtension = (sExtension ?? "").Replace("'", "''");
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling CheckFileExist_MDB().", 0, 1);
+                WriteLogFile("Calling CheckFileExist_MDB().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
           
                 string query = "";
@@ -285,8 +285,8 @@ namespace VelreVel
                         query = "Select Count(ID) from [Catalog] Where [SetNameID] = " + intSetNameID.ToString() + " and FileName = '" + sFileName + "' and Extension = '" + sExtension + "'";
                         if (strNpLog == "True" || strNpLog == "Trans")
                         {
-                            WriteLogFile("CheckFileExist_MDB() --> sConnString : " + MaskConnStringPassword(sConnString), 0, 1);
-                            WriteLogFile("CheckFileExist_MDB() --> query : " + query, 0, 1);
+                            WriteLogFile("CheckFileExist_MDB() --> sConnString : " + MaskConnStringPassword(sConnString), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("CheckFileExist_MDB() --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
 
                         DataSet dsFileCount = new DataSet();
@@ -318,7 +318,7 @@ namespace VelreVel
                         catch (Exception ex)
                         {
                             // Errors from the query are logged and leave blnStatus false.
-                            WriteLogFile("Error in GetCatalogID_MDB(adapter). ex.. -- " + ex.Message.ToString(), 0, 1);
+                            WriteLogFile("Error in GetCatalogID_MDB(adapter). ex.. -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
                         finally
                         {
@@ -334,9 +334,9 @@ namespace VelreVel
                 }
                 catch (Exception ex)
                 {
-                    WriteLogFile("Excp(CheckFileExist_MDB()). Ex -- " + ex.Message.ToString(), 0, 1);
-                    WriteLogFile("CheckFileExist_MDB() --> sConnString : " + MaskConnStringPassword(sConnString), 0, 1);
-                    WriteLogFile("CheckFileExist_MDB() --> query : " + query, 0, 1);
+                    WriteLogFile("Excp(CheckFileExist_MDB()). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("CheckFileExist_MDB() --> sConnString : " + MaskConnStringPassword(sConnString), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("CheckFileExist_MDB() --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     return blnStatus;
                 }            
         }
@@ -356,7 +356,7 @@ namespace VelreVel
             sExtension = (sExtension ?? "").Replace("'", "''");
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling CheckFileExist_SQL().", 0, 1);
+                WriteLogFile("Calling CheckFileExist_SQL().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
           
                 string query = "";            
@@ -366,7 +366,7 @@ namespace VelreVel
 
                      if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("CheckFileExist_SQL(). --> query : " + query, 0, 1);
+                        WriteLogFile("CheckFileExist_SQL(). --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
 
                     //Get the result in data table
@@ -396,8 +396,8 @@ namespace VelreVel
                 }
                 catch (Exception ex)
                 {
-                    WriteLogFile("Excp(CheckFileExist_SQL()). Ex -- " + ex.Message.ToString(), 0, 1);
-                    WriteLogFile("CheckFileExist_SQL(). --> query : " + query, 0, 1);
+                    WriteLogFile("Excp(CheckFileExist_SQL()). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("CheckFileExist_SQL(). --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     return blnStatus;
                 }            
         }
@@ -425,7 +425,7 @@ namespace VelreVel
 
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling UpdatePatch_MDB().", 0, 1);
+                WriteLogFile("Calling UpdatePatch_MDB().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
            
                 try
@@ -440,8 +440,8 @@ namespace VelreVel
                             query = "Update [Patch] Set CatalogID = " + intCatalogID.ToString() + ", BasePatchName = '" + (BasePatchName ?? "").Replace("'", "''") + "', PatchCount = " + PatchCount.ToString() + " Where [SetNameID] = " + intSetNameID.ToString() + " and FileName = '" + sFileName + "'";
                         if (strNpLog == "True" || strNpLog == "Trans")
                         {
-                            WriteLogFile("UpdatePatch_MDB() --> sConnString : " + MaskConnStringPassword(sTransConnStr), 0, 1);
-                            WriteLogFile("UpdatePatch_MDB() --> query : " + query, 0, 1);
+                            WriteLogFile("UpdatePatch_MDB() --> sConnString : " + MaskConnStringPassword(sTransConnStr), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("UpdatePatch_MDB() --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
 
                         object_connection.Open();
@@ -466,7 +466,7 @@ namespace VelreVel
                         }
                         catch (Exception ex)
                         {
-                            WriteLogFile("Excp(UpdatePatch_MDB(con.Close)). Ex -- " + ex.Message.ToString(), 0, 1);
+                            WriteLogFile("Excp(UpdatePatch_MDB(con.Close)). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
 
                     }
@@ -474,9 +474,9 @@ namespace VelreVel
                 }
                 catch (Exception ex)
                 {
-                    WriteLogFile("Excp(UpdatePatch_MDB()). Ex -- " + ex.Message.ToString(), 0, 1);
-                    WriteLogFile("UpdatePatch_MDB() --> sConnString : " + MaskConnStringPassword(sTransConnStr), 0, 1);
-                    WriteLogFile("UpdatePatch_MDB() --> query : " + query, 0, 1);
+                    WriteLogFile("Excp(UpdatePatch_MDB()). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("UpdatePatch_MDB() --> sConnString : " + MaskConnStringPassword(sTransConnStr), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("UpdatePatch_MDB() --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     return false;
                 }            
         }
@@ -519,7 +519,7 @@ namespace VelreVel
             }
             catch (Exception ex)
             {
-                WriteLogFile("Excp(UpdatePatch_SQL()). Ex -- " + ex.Message.ToString(), 0, 1);
+                WriteLogFile("Excp(UpdatePatch_SQL()). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 return false;
             }
         }
@@ -538,7 +538,7 @@ namespace VelreVel
             sExtension = (sExtension ?? "").Replace("'", "''");
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling GetCatalogID_MDB().", 0, 1);
+                WriteLogFile("Calling GetCatalogID_MDB().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
            
                 string query = "";
@@ -549,8 +549,8 @@ namespace VelreVel
                         query = "Select [ID], [PatchName] from [Catalog] Where [SetNameID] = " + intSetNameID.ToString() + " and FileName = '" + sFileName + "' and Extension = '" + sExtension + "'";
                         if (strNpLog == "True" || strNpLog == "Trans")
                         {
-                            WriteLogFile("GetCatalogID_MDB() --> sConnString : " + MaskConnStringPassword(sConnString), 0, 1);
-                            WriteLogFile("GetCatalogID_MDB() --> query : " + query, 0, 1);
+                            WriteLogFile("GetCatalogID_MDB() --> sConnString : " + MaskConnStringPassword(sConnString), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("GetCatalogID_MDB() --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
 
                         
@@ -571,7 +571,7 @@ namespace VelreVel
                         }
                         catch (Exception ex)
                         {
-                            WriteLogFile("Excp(GetCatalogID_MDB(adapter)). Err.. -- " + ex.Message.ToString(), 0, 1);
+                            WriteLogFile("Excp(GetCatalogID_MDB(adapter)). Err.. -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
                         finally
                         {
@@ -587,9 +587,9 @@ namespace VelreVel
                 }
                 catch (Exception ex)
                 {
-                    WriteLogFile("Excp(GetCatalogID_MDB()). Ex -- " + ex.Message.ToString(), 0, 1);
-                    WriteLogFile("GetCatalogID_MDB() --> sConnString : " + MaskConnStringPassword(sConnString), 0, 1);
-                    WriteLogFile("GetCatalogID_MDB() --> query : " + query, 0, 1);
+                    WriteLogFile("Excp(GetCatalogID_MDB()). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("GetCatalogID_MDB() --> sConnString : " + MaskConnStringPassword(sConnString), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("GetCatalogID_MDB() --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     return intCatalogID;
                 }
             
@@ -610,7 +610,7 @@ namespace VelreVel
             sExtension = (sExtension ?? "").Replace("'", "''");
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling GetCatalogID_SQL().", 0, 1);
+                WriteLogFile("Calling GetCatalogID_SQL().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
            
                 string query = "";  
@@ -621,7 +621,7 @@ namespace VelreVel
                  query = "Select ID from Catalog Where SetNameID = " + intSetNameID.ToString() + " and FileName = N'" + sFileName + "' and Extension = '" + sExtension + "'";
                  if (strNpLog == "True" || strNpLog == "Trans")
                 {
-                     WriteLogFile("GetCatalogID_SQL(). --> query : " + query, 0, 1);
+                     WriteLogFile("GetCatalogID_SQL(). --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                  }
 
                 DataTable dtCatalogID = new DataTable();
@@ -637,8 +637,8 @@ namespace VelreVel
              }
                 catch (Exception ex)
                 {
-                WriteLogFile("Excp(GetCatalogID_SQL()). Ex -- " + ex.Message.ToString(), 0, 1);
-                WriteLogFile("GetCatalogID_SQL(). --> query : " + query, 0, 1);
+                WriteLogFile("Excp(GetCatalogID_SQL()). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("GetCatalogID_SQL(). --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     return intCatalogID;
                 }
            
@@ -659,7 +659,7 @@ namespace VelreVel
         {
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling ST_GetPatchDetails().", 0, 1);
+                WriteLogFile("Calling ST_GetPatchDetails().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
                 DataTable dtOU = new DataTable();
@@ -671,9 +671,9 @@ namespace VelreVel
                     sSQL = "SELECT * FROM [Patch] WHERE SetNameID = " + SetID;
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("ST_GetPatchDetails(). --> sSQL : " + sSQL.ToString(), 0, 1);
-                        WriteLogFile("ST_GetPatchDetails(). --> BatchDBPath : " + BatchDBPath.ToString(), 0, 1);
-                        WriteLogFile("ST_GetPatchDetails(). --> BatchDBName : " + BatchDBName.ToString(), 0, 1);
+                        WriteLogFile("ST_GetPatchDetails(). --> sSQL : " + sSQL.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("ST_GetPatchDetails(). --> BatchDBPath : " + BatchDBPath.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("ST_GetPatchDetails(). --> BatchDBName : " + BatchDBName.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                     
                    // The rows come from BatchDBPath and BatchDBName through GetData_MDB.
@@ -683,10 +683,10 @@ namespace VelreVel
                 }
                 catch (Exception ex)
                 {
-                    WriteLogFile("Excp(ST_GetTransDetails()). Ex -- " + ex.Message.ToString(), 0, 1);
-                    WriteLogFile("ST_GetPatchDetails(). --> sSQL : " + sSQL.ToString(), 3, 1);
-                    WriteLogFile("ST_GetPatchDetails(). --> BatchDBPath : " + BatchDBPath.ToString(), 3, 1);
-                    WriteLogFile("ST_GetPatchDetails(). --> BatchDBName : " + BatchDBName.ToString(), 3, 1);
+                    WriteLogFile("Excp(ST_GetTransDetails()). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("ST_GetPatchDetails(). --> sSQL : " + sSQL.ToString(), gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
+                    WriteLogFile("ST_GetPatchDetails(). --> BatchDBPath : " + BatchDBPath.ToString(), gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
+                    WriteLogFile("ST_GetPatchDetails(). --> BatchDBName : " + BatchDBName.ToString(), gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
 
                     return dtOU;
                 }
@@ -702,7 +702,7 @@ namespace VelreVel
         {
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling InsertPatch_MDB().", 0, 1);
+                WriteLogFile("Calling InsertPatch_MDB().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
            
                 long intCatalogID = 0;
@@ -720,8 +720,8 @@ namespace VelreVel
 
                         if (strNpLog == "True" || strNpLog == "Trans")
                         {
-                            WriteLogFile("InsertPatch_MDB() --> sConnString : " + MaskConnStringPassword(sConnString), 0, 1);
-                            WriteLogFile("InsertPatch_MDB() --> query : " + query, 0, 1);
+                            WriteLogFile("InsertPatch_MDB() --> sConnString : " + MaskConnStringPassword(sConnString), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("InsertPatch_MDB() --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
                         object_connection.Open();
                         try
@@ -736,7 +736,7 @@ namespace VelreVel
                         catch (Exception ex)
                         {
                             // An insert failure is logged only, and the method still returns true.
-                            WriteLogFile("Excp(InsertPatch_MDB(ExecuteNonQuery). Ex -- " + ex.Message.ToString(), 0, 1);
+                            WriteLogFile("Excp(InsertPatch_MDB(ExecuteNonQuery). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
 
                         try
@@ -746,7 +746,7 @@ namespace VelreVel
                         }
                         catch (Exception ex)
                         {
-                            WriteLogFile("Excp(InsertPatch_MDB(con.Close)). Ex -- " + ex.Message.ToString(), 0, 1);
+                            WriteLogFile("Excp(InsertPatch_MDB(con.Close)). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
                     }
 
@@ -754,9 +754,9 @@ namespace VelreVel
                 }
                 catch (Exception ex)
                 {
-                    WriteLogFile("Excp(InsertPatch_MDB()). Ex -- " + ex.Message.ToString(), 0, 1);
-                    WriteLogFile("InsertPatch_MDB() --> sConnString : " + MaskConnStringPassword(sConnString), 0, 1);
-                    WriteLogFile("InsertPatch_MDB() --> query : " + query, 0, 1);
+                    WriteLogFile("Excp(InsertPatch_MDB()). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("InsertPatch_MDB() --> sConnString : " + MaskConnStringPassword(sConnString), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("InsertPatch_MDB() --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     return false;
                 }            
         }
@@ -766,7 +766,7 @@ namespace VelreVel
         {
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling InsertPatch_SQL().", 0, 1);
+                WriteLogFile("Calling InsertPatch_SQL().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
            
               string query = "";
@@ -781,8 +781,8 @@ namespace VelreVel
 
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("InsertPatch_SQL() --> sConnString : " + MaskConnStringPassword(sConnString), 0, 1);
-                        WriteLogFile("InsertPatch_SQL() --> query : " + query, 0, 1);
+                        WriteLogFile("InsertPatch_SQL() --> sConnString : " + MaskConnStringPassword(sConnString), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("InsertPatch_SQL() --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                     object_connection.Open();
                     try
@@ -797,7 +797,7 @@ namespace VelreVel
                     }
                     catch (Exception ex)
                     {
-                        WriteLogFile("Excp(InsertPatch_SQL(ExecuteNonQuery)). Ex -- " + ex.Message.ToString(), 0, 1);
+                        WriteLogFile("Excp(InsertPatch_SQL(ExecuteNonQuery)). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
 
                     try
@@ -807,7 +807,7 @@ namespace VelreVel
                     }
                     catch (Exception ex)
                     {
-                        WriteLogFile("Excp(InsertPatch_SQL()). Ex -- " + ex.Message.ToString(), 0, 1);
+                        WriteLogFile("Excp(InsertPatch_SQL()). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                 }
 
@@ -815,9 +815,9 @@ namespace VelreVel
             }
                catch (Exception ex)
                {
-                WriteLogFile("Excp(InsertPatch_SQL()). Ex -- " + ex.Message.ToString(), 0, 1);
-                WriteLogFile("InsertPatch_SQL() --> sConnString : " + MaskConnStringPassword(sConnString), 0, 1);
-                WriteLogFile("InsertPatch_SQL() --> query : " + query, 0, 1);
+                WriteLogFile("Excp(InsertPatch_SQL()). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("InsertPatch_SQL() --> sConnString : " + MaskConnStringPassword(sConnString), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("InsertPatch_SQL() --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     return false;
                 }            
         }
@@ -834,7 +834,7 @@ namespace VelreVel
             string strPatchName = "";
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling GetPatchName_MDB().", 0, 1);
+                WriteLogFile("Calling GetPatchName_MDB().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             string query = "";
@@ -847,8 +847,8 @@ namespace VelreVel
                     query = "SELECT Top 1 [PatchName] FROM [Catalog] WHERE [Patch] = 2 AND SetNameID = " + intSetNameID + " AND [ID] <> " + intCatalogID + " AND [FileName] = '" + sFileName.Replace("'", "''") + "' ORDER BY [ID] DESC ";
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("GetPatchName_MDB() --> sConnString : " + MaskConnStringPassword(sConnString), 0, 1);
-                        WriteLogFile("GetPatchName_MDB() --> query : " + query, 0, 1);
+                        WriteLogFile("GetPatchName_MDB() --> sConnString : " + MaskConnStringPassword(sConnString), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("GetPatchName_MDB() --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
 
 
@@ -870,7 +870,7 @@ namespace VelreVel
                     }
                     catch (Exception ex)
                     {
-                        WriteLogFile("Excp(GetCatalogID_MDB(adapter)). Err.. -- " + ex.Message.ToString(), 0, 1);
+                        WriteLogFile("Excp(GetCatalogID_MDB(adapter)). Err.. -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                     finally
                     {
@@ -886,9 +886,9 @@ namespace VelreVel
             }
             catch (Exception ex)
             {
-                WriteLogFile("Excp(GetPatchName_MDB()). Ex -- " + ex.Message.ToString(), 0, 1);
-                WriteLogFile("GetPatchName_MDB() --> sConnString : " + MaskConnStringPassword(sConnString), 0, 1);
-                WriteLogFile("GetPatchName_MDB() --> query : " + query, 0, 1);
+                WriteLogFile("Excp(GetPatchName_MDB()). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("GetPatchName_MDB() --> sConnString : " + MaskConnStringPassword(sConnString), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("GetPatchName_MDB() --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 return strPatchName;
             }
 
@@ -901,7 +901,7 @@ namespace VelreVel
             string strPatchName = "";
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling GetPatchName_SQL().", 0, 1);
+                WriteLogFile("Calling GetPatchName_SQL().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             string query = "";
@@ -911,7 +911,7 @@ namespace VelreVel
                 query = "SELECT Top 1 [PatchName] FROM [Catalog] WHERE [Patch] = 2 AND SetNameID = " + intSetNameID + " AND [ID] <> " + intCatalogID + " AND [FileName] = N'" + sFileName.Replace("'", "''") + "' ORDER BY [ID] DESC ";
                 if (strNpLog == "True" || strNpLog == "Trans")
                 {
-                    WriteLogFile("GetPatchName_SQL(). --> query : " + query, 0, 1);
+                    WriteLogFile("GetPatchName_SQL(). --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 }
 
                 DataTable dtPatchName = new DataTable();
@@ -928,8 +928,8 @@ namespace VelreVel
             }
             catch (Exception ex)
             {
-                WriteLogFile("Excp(GetPatchName_SQL()). Ex -- " + ex.Message.ToString(), 0, 1);
-                WriteLogFile("GetPatchName_SQL(). --> query : " + query, 0, 1);
+                WriteLogFile("Excp(GetPatchName_SQL()). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("GetPatchName_SQL(). --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 return strPatchName;
             }
 
@@ -954,8 +954,8 @@ namespace VelreVel
             {
                 if (strNpLog == "True" || strNpLog == "Trans")
                 {
-                    WriteLogFile("Calling DelFileAndFolder().", 0, 1);
-                    WriteLogFile("DelFileAndFolder(). --> strFile : " + strFile, 0, 1);
+                    WriteLogFile("Calling DelFileAndFolder().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("DelFileAndFolder(). --> strFile : " + strFile, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 }
               
                     // Delete file
@@ -966,7 +966,7 @@ namespace VelreVel
                     }
                     catch (Exception ex)
                     {
-                        WriteLogFile("Excp(DelFileAndFolder()). File Ex : " + ex.Message.ToString(), 0, 1);
+                        WriteLogFile("Excp(DelFileAndFolder()). File Ex : " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
 
                     // Delete folder
@@ -984,12 +984,12 @@ namespace VelreVel
                 }
                     catch (Exception ex)
                     {
-                        WriteLogFile("Excp(DelFileAndFolder()). Folder Ex : " + ex.Message.ToString(), 0, 1);
+                        WriteLogFile("Excp(DelFileAndFolder()). Folder Ex : " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
             }
             catch (Exception ex)
             {
-                WriteLogFile("Excp(DelFileAndFolder()). Ex -- " + ex.Message.ToString(), 0, 1);
+                WriteLogFile("Excp(DelFileAndFolder()). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
         }
 
@@ -1004,8 +1004,8 @@ namespace VelreVel
             {
                 if (strNpLog == "True" || strNpLog == "Trans")
                 {
-                    WriteLogFile("Calling GetFilePath().", 0, 1);
-                    WriteLogFile("GetFilePath(). --> Filepath : " + strIn, 0, 1);
+                    WriteLogFile("Calling GetFilePath().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("GetFilePath(). --> Filepath : " + strIn, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 }
               
                 string strOut;
@@ -1015,7 +1015,7 @@ namespace VelreVel
             }
             catch (Exception ex)
             {
-                WriteLogFile("Excp(GetFilePath()). Ex -- " + ex.Message.ToString(), 0, 1);
+                WriteLogFile("Excp(GetFilePath()). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 return "";
             }
         }

@@ -416,8 +416,8 @@ namespace VelreVel
         {
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling ResetArchieveBit().", 0, 1);
-                WriteLogFile("ResetArchieveBit(). --> filePath : " + filePath.ToString(), 0, 1);
+                WriteLogFile("Calling ResetArchieveBit().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("ResetArchieveBit(). --> filePath : " + filePath.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             try
@@ -439,15 +439,15 @@ namespace VelreVel
 
                         if (strNpLog == "True" || strNpLog == "Trans")
                         {
-                            WriteLogFile("ResetArchieveBit(). --> Successful.", 0, 1);
+                            WriteLogFile("ResetArchieveBit(). --> Successful.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
                     }
                 }
             }
             catch (Exception Ex)
             {
-                WriteLogFile("Excp(ResetArchieveBit()). Ex -- " + Ex.Message.ToString(), 0, 1);
-                WriteLogFile("ResetArchieveBit(). --> File Path : " + filePath.ToString(), 0, 1);
+                WriteLogFile("Excp(ResetArchieveBit()). Ex -- " + Ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("ResetArchieveBit(). --> File Path : " + filePath.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             
@@ -457,15 +457,15 @@ namespace VelreVel
         {
             if (strNpLog=="True" || strNpLog== "Trans")
             {
-                WriteLogFile("Calling FileTransfer().", 0, 1);
-                WriteLogFile("FileTransfer(). --> sSourcePath : " + sSourcePath, 0, 1);
-                WriteLogFile("FileTransfer(). --> sSubFolder : " + sSubFolder, 0, 1);
-                WriteLogFile("FileTransfer(). --> sDestFileName : " + sDestFileName, 0, 1);
+                WriteLogFile("Calling FileTransfer().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("FileTransfer(). --> sSourcePath : " + sSourcePath, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("FileTransfer(). --> sSubFolder : " + sSubFolder, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("FileTransfer(). --> sDestFileName : " + sDestFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
             
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("FileTransfer(). --> TransferStatus : " + TransferStatus, 0, 1);
+                WriteLogFile("FileTransfer(). --> TransferStatus : " + TransferStatus, gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             TransferStatus = "Started";
@@ -481,7 +481,7 @@ namespace VelreVel
 
                 if (strNpLog == "True" || strNpLog == "Trans")
                 {
-                    WriteLogFile("FileTransfer(). --> TransferStatus : " + TransferStatus, 0, 1);
+                    WriteLogFile("FileTransfer(). --> TransferStatus : " + TransferStatus, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 }
 
                 TransferProgress = 10;
@@ -550,7 +550,7 @@ namespace VelreVel
 
                 if (strNpLog == "True" || strNpLog == "Trans")
                 {
-                    WriteLogFile("FileTransfer(). --> TransferStatus : " + TransferStatus, 0, 1);
+                    WriteLogFile("FileTransfer(). --> TransferStatus : " + TransferStatus, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 }
 
                 OriTransferStatus = "Completed";
@@ -560,7 +560,7 @@ namespace VelreVel
 
                 if (strNpLog == "True" || strNpLog == "Trans")
                 {
-                    WriteLogFile("FileTransfer(). --> TransferStatus : " + TransferStatus, 0, 1);
+                    WriteLogFile("FileTransfer(). --> TransferStatus : " + TransferStatus, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 }
             }
             catch (Exception Ex)
@@ -573,10 +573,10 @@ namespace VelreVel
                 bTransferred = false;
                 TransferError = Ex.Message.ToString();
 
-                WriteLogFile("Excp(FileTransfer()). Ex -- " + Ex.Message.ToString(), 0, 1);
-                WriteLogFile("FileTransfer(). --> Source Path : " + sSourcePath, 0, 1);
-                WriteLogFile("FileTransfer(). --> Sub Folder : " + sSubFolder, 0, 1);
-                WriteLogFile("FileTransfer(). --> Dest. FileName : " + sDestFileName, 0, 1);
+                WriteLogFile("Excp(FileTransfer()). Ex -- " + Ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("FileTransfer(). --> Source Path : " + sSourcePath, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("FileTransfer(). --> Sub Folder : " + sSubFolder, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("FileTransfer(). --> Dest. FileName : " + sDestFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             return bTransferred;
@@ -590,9 +590,9 @@ namespace VelreVel
 
             if (strNpLog=="True" || strNpLog=="Trans")
             {
-                WriteLogFile("Calling TransferBatchProcess().", 0, 1);
-                WriteLogFile("TransferBatchProcess(). --> Batch_MDBPath : " + Batch_MDBPath, 0, 1);
-                WriteLogFile("TransferBatchProcess(). --> Batch_MDBName : " + Batch_MDBName, 0, 1);
+                WriteLogFile("Calling TransferBatchProcess().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("TransferBatchProcess(). --> Batch_MDBPath : " + Batch_MDBPath, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("TransferBatchProcess(). --> Batch_MDBName : " + Batch_MDBName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             try
@@ -604,7 +604,7 @@ namespace VelreVel
             }
             catch (Exception Ex)
             {
-                WriteLogFile("Excp(TransferBatchProcess()). Ex -- " + Ex.Message.ToString(), 0, 1);
+                WriteLogFile("Excp(TransferBatchProcess()). Ex -- " + Ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 return false;
             }
             
@@ -623,10 +623,10 @@ namespace VelreVel
 
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling StartBatchTransfer().", 0, 1);
-                WriteLogFile("StartBatchTransfer(). --> Batch_MDBPath : " + Batch_MDBPath, 0, 1);
-                WriteLogFile("StartBatchTransfer(). --> Batch_MDBName : " + Batch_MDBName, 0, 1);
-                WriteLogFile("StartBatchTransfer(). --> DBType : " + DBType, 0, 1);
+                WriteLogFile("Calling StartBatchTransfer().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("StartBatchTransfer(). --> Batch_MDBPath : " + Batch_MDBPath, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("StartBatchTransfer(). --> Batch_MDBName : " + Batch_MDBName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("StartBatchTransfer(). --> DBType : " + DBType, gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             BatchStatus = "Running";
@@ -656,7 +656,7 @@ namespace VelreVel
                                 if (string.IsNullOrEmpty(sLoginRcdID) == false)
                                 {
                                     ST_LoginRcdID = sLoginRcdID;
-                                    WriteLogFile("RCDProcess(). --> RCDID : " + sLoginRcdID, 3, 1);
+                                    WriteLogFile("RCDProcess(). --> RCDID : " + sLoginRcdID, gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
                                     iniFile.IniWriteValue("Session", "RcdID", sLoginRcdID.ToString());
                                 }
                             }
@@ -699,8 +699,8 @@ namespace VelreVel
 
                         if (strNpLog == "True" || strNpLog == "Trans")
                         {
-                            WriteLogFile("StartBatchTransfer(). --> sBatchConnString : " + sConnString, 0, 1);
-                            WriteLogFile("StartBatchTransfer(). --> sTransConnString : " + sTransConnString.Replace("password=" + SQLPassword + ";", "password=********;"), 0, 1);
+                            WriteLogFile("StartBatchTransfer(). --> sBatchConnString : " + sConnString, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("StartBatchTransfer(). --> sTransConnString : " + sTransConnString.Replace("password=" + SQLPassword + ";", "password=********;"), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
 
                         if (InsertPrimaryCatalogforTransBatch_SQL(sConnString, SetID, sTransConnString) == true)
@@ -746,8 +746,8 @@ namespace VelreVel
 
                         if (strNpLog == "True" || strNpLog == "Trans")
                         {
-                            WriteLogFile("StartBatchTransfer(). --> sBatchConnString : " + sConnString, 0, 1);
-                            WriteLogFile("StartBatchTransfer(). --> sTransConnString : " + sTransConnString, 0, 1);
+                            WriteLogFile("StartBatchTransfer(). --> sBatchConnString : " + sConnString, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("StartBatchTransfer(). --> sTransConnString : " + sTransConnString, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
 
                         if (InsertPrimaryCatalogforTransBatch_MDB(sConnString, SetID, sTransConnString) == true)
@@ -785,7 +785,7 @@ namespace VelreVel
             }
             catch (Exception Ex)
             {
-                WriteLogFile("Exch(StartBatchTransfer()). Ex -- " + Ex.Message.ToString(), 0, 1);
+                WriteLogFile("Exch(StartBatchTransfer()). Ex -- " + Ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 BatchStatus = "Error";
                 bTransfer = false;
             }
@@ -799,9 +799,9 @@ namespace VelreVel
         {
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling SendSessionInfo().", 0, 1);
-                WriteLogFile("SendSessionInfo(). --> strSourceFile : " + strSourceFile, 0, 1);
-                WriteLogFile("SendSessionInfo(). --> strServerFilename : " + strServerFilename, 0, 1);
+                WriteLogFile("Calling SendSessionInfo().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("SendSessionInfo(). --> strSourceFile : " + strSourceFile, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("SendSessionInfo(). --> strServerFilename : " + strServerFilename, gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             try
@@ -818,9 +818,9 @@ namespace VelreVel
             }
             catch (Exception Ex)
             {
-                WriteLogFile("Exch(SendSessionInfo()). Ex -- " + Ex.Message.ToString(), 0, 1);
-                WriteLogFile("SendSessionInfo(). --> strSourceFile : " + strSourceFile, 0, 1);
-                WriteLogFile("SendSessionInfo(). --> strServerFilename : " + strServerFilename, 0, 1);
+                WriteLogFile("Exch(SendSessionInfo()). Ex -- " + Ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("SendSessionInfo(). --> strSourceFile : " + strSourceFile, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("SendSessionInfo(). --> strServerFilename : " + strServerFilename, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 return false;
             }
         }
@@ -828,9 +828,9 @@ namespace VelreVel
         {
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling DownloadSessionInfo().", 0, 1);
-                WriteLogFile("DownloadSessionInfo(). --> strRemoteFileName : " + strRemoteFileName, 0, 1);
-                WriteLogFile("DownloadSessionInfo(). --> strLocalFileName : " + strLocalFileName, 0, 1);
+                WriteLogFile("Calling DownloadSessionInfo().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("DownloadSessionInfo(). --> strRemoteFileName : " + strRemoteFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("DownloadSessionInfo(). --> strLocalFileName : " + strLocalFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             try
@@ -846,9 +846,9 @@ namespace VelreVel
             }
             catch (Exception Ex)
             {
-                WriteLogFile("Excp(DownloadSessionInfo()). Ex -- " + Ex.Message.ToString(), 0, 1);
-                WriteLogFile("DownloadSessionInfo(). --> strRemoteFileName : " + strRemoteFileName, 0, 1);
-                WriteLogFile("DownloadSessionInfo(). --> strLocalFileName : " + strLocalFileName, 0, 1);
+                WriteLogFile("Excp(DownloadSessionInfo()). Ex -- " + Ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("DownloadSessionInfo(). --> strRemoteFileName : " + strRemoteFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("DownloadSessionInfo(). --> strLocalFileName : " + strLocalFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 return false;
             }
         }
@@ -856,8 +856,8 @@ namespace VelreVel
         {
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling CheckSessionInfo().", 0, 1);
-                WriteLogFile("CheckSessionInfo(). --> strServerFilename : " + strServerFilename, 0, 1);
+                WriteLogFile("Calling CheckSessionInfo().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("CheckSessionInfo(). --> strServerFilename : " + strServerFilename, gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             try
@@ -874,8 +874,8 @@ namespace VelreVel
             }
             catch (Exception Ex)
             {
-                WriteLogFile("Exch(CheckSessionInfo()). Ex -- " + Ex.Message.ToString(), 0, 1);
-                WriteLogFile("CheckSessionInfo(). --> strServerFilename : " + strServerFilename, 0, 1);
+                WriteLogFile("Exch(CheckSessionInfo()). Ex -- " + Ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("CheckSessionInfo(). --> strServerFilename : " + strServerFilename, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 return false;
             }
         }
@@ -885,8 +885,8 @@ namespace VelreVel
             bool bCreated=false;
             if (strNpLog=="True" || strNpLog=="Trans")
             {
-                WriteLogFile("Calling DoMakeDirectory().", 0, 1);
-                WriteLogFile("DoMakeDirectory(). --> sSubFolder : " + sSubFolder, 0, 1);
+                WriteLogFile("Calling DoMakeDirectory().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("DoMakeDirectory(). --> sSubFolder : " + sSubFolder, gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             try
@@ -897,8 +897,8 @@ namespace VelreVel
             catch (Exception Exc1)
             {
                 bCreated = false;
-                WriteLogFile("Unable to create the folder for server backup. Exc1 : " + Exc1.Message.ToString(), 0, 1);
-                WriteLogFile("DoMakeDirectory(). --> Sub Folder : " + sSubFolder, 0, 1);
+                WriteLogFile("Unable to create the folder for server backup. Exc1 : " + Exc1.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("DoMakeDirectory(). --> Sub Folder : " + sSubFolder, gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
             
 
@@ -909,8 +909,8 @@ namespace VelreVel
         {
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling GetTransDetails().", 0, 1);
-                WriteLogFile("GetTransDetails(). --> NoofFiles : " + NoofFiles.ToString(), 0, 1);
+                WriteLogFile("Calling GetTransDetails().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("GetTransDetails(). --> NoofFiles : " + NoofFiles.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             DataTable dt = new DataTable();
@@ -929,9 +929,9 @@ namespace VelreVel
                 {
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("GetTransDetails(). --> sSQL : " + sSQL.ToString(), 0, 1);
-                        WriteLogFile("GetTransDetails(). --> MDBPath : " + MDBPath.ToString(), 0, 1);
-                        WriteLogFile("GetTransDetails(). --> MDBName : " + MDBName.ToString(), 0, 1);
+                        WriteLogFile("GetTransDetails(). --> sSQL : " + sSQL.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("GetTransDetails(). --> MDBPath : " + MDBPath.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("GetTransDetails(). --> MDBName : " + MDBName.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                     dt = GetData_MDB(MDBPath, MDBName, sSQL, "Catalog_Temp");
                 }
@@ -939,12 +939,12 @@ namespace VelreVel
                 {
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("GetTransDetails(). --> sSQL : " + sSQL.ToString(), 0, 1);
-                        WriteLogFile("GetTransDetails(). --> SQLServerName : " + SQLServerName.ToString(), 0, 1);
-                        WriteLogFile("GetTransDetails(). --> SQLUserName : " + SQLUserName.ToString(), 0, 1);
-                        WriteLogFile("GetTransDetails(). --> SQLPassword : ********", 0, 1);
-                        WriteLogFile("GetTransDetails(). --> SQLDBName : " + SQLDBName.ToString(), 0, 1);
-                        WriteLogFile("GetTransDetails(). --> strTableName : " + strTableName.ToString(), 0, 1);
+                        WriteLogFile("GetTransDetails(). --> sSQL : " + sSQL.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("GetTransDetails(). --> SQLServerName : " + SQLServerName.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("GetTransDetails(). --> SQLUserName : " + SQLUserName.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("GetTransDetails(). --> SQLPassword : ********", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("GetTransDetails(). --> SQLDBName : " + SQLDBName.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("GetTransDetails(). --> strTableName : " + strTableName.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                     dt = GetData_SQL(sSQL, SQLServerName, SQLUserName, SQLPassword, "RBBACKUP", strTableName.Replace("[", "").Replace("]", ""));
                 }
@@ -953,8 +953,8 @@ namespace VelreVel
             }
             catch (Exception Exc1)
             {
-                WriteLogFile("Excp(GetTransDetails()). Ex -- " + Exc1.Message.ToString(), 0, 1);
-                WriteLogFile("GetTransDetails(). --> Query : " + sSQL.ToString(), 0, 1);
+                WriteLogFile("Excp(GetTransDetails()). Ex -- " + Exc1.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("GetTransDetails(). --> Query : " + sSQL.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 return dt;
             }
 
@@ -965,8 +965,8 @@ namespace VelreVel
         {
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling GetFTPDetails().", 0, 1);
-                WriteLogFile("GetFTPDetails(). --> DBType : " + DBType, 0, 1);
+                WriteLogFile("Calling GetFTPDetails().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("GetFTPDetails(). --> DBType : " + DBType, gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             DataTable dtFTP = new DataTable();
@@ -978,7 +978,7 @@ namespace VelreVel
 
                 if (strNpLog == "True" || strNpLog == "Trans")
                 {
-                    WriteLogFile("GetFTPDetails(). --> sSQL : " + sSQL, 0, 1);
+                    WriteLogFile("GetFTPDetails(). --> sSQL : " + sSQL, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 }
 
                 if (DBType == 0)
@@ -994,9 +994,9 @@ namespace VelreVel
             }
             catch (Exception Exc1)
             {
-                WriteLogFile("Excp(GetFTPDetails()). Ex -- " + Exc1.Message.ToString(), 0, 1);
-                WriteLogFile("GetFTPDetails(). --> DBType : " + DBType, 0, 1);
-                WriteLogFile("GetFTPDetails(). --> Query : " + sSQL, 0, 1);
+                WriteLogFile("Excp(GetFTPDetails()). Ex -- " + Exc1.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("GetFTPDetails(). --> DBType : " + DBType, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("GetFTPDetails(). --> Query : " + sSQL, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 return dtFTP;
             }
             
@@ -1006,7 +1006,7 @@ namespace VelreVel
         {
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling DecryptString().", 0, 1);
+                WriteLogFile("Calling DecryptString().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             string sEncrypted, sDecryptedHex, sInputHex, sKeyHex, sKey, sPlain;
@@ -1041,7 +1041,7 @@ namespace VelreVel
             {
                 if (sResult == null || sResult == "")
                 {
-                    WriteLogFile("Excp(DecryptString()). Ex : " + Ex.Message.ToString(), 0, 1);
+                    WriteLogFile("Excp(DecryptString()). Ex : " + Ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 }
             }
 
@@ -1057,8 +1057,8 @@ namespace VelreVel
         {
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling UpdatedTransferredRecords().", 0, 1);
-                WriteLogFile("UpdatedTransferredRecords(). --> sValue : " + sValue, 0, 1);
+                WriteLogFile("Calling UpdatedTransferredRecords().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("UpdatedTransferredRecords(). --> sValue : " + sValue, gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             string sQuery = "";
@@ -1073,14 +1073,14 @@ namespace VelreVel
                     {
                         if (strNpLog == "True" || strNpLog == "Trans")
                         {
-                            WriteLogFile("UpdatedTransferredRecords(). --> The records updaed successfully.", 0, 1);
+                            WriteLogFile("UpdatedTransferredRecords(). --> The records updaed successfully.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
                     }
                     else
                     {
                         if (strNpLog == "True" || strNpLog == "Trans")
                         {
-                            WriteLogFile("UpdatedTransferredRecords(). --> Updation failed.", 0, 1);
+                            WriteLogFile("UpdatedTransferredRecords(). --> Updation failed.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
                     }
                 }
@@ -1108,21 +1108,21 @@ namespace VelreVel
 
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("UpdatedTransferredRecords(). --> sQuery : " + sQuery, 0, 1);
+                        WriteLogFile("UpdatedTransferredRecords(). --> sQuery : " + sQuery, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                     
                     if (UpdateRecordstoSQLDB(sQuery, "RBBACKUP", SQLServerName, SQLUserName, SQLPassword)>0)
                     {
                         if (strNpLog == "True" || strNpLog == "Trans")
                         {
-                            WriteLogFile("UpdatedTransferredRecords(). --> The records updaed successfully.", 0, 1);
+                            WriteLogFile("UpdatedTransferredRecords(). --> The records updaed successfully.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
                     }
                     else
                     {
                         if (strNpLog == "True" || strNpLog == "Trans")
                         {
-                            WriteLogFile("UpdatedTransferredRecords(). --> Updation failed.", 0, 1);
+                            WriteLogFile("UpdatedTransferredRecords(). --> Updation failed.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
                     }
                 }
@@ -1131,8 +1131,8 @@ namespace VelreVel
             }
             catch (Exception Exc1)
             {
-                WriteLogFile("Excp(UpdatedTransferredRecords()). Ex -- " + Exc1.Message.ToString(), 0, 1);
-                WriteLogFile("UpdatedTransferredRecords(). --> Value : " + sValue, 0, 1);
+                WriteLogFile("Excp(UpdatedTransferredRecords()). Ex -- " + Exc1.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("UpdatedTransferredRecords(). --> Value : " + sValue, gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
         }
 
@@ -1140,7 +1140,7 @@ namespace VelreVel
         {
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling CleanCatalogTemp_MDB().", 0, 1);
+                WriteLogFile("Calling CleanCatalogTemp_MDB().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
             string query = "";
             try
@@ -1151,14 +1151,14 @@ namespace VelreVel
 
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("CleanCatalogTemp_MDB() --> sConnString : " + sConnString, 0, 1);
-                        WriteLogFile("CleanCatalogTemp_MDB() --> query : " + query, 0, 1);
+                        WriteLogFile("CleanCatalogTemp_MDB() --> sConnString : " + sConnString, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("CleanCatalogTemp_MDB() --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                     
                     conn.Open();
                     using (OleDbCommand Comm = new OleDbCommand(query, conn))
                     {
-                        WriteLogFile("CleanCatalogTemp_MDB() --> query : " + query, 2, 1);
+                        WriteLogFile("CleanCatalogTemp_MDB() --> query : " + query, gCATEGORY_VERBOSE, gLOGMODE_VERBOSE);
                         Comm.ExecuteNonQuery();
                         Comm.Dispose();
                     }
@@ -1169,7 +1169,7 @@ namespace VelreVel
                     }
                     catch (Exception Excx)
                     {
-                        WriteLogFile("Excp(CleanCatalogTemp_MDB(con.Close)). Exx -- " + Excx.Message.ToString(), 0, 1);
+                        WriteLogFile("Excp(CleanCatalogTemp_MDB(con.Close)). Exx -- " + Excx.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                    
                 }
@@ -1177,9 +1177,9 @@ namespace VelreVel
             }
             catch (Exception exc1)
             {
-                WriteLogFile("Excp(CleanCatalogTemp_MDB()). Ex -- " + exc1.Message.ToString(), 0, 1);
-                WriteLogFile("CleanCatalogTemp_MDB() --> sConnString : " + sConnString, 0, 1);
-                WriteLogFile("CleanCatalogTemp_MDB() --> query : " + query, 0, 1);
+                WriteLogFile("Excp(CleanCatalogTemp_MDB()). Ex -- " + exc1.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("CleanCatalogTemp_MDB() --> sConnString : " + sConnString, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("CleanCatalogTemp_MDB() --> query : " + query, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 return false;
             }
             
@@ -1216,12 +1216,12 @@ namespace VelreVel
             }
             catch (Exception Ex)
             {
-                WriteLogFile("Exch(IsProcessOpen()). Ex -- " + Ex.Message.ToString(), 0, 1);
+                WriteLogFile("Exch(IsProcessOpen()). Ex -- " + Ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             if (strNpLog=="True" || strNpLog=="Trans")
             {
-                WriteLogFile("IsProcessOpen(). Result : " + Running.ToString(), 0, 1);
+                WriteLogFile("IsProcessOpen(). Result : " + Running.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             return Running;
@@ -1251,7 +1251,7 @@ namespace VelreVel
             }
             catch (Exception Ex)
             {
-                WriteLogFile("Error in IsProcessOpen(): Process Name: " + name + " - Error: " + Ex.Message.ToString(), 0,1);
+                WriteLogFile("Error in IsProcessOpen(): Process Name: " + name + " - Error: " + Ex.Message.ToString(), gCATEGORY_OFF,gLOGMODE_VERBOSE);
             }
 
             pName = null;

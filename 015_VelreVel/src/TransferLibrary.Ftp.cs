@@ -17,7 +17,7 @@ namespace VelreVel
         private bool ConnectToServer(string strURL, int intPort, ref bool bOKToRun)
         {
             if (strNpLog == "True" || strNpLog == "Trans")
-                WriteLogFile("Calling ConnectToServer().", (int)enumLogLevel.Normal, 1);
+                WriteLogFile("Calling ConnectToServer().", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
             string sFinalLogin, sFinalPassword, sEncryptedName;
             string sEncryptedPass, sVal;
@@ -42,7 +42,7 @@ namespace VelreVel
                 gTokenString = "";
             }
             if (strNpLog == "True" || strNpLog == "Trans")
-                WriteLogFile("ConnectToServer(). --> gTokenString : " + (String.IsNullOrEmpty(gTokenString) ? "" : "********"), (int)enumLogLevel.Normal, 1);
+                WriteLogFile("ConnectToServer(). --> gTokenString : " + (String.IsNullOrEmpty(gTokenString) ? "" : "********"), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
             if (ftpClnt.Connected == true)
             {
@@ -58,27 +58,27 @@ namespace VelreVel
                 intConnectAttempt = intConnectAttempt + 1;
 
                 if (strNpLog == "True" || strNpLog == "Trans")
-                    WriteLogFile("ConnectToServer(). --> gbUseAccount : " + gbUseAccount.ToString(), (int)enumLogLevel.Normal, 1);
+                    WriteLogFile("ConnectToServer(). --> gbUseAccount : " + gbUseAccount.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                 if (strNpLog == "True" || strNpLog == "Trans")
-                    WriteLogFile("ConnectToServer(). --> mbLoginSendVersion : " + mbLoginSendVersion.ToString(), (int)enumLogLevel.Normal, 1);
+                    WriteLogFile("ConnectToServer(). --> mbLoginSendVersion : " + mbLoginSendVersion.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                 if (strNpLog == "True" || strNpLog == "Trans")
-                    WriteLogFile("ConnectToServer(). --> gbSecuredLogin : " + gbSecuredLogin.ToString(), (int)enumLogLevel.Normal, 1);
+                    WriteLogFile("ConnectToServer(). --> gbSecuredLogin : " + gbSecuredLogin.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                 if (strNpLog == "True" || strNpLog == "Trans")
-                    WriteLogFile("ConnectToServer(). --> sUsername : " + sUsername.ToString(), (int)enumLogLevel.Normal, 1);
+                    WriteLogFile("ConnectToServer(). --> sUsername : " + sUsername.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                 if (strNpLog == "True" || strNpLog == "Trans")
-                    WriteLogFile("ConnectToServer(). --> sPassword : ********", (int)enumLogLevel.Normal, 1);
+                    WriteLogFile("ConnectToServer(). --> sPassword : ********", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                 if (strNpLog == "True" || strNpLog == "Trans")
-                    WriteLogFile("ConnectToServer(). --> strURL : " + strURL.ToString(), (int)enumLogLevel.Normal, 1);
+                    WriteLogFile("ConnectToServer(). --> strURL : " + strURL.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                 if (strNpLog == "True" || strNpLog == "Trans")
-                    WriteLogFile("ConnectToServer(). --> intPort : " + intPort.ToString(), (int)enumLogLevel.Normal, 1);
+                    WriteLogFile("ConnectToServer(). --> intPort : " + intPort.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                 if (strNpLog == "True" || strNpLog == "Trans")
-                    WriteLogFile("ConnectToServer(). --> gbForcePassive : " + gbForcePassive.ToString(), (int)enumLogLevel.Normal, 1);
+                    WriteLogFile("ConnectToServer(). --> gbForcePassive : " + gbForcePassive.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                 if (strNpLog == "True" || strNpLog == "Trans")
-                    WriteLogFile("ConnectToServer(). --> sAccount : " + sAccount.ToString(), (int)enumLogLevel.Normal, 1);
+                    WriteLogFile("ConnectToServer(). --> sAccount : " + sAccount.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                 if (strNpLog == "True" || strNpLog == "Trans")
-                    WriteLogFile("ConnectToServer(). --> AltSerialNo : " + ST_AltSerialNo.ToString(), (int)enumLogLevel.Normal, 1);
+                    WriteLogFile("ConnectToServer(). --> AltSerialNo : " + ST_AltSerialNo.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                 if (strNpLog == "True" || strNpLog == "Trans")
-                    WriteLogFile("ConnectToServer(). --> HotSite Override : " + ST_OverrideHS.ToString(), (int)enumLogLevel.Normal, 1);
+                    WriteLogFile("ConnectToServer(). --> HotSite Override : " + ST_OverrideHS.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
                 try
                 {
@@ -101,7 +101,7 @@ namespace VelreVel
                             }
 
                             if (strNpLog == "True" || strNpLog == "Trans")
-                                WriteLogFile("ConnectToServer(). --> sFinalLogin : " + sFinalLogin.ToString(), (int)enumLogLevel.Normal, 1);
+                                WriteLogFile("ConnectToServer(). --> sFinalLogin : " + sFinalLogin.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
                             if (gbSecuredLogin == true)
                             {
@@ -118,14 +118,14 @@ namespace VelreVel
                             strEndChars = Convert.ToChar(255).ToString();
                             strEndChars = strEndChars + Convert.ToChar(255);
                             if (strNpLog == "True" || strNpLog == "Trans")
-                                WriteLogFile("ConnectToServer(). --> strEndChars : " + strEndChars.ToString(), (int)enumLogLevel.Normal, 1);
+                                WriteLogFile("ConnectToServer(). --> strEndChars : " + strEndChars.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
                             strURL = strURL.Trim();
 
                             respString = ftpClnt.RawConnect(strURL, intPort);
 
                             if (strNpLog == "True" || strNpLog == "Trans")
-                                WriteLogFile("ConnectToServer(). --> respString.Text : " + respString.Text.ToString(), (int)enumLogLevel.Normal, 1);
+                                WriteLogFile("ConnectToServer(). --> respString.Text : " + respString.Text.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
                             if (bUsePassive == true)
                             {
@@ -133,7 +133,7 @@ namespace VelreVel
                             }
 
                             if (strNpLog == "True" || strNpLog == "Trans")
-                                WriteLogFile("ConnectToServer(). --> respString.Code : " + respString.Code.ToString(), (int)enumLogLevel.Normal, 1);
+                                WriteLogFile("ConnectToServer(). --> respString.Code : " + respString.Code.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
                             if (respString.Code == 220)
                                 welcomMess = respString.Text;
@@ -167,7 +167,7 @@ namespace VelreVel
                             }
 
                             if (strNpLog == "True" || strNpLog == "Trans")
-                                WriteLogFile("ConnectToServer(). --> welcomMess : " + welcomMess, (int)enumLogLevel.Normal, 1);
+                                WriteLogFile("ConnectToServer(). --> welcomMess : " + welcomMess, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                             if (welcomMess != null)
                             {
                                 try
@@ -189,24 +189,24 @@ namespace VelreVel
                                     ST_WelcomeMessage = "";
                                 }
                                 if (strNpLog == "True" || strNpLog == "Trans")
-                                    WriteLogFile("ConnectToServer(). --> ST_WelcomeMessage : " + ST_WelcomeMessage.ToString(), (int)enumLogLevel.Normal, 1);
+                                    WriteLogFile("ConnectToServer(). --> ST_WelcomeMessage : " + ST_WelcomeMessage.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
                                 if (strNpLog == "True" || strNpLog == "Trans")
-                                    WriteLogFile("ConnectToServer(). --> After welcomMessage", (int)enumLogLevel.Normal, 1);
+                                    WriteLogFile("ConnectToServer(). --> After welcomMessage", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                                 int itPosKey = welcomMess.LastIndexOf(strEndChars);
                                 if (strNpLog == "True" || strNpLog == "Trans")
-                                    WriteLogFile("ConnectToServer(). --> itPosKey : " + itPosKey.ToString(), (int)enumLogLevel.Normal, 1);
+                                    WriteLogFile("ConnectToServer(). --> itPosKey : " + itPosKey.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                                 if (itPosKey >= 0)
                                 {
                                     sVal = welcomMess.Substring(itPosKey + 2, welcomMess.Length - itPosKey - 3);
                                     if (strNpLog == "True" || strNpLog == "Trans")
-                                        WriteLogFile("ConnectToServer(). --> strVal : " + sVal.ToString(), (int)enumLogLevel.Normal, 1);
+                                        WriteLogFile("ConnectToServer(). --> strVal : " + sVal.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                                     iEncryption = System.Convert.ToInt64(sVal);
                                     if (strNpLog == "True" || strNpLog == "Trans")
-                                        WriteLogFile("ConnectToServer(). --> encrypKey : " + iEncryption.ToString(), (int)enumLogLevel.Normal, 1);
+                                        WriteLogFile("ConnectToServer(). --> encrypKey : " + iEncryption.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                                     lngOrgKeyVal = iEncryption / 13;
                                     if (strNpLog == "True" || strNpLog == "Trans")
-                                        WriteLogFile("ConnectToServer(). --> orgEncrypKey : " + lngOrgKeyVal.ToString(), (int)enumLogLevel.Normal, 1);
+                                        WriteLogFile("ConnectToServer(). --> orgEncrypKey : " + lngOrgKeyVal.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
                                     sEncryptedName = LibObj.stringEncrypt(sFinalLogin, System.Convert.ToString(lngOrgKeyVal));
                                     if (bWKey == true)
@@ -222,12 +222,12 @@ namespace VelreVel
                                     }
 
                                     if (strNpLog == "True" || strNpLog == "Trans")
-                                        WriteLogFile("ConnectToServer(). --> sEncryptedName : " + sEncryptedName.ToString(), (int)enumLogLevel.Normal, 1);
+                                        WriteLogFile("ConnectToServer(). --> sEncryptedName : " + sEncryptedName.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                                     sEncryptedPass = LibObj.stringEncrypt(sFinalPassword, System.Convert.ToString(lngOrgKeyVal));
                                     if (strNpLog == "True" || strNpLog == "Trans")
-                                        WriteLogFile("ConnectToServer(). --> sEncryptedPass : ********", (int)enumLogLevel.Normal, 1);
+                                        WriteLogFile("ConnectToServer(). --> sEncryptedPass : ********", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                                     if (strNpLog == "True" || strNpLog == "Trans")
-                                        WriteLogFile("ConnectToServer(). --> itPosKey : 1", (int)enumLogLevel.Normal, 1);
+                                        WriteLogFile("ConnectToServer(). --> itPosKey : 1", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
                                     Login(strURL, intPort, sEncryptedName, sEncryptedPass, sAccount, ref bOKToRun);
                                 }
@@ -254,19 +254,19 @@ namespace VelreVel
                                         }
 
                                         if (strNpLog == "True" || strNpLog == "Trans")
-                                            WriteLogFile("ConnectToServer(). --> sFinalLogin : " + sFinalLogin.ToString(), (int)enumLogLevel.Normal, 1);
+                                            WriteLogFile("ConnectToServer(). --> sFinalLogin : " + sFinalLogin.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                                         sFinalPassword = LibObj.stringEncrypt(sFinalPassword, System.Convert.ToString(lngOrgKeyVal));
                                         if (strNpLog == "True" || strNpLog == "Trans")
-                                            WriteLogFile("ConnectToServer(). --> sFinalPassword : ********", (int)enumLogLevel.Normal, 1);
+                                            WriteLogFile("ConnectToServer(). --> sFinalPassword : ********", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                                         if (strNpLog == "True" || strNpLog == "Trans")
-                                            WriteLogFile("ConnectToServer(). --> itPosKey : 2", (int)enumLogLevel.Normal, 1);
+                                            WriteLogFile("ConnectToServer(). --> itPosKey : 2", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
                                         Login(strURL, intPort, sFinalLogin, sFinalPassword, sAccount, ref bOKToRun);
                                     }
                                     else if (itPosKey < 0)
                                     {
                                         if (strNpLog == "True" || strNpLog == "Trans")
-                                            WriteLogFile("ConnectToServer(). --> itPosKey : 3", (int)enumLogLevel.Normal, 1);
+                                            WriteLogFile("ConnectToServer(). --> itPosKey : 3", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
                                         Login(strURL, intPort, sFinalLogin, sFinalPassword, sAccount, ref bOKToRun);
                                     }
@@ -278,7 +278,7 @@ namespace VelreVel
                             else
                             {
                                 if (strNpLog == "True" || strNpLog == "Trans")
-                                    WriteLogFile("ConnectToServer(). --> itPosKey : 4", (int)enumLogLevel.Normal, 1);
+                                    WriteLogFile("ConnectToServer(). --> itPosKey : 4", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
                                 Login(strURL, intPort, sFinalLogin, sFinalPassword, sAccount, ref bOKToRun);
                             }
@@ -298,7 +298,7 @@ namespace VelreVel
                             }
 
                             if (strNpLog == "True" || strNpLog == "Trans")
-                                WriteLogFile("ConnectToServer(). --> itPosKey : 5", (int)enumLogLevel.Normal, 1);
+                                WriteLogFile("ConnectToServer(). --> itPosKey : 5", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                             Login(strURL, intPort, sFinalLogin, sFinalPassword);
                         }
                     }
@@ -318,7 +318,7 @@ namespace VelreVel
                         ftpClnt.Close();
 
                         if (strNpLog == "True" || strNpLog == "Trans")
-                            WriteLogFile("ConnectToServer(). --> itPosKey : 6", (int)enumLogLevel.Normal, 1);
+                            WriteLogFile("ConnectToServer(). --> itPosKey : 6", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                         Login(strURL, intPort, sFinalLogin, sFinalPassword);
                     }
 
@@ -339,7 +339,7 @@ namespace VelreVel
                         if (intConnectAttempt < 1 || intConnectAttempt > 60)
                         {
                             intConnectAttempt = 0;
-                            WriteLogFile("ConnectToServer() : " + conE.Message.ToString(), (int)enumLogLevel.Normal, 1);
+                            WriteLogFile("ConnectToServer() : " + conE.Message.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                             intConnectAttempt = intConnectAttempt + 1;
                         }
                     }
@@ -364,7 +364,7 @@ namespace VelreVel
 
         private string GetFTPReply(string strCommand)
         {
-            WriteLogFile("GetFTPReply(). --> strCommand : " + strCommand, (int)enumLogLevel.Normal, 1);
+            WriteLogFile("GetFTPReply(). --> strCommand : " + strCommand, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
             string strRet = null;
             try
@@ -388,7 +388,7 @@ namespace VelreVel
             bOKToRun = false;
 
             if (strNpLog == "True" || strNpLog == "Trans")
-                WriteLogFile("Calling Login().", (int)enumLogLevel.Normal, 1);
+                WriteLogFile("Calling Login().", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
             try
             {
                 ftpClnt.Server = strURL;
@@ -417,7 +417,7 @@ namespace VelreVel
                 //Verify response code
                 if (strFtpCode != "220")
                 {
-                    WriteLogFile("Excp(Login())(220). Err. Server did not respond Properly, Response : " + strFTPReply, (int)enumLogLevel.Normal, 1);
+                    WriteLogFile("Excp(Login())(220). Err. Server did not respond Properly, Response : " + strFTPReply, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                     return false;
                 }
 
@@ -430,7 +430,7 @@ namespace VelreVel
                 //Verify response code
                 if (strFtpCode != "331")
                 {
-                    WriteLogFile("Excp(Login())(331). Err. Server did not respond Properly, Response : " + strFTPReply, (int)enumLogLevel.Normal, 1);
+                    WriteLogFile("Excp(Login())(331). Err. Server did not respond Properly, Response : " + strFTPReply, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                     return false;
                 }
 
@@ -441,7 +441,7 @@ namespace VelreVel
                 //332 Need account for login.
                     if (strFtpCode != "332")
                     {
-                        WriteLogFile("Excp(Login())(332). Err. Server did not respond Properly, Response : " + strFTPReply, (int)enumLogLevel.Normal, 1);
+                        WriteLogFile("Excp(Login())(332). Err. Server did not respond Properly, Response : " + strFTPReply, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                         return false;
                     }
 
@@ -504,17 +504,17 @@ namespace VelreVel
             {
                 if (bRet == false)
                 {
-                    WriteLogFile("Excp(Login()). Ex -- " + e.Message.ToString(), (int)enumLogLevel.Normal, 1);
-                    WriteLogFile("Excp(Login()). URL -- " + strURL.ToString(), (int)enumLogLevel.Normal, 1);
-                    WriteLogFile("Excp(Login()). Port -- " + intPort.ToString(), (int)enumLogLevel.Normal, 1);
-                    WriteLogFile("Excp(Login()). Username -- " + sUser.ToString(), (int)enumLogLevel.Normal, 1);
-                    WriteLogFile("Excp(Login()). password -- ********", (int)enumLogLevel.Normal, 1);
-                    WriteLogFile("Excp(Login()). Account -- " + sAcct.ToString(), (int)enumLogLevel.Normal, 1);
+                    WriteLogFile("Excp(Login()). Ex -- " + e.Message.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
+                    WriteLogFile("Excp(Login()). URL -- " + strURL.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
+                    WriteLogFile("Excp(Login()). Port -- " + intPort.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
+                    WriteLogFile("Excp(Login()). Username -- " + sUser.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
+                    WriteLogFile("Excp(Login()). password -- ********", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
+                    WriteLogFile("Excp(Login()). Account -- " + sAcct.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                 }
             }
 
 
-            WriteLogFile("Login(). --> bConnected : " + bRet.ToString(), (int)enumLogLevel.Normal, 1);
+            WriteLogFile("Login(). --> bConnected : " + bRet.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
             if (bRet)
             {
@@ -559,7 +559,7 @@ namespace VelreVel
                 //Verify response code
                 if (strFtpCode != "220")
                 {
-                    WriteLogFile("Exp(Login1())(220). Server did not respond Properly, Response: " + strFTPReply, (int)enumLogLevel.Normal, 1);
+                    WriteLogFile("Exp(Login1())(220). Server did not respond Properly, Response: " + strFTPReply, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                     return false;
                 }
 
@@ -569,7 +569,7 @@ namespace VelreVel
 
                 if (strFtpCode != "331")
                 {
-                    WriteLogFile("Excp(Login1())(331). Server did not respond Properly, Response: " + strFTPReply, (int)enumLogLevel.Normal, 1);
+                    WriteLogFile("Excp(Login1())(331). Server did not respond Properly, Response: " + strFTPReply, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                     return false;
                 }
 
@@ -580,12 +580,12 @@ namespace VelreVel
                 //230 User logged in.
                 if (strFtpCode != "230")
                 {
-                    WriteLogFile("Exp(Login1())(230). Server did not respond Properly, Response: " + strFTPReply, (int)enumLogLevel.Normal, 1);
+                    WriteLogFile("Exp(Login1())(230). Server did not respond Properly, Response: " + strFTPReply, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                     return false;
                 }
 
                 bRet = true;
-                WriteLogFile("Login1. Connected successfully!(" + ")", (int)enumLogLevel.Start, 1);
+                WriteLogFile("Login1. Connected successfully!(" + ")", (int)enumLogLevel.Start, gLOGMODE_VERBOSE);
 
                 bRestartSupported = DoCheckRestart();
 
@@ -597,11 +597,11 @@ namespace VelreVel
             {
                 if (bRet == false)
                 {
-                    WriteLogFile("Excp(Login1()). Ex -- " + e.Message.ToString(), (int)enumLogLevel.Normal, 1);
-                    WriteLogFile("Excp(Login1()). URL -- " + strURL.ToString(), (int)enumLogLevel.Normal, 1);
-                    WriteLogFile("Excp(Login1()). Port -- " + intPort.ToString(), (int)enumLogLevel.Normal, 1);
-                    WriteLogFile("Excp(Login1()). Username -- " + sUser.ToString(), (int)enumLogLevel.Normal, 1);
-                    WriteLogFile("Excp(Login1()). password -- ********", (int)enumLogLevel.Normal, 1);
+                    WriteLogFile("Excp(Login1()). Ex -- " + e.Message.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
+                    WriteLogFile("Excp(Login1()). URL -- " + strURL.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
+                    WriteLogFile("Excp(Login1()). Port -- " + intPort.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
+                    WriteLogFile("Excp(Login1()). Username -- " + sUser.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
+                    WriteLogFile("Excp(Login1()). password -- ********", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                 }
             }
 
@@ -620,7 +620,7 @@ namespace VelreVel
             try
             {
                 if (strNpLog == "True" || strNpLog == "Trans")
-                    WriteLogFile("Calling getFtpCode().", (int)enumLogLevel.Normal, 1);
+                    WriteLogFile("Calling getFtpCode().", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
                 if (sReply != null)
                 {
@@ -637,7 +637,7 @@ namespace VelreVel
             }
             catch (Exception ex)
             {
-                WriteLogFile("Excp(getFtpCode()). Reply: " + sReply + ", Ex : " + ex.Message, (int)enumLogLevel.Normal, 1);
+                WriteLogFile("Excp(getFtpCode()). Reply: " + sReply + ", Ex : " + ex.Message, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                 sFtpCode = null;
             }
 
@@ -647,7 +647,7 @@ namespace VelreVel
         private Listing DoFTPListing(string sListSpec)
         {
             if (strNpLog == "True" || strNpLog == "Trans")
-                WriteLogFile("Calling DoFTPListing().", (int)enumLogLevel.Normal, 1);
+                WriteLogFile("Calling DoFTPListing().", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
             Listing fileListing = null;
             try
             {
@@ -656,8 +656,8 @@ namespace VelreVel
             catch (Exception ex)
             {
                 fileListing = null;
-                WriteLogFile("Excp(DoFTPListing()). Ex -- " + ex.Message.ToString(), (int)enumLogLevel.Normal, 1);
-                WriteLogFile("Excp(DoFTPListing()). ListSpec : " + sListSpec.ToString(), (int)enumLogLevel.Normal, 1);
+                WriteLogFile("Excp(DoFTPListing()). Ex -- " + ex.Message.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
+                WriteLogFile("Excp(DoFTPListing()). ListSpec : " + sListSpec.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
             }
             return fileListing;
         }
@@ -665,21 +665,21 @@ namespace VelreVel
         public bool Logout()
         {
             if (strNpLog == "True" || strNpLog == "Trans")
-                WriteLogFile("Calling Logout().", (int)enumLogLevel.Normal, 1);
+                WriteLogFile("Calling Logout().", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
             try
             {
                 if (ftpClnt.Connected == true)
                 {
-                    WriteLogFile("Calling Logout() Begin", (int)enumLogLevel.Start, 1);
+                    WriteLogFile("Calling Logout() Begin", (int)enumLogLevel.Start, gLOGMODE_VERBOSE);
                     ftpClnt.Close();
-                    WriteLogFile("Calling Logout() End", (int)enumLogLevel.Start, 1);
+                    WriteLogFile("Calling Logout() End", (int)enumLogLevel.Start, gLOGMODE_VERBOSE);
                 }
                 return true;
             }
             catch (Exception ex)
             {
-                WriteLogFile("Excp(Logout()). Ex -- " + ex.Message.ToString(), (int)enumLogLevel.Normal, 1);
+                WriteLogFile("Excp(Logout()). Ex -- " + ex.Message.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                 return false;
             }
         }
@@ -687,26 +687,26 @@ namespace VelreVel
         private string DxStringEncrypt(string strInput, string strKey)
         {
             if (strNpLog == "True" || strNpLog == "Trans")
-                WriteLogFile("Calling DxStringEncrypt().", (int)enumLogLevel.Normal, 1);
+                WriteLogFile("Calling DxStringEncrypt().", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
             string strRet = null;
 
             try
             {
                 if (strNpLog == "True" || strNpLog == "Trans")
-                    WriteLogFile("DxStringEncrypt(). --> strInput : " + strInput, (int)enumLogLevel.Normal, 1);
+                    WriteLogFile("DxStringEncrypt(). --> strInput : " + strInput, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                 if (strNpLog == "True" || strNpLog == "Trans")
-                    WriteLogFile("DxStringEncrypt(). --> strKey : " + strKey, (int)enumLogLevel.Normal, 1);
+                    WriteLogFile("DxStringEncrypt(). --> strKey : " + strKey, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                 strRet = DxxDecrypt(strInput, strKey);
                 if (strNpLog == "True" || strNpLog == "Trans")
-                    WriteLogFile("DxStringEncrypt(). --> strRet : " + strRet, (int)enumLogLevel.Normal, 1);
+                    WriteLogFile("DxStringEncrypt(). --> strRet : " + strRet, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
             }
             catch (Exception ex)
             {
                 strRet = "";
-                WriteLogFile("Excp(DxStringEncrypt()). Ex -- " + ex.Message.ToString(), (int)enumLogLevel.Normal, 1);
-                WriteLogFile("DxStringEncrypt(). --> strInput : " + strInput, (int)enumLogLevel.Normal, 1);
-                WriteLogFile("DxStringEncrypt(). --> strKey : " + strKey, (int)enumLogLevel.Normal, 1);
+                WriteLogFile("Excp(DxStringEncrypt()). Ex -- " + ex.Message.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
+                WriteLogFile("DxStringEncrypt(). --> strInput : " + strInput, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
+                WriteLogFile("DxStringEncrypt(). --> strKey : " + strKey, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
             }
 
             return strRet;
@@ -718,9 +718,9 @@ namespace VelreVel
                 strLog = ST_LOGFolder + "\\Transfer.log";
 
             if (strNpLog == "True" || strNpLog == "Trans")
-                WriteLogFile("Calling DoMkdir().", (int)enumLogLevel.Normal, 1);
+                WriteLogFile("Calling DoMkdir().", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
             if (strNpLog == "True" || strNpLog == "Trans")
-                WriteLogFile("DoMkdir(). --> dirname : " + dirname, (int)enumLogLevel.Normal, 1);
+                WriteLogFile("DoMkdir(). --> dirname : " + dirname, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
             try
             {
@@ -734,9 +734,9 @@ namespace VelreVel
         private bool VerifyServerOld(string sFileName)
         {
             if (strNpLog == "True" || strNpLog == "Trans")
-                WriteLogFile("Calling VerifyServer().", (int)enumLogLevel.Normal, 1);
+                WriteLogFile("Calling VerifyServer().", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
             if (strNpLog == "True" || strNpLog == "Trans")
-                WriteLogFile("VerifyServer(). --> sFileName : " + sFileName, (int)enumLogLevel.Normal, 1);
+                WriteLogFile("VerifyServer(). --> sFileName : " + sFileName, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
             try
             {
@@ -745,8 +745,8 @@ namespace VelreVel
             catch (Exception ex)
             {
                 string strEx = ex.Message;
-                WriteLogFile("Excp(VerifyServer()). -- " + "Ex : " + strEx, (int)enumLogLevel.Normal, 1);
-                WriteLogFile("VerifyServer(). --> sFileName : " + sFileName, (int)enumLogLevel.Normal, 1);
+                WriteLogFile("Excp(VerifyServer()). -- " + "Ex : " + strEx, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
+                WriteLogFile("VerifyServer(). --> sFileName : " + sFileName, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                 return true;
             }
         }
@@ -755,9 +755,9 @@ namespace VelreVel
         {
             long lRetSize = 0;
             if (strNpLog == "True" || strNpLog == "Trans")
-                WriteLogFile("Calling VerifyServer().", (int)enumLogLevel.Normal, 1);
+                WriteLogFile("Calling VerifyServer().", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
             if (strNpLog == "True" || strNpLog == "Trans")
-                WriteLogFile("VerifyServer(). --> sFileName : " + sFileName, (int)enumLogLevel.Normal, 1);
+                WriteLogFile("VerifyServer(). --> sFileName : " + sFileName, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
             try
             {
@@ -778,8 +778,8 @@ namespace VelreVel
             {
                 lRetSize = PrepSize;
                 string strEx = ex.Message;
-                WriteLogFile("Excp(VerifyServer()). -- " + "Ex : " + strEx, (int)enumLogLevel.Normal, 1);
-                WriteLogFile("VerifyServer(). --> sFileName : " + sFileName, (int)enumLogLevel.Normal, 1);
+                WriteLogFile("Excp(VerifyServer()). -- " + "Ex : " + strEx, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
+                WriteLogFile("VerifyServer(). --> sFileName : " + sFileName, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                 return lRetSize;
             }
         }
@@ -808,7 +808,7 @@ namespace VelreVel
         public void AbortTransfer()
         {
             if (strNpLog == "True" || strNpLog == "Trans")
-                WriteLogFile("Calling AbortTransfer().", (int)enumLogLevel.Normal, 1);
+                WriteLogFile("Calling AbortTransfer().", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
             try
             {
@@ -817,7 +817,7 @@ namespace VelreVel
             catch (Exception ex)
             {
                 string strExc = ex.Message;
-                WriteLogFile("Excp(AbortTransfer()). Ex : " + sFTPError, (int)enumLogLevel.Normal, 1);
+                WriteLogFile("Excp(AbortTransfer()). Ex : " + sFTPError, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
             }
         }
 
@@ -1004,7 +1004,7 @@ namespace VelreVel
             }
             catch (Exception ex)
             {
-                WriteLogFile("Error in converting bytes to appropriate unit, Error: " + ex.Message, (int)enumLogLevel.Normal, 1);
+                WriteLogFile("Error in converting bytes to appropriate unit, Error: " + ex.Message, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
             }
 
             return retSize;
@@ -1060,11 +1060,11 @@ namespace VelreVel
         private bool Send_SessionInfoFile(string strSourceFile, string strFileName)
         {
             if (strNpLog == "True" || strNpLog == "Trans")
-                WriteLogFile("Calling Send_SessionInfoFile().", (int)enumLogLevel.Normal, 1);
+                WriteLogFile("Calling Send_SessionInfoFile().", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
             if (strNpLog == "True" || strNpLog == "Trans")
-                WriteLogFile("Send_SessionInfoFile(). --> strSourceFile : " + strSourceFile, (int)enumLogLevel.Normal, 1);
+                WriteLogFile("Send_SessionInfoFile(). --> strSourceFile : " + strSourceFile, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
             if (strNpLog == "True" || strNpLog == "Trans")
-                WriteLogFile("Send_SessionInfoFile(). --> strFileName : " + strFileName, (int)enumLogLevel.Normal, 1);
+                WriteLogFile("Send_SessionInfoFile(). --> strFileName : " + strFileName, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
             bool ret = false;
             try
@@ -1078,7 +1078,7 @@ namespace VelreVel
                 else
                 {
                     if (strNpLog == "True" || strNpLog == "Trans")
-                        WriteLogFile("Ftp connection failed.", (int)enumLogLevel.Normal, 1);
+                        WriteLogFile("Ftp connection failed.", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                     ret = false;
                 }
                 return ret;
@@ -1097,7 +1097,7 @@ namespace VelreVel
 
                     if (ftpClnt.Connected == true)
                     {
-                        WriteLogFile("Send_SessionInfoFile(). --> ftpClnt.Connected = True", (int)enumLogLevel.Normal, 1);
+                        WriteLogFile("Send_SessionInfoFile(). --> ftpClnt.Connected = True", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
                         try
                         {
@@ -1106,18 +1106,18 @@ namespace VelreVel
                         }
                         catch (Exception exxx)
                         {
-                            WriteLogFile("Excp(Send_SessionInfoFile()). Ex -- " + exxx.Message.ToString(), (int)enumLogLevel.Normal, 1);
-                            WriteLogFile("Send_SessionInfoFile(). File : " + strSourceFile.ToString(), (int)enumLogLevel.Normal, 1);
+                            WriteLogFile("Excp(Send_SessionInfoFile()). Ex -- " + exxx.Message.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
+                            WriteLogFile("Send_SessionInfoFile(). File : " + strSourceFile.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                             return false;
                         }
                     }
                     else
                     {
-                        WriteLogFile("Send_SessionInfoFile(). --> Ftp is disconnected.", (int)enumLogLevel.Normal, 1);
-                        WriteLogFile("Send_SessionInfoFile(). --> Trying to reconnect ftp.", (int)enumLogLevel.Normal, 1);
+                        WriteLogFile("Send_SessionInfoFile(). --> Ftp is disconnected.", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
+                        WriteLogFile("Send_SessionInfoFile(). --> Trying to reconnect ftp.", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                         if (ConnectHSFTP() == true)
                         {
-                            WriteLogFile("Send_SessionInfoFile(). --> Ftp is re-connected.", (int)enumLogLevel.Normal, 1);
+                            WriteLogFile("Send_SessionInfoFile(). --> Ftp is re-connected.", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                             try
                             {
                                 ftpClnt.Put(strSourceFile, strFileName);
@@ -1125,15 +1125,15 @@ namespace VelreVel
                             }
                             catch (Exception exxx)
                             {
-                                WriteLogFile("Excp(Send_SessionInfoFile()). Ex -- " + exxx.Message.ToString(), (int)enumLogLevel.Normal, 1);
-                                WriteLogFile("Send_SessionInfoFile(). File : " + strSourceFile.ToString(), (int)enumLogLevel.Normal, 1);
+                                WriteLogFile("Excp(Send_SessionInfoFile()). Ex -- " + exxx.Message.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
+                                WriteLogFile("Send_SessionInfoFile(). File : " + strSourceFile.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                                 return false;
                             }
                         }
                         else
                         {
-                            WriteLogFile("Send_SessionInfoFile(). --> Re-try failed.", (int)enumLogLevel.Normal, 1);
-                            WriteLogFile("Send_SessionInfoFile(). File : " + strSourceFile.ToString(), (int)enumLogLevel.Normal, 1);
+                            WriteLogFile("Send_SessionInfoFile(). --> Re-try failed.", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
+                            WriteLogFile("Send_SessionInfoFile(). File : " + strSourceFile.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                             return false;
                         }
                     }
@@ -1142,13 +1142,13 @@ namespace VelreVel
                 {
                     if (ex.Message.ToString().Replace(".", "").Trim() != "Operation in progress")
                     {
-                        WriteLogFile("Excp(Send_SessionInfoFile()). Ex -- " + ex.Message.ToString(), (int)enumLogLevel.Normal, 1);
+                        WriteLogFile("Excp(Send_SessionInfoFile()). Ex -- " + ex.Message.ToString(), (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
                         if (strNpLog == "True" || strNpLog == "Trans")
-                            WriteLogFile("Send_SessionInfoFile(). --> strSourceFile : " + strSourceFile, (int)enumLogLevel.Normal, 1);
+                            WriteLogFile("Send_SessionInfoFile(). --> strSourceFile : " + strSourceFile, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
                         if (strNpLog == "True" || strNpLog == "Trans")
-                            WriteLogFile("Send_SessionInfoFile(). --> strFileName : " + strFileName, (int)enumLogLevel.Normal, 1);
+                            WriteLogFile("Send_SessionInfoFile(). --> strFileName : " + strFileName, (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
                     }
                 }
                 return false;

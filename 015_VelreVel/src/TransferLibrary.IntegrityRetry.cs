@@ -63,17 +63,17 @@ namespace VelreVel
                     // reads "3 out of 3".
                     if (mlngFileRetryCNT > mlngFTPFileRetry)
                     {
-                        WriteLogFile("Retry Transfer: " + mlngFTPFileRetry.ToString() + " out of " + mlngFTPFileRetry.ToString() + "  for File = " + sOrgFilename.ToString(), 3, 1);
+                        WriteLogFile("Retry Transfer: " + mlngFTPFileRetry.ToString() + " out of " + mlngFTPFileRetry.ToString() + "  for File = " + sOrgFilename.ToString(), gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
                     }
                     else
                     {
-                        WriteLogFile("Retry Transfer: " + mlngFileRetryCNT.ToString() + " out of " + mlngFTPFileRetry.ToString() + "  for File = " + sOrgFilename.ToString(), 3, 1);
+                        WriteLogFile("Retry Transfer: " + mlngFileRetryCNT.ToString() + " out of " + mlngFTPFileRetry.ToString() + "  for File = " + sOrgFilename.ToString(), gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
                     }
                 }
 
                 if (strNpLog == "True" || strNpLog == "Trans")
                 {
-                    WriteLogFile("Calling RetryIntegrityFailedFiles().", (int)enumLogType.Normal, 1);
+                    WriteLogFile("Calling RetryIntegrityFailedFiles().", (int)enumLogType.Normal, gLOGMODE_VERBOSE);
                 }
 
                 if (ftpClnt.Connected)
@@ -92,18 +92,18 @@ namespace VelreVel
 
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("Ftp connected.", (int)enumLogType.Normal, 1);
-                        WriteLogFile("RetryIntegrityFailedFiles(). --> Restart Supported : " + DoCheckRestart().ToString(), (int)enumLogType.Normal, 1);
+                        WriteLogFile("Ftp connected.", (int)enumLogType.Normal, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryIntegrityFailedFiles(). --> Restart Supported : " + DoCheckRestart().ToString(), (int)enumLogType.Normal, gLOGMODE_VERBOSE);
                     }
 
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("RetryIntegrityFailedFiles step 1.", (int)enumLogType.Normal, 1);
+                        WriteLogFile("RetryIntegrityFailedFiles step 1.", (int)enumLogType.Normal, gLOGMODE_VERBOSE);
 
-                        WriteLogFile("RetryIntegrityFailedFiles(). --> sFile : " + sFile, (int)enumLogType.Normal, 1);
-                        WriteLogFile("RetryIntegrityFailedFiles(). --> sSubFolder : " + sSubFolder, (int)enumLogType.Normal, 1);
-                        WriteLogFile("RetryIntegrityFailedFiles(). --> sDestFileName : " + sDestFileName, (int)enumLogType.Normal, 1);
-                        WriteLogFile("RetryIntegrityFailedFiles(). --> bUsePassive : " + bUsePassive.ToString(), (int)enumLogType.Normal, 1);
+                        WriteLogFile("RetryIntegrityFailedFiles(). --> sFile : " + sFile, (int)enumLogType.Normal, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryIntegrityFailedFiles(). --> sSubFolder : " + sSubFolder, (int)enumLogType.Normal, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryIntegrityFailedFiles(). --> sDestFileName : " + sDestFileName, (int)enumLogType.Normal, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryIntegrityFailedFiles(). --> bUsePassive : " + bUsePassive.ToString(), (int)enumLogType.Normal, gLOGMODE_VERBOSE);
                     }
 
                     ftpClnt.Restart = true;
@@ -160,14 +160,14 @@ namespace VelreVel
 
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("RetryIntegrityFailedFiles step 2.", (int)enumLogType.Normal, 1);
+                        WriteLogFile("RetryIntegrityFailedFiles step 2.", (int)enumLogType.Normal, gLOGMODE_VERBOSE);
                     }
                 }
                 else
                 {
-                    WriteLogFile("RetryIntegrityFailedFiles(). --> Ftp is disconnected.", (int)enumLogType.Critical, 1);
+                    WriteLogFile("RetryIntegrityFailedFiles(). --> Ftp is disconnected.", (int)enumLogType.Critical, gLOGMODE_VERBOSE);
 
-                    WriteLogFile("RetryIntegrityFailedFiles(). --> Trying to reconnect ftp.", (int)enumLogType.Critical, 1);
+                    WriteLogFile("RetryIntegrityFailedFiles(). --> Trying to reconnect ftp.", (int)enumLogType.Critical, gLOGMODE_VERBOSE);
 
                     // This branch repeats the connected branch, but only after ConnectHSFTP
                     // succeeds.
@@ -185,10 +185,10 @@ namespace VelreVel
 
                         if (strNpLog == "True" || strNpLog == "Trans")
                         {
-                            WriteLogFile("RetryIntegrityFailedFiles(). --> Ftp is re-connected.", (int)enumLogType.Normal, 1);
+                            WriteLogFile("RetryIntegrityFailedFiles(). --> Ftp is re-connected.", (int)enumLogType.Normal, gLOGMODE_VERBOSE);
                             // This branch logs the stored bRestartSupported field rather than
                             // calling DoCheckRestart.
-                            WriteLogFile("RetryIntegrityFailedFiles(). --> Restart Supported : " + bRestartSupported.ToString(), (int)enumLogType.Normal, 1);
+                            WriteLogFile("RetryIntegrityFailedFiles(). --> Restart Supported : " + bRestartSupported.ToString(), (int)enumLogType.Normal, gLOGMODE_VERBOSE);
                         }
 
                         ftpClnt.Restart = true;
@@ -234,8 +234,8 @@ namespace VelreVel
                     else
                     {
                         // When the reconnect fails, the call only logs and returns true.
-                        WriteLogFile("RetryIntegrityFailedFiles(). --> Re-try failed.", (int)enumLogType.Normal, 1);
-                        WriteLogFile("RetryIntegrityFailedFiles(). File : " + sFile.ToString(), (int)enumLogType.Normal, 1);
+                        WriteLogFile("RetryIntegrityFailedFiles(). --> Re-try failed.", (int)enumLogType.Normal, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryIntegrityFailedFiles(). File : " + sFile.ToString(), (int)enumLogType.Normal, gLOGMODE_VERBOSE);
                     }
                 }
             }
@@ -290,11 +290,11 @@ namespace VelreVel
                         {
                             if (mlngFileRetryCNT > mlngFTPFileRetry)
                             {
-                                WriteLogFile("Retry Transfer: " + mlngFTPFileRetry.ToString() + " out of " + mlngFTPFileRetry.ToString() + "  for File = " + sOrgFilename.ToString(), 3, 0);
+                                WriteLogFile("Retry Transfer: " + mlngFTPFileRetry.ToString() + " out of " + mlngFTPFileRetry.ToString() + "  for File = " + sOrgFilename.ToString(), gCATEGORY_DEBUG, gLOGMODE_DEFAULT);
                             }
                             else
                             {
-                                WriteLogFile("Retry Transfer: " + mlngFileRetryCNT.ToString() + " out of " + mlngFTPFileRetry.ToString() + "  for File = " + sOrgFilename.ToString(), 3, 0);
+                                WriteLogFile("Retry Transfer: " + mlngFileRetryCNT.ToString() + " out of " + mlngFTPFileRetry.ToString() + "  for File = " + sOrgFilename.ToString(), gCATEGORY_DEBUG, gLOGMODE_DEFAULT);
                             }
                         }
                     }
@@ -335,14 +335,14 @@ namespace VelreVel
                         {
                             if (mlngFileRetryCNT > mlngFTPFileRetry)
                             {
-                                WriteLogFile("Retry Transfer: " + mlngFTPFileRetry.ToString() + " out of " + mlngFTPFileRetry.ToString() + "  for File = " + sOrgFilename.ToString(), 0, 0);
+                                WriteLogFile("Retry Transfer: " + mlngFTPFileRetry.ToString() + " out of " + mlngFTPFileRetry.ToString() + "  for File = " + sOrgFilename.ToString(), gCATEGORY_OFF, gLOGMODE_DEFAULT);
                             }
                             else
                             {
-                                WriteLogFile("Retry Transfer: " + mlngFileRetryCNT.ToString() + " out of " + mlngFTPFileRetry.ToString() + "  for File = " + sOrgFilename.ToString(), 0, 0);
+                                WriteLogFile("Retry Transfer: " + mlngFileRetryCNT.ToString() + " out of " + mlngFTPFileRetry.ToString() + "  for File = " + sOrgFilename.ToString(), gCATEGORY_OFF, gLOGMODE_DEFAULT);
                             }
 
-                            WriteLogFile("FILE NOT TRANSFERRED. FILE NAME = " + sOrgFilename.ToString() + " REASON: " + ex.ToString(), 0, 0);
+                            WriteLogFile("FILE NOT TRANSFERRED. FILE NAME = " + sOrgFilename.ToString() + " REASON: " + ex.ToString(), gCATEGORY_OFF, gLOGMODE_DEFAULT);
                         }
                     }
                 }
@@ -359,7 +359,7 @@ namespace VelreVel
         {
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient().", (int)enumLogType.Normal, 1);
+                WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient().", (int)enumLogType.Normal, gLOGMODE_VERBOSE);
             }
 
             bool bRst = true;
@@ -368,12 +368,12 @@ namespace VelreVel
             {
                 if (strNpLog == "True" || strNpLog == "Trans")
                 {
-                    WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> sFile : " + sFile, (int)enumLogType.Normal, 1);
-                    WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> sSubFolder : " + sSubFolder, (int)enumLogType.Normal, 1);
-                    WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> sDestFileName : " + sDestFileName, (int)enumLogType.Normal, 1);
-                    WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> bUsePassive : " + bUsePassive.ToString(), (int)enumLogType.Normal, 1);
+                    WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> sFile : " + sFile, (int)enumLogType.Normal, gLOGMODE_VERBOSE);
+                    WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> sSubFolder : " + sSubFolder, (int)enumLogType.Normal, gLOGMODE_VERBOSE);
+                    WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> sDestFileName : " + sDestFileName, (int)enumLogType.Normal, gLOGMODE_VERBOSE);
+                    WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> bUsePassive : " + bUsePassive.ToString(), (int)enumLogType.Normal, gLOGMODE_VERBOSE);
 
-                    WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 1", (int)enumLogType.Normal, 1);
+                    WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 1", (int)enumLogType.Normal, gLOGMODE_VERBOSE);
                 }
 
                 try
@@ -410,7 +410,7 @@ namespace VelreVel
 
                 if (strNpLog == "True" || strNpLog == "Trans")
                 {
-                    WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 2", (int)enumLogType.Normal, 1);
+                    WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 2", (int)enumLogType.Normal, gLOGMODE_VERBOSE);
                 }
 
                 // Together with the pauses below, this adds 8 s (1 + 3 + 4) before the first poll.
@@ -434,7 +434,7 @@ namespace VelreVel
 
                 if (strNpLog == "True" || strNpLog == "Trans")
                 {
-                    WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 3", (int)enumLogType.Normal, 1);
+                    WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 3", (int)enumLogType.Normal, gLOGMODE_VERBOSE);
                 }
 
                 System.Threading.Thread.Sleep(3000);
@@ -491,7 +491,7 @@ namespace VelreVel
 
                 if (strNpLog == "True" || strNpLog == "Trans")
                 {
-                    WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 4", (int)enumLogType.Normal, 1);
+                    WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 4", (int)enumLogType.Normal, gLOGMODE_VERBOSE);
                 }
 
                 System.Threading.Thread.Sleep(4000);
@@ -537,10 +537,10 @@ namespace VelreVel
 
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> IsTraCom : " + IsTraCom.ToString(), (int)enumLogType.Normal, 1);
-                        WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraStat : " + sTraStat.ToString(), (int)enumLogType.Normal, 1);
-                        WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraByte : " + sTraByte.ToString(), (int)enumLogType.Normal, 1);
-                        WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraErrMsg : " + sTraErrMsg.ToString(), (int)enumLogType.Normal, 1);
+                        WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> IsTraCom : " + IsTraCom.ToString(), (int)enumLogType.Normal, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraStat : " + sTraStat.ToString(), (int)enumLogType.Normal, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraByte : " + sTraByte.ToString(), (int)enumLogType.Normal, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraErrMsg : " + sTraErrMsg.ToString(), (int)enumLogType.Normal, gLOGMODE_VERBOSE);
                     }
 
                     if (BackupProgressStatus == "Cancel")
@@ -561,11 +561,11 @@ namespace VelreVel
 
                 if (strNpLog == "True" || strNpLog == "Trans")
                 {
-                    WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 5", (int)enumLogType.Normal, 1);
+                    WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 5", (int)enumLogType.Normal, gLOGMODE_VERBOSE);
 
-                    WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> Do While End.", (int)enumLogType.Normal, 1);
-                    WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraStat : " + sTraStat.ToString(), (int)enumLogType.Normal, 1);
-                    WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> IsTraCom : " + IsTraCom.ToString(), (int)enumLogType.Normal, 1);
+                    WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> Do While End.", (int)enumLogType.Normal, gLOGMODE_VERBOSE);
+                    WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraStat : " + sTraStat.ToString(), (int)enumLogType.Normal, gLOGMODE_VERBOSE);
+                    WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> IsTraCom : " + IsTraCom.ToString(), (int)enumLogType.Normal, gLOGMODE_VERBOSE);
                 }
 
                 // The outcome comes from the last TransferStatus read. "Completed" returns true
@@ -574,7 +574,7 @@ namespace VelreVel
                 {
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 6", (int)enumLogType.Normal, 1);
+                        WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 6", (int)enumLogType.Normal, gLOGMODE_VERBOSE);
                     }
 
                     if (File.Exists(AppendBS(MDBPath) + "BCTransfer.ini"))
@@ -591,7 +591,7 @@ namespace VelreVel
 
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> Transfer completed.", (int)enumLogType.Normal, 1);
+                        WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> Transfer completed.", (int)enumLogType.Normal, gLOGMODE_VERBOSE);
                     }
 
                     return true;
@@ -600,7 +600,7 @@ namespace VelreVel
                 {
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 7", (int)enumLogType.Normal, 1);
+                        WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 7", (int)enumLogType.Normal, gLOGMODE_VERBOSE);
                     }
 
                     if (File.Exists(AppendBS(MDBPath) + "BCTransfer.ini"))
@@ -615,8 +615,8 @@ namespace VelreVel
                         }
                     }
 
-                    WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> Re-try failed.", (int)enumLogType.Normal, 1);
-                    WriteLogFile("RetryIntegrityFailedFileswithOldClient(). Err : " + sTraErrMsg.ToString(), (int)enumLogType.Normal, 1);
+                    WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> Re-try failed.", (int)enumLogType.Normal, gLOGMODE_VERBOSE);
+                    WriteLogFile("RetryIntegrityFailedFileswithOldClient(). Err : " + sTraErrMsg.ToString(), (int)enumLogType.Normal, gLOGMODE_VERBOSE);
 
                     return false;
                 }
@@ -624,13 +624,13 @@ namespace VelreVel
                 {
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 8", (int)enumLogType.Normal, 1);
+                        WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 8", (int)enumLogType.Normal, gLOGMODE_VERBOSE);
                     }
                 }
 
                 if (ConnectHSFTP())
                 {
-                    WriteLogFile("Ftp is connected!", (int)enumLogType.Normal, 1);
+                    WriteLogFile("Ftp is connected!", (int)enumLogType.Normal, gLOGMODE_VERBOSE);
                 }
 
                 // The result is not used, so this path returns true whatever the server size is.
@@ -640,7 +640,7 @@ namespace VelreVel
             {
                 // Exceptions are logged, and the method returns true unless the backup was
                 // cancelled.
-                WriteLogFile("Excp(RetryIntegrityFailedFileswithOldClient). Ex : " + Excp.Message.ToString(), (int)enumLogType.Normal, 1);
+                WriteLogFile("Excp(RetryIntegrityFailedFileswithOldClient). Ex : " + Excp.Message.ToString(), (int)enumLogType.Normal, gLOGMODE_VERBOSE);
 
                 if (this.BackupProgressStatus == "Cancel")
                 {

@@ -27,7 +27,7 @@ namespace VelreVel
             // lngTraPrepSize. On a mismatch it deletes the remote file, writes the job to
             // BCTransfer.ini for velreVel.exe, and then polls that file for the result. An
             // exception is handled by retrying recursively, limited by the shared retry counter.
-            WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient().", 0, 1);
+            WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
 
             bool blnReturns = true;
 
@@ -59,12 +59,12 @@ namespace VelreVel
                     // of 3", instead of the raw count.
                     if (mlngFileRetryCNT > mlngFTPFileRetry)
                     {
-                        WriteLogFile("Retry Transfer: " + mlngFTPFileRetry + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), 3, 1);
+                        WriteLogFile("Retry Transfer: " + mlngFTPFileRetry + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
                         return false;
                     }
                     else
                     {
-                        WriteLogFile("Retry Transfer: " + mlngFileRetryCNT + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), 3, 1);
+                        WriteLogFile("Retry Transfer: " + mlngFileRetryCNT + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
                     }
                 }
 
@@ -72,7 +72,7 @@ namespace VelreVel
                 // used throughout the file.
                 if(strNpLog == "True" || strNpLog == "Trans")
                 {
-                    WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient().", 0, 1);
+                    WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 }
 
                 
@@ -93,16 +93,16 @@ namespace VelreVel
 
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("Ftp connected.", 0, 1);
-                        WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> Restart Supported : " + this.DoCheckRestart().ToString(), 0, 1);
+                        WriteLogFile("Ftp connected.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> Restart Supported : " + this.DoCheckRestart().ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("RetryIntegrityFailedFileswithOldClient step 1.", 0, 1);
-                        WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> sFile : " + sFile, 0, 1);
-                        WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> sSubFolder : " + sSubFolder, 0, 1);
-                        WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> sDestFileName : " + sDestFileName, 0, 1);
-                        WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> bUsePassive : " + this.bUsePassive.ToString(), 0, 1);
+                        WriteLogFile("RetryIntegrityFailedFileswithOldClient step 1.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> sFile : " + sFile, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> sSubFolder : " + sSubFolder, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> sDestFileName : " + sDestFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> bUsePassive : " + this.bUsePassive.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                     ftpClnt.Restart = true;
 
@@ -119,7 +119,7 @@ namespace VelreVel
 
                     if (srvSize != lngTraPrepSize)
                     {
-                        WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 1", 0, 1);
+                        WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 1", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         // Removing the size-mismatched remote file is best effort. If the
                         // connection dropped, the code reconnects once. Any error, or a failed
                         // reconnect, is swallowed, and the handoff goes ahead anyway.
@@ -137,7 +137,7 @@ namespace VelreVel
                         }
                         catch (Exception exd)
                         { }
-                        WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 2", 0, 1);
+                        WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 2", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         System.Threading.Thread.Sleep(1000);
 
                         // The job is passed to the helper through the "Backup" section of this
@@ -156,7 +156,7 @@ namespace VelreVel
                         ini.IniWriteValue("Backup", "filesize", lngTraPrepSize.ToString());
                         ini.IniWriteValue("Backup", "rcdid", this.ST_LoginRcdID.ToString());
 
-                        WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 3", 0, 1);
+                        WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 3", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         // This pause gives the file and any running helper time to settle before
                         // "IsStarted" is read back. The helper is launched only when it does not
                         // report "True", so a running helper is not started twice.
@@ -185,7 +185,7 @@ namespace VelreVel
                             }
                         }
                         
-                        WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 4", 0, 1);
+                        WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 4", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         // This gives a newly started helper time to write its "Transfer" section
                         // before the first poll.
                         System.Threading.Thread.Sleep(2000);
@@ -223,24 +223,24 @@ namespace VelreVel
                             }
                             
                             System.Threading.Thread.Sleep(1000);
-                            WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> IsTraCom : " + IsTraCom.ToString(), 0, 1);
-                            WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraStat : " + sTraStat.ToString(), 0, 1);
-                            WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraByte : " + sTraByte.ToString(), 0, 1);
-                            WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraErrMsg : " + sTraErrMsg.ToString(), 0, 1);
+                            WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> IsTraCom : " + IsTraCom.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraStat : " + sTraStat.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraByte : " + sTraByte.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraErrMsg : " + sTraErrMsg.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
                         while (IsTraCom == "True" && (sTraStat == "Error" || sTraStat == "Completed"));
-                        WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 5", 0, 1);
+                        WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 5", gCATEGORY_OFF, gLOGMODE_VERBOSE);
 
-                        WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> Do While End.", 0, 1);
-                        WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraStat : " + sTraStat.ToString(), 0, 1);
-                        WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> IsTraCom : " + IsTraCom.ToString(), 0, 1);
+                        WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> Do While End.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraStat : " + sTraStat.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> IsTraCom : " + IsTraCom.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
 
                         // The settings file is deleted on both "Completed" and "Error". The next
                         // handoff writes to and reads from the same path, so the old "Transfer"
                         // values would otherwise be read back as fresh.
                         if (sTraStat == "Completed")
                         {
-                            WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 6", 0, 1);
+                            WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 6", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             if (System.IO.File.Exists(AppendBS(MDBPath) + "BCTransfer.ini") == true)
                             {
                                 try 
@@ -250,12 +250,12 @@ namespace VelreVel
                                 catch
                                 { }
                             }
-                            WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> Transfer completed.", 0, 1);
+                            WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> Transfer completed.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             return true;
                         }
                         else if (sTraStat == "Error")
                         {
-                            WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 7", 0, 1);
+                            WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 7", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             if (System.IO.File.Exists(AppendBS(MDBPath) + "BCTransfer.ini") == true)
                             {
                                 try 
@@ -265,8 +265,8 @@ namespace VelreVel
                                 catch
                                 { }
                             }
-                            WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> Re-try failed.", 0, 1);
-                            WriteLogFile("RetryIntegrityFailedFileswithOldClient(). Err : " + sTraErrMsg.ToString(), 0, 1);
+                            WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> Re-try failed.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("RetryIntegrityFailedFileswithOldClient(). Err : " + sTraErrMsg.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             return false;
                         }
 
@@ -281,13 +281,13 @@ namespace VelreVel
                     // "Completed" or "Error".
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("RetryIntegrityFailedFileswithOldClient step 2.", 0, 1);
+                        WriteLogFile("RetryIntegrityFailedFileswithOldClient step 2.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                 }
                 else
                 {
-                    WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> Ftp is disconnected.", 3, 1);
-                    WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> Trying to reconnect ftp.", 3, 1);
+                    WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> Ftp is disconnected.", gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
+                    WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> Trying to reconnect ftp.", gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
                     // The connection was lost, so this path reconnects once and then repeats the
                     // same upload, size check and handoff as the connected path above. If the
                     // reconnect fails, it only logs.
@@ -306,8 +306,8 @@ namespace VelreVel
 
                         if (strNpLog == "True" || strNpLog == "Trans")
                         {
-                            WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> Ftp is re-connected.", 0, 1);
-                            WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> Restart Supported : " + this.bRestartSupported.ToString(), 0, 1);
+                            WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> Ftp is re-connected.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> Restart Supported : " + this.bRestartSupported.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
                         ftpClnt.Restart = true;
 
@@ -321,7 +321,7 @@ namespace VelreVel
 
                         if (srvSize != lngTraPrepSize)
                         {
-                            WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 1.", 0, 1);
+                            WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 1.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
 
                             try
                             {
@@ -339,7 +339,7 @@ namespace VelreVel
                             catch(Exception exd)
                             { }
 
-                            WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 2.", 0, 1);
+                            WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 2.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             System.Threading.Thread.Sleep(1000);
 
                             INIFile ini = new INIFile(AppendBS(MDBPath) + "BCTransfer.ini");
@@ -355,7 +355,7 @@ namespace VelreVel
                             ini.IniWriteValue("Backup", "rcdid", this.ST_LoginRcdID.ToString());
                             
                             System.Threading.Thread.Sleep(3000);
-                            WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 3.", 0, 1);
+                            WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 3.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
 
                             IsTraStart = ini.IniReadValue("Transfer", "IsStarted");
                             if (IsTraStart != "True")
@@ -377,7 +377,7 @@ namespace VelreVel
                             }
                             
                             System.Threading.Thread.Sleep(2000);
-                            WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 4.", 0, 1);
+                            WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 4.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
 
                             do
                             {
@@ -403,22 +403,22 @@ namespace VelreVel
                                 }
                                
                                 System.Threading.Thread.Sleep(1000);
-                                WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> IsTraCom : " + IsTraCom.ToString(), 0, 1);
-                                WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraStat : " + sTraStat.ToString(), 0, 1);
-                                WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraByte : " + sTraByte.ToString(), 0, 1);
-                                WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraErrMsg : " + sTraErrMsg.ToString(), 0, 1);
+                                WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> IsTraCom : " + IsTraCom.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                                WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraStat : " + sTraStat.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                                WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraByte : " + sTraByte.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                                WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraErrMsg : " + sTraErrMsg.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             }
                             while (IsTraCom == "True" && (sTraStat == "Error" || sTraStat == "Completed"));
 
-                            WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 5.", 0, 1);
+                            WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 5.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
 
-                            WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> Do While End.", 0, 1);
-                            WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraStat : " + sTraStat.ToString(), 0, 1);
-                            WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> IsTraCom : " + IsTraCom.ToString(), 0, 1);
+                            WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> Do While End.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> sTraStat : " + sTraStat.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> IsTraCom : " + IsTraCom.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
 
                             if (sTraStat == "Completed")
                             {
-                                WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 6.", 0, 1);
+                                WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 6.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                                 if (System.IO.File.Exists(AppendBS(MDBPath) + "BCTransfer.ini") == true)
                                 {
                                     try 
@@ -428,13 +428,13 @@ namespace VelreVel
                                     catch
                                     { }
                                 }
-                                WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> Transfer completed.", 0, 1);
+                                WriteLogFile("RetryIntegrityFailedFileswithOldClient. --> Transfer completed.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                           
                                 return true;
                             }
                             else if (sTraStat == "Error")
                             {
-                                WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 7.", 0, 1);
+                                WriteLogFile("Calling RetryIntegrityFailedFileswithOldClient(). Step 7.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                                 if (System.IO.File.Exists(AppendBS(MDBPath) + "BCTransfer.ini") == true)
                                 {
                                     try 
@@ -445,8 +445,8 @@ namespace VelreVel
                                     { }
                                 }
     
-                                WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> Re-try failed.", 0, 1);
-                                WriteLogFile("RetryIntegrityFailedFileswithOldClient(). Err : " + sTraErrMsg.ToString(), 0, 1);
+                                WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> Re-try failed.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                                WriteLogFile("RetryIntegrityFailedFileswithOldClient(). Err : " + sTraErrMsg.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                                 return false;
                             }
                         }
@@ -458,8 +458,8 @@ namespace VelreVel
                     }
                     else
                     {
-                        WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> Re-try failed.", 0, 1);
-                        WriteLogFile("RetryIntegrityFailedFileswithOldClient(). File : " + sFile.ToString(), 0, 1);
+                        WriteLogFile("RetryIntegrityFailedFileswithOldClient(). --> Re-try failed.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryIntegrityFailedFileswithOldClient(). File : " + sFile.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                 }
 
@@ -518,11 +518,11 @@ namespace VelreVel
                         {
                             if (mlngFileRetryCNT > mlngFTPFileRetry)
                             {
-                                WriteLogFile("Retry Transfer: " + mlngFTPFileRetry + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), 3, 0);
+                                WriteLogFile("Retry Transfer: " + mlngFTPFileRetry + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), gCATEGORY_DEBUG, gLOGMODE_DEFAULT);
                             }
                             else
                             {
-                                WriteLogFile("Retry Transfer: " + mlngFileRetryCNT + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), 3, 0);
+                                WriteLogFile("Retry Transfer: " + mlngFileRetryCNT + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), gCATEGORY_DEBUG, gLOGMODE_DEFAULT);
                             }
                         }
                     }
@@ -567,13 +567,13 @@ namespace VelreVel
                         {
                             if (mlngFileRetryCNT > mlngFTPFileRetry)
                             {
-                                WriteLogFile("Retry Transfer: " + mlngFTPFileRetry + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), 0, 0);
+                                WriteLogFile("Retry Transfer: " + mlngFTPFileRetry + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), gCATEGORY_OFF, gLOGMODE_DEFAULT);
                             }
                             else
                             {
-                                WriteLogFile("Retry Transfer: " + mlngFileRetryCNT + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), 0, 0);
+                                WriteLogFile("Retry Transfer: " + mlngFileRetryCNT + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), gCATEGORY_OFF, gLOGMODE_DEFAULT);
                             }
-                            WriteLogFile("FILE NOT TRANSFERRED. FILE NAME = " + sOrgFilename.ToString() + " REASON: " + excp.ToString(), 0, 0);
+                            WriteLogFile("FILE NOT TRANSFERRED. FILE NAME = " + sOrgFilename.ToString() + " REASON: " + excp.ToString(), gCATEGORY_OFF, gLOGMODE_DEFAULT);
                         }
                     }
                 }
@@ -590,7 +590,7 @@ namespace VelreVel
         {
             if(strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling TransferFiletoServer().", 0, 1);
+                WriteLogFile("Calling TransferFiletoServer().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             #region Transfer available
@@ -611,14 +611,14 @@ namespace VelreVel
                 {
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("Ftp connected.", 0, 1);
+                        WriteLogFile("Ftp connected.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                     if(strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("TransferFiletoServer step 1.", 0, 1);
-                        WriteLogFile("TransferFiletoServer(). --> sFile : " + sFile, 0, 1);
-                        WriteLogFile("TransferFiletoServer(). --> sSubFolder : " + sSubFolder, 0, 1);
-                        WriteLogFile("TransferFiletoServer(). --> sDestFileName : " + sDestFileName, 0, 1);
+                        WriteLogFile("TransferFiletoServer step 1.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("TransferFiletoServer(). --> sFile : " + sFile, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("TransferFiletoServer(). --> sSubFolder : " + sSubFolder, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("TransferFiletoServer(). --> sDestFileName : " + sDestFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
 
                     // A Throttle or Timeout of zero or less leaves the client's current setting in
@@ -640,17 +640,17 @@ namespace VelreVel
 
                     if(strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("TransferFiletoServer step 2.", 0, 1);
+                        WriteLogFile("TransferFiletoServer step 2.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                     return true;
                 }
                 else
                 {
-                    WriteLogFile("TransferFiletoServer(). --> Ftp is disconnected.", 0, 1);
-                    WriteLogFile("TransferFiletoServer(). --> Trying to reconnect ftp.", 0, 1);
+                    WriteLogFile("TransferFiletoServer(). --> Ftp is disconnected.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("TransferFiletoServer(). --> Trying to reconnect ftp.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     if (this.ConnectHSFTP() == true)
                     {
-                        WriteLogFile("TransferFiletoServer(). --> Ftp is re-connected.", 0, 1);
+                        WriteLogFile("TransferFiletoServer(). --> Ftp is re-connected.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         try
                         {
                             if (Throttle > 0)
@@ -669,15 +669,15 @@ namespace VelreVel
                         }
                         catch (Exception excp)
                         {
-                            WriteLogFile("Excp(TransferFiletoServer()).. Ex -- " + excp.Message.ToString(), 0, 1);
-                            WriteLogFile("TransferFiletoServer(). File : " + sFile.ToString(), 0, 1);
+                            WriteLogFile("Excp(TransferFiletoServer()).. Ex -- " + excp.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("TransferFiletoServer(). File : " + sFile.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             return false;
                         }
                     }
                     else
                     {
-                        WriteLogFile("TransferFiletoServer(). --> Re-try failed.", 0, 1);
-                        WriteLogFile("TransferFiletoServer(). File : " + sFile.ToString(), 0, 1);
+                        WriteLogFile("TransferFiletoServer(). --> Re-try failed.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("TransferFiletoServer(). File : " + sFile.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         return false;
                     }
                 }
@@ -690,13 +690,13 @@ namespace VelreVel
                 // shown while the error is handled.
                 FTPBytesTransferred = 0;
 
-                WriteLogFile("Excp(TransferFiletoServer()). Ex -- " + excp.Message.ToString(), 0, 1);
+                WriteLogFile("Excp(TransferFiletoServer()). Ex -- " + excp.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
 
-                WriteLogFile("TransferFiletoServer(). --> sFile : " + sFile, 0, 1);
-                WriteLogFile("TransferFiletoServer(). --> sSubFolder : " + sSubFolder, 0, 1);
-                WriteLogFile("TransferFiletoServer(). --> sDestFileName : " + sDestFileName, 0, 1);
-                WriteLogFile("TransferFiletoServer(). --> Th.e : " + Throttle, 0, 1);
-                WriteLogFile("TransferFiletoServer(). --> T.ot : " + Timeout, 0, 1);
+                WriteLogFile("TransferFiletoServer(). --> sFile : " + sFile, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("TransferFiletoServer(). --> sSubFolder : " + sSubFolder, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("TransferFiletoServer(). --> sDestFileName : " + sDestFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("TransferFiletoServer(). --> Th.e : " + Throttle, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("TransferFiletoServer(). --> T.ot : " + Timeout, gCATEGORY_OFF, gLOGMODE_VERBOSE);
 
                 //=== START : Added due to FTP client not able to detect lost connection during transfer.
                 if (excp.Message.ToString() == "Send failed at the Socket Level.  The Socket may have been closed abruptly or timed out." ||
@@ -713,7 +713,7 @@ namespace VelreVel
                     // goes ahead on that same session.
                     if (ftpClnt.Connected == true)
                     {
-                        WriteLogFile("TransferFiletoServer(). --> ftpClnt.Connected = True", 0, 1);
+                        WriteLogFile("TransferFiletoServer(). --> ftpClnt.Connected = True", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         try
                         {
                             
@@ -727,18 +727,18 @@ namespace VelreVel
                         }
                         catch (Exception excpRetry)
                         {
-                            WriteLogFile("Excp(TransferFiletoServer()). Ex -- " + excpRetry.Message.ToString(), 0, 1);
-                            WriteLogFile("TransferFiletoServer(). File : " + sFile.ToString(), 0, 1);
+                            WriteLogFile("Excp(TransferFiletoServer()). Ex -- " + excpRetry.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("TransferFiletoServer(). File : " + sFile.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             return false;
                         }
                     }
                     else
                     {
-                        WriteLogFile("TransferFiletoServer(). --> Ftp is disconnected.", 0, 1);
-                        WriteLogFile("TransferFiletoServer(). --> Trying to reconnect ftp.", 0, 1);
+                        WriteLogFile("TransferFiletoServer(). --> Ftp is disconnected.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("TransferFiletoServer(). --> Trying to reconnect ftp.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         if (this.ConnectHSFTP() == true)
                         {
-                            WriteLogFile("TransferFiletoServer(). --> Ftp is re-connected.", 0, 1);
+                            WriteLogFile("TransferFiletoServer(). --> Ftp is re-connected.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             try
                             {
                                 ftpClnt.StoreType = StoreType.Append;
@@ -749,15 +749,15 @@ namespace VelreVel
                             }
                             catch (Exception excpRetry)
                             {
-                                WriteLogFile("Excp(TransferFiletoServer()). Ex -- " + excpRetry.Message.ToString(), 0, 1);
-                                WriteLogFile("TransferFiletoServer(). File : " + sFile.ToString(), 0, 1);
+                                WriteLogFile("Excp(TransferFiletoServer()). Ex -- " + excpRetry.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                                WriteLogFile("TransferFiletoServer(). File : " + sFile.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                                 return false;
                             }
                         }
                         else
                         {
-                            WriteLogFile("TransferFiletoServer(). --> Re-try failed.", 0, 1);
-                            WriteLogFile("TransferFiletoServer(). File : " + sFile.ToString(), 0, 1);
+                            WriteLogFile("TransferFiletoServer(). --> Re-try failed.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("TransferFiletoServer(). File : " + sFile.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             return false;
                         }
 
@@ -774,7 +774,7 @@ namespace VelreVel
                     try
                     {
                         ftpClnt.StoreType = StoreType.Append;
-                        WriteLogFile("TransferFiletoServer(). Retry the file again. Filename : " + sFile.ToString(), 0, 1);
+                        WriteLogFile("TransferFiletoServer(). Retry the file again. Filename : " + sFile.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
 
                         ftpClnt.Put(sFile, AppendBS(sSubFolder) + sDestFileName);
 
@@ -783,8 +783,8 @@ namespace VelreVel
                     }
                     catch (Exception excpRetry)
                     {
-                        WriteLogFile("Excp(TransferFiletoServer()). Ex -- " + excpRetry.Message.ToString(), 0, 1);
-                        WriteLogFile("TransferFiletoServer(). File : " + sFile.ToString(), 0, 1);
+                        WriteLogFile("Excp(TransferFiletoServer()). Ex -- " + excpRetry.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("TransferFiletoServer(). File : " + sFile.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         return false;
                     }
                 }
@@ -800,8 +800,8 @@ namespace VelreVel
                     }
                     else
                     {
-                        WriteLogFile("TransferFiletoServer(). --> Re-try failed.", 0, 1);
-                        WriteLogFile("TransferFiletoServer(). File : " + sFile.ToString(), 0, 1);
+                        WriteLogFile("TransferFiletoServer(). --> Re-try failed.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("TransferFiletoServer(). File : " + sFile.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         return false;
                     }
                 }
@@ -844,7 +844,7 @@ namespace VelreVel
 
                 if(strNpLog == "True" || strNpLog == "Trans")
                 {
-                    WriteLogFile("Calling RetryTransferFiletoServer().", 0, 1);
+                    WriteLogFile("Calling RetryTransferFiletoServer().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 }
 
 
@@ -852,14 +852,14 @@ namespace VelreVel
                 {
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("Ftp connected.", 0, 1);
+                        WriteLogFile("Ftp connected.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                     if(strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("RetryTransferFiletoServer step 1.", 0, 1);
-                        WriteLogFile("RetryTransferFiletoServer(). --> sFile : " + sFile, 0, 1);
-                        WriteLogFile("RetryTransferFiletoServer(). --> sSubFolder : " + sSubFolder, 0, 1);
-                        WriteLogFile("RetryTransferFiletoServer(). --> sDestFileName : " + sDestFileName, 0, 1);
+                        WriteLogFile("RetryTransferFiletoServer step 1.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryTransferFiletoServer(). --> sFile : " + sFile, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryTransferFiletoServer(). --> sSubFolder : " + sSubFolder, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryTransferFiletoServer(). --> sDestFileName : " + sDestFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
 
                     if (Throttle > 0)
@@ -878,16 +878,16 @@ namespace VelreVel
 
                     if(strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("RetryTransferFiletoServer step 2.", 0, 1);
+                        WriteLogFile("RetryTransferFiletoServer step 2.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                 }
                 else
                 {
-                    WriteLogFile("RetryTransferFiletoServer(). --> Ftp is disconnected.", 0, 1);
-                    WriteLogFile("RetryTransferFiletoServer(). --> Trying to reconnect ftp.", 0, 1);
+                    WriteLogFile("RetryTransferFiletoServer(). --> Ftp is disconnected.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("RetryTransferFiletoServer(). --> Trying to reconnect ftp.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     if (this.ConnectHSFTP() == true)
                     {
-                        WriteLogFile("RetryTransferFiletoServer(). --> Ftp is re-connected.", 0, 1);
+                        WriteLogFile("RetryTransferFiletoServer(). --> Ftp is re-connected.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
 
                         if (Throttle > 0)
                         { ftpClnt.MaxTransferRate = Throttle; }
@@ -903,8 +903,8 @@ namespace VelreVel
                     }
                     else
                     {
-                        WriteLogFile("RetryTransferFiletoServer(). --> Re-try failed.", 0, 1);
-                        WriteLogFile("RetryTransferFiletoServer(). File : " + sFile.ToString(), 0, 1);
+                        WriteLogFile("RetryTransferFiletoServer(). --> Re-try failed.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryTransferFiletoServer(). File : " + sFile.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                 }
             }

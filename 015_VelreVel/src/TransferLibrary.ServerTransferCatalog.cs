@@ -169,7 +169,7 @@ namespace VelreVel
                         }
                     }
                 
-                WriteLogFile("ST_GetTransDetails(). --> BatchStatus : " + BatchStatus.ToString(), 3);
+                WriteLogFile("ST_GetTransDetails(). --> BatchStatus : " + BatchStatus.ToString(), gCATEGORY_DEBUG);
             }
             catch (System.Exception e)
             {

@@ -21,9 +21,9 @@ namespace VelreVel
             // is case-sensitive, so "true" turns it off.
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling Send_SessionInfoFile().", 0, 1);
-                WriteLogFile("Send_SessionInfoFile(). --> strSourceFile : " + strSourceFile, 0, 1);
-                WriteLogFile("Send_SessionInfoFile(). --> strFileName : " + strFileName, 0, 1);
+                WriteLogFile("Calling Send_SessionInfoFile().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("Send_SessionInfoFile(). --> strSourceFile : " + strSourceFile, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("Send_SessionInfoFile(). --> strFileName : " + strFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             // The method reports false when the link was down before the upload started, even
@@ -44,7 +44,7 @@ namespace VelreVel
                 {
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("Ftp connection failed.", 0, 1);
+                        WriteLogFile("Ftp connection failed.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                     bRtnValue = false;
                 }
@@ -53,9 +53,9 @@ namespace VelreVel
             }
             catch (Exception Ex)
             {
-                WriteLogFile("Excp(Send_SessionInfoFile()). Ex -- " + Ex.Message.ToString(), 0, 1);
-                WriteLogFile("Send_SessionInfoFile(). --> strSourceFile : " + strSourceFile, 0, 1);
-                WriteLogFile("Send_SessionInfoFile(). --> strFileName : " + strFileName, 0, 1);
+                WriteLogFile("Excp(Send_SessionInfoFile()). Ex -- " + Ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("Send_SessionInfoFile(). --> strSourceFile : " + strSourceFile, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("Send_SessionInfoFile(). --> strFileName : " + strFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
 
                 // Only these exact exception messages count as a dead link and lead to a retry.
                 // The first is compared lowercased and trimmed, the other two verbatim, so
@@ -77,7 +77,7 @@ namespace VelreVel
                     // retried on that same link. Only a closed link goes through ConnectHSFTP.
                     if (ftpClnt.Connected == true)
                     {
-                        WriteLogFile("Send_SessionInfoFile(). --> ftpClnt.Connected = True", 0, 1);
+                        WriteLogFile("Send_SessionInfoFile(). --> ftpClnt.Connected = True", gCATEGORY_OFF, gLOGMODE_VERBOSE);
 
                         try
                         {
@@ -86,21 +86,21 @@ namespace VelreVel
                         }
                         catch (Exception ex2)
                         {
-                            WriteLogFile("Excp(Send_SessionInfoFile()). Ex -- " + ex2.Message.ToString(), 0, 1);
-                            WriteLogFile("Send_SessionInfoFile(). File : " + strSourceFile.ToString(), 0, 1);
+                            WriteLogFile("Excp(Send_SessionInfoFile()). Ex -- " + ex2.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("Send_SessionInfoFile(). File : " + strSourceFile.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             return false;
                         }
                     }
                     else
                     {
-                        WriteLogFile("Send_SessionInfoFile(). --> Ftp is disconnected.", 0, 1);
-                        WriteLogFile("Send_SessionInfoFile(). --> Trying to reconnect ftp.", 0, 1);
+                        WriteLogFile("Send_SessionInfoFile(). --> Ftp is disconnected.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("Send_SessionInfoFile(). --> Trying to reconnect ftp.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
 
                         // ConnectHSFTP can wait 30 seconds per attempt and walk several servers,
                         // so this retry may block for a long time.
                         if (ConnectHSFTP())
                         {
-                            WriteLogFile("Send_SessionInfoFile(). --> Ftp is re-connected.", 0, 1);
+                            WriteLogFile("Send_SessionInfoFile(). --> Ftp is re-connected.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             try
                             {
                                 ftpClnt.Put(strSourceFile, strFileName);
@@ -108,15 +108,15 @@ namespace VelreVel
                             }
                             catch (Exception ex2)
                             {
-                                WriteLogFile("Excp(Send_SessionInfoFile()). Ex -- " + ex2.Message.ToString(), 0, 1);
-                                WriteLogFile("Send_SessionInfoFile(). File : " + strSourceFile.ToString(), 0, 1);
+                                WriteLogFile("Excp(Send_SessionInfoFile()). Ex -- " + ex2.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                                WriteLogFile("Send_SessionInfoFile(). File : " + strSourceFile.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                                 return false;
                             }
                         }
                         else
                         {
-                            WriteLogFile("Send_SessionInfoFile(). --> Re-try failed.", 0, 1);
-                            WriteLogFile("Send_SessionInfoFile(). File : " + strSourceFile.ToString(), 0, 1);
+                            WriteLogFile("Send_SessionInfoFile(). --> Re-try failed.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("Send_SessionInfoFile(). File : " + strSourceFile.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             return false;
                         }
                     }
@@ -128,7 +128,7 @@ namespace VelreVel
                 {
                     try
                     {
-                        WriteLogFile("Send_SessionInfoFile(). Retry the file again. Filename : " + strSourceFile.ToString(), 0, 1);
+                        WriteLogFile("Send_SessionInfoFile(). Retry the file again. Filename : " + strSourceFile.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
 
                         //Upload backup to HS
                         ftpClnt.Put(strSourceFile, strFileName);
@@ -136,8 +136,8 @@ namespace VelreVel
                     }
                     catch (Exception ex2)
                     {
-                        WriteLogFile("Excp(Send_SessionInfoFile()). Ex -- " + ex2.Message.ToString(), 0, 1);
-                        WriteLogFile("Send_SessionInfoFile(). File : " + strSourceFile.ToString(), 0, 1);
+                        WriteLogFile("Excp(Send_SessionInfoFile()). Ex -- " + ex2.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("Send_SessionInfoFile(). File : " + strSourceFile.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         return false;
                     }
                 }
@@ -154,9 +154,9 @@ namespace VelreVel
 
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling Download_SessionInfoFile().", 0, 1);
-                WriteLogFile("Download_SessionInfoFile(). --> strRemoteFileName : " + strRemoteFileName, 0, 1);
-                WriteLogFile("Download_SessionInfoFile(). --> strLocalFileName : " + strLocalFileName, 0, 1);
+                WriteLogFile("Calling Download_SessionInfoFile().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("Download_SessionInfoFile(). --> strRemoteFileName : " + strRemoteFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("Download_SessionInfoFile(). --> strLocalFileName : " + strLocalFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             bool bRtnValue = false;
@@ -173,7 +173,7 @@ namespace VelreVel
                 {
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("Ftp connection failed.", 0, 1);
+                        WriteLogFile("Ftp connection failed.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                     bRtnValue = false;
                 }
@@ -199,7 +199,7 @@ namespace VelreVel
                     // otherwise a full reconnect is done.
                     if (ftpClnt.Connected == true)
                     {
-                        WriteLogFile("Download_SessionInfoFile(). --> ftpClnt.Connected = True", 0, 1);
+                        WriteLogFile("Download_SessionInfoFile(). --> ftpClnt.Connected = True", gCATEGORY_OFF, gLOGMODE_VERBOSE);
 
                         try
                         {
@@ -208,20 +208,20 @@ namespace VelreVel
                         }
                         catch (Exception ex2)
                         {
-                            WriteLogFile("Excp(Download_SessionInfoFile()). Ex -- " + ex2.Message.ToString(), 0, 1);
-                            WriteLogFile("Download_SessionInfoFile(). --> strRemoteFileName : " + strRemoteFileName, 0, 1);
-                            WriteLogFile("Download_SessionInfoFile(). --> strLocalFileName : " + strLocalFileName, 0, 1);
+                            WriteLogFile("Excp(Download_SessionInfoFile()). Ex -- " + ex2.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("Download_SessionInfoFile(). --> strRemoteFileName : " + strRemoteFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("Download_SessionInfoFile(). --> strLocalFileName : " + strLocalFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             return false;
                         }
                     }
                     else
                     {
-                        WriteLogFile("Download_SessionInfoFile(). --> Ftp is disconnected.", 0, 1);
-                        WriteLogFile("Download_SessionInfoFile(). --> Trying to reconnect ftp.", 0, 1);
+                        WriteLogFile("Download_SessionInfoFile(). --> Ftp is disconnected.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("Download_SessionInfoFile(). --> Trying to reconnect ftp.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
 
                         if (ConnectHSFTP())
                         {
-                            WriteLogFile("Download_SessionInfoFile(). --> Ftp is re-connected.", 0, 1);
+                            WriteLogFile("Download_SessionInfoFile(). --> Ftp is re-connected.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             try
                             {
                                 ftpClnt.Get(strRemoteFileName, strLocalFileName);
@@ -229,17 +229,17 @@ namespace VelreVel
                             }
                             catch (Exception ex2)
                             {
-                                WriteLogFile("Excp(Download_SessionInfoFile()). Ex -- " + ex2.Message.ToString(), 0, 1);
-                                WriteLogFile("Download_SessionInfoFile(). --> strRemoteFileName : " + strRemoteFileName, 0, 1);
-                                WriteLogFile("Download_SessionInfoFile(). --> strLocalFileName : " + strLocalFileName, 0, 1);
+                                WriteLogFile("Excp(Download_SessionInfoFile()). Ex -- " + ex2.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                                WriteLogFile("Download_SessionInfoFile(). --> strRemoteFileName : " + strRemoteFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                                WriteLogFile("Download_SessionInfoFile(). --> strLocalFileName : " + strLocalFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                                 return false;
                             }
                         }
                         else
                         {
-                            WriteLogFile("Download_SessionInfoFile(). --> Re-try failed.", 0, 1);
-                            WriteLogFile("Download_SessionInfoFile(). --> strRemoteFileName : " + strRemoteFileName, 0, 1);
-                            WriteLogFile("Download_SessionInfoFile(). --> strLocalFileName : " + strLocalFileName, 0, 1);
+                            WriteLogFile("Download_SessionInfoFile(). --> Re-try failed.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("Download_SessionInfoFile(). --> strRemoteFileName : " + strRemoteFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("Download_SessionInfoFile(). --> strLocalFileName : " + strLocalFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             return false;
                         }
                     }
@@ -250,9 +250,9 @@ namespace VelreVel
                     // log quiet. The method still returns false.
                     if (Ex.Message.ToString().Replace(".", "").Trim() != "Operation in progress") //Eg. 451 File system error during request. Operation in progress.
                     {
-                        WriteLogFile("Excp(Download_SessionInfoFile()). Ex -- " + Ex.Message.ToString(), 0, 1);
-                        WriteLogFile("Download_SessionInfoFile(). --> strRemoteFileName : " + strRemoteFileName, 0, 1);
-                        WriteLogFile("Download_SessionInfoFile(). --> strLocalFileName : " + strLocalFileName, 0, 1);
+                        WriteLogFile("Excp(Download_SessionInfoFile()). Ex -- " + Ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("Download_SessionInfoFile(). --> strRemoteFileName : " + strRemoteFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("Download_SessionInfoFile(). --> strLocalFileName : " + strLocalFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }                    
                 }
                 return false;
@@ -265,8 +265,8 @@ namespace VelreVel
 
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling Check_SessionInfoFile().", 0, 1);
-                WriteLogFile("Check_SessionInfoFile(). --> strFileName : " + strFileName, 0, 1);
+                WriteLogFile("Calling Check_SessionInfoFile().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("Check_SessionInfoFile(). --> strFileName : " + strFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             bool bRtnValue = false;
@@ -293,7 +293,7 @@ namespace VelreVel
                 {
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("Ftp connection failed.", 0, 1);
+                        WriteLogFile("Ftp connection failed.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                     bRtnValue = false;
                 }
@@ -306,8 +306,8 @@ namespace VelreVel
                 // the check report false.
                 if (Ex.Message.ToString().Replace(".", "").Trim() != "Operation in progress")
                 {
-                    WriteLogFile("Excp(Check_SessionInfoFile()). Ex -- " + Ex.Message.ToString(), 0, 1);
-                    WriteLogFile("Check_SessionInfoFile(). --> strFileName : " + strFileName, 0, 1);
+                    WriteLogFile("Excp(Check_SessionInfoFile()). Ex -- " + Ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("Check_SessionInfoFile(). --> strFileName : " + strFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 }
                 return false;
             }//try
@@ -402,7 +402,7 @@ namespace VelreVel
 
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling ConnectFTP().", 0, 1);
+                WriteLogFile("Calling ConnectFTP().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             // The original status is cleared so that a status from an earlier session does not
@@ -440,13 +440,13 @@ namespace VelreVel
                 {
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("ConnectFTP(). Connected successfully", 0, 1);
+                        WriteLogFile("ConnectFTP(). Connected successfully", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                 }
                 else
                 {
                     bIsConnectFTP = false;
-                    WriteLogFile("ConnectFTP(). Connection failed!", 0, 1);
+                    WriteLogFile("ConnectFTP(). Connection failed!", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 }
 
                 ST_AttemptWindow = "";
@@ -515,13 +515,13 @@ namespace VelreVel
 
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("Calling ConnectHSFTP().", 0, 1);
-                        WriteLogFile("ConnectHSFTP() --> serverURL : " + serverURL, 0, 1);
-                        WriteLogFile("ConnectHSFTP() --> ServerPort : " + ServerPort, 0, 1);
-                        WriteLogFile("ConnectHSFTP() --> Username : " + Username, 0, 1);
+                        WriteLogFile("Calling ConnectHSFTP().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("ConnectHSFTP() --> serverURL : " + serverURL, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("ConnectHSFTP() --> ServerPort : " + ServerPort, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("ConnectHSFTP() --> Username : " + Username, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         // The password is masked in the log and never written out.
-                        WriteLogFile("ConnectHSFTP() --> Password : ******", 0, 1);
-                        WriteLogFile("ConnectHSFTP() --> AccountGroup : " + AccountGroup, 0, 1);
+                        WriteLogFile("ConnectHSFTP() --> Password : ******", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("ConnectHSFTP() --> AccountGroup : " + AccountGroup, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
 
                     string strURL = null;
@@ -536,13 +536,13 @@ namespace VelreVel
 
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("Connecting to server...", 0, 1);
+                        WriteLogFile("Connecting to server...", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
 
                     ST_AttemptWindow = System.DateTime.Now.ToString();
                     ST_ServerStatus = "Connecting to server...";
 
-                    WriteLogFile("Trying to Connect to " + ST_ProductName + " server...", 0, 0);
+                    WriteLogFile("Trying to Connect to " + ST_ProductName + " server...", gCATEGORY_OFF, gLOGMODE_DEFAULT);
 
                     // The first candidate is read without advancing (false). Failures below
                     // advance with CurrentServer(true).
@@ -550,7 +550,7 @@ namespace VelreVel
 
                     while (!bIsConnectFTP)
                     {
-                        WriteLogFile("ConnectHSFTP() --> While Begin()", 3, 1);
+                        WriteLogFile("ConnectHSFTP() --> While Begin()", gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
                         //Split strTempServer to IP and port
                         if (strServerDetail != null && strServerDetail != "")
                         {
@@ -584,8 +584,8 @@ namespace VelreVel
 
                         if (strNpLog == "True" || strNpLog == "Trans")
                         {
-                            WriteLogFile("ConnectHSFTP() --> strURL : " + strURL, 0, 1);
-                            WriteLogFile("ConnectHSFTP --> Connecting to Server, Address : " + strURL + " ,Port : " + intPort, 0, 1);
+                            WriteLogFile("ConnectHSFTP() --> strURL : " + strURL, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("ConnectHSFTP --> Connecting to Server, Address : " + strURL + " ,Port : " + intPort, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
 
                         // Cancellation is checked before the wait. It marks the transfer Completed
@@ -594,7 +594,7 @@ namespace VelreVel
                         {
                             bIsConnectFTP = false;
                             ST_TransferStatus = "Completed";
-                            WriteLogFile("Transfer completed : TransCompleted 1 ", 1, 1);
+                            WriteLogFile("Transfer completed : TransCompleted 1 ", gCATEGORY_NORMAL, gLOGMODE_VERBOSE);
                             this.TransCompleted = true;
                             break;
                         }
@@ -625,14 +625,14 @@ namespace VelreVel
                         // A port that is not numeric in the server detail throws here and ends the
                         // whole loop through the outer catch.
                         bIsConnectFTP = ConnectToServer(strURL, Convert.ToInt32(intPort), ref bReconnect);
-                        WriteLogFile("ConnectHSFTP() --> Connected to server, Result : " + bIsConnectFTP, 2, 1);
-                        WriteLogFile("ConnectHSFTP() --> Connected to server, Result : " + bIsConnectFTP, 2, 0);
+                        WriteLogFile("ConnectHSFTP() --> Connected to server, Result : " + bIsConnectFTP, gCATEGORY_VERBOSE, gLOGMODE_VERBOSE);
+                        WriteLogFile("ConnectHSFTP() --> Connected to server, Result : " + bIsConnectFTP, gCATEGORY_VERBOSE, gLOGMODE_DEFAULT);
 
                         if (!bIsConnectFTP)
                         {
                             string sTempServer = CurrentServer(true);
-                            WriteLogFile("ConnectHSFTP() --> strTempServer : " + sTempServer, 3, 1);
-                            WriteLogFile("ConnectHSFTP() --> sFTPError : " + sFTPError, 3, 1);
+                            WriteLogFile("ConnectHSFTP() --> strTempServer : " + sTempServer, gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
+                            WriteLogFile("ConnectHSFTP() --> sFTPError : " + sFTPError, gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
 
                             // Reply 530 is a rejected login. Other servers would reject the same
                             // credentials, so failover stops at once instead of cycling.
@@ -641,9 +641,9 @@ namespace VelreVel
 
                                 if (strNpLog == "True" || strNpLog == "Trans")
                                 {
-                                    WriteLogFile("ConnectHSFTP() --> sFTPError : " + sFTPError.ToString(), 0, 1);
+                                    WriteLogFile("ConnectHSFTP() --> sFTPError : " + sFTPError.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                                 }
-                                WriteLogFile("ConnectHSFTP() --> FTP Error : 530... break()." + sFTPError, 3, 1);
+                                WriteLogFile("ConnectHSFTP() --> FTP Error : 530... break()." + sFTPError, gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
                                 break;
                             }
 
@@ -655,7 +655,7 @@ namespace VelreVel
                                 {
                                     if (strNpLog == "True" || strNpLog == "Trans")
                                     {
-                                        WriteLogFile("ConnectHSFTP() --> Failed to establish connection to the server, Error: " + sFTPError.ToString(), 0, 1);
+                                        WriteLogFile("ConnectHSFTP() --> Failed to establish connection to the server, Error: " + sFTPError.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                                     }
                                 }
                                 else
@@ -663,8 +663,8 @@ namespace VelreVel
                                     strServerDetail = sTempServer;
                                     if (strNpLog == "True" || strNpLog == "Trans")
                                     {
-                                        WriteLogFile("ConnectHSFTP() --> Failed to establish connection to the server, Error: " + sFTPError.ToString(), 0, 1);
-                                        WriteLogFile("ConnectHSFTP() --> strTempServer : " + sTempServer.ToString(), 0, 1);
+                                        WriteLogFile("ConnectHSFTP() --> Failed to establish connection to the server, Error: " + sFTPError.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                                        WriteLogFile("ConnectHSFTP() --> strTempServer : " + sTempServer.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                                     }
                                 }
                             }
@@ -676,15 +676,15 @@ namespace VelreVel
                                 // seen or the user cancels.
                                 if (bIsChangeServer)
                                 {
-                                    WriteLogFile("ConnectHSFTP() --> Failed to establish connection to the server, Error: " + sFTPError.ToString(), 0, 1);
-                                    WriteLogFile("ConnectHSFTP() --> break().", 3, 1);
+                                    WriteLogFile("ConnectHSFTP() --> Failed to establish connection to the server, Error: " + sFTPError.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                                    WriteLogFile("ConnectHSFTP() --> break().", gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
                                     break;
                                 }
                                 else
                                 {
                                     if (strNpLog == "True" || strNpLog == "Trans")
                                     {
-                                        WriteLogFile("ConnectHSFTP() --> Failed to establish connection to the server, Error: " + sFTPError.ToString(), 0, 1);
+                                        WriteLogFile("ConnectHSFTP() --> Failed to establish connection to the server, Error: " + sFTPError.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                                     }
                                 }
                             }
@@ -698,22 +698,22 @@ namespace VelreVel
                         // generic success message.
                         if (ST_ServerURL.Contains("hotsite"))
                         {
-                            WriteLogFile("CONNECT: Connected Successfully to HotSite Server", 0, 0);
+                            WriteLogFile("CONNECT: Connected Successfully to HotSite Server", gCATEGORY_OFF, gLOGMODE_DEFAULT);
                         }
                         else
                         {
-                            WriteLogFile("CONNECT: Connected Successfully to " + ST_ProductName + " server (" + ST_ServerURL.ToString() + ")", 0, 0);
+                            WriteLogFile("CONNECT: Connected Successfully to " + ST_ProductName + " server (" + ST_ServerURL.ToString() + ")", gCATEGORY_OFF, gLOGMODE_DEFAULT);
                         }
 
                         if (strNpLog == "True" || strNpLog == "Trans")
                         {
-                            WriteLogFile("ConnectHSFTP(). Connected to server.", 0, 1);
+                            WriteLogFile("ConnectHSFTP(). Connected to server.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
                     }
                     else
                     {
                         bIsConnectFTP = false;
-                        WriteLogFile("ConnectHSFTP(). Failed to connect to server.", 0, 1);
+                        WriteLogFile("ConnectHSFTP(). Failed to connect to server.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                 }
 
@@ -728,12 +728,12 @@ namespace VelreVel
                 bIsConnectFTP = false;
                 // This catches parse failures, null fields and library errors, and turns all of
                 // them into a failed connection.
-                WriteLogFile("Excp(ConnectHSFTP()). Ex : " + ex.Message.ToString(), 3, 1);
-                WriteLogFile("ConnectHSFTP() --> serverURL : " + serverURL, 0, 1);
-                WriteLogFile("ConnectHSFTP() --> ServerPort : " + ServerPort, 0, 1);
-                WriteLogFile("ConnectHSFTP() --> Username : " + Username, 0, 1);
-                WriteLogFile("ConnectHSFTP() --> Password : ******", 0, 1);
-                WriteLogFile("ConnectHSFTP() --> AccountGroup : " + AccountGroup, 0, 1);
+                WriteLogFile("Excp(ConnectHSFTP()). Ex : " + ex.Message.ToString(), gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
+                WriteLogFile("ConnectHSFTP() --> serverURL : " + serverURL, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("ConnectHSFTP() --> ServerPort : " + ServerPort, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("ConnectHSFTP() --> Username : " + Username, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("ConnectHSFTP() --> Password : ******", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("ConnectHSFTP() --> AccountGroup : " + AccountGroup, gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
             return bIsConnectFTP;
 
@@ -743,7 +743,7 @@ namespace VelreVel
         {
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling DisConnectFTP().", 0, 1);
+                WriteLogFile("Calling DisConnectFTP().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             bool bIsDisConnectFTP = false;
@@ -759,7 +759,7 @@ namespace VelreVel
             catch (Exception ex)
             {
                 bIsDisConnectFTP = false;
-                WriteLogFile("Excp(DisConnectFTP()). Ex : " + ex.Message.ToString(), 0, 1);
+                WriteLogFile("Excp(DisConnectFTP()). Ex : " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
             return bIsDisConnectFTP;
         }
@@ -776,10 +776,10 @@ namespace VelreVel
 
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling FilenotExist().", 0, 1);
-                WriteLogFile("FilenotExist(). --> sSourcePath : " + sSourcePath, 0, 1);
-                WriteLogFile("FilenotExist(). --> sSubFolder : " + sSubFolder, 0, 1);
-                WriteLogFile("FilenotExist(). --> sDestFileName : " + sDestFileName, 0, 1);
+                WriteLogFile("Calling FilenotExist().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("FilenotExist(). --> sSourcePath : " + sSourcePath, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("FilenotExist(). --> sSubFolder : " + sSubFolder, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("FilenotExist(). --> sDestFileName : " + sDestFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
             try
@@ -790,7 +790,7 @@ namespace VelreVel
             }
             catch (Exception ex)
             {
-                WriteLogFile("Excp(FilenotExist()). Ex -- " + ex.Message.ToString(), 0, 1);
+                WriteLogFile("Excp(FilenotExist()). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 return false;
             }
         }//function:FilenotExist
@@ -799,8 +799,8 @@ namespace VelreVel
         {
             if (strNpLog == "True" || strNpLog == "Trans")
             {
-                WriteLogFile("Calling TransferFiletoServer().", 0, 1);
-                WriteLogFile("TransferFiletoServer(). --> Restart Supported : " + bRestartSupported.ToString(), 0, 1);
+                WriteLogFile("Calling TransferFiletoServer().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                WriteLogFile("TransferFiletoServer(). --> Restart Supported : " + bRestartSupported.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
 
@@ -830,16 +830,16 @@ namespace VelreVel
                 {
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("Ftp connected.", 0, 1);
+                        WriteLogFile("Ftp connected.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
 
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("TransferFiletoServer step 1.", 0, 1);
-                        WriteLogFile("TransferFiletoServer(). --> sFile : " + sFile, 0, 1);
-                        WriteLogFile("TransferFiletoServer(). --> sSubFolder : " + sSubFolder, 0, 1);
-                        WriteLogFile("TransferFiletoServer(). --> sDestFileName : " + sDestFileName, 0, 1);
-                        WriteLogFile("TransferFiletoServer(). --> bUsePassive : " + bUsePassive.ToString(), 0, 1);
+                        WriteLogFile("TransferFiletoServer step 1.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("TransferFiletoServer(). --> sFile : " + sFile, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("TransferFiletoServer(). --> sSubFolder : " + sSubFolder, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("TransferFiletoServer(). --> sDestFileName : " + sDestFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("TransferFiletoServer(). --> bUsePassive : " + bUsePassive.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
 
                     // Restart lets Put resume a partly uploaded remote file instead of sending it
@@ -860,22 +860,22 @@ namespace VelreVel
 
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("TransferFiletoServer step 2.", 0, 1);
+                        WriteLogFile("TransferFiletoServer step 2.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
 
                     return true;
                 }
                 else
                 {
-                    WriteLogFile("TransferFiletoServer(). --> Ftp is disconnected.", 0, 1);
-                    WriteLogFile("TransferFiletoServer(). --> Trying to reconnect ftp.", 0, 1);
+                    WriteLogFile("TransferFiletoServer(). --> Ftp is disconnected.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("TransferFiletoServer(). --> Trying to reconnect ftp.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
 
                     // A closed link gets one full reconnect, including the wait and failover, and
                     // then one more Put. A failure here goes straight to false without the retry
                     // loop.
                     if (ConnectHSFTP())
                     {
-                        WriteLogFile("TransferFiletoServer(). --> Ftp is re-connected.", 0, 1);
+                        WriteLogFile("TransferFiletoServer(). --> Ftp is re-connected.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
 
                         try
                         {
@@ -891,15 +891,15 @@ namespace VelreVel
                         }
                         catch (Exception ex2)
                         {
-                            WriteLogFile("Excp(TransferFiletoServer()).. Ex -- " + ex2.Message.ToString(), 0, 1);
-                            WriteLogFile("TransferFiletoServer(). File : " + sFile.ToString(), 0, 1);
+                            WriteLogFile("Excp(TransferFiletoServer()).. Ex -- " + ex2.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("TransferFiletoServer(). File : " + sFile.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             return false;
                         }
                     }
                     else
                     {
-                        WriteLogFile("TransferFiletoServer(). --> Re-try failed.", 0, 1);
-                        WriteLogFile("TransferFiletoServer(). File : " + sFile.ToString(), 0, 1);
+                        WriteLogFile("TransferFiletoServer(). --> Re-try failed.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("TransferFiletoServer(). File : " + sFile.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         return false;
                     }
                 }
@@ -933,10 +933,10 @@ namespace VelreVel
                 {
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("Excp(TransferFiletoServer()). Ex -- " + Ex.Message.ToString(), 0, 1);
-                        WriteLogFile("TransferFiletoServer(). --> sFile : " + sFile, 0, 1);
-                        WriteLogFile("TransferFiletoServer(). --> sSubFolder : " + sSubFolder, 0, 1);
-                        WriteLogFile("TransferFiletoServer(). --> sDestFileName : " + sDestFileName, 0, 1);
+                        WriteLogFile("Excp(TransferFiletoServer()). Ex -- " + Ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("TransferFiletoServer(). --> sFile : " + sFile, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("TransferFiletoServer(). --> sSubFolder : " + sSubFolder, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("TransferFiletoServer(). --> sDestFileName : " + sDestFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                 }
 
@@ -956,8 +956,8 @@ namespace VelreVel
                 }
                 else
                 {
-                    WriteLogFile("TransferFiletoServer(). --> Re-try failed.", 0, 1);
-                    WriteLogFile("TransferFiletoServer(). File : " + sFile.ToString(), 0, 1);
+                    WriteLogFile("TransferFiletoServer(). --> Re-try failed.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                    WriteLogFile("TransferFiletoServer(). File : " + sFile.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     return false;
                 }
             }
@@ -989,17 +989,17 @@ namespace VelreVel
                     // it logs "3 out of 3".
                     if (mlngFileRetryCNT > mlngFTPFileRetry)
                     {
-                        WriteLogFile("Retry Transfer: " + mlngFTPFileRetry + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), 3, 1);
+                        WriteLogFile("Retry Transfer: " + mlngFTPFileRetry + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
                     }
                     else
                     {
-                        WriteLogFile("Retry Transfer: " + mlngFileRetryCNT + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), 3, 1);
+                        WriteLogFile("Retry Transfer: " + mlngFileRetryCNT + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
                     }
                 }
 
                 if (strNpLog == "True" || strNpLog == "Trans")
                 {
-                    WriteLogFile("Calling RetryTransferFiletoServer().", 0, 1);
+                    WriteLogFile("Calling RetryTransferFiletoServer().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 }
 
                 if (ftpClnt.Connected)
@@ -1018,19 +1018,19 @@ namespace VelreVel
 
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("Ftp connected.", 0, 1);
+                        WriteLogFile("Ftp connected.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         // DoCheckRestart runs only when verbose logging is on, and only to log its
                         // result.
-                        WriteLogFile("RetryTransferFiletoServer(). --> Restart Supported : " + DoCheckRestart().ToString(), 0, 1);
+                        WriteLogFile("RetryTransferFiletoServer(). --> Restart Supported : " + DoCheckRestart().ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
 
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("RetryTransferFiletoServer step 1.", 0, 1);
-                        WriteLogFile("RetryTransferFiletoServer(). --> sFile : " + sFile, 0, 1);
-                        WriteLogFile("RetryTransferFiletoServer(). --> sSubFolder : " + sSubFolder, 0, 1);
-                        WriteLogFile("RetryTransferFiletoServer(). --> sDestFileName : " + sDestFileName, 0, 1);
-                        WriteLogFile("RetryTransferFiletoServer(). --> bUsePassive : " + bUsePassive.ToString(), 0, 1);
+                        WriteLogFile("RetryTransferFiletoServer step 1.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryTransferFiletoServer(). --> sFile : " + sFile, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryTransferFiletoServer(). --> sSubFolder : " + sSubFolder, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryTransferFiletoServer(). --> sDestFileName : " + sDestFileName, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryTransferFiletoServer(). --> bUsePassive : " + bUsePassive.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
 
                     ftpClnt.Restart = true;
@@ -1044,13 +1044,13 @@ namespace VelreVel
 
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
-                        WriteLogFile("RetryTransferFiletoServer step 2.", 0, 1);
+                        WriteLogFile("RetryTransferFiletoServer step 2.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
                 }
                 else
                 {
-                    WriteLogFile("RetryTransferFiletoServer(). --> Ftp is disconnected.", 3, 1);
-                    WriteLogFile("RetryTransferFiletoServer(). --> Trying to reconnect ftp.", 3, 1);
+                    WriteLogFile("RetryTransferFiletoServer(). --> Ftp is disconnected.", gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
+                    WriteLogFile("RetryTransferFiletoServer(). --> Trying to reconnect ftp.", gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
 
                     // On a closed link, this goes through the full reconnect with its 30-second
                     // wait per server.
@@ -1070,8 +1070,8 @@ namespace VelreVel
 
                         if (strNpLog == "True" || strNpLog == "Trans")
                         {
-                            WriteLogFile("RetryTransferFiletoServer(). --> Ftp is re-connected.", 0, 1);
-                            WriteLogFile("RetryTransferFiletoServer(). --> Restart Supported : " + bRestartSupported.ToString(), 0, 1);
+                            WriteLogFile("RetryTransferFiletoServer(). --> Ftp is re-connected.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("RetryTransferFiletoServer(). --> Restart Supported : " + bRestartSupported.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
 
                         ftpClnt.Restart = true;
@@ -1084,8 +1084,8 @@ namespace VelreVel
                     }
                     else
                     {
-                        WriteLogFile("RetryTransferFiletoServer(). --> Re-try failed.", 0, 1);
-                        WriteLogFile("RetryTransferFiletoServer(). File : " + sFile.ToString(), 0, 1);
+                        WriteLogFile("RetryTransferFiletoServer(). --> Re-try failed.", gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                        WriteLogFile("RetryTransferFiletoServer(). File : " + sFile.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                     }
 
                 }
@@ -1141,11 +1141,11 @@ namespace VelreVel
                         {
                             if (mlngFileRetryCNT > mlngFTPFileRetry)
                             {
-                                WriteLogFile("Retry Transfer: " + mlngFTPFileRetry + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), 3, 0);
+                                WriteLogFile("Retry Transfer: " + mlngFTPFileRetry + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), gCATEGORY_DEBUG, gLOGMODE_DEFAULT);
                             }
                             else
                             {
-                                WriteLogFile("Retry Transfer: " + mlngFileRetryCNT + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), 3, 0);
+                                WriteLogFile("Retry Transfer: " + mlngFileRetryCNT + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), gCATEGORY_DEBUG, gLOGMODE_DEFAULT);
                             }
                         }
                     }
@@ -1188,11 +1188,11 @@ namespace VelreVel
                         {
                             if (mlngFileRetryCNT > mlngFTPFileRetry)
                             {
-                                WriteLogFile("Retry Transfer: " + mlngFTPFileRetry + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), 0, 0);
+                                WriteLogFile("Retry Transfer: " + mlngFTPFileRetry + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), gCATEGORY_OFF, gLOGMODE_DEFAULT);
                             }
                             else
                             {
-                                WriteLogFile("Retry Transfer: " + mlngFileRetryCNT + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), 0, 0);
+                                WriteLogFile("Retry Transfer: " + mlngFileRetryCNT + " out of " + mlngFTPFileRetry + "  for File = " + sOrgFilename.ToString(), gCATEGORY_OFF, gLOGMODE_DEFAULT);
                             }
                         }
                     }
