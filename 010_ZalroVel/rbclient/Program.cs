@@ -75,7 +75,7 @@ namespace rbclient
                 DBConn.DB_User = Convert.ToString(key.GetValue("DBUser", ""));
                 DBConn.DB_Pass = Convert.ToString(key.GetValue("DBPass", ""));
             }
-            DBConn.ConnectionString = DBConn.DB_Type == 0
+            DBConn.ConnectionString = DBConn.DB_Type == (int)DBTypes.Access2K3DB
                 ? "Provider=Microsoft.Jet.Oledb.4.0; Data Source=" + Path.Combine(DBConn.DB_Path, DBConn.DB_Name_OLDB) + "; Mode=16"
                 : "Server=" + DBConn.DB_Server + ";database=" + DBConn.DB_Name_SQL +
                   (string.IsNullOrEmpty(DBConn.DB_User) ? ";Integrated security=SSPI" : ";uid=" + DBConn.DB_User + ";pwd=" + DBConn.DB_Pass);

@@ -19,7 +19,7 @@ namespace ZalroVel
             DataTable QDataTable = null;
             try
             {
-                if (DBConn.DB_Type == 0)
+                if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
                 {
                     OleDbConnection conn = new OleDbConnection();
                     conn.ConnectionString = DBConn.ConnectionString;
@@ -41,7 +41,7 @@ namespace ZalroVel
                     conn.Close();
                     conn.Dispose();
                 }
-                else if (DBConn.DB_Type == 1)
+                else if (DBConn.DB_Type == (int)DBTypes.SQLDB)
                 {
                     SqlConnection conn = new SqlConnection();
                     conn.ConnectionString = DBConn.ConnectionString;
@@ -95,7 +95,7 @@ namespace ZalroVel
         {
             try
             {
-                using (System.Data.Common.DbConnection conn = DBConn.DB_Type == 0 ? new OleDbConnection(DBConn.ConnectionString) : new SqlConnection(DBConn.ConnectionString))
+                using (System.Data.Common.DbConnection conn = DBConn.DB_Type == (int)DBTypes.Access2K3DB ? new OleDbConnection(DBConn.ConnectionString) : new SqlConnection(DBConn.ConnectionString))
                 using (System.Data.Common.DbCommand cmd = conn.CreateCommand())
                 {
                     cmd.CommandText = sQuery;
@@ -128,7 +128,7 @@ namespace ZalroVel
             {
                 query = "ALTER TABLE [" + TableName + "] ADD " + FieldName + " " + SQLType;
                 mdbquery = "ALTER TABLE [" + TableName + "] ADD " + FieldName + " " + MDBType;
-                if (DBConn.DB_Type == 0)
+                if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
                 {
                     OleDbConnection conn = new OleDbConnection();
                     conn.ConnectionString = DBConn.ConnectionString;
@@ -193,7 +193,7 @@ namespace ZalroVel
             try
             {
                 query = "UPDATE [" + TableName + "] SET [" + FieldName + "] = @Value";
-                if (DBConn.DB_Type == 0)
+                if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
                 {
                     OleDbConnection conn = new OleDbConnection();
                     conn.ConnectionString = DBConn.ConnectionString;

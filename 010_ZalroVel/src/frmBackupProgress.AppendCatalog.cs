@@ -612,7 +612,7 @@ namespace ZalroVel
 
                 // DB_Type 0 means Access through OLE DB. Any other value goes to SQL Server
                 // through SqlClient. The SQL text uses @names in both cases.
-                if (DBConn.DB_Type == 0)  //microsoft access datasource
+                if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)  //microsoft access datasource
                 {
                     using (OleDbConnection oConn = new OleDbConnection(DBConn.ConnectionString))
                     {
@@ -727,7 +727,7 @@ namespace ZalroVel
 
                 log.WriteLog("QUERY - " + query, LOG3, SESSION_LOG, "S");
 
-                if (DBConn.DB_Type == 0)  //microsoft access datasource
+                if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)  //microsoft access datasource
                 {
                     using (OleDbConnection oConn = new OleDbConnection(DBConn.ConnectionString))
                     {

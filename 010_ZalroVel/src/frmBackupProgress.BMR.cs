@@ -841,7 +841,7 @@ namespace ZalroVel
 				if (IsScanCompleted)
 				{
 					// DB_Type 0 selects the MDB audit path. Any other value selects the SQL path.
-					if (DBConn.DB_Type == 0)
+					if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
 					{
 						Scan_Update_BackupAudit_MDB();		//v7 - ok2 - Chk OldML table
 					}

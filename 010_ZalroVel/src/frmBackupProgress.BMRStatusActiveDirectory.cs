@@ -397,7 +397,7 @@ namespace ZalroVel
 
                 // DB_Type 0 goes through OleDb and any other value goes through SqlClient. Both
                 // paths build the same parameter list.
-                if (DBConn.DB_Type == 0)
+                if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
                 {
                     #region MYSQL
                     using (System.Data.OleDb.OleDbConnection connection = new System.Data.OleDb.OleDbConnection(DBConn.ConnectionString))

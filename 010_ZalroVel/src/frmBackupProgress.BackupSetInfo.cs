@@ -101,7 +101,7 @@ namespace ZalroVel
             log.WriteLog("Windows Version        : " + RKey.OSInfo.ToString(), LOG0, BACKUP_LOG, "S");
             log.WriteLog("Windows User Account   : " + strWindowsUserName, LOG0, BACKUP_LOG, "S");
 
-            if (DBConn.DB_Type == 0)
+            if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
                 log.WriteLog("DBType                 : MSAccess", LOG0, BACKUP_LOG, "S");
             else //sqlserver
             {
@@ -287,13 +287,13 @@ namespace ZalroVel
         {
             try
             {
-                if (DBConn.DB_Type == 0)
+                if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
                 {
                     // Mode=16 is the OLE DB share-deny-none mode, so other processes can keep the
                     // Access file open at the same time.
                     DBConn.ConnectionString = "Provider=Microsoft.Jet.Oledb.4.0; Data Source=" + AppendBS(DBConn.DB_Path) + DBConn.DB_Name_OLDB + "; Mode=16";
                 }
-                else if (DBConn.DB_Type == 1)
+                else if (DBConn.DB_Type == (int)DBTypes.SQLDB)
                 {
                     DBConn.ConnectionString = "Server=" + DBConn.DB_Server + ";Integrated security=SSPI;database=" + DBConn.DB_Name_SQL + DBConn.Conn_Timeout;
                     if (!string.IsNullOrEmpty(DBConn.DB_User) && !string.IsNullOrEmpty(DBConn.DB_Pass))
@@ -351,7 +351,7 @@ namespace ZalroVel
                 // Access (Jet) and SQL Server need different null tests, so the tail of the query
                 // depends on DB_Type. Either way, audit rows whose Selected or Transferred count
                 // is zero or null never count as a prior backup.
-                if (DBConn.DB_Type == 0)
+                if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
                     sQuery += " AND [Selected] <> 0 AND [Transferred] <> 0 AND [Selected] <> null AND [Transferred] <> null ORDER BY [DateStamp] Desc";
                 else
                     sQuery += " AND [Selected] <> 0 AND [Transferred] <> 0 AND [Selected] IS NOT NULL AND [Transferred] IS NOT NULL ORDER BY [DateStamp] Desc";

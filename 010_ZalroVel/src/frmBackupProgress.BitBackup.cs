@@ -225,7 +225,7 @@ namespace ZalroVel
                     // DB_Type 0 takes plain literals, and other types take N'' Unicode literals.
                     if (objBitBkup.LPathID > 0)
                     {
-                        if (DBConn.DB_Type == 0)
+                        if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
                         {
                             query = "SELECT Top 1 P.SetNameID, P.CatalogID, P.[FileName], P.BasePatchName, P.PatchCount, P.PatchStatus " +
                             " FROM (([Patch] P " +
@@ -250,7 +250,7 @@ namespace ZalroVel
                     }
                     else
                     {
-                        if (DBConn.DB_Type == 0)
+                        if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
                         {
                             query = "SELECT TOP 1 * FROM [Patch] WHERE CatalogID > 0 AND SetNameID = " + BackupSet_Info.SetNameID + " " +
                             " AND CatalogID > 0 AND [FileName] = '" + fileInfo_.FullName.Replace("'", "''") + "' ORDER BY CatalogID DESC";

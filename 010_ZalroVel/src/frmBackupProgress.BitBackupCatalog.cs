@@ -500,7 +500,7 @@ namespace ZalroVel
                 // goes through LongPaths256 to match the original source path.
                 if (sFilename.Length > 255)
                 {
-                    if (DBConn.DB_Type == 0)
+                    if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
                     {
                         sQuery = "SELECT Top 1 PatchName FROM [Catalog] C " +
                                  " LEFT JOIN LongPaths256 L ON L.SetNameID = C.SetNameID AND (L.DestFolder + '\\' + L.DestFile) = C.[FileName] " +

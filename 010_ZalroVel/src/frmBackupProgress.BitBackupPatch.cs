@@ -403,7 +403,7 @@ namespace ZalroVel
                         // DB_Type 0 needs parenthesised nested joins, the form Access requires.
                         // The other branch uses standard outer joins. Both return the most recent
                         // catalog entry for either the long path source or the plain file name.
-                        if (DBConn.DB_Type == 0)
+                        if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
                         {
                             szQuery = "SELECT Top 1 P.SetNameID, P.CatalogID, P.[FileName], P.BasePatchName, P.PatchCount, P.PatchStatus "
                                     + " FROM (([Patch] P "

@@ -317,7 +317,7 @@ namespace ZalroVel
                     if (objTransfer.BatchStatus == "Ready")
                     {
                         RCDProcess();
-                        if (DBConn.DB_Type == 1)
+                        if (DBConn.DB_Type == (int)DBTypes.SQLDB)
                         {
                             objTransfer.SQLServerName = gsSQLServerName;
                             objTransfer.SQLDBName = gsSQLDBName;
@@ -587,7 +587,7 @@ namespace ZalroVel
                         {
                             objTransfer.ST_IsDifferential = false;
                         }
-                        if (DBConn.DB_Type == 1)
+                        if (DBConn.DB_Type == (int)DBTypes.SQLDB)
                         {
                             objTransfer.SQLServerName = gsSQLServerName;
                             objTransfer.SQLDBName = gsSQLDBName;

@@ -547,7 +547,7 @@ namespace ZalroVel
 
                 // DB_Type 0 uses OleDb against the Access database, and any other value uses
                 // SqlClient.
-                if (DBConn.DB_Type == 0) //Native MS Office Access DB 
+                if (DBConn.DB_Type == (int)DBTypes.Access2K3DB) //Native MS Office Access DB 
                 {
                     using (OleDbConnection oConnection = new OleDbConnection(DBConn.ConnectionString))
                     {

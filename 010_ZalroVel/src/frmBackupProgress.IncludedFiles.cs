@@ -216,7 +216,7 @@ namespace ZalroVel
                 if (IsScanCompleted == true)
                 {
                     // DB_Type 0 selects the Access audit update; any other value uses the SQL one.
-                    if (DBConn.DB_Type == 0)
+                    if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
                     {
                         Scan_Update_BackupAudit_MDB();
                     }

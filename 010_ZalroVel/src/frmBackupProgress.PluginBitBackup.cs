@@ -390,7 +390,7 @@ namespace ZalroVel
                     string sQry = "";
                     if (objBitBkup.LPathID > 0)
                     {
-                        if (DBConn.DB_Type == 0)
+                        if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
                             sQry = "SELECT Top 1 P.SetNameID, P.CatalogID, P.[FileName], P.BasePatchName, P.PatchCount, P.PatchStatus " +
                                                 " FROM (([Patch] P " +
                                                 " LEFT JOIN [Catalog] C ON C.[FileName] = P.[FileName] AND P.CatalogID = C.ID) " +
@@ -416,7 +416,7 @@ namespace ZalroVel
                         // that non-ASCII path characters survive the comparison on a Unicode
                         // server. The newest entry, with the highest CatalogID, is the one used as
                         // the patch base.
-                        if (DBConn.DB_Type == 0)
+                        if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
                             sQry = "SELECT TOP 1 * FROM [Patch] WHERE CatalogID > 0 AND SetNameID = " + BackupSet_Info.SetNameID + " AND CatalogID > 0 AND [FileName] = '" + f.FullName.Replace("'", "''") + "' ORDER BY CatalogID DESC";
                         else
                             sQry = "SELECT TOP 1 * FROM [Patch] WHERE CatalogID > 0 AND SetNameID = " + BackupSet_Info.SetNameID + " AND CatalogID > 0 AND [FileName] = N'" + f.FullName.Replace("'", "''") + "' ORDER BY CatalogID DESC";

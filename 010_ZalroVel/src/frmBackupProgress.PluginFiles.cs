@@ -648,7 +648,7 @@ namespace ZalroVel
                     // Apostrophes are doubled so file names containing quotes stay inside the SQL
                     // literal. For other database types, the N prefix makes the literal Unicode so
                     // non-ASCII names still match.
-                    if (DBConn.DB_Type == 0)
+                    if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
                     {
                         sQuery = "SELECT TOP 1 * FROM [Patch] WHERE CatalogID > 0 AND SetNameID = " + BackupSet_Info.SetNameID + " AND CatalogID > 0 AND [FileName] = '" + fileInfo.FullName.Replace("'", "''") + "' ORDER BY CatalogID DESC";
                     }

@@ -55,7 +55,7 @@ namespace ZalroVel
                         log.WriteLog("Error(NoEnc_NoComp) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
                         // DB_Type 1 sends the failed-stage update to the SQL store. Any other
                         // value sends it to the OLE DB store.
-                        if (DBConn.DB_Type == 1)
+                        if (DBConn.DB_Type == (int)DBTypes.SQLDB)
                         {
                             // The completion time is passed empty and the stage as "0", so the
                             // file is recorded with no completion for this extension.

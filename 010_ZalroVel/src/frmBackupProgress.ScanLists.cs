@@ -25,7 +25,7 @@ namespace ZalroVel
                 // Single quotes are doubled so the name can sit inside the quoted SQL literal
                 // below. For example, O'Neil.txt becomes O''Neil.txt.
                 sFilename = sFilename.Replace("'", "''");
-                if (DBConn.DB_Type == 0)
+                if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
                 {
                     // Names longer than 255 characters are not held in Catalog.Filename. They are
                     // found through LongPaths256, joined on SetNameID, LPathID and Extension, by
@@ -42,7 +42,7 @@ namespace ZalroVel
                                 + " FROM [Catalog] C " 
                                 + " WHERE C.SetNameID = " + BackupSet_Info.SetNameID + " AND C.Filename = '" + sFilename + "' ORDER By [ID] Desc";
                 }
-                else if (DBConn.DB_Type == 1)
+                else if (DBConn.DB_Type == (int)DBTypes.SQLDB)
                 {
                     // This branch uses the same queries, but with N'' literals, so non-ASCII
                     // characters in the name are compared as Unicode.
@@ -932,7 +932,7 @@ namespace ZalroVel
 
                 sQry = "DELETE FROM LongPaths256 WHERE LPathID = " + iLPathID;
 
-                if (DBConn.DB_Type == 0)
+                if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
                 {
                     using (var dbConn = new OleDbConnection(DBConn.ConnectionString))
                     {

@@ -60,7 +60,7 @@ namespace ZalroVel
                 objTransfer.SR_TemPath = AppendBS(Preferences.TempPath) + "Cache\\";
 
                 //Added On 13-Feb-09 for SQL DBase
-                if (DBConn.DB_Type == 1)
+                if (DBConn.DB_Type == (int)DBTypes.SQLDB)
                 {
                     objTransfer.SQLServerName = gsSQLServerName;
                     objTransfer.SQLDBName = gsSQLDBName;
@@ -220,7 +220,7 @@ namespace ZalroVel
                 objTransfer.SR_TemPath = AppendBS(Preferences.TempPath) + "Cache\\";
 
                 //Added On 13-Feb-09 for SQL DBase
-                if (DBConn.DB_Type == 1)
+                if (DBConn.DB_Type == (int)DBTypes.SQLDB)
                 {
                     objTransfer.SQLServerName = gsSQLServerName;
                     objTransfer.SQLDBName = gsSQLDBName;
@@ -347,7 +347,7 @@ namespace ZalroVel
                 objTransfer.MDBName = "backup.mdb";
                 objTransfer.DBType = DBConn.DB_Type;
 
-                if (DBConn.DB_Type == 1)
+                if (DBConn.DB_Type == (int)DBTypes.SQLDB)
                 {
                     objTransfer.SQLServerName = gsSQLServerName;
                     objTransfer.SQLDBName = gsSQLDBName;

@@ -107,7 +107,7 @@ namespace ZalroVel
 
                     // SQL Server credentials are passed only for DB_Type 1. DB_Type 0 is the
                     // Access database.
-                    if (DBConn.DB_Type == 1)
+                    if (DBConn.DB_Type == (int)DBTypes.SQLDB)
                     {
                         objTransfer.SQLServerName = this.gsSQLServerName;
                         objTransfer.SQLDBName = this.gsSQLDBName;
@@ -256,7 +256,7 @@ namespace ZalroVel
                         objInit.IniWriteValue("Session", "DBType", DBConn.DB_Type.ToString());
                         // SQLVersion is written only for SQL Server and only when a version is
                         // known, so the key can be missing from the file.
-                        if (DBConn.DB_Type == 1 && string.IsNullOrEmpty(RKey.gSQLVersion) == false)
+                        if (DBConn.DB_Type == (int)DBTypes.SQLDB && string.IsNullOrEmpty(RKey.gSQLVersion) == false)
                         {
                             objInit.IniWriteValue("Session", "SQLVersion", RKey.gSQLVersion.ToString());
                         }
@@ -428,7 +428,7 @@ namespace ZalroVel
                                                 "NotStored = " + nFilesNotTransferred + " " +
                                                 "WHERE Extension = '" + (strExt ?? "").Replace("'", "''") + "' And [Status] <> 6";
 
-                                            if (DBConn.DB_Type == 0)
+                                            if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
                                             {
                                                 //MDB Scenario
                                                 this.Update_BackupAudit_MDB(sQuery);
@@ -577,7 +577,7 @@ namespace ZalroVel
                             // succeeded.
                             this.Update_BackupAudit_Ini();
         
-                            if (DBConn.DB_Type == 0)
+                            if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
                             {
                                 //MDB Scenario
                                 this.Update_BackupAudit_MDB("");
@@ -604,7 +604,7 @@ namespace ZalroVel
                     {
                         // The SQL Server log is shrunk only after the scan has finished, and never
                         // for the Access database.
-                        if (DBConn.DB_Type != 0)
+                        if (DBConn.DB_Type != (int)DBTypes.Access2K3DB)
                         {
                             ShrinkLog(DBConn.DB_Server, DBConn.DB_Name_SQL, DBConn.DB_User, DBConn.DB_Pass);
                         }

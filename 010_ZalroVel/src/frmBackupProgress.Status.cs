@@ -56,7 +56,7 @@ namespace ZalroVel
                     objTransfer.TempPathLocation = AppendBS(Preferences.TempPath) + "Cache\\";
                     objTransfer.SR_TemPath = AppendBS(Preferences.TempPath) + "Cache\\";
 
-                    if (DBConn.DB_Type == 1)
+                    if (DBConn.DB_Type == (int)DBTypes.SQLDB)
                     {
                         objTransfer.SQLServerName = gsSQLServerName;
                         objTransfer.SQLDBName = gsSQLDBName;
@@ -573,7 +573,7 @@ namespace ZalroVel
 
                 // DB_Type 0 selects the Access audit update. Any other value goes to SQL, matching
                 // the SQL credentials that ConnectFTP sets only for type 1.
-                if (DBConn.DB_Type == 0)
+                if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
                 {
                     Update_BackupAudit_MDB("");
                 }

@@ -680,7 +680,7 @@ namespace ZalroVel
                 string sql = "INSERT INTO [BackupAuditLog] ([DateStamp], [SetNameID], [Extension], [File], [Filename], [Exception], [ExcepCode])  VALUES " +
                                 "(@DateStamp, @SetNameID, @Extension, @File, @Filename, @Exception, @ExcepCode)";
                 
-                if (DBConn.DB_Type == 0)
+                if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
                 {
                     using (OleDbConnection objOLEConnWEE = new OleDbConnection(DBConn.ConnectionString))
                     {
