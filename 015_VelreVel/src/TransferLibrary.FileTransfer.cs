@@ -681,7 +681,7 @@ namespace VelreVel
                 }
                 else
                 {
-                    if (DBType == 1) // SQL Server
+                    if (DBType == clsDBType.DBTYPE_SQL) // SQL Server
                     {
                         sConnString = "Provider=Microsoft.Jet.Oledb.4.0; " +
                         "Data Source=" + AppendBS(Batch_MDBPath) + Batch_MDBName + "; " +
@@ -925,7 +925,7 @@ namespace VelreVel
                       "WHERE ProcessStage = '2' " +
                       "AND SetNameID = " + SetID + " ORDER BY [FileName]";
 
-                if (DBType == 0)
+                if (DBType == clsDBType.DBTYPE_MDB)
                 {
                     if (strNpLog == "True" || strNpLog == "Trans")
                     {
@@ -981,7 +981,7 @@ namespace VelreVel
                     WriteLogFile("GetFTPDetails(). --> sSQL : " + sSQL, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 }
 
-                if (DBType == 0)
+                if (DBType == clsDBType.DBTYPE_MDB)
                 {
                     dtFTP = GetData_MDB(MDBPath, MDBName, sSQL, "Preferences");
                 }
@@ -1067,7 +1067,7 @@ namespace VelreVel
 
             try
             {
-                if (DBType == 0)
+                if (DBType == clsDBType.DBTYPE_MDB)
                 {
                     if (UpdatePreparedFiles_OLDB(FileID, SetID, sValue, MDBPath, MDBName, sCatalogTemp)>0)
                     {
