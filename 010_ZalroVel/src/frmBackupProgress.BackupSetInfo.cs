@@ -74,11 +74,11 @@ namespace ZalroVel
                     if (RKey.Fast_Scan)
                         log.WriteLog("FastScan               : Enabled", LOG0, BACKUP_LOG, "S");
 
-                    if (Sch_Prop.FileSelection == 0)
+                    if (Sch_Prop.FileSelection == (int)BPCentral_FileSelection.ArchiveBit)
                         log.WriteLog("File Selection Method  : Archive-Bit", LOG0, BACKUP_LOG, "S");
-                    else if (Sch_Prop.FileSelection == 1)
+                    else if (Sch_Prop.FileSelection == (int)BPCentral_FileSelection.ModifiedDate)
                         log.WriteLog("File Selection Method  : Modified-Datetime", LOG0, BACKUP_LOG, "S");
-                    else if (Sch_Prop.FileSelection == 2)
+                    else if (Sch_Prop.FileSelection == (int)BPCentral_FileSelection.Intellisense)
                         log.WriteLog("File Selection Method  : Fast-Pick", LOG0, BACKUP_LOG, "S");
                 }
             }
@@ -332,14 +332,14 @@ namespace ZalroVel
                 // status 7, whatever IncPartialCheck says.
                 if (BackupSet_Info.BackupType == 1 || BackupSet_Info.BackupType == 2)
                 {
-                    if (Sch_Prop.FileSelection == 0)
+                    if (Sch_Prop.FileSelection == (int)BPCentral_FileSelection.ArchiveBit)
                         sBkpStatus = " ([Status] = 6 Or [Status] = 7) ";
                 }
 
                 log.WriteLog("Calling check_Incremental_FirstTime()...", LOG3, SESSION_LOG, "S");
                 // Type 4 also needs a matching row in Patch, so a set that has audit rows but no
                 // patch rows is still treated as first-time.
-                if (BackupSet_Info.BackupType == 4)
+                if (BackupSet_Info.BackupType == (int)BPCentral_BackupType.BitBackup)
                 {
                     sQuery = "SELECT Top 1 * FROM [BackupAudit] B, Patch P WHERE B.SetNameID = P.SetNameID AND "
                                 + sBkpStatus + " AND B.SetNameID = " + BackupSet_Info.SetNameID;
@@ -367,7 +367,7 @@ namespace ZalroVel
                     if (dtBkpAudit.Rows.Count == 0)
                         BackupSet_Info.Incremental_FirstTime = true;
                     else if (dtBkpAudit.Rows.Count == 1 && (BackupSet_Info.BackupType == 1 || BackupSet_Info.BackupType == 2)
-                        && Sch_Prop.FileSelection == 0)
+                        && Sch_Prop.FileSelection == (int)BPCentral_FileSelection.ArchiveBit)
                     {
                         long lngSelected = 0;
                         long lngTransferred = 0;
@@ -729,7 +729,7 @@ namespace ZalroVel
                         // Runs even when no SetNames row was found, using whatever BackupType was
                         // already held. Its failures are swallowed so that loading the set info is
                         // never aborted.
-                        if (BackupSet_Info.BackupType == 4)//patch audit
+                        if (BackupSet_Info.BackupType == (int)BPCentral_BackupType.BitBackup)//patch audit
                             add_LastBaseName();
                     }
                     catch

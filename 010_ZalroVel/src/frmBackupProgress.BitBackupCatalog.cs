@@ -827,7 +827,7 @@ namespace ZalroVel
                 long iFolderSize = new FileInfo(sFilename).Length;
                 string sExt = new FileInfo(sFilename).Extension.ToString();
 
-                if (BackupSet_Info.BackupType == 4)
+                if (BackupSet_Info.BackupType == (int)BPCentral_BackupType.BitBackup)
                 {
                     GenerateStoreName gen = new GenerateStoreName();
                     DataTable dtResult = new DataTable();

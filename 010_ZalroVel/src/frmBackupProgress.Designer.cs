@@ -352,7 +352,7 @@ namespace ZalroVel
                                 objTransfer.bOverrideHS = false;
                             }
                         }
-                        if ((BackupSet_Info.BackupType == 4))
+                        if ((BackupSet_Info.BackupType == (int)BPCentral_BackupType.BitBackup))
                         {
                             objTransfer.ST_BitBackup = true;
                         }
@@ -361,7 +361,7 @@ namespace ZalroVel
                             objTransfer.ST_BitBackup = false;
                         }
 
-                        if ((Sch_Prop.FileSelection == 0))
+                        if ((Sch_Prop.FileSelection == (int)BPCentral_FileSelection.ArchiveBit))
                         {
                             objTransfer.ST_ArchieveBit = true;
                         }
@@ -631,7 +631,7 @@ namespace ZalroVel
                             }
                         }
 
-                        if ((BackupSet_Info.BackupType == 4))
+                        if ((BackupSet_Info.BackupType == (int)BPCentral_BackupType.BitBackup))
                         {
                             objTransfer.ST_BitBackup = true;
                         }
@@ -640,7 +640,7 @@ namespace ZalroVel
                             objTransfer.ST_BitBackup = false;
                         }
 
-                        if ((Sch_Prop.FileSelection == 0))
+                        if ((Sch_Prop.FileSelection == (int)BPCentral_FileSelection.ArchiveBit))
                         {
                             objTransfer.ST_ArchieveBit = true;
                         }

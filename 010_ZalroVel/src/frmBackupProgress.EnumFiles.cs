@@ -77,7 +77,7 @@ namespace ZalroVel
                                         // and every other type to Process_Data. The file is
                                         // processed right after it is filtered, not after the
                                         // whole scan.
-                                        if (BackupSet_Info.BackupType == 4)
+                                        if (BackupSet_Info.BackupType == (int)BPCentral_BackupType.BitBackup)
                                             Process_Data_BB();
                                         else
                                             Process_Data();
@@ -91,7 +91,7 @@ namespace ZalroVel
 
                                         Counter.Files_Scanned = Counter.Files_Scanned + 1;
 
-                                        if (BackupSet_Info.BackupType == 4)
+                                        if (BackupSet_Info.BackupType == (int)BPCentral_BackupType.BitBackup)
                                             Process_Data_BB();
                                         else
                                             Process_Data();
@@ -104,7 +104,7 @@ namespace ZalroVel
 
                                 Counter.Files_Scanned = Counter.Files_Scanned + 1;
 
-                                if (BackupSet_Info.BackupType == 4)
+                                if (BackupSet_Info.BackupType == (int)BPCentral_BackupType.BitBackup)
                                     Process_Data_BB();
                                 else
                                     Process_Data();
@@ -179,7 +179,7 @@ namespace ZalroVel
 
                                                 Counter.Files_Scanned = Counter.Files_Scanned + 1;
 
-                                                if (BackupSet_Info.BackupType == 4)
+                                                if (BackupSet_Info.BackupType == (int)BPCentral_BackupType.BitBackup)
                                                     Process_Data_BB();
                                                 else
                                                     Process_Data();
@@ -193,7 +193,7 @@ namespace ZalroVel
 
                                                 Counter.Files_Scanned = Counter.Files_Scanned + 1;
 
-                                                if (BackupSet_Info.BackupType == 4)
+                                                if (BackupSet_Info.BackupType == (int)BPCentral_BackupType.BitBackup)
                                                     Process_Data_BB();
                                                 else
                                                     Process_Data();
@@ -206,7 +206,7 @@ namespace ZalroVel
 
                                         Counter.Files_Scanned = Counter.Files_Scanned + 1;
 
-                                        if (BackupSet_Info.BackupType == 4)
+                                        if (BackupSet_Info.BackupType == (int)BPCentral_BackupType.BitBackup)
                                             Process_Data_BB();
                                         else
                                             Process_Data();
@@ -356,7 +356,7 @@ namespace ZalroVel
                                 // With the first full run disabled, FileSelection 0 takes only
                                 // files whose archive bit is set. Any other value takes files
                                 // created or written after the INI modified date.
-                                if (Sch_Prop.FileSelection == 0)
+                                if (Sch_Prop.FileSelection == (int)BPCentral_FileSelection.ArchiveBit)
                                 {
                                     if (fi.Attributes.HasFlag(Delimon.Win32.IO.FileAttributes.Archive))
                                     {
@@ -401,7 +401,7 @@ namespace ZalroVel
                             // FileSelection 2 takes a file when either its creation or its write
                             // time is later than FastPickDate. A file equal to the date is
                             // skipped.
-                            if (Sch_Prop.FileSelection == 2)
+                            if (Sch_Prop.FileSelection == (int)BPCentral_FileSelection.Intellisense)
                             {
                                 if (dateCreated > BackupSet_Info.FastPickDate || lastModified > BackupSet_Info.FastPickDate)
                                 {
@@ -422,7 +422,7 @@ namespace ZalroVel
                                 iPhaseNo = 9; //Debug Only
                                 log.WriteLog("FDD(Phase) - " + iPhaseNo, LOG3, DEBUG_LOG, "S");
 
-                                if (Sch_Prop.FileSelection == 0)
+                                if (Sch_Prop.FileSelection == (int)BPCentral_FileSelection.ArchiveBit)
                                 {
                                     // FileSelection 0 takes a file when its archive bit is set.
                                     if (fi.Attributes.HasFlag(Delimon.Win32.IO.FileAttributes.Archive))
@@ -474,7 +474,7 @@ namespace ZalroVel
                                         }
                                     }
                                 }
-                                else if (Sch_Prop.FileSelection == 1)
+                                else if (Sch_Prop.FileSelection == (int)BPCentral_FileSelection.ModifiedDate)
                                 {
                                     iPhaseNo = 13; //Debug Only
                                     log.WriteLog("FDD(Phase) - " + iPhaseNo, LOG3, DEBUG_LOG, "S");

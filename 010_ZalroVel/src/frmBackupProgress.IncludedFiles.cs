@@ -76,7 +76,7 @@ namespace ZalroVel
 
                         // Backup type 4 writes no catalog from this list. Its files go through the
                         // shadow-copy path further down instead.
-                        if (sBackupProgressStatus.ToUpper() != "CANCEL" && BackupSet_Info.BackupType != 4)
+                        if (sBackupProgressStatus.ToUpper() != "CANCEL" && BackupSet_Info.BackupType != (int)BPCentral_BackupType.BitBackup)
                         {
                             // An entry is dropped only when its Filepath exactly equals an
                             // excluded Filepath. Comparison is case-sensitive, and folder
@@ -111,7 +111,7 @@ namespace ZalroVel
                             get_Drives_Info();
                         }
 
-                        if (BackupSet_Info.BackupType != 4)
+                        if (BackupSet_Info.BackupType != (int)BPCentral_BackupType.BitBackup)
                         {
                             lstMI = lstIncludedFiles.Where(x => !lstExcludedFiles.Any(y => x.Filepath == y.Filepath)).ToList();
                             lstIncludedFiles = lstMI;
@@ -133,7 +133,7 @@ namespace ZalroVel
 
                     }
                     //Process VSS files
-                    if (BackupSet_Info.BackupType == 4 && lstVSSFiles.Count > 0)
+                    if (BackupSet_Info.BackupType == (int)BPCentral_BackupType.BitBackup && lstVSSFiles.Count > 0)
                     {
                         log.WriteLog("VSS Files Count - " + lstVSSFiles.Count, LOG3, SESSION_LOG, "S");
                         if (RKey.Is64Bit == true)

@@ -323,7 +323,7 @@ namespace ZalroVel
 
                         // Type 4 goes through the base/patch flow. That flow copies the zip to the
                         // temp area, catalogs it, and deletes the original zip afterwards.
-                        if (BackupSet_Info.BackupType == 4)
+                        if (BackupSet_Info.BackupType == (int)BPCentral_BackupType.BitBackup)
                         {
                             Process_Plugins_BB(sFilepath);
                         }

@@ -706,7 +706,7 @@ namespace ZalroVel
                                     // Backup type 4 switches the engine to bit backup, and type 2
                                     // to differential. A single type can set at most one of the
                                     // two.
-                                    if (BackupSet_Info.BackupType == 4)
+                                    if (BackupSet_Info.BackupType == (int)BPCentral_BackupType.BitBackup)
                                     {
                                         objPrepSet.BitBackup = true;
                                     }
@@ -717,7 +717,7 @@ namespace ZalroVel
 
                                     // File selection 0 has the engine use the archive bit to
                                     // choose files.
-                                    if (Sch_Prop.FileSelection == 0)
+                                    if (Sch_Prop.FileSelection == (int)BPCentral_FileSelection.ArchiveBit)
                                     {
                                         objPrepSet.ArchieveBit = true;
                                     }

@@ -164,7 +164,7 @@ namespace ZalroVel
                         }
                     }
 
-                    if (BackupSet_Info.BackupType == 4)
+                    if (BackupSet_Info.BackupType == (int)BPCentral_BackupType.BitBackup)
                     {
                         objTransfer.ST_BitBackup = true;
                     }
@@ -173,7 +173,7 @@ namespace ZalroVel
                         objTransfer.ST_BitBackup = false;
                     }
                     // FileSelection 0 means the selection is driven by the archive bit.
-                    if (Sch_Prop.FileSelection == 0)
+                    if (Sch_Prop.FileSelection == (int)BPCentral_FileSelection.ArchiveBit)
                     {
                         objTransfer.ST_ArchieveBit = true;
                     }

@@ -922,7 +922,7 @@ namespace ZalroVel
 
                         // BackupType 4 hands the file to process_BB_Plugins with a flag that is
                         // true for full backups. Every other type appends it to the catalog.
-                        if (BackupSet_Info.BackupType != 4)
+                        if (BackupSet_Info.BackupType != (int)BPCentral_BackupType.BitBackup)
                         {
                             Append_Catalog_SQL_Plugin(objSQLPlugin);
                         }

@@ -393,7 +393,7 @@ namespace ZalroVel
                    // type 4 uses BitBackupFolderLimit and every other type uses SubfolderLimit.
                    // This is the number of files per subfolder used by the catalog insert.
                    intScanSize = 6000;
-                   if (BackupSet_Info.BackupType == 4)
+                   if (BackupSet_Info.BackupType == (int)BPCentral_BackupType.BitBackup)
                    {
                        intScanSize = RKey.BitBackupFolderLimit;
                    }
@@ -432,7 +432,7 @@ namespace ZalroVel
                          // The fast pick date is loaded when the schedule uses file selection mode
                          // 2, or when FastScan is on. In both cases it is only loaded if this is
                          // not the first incremental run, which needs the full set.
-                         if (Sch_Prop.FileSelection == 2)
+                         if (Sch_Prop.FileSelection == (int)BPCentral_FileSelection.Intellisense)
                          {
                              if (!BackupSet_Info.Incremental_FirstTime)
                              {

@@ -138,7 +138,7 @@ namespace ZalroVel
                     }
 
                     // FileSelection 0 turns on archive-bit based selection.
-                    if (Sch_Prop.FileSelection == 0)
+                    if (Sch_Prop.FileSelection == (int)BPCentral_FileSelection.ArchiveBit)
                     {
                         objTransfer.ST_ArchieveBit = true;
                     }
