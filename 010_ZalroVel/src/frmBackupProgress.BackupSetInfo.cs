@@ -195,12 +195,12 @@ namespace ZalroVel
             // Slashes are removed from Ext before it is written.
             if (System.IO.File.Exists(AppendBS(gsClientPath) + "%session$info.ini"))
             {
-                INIFile sIni = new INIFile(AppendBS(gsClientPath) + "%session$info.ini");
-                sIni.IniWriteValue("Session", "SetName", BackupSet_Info.BackupSetName.ToString());
-                sIni.IniWriteValue("Session", "Ext", BackupSet_Info.Next_Extension.Replace("/", "").ToString());
-                sIni.IniWriteValue("Session", "BackupType", BackupSet_Info.BackupType.ToString());
-                sIni.IniWriteValue("Session", "Window", Sch_Prop.Window.ToString());
-                sIni.IniWriteValue("Session", "BLocation", Sch_Prop.BackupLocation.ToString());
+                INIFile objSessionIni = new INIFile(AppendBS(gsClientPath) + "%session$info.ini");
+                objSessionIni.IniWriteValue("Session", "SetName", BackupSet_Info.BackupSetName.ToString());
+                objSessionIni.IniWriteValue("Session", "Ext", BackupSet_Info.Next_Extension.Replace("/", "").ToString());
+                objSessionIni.IniWriteValue("Session", "BackupType", BackupSet_Info.BackupType.ToString());
+                objSessionIni.IniWriteValue("Session", "Window", Sch_Prop.Window.ToString());
+                objSessionIni.IniWriteValue("Session", "BLocation", Sch_Prop.BackupLocation.ToString());
 
                 log.WriteLog("%session$info.ini created successfully.", LOG2, BACKUP_LOG, "S");
             }

@@ -222,23 +222,23 @@ namespace ZalroVel
                     if (!File.Exists(AppendBS(gsClientPath) + "%session$info.ini"))
                     {
                         string sLoginRCDID = "";
-                        INIFile objInit = new INIFile(AppendBS(gsClientPath) + "%session$info.ini");
-                        objInit.IniWriteValue("Session", "Version", RKey.SVERSION.ToString());
-                        objInit.IniWriteValue("Session", "OFAStatus", "NotAvailable");
-                        objInit.IniWriteValue("Session", "AutoUpdate", strAutoUpdate.ToString());
-                        objInit.IniWriteValue("Session", "UpdateInfo", strUpdateInfo.ToString());
-                        objInit.IniWriteValue("Session", "ConnCount", "1");
-                        objInit.IniWriteValue("Session", "Completed", "False");
-                        objInit.IniWriteValue("Session", "SetID", BackupSet_Info.SetNameID.ToString());
-                        objInit.IniWriteValue("Session", "SetName", BackupSet_Info.BackupSetName.ToString());
-                        objInit.IniWriteValue("Session", "Ext", BackupSet_Info.Next_Extension.Replace("/", ""));
+                        INIFile objSessionIni = new INIFile(AppendBS(gsClientPath) + "%session$info.ini");
+                        objSessionIni.IniWriteValue("Session", "Version", RKey.SVERSION.ToString());
+                        objSessionIni.IniWriteValue("Session", "OFAStatus", "NotAvailable");
+                        objSessionIni.IniWriteValue("Session", "AutoUpdate", strAutoUpdate.ToString());
+                        objSessionIni.IniWriteValue("Session", "UpdateInfo", strUpdateInfo.ToString());
+                        objSessionIni.IniWriteValue("Session", "ConnCount", "1");
+                        objSessionIni.IniWriteValue("Session", "Completed", "False");
+                        objSessionIni.IniWriteValue("Session", "SetID", BackupSet_Info.SetNameID.ToString());
+                        objSessionIni.IniWriteValue("Session", "SetName", BackupSet_Info.BackupSetName.ToString());
+                        objSessionIni.IniWriteValue("Session", "Ext", BackupSet_Info.Next_Extension.Replace("/", ""));
                         // A new session starts with Status 3 and Completed False. These are the
                         // states the server side reads back later.
-                        objInit.IniWriteValue("Session", "Status", "3");
-                        objInit.IniWriteValue("Session", "BackupType", BackupSet_Info.BackupType.ToString());
-                        objInit.IniWriteValue("Session", "Window", Sch_Prop.Window.ToString());
-                        objInit.IniWriteValue("Session", "SessionStart", strSessionStart.ToString());
-                        objInit.IniWriteValue("Session", "ServerTime", strSessionStart.ToString());
+                        objSessionIni.IniWriteValue("Session", "Status", "3");
+                        objSessionIni.IniWriteValue("Session", "BackupType", BackupSet_Info.BackupType.ToString());
+                        objSessionIni.IniWriteValue("Session", "Window", Sch_Prop.Window.ToString());
+                        objSessionIni.IniWriteValue("Session", "SessionStart", strSessionStart.ToString());
+                        objSessionIni.IniWriteValue("Session", "ServerTime", strSessionStart.ToString());
 
                         if (string.IsNullOrEmpty(objTransfer.ST_LoginRcdID) == false)
                         {
@@ -251,23 +251,23 @@ namespace ZalroVel
                         // the counter keys.
                         this.Update_BackupAudit_Ini();
 
-                        objInit.IniWriteValue("Session", "AvgBps", "0");
-                        objInit.IniWriteValue("Session", "WindowsVersion", RKey.OSInfo.ToString());
-                        objInit.IniWriteValue("Session", "DBType", DBConn.DB_Type.ToString());
+                        objSessionIni.IniWriteValue("Session", "AvgBps", "0");
+                        objSessionIni.IniWriteValue("Session", "WindowsVersion", RKey.OSInfo.ToString());
+                        objSessionIni.IniWriteValue("Session", "DBType", DBConn.DB_Type.ToString());
                         // SQLVersion is written only for SQL Server and only when a version is
                         // known, so the key can be missing from the file.
                         if (DBConn.DB_Type == (int)DBTypes.SQLDB && string.IsNullOrEmpty(RKey.gSQLVersion) == false)
                         {
-                            objInit.IniWriteValue("Session", "SQLVersion", RKey.gSQLVersion.ToString());
+                            objSessionIni.IniWriteValue("Session", "SQLVersion", RKey.gSQLVersion.ToString());
                         }
-                        objInit.IniWriteValue("Session", "PatchMDB", "False");
-                        objInit.IniWriteValue("Session", "BLocation", Sch_Prop.BackupLocation.ToString());
+                        objSessionIni.IniWriteValue("Session", "PatchMDB", "False");
+                        objSessionIni.IniWriteValue("Session", "BLocation", Sch_Prop.BackupLocation.ToString());
 
                         // RcdID is left out when there is no login record id. It is filled in
                         // later from the server's copy, when intRCDID is still 0.
                         if (!string.IsNullOrEmpty(sLoginRCDID))
                         {
-                            objInit.IniWriteValue("Session", "RcdID", sLoginRCDID.ToString());
+                            objSessionIni.IniWriteValue("Session", "RcdID", sLoginRCDID.ToString());
                         }
                     }
                 }
