@@ -762,7 +762,7 @@ namespace ZalroVel
 
                 if (System.IO.File.Exists(AppendBS(BITBACKUP_TEMPPATH) + objBitBkup.BasePatchName))
                 {
-                    #region Session Quota Limt - added with ver. 5.1.0.4 - #520 ref
+                    #region Session Quota Limt - added with ver. 5.1.0.4
 
                     // The session quota applies only after at least one file has been inserted, so
                     // the first file is always stored even if it is larger than the quota. The
