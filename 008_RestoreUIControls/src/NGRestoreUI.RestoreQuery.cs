@@ -19,18 +19,18 @@ namespace Restore.UIControls
         {
             Manager.WriteLog("CALLING RestoreQuery(UI)...");
 
-            int num;
-            string str3 = null;
-            string str4 = null;
-            string str6 = null;
-            string str9 = null;
+            int iSqlEnd;
+            string strSql = null;
+            string strExtensionCondition = null;
+            string strExtensionFilter = null;
+            string strMaskFilter = null;
             var command = new OleDbCommand();
             OleDbDataReader reader = null;
-            string str13 = null;
-            string str14 = null;
-            string str15 = " WHERE";
+            string strLatestSql = null;
+            string strDateLocationFilter = null;
+            string strWhereOrAnd = " WHERE";
             string strTarget = null;
-            string str17 = null;
+            string strRestoreFilter = null;
             var cultureInfo = new CultureInfo("en-US");
 
             // FullCatalog is rebuilt unless this is a restore-all call for a batch other than
@@ -57,9 +57,9 @@ namespace Restore.UIControls
                     // rows OrigName falls back to [Filename], because the folder and file
                     // concatenation is null. Every later query groups and filters on OrigName, so
                     // this fallback decides what name the user sees.
-                    str3 = "SELECT [Catalog].ID, [Catalog].DateStamp, [Catalog].SetNameID, [Catalog].Extension, [Catalog].[File], [Catalog].[Restore], [Catalog].[Delete], [Catalog].Status, [Catalog].Attributes, [Catalog].Filename, [Catalog].StoreMethod, [Catalog].StoreName, [Catalog].LongPathID, [Catalog].OrigSize, [Catalog].PrepSize, [Catalog].TrfResult, [Catalog].PrepResult, [Catalog].Patch, [Catalog].FullPFolder, IIf(IsNull(LongPaths256.[SourceFolder]+''+LongPaths256.[SourceFile]),[Filename],LongPaths256.[SourceFolder]+''+LongPaths256.[SourceFile]) AS OrigName, SetNames.Name AS SetName, [Catalog].SubFolder, [Catalog].EncryptMethod, [Catalog].Plugin, [Catalog].ModifiedDate, [Catalog].PatchName, [Catalog].DependentFolder, [Catalog].BackupLocation, [Catalog].LPathID, [Catalog].FileIndex, LongPaths256.[SourceFolder] AS [SourceFolder], LongPaths256.[SourceFile] AS [SourceFile] FROM SetNames INNER JOIN (LongPaths256 RIGHT JOIN [Catalog] ON LongPaths256.LPathID = [Catalog].LPathID) ON SetNames.ID = [Catalog].SetNameID";
+                    strSql = "SELECT [Catalog].ID, [Catalog].DateStamp, [Catalog].SetNameID, [Catalog].Extension, [Catalog].[File], [Catalog].[Restore], [Catalog].[Delete], [Catalog].Status, [Catalog].Attributes, [Catalog].Filename, [Catalog].StoreMethod, [Catalog].StoreName, [Catalog].LongPathID, [Catalog].OrigSize, [Catalog].PrepSize, [Catalog].TrfResult, [Catalog].PrepResult, [Catalog].Patch, [Catalog].FullPFolder, IIf(IsNull(LongPaths256.[SourceFolder]+''+LongPaths256.[SourceFile]),[Filename],LongPaths256.[SourceFolder]+''+LongPaths256.[SourceFile]) AS OrigName, SetNames.Name AS SetName, [Catalog].SubFolder, [Catalog].EncryptMethod, [Catalog].Plugin, [Catalog].ModifiedDate, [Catalog].PatchName, [Catalog].DependentFolder, [Catalog].BackupLocation, [Catalog].LPathID, [Catalog].FileIndex, LongPaths256.[SourceFolder] AS [SourceFolder], LongPaths256.[SourceFile] AS [SourceFile] FROM SetNames INNER JOIN (LongPaths256 RIGHT JOIN [Catalog] ON LongPaths256.LPathID = [Catalog].LPathID) ON SetNames.ID = [Catalog].SetNameID";
 
-                    command.CommandText = "CREATE PROC FullCatalog AS " + str3;
+                    command.CommandText = "CREATE PROC FullCatalog AS " + strSql;
                     Manager.WriteLog("QUERY 0 - " + command.CommandText);
 
                     if (command.Connection.State != ConnectionState.Open)
@@ -95,14 +95,13 @@ namespace Restore.UIControls
                 {
                     // Only this branch tells the user about a failure. Every other failure in this
                     // method is only written to the log.
-                    var exception3 = ex;
                     if (this.bLoadCustom)
                     {
-                        MessageBox.Show(this.getcultureText(this.langfile, "NGRestore", "sMsg50", "Error in Restore File Selection , Error:") + exception3.Message + " " + this.getcultureText(this.langfile, "NGRestore", "sMsg39", "in RestoreQuery(Mask:-1)"), "", MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1);
+                        MessageBox.Show(this.getcultureText(this.langfile, "NGRestore", "sMsg50", "Error in Restore File Selection , Error:") + ex.Message + " " + this.getcultureText(this.langfile, "NGRestore", "sMsg39", "in RestoreQuery(Mask:-1)"), "", MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1);
                     }
                     else
                     {
-                        MessageBox.Show("Error in Restore File Selection , Error:" + exception3.Message + " in RestoreQuery(Mask:-1)", "", MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1);
+                        MessageBox.Show("Error in Restore File Selection , Error:" + ex.Message + " in RestoreQuery(Mask:-1)", "", MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1);
                     }
                 }
             }
@@ -126,9 +125,9 @@ namespace Restore.UIControls
                     DeleteQuery(strTarget);
                     try
                     {
-                        str3 = "SELECT FullCatalog.ID, FullCatalog.DateStamp, FullCatalog.SetNameID, FullCatalog.Extension, FullCatalog.[File], FullCatalog.[Restore], FullCatalog.Status, FullCatalog.Attributes, FullCatalog.Filename, FullCatalog.StoreMethod, FullCatalog.StoreName, FullCatalog.LPathID, FullCatalog.OrigSize, FullCatalog.PrepSize, FullCatalog.TrfResult, FullCatalog.PrepResult, FullCatalog.Patch, FullCatalog.FullPFolder, FullCatalog.OrigName, SetNames.Name AS SetName, FullCatalog.SubFolder, FullCatalog.EncryptMethod, FullCatalog.Plugin, FullCatalog.ModifiedDate, FullCatalog.PatchName, FullCatalog.DependentFolder, FullCatalog.BackupLocation ";
-                        str3 = str3 + "FROM SetNames INNER JOIN FullCatalog ON SetNames.ID = FullCatalog.SetNameID ";
-                        command.CommandText = "CREATE PROC FullCatalogBySet AS " + str3;
+                        strSql = "SELECT FullCatalog.ID, FullCatalog.DateStamp, FullCatalog.SetNameID, FullCatalog.Extension, FullCatalog.[File], FullCatalog.[Restore], FullCatalog.Status, FullCatalog.Attributes, FullCatalog.Filename, FullCatalog.StoreMethod, FullCatalog.StoreName, FullCatalog.LPathID, FullCatalog.OrigSize, FullCatalog.PrepSize, FullCatalog.TrfResult, FullCatalog.PrepResult, FullCatalog.Patch, FullCatalog.FullPFolder, FullCatalog.OrigName, SetNames.Name AS SetName, FullCatalog.SubFolder, FullCatalog.EncryptMethod, FullCatalog.Plugin, FullCatalog.ModifiedDate, FullCatalog.PatchName, FullCatalog.DependentFolder, FullCatalog.BackupLocation ";
+                        strSql = strSql + "FROM SetNames INNER JOIN FullCatalog ON SetNames.ID = FullCatalog.SetNameID ";
+                        command.CommandText = "CREATE PROC FullCatalogBySet AS " + strSql;
                         Manager.WriteLog("QUERY 2 - " + command.CommandText);
 
                         if (command.Connection.State != ConnectionState.Open)
@@ -162,8 +161,8 @@ namespace Restore.UIControls
                     // qryGetLatest decides which version counts as latest. The date and location
                     // filters are applied here, before grouping, so "latest" means the latest
                     // version inside the chosen range.
-                    str13 = "CREATE PROC qryGetLatest AS SELECT FullCatalog.OrigName AS OrigName, Max(FullCatalog.DateStamp) AS DateStamp, Max(FullCatalog.ID) AS ID FROM FullCatalog ";
-                    // str15 holds " WHERE" until the first condition is appended and " AND"
+                    strLatestSql = "CREATE PROC qryGetLatest AS SELECT FullCatalog.OrigName AS OrigName, Max(FullCatalog.DateStamp) AS DateStamp, Max(FullCatalog.ID) AS ID FROM FullCatalog ";
+                    // strWhereOrAnd holds " WHERE" until the first condition is appended and " AND"
                     // afterwards. This keeps the clauses joined correctly whichever filters are
                     // present.
                     if (!bAllDate)
@@ -171,19 +170,19 @@ namespace Restore.UIControls
                         if (sDateSearch == "Before Date")
                         {
                             // intDBType 0 uses #...# date literals and 1 uses quoted strings.
-                            // Other values add no date condition, but str15 still switches to "
+                            // Other values add no date condition, but strWhereOrAnd still switches to "
                             // AND".
                             if (intDBType == 0)
                             {
                                 // The en-US culture fixes the month/day order of the literal, so
                                 // it does not depend on the machine's locale.
-                                str13 = str13 + str15 + " FullCatalog.DateStamp <= #" + dtFrom.ToString(cultureInfo) + "# ";
+                                strLatestSql = strLatestSql + strWhereOrAnd + " FullCatalog.DateStamp <= #" + dtFrom.ToString(cultureInfo) + "# ";
                             }
                             else if (intDBType == 1)
                             {
-                                str13 = str13 + str15 + " FullCatalog.DateStamp <= '" + dtFrom.ToString(cultureInfo) + "' ";
+                                strLatestSql = strLatestSql + strWhereOrAnd + " FullCatalog.DateStamp <= '" + dtFrom.ToString(cultureInfo) + "' ";
                             }
-                            str15 = " AND";
+                            strWhereOrAnd = " AND";
                         }
                         else
                         {
@@ -193,13 +192,13 @@ namespace Restore.UIControls
                             {
                                 if (intDBType == 0)
                                 {
-                                    str13 = str13 + str15 + " FullCatalog.DateStamp >= #" + dtFrom.ToString(cultureInfo) + "# ";
+                                    strLatestSql = strLatestSql + strWhereOrAnd + " FullCatalog.DateStamp >= #" + dtFrom.ToString(cultureInfo) + "# ";
                                 }
                                 else if (intDBType == 1)
                                 {
-                                    str13 = str13 + str15 + " FullCatalog.DateStamp >= '" + dtFrom.ToString(cultureInfo) + "' ";
+                                    strLatestSql = strLatestSql + strWhereOrAnd + " FullCatalog.DateStamp >= '" + dtFrom.ToString(cultureInfo) + "' ";
                                 }
-                                str15 = " AND";
+                                strWhereOrAnd = " AND";
                             }
                             if (sDateSearch == "Between Dates")
                             {
@@ -207,11 +206,11 @@ namespace Restore.UIControls
                                 {
                                     if (intDBType == 0)
                                     {
-                                        str13 = str13 + str15 + " FullCatalog.DateStamp <= #" + dtTo.ToString(cultureInfo) + "# ";
+                                        strLatestSql = strLatestSql + strWhereOrAnd + " FullCatalog.DateStamp <= #" + dtTo.ToString(cultureInfo) + "# ";
                                     }
                                     else if (intDBType == 1)
                                     {
-                                        str13 = str13 + str15 + " FullCatalog.DateStamp <= '" + dtTo.ToString(cultureInfo) + "' ";
+                                        strLatestSql = strLatestSql + strWhereOrAnd + " FullCatalog.DateStamp <= '" + dtTo.ToString(cultureInfo) + "' ";
                                     }
                                 }
                             }
@@ -224,20 +223,20 @@ namespace Restore.UIControls
                                 dtTo = dtFrom.AddDays(1.0);
                                 if (intDBType == 0)
                                 {
-                                    str13 = str13 + str15 + " FullCatalog.DateStamp <= #" + dtTo.ToString(cultureInfo) + "# ";
+                                    strLatestSql = strLatestSql + strWhereOrAnd + " FullCatalog.DateStamp <= #" + dtTo.ToString(cultureInfo) + "# ";
                                 }
                                 else if (intDBType == 1)
                                 {
-                                    str13 = str13 + str15 + " FullCatalog.DateStamp <= '" + dtTo.ToString(cultureInfo) + "' ";
+                                    strLatestSql = strLatestSql + strWhereOrAnd + " FullCatalog.DateStamp <= '" + dtTo.ToString(cultureInfo) + "' ";
                                 }
-                                str15 = " AND";
+                                strWhereOrAnd = " AND";
                             }
                         }
                     }
 
                     // BackupLocation is read as a flag string. Position 1 means Server, 2 means
                     // Local and 3 means Cloud, where '1' marks the file as present there. The
-                    // location filter applies only when intDBType is 0, yet str15 moves to " AND"
+                    // location filter applies only when intDBType is 0, yet strWhereOrAnd moves to " AND"
                     // for any value that is not null.
                     if (sBackupLocation != null)
                     {
@@ -245,27 +244,27 @@ namespace Restore.UIControls
                         {
                             if (sBackupLocation == "Local")
                             {
-                                str13 = str13 + str15 + " Mid(FullCatalog.BackupLocation,2,1)='1' ";
+                                strLatestSql = strLatestSql + strWhereOrAnd + " Mid(FullCatalog.BackupLocation,2,1)='1' ";
                             }
                             else if (sBackupLocation == "Cloud")
                             {
-                                str13 = str13 + str15 + " Mid(FullCatalog.BackupLocation,3,1)='1' ";
+                                strLatestSql = strLatestSql + strWhereOrAnd + " Mid(FullCatalog.BackupLocation,3,1)='1' ";
                             }
                             else if (sBackupLocation == "Server")
                             {
-                                str13 = str13 + str15 + " Mid(FullCatalog.BackupLocation,1,1)='1' ";
+                                strLatestSql = strLatestSql + strWhereOrAnd + " Mid(FullCatalog.BackupLocation,1,1)='1' ";
                             }
                         }
-                        str15 = " AND";
+                        strWhereOrAnd = " AND";
                     }
 
                     // The GROUP BY is appended after all WHERE conditions. Any condition added
                     // after this point would produce invalid SQL.
-                    str13 = str13 + " GROUP BY FullCatalog.OrigName";
+                    strLatestSql = strLatestSql + " GROUP BY FullCatalog.OrigName";
 
                     try
                     {
-                        command.CommandText = str13;
+                        command.CommandText = strLatestSql;
                         Manager.WriteLog("QUERY 4 - " + command.CommandText);
                         if (command.Connection.State != ConnectionState.Open)
                         {
@@ -287,21 +286,21 @@ namespace Restore.UIControls
                             DeleteQuery(strTarget);
 
                             // The SELECT body is built only for intDBType 0. For any other type,
-                            // str3 still holds the FullCatalogBySet text, and the conditions below
+                            // strSql still holds the FullCatalogBySet text, and the conditions below
                             // are appended to that text.
                             if (intDBType == 0)
                             {
-                                str3 = "SELECT FullCatalog.OrigName AS OrigName, Max(FullCatalog.DateStamp) AS DateStamp, ";
-                                str3 = str3 + "Max(FullCatalog.ID) AS ID, First(FullCatalog.SetNameID) AS SetNameID, First(FullCatalog.Extension) AS Extension, ";
-                                str3 = str3 + "First(FullCatalog.File) AS File, First(FullCatalog.Restore) AS Restore, First(FullCatalog.OrigSize) AS OrigSize, First(FullCatalog.Status) AS Status, ";
-                                str3 = str3 + "First(FullCatalog.PrepSize) AS PrepSize, First(FullCatalog.Attributes) AS Attributes, First(FullCatalog.Filename) AS Filename, ";
-                                str3 = str3 + "First(FullCatalog.StoreMethod) AS StoreMethod, First(FullCatalog.StoreName) AS StoreName, ";
-                                str3 = str3 + "First(FullCatalog.LPathID) AS LPathID, First(FullCatalog.SetName) AS SetName, First(FullCatalog.SubFolder) AS SubFolder, First(FullCatalog.FullPFolder) AS FullPFolder, ";
-                                str3 = str3 + "First(FullCatalog.Plugin) AS Plugin, First(FullCatalog.PatchName) AS PatchName, First(FullCatalog.DependentFolder) as DependentFolder, First(FullCatalog.Patch) AS Patch, First(FullCatalog.EncryptMethod) AS EncryptMethod FROM FullCatalog INNER JOIN qryGetLatest ON ";
+                                strSql = "SELECT FullCatalog.OrigName AS OrigName, Max(FullCatalog.DateStamp) AS DateStamp, ";
+                                strSql = strSql + "Max(FullCatalog.ID) AS ID, First(FullCatalog.SetNameID) AS SetNameID, First(FullCatalog.Extension) AS Extension, ";
+                                strSql = strSql + "First(FullCatalog.File) AS File, First(FullCatalog.Restore) AS Restore, First(FullCatalog.OrigSize) AS OrigSize, First(FullCatalog.Status) AS Status, ";
+                                strSql = strSql + "First(FullCatalog.PrepSize) AS PrepSize, First(FullCatalog.Attributes) AS Attributes, First(FullCatalog.Filename) AS Filename, ";
+                                strSql = strSql + "First(FullCatalog.StoreMethod) AS StoreMethod, First(FullCatalog.StoreName) AS StoreName, ";
+                                strSql = strSql + "First(FullCatalog.LPathID) AS LPathID, First(FullCatalog.SetName) AS SetName, First(FullCatalog.SubFolder) AS SubFolder, First(FullCatalog.FullPFolder) AS FullPFolder, ";
+                                strSql = strSql + "First(FullCatalog.Plugin) AS Plugin, First(FullCatalog.PatchName) AS PatchName, First(FullCatalog.DependentFolder) as DependentFolder, First(FullCatalog.Patch) AS Patch, First(FullCatalog.EncryptMethod) AS EncryptMethod FROM FullCatalog INNER JOIN qryGetLatest ON ";
                                 // Joining on qryGetLatest.ID keeps exactly the row whose ID is the
                                 // highest in its group. First() then reads the other columns from
                                 // that single row.
-                                str3 = str3 + "qryGetLatest.ID = FullCatalog.ID WHERE FullCatalog.Status = 2 ";
+                                strSql = strSql + "qryGetLatest.ID = FullCatalog.ID WHERE FullCatalog.Status = 2 ";
 
                             }
                             // These filters repeat the ones already inside qryGetLatest. They
@@ -311,40 +310,40 @@ namespace Restore.UIControls
                             {
                                 if (sDateSearch == "Before Date")
                                 {
-                                    str3 = str3 + "AND FullCatalog.DateStamp <= #" + dtFrom.ToString(cultureInfo) + "# ";
+                                    strSql = strSql + "AND FullCatalog.DateStamp <= #" + dtFrom.ToString(cultureInfo) + "# ";
                                 }
                                 else
                                 {
                                     if (dtFrom.ToString() != null)
                                     {
-                                        str3 = str3 + "AND FullCatalog.DateStamp >= #" + dtFrom.ToString(cultureInfo) + "# ";
+                                        strSql = strSql + "AND FullCatalog.DateStamp >= #" + dtFrom.ToString(cultureInfo) + "# ";
                                     }
                                     if (sDateSearch == "Between Dates")
                                     {
                                         if (dtTo.ToString() != null)
                                         {
-                                            str3 = str3 + "AND FullCatalog.DateStamp <= #" + dtTo.ToString(cultureInfo) + "# ";
+                                            strSql = strSql + "AND FullCatalog.DateStamp <= #" + dtTo.ToString(cultureInfo) + "# ";
                                         }
                                     }
                                     else if (sDateSearch == "On Date")
                                     {
                                         dtTo = dtFrom.AddDays(1.0);
-                                        str3 = str3 + "AND FullCatalog.DateStamp <= #" + dtTo.ToString(cultureInfo) + "# ";
+                                        strSql = strSql + "AND FullCatalog.DateStamp <= #" + dtTo.ToString(cultureInfo) + "# ";
                                     }
                                 }
                                 if (sBackupLocation != null && intDBType == 0)
                                 {
                                     if (sBackupLocation == "Local")
                                     {
-                                        str3 = str3 + "AND Mid(FullCatalog.BackupLocation,2,1)='1' ";
+                                        strSql = strSql + "AND Mid(FullCatalog.BackupLocation,2,1)='1' ";
                                     }
                                     else if (sBackupLocation == "Cloud")
                                     {
-                                        str3 = str3 + "AND Mid(FullCatalog.BackupLocation,3,1)='1' ";
+                                        strSql = strSql + "AND Mid(FullCatalog.BackupLocation,3,1)='1' ";
                                     }
                                     else if (sBackupLocation == "Server")
                                     {
-                                        str3 = str3 + "AND Mid(FullCatalog.BackupLocation,1,1)='1' ";
+                                        strSql = strSql + "AND Mid(FullCatalog.BackupLocation,1,1)='1' ";
                                     }
                                 }
                             }
@@ -352,21 +351,21 @@ namespace Restore.UIControls
                             {
                                 if (sBackupLocation == "Local")
                                 {
-                                    str3 = str3 + "AND Mid(FullCatalog.BackupLocation,2,1)='1' ";
+                                    strSql = strSql + "AND Mid(FullCatalog.BackupLocation,2,1)='1' ";
                                 }
                                 else if (sBackupLocation == "Cloud")
                                 {
-                                    str3 = str3 + "AND Mid(FullCatalog.BackupLocation,3,1)='1' ";
+                                    strSql = strSql + "AND Mid(FullCatalog.BackupLocation,3,1)='1' ";
                                 }
                                 else if (sBackupLocation == "Server")
                                 {
-                                    str3 = str3 + "AND Mid(FullCatalog.BackupLocation,1,1)='1' ";
+                                    strSql = strSql + "AND Mid(FullCatalog.BackupLocation,1,1)='1' ";
                                 }
                             }
 
                             // Sorting is newest first, with ties broken by ID.
-                            str3 = str3 + "GROUP BY FullCatalog.OrigName ORDER BY First(FullCatalog.DateStamp) DESC, First(FullCatalog.ID) DESC;";
-                            command.CommandText = "CREATE PROC " + strTarget + " AS " + str3;
+                            strSql = strSql + "GROUP BY FullCatalog.OrigName ORDER BY First(FullCatalog.DateStamp) DESC, First(FullCatalog.ID) DESC;";
+                            command.CommandText = "CREATE PROC " + strTarget + " AS " + strSql;
                             Manager.WriteLog("QUERY 5 - " + command.CommandText);
                             if (command.Connection.State != ConnectionState.Open)
                             {
@@ -385,48 +384,48 @@ namespace Restore.UIControls
                         {
                             strTarget = "FullCatalogBySet";
                             DeleteQuery(strTarget);
-                            str3 = "SELECT FullCatalog.ID, FullCatalog.DateStamp, FullCatalog.SetNameID, FullCatalog.Extension, FullCatalog.[File], FullCatalog.[Restore], FullCatalog.Status, FullCatalog.Attributes, FullCatalog.Filename, FullCatalog.StoreMethod, FullCatalog.StoreName, FullCatalog.LPathID, FullCatalog.OrigSize, FullCatalog.PrepSize, FullCatalog.TrfResult, FullCatalog.PrepResult, FullCatalog.Patch, FullCatalog.FullPFolder, FullCatalog.OrigName, SetNames.Name AS SetName, FullCatalog.SubFolder, FullCatalog.EncryptMethod, FullCatalog.Plugin, FullCatalog.ModifiedDate, FullCatalog.PatchName, FullCatalog.DependentFolder, FullCatalog.BackupLocation FROM SetNames INNER JOIN FullCatalog ON SetNames.ID = FullCatalog.SetNameID;";
+                            strSql = "SELECT FullCatalog.ID, FullCatalog.DateStamp, FullCatalog.SetNameID, FullCatalog.Extension, FullCatalog.[File], FullCatalog.[Restore], FullCatalog.Status, FullCatalog.Attributes, FullCatalog.Filename, FullCatalog.StoreMethod, FullCatalog.StoreName, FullCatalog.LPathID, FullCatalog.OrigSize, FullCatalog.PrepSize, FullCatalog.TrfResult, FullCatalog.PrepResult, FullCatalog.Patch, FullCatalog.FullPFolder, FullCatalog.OrigName, SetNames.Name AS SetName, FullCatalog.SubFolder, FullCatalog.EncryptMethod, FullCatalog.Plugin, FullCatalog.ModifiedDate, FullCatalog.PatchName, FullCatalog.DependentFolder, FullCatalog.BackupLocation FROM SetNames INNER JOIN FullCatalog ON SetNames.ID = FullCatalog.SetNameID;";
                             // IndexOf returns -1 when there is no ';', not 0. The literal above
-                            // ends in ';', so num is its position and the cut removes the
+                            // ends in ';', so iSqlEnd is its position and the cut removes the
                             // terminator before WHERE is appended.
-                            num = str3.IndexOf(';');
-                            if (num == 0)
+                            iSqlEnd = strSql.IndexOf(';');
+                            if (iSqlEnd == 0)
                             {
-                                num = str3.Length;
+                                iSqlEnd = strSql.Length;
                             }
-                            // str4 is never assigned in this method, so the SetNameID condition is
+                            // strExtensionCondition is never assigned in this method, so the SetNameID condition is
                             // the one that always applies.
-                            if (str4 != null)
+                            if (strExtensionCondition != null)
                             {
-                                str3 = str3.Substring(0, num) + " WHERE FullCatalog.Extension " + str4;
+                                strSql = strSql.Substring(0, iSqlEnd) + " WHERE FullCatalog.Extension " + strExtensionCondition;
                             }
                             else
                             {
-                                str3 = str3.Substring(0, num) + " WHERE FullCatalog.SetNameID = " + lngSetID;
+                                strSql = strSql.Substring(0, iSqlEnd) + " WHERE FullCatalog.SetNameID = " + lngSetID;
                             }
                             if (!bAllDate)
                             {
                                 if (sDateSearch == "Before Date")
                                 {
-                                    str3 = str3 + " AND FullCatalog.DateStamp <= #" + dtFrom.ToString(cultureInfo) + "# ";
+                                    strSql = strSql + " AND FullCatalog.DateStamp <= #" + dtFrom.ToString(cultureInfo) + "# ";
                                 }
                                 else
                                 {
                                     if (dtFrom.ToString() != null)
                                     {
-                                        str3 = str3 + " AND FullCatalog.DateStamp >= #" + dtFrom.ToString(cultureInfo) + "# ";
+                                        strSql = strSql + " AND FullCatalog.DateStamp >= #" + dtFrom.ToString(cultureInfo) + "# ";
                                     }
                                     if (sDateSearch == "Between Dates")
                                     {
                                         if (dtTo.ToString() != null)
                                         {
-                                            str3 = str3 + " AND FullCatalog.DateStamp <= #" + dtTo.ToString(cultureInfo) + "# ";
+                                            strSql = strSql + " AND FullCatalog.DateStamp <= #" + dtTo.ToString(cultureInfo) + "# ";
                                         }
                                     }
                                     else if (sDateSearch == "On Date")
                                     {
                                         dtTo = dtFrom.AddDays(1.0);
-                                        str3 = str3 + " AND FullCatalog.DateStamp <= #" + dtTo.ToString(cultureInfo) + "# ";
+                                        strSql = strSql + " AND FullCatalog.DateStamp <= #" + dtTo.ToString(cultureInfo) + "# ";
                                     }
                                 }
                             }
@@ -437,18 +436,18 @@ namespace Restore.UIControls
                             {
                                 if (sBackupLocation == "Local")
                                 {
-                                    str3 = str3 + "AND Mid(FullCatalog.BackupLocation,2,1)='1' ";
+                                    strSql = strSql + "AND Mid(FullCatalog.BackupLocation,2,1)='1' ";
                                 }
                                 else if (sBackupLocation == "Cloud")
                                 {
-                                    str3 = str3 + "AND Mid(FullCatalog.BackupLocation,3,1)='1' ";
+                                    strSql = strSql + "AND Mid(FullCatalog.BackupLocation,3,1)='1' ";
                                 }
                                 else if (sBackupLocation == "Server")
                                 {
-                                    str3 = str3 + "AND Mid(FullCatalog.BackupLocation,1,1)='1' ";
+                                    strSql = strSql + "AND Mid(FullCatalog.BackupLocation,1,1)='1' ";
                                 }
                             }
-                            command.CommandText = "CREATE PROC " + strTarget + " AS " + str3;
+                            command.CommandText = "CREATE PROC " + strTarget + " AS " + strSql;
                             Manager.WriteLog("QUERY 6 - " + command.CommandText);
                             if (command.Connection.State != ConnectionState.Open)
                             {
@@ -465,23 +464,23 @@ namespace Restore.UIControls
                             strTarget = "FullCatalogLatestBySet";
                             if (intDBType == 0)
                             {
-                                str3 = "SELECT FullCatalogBySet.OrigName AS OrigName, Max(FullCatalogBySet.DateStamp) AS DateStamp, ";
-                                str3 = str3 + "Max(FullCatalogBySet.ID) AS ID, First(FullCatalogBySet.SetNameID) AS SetNameID, ";
-                                str3 = str3 + "First(FullCatalogBySet.Extension) AS Extension, First(FullCatalogBySet.OrigSize) AS OrigSize, First(FullCatalogBySet.File) AS File, ";
-                                str3 = str3 + "First(FullCatalogBySet.PrepSize) AS PrepSize, First(FullCatalogBySet.Restore) AS Restore, First(FullCatalogBySet.Status) AS Status, ";
-                                str3 = str3 + "First(FullCatalogBySet.Attributes) AS Attributes, First(FullCatalogBySet.Filename) AS Filename, ";
-                                str3 = str3 + "First(FullCatalogBySet.StoreMethod) AS StoreMethod, First(FullCatalogBySet.StoreName) AS StoreName, ";
-                                str3 = str3 + "First(FullCatalogBySet.LPathID) AS LPathID, First(FullCatalogBySet.SetName) AS SetName, First(FullCatalogBySet.FullPFolder) AS FullPFolder, ";
-                                str3 = str3 + "First(FullCatalogBySet.Plugin) AS Plugin, First(FullCatalogBySet.PatchName) AS PatchName, First(FullCatalogBySet.DependentFolder) as DependentFolder, First(FullCatalogBySet.Patch) AS Patch, First(FullCatalogBySet.SubFolder) AS SubFolder, First(FullCatalogBySet.EncryptMethod) AS EncryptMethod ";
-                                str3 = str3 + "From FullCatalogBySet INNER JOIN qryGetLatestBySet ON FullCatalogBySet.ID = qryGetLatestBySet.ID WHERE FullCatalogBySet.Status = 2 ";
+                                strSql = "SELECT FullCatalogBySet.OrigName AS OrigName, Max(FullCatalogBySet.DateStamp) AS DateStamp, ";
+                                strSql = strSql + "Max(FullCatalogBySet.ID) AS ID, First(FullCatalogBySet.SetNameID) AS SetNameID, ";
+                                strSql = strSql + "First(FullCatalogBySet.Extension) AS Extension, First(FullCatalogBySet.OrigSize) AS OrigSize, First(FullCatalogBySet.File) AS File, ";
+                                strSql = strSql + "First(FullCatalogBySet.PrepSize) AS PrepSize, First(FullCatalogBySet.Restore) AS Restore, First(FullCatalogBySet.Status) AS Status, ";
+                                strSql = strSql + "First(FullCatalogBySet.Attributes) AS Attributes, First(FullCatalogBySet.Filename) AS Filename, ";
+                                strSql = strSql + "First(FullCatalogBySet.StoreMethod) AS StoreMethod, First(FullCatalogBySet.StoreName) AS StoreName, ";
+                                strSql = strSql + "First(FullCatalogBySet.LPathID) AS LPathID, First(FullCatalogBySet.SetName) AS SetName, First(FullCatalogBySet.FullPFolder) AS FullPFolder, ";
+                                strSql = strSql + "First(FullCatalogBySet.Plugin) AS Plugin, First(FullCatalogBySet.PatchName) AS PatchName, First(FullCatalogBySet.DependentFolder) as DependentFolder, First(FullCatalogBySet.Patch) AS Patch, First(FullCatalogBySet.SubFolder) AS SubFolder, First(FullCatalogBySet.EncryptMethod) AS EncryptMethod ";
+                                strSql = strSql + "From FullCatalogBySet INNER JOIN qryGetLatestBySet ON FullCatalogBySet.ID = qryGetLatestBySet.ID WHERE FullCatalogBySet.Status = 2 ";
                             }
                             // This line runs for every intDBType. When the type is not 0, it is
                             // appended to the FullCatalogBySet text from above.
-                            str3 = str3 + "GROUP BY FullCatalogBySet.OrigName ORDER BY First(FullCatalogBySet.DateStamp) DESC;";
+                            strSql = strSql + "GROUP BY FullCatalogBySet.OrigName ORDER BY First(FullCatalogBySet.DateStamp) DESC;";
                             // Dropped just before creation because strTarget was only now switched
                             // to this name.
                             DeleteQuery(strTarget);
-                            command.CommandText = "CREATE PROC " + strTarget + " AS " + str3;
+                            command.CommandText = "CREATE PROC " + strTarget + " AS " + strSql;
                             Manager.WriteLog("QUERY 7 - " + command.CommandText);
 
                             if (command.Connection.State != ConnectionState.Open)
@@ -502,7 +501,7 @@ namespace Restore.UIControls
                     else
                     {
                         // Without bLatestOnly, the date and location conditions are collected in
-                        // str14 as a suffix that begins with AND. They are added to the final
+                        // strDateLocationFilter as a suffix that begins with AND. They are added to the final
                         // WHERE clause later instead of being stored in a view.
                         strTarget = "FullCatalog";
                         string sDateDelim = (intDBType == 1) ? "'" : "#";
@@ -510,25 +509,25 @@ namespace Restore.UIControls
                         {
                             if (sDateSearch == "Before Date")
                             {
-                                str14 = " AND FullCatalog.DateStamp <= " + sDateDelim + dtFrom.ToString(cultureInfo) + sDateDelim + " ";
+                                strDateLocationFilter = " AND FullCatalog.DateStamp <= " + sDateDelim + dtFrom.ToString(cultureInfo) + sDateDelim + " ";
                             }
                             else
                             {
                                 if (dtFrom.ToString() != null)
                                 {
-                                    str14 = " AND FullCatalog.DateStamp >= " + sDateDelim + dtFrom.ToString(cultureInfo) + sDateDelim + " ";
+                                    strDateLocationFilter = " AND FullCatalog.DateStamp >= " + sDateDelim + dtFrom.ToString(cultureInfo) + sDateDelim + " ";
                                 }
                                 if (sDateSearch == "Between Dates")
                                 {
                                     if (dtTo.ToString() != null)
                                     {
-                                        str14 = str14 + " AND FullCatalog.DateStamp <= " + sDateDelim + dtTo.ToString(cultureInfo) + sDateDelim + " ";
+                                        strDateLocationFilter = strDateLocationFilter + " AND FullCatalog.DateStamp <= " + sDateDelim + dtTo.ToString(cultureInfo) + sDateDelim + " ";
                                     }
                                 }
                                 else if (sDateSearch == "On Date")
                                 {
                                     dtTo = dtFrom.AddDays(1.0);
-                                    str14 = str14 + " AND FullCatalog.DateStamp <= " + sDateDelim + dtTo.ToString(cultureInfo) + sDateDelim + " ";
+                                    strDateLocationFilter = strDateLocationFilter + " AND FullCatalog.DateStamp <= " + sDateDelim + dtTo.ToString(cultureInfo) + sDateDelim + " ";
                                 }
                             }
                         }
@@ -538,79 +537,79 @@ namespace Restore.UIControls
                             {
                                 if (sBackupLocation == "Local")
                                 {
-                                    str14 = str14 + " And Mid(FullCatalog.BackupLocation,2,1)='1' ";
+                                    strDateLocationFilter = strDateLocationFilter + " And Mid(FullCatalog.BackupLocation,2,1)='1' ";
                                 }
                                 else if (sBackupLocation == "Cloud")
                                 {
-                                    str14 = str14 + " And Mid(FullCatalog.BackupLocation,3,1)='1' ";
+                                    strDateLocationFilter = strDateLocationFilter + " And Mid(FullCatalog.BackupLocation,3,1)='1' ";
                                 }
                                 else if (sBackupLocation == "Server")
                                 {
-                                    str14 = str14 + " And Mid(FullCatalog.BackupLocation,1,1)='1' ";
+                                    strDateLocationFilter = strDateLocationFilter + " And Mid(FullCatalog.BackupLocation,1,1)='1' ";
                                 }
                             }
-                            str15 = " AND";
+                            strWhereOrAnd = " AND";
                         }
                     }
-                    string strComand;
+                    string strSetFilter;
                     if (lngSetID != 0)
                     {
                         // The set condition is written against strTarget, so it works on whichever
                         // view was chosen above.
-                        strComand = "(" + strTarget + ".SetNameID = " + lngSetID + ")";
+                        strSetFilter = "(" + strTarget + ".SetNameID = " + lngSetID + ")";
                     }
                     else
                     {
-                        strComand = null;
+                        strSetFilter = null;
                     }
-                    if (str4 != null)
+                    if (strExtensionCondition != null)
                     {
-                        str6 = "(" + strTarget + ".Extension " + str4 + ")";
+                        strExtensionFilter = "(" + strTarget + ".Extension " + strExtensionCondition + ")";
                     }
                     char[] separator = new char[] { ';' };
                     // The mask is a ';'-separated list. Each entry becomes an OrigName LIKE '%x%'
                     // term, and the terms are ORed together. Empty entries, "*" and "*.*" add no
                     // term. For example, "*.doc;report" gives (OrigName Like '%.doc%') OR
                     // (OrigName Like '%report%').
-                    string[] strArray = sMask.Split(separator);
+                    string[] arrMaskItems = sMask.Split(separator);
                     int index = 0;
                     while (true)
                     {
-                        // On exit, str17 is reset to the [Restore] = -1 condition. Inside the loop
+                        // On exit, strRestoreFilter is reset to the [Restore] = -1 condition. Inside the loop
                         // it was only used as scratch space for the stripped pattern.
-                        if (index >= strArray.Length)
+                        if (index >= arrMaskItems.Length)
                         {
-                            if (str9 != null)
+                            if (strMaskFilter != null)
                             {
-                                str9 = "(" + str9 + ")";
+                                strMaskFilter = "(" + strMaskFilter + ")";
                             }
-                            str17 = "(" + strTarget + ".[Restore] = -1) ";
+                            strRestoreFilter = "(" + strTarget + ".[Restore] = -1) ";
                             break;
                         }
-                        string str11 = strArray[index];
+                        string strMaskItem = arrMaskItems[index];
                         // Doubling single quotes keeps a name that contains an apostrophe from
                         // ending the SQL string literal.
-                        str11 = str11.Replace("'", "''");
-                        if ((str11 != "") && ((str11 != "*.*") && (str11 != "*")))
+                        strMaskItem = strMaskItem.Replace("'", "''");
+                        if ((strMaskItem != "") && ((strMaskItem != "*.*") && (strMaskItem != "*")))
                         {
-                            if (str11.IndexOf('*') >= 0)
+                            if (strMaskItem.IndexOf('*') >= 0)
                             {
                                 // Every '*' is removed, not just leading or trailing ones. "a*b"
                                 // becomes a substring match on "ab".
-                                str17 = str11.Replace("*", "");
-                                if (str9 != null)
+                                strRestoreFilter = strMaskItem.Replace("*", "");
+                                if (strMaskFilter != null)
                                 {
-                                    str9 = str9 + " OR ";
+                                    strMaskFilter = strMaskFilter + " OR ";
                                 }
-                                str9 = str9 + "(" + strTarget + ".OrigName Like '%" + str17 + "%')";
+                                strMaskFilter = strMaskFilter + "(" + strTarget + ".OrigName Like '%" + strRestoreFilter + "%')";
                             }
                             else
                             {
-                                if (str9 != null)
+                                if (strMaskFilter != null)
                                 {
-                                    str9 = str9 + " OR ";
+                                    strMaskFilter = strMaskFilter + " OR ";
                                 }
-                                str9 = str9 + "(" + strTarget + ".OrigName Like '%" + str11 + "%')";
+                                strMaskFilter = strMaskFilter + "(" + strTarget + ".OrigName Like '%" + strMaskItem + "%')";
                             }
                         }
                         index++;
@@ -627,7 +626,7 @@ namespace Restore.UIControls
                         {
                             strSql_UpdateAll = "Update [Catalog] Set [Restore] = -1 Where [ID] In (SELECT ";
                             strSql_UpdateAll = strSql_UpdateAll + strTarget + ".[ID] from " + strTarget;
-                            // For an unfiltered mask str9 is null, so it is left out. Otherwise
+                            // For an unfiltered mask strMaskFilter is null, so it is left out. Otherwise
                             // "(null AND ...)" would produce invalid SQL.
                             if (sMask == "" || sMask == "*.*" || sMask == "*")
                             {
@@ -635,11 +634,11 @@ namespace Restore.UIControls
                             }
                             else
                             {
-                                strSql_UpdateAll = strSql_UpdateAll + " WHERE (" + str9 + ")";
+                                strSql_UpdateAll = strSql_UpdateAll + " WHERE (" + strMaskFilter + ")";
                             }
-                            if (str14 != null)
+                            if (strDateLocationFilter != null)
                             {
-                                strSql_UpdateAll = strSql_UpdateAll + str14;
+                                strSql_UpdateAll = strSql_UpdateAll + strDateLocationFilter;
                             }
                             strSql_UpdateAll = strSql_UpdateAll + ")";
                         }
@@ -647,24 +646,24 @@ namespace Restore.UIControls
                         {
                             strSql_UpdateAll = "Update [Catalog] Set [Restore] = -1 Where [ID] In (SELECT ";
                             strSql_UpdateAll = strSql_UpdateAll + strTarget + ".[ID] from " + strTarget + " WHERE (";
-                            if (strComand != null)
+                            if (strSetFilter != null)
                             {
-                                strSql_UpdateAll = strSql_UpdateAll + strComand;
+                                strSql_UpdateAll = strSql_UpdateAll + strSetFilter;
                             }
-                            if (str4 != null)
+                            if (strExtensionCondition != null)
                             {
-                                strSql_UpdateAll = strSql_UpdateAll + " AND " + str6;
+                                strSql_UpdateAll = strSql_UpdateAll + " AND " + strExtensionFilter;
                             }
-                            if (str9 != null)
+                            if (strMaskFilter != null)
                             {
-                                strSql_UpdateAll = strSql_UpdateAll + " AND " + str9;
+                                strSql_UpdateAll = strSql_UpdateAll + " AND " + strMaskFilter;
                             }
                             // The [Restore] = -1 condition is not applied here, so this UPDATE
                             // marks every row in the view that passes the other filters.
                             strSql_UpdateAll = strSql_UpdateAll + " AND (" + strTarget + ".[ID] Is Not Null)";
-                            if (str14 != null)
+                            if (strDateLocationFilter != null)
                             {
-                                strSql_UpdateAll = strSql_UpdateAll + str14;
+                                strSql_UpdateAll = strSql_UpdateAll + strDateLocationFilter;
                             }
                             strSql_UpdateAll = strSql_UpdateAll + "))";
                         }
@@ -722,7 +721,7 @@ namespace Restore.UIControls
 
                     if (lngSetID == 0L)
                     {
-                        str3 = "SELECT ";
+                        strSql = "SELECT ";
                         // BatchSize is read from the Login section of the ini file. When it is
                         // empty, no TOP is added and the query returns every matching row.
                         if (Manager.IsBatch)
@@ -733,30 +732,30 @@ namespace Restore.UIControls
 
                             if (!string.IsNullOrEmpty(sBatchCnt))
                             {
-                                str3 = str3 + "TOP " + sBatchCnt + " ";
+                                strSql = strSql + "TOP " + sBatchCnt + " ";
                             }
                         }
-                        str3 = str3 + strTarget + ".* from " + strTarget;
+                        strSql = strSql + strTarget + ".* from " + strTarget;
 
                         // This builds the WHERE clause of the first-batch UPDATE plus the
                         // [Restore] = -1 condition, so the listing and the marked rows line up.
                         if (sMask == "" || sMask == "*.*" || sMask == "*")
                         {
-                            str3 = str3 + " WHERE " + str17;
+                            strSql = strSql + " WHERE " + strRestoreFilter;
                         }
                         else
                         {
-                            str3 = str3 + " WHERE (" + str9 + " AND " + str17 + ")";
+                            strSql = strSql + " WHERE (" + strMaskFilter + " AND " + strRestoreFilter + ")";
                         }
-                        if (str14 != null)
+                        if (strDateLocationFilter != null)
                         {
-                            str3 = str3 + str14;
+                            strSql = strSql + strDateLocationFilter;
                         }
 
                     }
                     else
                     {
-                        str3 = "SELECT ";
+                        strSql = "SELECT ";
                         if (Manager.IsBatch)
                         {
                             var iniFile = new IniFile(Manager.iniConfigDBpath);
@@ -765,30 +764,30 @@ namespace Restore.UIControls
 
                             if (!string.IsNullOrEmpty(sBatchCnt))
                             {
-                                str3 = str3 + "TOP " + sBatchCnt + " ";
+                                strSql = strSql + "TOP " + sBatchCnt + " ";
                             }
                         }
-                        str3 = str3 + strTarget + ".* from " + strTarget + " WHERE (";
-                        if (strComand != null)
+                        strSql = strSql + strTarget + ".* from " + strTarget + " WHERE (";
+                        if (strSetFilter != null)
                         {
-                            str3 = str3 + strComand;
+                            strSql = strSql + strSetFilter;
                         }
-                        if (str4 != null)
+                        if (strExtensionCondition != null)
                         {
-                            str3 = str3 + " AND " + str6;
+                            strSql = strSql + " AND " + strExtensionFilter;
                         }
-                        if (str9 != null)
+                        if (strMaskFilter != null)
                         {
-                            str3 = str3 + " AND " + str9;
+                            strSql = strSql + " AND " + strMaskFilter;
                         }
-                        str3 = str3 + " AND " + str17;
-                        if (str14 != null)
+                        strSql = strSql + " AND " + strRestoreFilter;
+                        if (strDateLocationFilter != null)
                         {
-                            str3 = str3 + str14;
+                            strSql = strSql + strDateLocationFilter;
                         }
                         // This closes the parenthesis opened after WHERE. The restore-all and
                         // batch conditions that follow are added outside it with AND.
-                        str3 = str3 + ") ";
+                        strSql = strSql + ") ";
                     }
                     if (Manager.IsBatch)
                     {
@@ -806,7 +805,7 @@ namespace Restore.UIControls
                             }
                             else
                             {
-                                string sTempSql = str3;
+                                string sTempSql = strSql;
                                 // TOP is removed so the row scan can reach past the first batch.
                                 sTempSql = sTempSql.Replace("TOP " + sBatchCnt, "");
                                 sTempSql = sTempSql + " ORDER BY " + strTarget + ".ID DESC";
@@ -843,32 +842,32 @@ namespace Restore.UIControls
                             }
                             if (Manager.IsRestoreAll)
                             {
-                                str3 = str3 + " AND " + strTarget + ".[Restore] = -1";
+                                strSql = strSql + " AND " + strTarget + ".[Restore] = -1";
                             }
                             // The ID bound combines with ORDER BY ID DESC and TOP so that each
                             // batch is the next BatchSize rows below the previous one.
                             if (SelectId > 0 && !string.IsNullOrEmpty(sBatchCnt))
                             {
-                                str3 = str3 + " AND (" + strTarget + ".ID < " + SelectId + ")";
+                                strSql = strSql + " AND (" + strTarget + ".ID < " + SelectId + ")";
                             }
-                            str3 = str3 + " ORDER BY " + strTarget + ".ID DESC";
+                            strSql = strSql + " ORDER BY " + strTarget + ".ID DESC";
                         }
                     }
                     else
                     {
                         if (Manager.IsRestoreAll)
                         {
-                            str3 = str3 + " AND " + strTarget + ".[Restore] = -1";
+                            strSql = strSql + " AND " + strTarget + ".[Restore] = -1";
                         }
                         if (Manager.IsRestoreAll)
                         {
                             // Restore-all sorts by ID, matching the order the batch boundaries
                             // were computed in. The normal listing sorts by name.
-                            str3 = str3 + " ORDER BY " + strTarget + ".ID DESC";
+                            strSql = strSql + " ORDER BY " + strTarget + ".ID DESC";
                         }
                         else
                         {
-                            str3 = str3 + " ORDER BY " + strTarget + ".OrigName ";
+                            strSql = strSql + " ORDER BY " + strTarget + ".OrigName ";
                         }
                     }
                     // DoEvents before and after the two-second pause keeps the form repainting
@@ -877,11 +876,9 @@ namespace Restore.UIControls
                     Manager.WriteLog("Delay 2");
                     System.Threading.Thread.Sleep(2000);
                     Application.DoEvents();
-                    command.CommandText = str3;
+                    command.CommandText = strSql;
                     Manager.WriteLog("QUERY 8 - " + command.CommandText);
-                    object[] objArray5 = new object[] { "RQ : RestoreAll - ", Manager.RestoreAll, "; PlugIn - ", this.sPlugInCheck };
-                    
-                    Manager.WriteLog(string.Concat(objArray5));
+                    Manager.WriteLog(string.Concat(new object[] { "RQ : RestoreAll - ", Manager.RestoreAll, "; PlugIn - ", this.sPlugInCheck }));
 
                     if (command.Connection.State != ConnectionState.Open)
                     {
@@ -899,10 +896,9 @@ namespace Restore.UIControls
                         Manager.WriteLog("Error - " + ex.Message.ToString());
                     }
                 }
-                catch (Exception exception8)
+                catch (Exception ex)
                 {
-                    var PE = exception8;
-                    Manager.WriteLog("Error in RestoreQuery() - " + PE.Message);
+                    Manager.WriteLog("Error in RestoreQuery() - " + ex.Message);
                 }
             }
             return reader;
