@@ -31,11 +31,11 @@ namespace Restore.UIControls
             // Lets the form repaint and handle clicks such as Cancel before the loop takes over
             // the thread. Inside the loop the UI thread only wakes up through the Sleep below.
             Application.DoEvents();
-            bool flag = false;
+            bool bFinished = false;
             EventArgs e = new EventArgs();
             try
             {
-                while (!flag)
+                while (!bFinished)
                 {
                     // Cancelling logs out and releases the FTP component but never sets the finish
                     // flag. The loop keeps polling after OnCancelled, so leaving it relies on the
@@ -191,7 +191,7 @@ namespace Restore.UIControls
                                 {
                                     Manager.WriteLog("Restore Complete.", 0);
                                 }
-                                flag = true;
+                                bFinished = true;
                                 // The system state notice is logged once, and then the static flag
                                 // is cleared so a later restore in the same session does not
                                 // repeat it.
@@ -203,7 +203,7 @@ namespace Restore.UIControls
                             }
                         }
                     }
-                    if (!flag)
+                    if (!bFinished)
                     {
                         Manager.WriteLog("Delay 0.1");
                         Thread.Sleep(100);
@@ -228,7 +228,7 @@ namespace Restore.UIControls
         private bool UpdateStatusForSizeMismatch(long lngFileID)
         {
             Manager.WriteLog("CALLING UpdateStatusForSizeMismatch()...");
-            bool flag = false;
+            bool bUpdated = false;
             string cmdText = "";
             try
             {
@@ -244,16 +244,16 @@ namespace Restore.UIControls
                             OleDbCommand command = new OleDbCommand(cmdText, connection);
                             connection.Open();
                             command.ExecuteNonQuery();
-                            flag = true;
+                            bUpdated = true;
                             connection.Close();
                             command = null;
                         }
                     }
                     catch (Exception)
                     {
-                        flag = false;
+                        bUpdated = false;
                     }
-                    return flag;
+                    return bUpdated;
                 }
                 if (Manager.DBType == 1)
                 {
@@ -264,24 +264,24 @@ namespace Restore.UIControls
                             SqlCommand command2 = new SqlCommand(cmdText, connection2);
                             connection2.Open();
                             command2.ExecuteNonQuery();
-                            flag = true;
+                            bUpdated = true;
                             connection2.Close();
                             command2 = null;
                         }
-                        return flag;
+                        return bUpdated;
                     }
                     catch (Exception)
                     {
-                        flag = false;
-                        return flag;
+                        bUpdated = false;
+                        return bUpdated;
                     }
                 }
             }
             catch (Exception)
             {
-                flag = false;
+                bUpdated = false;
             }
-            return flag;
+            return bUpdated;
         }
 
         private void UpdateProgressItem_wrkn(cRestore cRest)
@@ -337,7 +337,7 @@ namespace Restore.UIControls
         /// </summary>
         private string CurrentServer(bool bFailsafe)
         {
-            string str = null;
+            string sURL = null;
             if ((this.strFTPURL != null) && (this.strFTPURL != ""))
             {
                 if ((this.miFailsafeIX == 0) && !bFailsafe)
@@ -348,11 +348,11 @@ namespace Restore.UIControls
                     // back to the whole string.
                     if (this.strFTPURL.IndexOf(";") > 0)
                     {
-                        str = this.mIPArray.GetValue(this.miFailsafeIX).ToString();
-                        return str;
+                        sURL = this.mIPArray.GetValue(this.miFailsafeIX).ToString();
+                        return sURL;
                     }
-                    str = this.strFTPURL;
-                    return str;
+                    sURL = this.strFTPURL;
+                    return sURL;
                 }
                 if (bFailsafe)
                 {
@@ -362,12 +362,12 @@ namespace Restore.UIControls
                         this.miFailsafeIX = 1;
                         return null;
                     }
-                    str = this.mIPArray.GetValue(this.miFailsafeIX).ToString();
-                    return str;
+                    sURL = this.mIPArray.GetValue(this.miFailsafeIX).ToString();
+                    return sURL;
                 }
-                str = this.mIPArray.GetValue(this.miFailsafeIX).ToString();
+                sURL = this.mIPArray.GetValue(this.miFailsafeIX).ToString();
             }
-            return str;
+            return sURL;
         }
 
         /// <summary>
@@ -381,8 +381,8 @@ namespace Restore.UIControls
         public bool DoLogin(bool bPrompt)
         {
             this.bRestoreinProgress = true;
-            string str = null;
-            string str2 = null;
+            string sIP = null;
+            string sPort = null;
             this.miFailsafeIX = 0;
             this.cRestoreList.SetFtpProperties();
             try
@@ -395,44 +395,44 @@ namespace Restore.UIControls
             }
             this.AddStatus(CultureText.sConnecting);
             string server = this.CurrentServer(false);
-            bool flag = false;
-            while (!flag)
+            bool bConnected = false;
+            while (!bConnected)
             {
                 if ((server != null) && (server != ""))
                 {
-                    string[] strArray;
+                    string[] mNewIP;
                     // Only the first two parts of a "host:port" split are used. An IPv6 address or
                     // extra colons would give the wrong host and port.
                     if (server.IndexOf(":") > 0)
                     {
-                        strArray = server.Split(new char[] { ':' });
-                        if (strArray.Length > 0)
+                        mNewIP = server.Split(new char[] { ':' });
+                        if (mNewIP.Length > 0)
                         {
-                            str = strArray.GetValue(0).ToString();
-                            str2 = strArray.GetValue(1).ToString();
+                            sIP = mNewIP.GetValue(0).ToString();
+                            sPort = mNewIP.GetValue(1).ToString();
                         }
                     }
                     else
                     {
-                        str = server;
-                        str2 = this.strFTPPort;
+                        sIP = server;
+                        sPort = this.strFTPPort;
                     }
                 }
                 else
                 {
-                    str = server;
-                    str2 = this.strFTPPort;
+                    sIP = server;
+                    sPort = this.strFTPPort;
                 }
-                this.AddStatus(CultureText.sConnecting + str);
-                Manager.WriteLog("Connecting to Server, Address: " + str + " ,Port: " + str2, 0);
+                this.AddStatus(CultureText.sConnecting + sIP);
+                Manager.WriteLog("Connecting to Server, Address: " + sIP + " ,Port: " + sPort, 0);
                 // Convert.ToInt32 throws on an empty or non-numeric port. No handler in this
                 // method catches it, so the exception goes to the caller.
-                flag = this.cRestoreList.ConnectToServer(str, Convert.ToInt32(str2));
-                Manager.WriteLog("Connected to server, Result: " + flag, 0);
-                if (flag)
+                bConnected = this.cRestoreList.ConnectToServer(sIP, Convert.ToInt32(sPort));
+                Manager.WriteLog("Connected to server, Result: " + bConnected, 0);
+                if (bConnected)
                 {
                     // On success, continue goes back to the while check, which ends the loop
-                    // because flag is now true.
+                    // because bConnected is now true.
                     continue;
                 }
                 // The next server is fetched before the error is checked, so the failover index
@@ -480,22 +480,22 @@ namespace Restore.UIControls
                 }
                 // This branch is reached when no further server is left in the list. It offers
                 // only a retry against the current server.
-                string text3 = this.bLoadCustom ? (this.getcultureText(this.langfile, "NGRestore", "sMsg25", "Failed to establish connection to the server, Error") + ": " + this.cRestoreList.FtpError + "\n") : ("Failed to establish connection to the server, Error: " + this.cRestoreList.FtpError + "\n");
-                text3 = this.bLoadCustom ? (text3 + this.getcultureText(this.langfile, "NGRestore", "sMsg25.1", "Would you like to try the connection again?") + "\n") : (text3 + "Would you like to try the connection again? \n");
-                string cap = this.getcultureText(this.langfile, "NGRestore", "sMsg30", "Connection Failed");
+                string sPrompt = this.bLoadCustom ? (this.getcultureText(this.langfile, "NGRestore", "sMsg25", "Failed to establish connection to the server, Error") + ": " + this.cRestoreList.FtpError + "\n") : ("Failed to establish connection to the server, Error: " + this.cRestoreList.FtpError + "\n");
+                sPrompt = this.bLoadCustom ? (sPrompt + this.getcultureText(this.langfile, "NGRestore", "sMsg25.1", "Would you like to try the connection again?") + "\n") : (sPrompt + "Would you like to try the connection again? \n");
+                string sCaption = this.getcultureText(this.langfile, "NGRestore", "sMsg30", "Connection Failed");
                 if (!bPrompt)
                 {
                     this.AddStatus(this.cRestoreList.FtpError);
                     continue;
                 }
-                if (MessageBox.Show(text3, cap, MessageBoxButtons.YesNo) != DialogResult.No)
+                if (MessageBox.Show(sPrompt, sCaption, MessageBoxButtons.YesNo) != DialogResult.No)
                 {
                     continue;
                 }
                 Manager.bSReConnect = false;
                 break;
             }
-            if (flag)
+            if (bConnected)
             {
                 this.AddStatus(CultureText.sConnected);
             }
@@ -503,7 +503,7 @@ namespace Restore.UIControls
             {
                 this.AddStatus(CultureText.s_NotConnected);
             }
-            return flag;
+            return bConnected;
         }
 
         public void SearchStart()
@@ -521,7 +521,7 @@ namespace Restore.UIControls
         public void Restore_Start()
         {
             Manager.WriteLog("Restore_Start()", 0);
-            bool flag = true;
+            bool bStart = true;
             EventArgs e = new EventArgs();
             try
             {
@@ -530,8 +530,8 @@ namespace Restore.UIControls
                     Manager.WriteLog("From - Restore_Start(UI)");
                     this.OnRestoreStarted(e);
                     this.cRestoreList.DownloadRetryCount = this.intDownloadRetryCount;
-                    flag = true;
-                    if (flag)
+                    bStart = true;
+                    if (bStart)
                     {
                         this.hasExchangeRestoreErrors = false;
                         this.Restore_Tick();
@@ -599,21 +599,20 @@ namespace Restore.UIControls
             // Dates are turned into en-US text and parsed back with the same culture, so only the
             // date part at midnight goes into the search, whatever the machine's culture is.
             CultureInfo provider = new CultureInfo("en-US");
-            string s = this.dtpFrom.Value.Date.ToString(provider);
-            string str2 = this.dtpTo.Value.Date.ToString(provider);
-            DateTime minValue = Convert.ToDateTime(s, provider.DateTimeFormat);
-            DateTime time2 = Convert.ToDateTime(str2, provider.DateTimeFormat);
+            string strFrom = this.dtpFrom.Value.Date.ToString(provider);
+            string strTo = this.dtpTo.Value.Date.ToString(provider);
+            DateTime dtFrom = Convert.ToDateTime(strFrom, provider.DateTimeFormat);
+            DateTime dtTo = Convert.ToDateTime(strTo, provider.DateTimeFormat);
             Manager.SelectedBatch = this.cmbBatch.Text;
-            SelectInfoEventArgs args = new SelectInfoEventArgs(strMask, this.cmbBackupset.Text, this.cmbDate.Text, minValue, time2, this.chkLatest.Checked, this.cmbBackupLocation.Text, this.chkRestorePermissionFile.Checked, this.chkShowPermission.Checked);
+            SelectInfoEventArgs args = new SelectInfoEventArgs(strMask, this.cmbBackupset.Text, this.cmbDate.Text, dtFrom, dtTo, this.chkLatest.Checked, this.cmbBackupLocation.Text, this.chkRestorePermissionFile.Checked, this.chkShowPermission.Checked);
             // intFast 0 runs the search on a delegate thread and disables the controls. Any other
             // value runs it synchronously on the calling thread.
             if (intFast == 0)
             {
                 IdleDelegate caller = new IdleDelegate(this.StartSearch);
-                object[] objArray = null;
                 this.SearchStart();
                 this.cSelect = args;
-                caller.BeginInvoke(new AsyncCallback(this.DoNothingCallBack), objArray);
+                caller.BeginInvoke(new AsyncCallback(this.DoNothingCallBack), null);
                 this.EnableControls(false);
             }
             else
@@ -758,42 +757,42 @@ namespace Restore.UIControls
             this.cmbBatch.SelectedItem = "";
             this.cmbBatch.SelectedText = "";
             this.cmbBatch.Text = "";
-            long num = 0L;
-            string str = "";
+            long lngBatches = 0L;
+            string sQuotient = "";
             if (dblBatchSize > dblBackupSetSize)
             {
-                num = 0L;
-                str = "0.0";
+                lngBatches = 0L;
+                sQuotient = "0.0";
             }
             else
             {
                 // Invariant culture keeps '.' as the decimal separator that the split below relies
                 // on. A result in exponent form, for example "1E+16", would not split as expected
                 // and would fail to parse.
-                str = Convert.ToString(dblBackupSetSize / dblBatchSize, CultureInfo.InvariantCulture);
+                sQuotient = Convert.ToString(dblBackupSetSize / dblBatchSize, CultureInfo.InvariantCulture);
             }
-            string[] strArray = str.Split(new char[] { '.' });
-            int num2 = 0;
-            foreach (string str2 in strArray)
+            string[] arrQuotientParts = sQuotient.Split(new char[] { '.' });
+            int iPart = 0;
+            foreach (string sPart in arrQuotientParts)
             {
-                string str3 = "0";
-                if (num2 == 0)
+                string sFraction = "0";
+                if (iPart == 0)
                 {
-                    num = Convert.ToInt64(str2);
+                    lngBatches = Convert.ToInt64(sPart);
                 }
-                else if ((str3 = str2.Replace("0", "")) == "")
+                else if ((sFraction = sPart.Replace("0", "")) == "")
                 {
-                    str3 = "0";
+                    sFraction = "0";
                 }
-                if ((Convert.ToInt64(str3) > 0L) && (num2 > 0))
+                if ((Convert.ToInt64(sFraction) > 0L) && (iPart > 0))
                 {
-                    num += 1L;
+                    lngBatches += 1L;
                 }
-                num2++;
+                iPart++;
             }
             try
             {
-                if (num == 0L)
+                if (lngBatches == 0L)
                 {
                     Manager.IsBatch = false;
                     this.cmbBatch.Items.Add("Batch 1");
@@ -802,7 +801,7 @@ namespace Restore.UIControls
                 else
                 {
                     Manager.IsBatch = true;
-                    for (long i = 0L; i < num; i += 1L)
+                    for (long i = 0L; i < lngBatches; i += 1L)
                     {
                         this.cmbBatch.Items.Add("Batch " + (i + 1).ToString());
                         if (i == 0)
@@ -826,71 +825,71 @@ namespace Restore.UIControls
         /// </summary>
         public int GetBatch()
         {
-            string str = "";
-            double num = 0.0;
-            double num2 = 0.0;
+            string sSetSize = "";
+            double dblBatchSize = 0.0;
+            double dblSetSize = 0.0;
             IniFile file = new IniFile(Manager.iniConfigDBpath);
-            string s = "";
-            s = file.IniReadValue("Login", "BatchSize");
-            if (s == "")
+            string sBatchSize = "";
+            sBatchSize = file.IniReadValue("Login", "BatchSize");
+            if (sBatchSize == "")
             {
-                num = 200000.0;
+                dblBatchSize = 200000.0;
             }
             else
             {
-                num = Convert.ToInt64(s);
+                dblBatchSize = Convert.ToInt64(sBatchSize);
             }
             if (this.chkLatest.Checked)
             {
-                str = file.IniReadValue("BackupSet", this.cmbBackupset.Text);
+                sSetSize = file.IniReadValue("BackupSet", this.cmbBackupset.Text);
             }
             else
             {
-                str = file.IniReadValue("BackupSetAll", this.cmbBackupset.Text);
+                sSetSize = file.IniReadValue("BackupSetAll", this.cmbBackupset.Text);
             }
-            if (str == "")
+            if (sSetSize == "")
             {
-                num2 = 0.0;
+                dblSetSize = 0.0;
             }
             else
             {
-                num2 = (double)Convert.ToInt64(str);
+                dblSetSize = (double)Convert.ToInt64(sSetSize);
             }
-            int num3 = 0;
+            int iBatches = 0;
             try
             {
-                string str3 = "";
-                if (num > num2)
+                string sQuotient = "";
+                if (dblBatchSize > dblSetSize)
                 {
-                    num3 = 0;
-                    str3 = "0.0";
+                    iBatches = 0;
+                    sQuotient = "0.0";
                 }
                 else
                 {
-                    str3 = Convert.ToString(num2 / num, CultureInfo.InvariantCulture);
+                    sQuotient = Convert.ToString(dblSetSize / dblBatchSize, CultureInfo.InvariantCulture);
                 }
-                string[] strArray = str3.Split(new char[] { '.' });
-                int num4 = 0;
-                foreach (string str4 in strArray)
+                string[] arrQuotientParts = sQuotient.Split(new char[] { '.' });
+                int iPart = 0;
+                foreach (string sPart in arrQuotientParts)
                 {
-                    string str5 = "0";
-                    if (num4 == 0)
+                    string sFraction = "0";
+                    if (iPart == 0)
                     {
-                        num3 = Convert.ToInt32(str4);
+                        iBatches = Convert.ToInt32(sPart);
                     }
-                    else if ((str5 = str4.Replace("0", "")) == "")
+                    else if ((sFraction = sPart.Replace("0", "")) == "")
                     {
-                        str5 = "0";
+                        sFraction = "0";
                     }
-                    if ((Convert.ToInt32(str5) > 0) && (num4 > 0))
+                    if ((Convert.ToInt32(sFraction) > 0) && (iPart > 0))
                     {
-                        num3++;
+                        iBatches++;
                     }
-                    num4++;
+                    iPart++;
                 }
                 try
                 {
-                    if (num3 == 0)
+                    if (iBatches == 0)
                     {
                         Manager.IsBatch = false;
                     }
@@ -904,11 +903,11 @@ namespace Restore.UIControls
                     Manager.WriteLog("Error in GetBatch() - " + exception.Message.ToString(), 3);
                 }
             }
-            catch (Exception exception2)
+            catch (Exception ex)
             {
-                Manager.WriteLog("Error in GetBatch() -- " + exception2.Message.ToString(), 3);
+                Manager.WriteLog("Error in GetBatch() -- " + ex.Message.ToString(), 3);
             }
-            return num3;
+            return iBatches;
         }
 
         /// <summary>
@@ -917,64 +916,64 @@ namespace Restore.UIControls
         /// </summary>
         public int GetBatchforSearch(string strFiles)
         {
-            string str = "";
-            double num = 0.0;
-            double num2 = 0.0;
+            string sSetSize = "";
+            double dblBatchSize = 0.0;
+            double dblSetSize = 0.0;
             IniFile file = new IniFile(Manager.iniConfigDBpath);
-            string s = "";
-            s = file.IniReadValue("Login", "BatchSize");
-            if (s == "")
+            string sBatchSize = "";
+            sBatchSize = file.IniReadValue("Login", "BatchSize");
+            if (sBatchSize == "")
             {
-                num = 200000.0;
+                dblBatchSize = 200000.0;
             }
             else
             {
-                num = Convert.ToInt64(s);
+                dblBatchSize = Convert.ToInt64(sBatchSize);
             }
-            str = strFiles;
-            if (str == "")
+            sSetSize = strFiles;
+            if (sSetSize == "")
             {
-                num2 = 0.0;
+                dblSetSize = 0.0;
             }
             else
             {
-                num2 = (double)Convert.ToInt64(str);
+                dblSetSize = (double)Convert.ToInt64(sSetSize);
             }
-            int num3 = 0;
+            int iBatches = 0;
             try
             {
-                string str3 = "";
-                if (num > num2)
+                string sQuotient = "";
+                if (dblBatchSize > dblSetSize)
                 {
-                    num3 = 0;
-                    str3 = "0.0";
+                    iBatches = 0;
+                    sQuotient = "0.0";
                 }
                 else
                 {
-                    str3 = Convert.ToString(num2 / num, CultureInfo.InvariantCulture);
+                    sQuotient = Convert.ToString(dblSetSize / dblBatchSize, CultureInfo.InvariantCulture);
                 }
-                string[] strArray = str3.Split(new char[] { '.' });
-                int num4 = 0;
-                foreach (string str4 in strArray)
+                string[] arrQuotientParts = sQuotient.Split(new char[] { '.' });
+                int iPart = 0;
+                foreach (string sPart in arrQuotientParts)
                 {
-                    string str5 = "0";
-                    if (num4 == 0)
+                    string sFraction = "0";
+                    if (iPart == 0)
                     {
-                        num3 = Convert.ToInt32(str4);
+                        iBatches = Convert.ToInt32(sPart);
                     }
-                    else if ((str5 = str4.Replace("0", "")) == "")
+                    else if ((sFraction = sPart.Replace("0", "")) == "")
                     {
-                        str5 = "0";
+                        sFraction = "0";
                     }
-                    if ((Convert.ToInt32(str5) > 0) && (num4 > 0))
+                    if ((Convert.ToInt32(sFraction) > 0) && (iPart > 0))
                     {
-                        num3++;
+                        iBatches++;
                     }
-                    num4++;
+                    iPart++;
                 }
                 try
                 {
-                    if (num3 == 0)
+                    if (iBatches == 0)
                     {
                         Manager.IsBatch = false;
                     }
@@ -988,11 +987,11 @@ namespace Restore.UIControls
                     Manager.WriteLog("Error in GetBatchforSearch() - " + exception.Message.ToString(), 3);
                 }
             }
-            catch (Exception exception2)
+            catch (Exception ex)
             {
-                Manager.WriteLog("Error in GetBatchforSearch() -- " + exception2.Message.ToString(), 3);
+                Manager.WriteLog("Error in GetBatchforSearch() -- " + ex.Message.ToString(), 3);
             }
-            return num3;
+            return iBatches;
         }
 
         public void AddThreadStatus(string strStatus)
@@ -1018,13 +1017,13 @@ namespace Restore.UIControls
         /// </summary>
         public void AddItem(string strRootNode, string strNode, cRestore cRest)
         {
-            string str = "";
-            string str2 = "";
-            string str5 = "";
+            string strTNode = "";
+            string sNodePath = "";
+            string sChild = "";
             string fullPath = "";
-            int num = 0;
-            cRestore tag = new cRestore(false);
-            colRestore list2 = new colRestore();
+            int iIcon = 0;
+            cRestore tmpRestore = new cRestore(false);
+            colRestore tmpColRestore = new colRestore();
             try
             {
                 Manager.WriteLog("CALLING AddItem(UI)...");
@@ -1034,196 +1033,195 @@ namespace Restore.UIControls
                     // root node.
                     if (strRootNode.EndsWith("\\"))
                     {
-                        str = strRootNode.Substring(0, strRootNode.Length - 1);
+                        strTNode = strRootNode.Substring(0, strRootNode.Length - 1);
                     }
                     else
                     {
-                        str = strRootNode;
+                        strTNode = strRootNode;
                     }
                     if (strNode.EndsWith("\\"))
                     {
-                        str2 = strNode.Substring(0, strNode.Length - 1);
+                        sNodePath = strNode.Substring(0, strNode.Length - 1);
                     }
                     else
                     {
-                        str2 = strNode;
+                        sNodePath = strNode;
                     }
-                    TreeNode node = this.FindByText(str, strRootNode, true, null);
-                    fullPath = str + "\\";
+                    TreeNode node = this.FindByText(strTNode, strRootNode, true, null);
+                    fullPath = strTNode + "\\";
                     if (node == null)
                     {
-                        if (str == "System State")
+                        if (strTNode == "System State")
                         {
-                            node = this.tvwSelection.Nodes.Add(fullPath, str, 3, 3);
+                            node = this.tvwSelection.Nodes.Add(fullPath, strTNode, 3, 3);
                         }
-                        else if (str == "Active Directory")
+                        else if (strTNode == "Active Directory")
                         {
-                            node = this.tvwSelection.Nodes.Add(fullPath, str, 4, 4);
+                            node = this.tvwSelection.Nodes.Add(fullPath, strTNode, 4, 4);
                         }
-                        else if (str == "SQL Server")
+                        else if (strTNode == "SQL Server")
                         {
-                            node = this.tvwSelection.Nodes.Add(fullPath, str, 5, 5);
+                            node = this.tvwSelection.Nodes.Add(fullPath, strTNode, 5, 5);
                         }
-                        else if (str == "SharePoint")
+                        else if (strTNode == "SharePoint")
                         {
-                            node = this.tvwSelection.Nodes.Add(fullPath, str, 14, 14);
+                            node = this.tvwSelection.Nodes.Add(fullPath, strTNode, 14, 14);
                         }
-                        else if (str == "Exchange Server")
+                        else if (strTNode == "Exchange Server")
                         {
-                            node = this.tvwSelection.Nodes.Add(fullPath, str, 6, 6);
+                            node = this.tvwSelection.Nodes.Add(fullPath, strTNode, 6, 6);
                         }
                         else
                         {
-                            node = this.tvwSelection.Nodes.Add(fullPath, str);
+                            node = this.tvwSelection.Nodes.Add(fullPath, strTNode);
                         }
                         // Exchange Server roots hold a colRestore list, because several mailbox
                         // entries collect under one node.
-                        if (str == "Exchange Server")
+                        if (strTNode == "Exchange Server")
                         {
-                            node.Tag = list2;
+                            node.Tag = tmpColRestore;
                         }
                         else
                         {
-                            node.Tag = tag;
+                            node.Tag = tmpRestore;
                         }
                     }
                     // Nodes are expanded as they are built. VMware and Hyper-V roots are collapsed
                     // again, because they can hold large child sets.
                     node.Expand();
-                    if (str.Contains("VMware"))
+                    if (strTNode.Contains("VMware"))
                     {
                         node.Collapse();
                     }
-                    else if (str.Contains("Hyper-V"))
+                    else if (strTNode.Contains("Hyper-V"))
                     {
                         node.Collapse();
                     }
-                    int length = str.Length;
-                    string str3 = str2;
-                    int num3 = str3.IndexOf(@"\");
-                    if (num3 > 0)
+                    int iPrevSlash = strTNode.Length;
+                    int iSlash = sNodePath.IndexOf(@"\");
+                    if (iSlash > 0)
                     {
                         // Walks the path one backslash at a time, creating or reusing a child node
                         // for each segment. Only the part before the last backslash is walked
                         // here, and FindByText is expected to match on the accumulated key in
                         // fullPath.
-                        while (num3 > 0)
+                        while (iSlash > 0)
                         {
-                            length = num3;
-                            str5 = GetChild(str3, num3 - 1);
-                            if (str5 != null)
+                            iPrevSlash = iSlash;
+                            sChild = GetChild(sNodePath, iSlash - 1);
+                            if (sChild != null)
                             {
-                                fullPath = fullPath + str5 + @"\";
-                                TreeNode node2 = this.FindByText(str5, fullPath, false, node);
-                                if (node2 == null)
+                                fullPath = fullPath + sChild + @"\";
+                                TreeNode childNode = this.FindByText(sChild, fullPath, false, node);
+                                if (childNode == null)
                                 {
-                                    num = CustomIcon(str, str5, fullPath);
-                                    if (num == 1)
+                                    iIcon = CustomIcon(strTNode, sChild, fullPath);
+                                    if (iIcon == 1)
                                     {
-                                        node2 = node.Nodes.Add(fullPath, str5, 1, 2);
+                                        childNode = node.Nodes.Add(fullPath, sChild, 1, 2);
                                     }
-                                    else if (num == 12)
+                                    else if (iIcon == 12)
                                     {
-                                        node2 = node.Nodes.Add(fullPath, str5, "ini");
-                                    }
-                                    else
-                                    {
-                                        node2 = node.Nodes.Add(fullPath, str5, num, num);
-                                    }
-                                    if ((num > 6) && (num < 12))
-                                    {
-                                        node.Tag = list2;
-                                        node2.Tag = list2;
+                                        childNode = node.Nodes.Add(fullPath, sChild, "ini");
                                     }
                                     else
                                     {
-                                        node.Tag = tag;
-                                        node2.Tag = tag;
+                                        childNode = node.Nodes.Add(fullPath, sChild, iIcon, iIcon);
                                     }
-                                    node = node2;
+                                    if ((iIcon > 6) && (iIcon < 12))
+                                    {
+                                        node.Tag = tmpColRestore;
+                                        childNode.Tag = tmpColRestore;
+                                    }
+                                    else
+                                    {
+                                        node.Tag = tmpRestore;
+                                        childNode.Tag = tmpRestore;
+                                    }
+                                    node = childNode;
                                 }
-                                else if (node2.FullPath == Manager.UnAppendBS(fullPath))
+                                else if (childNode.FullPath == Manager.UnAppendBS(fullPath))
                                 {
-                                    node = node2;
+                                    node = childNode;
                                 }
                                 else
                                 {
-                                    num = CustomIcon(str, str5, fullPath);
-                                    if (num == 1)
+                                    iIcon = CustomIcon(strTNode, sChild, fullPath);
+                                    if (iIcon == 1)
                                     {
-                                        node = node.Nodes.Add(fullPath, str5, 1, 2);
+                                        node = node.Nodes.Add(fullPath, sChild, 1, 2);
                                     }
-                                    else if (num == 12)
+                                    else if (iIcon == 12)
                                     {
-                                        node = node.Nodes.Add(fullPath, str5, "ini");
-                                    }
-                                    else
-                                    {
-                                        node = node.Nodes.Add(fullPath, str5, num, num);
-                                    }
-                                    if ((num > 6) && (num < 12))
-                                    {
-                                        node.Tag = list2;
+                                        node = node.Nodes.Add(fullPath, sChild, "ini");
                                     }
                                     else
                                     {
-                                        node.Tag = tag;
+                                        node = node.Nodes.Add(fullPath, sChild, iIcon, iIcon);
+                                    }
+                                    if ((iIcon > 6) && (iIcon < 12))
+                                    {
+                                        node.Tag = tmpColRestore;
+                                    }
+                                    else
+                                    {
+                                        node.Tag = tmpRestore;
                                     }
                                 }
                             }
                             // Searches for the next backslash after the one just handled. The loop
                             // ends when IndexOf returns -1.
-                            num3 = str3.IndexOf(@"\", length + 1);
+                            iSlash = sNodePath.IndexOf(@"\", iPrevSlash + 1);
                         }
                     }
                     else
                     {
-                        str5 = strNode;
-                        fullPath = fullPath + str5 + @"\";
-                        TreeNode node3 = this.FindByText(str5, fullPath, false, node);
-                        if (node3 == null)
+                        sChild = strNode;
+                        fullPath = fullPath + sChild + @"\";
+                        TreeNode childNode = this.FindByText(sChild, fullPath, false, node);
+                        if (childNode == null)
                         {
-                            num = CustomIcon(str, str5, fullPath);
-                            if (num == 1)
+                            iIcon = CustomIcon(strTNode, sChild, fullPath);
+                            if (iIcon == 1)
                             {
-                                node3 = node.Nodes.Add(fullPath, str5, 1, 2);
+                                childNode = node.Nodes.Add(fullPath, sChild, 1, 2);
                             }
-                            else if (num == 12)
+                            else if (iIcon == 12)
                             {
-                                node3 = node.Nodes.Add(fullPath, str5, "ini");
-                            }
-                            else
-                            {
-                                node3 = node.Nodes.Add(fullPath, str5, num, num);
-                            }
-                            if ((num > 6) && (num < 12))
-                            {
-                                node3.Tag = list2;
+                                childNode = node.Nodes.Add(fullPath, sChild, "ini");
                             }
                             else
                             {
-                                node3.Tag = tag;
+                                childNode = node.Nodes.Add(fullPath, sChild, iIcon, iIcon);
                             }
-                            node = node3;
+                            if ((iIcon > 6) && (iIcon < 12))
+                            {
+                                childNode.Tag = tmpColRestore;
+                            }
+                            else
+                            {
+                                childNode.Tag = tmpRestore;
+                            }
+                            node = childNode;
                         }
                         else
                         {
-                            num = CustomIcon(str, str5, fullPath);
-                            if (num == 1)
+                            iIcon = CustomIcon(strTNode, sChild, fullPath);
+                            if (iIcon == 1)
                             {
-                                node = node.Nodes.Add(fullPath, str5, 1, 2);
+                                node = node.Nodes.Add(fullPath, sChild, 1, 2);
                             }
-                            else if (num == 12)
+                            else if (iIcon == 12)
                             {
-                                node = node.Nodes.Add(fullPath, str5, "ini");
+                                node = node.Nodes.Add(fullPath, sChild, "ini");
                             }
                             else
                             {
-                                node = node.Nodes.Add(fullPath, str5, num, num);
+                                node = node.Nodes.Add(fullPath, sChild, iIcon, iIcon);
                             }
-                            if ((num > 6) && (num < 12))
+                            if ((iIcon > 6) && (iIcon < 12))
                             {
-                                node.Tag = list2;
+                                node.Tag = tmpColRestore;
                             }
                             else
                             {
@@ -1236,8 +1234,8 @@ namespace Restore.UIControls
                     }
                     if (node != null)
                     {
-                        num = CustomIcon(str, node.Text, fullPath);
-                        if (num == 1)
+                        iIcon = CustomIcon(strTNode, node.Text, fullPath);
+                        if (iIcon == 1)
                         {
                             node.ImageIndex = 12;
                             node.SelectedImageIndex = 12;
@@ -1246,17 +1244,17 @@ namespace Restore.UIControls
                         // The range here starts at 6, while node creation above uses 7 to 11. For
                         // an icon-6 node the cast to colRestore can fail, which is caught and only
                         // logged.
-                        if ((num >= 6) && (num < 12))
+                        if ((iIcon >= 6) && (iIcon < 12))
                         {
                             try
                             {
-                                list2 = (colRestore)node.Tag;
-                                if (list2 == null)
+                                tmpColRestore = (colRestore)node.Tag;
+                                if (tmpColRestore == null)
                                 {
-                                    list2 = new colRestore();
+                                    tmpColRestore = new colRestore();
                                 }
-                                list2.Add(cRest);
-                                node.Tag = list2;
+                                tmpColRestore.Add(cRest);
+                                node.Tag = tmpColRestore;
                             }
                             catch (Exception exception)
                             {
@@ -1291,24 +1289,24 @@ namespace Restore.UIControls
                 }
                 else if (this.chkRestorePermissionFile.Checked)
                 {
-                    if (list2 == null)
+                    if (tmpColRestore == null)
                     {
-                        list2 = new colRestore();
+                        tmpColRestore = new colRestore();
                     }
-                    list2.Add(cRest);
+                    tmpColRestore.Add(cRest);
                     this.cTmpColRest.Add(cRest);
                     Manager.WriteLog(@"Search Query - " + cRest.FileName + ", cTmpColRest count - " + this.cTmpColRest.Count , 3);
                 }
             }
-            catch (Exception exception2)
+            catch (Exception ex)
             {
                 if (this.bLoadCustom)
                 {
-                    MessageBox.Show(exception2.Message + this.getcultureText(this.langfile, "NGRestore", "sMsg31", " in loading items"));
+                    MessageBox.Show(ex.Message + this.getcultureText(this.langfile, "NGRestore", "sMsg31", " in loading items"));
                 }
                 else
                 {
-                    MessageBox.Show(exception2.Message + " in loading items");
+                    MessageBox.Show(ex.Message + " in loading items");
                 }
             }
         }
