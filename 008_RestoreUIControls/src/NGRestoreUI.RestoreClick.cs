@@ -45,32 +45,31 @@ namespace Restore.UIControls
                     // folder. For example, an ApplicationFolder of "D:\App" gives "D:" +
                     // "RestoreControloverride". The result keeps no backslash after the colon, so
                     // it is drive-relative.
-                    string sQuestion1 = "";
+                    string sOverrideFolder = "";
                     try
                     {
                         RegistryKey regVal1 = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
                         RegistryKey RegKey1 = regVal1.OpenSubKey(@"Software\Quantum Tech, Inc.\QuadaVio\Settings");
-                        sQuestion1 = RegKey1.GetValue("ApplicationFolder").ToString();
-                        if (!string.IsNullOrEmpty(sQuestion1))
+                        sOverrideFolder = RegKey1.GetValue("ApplicationFolder").ToString();
+                        if (!string.IsNullOrEmpty(sOverrideFolder))
                         {
-                            sQuestion1 = sQuestion1.Substring(0, 2) + @"RestoreControloverride";
+                            sOverrideFolder = sOverrideFolder.Substring(0, 2) + @"RestoreControloverride";
                             // If that folder does not exist, the fixed path on C: is used instead.
-                            if (!Directory.Exists(sQuestion1))
+                            if (!Directory.Exists(sOverrideFolder))
                             {
-                                sQuestion1 = @"C:\RestoreControloverride";
+                                sOverrideFolder = @"C:\RestoreControloverride";
                             }
                         }
                     }
                     catch (Exception)
                     {
-                        sQuestion1 = @"C:\RestoreControloverride";
+                        sOverrideFolder = @"C:\RestoreControloverride";
                     }
 
                     // A VMware set cannot go back to its original location, so a target folder is
                     // required. Cancelling the message or the folder dialog aborts the whole
                     // restore.
-                    bool flag3 = this.strRedirect == "" && string.Equals(this.cmbBackupset.Text, "VMware");
-                    if (flag3)
+                    if (this.strRedirect == "" && string.Equals(this.cmbBackupset.Text, "VMware"))
                     {
                         if (this.bLoadCustom)
                         {
@@ -82,11 +81,8 @@ namespace Restore.UIControls
                             sQuestion = "VMware cannot be restored to original location. Please redirect the restore to another location";
                             sCaption = "Redirect VM Restore";
                         }
-                        bool flag4 = DialogResult.OK == MessageBox.Show(sQuestion, sCaption, MessageBoxButtons.OKCancel, MessageBoxIcon.Asterisk);
-
-                        if (flag4) { 
-                            bool flag5 = DialogResult.OK == this.fldrRestore.ShowDialog();
-                            if (flag5)
+                        if (DialogResult.OK == MessageBox.Show(sQuestion, sCaption, MessageBoxButtons.OKCancel, MessageBoxIcon.Asterisk)) { 
+                            if (DialogResult.OK == this.fldrRestore.ShowDialog())
                             {
                                 // The chosen folder becomes the redirect for this control and for
                                 // the VM and new-path settings on Manager.
@@ -96,8 +92,7 @@ namespace Restore.UIControls
                                 RegistryKey regVal = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
                                 RegistryKey RegKey = regVal.OpenSubKey(@"Software\Quantum Tech, Inc.\QuadaVio\Settings");
 
-                                bool flag6 = string.Equals(this.strRedirect, "");
-                                if (flag6)
+                                if (string.Equals(this.strRedirect, ""))
                                 {
                                     if (this.bLoadCustom)
                                     {
@@ -114,8 +109,7 @@ namespace Restore.UIControls
                                     // last assignment in each branch decides the label text: the
                                     // first 29 characters plus "...". For example, a 50-character
                                     // path shows as 32 characters.
-                                    bool flag7 = this.strRedirect.Length > 40;
-                                    if (flag7)
+                                    if (this.strRedirect.Length > 40)
                                     {
                                         if (this.bLoadCustom)
                                         {
@@ -144,27 +138,19 @@ namespace Restore.UIControls
                             }
                             else
                             {
-                                bool flag8 = true;
-                                if (flag8)
-                                {
-                                    return;
-                                }
+                                return;
                             }
                     }
                         else
                         {
-                            bool flag8 = true;
-                            if (flag8)
-                            {
-                                return;
-                            }
+                            return;
                         }
                     }
 
                     // Override values are read from Override.ini in the folder resolved above.
                     // This happens after any VMware redirect and before the image and mail
                     // prompts.
-                    cRestoreList.GetOverrideVaues(sQuestion1, "Override.ini");
+                    cRestoreList.GetOverrideVaues(sOverrideFolder, "Override.ini");
 
                     // For image backups, Yes restores to a VHD file and No restores onto a volume.
                     // The volume path ends in a format confirmation. The free-space note quotes
@@ -278,8 +264,7 @@ namespace Restore.UIControls
                                 if (flagBMR3 == true)
                                 {
                                     Manager.WriteLog("BMR Restore: Restore to Redirected Volume", 0);
-                                    bool flag4 = DialogResult.OK == this.fldrRestore.ShowDialog();
-                                    if (flag4 == true)
+                                    if (DialogResult.OK == this.fldrRestore.ShowDialog())
                                     {
                                         Manager.BmrRestoreLocation = this.fldrRestore.SelectedPath;
                                         Manager.RestoreLocation = this.fldrRestore.SelectedPath;
@@ -317,25 +302,25 @@ namespace Restore.UIControls
                                 RootDrive = Path.GetPathRoot(Manager.RestoreLocation);
                             }
 
-                            string str6 = string.Empty;
+                            string sFormatQuestion = string.Empty;
                             if (RootDrive == "")                            
                             {
                                 if (this.bLoadCustom)
                                 {
-                                    str6 = this.GetIniFileString(this.langfile, "restore", "VHDMessage10", "Would you like to format the Orginal volume?");
+                                    sFormatQuestion = this.GetIniFileString(this.langfile, "restore", "VHDMessage10", "Would you like to format the Orginal volume?");
                                 }
                                 else
                                 {
-                                    str6 = "Would you like to format the Orginal volume?";
+                                    sFormatQuestion = "Would you like to format the Orginal volume?";
                                 }
                             }
                             else if (this.bLoadCustom)
                             {
-                                str6 = this.getcultureText(this.langfile, "NGRestore", "sMsg20", "Would you like to format the target volume") + " \"" + RootDrive + "\"?";
+                                sFormatQuestion = this.getcultureText(this.langfile, "NGRestore", "sMsg20", "Would you like to format the target volume") + " \"" + RootDrive + "\"?";
                             }
                             else
                             {
-                                str6 = "Would you like to format the target volume \"" + RootDrive + "\"?";
+                                sFormatQuestion = "Would you like to format the target volume \"" + RootDrive + "\"?";
                             }
                             if (this.bLoadCustom)
                             {
@@ -348,7 +333,7 @@ namespace Restore.UIControls
 
                             // Answering No to formatting aborts the restore. Only Yes lets a
                             // volume restore go ahead.
-                            bool flagBMRRecovery = DialogResult.No == MessageBox.Show(str6, sCaption, MessageBoxButtons.YesNo, MessageBoxIcon.Question);
+                            bool flagBMRRecovery = DialogResult.No == MessageBox.Show(sFormatQuestion, sCaption, MessageBoxButtons.YesNo, MessageBoxIcon.Question);
                             if (flagBMRRecovery == true)
                             {
                                 return;
@@ -373,14 +358,13 @@ namespace Restore.UIControls
                         // stays at the original location.
                         if (this.chkRestorePermissionFile.Checked == false)     //By pass the redirect to original location warning if Restore Permission chkbox is checked or enable.
                         {
-                            DialogResult flag11 = MessageBox.Show(sQuestion, sCaption, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question);
+                            DialogResult drAnswer = MessageBox.Show(sQuestion, sCaption, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question);
 
-                            if (DialogResult.Yes == flag11)
+                            if (DialogResult.Yes == drAnswer)
                             {
                                 // Cancelling the folder dialog here aborts the whole restore, even
                                 // though the user chose to redirect.
-                                bool flag12 = DialogResult.OK == this.fldrRestore.ShowDialog();
-                                if (flag12)
+                                if (DialogResult.OK == this.fldrRestore.ShowDialog())
                                 {
                                     this.strRedirect = this.fldrRestore.SelectedPath;
                                     Manager.strVMBackupPath = this.strRedirect;
@@ -388,8 +372,7 @@ namespace Restore.UIControls
                                     RegistryKey regVal = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
                                     RegistryKey RegKey = regVal.OpenSubKey(@"Software\Quantum Tech, Inc.\QuadaVio\Settings");
 
-                                    bool flag13 = string.Equals(this.strRedirect, "");
-                                    if (flag13)
+                                    if (string.Equals(this.strRedirect, ""))
                                     {
                                         if (this.bLoadCustom)
                                         {
@@ -402,8 +385,7 @@ namespace Restore.UIControls
                                     }
                                     else
                                     {
-                                        bool flag14 = this.strRedirect.Length > 40;
-                                        if (flag14)
+                                        if (this.strRedirect.Length > 40)
                                         {
                                             if (this.bLoadCustom)
                                             {
@@ -432,16 +414,12 @@ namespace Restore.UIControls
                                 }
                                 else
                                 {
-                                    bool flag15 = true;
-                                    if (flag15)
-                                    {
-                                        return;
-                                    }
+                                    return;
                                 }
                             }
                             else
                             {
-                                if (DialogResult.Cancel == flag11)
+                                if (DialogResult.Cancel == drAnswer)
                                 {
                                     return;
 
@@ -623,13 +601,13 @@ namespace Restore.UIControls
                         sBatchSize = "200000";
                     }
                     BSetName = cmbBackupset.Text;
-                    string ValueOF = "0";
-                    ValueOF = ini.IniReadValue("BackupSet", BSetName);
-                    if (ValueOF == "")
+                    string sSetSize = "0";
+                    sSetSize = ini.IniReadValue("BackupSet", BSetName);
+                    if (sSetSize == "")
                     {
-                        ValueOF = "0";
+                        sSetSize = "0";
                     }
-                    AddBatch(BSetName, System.Convert.ToDouble(sBatchSize), System.Convert.ToDouble(ValueOF));
+                    AddBatch(BSetName, System.Convert.ToDouble(sBatchSize), System.Convert.ToDouble(sSetSize));
                 }
                 else
                 {
@@ -643,14 +621,14 @@ namespace Restore.UIControls
                         sBatchSize = "200000";
                     }
                     BSetName = cmbBackupset.Text;
-                    string ValueOF = "0";
+                    string sSetSize = "0";
 
-                    ValueOF = ini.IniReadValue("BackupSetAll", BSetName);
-                    if (ValueOF == "")
+                    sSetSize = ini.IniReadValue("BackupSetAll", BSetName);
+                    if (sSetSize == "")
                     {
-                        ValueOF = "0";
+                        sSetSize = "0";
                     }
-                    AddBatch(BSetName, System.Convert.ToDouble(sBatchSize), System.Convert.ToDouble(ValueOF));
+                    AddBatch(BSetName, System.Convert.ToDouble(sBatchSize), System.Convert.ToDouble(sSetSize));
                 }
             }
             catch
