@@ -625,13 +625,13 @@ namespace Restore.UIControls
             {
                 string strQuery = "";
 
-                string s1 = "";
+                string sSetFilter = "";
                 if (lngSetID > 0)
                 {
-                    s1 = " SetNameID = " + lngSetID;
+                    sSetFilter = " SetNameID = " + lngSetID;
                 }
 
-                string s2 = "";
+                string sNameFilter = "";
                 if (!string.IsNullOrEmpty(sLPFilename))
                 {
                     sLPFilename = sLPFilename.Trim();
@@ -644,28 +644,28 @@ namespace Restore.UIControls
                     // Long-path rows keep the name split into folder and file, so [FileName] is
                     // rewritten as their concatenation with a backslash.
                     sLPFilename = sLPFilename.Replace("[FileName]", @"(SourceFolder + '\' + SourceFile)");
-                    s2 = sLPFilename;
+                    sNameFilter = sLPFilename;
                 }
 
                 if (!string.IsNullOrEmpty(Manager.Filters_Filename))
                 {
-                    if (!string.IsNullOrEmpty(s2))
+                    if (!string.IsNullOrEmpty(sNameFilter))
                     {
                         // The filename filter is ORed with the folder condition here, where the
                         // main update ANDs it. ToLower is needed so that "[filename]" is found
                         // whatever its case.
-                        s2 = "(" + s2 + " OR (" + Manager.Filters_Filename.ToLower().Replace("[filename]", @"([SourceFolder] + '\' + [SourceFile])") + "))";
+                        sNameFilter = "(" + sNameFilter + " OR (" + Manager.Filters_Filename.ToLower().Replace("[filename]", @"([SourceFolder] + '\' + [SourceFile])") + "))";
                     }
                     else
                     {
-                        s2 = "(" + Manager.Filters_Filename.ToLower().Replace("[filename]", @"([SourceFolder] + '\' + [SourceFile])") + ")";
+                        sNameFilter = "(" + Manager.Filters_Filename.ToLower().Replace("[filename]", @"([SourceFolder] + '\' + [SourceFile])") + ")";
                     }
                 }
 
                 try
                 {
                     // Restores the Unicode literal prefix that ToLower turned into "like n'".
-                    s2 = s2.Replace(" like n'", " LIKE N'");
+                    sNameFilter = sNameFilter.Replace(" like n'", " LIKE N'");
                 }
                 catch
                 {
@@ -673,34 +673,34 @@ namespace Restore.UIControls
 
                 // AND is only inserted when both the set condition and the name condition exist,
                 // so the WHERE never ends or starts with a bare AND.
-                if ((!string.IsNullOrEmpty(s2)) && (!string.IsNullOrEmpty(s1)))
+                if ((!string.IsNullOrEmpty(sNameFilter)) && (!string.IsNullOrEmpty(sSetFilter)))
                 {
-                    s1 = s1 + " AND ";
+                    sSetFilter = sSetFilter + " AND ";
                 }
 
-                string s3 = "";
+                string sDateLocationFilter = "";
                 if (!string.IsNullOrEmpty(Manager.Filters_Date))
                 {
-                    s3 = Manager.Filters_Date;
+                    sDateLocationFilter = Manager.Filters_Date;
                 }
 
                 if (!string.IsNullOrEmpty(Manager.Filters_BkupLoc))
                 {
-                    if (!string.IsNullOrEmpty(s3))
+                    if (!string.IsNullOrEmpty(sDateLocationFilter))
                     {
-                        s3 = s3 + " AND " + Manager.Filters_BkupLoc;
+                        sDateLocationFilter = sDateLocationFilter + " AND " + Manager.Filters_BkupLoc;
                     }
                     else
                     {
-                        s3 = Manager.Filters_BkupLoc;
+                        sDateLocationFilter = Manager.Filters_BkupLoc;
                     }
                 }
 
-                if (!string.IsNullOrEmpty(s3))
+                if (!string.IsNullOrEmpty(sDateLocationFilter))
                 {
                     // Date and location filters apply to CATALOG outside the subquery, so they get
                     // a leading AND after the closing bracket.
-                    s3 = " AND " + s3;
+                    sDateLocationFilter = " AND " + sDateLocationFilter;
                 }
 
                 string strTempRestore = "[RESTORE] = 0";
@@ -717,10 +717,10 @@ namespace Restore.UIControls
                     }
                 }
 
-                string s = "";
-                if (!string.IsNullOrEmpty(s1) || !string.IsNullOrEmpty(s2))
+                string sWhere = "";
+                if (!string.IsNullOrEmpty(sSetFilter) || !string.IsNullOrEmpty(sNameFilter))
                 {
-                    s = " WHERE " + s1 + s2;
+                    sWhere = " WHERE " + sSetFilter + sNameFilter;
                 }
 
                 if (Manager.DBType == 1)
@@ -729,22 +729,22 @@ namespace Restore.UIControls
                     {
                         // Keeps only the newest long-path ID for each full path. MAX is used here,
                         // and Last for DBType 0.
-                        strQuery = "UPDATE [CATALOG] SET " + strTempRestore + " WHERE LPathID IN ( SELECT MAX(LPathID) FROM LONGPATHS256 " + s + " GROUP BY (SourceFolder + '\\' + SourceFile)) " + s3;
+                        strQuery = "UPDATE [CATALOG] SET " + strTempRestore + " WHERE LPathID IN ( SELECT MAX(LPathID) FROM LONGPATHS256 " + sWhere + " GROUP BY (SourceFolder + '\\' + SourceFile)) " + sDateLocationFilter;
                     }
                     else
                     {
-                        strQuery = "UPDATE [CATALOG] SET " + strTempRestore + " WHERE LPathID IN ( SELECT LPathID FROM LONGPATHS256 " + s + ") " + s3;
+                        strQuery = "UPDATE [CATALOG] SET " + strTempRestore + " WHERE LPathID IN ( SELECT LPathID FROM LONGPATHS256 " + sWhere + ") " + sDateLocationFilter;
                     }
                 }
                 else
                 {
                     if (chkLatest.Checked)
                     {
-                        strQuery = "UPDATE [CATALOG] SET " + strTempRestore + " WHERE LPathID IN ( SELECT Last(LPathID) FROM LONGPATHS256 " + s + " GROUP BY (SourceFolder + '\\' + SourceFile)) " + s3;
+                        strQuery = "UPDATE [CATALOG] SET " + strTempRestore + " WHERE LPathID IN ( SELECT Last(LPathID) FROM LONGPATHS256 " + sWhere + " GROUP BY (SourceFolder + '\\' + SourceFile)) " + sDateLocationFilter;
                     }
                     else
                     {
-                        strQuery = "UPDATE [CATALOG] SET " + strTempRestore + " WHERE LPathID IN ( SELECT LPathID FROM LONGPATHS256 " + s + ") " + s3;
+                        strQuery = "UPDATE [CATALOG] SET " + strTempRestore + " WHERE LPathID IN ( SELECT LPathID FROM LONGPATHS256 " + sWhere + ") " + sDateLocationFilter;
                     }    
                 }
 

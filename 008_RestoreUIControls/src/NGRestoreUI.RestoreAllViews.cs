@@ -234,9 +234,9 @@ namespace Restore.UIControls
 			OleDbCommand objRestoreQuery = new OleDbCommand();
 			OleDbDataReader objRestoreData = null;
 
-			string s = null;
+			string sSql = null;
 
-			string s8 = null;
+			string sWhere = null;
 
 			string StatusCheck = null;
 			System.Globalization.CultureInfo enUS = new System.Globalization.CultureInfo("en-US");
@@ -257,14 +257,14 @@ namespace Restore.UIControls
 				}
 
 				try {
-					s = "SELECT C.ID, C.DateStamp, C.SetNameID, C.Extension, C.[File], C.[Restore], C.[Delete], C.Status, C.Attributes, C.Filename, " +
+					sSql = "SELECT C.ID, C.DateStamp, C.SetNameID, C.Extension, C.[File], C.[Restore], C.[Delete], C.Status, C.Attributes, C.Filename, " +
 						"C.StoreMethod, C.StoreName, C.LongPathID, C.OrigSize, C.PrepSize, C.TrfResult, C.PrepResult, C.Patch, C.FullPFolder, " +
 						"IIf(IsNull(LP.[SourceFolder] + '' + LP.[SourceFile]),[Filename],LP.[SourceFolder] + '' + LP.[SourceFile]) AS OrigName, " +
 						"SN.Name AS SetName, C.SubFolder, C.EncryptMethod, C.Plugin, C.ModifiedDate, C.PatchName, C.DependentFolder, C.BackupLocation, C.LPathID, " +
 						"C.FileIndex, LP.[SourceFolder] AS [SourceFolder], LP.[SourceFile] AS [SourceFile], C.[FileIndex] AS FileIndex " +
 						"FROM SetNames SN INNER JOIN (LongPaths256 LP RIGHT JOIN [Catalog] C ON LP.LPathID = C.LPathID) ON SN.ID = C.SetNameID";
 
-					objRestoreQuery.CommandText = "CREATE VIEW FullCatalog AS " + s;
+					objRestoreQuery.CommandText = "CREATE VIEW FullCatalog AS " + sSql;
 					Manager.WriteLog("QUERY 0 - " + objRestoreQuery.CommandText);
 
 					if (objRestoreQuery.Connection.State != ConnectionState.Open) {
@@ -328,11 +328,11 @@ namespace Restore.UIControls
 						if (Manager.ENH_Current_Batch == 0) {
 							DeleteQuery(_SetForm);
 							if (intDBType == (int)Manager.dbType.ACCESS) {
-								s = "SELECT Last(FC.OrigName) AS OrigName, Last(FC.DateStamp) AS DateStamp, Last(FC.ID) AS ID, Last(FC.SetNameID) AS SetNameID, Last(FC.Extension) AS Extension, Last(FC.File) AS File, Last(FC.[Restore]) AS [Restore], Last(FC.OrigSize) AS OrigSize, Last(FC.Status) AS Status, Last(FC.PrepSize) AS PrepSize, Last(FC.Attributes) AS Attributes, Last(FC.Filename) AS Filename, Last(FC.StoreMethod) AS StoreMethod, Last(FC.StoreName) AS StoreName, Last(FC.LPathID) AS LPathID, Last(FC.SetName) AS SetName, Last(FC.SubFolder) AS SubFolder, Last(FC.FullPFolder) AS FullPFolder, Last(FC.[PLUGIN]) AS Plugin, Last(FC.PatchName) AS PatchName, Last(FC.DependentFolder) as DependentFolder, Last(FC.Patch) AS Patch, Last(FC.EncryptMethod) AS EncryptMethod FROM FullCatalog FC WHERE FC.Status = 2 ";
+								sSql = "SELECT Last(FC.OrigName) AS OrigName, Last(FC.DateStamp) AS DateStamp, Last(FC.ID) AS ID, Last(FC.SetNameID) AS SetNameID, Last(FC.Extension) AS Extension, Last(FC.File) AS File, Last(FC.[Restore]) AS [Restore], Last(FC.OrigSize) AS OrigSize, Last(FC.Status) AS Status, Last(FC.PrepSize) AS PrepSize, Last(FC.Attributes) AS Attributes, Last(FC.Filename) AS Filename, Last(FC.StoreMethod) AS StoreMethod, Last(FC.StoreName) AS StoreName, Last(FC.LPathID) AS LPathID, Last(FC.SetName) AS SetName, Last(FC.SubFolder) AS SubFolder, Last(FC.FullPFolder) AS FullPFolder, Last(FC.[PLUGIN]) AS Plugin, Last(FC.PatchName) AS PatchName, Last(FC.DependentFolder) as DependentFolder, Last(FC.Patch) AS Patch, Last(FC.EncryptMethod) AS EncryptMethod FROM FullCatalog FC WHERE FC.Status = 2 ";
 							}
-							s += "GROUP BY FC.OrigName";
+							sSql += "GROUP BY FC.OrigName";
 
-							objRestoreQuery.CommandText = "CREATE VIEW " + sViewName + " AS " + s;
+							objRestoreQuery.CommandText = "CREATE VIEW " + sViewName + " AS " + sSql;
 							Manager.WriteLog("QUERY 1 - " + objRestoreQuery.CommandText);
 
 							if (objRestoreQuery.Connection.State != ConnectionState.Open) {
@@ -407,28 +407,28 @@ namespace Restore.UIControls
 						sFilenameFilter = "(" + sFilenameFilter + ")";
 					}
 
-					// s8 always starts with a WHERE clause. That is why every later condition,
+					// sWhere always starts with a WHERE clause. That is why every later condition,
 					// including the batch select, is joined with AND.
-					s8 = " WHERE ([Status] = 2)";
+					sWhere = " WHERE ([Status] = 2)";
 
 					if (!string.IsNullOrEmpty(sSetWhere)) {
-						s8 = s8 + " AND " + sSetWhere;
+						sWhere = sWhere + " AND " + sSetWhere;
 					}
 
 					if (!string.IsNullOrEmpty(sInSpec)) {
-						s8 = s8 + " AND (" + sInSpecWhere + ")";
+						sWhere = sWhere + " AND (" + sInSpecWhere + ")";
 					}
 
 					if (!string.IsNullOrEmpty(sFilenameFilter)) {
-						s8 = s8 + " AND (" + sFilenameFilter + ")";
+						sWhere = sWhere + " AND (" + sFilenameFilter + ")";
 					}
 
 					if (!string.IsNullOrEmpty(sDateFilter)) {
-						s8 = s8 + " AND (" + sDateFilter + ")";
+						sWhere = sWhere + " AND (" + sDateFilter + ")";
 					}
 
 					if (!string.IsNullOrEmpty(StatusCheck)) {
-						s8 = s8 + " AND (" + StatusCheck + ")";
+						sWhere = sWhere + " AND (" + StatusCheck + ")";
 					}
 
 					Manager.WriteLog("IsRestoreAll - " + Manager.IsRestoreAll);
@@ -461,7 +461,7 @@ namespace Restore.UIControls
 						try {
 							int UpdateCnt = 0;
 
-							sQ = "UPDATE [CATALOG] SET [RESTORE] = -1 WHERE [ID] IN " + " (SELECT [ID] FROM FullCatalogLatest " + s8 + ")";
+							sQ = "UPDATE [CATALOG] SET [RESTORE] = -1 WHERE [ID] IN " + " (SELECT [ID] FROM FullCatalogLatest " + sWhere + ")";
 
 							Manager.WriteLog("QUERY(Upd) - " + sQ);
 
@@ -517,8 +517,8 @@ namespace Restore.UIControls
 
 					// Each batch takes the next ENH_Batch_Size marked rows, ordered by PrepSize
 					// and then ID. The ID tie-break keeps the order fixed when sizes are equal.
-					s = " SELECT TOP " + Manager.ENH_Batch_Size + " * FROM " + sViewName + s8 + " AND ([Restore] = -1) ORDER BY [PrepSize], [ID] ";
-					objRestoreQuery.CommandText = s;
+					sSql = " SELECT TOP " + Manager.ENH_Batch_Size + " * FROM " + sViewName + sWhere + " AND ([Restore] = -1) ORDER BY [PrepSize], [ID] ";
+					objRestoreQuery.CommandText = sSql;
 					Manager.WriteLog("QUERY 8 - " + objRestoreQuery.CommandText);
 
 					try {
