@@ -92,10 +92,10 @@ namespace Restore.UIControls
 				}
 				objCon.CursorLocation = CursorLocationEnum.adUseClient;
 				RegistryKey oRegistryM1 = Registry.LocalMachine;
-				RegistryKey o = oRegistryM1.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Plugins\\SQL Server");
+				RegistryKey regKey = oRegistryM1.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Plugins\\SQL Server");
 				try
 				{
-					val = o.GetValue("Timeout");
+					val = regKey.GetValue("Timeout");
 					iTimeout = Convert.ToInt32(val);
 				}
 				catch (Exception e)
@@ -149,7 +149,7 @@ namespace Restore.UIControls
 						bOverWrite = false;
 						try
 						{
-							val = o.GetValue("RedirectSQLLocation");
+							val = regKey.GetValue("RedirectSQLLocation");
 							strNewPath = Convert.ToString(val);
 						}
 						catch (Exception e)
@@ -167,15 +167,15 @@ namespace Restore.UIControls
 							{
 								if (Directory.Exists(strNewPath.Substring(0, 3)) == false)
 								{
-									o = oRegistryM1.OpenSubKey("Software\\Microsoft\\Microsoft SQL Server\\" + cCurrRestore.SQLInstance + "\\Setup");
-									val = o.GetValue("SQLPath");
+									regKey = oRegistryM1.OpenSubKey("Software\\Microsoft\\Microsoft SQL Server\\" + cCurrRestore.SQLInstance + "\\Setup");
+									val = regKey.GetValue("SQLPath");
 									strNewPath = Convert.ToString(val);
 								}
 							}
 							else
 							{
-								o = oRegistryM1.OpenSubKey("Software\\Microsoft\\Microsoft SQL Server\\" + cCurrRestore.SQLInstance + "\\Setup");
-								val = o.GetValue("SQLPath");
+								regKey = oRegistryM1.OpenSubKey("Software\\Microsoft\\Microsoft SQL Server\\" + cCurrRestore.SQLInstance + "\\Setup");
+								val = regKey.GetValue("SQLPath");
 								strNewPath = Convert.ToString(val);
 							}
 						}
@@ -196,8 +196,8 @@ namespace Restore.UIControls
 							{
 								if (Directory.Exists(strNewPath.Substring(0, 3)) == false)
 								{
-									o = oRegistryM1.OpenSubKey("Software\\Microsoft\\MSSQLServer\\Setup");
-									val = o.GetValue("SQLPath");
+									regKey = oRegistryM1.OpenSubKey("Software\\Microsoft\\MSSQLServer\\Setup");
+									val = regKey.GetValue("SQLPath");
 									strNewPath = Convert.ToString(val);
 									if (Directory.Exists(strNewPath.Substring(0, 3)) == false)
 									{
@@ -207,8 +207,8 @@ namespace Restore.UIControls
 							}
 							else
 							{
-								o = oRegistryM1.OpenSubKey("Software\\Microsoft\\MSSQLServer\\Setup");
-								val = o.GetValue("SQLPath");
+								regKey = oRegistryM1.OpenSubKey("Software\\Microsoft\\MSSQLServer\\Setup");
+								val = regKey.GetValue("SQLPath");
 								strNewPath = Convert.ToString(val);
 								if (Directory.Exists(strNewPath.Substring(0, 3)) == false)
 								{
@@ -666,10 +666,10 @@ namespace Restore.UIControls
 				{
 					oKey = Registry.LocalMachine;
 				}
-				RegistryKey o = oKey.OpenSubKey(strRegPath);
-				if (o != null)
+				RegistryKey subKey = oKey.OpenSubKey(strRegPath);
+				if (subKey != null)
 				{
-					value = o.GetValue(strKey, null);
+					value = subKey.GetValue(strKey, null);
 					strValue = Convert.ToString(value);
 				}
 			}
@@ -732,7 +732,7 @@ namespace Restore.UIControls
 			string sResult = "";
 			try
 			{
-				RBSysLibNet82.cCryptoSys o = new RBSysLibNet82.cCryptoSys();
+				RBSysLibNet82.cCryptoSys cCrypto = new RBSysLibNet82.cCryptoSys();
 				// An empty input skips decryption and returns "".
 				if (sIn == "")
 				{
@@ -740,7 +740,7 @@ namespace Restore.UIControls
 				}
 				else
 				{
-					sResult = o.stringDecrypt(sIn, "");
+					sResult = cCrypto.stringDecrypt(sIn, "");
 				}
 			}
 			catch (Exception ex)
@@ -771,13 +771,13 @@ namespace Restore.UIControls
 			try
 			{
 				RegistryKey oRegistryM = Registry.LocalMachine;
-				RegistryKey o = oRegistryM.OpenSubKey(REG_CLIENT_SETTINGS);
+				RegistryKey settingsKey = oRegistryM.OpenSubKey(REG_CLIENT_SETTINGS);
 				try
 				{
 					// Reads the flag strKey and the path strKey + "Path", e.g. "LocalBackup" and
 					// "LocalBackupPath". The flag is true only for a case-insensitive "true". A
 					// missing value gives false and an empty path.
-					sTmp = o.GetValue(strKey).ToString();
+					sTmp = settingsKey.GetValue(strKey).ToString();
 					if (sTmp.ToLower() == "true")
 					{
 						bResult = true;
@@ -786,7 +786,7 @@ namespace Restore.UIControls
 					{
 						bResult = false;
 					}
-					strPath = o.GetValue(strKey + "Path").ToString();
+					strPath = settingsKey.GetValue(strKey + "Path").ToString();
 				}
 				catch (Exception ex)
 				{

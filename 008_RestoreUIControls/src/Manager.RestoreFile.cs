@@ -41,9 +41,9 @@ namespace Restore.UIControls
 			bool bDummy = true;
 			string sOut = null;
 			string sUnzipMsg = null;
-		    string flag;
+		    string sKeyPadChar;
 			string sDcmpPath = null;
-			char cflag = 'Û';
+			char cKeyPadChar = 'Û';
 			sFName = sFileName;
 
 			key = Key;
@@ -503,15 +503,15 @@ namespace Restore.UIControls
 				
 				WriteLog("RestoreFile() : sDestPath - " + sDestPath, 1);
 				
-				flag = cflag.ToString();
-				WriteLog("Dcmp-1-" + flag);
+				sKeyPadChar = cKeyPadChar.ToString();
+				WriteLog("Dcmp-1-" + sKeyPadChar);
 
 				bool bComplete;
 				bComplete = false;
-				// A key ending in the flag character, a key with Unicode characters, or an
+				// A key ending in the pad character, a key with Unicode characters, or an
 				// original size over 4294967296 bytes (2^32, 4 GiB) skips the Xceed archive path
 				// and goes straight to the crypto library's unzip below.
-				if (key.EndsWith(flag) || HasUnicodeChar(key) || cRest.OrigSize > 4294967296.0) bComplete = false;
+				if (key.EndsWith(sKeyPadChar) || HasUnicodeChar(key) || cRest.OrigSize > 4294967296.0) bComplete = false;
 				else
 				{
 					WriteLog("DestPath - " + DestPath);
@@ -529,7 +529,7 @@ namespace Restore.UIControls
 
 				// This block runs when the Xceed path was skipped or failed. If the library unzip
 				// also fails, the Xceed path is tried once more after a one-second pause.
-				if (key.EndsWith(flag) || bComplete == false || HasUnicodeChar(key) || cRest.OrigSize > 4294967296.0)
+				if (key.EndsWith(sKeyPadChar) || bComplete == false || HasUnicodeChar(key) || cRest.OrigSize > 4294967296.0)
 				{
 					WriteLog("Dcmp-2");
 					try

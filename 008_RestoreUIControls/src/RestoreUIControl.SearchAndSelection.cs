@@ -822,14 +822,14 @@ namespace Restore.UIControls
                     {
                         if (!e.Node.Parent.Checked)
                         {
-                            string s = e.Node.FullPath.ToString();
-                            if (s.StartsWith("Data Files\\"))
+                            string sNodePath = e.Node.FullPath.ToString();
+                            if (sNodePath.StartsWith("Data Files\\"))
                             {
-                                s = s.Replace("Data Files\\", "");
+                                sNodePath = sNodePath.Replace("Data Files\\", "");
                             }
-                            Manager.WriteLog("Node checked(2) - " + s);
-                            this.MarkFilesForRestore(s, false);
-                            this.BindGrid(s, e.Node.Checked, this.strResumeMask);
+                            Manager.WriteLog("Node checked(2) - " + sNodePath);
+                            this.MarkFilesForRestore(sNodePath, false);
+                            this.BindGrid(sNodePath, e.Node.Checked, this.strResumeMask);
                             this.get_Marked_Count();
                         }
                         else
@@ -962,8 +962,8 @@ namespace Restore.UIControls
                 {
                     // FormattedValue still holds the state from before this click, so the mark is
                     // set to the opposite of it.
-                    bool flag = (bool)this.sgFiles[0, e.RowIndex].FormattedValue;
-                    if (flag)
+                    bool bChecked = (bool)this.sgFiles[0, e.RowIndex].FormattedValue;
+                    if (bChecked)
                     {
                         this.MarkFilesForRetore(Convert.ToInt32(this.sgFiles[1, e.RowIndex].Value), "false", "");
                     }
