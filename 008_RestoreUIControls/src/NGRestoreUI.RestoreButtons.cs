@@ -142,7 +142,7 @@ namespace Restore.UIControls
                     sgFiles.Rows.Clear();
                     sgFiles.Clear_BindingList();
                     sgFiles.Refresh();
-                    sgFiles.Enabled = false; //#FR090212
+                    sgFiles.Enabled = false;
                 }
 
                 AddStatus("Loading folders, please wait...");
@@ -216,7 +216,7 @@ namespace Restore.UIControls
                 return;
             }
 
-            lblStatus.Text = getcultureText(langfile, "NGRestore", "toolStripStatusLabel12", "File(s) selected for restore") + " - "; //#FR8040
+            lblStatus.Text = getcultureText(langfile, "NGRestore", "toolStripStatusLabel12", "File(s) selected for restore") + " - ";
 
             string sQuestion;
             string sCaption;
@@ -266,17 +266,17 @@ namespace Restore.UIControls
                 // click before anything is loaded.
                 if (strRedirect == "" && cmbBackupset.Text == "VMware")
                 {
-                    string sInfo = "Redirect VM Restore"; //#FR8040
-                    string sInfo1 = "VMware cannot be restored to original location. Please redirect the restore to another location"; //#FR8040
+                    string sInfo = "Redirect VM Restore";
+                    string sInfo1 = "VMware cannot be restored to original location. Please redirect the restore to another location";
                     if (bLoadCustom == true)
                     {
-                        sInfo1 = getcultureText(langfile, "NGRestore", "sMsg2", @"VMware cannot be restored to original location. Please redirect the restore to another location"); //#FR8040
-                        sInfo = getcultureText(langfile, "NGRestore", "sMsg3", "Redirect VM Restore"); //#FR8040
+                        sInfo1 = getcultureText(langfile, "NGRestore", "sMsg2", @"VMware cannot be restored to original location. Please redirect the restore to another location");
+                        sInfo = getcultureText(langfile, "NGRestore", "sMsg3", "Redirect VM Restore");
                     }
                     else
                     {
-                        sInfo1 = @"VMware cannot be restored to original location. Please redirect the restore to another location"; //#FR8040
-                        sInfo = "Redirect VM Restore"; //#FR8040
+                        sInfo1 = @"VMware cannot be restored to original location. Please redirect the restore to another location";
+                        sInfo = "Redirect VM Restore";
                     }
 
                     if (DialogResult.OK == MessageBox.Show(sInfo1, sInfo, MessageBoxButtons.OKCancel, MessageBoxIcon.Asterisk))
@@ -294,7 +294,7 @@ namespace Restore.UIControls
                             {
                                 if (bLoadCustom == true)
                                 {
-                                    txtRedirectLocation.Text = getcultureText(langfile, "NGRestore", "lblAssignRedirectLocation1", "Restore to:") + " " + getcultureText(langfile, "NGRestore", "lblAssignRedirectLocation", "Original Location"); //#FR8040
+                                    txtRedirectLocation.Text = getcultureText(langfile, "NGRestore", "lblAssignRedirectLocation1", "Restore to:") + " " + getcultureText(langfile, "NGRestore", "lblAssignRedirectLocation", "Original Location");
                                 }
                                 else
                                 {
@@ -305,7 +305,7 @@ namespace Restore.UIControls
                             {
                                 if (bLoadCustom == true)
                                 {
-                                    txtRedirectLocation.Text = getcultureText(langfile, "NGRestore", "lblAssignRedirectLocation1", "Restore to:") + " " + strRedirect.Substring(0, 19) + "..."; //#FR8040
+                                    txtRedirectLocation.Text = getcultureText(langfile, "NGRestore", "lblAssignRedirectLocation1", "Restore to:") + " " + strRedirect.Substring(0, 19) + "...";
                                     txtRedirectLocation.Text = strRedirect.Substring(0, 29) + "...";
                                 }
                                 else
@@ -318,7 +318,7 @@ namespace Restore.UIControls
                             {
                                 if (bLoadCustom == true)
                                 {
-                                    txtRedirectLocation.Text = getcultureText(langfile, "NGRestore", "lblAssignRedirectLocation1", "Restore to:") + " " + strRedirect; //#FR8040
+                                    txtRedirectLocation.Text = getcultureText(langfile, "NGRestore", "lblAssignRedirectLocation1", "Restore to:") + " " + strRedirect;
                                 }
                                 else
                                 {
@@ -343,7 +343,7 @@ namespace Restore.UIControls
                 }
                 // Override values are read only after the VMware redirect is settled. Every later
                 // branch sees them.
-                cRestoreList.GetOverrideVaues(spath, redirectConfigFile); // #PTF2017
+                cRestoreList.GetOverrideVaues(spath, redirectConfigFile);
                 
                 // For full image backups, Yes restores the volume as a VHD file and No restores
                 // onto a volume. The volume path formats the target, so it must pass the format
@@ -407,7 +407,7 @@ namespace Restore.UIControls
                                 sQuestion1 = getcultureText(langfile, "NGRestore", "sMsg6", "You cannot restore multiple volume at the same time.");
                                 if (bLoadCustom == true)
                                 {
-                                    MessageBox.Show(getcultureText(langfile, "NGRestore", "sMsg6", "You cannot restore multiple volume at the same time."), "Full Image Backup - " + getcultureText(langfile, "NGRestore", "sRestore", "Restore"), MessageBoxButtons.OK, MessageBoxIcon.Asterisk); //#FR8040
+                                    MessageBox.Show(getcultureText(langfile, "NGRestore", "sMsg6", "You cannot restore multiple volume at the same time."), "Full Image Backup - " + getcultureText(langfile, "NGRestore", "sRestore", "Restore"), MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
                                 }
                                 else
                                 {
@@ -426,8 +426,8 @@ namespace Restore.UIControls
                         {
                             if (bLoadCustom == true)
                             {
-                                sQuestion1 = getcultureText(langfile, "NGRestore", "sMsg8", @"Warning, your program is set to restore files to their original location.") + "\n" + getcultureText(langfile, "NGRestore", "sMsg9", "Do you wish to redirect the restore to another location?"); //#FR8040
-                                sCaption1 = getcultureText(langfile, "NGRestore", "sRedirect", "Redirect") + " " + getcultureText(langfile, "NGRestore", "sRestore", "Restore"); //#FR8040
+                                sQuestion1 = getcultureText(langfile, "NGRestore", "sMsg8", @"Warning, your program is set to restore files to their original location.") + "\n" + getcultureText(langfile, "NGRestore", "sMsg9", "Do you wish to redirect the restore to another location?");
+                                sCaption1 = getcultureText(langfile, "NGRestore", "sRedirect", "Redirect") + " " + getcultureText(langfile, "NGRestore", "sRestore", "Restore");
                             }
                             else
                             {
@@ -522,8 +522,8 @@ namespace Restore.UIControls
                     {
                         if (bLoadCustom == true)
                         {
-                            sQuestion = getcultureText(langfile, "NGRestore", "sMsg8", @"Warning, your program is set to restore files to their original location.") + "\n" + getcultureText(langfile, "NGRestore", "sMsg9", "Do you wish to redirect the restore to another location?"); //#FR8040
-                            sCaption = getcultureText(langfile, "NGRestore", "sRedirect", "Redirect") + " " + getcultureText(langfile, "NGRestore", "sRestore", "Restore"); //#FR8040
+                            sQuestion = getcultureText(langfile, "NGRestore", "sMsg8", @"Warning, your program is set to restore files to their original location.") + "\n" + getcultureText(langfile, "NGRestore", "sMsg9", "Do you wish to redirect the restore to another location?");
+                            sCaption = getcultureText(langfile, "NGRestore", "sRedirect", "Redirect") + " " + getcultureText(langfile, "NGRestore", "sRestore", "Restore");
                         }
                         else
                         {
@@ -551,7 +551,7 @@ namespace Restore.UIControls
                                     {
                                         if (bLoadCustom == true)
                                         {
-                                            txtRedirectLocation.Text = getcultureText(langfile, "NGRestore", "lblAssignRedirectLocation1", "Restore to:") + " " + getcultureText(langfile, "NGRestore", "lblAssignRedirectLocation", "Original Location"); //#FR8040
+                                            txtRedirectLocation.Text = getcultureText(langfile, "NGRestore", "lblAssignRedirectLocation1", "Restore to:") + " " + getcultureText(langfile, "NGRestore", "lblAssignRedirectLocation", "Original Location");
                                         }
                                         else
                                         {
@@ -562,7 +562,7 @@ namespace Restore.UIControls
                                     {
                                         if (bLoadCustom == true)
                                         {
-                                            txtRedirectLocation.Text = getcultureText(langfile, "NGRestore", "lblAssignRedirectLocation1", "Restore to:") + " " + strRedirect.Substring(0, 19) + "..."; //#FR8040
+                                            txtRedirectLocation.Text = getcultureText(langfile, "NGRestore", "lblAssignRedirectLocation1", "Restore to:") + " " + strRedirect.Substring(0, 19) + "...";
                                             txtRedirectLocation.Text = strRedirect.Substring(0, 29) + "...";
                                         }
                                         else
@@ -602,7 +602,7 @@ namespace Restore.UIControls
 
                 // Plugin warnings are shown only when the selection is not a VMware or Hyper-V
                 // backup. Cancelling either warning aborts the restore.
-                if (!sVM && !sHV) //#FR050706 only if we dont have tvwSelection to vmware backup
+                if (!sVM && !sHV) // only if we dont have tvwSelection to vmware backup
                 {
                     if ((strRedirect != "") && strRedirect != null)
                     {
@@ -622,7 +622,7 @@ namespace Restore.UIControls
                             }
                         }
                     }
-                    else //#FR10012011 If no RestoreLocation provided and restore not from VM then display warning if plugin files are selected
+                    else // If no RestoreLocation provided and restore not from VM then display warning if plugin files are selected
                     {
                         if (intPluginFiles > 0)
                         {
@@ -665,7 +665,7 @@ namespace Restore.UIControls
                 {
                     if (bExchVer2010_2013 == true)
                     {
-                        string sExchVerMsg = getcultureText(langfile, "NGRestore", "sMsg11", "Exchange Server") + " " + sExchVer + " " + getcultureText(langfile, "NGRestore", "sMsg12", "data can be restored to PST file format, instead of restoring back to Exchange Server.") + "\n" + getcultureText(langfile, "NGRestore", "sMsg13", "Select 'Yes' to restore selected mailboxes to PST format?") + "\n" + getcultureText(langfile, "NGRestore", "sMsg14", "Select 'No' to restore to Exchange Server"); //#FR8040
+                        string sExchVerMsg = getcultureText(langfile, "NGRestore", "sMsg11", "Exchange Server") + " " + sExchVer + " " + getcultureText(langfile, "NGRestore", "sMsg12", "data can be restored to PST file format, instead of restoring back to Exchange Server.") + "\n" + getcultureText(langfile, "NGRestore", "sMsg13", "Select 'Yes' to restore selected mailboxes to PST format?") + "\n" + getcultureText(langfile, "NGRestore", "sMsg14", "Select 'No' to restore to Exchange Server");
                         string sExchVerMsgCaption = getcultureText(langfile, "NGRestore", "sMsg15", "Restore to PST file?");
                         var ExchResult = MessageBox.Show(sExchVerMsg, sExchVerMsgCaption, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question);
                         if (DialogResult.Yes == ExchResult)
@@ -717,7 +717,7 @@ namespace Restore.UIControls
 
                     sFunction = "Restore";
 
-                    if (IsOkay == true) //#FR8040
+                    if (IsOkay == true)
                     {
                         sgFiles.Enabled = false;
                         ACTION = "Restore";
@@ -731,18 +731,18 @@ namespace Restore.UIControls
                         {
                             Manager.ENH_LoadingFiles = true;
                             Manager.WriteLog(@"Restore_Click..");
-                            get_Million_Data(get_Data_SQL()); //#FR910109
+                            get_Million_Data(get_Data_SQL());
                             Manager.ENH_LoadingFiles = false;
                         }
                         else
                         {
                             Manager.ENH_LoadingFiles = true;
                             Manager.WriteLog(@"Restore_Click..");
-                            get_Million_Data(get_Data_MDB()); //#FR910109
+                            get_Million_Data(get_Data_MDB());
                             Manager.ENH_LoadingFiles = false;
                         }
 
-                        Manager.WriteLog("end - (" + lngFilesSelected + ", " + Manager.FileSize(dblBytesSelected) + ")"); //#FR050706
+                        Manager.WriteLog("end - (" + lngFilesSelected + ", " + Manager.FileSize(dblBytesSelected) + ")");
                         lblFilesSelected.Visible = true;
                         lblBytesSelected.Visible = true;
                     }
@@ -759,10 +759,10 @@ namespace Restore.UIControls
                 OnRestoreStarted(e);
                 if (cRestoreList.Count > 0)
                 {
-                    btnAdd.Enabled = false; //#BMR080410
+                    btnAdd.Enabled = false;
                     // The retry count has to be copied onto the list before the timer starts
                     // processing it.
-                    cRestoreList.DownloadRetryCount = intDownloadRetryCount; //#FR050706
+                    cRestoreList.DownloadRetryCount = intDownloadRetryCount;
                     bOkay = true;
                     if (bOkay)
                     {
@@ -809,7 +809,7 @@ namespace Restore.UIControls
                 Manager.IsRestoreAll = true;
                 Manager.IsRetryRestoreAll = false;
 
-                Manager.IsRestoreAllFinalBatch = false; //#FENH
+                Manager.IsRestoreAllFinalBatch = false;
                 Manager.strLPBSID = "";
 
                 tvwSelection.Nodes.Clear();
@@ -856,7 +856,7 @@ namespace Restore.UIControls
                     Manager.IsFinalBatch = true;
                 }
 
-                RestoreAll("", ifullimagebackup, e); //#FR101222_2 #FRFileCount
+                RestoreAll("", ifullimagebackup, e);
                 // The first-pass totals are saved here because the retry passes overwrite the
                 // per-pass ra counters. These saved totals are the denominators for the summary
                 // below.
@@ -892,7 +892,7 @@ namespace Restore.UIControls
                     }
 
                 }
-                Manager.IsRestoreAllFinalBatch = true; //#FENH
+                Manager.IsRestoreAllFinalBatch = true;
 
                 // The summary counts every file selected in the first pass. The restored count is
                 // that total minus the last pass's errors: 100 selected with 3 still failing gives
@@ -932,13 +932,13 @@ namespace Restore.UIControls
                 if (Manager.IsRestoreAll == true)
                 {
                     Manager.WriteLog("---------------------------------------------------------------------------------------------", 0);
-                    Manager.WriteLog("Files Selected      : " + Manager.raRestoreCount.ToString() + " file(s)", 0); //#FRFileCount
+                    Manager.WriteLog("Files Selected      : " + Manager.raRestoreCount.ToString() + " file(s)", 0);
                     if (cRestoreList.RestoreDoneCount > 0)
-                        Manager.WriteLog("Files Restored      : " + cRestoreList.RestoreDoneCount.ToString() + " file(s)", 0); //#FRFileCount
+                        Manager.WriteLog("Files Restored      : " + cRestoreList.RestoreDoneCount.ToString() + " file(s)", 0);
                     if (cRestoreList.RestoreErrorCount > 0)
-                        Manager.WriteLog("Files Failed        : " + cRestoreList.RestoreErrorCount.ToString() + " file(s)", 0); //#FRFileCount
+                        Manager.WriteLog("Files Failed        : " + cRestoreList.RestoreErrorCount.ToString() + " file(s)", 0);
                     if (cRestoreList.SizeMismatchCount > 0)
-                        Manager.WriteLog("Files Size Mismatch : " + cRestoreList.SizeMismatchCount.ToString() + " file(s)", 0); //#FRFileCount
+                        Manager.WriteLog("Files Size Mismatch : " + cRestoreList.SizeMismatchCount.ToString() + " file(s)", 0);
                     // Exchange errors count as failures here even when every file succeeded.
                     if (Manager.raRestoreErrorCount > 0 || hasExchangeRestoreErrors)
                     {
@@ -978,7 +978,7 @@ namespace Restore.UIControls
                 }
                 else
                 {
-                    CultureText.s_CompletedStatus = "Restore Complete."; //#FENH
+                    CultureText.s_CompletedStatus = "Restore Complete.";
                     lblStatus.Text = getcultureText(langfile, "NGRestore", "toolStripStatusLabel15", "Restore Complete.");
                 }
 
