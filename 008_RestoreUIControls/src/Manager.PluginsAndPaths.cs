@@ -24,7 +24,7 @@ namespace Restore.UIControls
 			string sConnect = null;
 			// The backup file name, without folder or extension, is used as the database name,
 			// e.g. "C:\R\Sales.bak" gives "Sales".
-			string strString = OnlyFileName(FileNameOnly(cCurrRestore.FileName));
+			string strDatabase = OnlyFileName(FileNameOnly(cCurrRestore.FileName));
 			string sSQLOrgPath = "";
 			string strNewPath = "";
 			Array aFiles;
@@ -54,8 +54,8 @@ namespace Restore.UIControls
 			{
 			}
 			WriteLog("strTmpSysPath - " + strTmpSysPath);
-			WriteLog("strString - " + strString);
-			cCurrRestore.SubStatus = "Restoring SQL Database: " + strString;
+			WriteLog("strString - " + strDatabase);
+			cCurrRestore.SubStatus = "Restoring SQL Database: " + strDatabase;
 			try
 			{
 				WriteLog("STEP 1");
@@ -129,21 +129,21 @@ namespace Restore.UIControls
 					WriteLog("STEP 5");
 					objSQLBackup.ADO_SQLConnection = objCon;
 					sSQLOrgPath = objSQLBackup.GetDbDefaultLocation(strTmpSysPath);
-					string strTempTest = null;
+					string strDriveRoot = null;
 					// The first three characters are taken as the drive root, e.g. "D:\Data\MSSQL"
-					// gives "D:\". Paths of three characters or fewer leave strTempTest null and
+					// gives "D:\". Paths of three characters or fewer leave strDriveRoot null and
 					// go to the fallback below.
 					if (sSQLOrgPath.Length > 3)
 					{
-						strTempTest = sSQLOrgPath.Substring(0, 3);
+						strDriveRoot = sSQLOrgPath.Substring(0, 3);
 					}
-					WriteLog("STEP 6 - strTempTest : " + strTempTest);
+					WriteLog("STEP 6 - strTempTest : " + strDriveRoot);
 					// Fallback order when the default data location's drive is missing:
 					// RedirectSQLLocation under the plugin key, then SQLPath under the instance's
 					// Setup key, then SQLPath under MSSQLServer\Setup. Each one is used only if
 					// its drive root exists. If none of them works, the path is empty and the
 					// restore is reported as failed below.
-					if ((strTempTest == null) || (Directory.Exists(strTempTest) == false))
+					if ((strDriveRoot == null) || (Directory.Exists(strDriveRoot) == false))
 					{
 						WriteLog("STEP 7");
 						bOverWrite = false;
@@ -243,10 +243,10 @@ namespace Restore.UIControls
 						WriteLog("STEP 9");
 						// RestoreBackupSet receives a one-based array: slot 0 is left null and the
 						// files start at index 1.
-						bResult = objSQLBackup.RestoreBackupSet(strString, sSQLOrgPath, ref aFiles); // Pass either a DataFolder or File path on the remote system.
+						bResult = objSQLBackup.RestoreBackupSet(strDatabase, sSQLOrgPath, ref aFiles); // Pass either a DataFolder or File path on the remote system.
 						if (bResult == true)
 						{
-							cCurrRestore.SubStatus = "SQL Server Restore Successful. Database: " + strString;
+							cCurrRestore.SubStatus = "SQL Server Restore Successful. Database: " + strDatabase;
 							// The restored source file is removed only after a successful restore.
 							if (File.Exists(strTmpSysPath))
 							{
@@ -269,14 +269,14 @@ namespace Restore.UIControls
 						}
 						else
 						{
-							cCurrRestore.SubStatus = "SQL Server Restore Failed. Database: " + strString + " Check SessionLog for more information.";
-							WriteLog("SQL Server Restore Failed. Database: " + strString + " Check SessionLog for more information.", 0);
+							cCurrRestore.SubStatus = "SQL Server Restore Failed. Database: " + strDatabase + " Check SessionLog for more information.";
+							WriteLog("SQL Server Restore Failed. Database: " + strDatabase + " Check SessionLog for more information.", 0);
 						}
 					}
 					else
 					{
-						cCurrRestore.SubStatus = "SQL Server Restore Failed. Database: " + strString + " Data File Location is null, Please create a Registry Key RedirectSQLLocation in Software\\FennoVik, Inc.\\QuadaVio\\Plugins\\SQL Server and set this key to a valid path.";
-						WriteLog("SQL Server Restore Failed. Database: " + strString + " Data File Location is null, Please create a Registry Key RedirectSQLLocation in Software\\FennoVik, Inc.\\QuadaVio\\Plugins\\SQL Server and set this key to a valid path.", 0);
+						cCurrRestore.SubStatus = "SQL Server Restore Failed. Database: " + strDatabase + " Data File Location is null, Please create a Registry Key RedirectSQLLocation in Software\\FennoVik, Inc.\\QuadaVio\\Plugins\\SQL Server and set this key to a valid path.";
+						WriteLog("SQL Server Restore Failed. Database: " + strDatabase + " Data File Location is null, Please create a Registry Key RedirectSQLLocation in Software\\FennoVik, Inc.\\QuadaVio\\Plugins\\SQL Server and set this key to a valid path.", 0);
 					}
 				}
 				else
@@ -313,10 +313,10 @@ namespace Restore.UIControls
 				else
 				{
 					string sTempSPName = "";
-					string sTempSPName3 = "";
+					string sSPWebsite = "";
 					sTempSPName = Path.GetFileNameWithoutExtension(strFile);
-					sTempSPName3 = ConvertSPWebsite(sTempSPName, true);
-					sCmdLine = sD + "o restore " + sD + "url " + sQ + sTempSPName3 + sQ + " " + sD + "filename " + sQ + strFile + sQ + " " + sD + "overwrite";
+					sSPWebsite = ConvertSPWebsite(sTempSPName, true);
+					sCmdLine = sD + "o restore " + sD + "url " + sQ + sSPWebsite + sQ + " " + sD + "filename " + sQ + strFile + sQ + " " + sD + "overwrite";
 				}
 			}
 			else if (strType == "Backup Items")
@@ -1167,10 +1167,9 @@ namespace Restore.UIControls
 			int i;
 			string sOnly = "";
 			sOnly = sIn;
-			string TempVar = sOnly;
-			for (i = TempVar.Length - 1; i >= 1; i--)
+			for (i = sOnly.Length - 1; i >= 1; i--)
 			{
-				if (TempVar.Substring(i, 1) == ".")
+				if (sOnly.Substring(i, 1) == ".")
 				{
 					sOnly = sOnly.Substring(0, i);
 					break;
@@ -1185,16 +1184,16 @@ namespace Restore.UIControls
 		public static string GetFilePathFS(string strIn)
 		{
 			int i;
-			string strX = "";
+			string strPath = "";
 			for (i = strIn.Length - 1; i > 0; i--)
 			{
 				if (strIn.Substring(i, 1) == "/")
 				{
-					strX = strIn.Substring(1, i - 1);
+					strPath = strIn.Substring(1, i - 1);
 					break;
 				}
 			}
-			return strX;
+			return strPath;
 		}
 
 		/// <summary>

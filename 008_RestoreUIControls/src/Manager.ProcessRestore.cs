@@ -30,7 +30,7 @@ namespace Restore.UIControls
             bool bRes = false;
             bool extracted;
             bool PatchApplied = false;
-            string WCondition = "";
+            string sFileOnly = "";
             string strSetupFileName = "";
             string strSetupStoreName = "";
             bool fileSucceed = false;
@@ -378,11 +378,11 @@ namespace Restore.UIControls
                                 // supplied one, and otherwise the name of the backed-up file.
                                 if (strSetupFileName != "" && strSetupFileName != null)
                                 {
-                                    WCondition = FileNameOnly(strSetupFileName);
+                                    sFileOnly = FileNameOnly(strSetupFileName);
                                 }
                                 else
                                 {
-                                    WCondition = FileNameOnly(cCurrRestore.FileName);
+                                    sFileOnly = FileNameOnly(cCurrRestore.FileName);
                                 }
                                 strNewDest = DestFileName(0, cCurrRestore.PlugIn, cCurrRestore.File, strDestpath, false, cCurrRestore.DependentFolder);
                                 try
@@ -406,12 +406,12 @@ namespace Restore.UIControls
                                     }
                                     else
                                     {
-                                        strNewDest = AppendBS(strNewDest) + WCondition;
+                                        strNewDest = AppendBS(strNewDest) + sFileOnly;
                                     }
                                 }
                                 else
                                 {
-                                    strNewDest = AppendBS(strNewDest) + WCondition;
+                                    strNewDest = AppendBS(strNewDest) + sFileOnly;
                                 }
 
                                 try

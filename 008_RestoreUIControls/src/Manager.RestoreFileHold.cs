@@ -34,7 +34,7 @@ namespace Restore.UIControls
 
             string sCompressed;
             string sDest;
-            string sNewOrigFileName;
+            string sKeyPadChar;
             bool bRtn = false;
             int iRtnCode = 0;
             short sEncryptMethod = 0;
@@ -45,7 +45,7 @@ namespace Restore.UIControls
             string strUnzipError = null;
             // This character is compared against the end of Key further down to choose the unzip
             // route. Do not change its value without changing how keys are built.
-            char cc = (char)219;
+            char cKeyPadChar = (char)219;
             
             sDest = DestPath;
             // These fields are refreshed from cCurrRestore on every call, so the source folders
@@ -445,10 +445,10 @@ namespace Restore.UIControls
 
                 WriteLog("Decompressing file... - " + cRest.FileName, 3);
 
-                sNewOrigFileName = cc.ToString();
-                WriteLog("Dcmp-1-" + sNewOrigFileName);
+                sKeyPadChar = cKeyPadChar.ToString();
+                WriteLog("Dcmp-1-" + sKeyPadChar);
                 //try decompress
-                if (Key.EndsWith(sNewOrigFileName) || HasUnicodeChar(Key) || cRest.OrigSize > 4294967296d)
+                if (Key.EndsWith(sKeyPadChar) || HasUnicodeChar(Key) || cRest.OrigSize > 4294967296d)
                 {
                     WriteLog("Dcmp-2");
                     

@@ -42,7 +42,7 @@ namespace Restore.UIControls
             string strDestPath = null;
             string strMsg = null;
             // Used below as the key-suffix marker that forces the CCryptoSys unzip path.
-            char ch = '\u00db';
+            char cKeyPadChar = '\u00db';
             strFileName = sFileName;
             strDecryptedFile = StoreName;
             strDestFile = DestPath;
@@ -282,7 +282,7 @@ namespace Restore.UIControls
                 }
                 //if the Key or the password has a extended u character then
                 // ASBackup ZIP will find problems
-                strDef = ch.ToString();
+                strDef = cKeyPadChar.ToString();
                 if (Key.EndsWith(strDef) || HasUnicodeChar(Key) || cRest.OrigSize > 4.294967296E+09)
                 {
                     try

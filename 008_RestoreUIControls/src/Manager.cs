@@ -1336,11 +1336,11 @@ namespace Restore.UIControls
                 {
                     // Keeps the leading backslash from Source. For example, "...\x\a.txt" with
                     // sNewDest "D:\Tmp" gives "D:\Tmp\a.txt".
-                    string sName_S = sNewDest + Source.Substring(Source.LastIndexOf("\\"));
+                    string sFileInNewDest = sNewDest + Source.Substring(Source.LastIndexOf("\\"));
 
-                    if (File.Exists(sName_S))
+                    if (File.Exists(sFileInNewDest))
                     {
-                        Source = sName_S;
+                        Source = sFileInNewDest;
                     }
                         
 
