@@ -901,12 +901,12 @@ namespace Restore.UIControls
                             Application.DoEvents();
                             node = HomeNode;
                             node.ImageIndex = 0;
-                            string data1 = f.FolderName;
+                            string sFolderName = f.FolderName;
 
                             // Each backslash segment becomes one level. For example, "C:\Data\"
                             // yields "C:", "Data" and an empty last segment, which is passed to
                             // AddNode as well.
-                            foreach (string subdir in data1.Split(new char[] { '\\' }))
+                            foreach (string subdir in sFolderName.Split(new char[] { '\\' }))
                             {
                                 Application.DoEvents();
                                 node = AddNode(node, subdir);

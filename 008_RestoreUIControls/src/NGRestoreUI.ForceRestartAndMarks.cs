@@ -254,11 +254,11 @@ namespace Restore.UIControls
             try
             {
                 Manager.WriteLog("Calling UpdateFiles()..");
-                string strTempStr = txtSearchString.Text.Trim();
+                string strSearch = txtSearchString.Text.Trim();
                 Manager.UpdateInProgress = true;
                 // An empty search or "*.*" selects by tree node. Any other search text passes an
                 // empty path, so only the filters held in Manager narrow the update.
-                if (string.IsNullOrEmpty(strTempStr) || strTempStr == "*.*")
+                if (string.IsNullOrEmpty(strSearch) || strSearch == "*.*")
                 {
                     string strFilePath = "";
                     string strTemp = "";
@@ -298,7 +298,7 @@ namespace Restore.UIControls
                 {
                     try
                     {
-                        Manager.WriteLog("SearchString is not empty - " + strTempStr);
+                        Manager.WriteLog("SearchString is not empty - " + strSearch);
                         MarkFilesForRestore("", bStatus, sPlugIn);
                     }
                     catch (Exception ex)

@@ -150,15 +150,15 @@ namespace Restore.UIControls
         {
             if (!bLoading && !chkLatest.Checked)
             {
-                string mess = "This will restore more than one version of the file.";
-                string mess1 = "Would you like to continue?";
+                string sMessage = "This will restore more than one version of the file.";
+                string sQuestion = "Would you like to continue?";
                 if (bLoadCustom == true)
                 {
-                    mess = getcultureText(langfile, "NGRestore", "sMsg60", mess);
-                    mess1 = getcultureText(langfile, "NGRestore", "sMsg61", mess1);
+                    sMessage = getcultureText(langfile, "NGRestore", "sMsg60", sMessage);
+                    sQuestion = getcultureText(langfile, "NGRestore", "sMsg61", sQuestion);
 
                 }
-                DialogResult dialogResult = MessageBox.Show(mess + Environment.NewLine + mess1, productname, MessageBoxButtons.YesNo, MessageBoxIcon.Question);
+                DialogResult dialogResult = MessageBox.Show(sMessage + Environment.NewLine + sQuestion, productname, MessageBoxButtons.YesNo, MessageBoxIcon.Question);
                 if (dialogResult == DialogResult.Yes)
                 {
                     chkLatest.Checked = false;
@@ -457,25 +457,25 @@ namespace Restore.UIControls
                         }
                         else
                         {
-                            int iTf = 0;
+                            int iFilesSelected = 0;
                             try
                             {
                                 if (string.IsNullOrEmpty(lblFilesSelected.Text.ToString()))
                                 {
-                                    iTf = 0;
+                                    iFilesSelected = 0;
                                 }
                                 else
                                 {
                                     // The count comes from the label text. Non-numeric text
                                     // throws, the exception is swallowed, and the volume restore
                                     // goes on as if only one item were selected.
-                                    iTf = Convert.ToInt32(lblFilesSelected.Text.ToString());
+                                    iFilesSelected = Convert.ToInt32(lblFilesSelected.Text.ToString());
                                 }
                                 // More than one selected item ends the volume restore, because
                                 // volumes are restored one at a time.
-                                if (iTf > 1)
+                                if (iFilesSelected > 1)
                                 {
-                                    string mess2 = getcultureText(langfile, "NGRestore", "sMsg6", "You cannot restore multiple volume at the same time.");
+                                    string sMessage = getcultureText(langfile, "NGRestore", "sMsg6", "You cannot restore multiple volume at the same time.");
                                     if (bLoadCustom == true)
                                     {
                                         MessageBox.Show(getcultureText(langfile, "NGRestore", "sMsg6", "You cannot restore multiple volume at the same time."), "Full Image Backup - " + getcultureText(langfile, "NGRestore", "sRestore", "Restore"), MessageBoxButtons.OK, MessageBoxIcon.Information);
@@ -739,9 +739,9 @@ namespace Restore.UIControls
                     {
                         if (bExch)
                         {
-                            string mess = getcultureText(langfile, "NGRestore", "sMsg11", "Exchange Server") + " " + strExch + " " + getcultureText(langfile, "NGRestore", "sMsg12", "data can be restored to PST file format, instead of restoring back to Exchange Server.") + "\n" + getcultureText(langfile, "NGRestore", "sMsg13", "Select 'Yes' to restore selected mailboxes to PST format?") + "\n" + getcultureText(langfile, "NGRestore", "sMsg14", "Select 'No' to restore to Exchange Server");
-                            string mess2 = getcultureText(langfile, "NGRestore", "sMsg15", "Restore to PST file?");
-                            if (DialogResult.Yes == MessageBox.Show(mess, mess2, MessageBoxButtons.YesNo, MessageBoxIcon.Question))
+                            string sQuestion = getcultureText(langfile, "NGRestore", "sMsg11", "Exchange Server") + " " + strExch + " " + getcultureText(langfile, "NGRestore", "sMsg12", "data can be restored to PST file format, instead of restoring back to Exchange Server.") + "\n" + getcultureText(langfile, "NGRestore", "sMsg13", "Select 'Yes' to restore selected mailboxes to PST format?") + "\n" + getcultureText(langfile, "NGRestore", "sMsg14", "Select 'No' to restore to Exchange Server");
+                            string sCaption = getcultureText(langfile, "NGRestore", "sMsg15", "Restore to PST file?");
+                            if (DialogResult.Yes == MessageBox.Show(sQuestion, sCaption, MessageBoxButtons.YesNo, MessageBoxIcon.Question))
                             {
                                 if (strRedirect == "" || strRedirect == null)
                                 {

@@ -217,7 +217,7 @@ namespace Restore.UIControls
 		{
 			Manager.ENH_Batch = true;
 			string sFilenameFilter = "";
-			string X = "";
+			string sPattern = "";
 
 			// DateFilter
 			string sDateFilter = "";
@@ -386,19 +386,19 @@ namespace Restore.UIControls
 					// removed and the rest is matched anywhere in OrigName, so "*.txt;report"
 					// becomes ([OrigName] Like '%.txt%') OR ([OrigName] Like '%report%').
 					foreach (string _Filter in sMask.Split(';')) {
-						string sFilter2 = _Filter;
-						sFilter2 = sFilter2.Replace("'", "''");
-						if (sFilter2 == "" || sFilter2 == "*.*" || sFilter2 == "*") {
+						string sMaskItem = _Filter;
+						sMaskItem = sMaskItem.Replace("'", "''");
+						if (sMaskItem == "" || sMaskItem == "*.*" || sMaskItem == "*") {
 						} else {
-							if (sFilter2.IndexOf('*') >= 0) {
-								X = sFilter2.Replace("*", "");
+							if (sMaskItem.IndexOf('*') >= 0) {
+								sPattern = sMaskItem.Replace("*", "");
 								if (!string.IsNullOrEmpty(sFilenameFilter))
 									sFilenameFilter = sFilenameFilter + " OR ";
-								sFilenameFilter = sFilenameFilter + "(" + _SetForm + "[OrigName] Like '%" + X + "%')";
+								sFilenameFilter = sFilenameFilter + "(" + _SetForm + "[OrigName] Like '%" + sPattern + "%')";
 							} else {
 								if (!string.IsNullOrEmpty(sFilenameFilter))
 									sFilenameFilter = sFilenameFilter + " OR ";
-								sFilenameFilter = sFilenameFilter + "(" + _SetForm + "[OrigName] Like '%" + sFilter2 + "%')";
+								sFilenameFilter = sFilenameFilter + "(" + _SetForm + "[OrigName] Like '%" + sMaskItem + "%')";
 							}
 						}
 					}

@@ -241,16 +241,16 @@ namespace Restore.UIControls
                     RegistryKey baseKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
                     RegistryKey regKey = baseKey.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
 
-                    var path1 = regKey.GetValue("ApplicationFolder").ToString();
-                    if (!string.IsNullOrEmpty(path1))
+                    var sOverrideFolder = regKey.GetValue("ApplicationFolder").ToString();
+                    if (!string.IsNullOrEmpty(sOverrideFolder))
                     {
-                        path1 = path1.Substring(0, 2);
-                        path1 = path1 + "RestoreControloverride";
+                        sOverrideFolder = sOverrideFolder.Substring(0, 2);
+                        sOverrideFolder = sOverrideFolder + "RestoreControloverride";
                         // The drive-local folder is used only if it already exists. Otherwise
                         // C:\RestoreControloverride is used. If ApplicationFolder is empty, spath
                         // stays "".
-                        if (Directory.Exists(path1))
-                            spath = path1;
+                        if (Directory.Exists(sOverrideFolder))
+                            spath = sOverrideFolder;
                         else
                             spath = "C:\\RestoreControloverride";
                     }
@@ -266,20 +266,20 @@ namespace Restore.UIControls
                 // click before anything is loaded.
                 if (strRedirect == "" && cmbBackupset.Text == "VMware")
                 {
-                    string sInfo = "Redirect VM Restore";
-                    string sInfo1 = "VMware cannot be restored to original location. Please redirect the restore to another location";
+                    string sVMCaption = "Redirect VM Restore";
+                    string sVMMessage = "VMware cannot be restored to original location. Please redirect the restore to another location";
                     if (bLoadCustom == true)
                     {
-                        sInfo1 = getcultureText(langfile, "NGRestore", "sMsg2", @"VMware cannot be restored to original location. Please redirect the restore to another location");
-                        sInfo = getcultureText(langfile, "NGRestore", "sMsg3", "Redirect VM Restore");
+                        sVMMessage = getcultureText(langfile, "NGRestore", "sMsg2", @"VMware cannot be restored to original location. Please redirect the restore to another location");
+                        sVMCaption = getcultureText(langfile, "NGRestore", "sMsg3", "Redirect VM Restore");
                     }
                     else
                     {
-                        sInfo1 = @"VMware cannot be restored to original location. Please redirect the restore to another location";
-                        sInfo = "Redirect VM Restore";
+                        sVMMessage = @"VMware cannot be restored to original location. Please redirect the restore to another location";
+                        sVMCaption = "Redirect VM Restore";
                     }
 
-                    if (DialogResult.OK == MessageBox.Show(sInfo1, sInfo, MessageBoxButtons.OKCancel, MessageBoxIcon.Asterisk))
+                    if (DialogResult.OK == MessageBox.Show(sVMMessage, sVMCaption, MessageBoxButtons.OKCancel, MessageBoxIcon.Asterisk))
                     {
                         if (DialogResult.OK == fldrRestore.ShowDialog())
                         {

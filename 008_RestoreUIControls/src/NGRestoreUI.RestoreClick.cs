@@ -175,12 +175,10 @@ namespace Restore.UIControls
                         {
                             // A VHD restore needs a target folder. With no redirect set, the
                             // folder dialog is shown, and cancelling it aborts.
-                            bool flagBMR1 = this.strRedirect == "" || this.strRedirect == null;
-                            if (flagBMR1 == true)
+                            if (this.strRedirect == "" || this.strRedirect == null)
                             {
                                 Manager.WriteLog("VHD Backup: strRedirect=Null", 0);
-                                var bmr1 = DialogResult.OK == this.fldrRestore.ShowDialog();
-                                if (bmr1 == true)
+                                if (DialogResult.OK == this.fldrRestore.ShowDialog())
                                 {
                              
                                     Manager.BmrRestoreLocation = this.fldrRestore.SelectedPath;
@@ -200,9 +198,9 @@ namespace Restore.UIControls
                                 Manager.RestoreLocation = this.fldrRestore.SelectedPath;
                                 Manager.IsVhdRestore = true;
                             }
-                            bool bmrr2 = Manager.BmrRestoreLocation != "" || Manager.BmrRestoreLocation != null;
+                            bool bLocationSet = Manager.BmrRestoreLocation != "" || Manager.BmrRestoreLocation != null;
                             {
-                                if (bmrr2 == true)
+                                if (bLocationSet == true)
                                 {
                                     Manager.IsVhdRestore = true;
                                 }
@@ -260,8 +258,7 @@ namespace Restore.UIControls
                                 // Yes asks for a target volume folder, and cancelling that dialog
                                 // aborts. No keeps the original volume, which is recorded as an
                                 // empty location.
-                                bool flagBMR3 = DialogResult.Yes == MessageBox.Show(sQuestion, sCaption, MessageBoxButtons.YesNo, MessageBoxIcon.Question);
-                                if (flagBMR3 == true)
+                                if (DialogResult.Yes == MessageBox.Show(sQuestion, sCaption, MessageBoxButtons.YesNo, MessageBoxIcon.Question))
                                 {
                                     Manager.WriteLog("BMR Restore: Restore to Redirected Volume", 0);
                                     if (DialogResult.OK == this.fldrRestore.ShowDialog())

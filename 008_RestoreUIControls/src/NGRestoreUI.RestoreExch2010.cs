@@ -124,9 +124,9 @@ namespace Restore.UIControls
                             rExch2010.Version = "V11.3.0";
                             // An empty server list is treated as a failed connection. Any other
                             // text counts as connected.
-                            string Temp = rExch2010.GetExchangeServers();
+                            string sExchangeServers = rExch2010.GetExchangeServers();
 
-                            if (Temp != "")
+                            if (sExchangeServers != "")
                             {
                                 gExch2010Connected = true;
 
@@ -489,15 +489,15 @@ namespace Restore.UIControls
                                     foreach (string filename in ExchFiles)
                                     {
                                         Manager.WriteLog("Phase 2  - " + filename);
-                                        string filename1 = FileNameOnly(filename);
+                                        string sFileNameOnly = FileNameOnly(filename);
                                         // The file name is split on every dot. Only parts 0 and 1
                                         // are used. A name with no dot has a single part, so
                                         // delimstr[1] throws. The outer catch then marks the item
                                         // as failed.
-                                        string[] delimstr = Microsoft.VisualBasic.Strings.Split(filename1, ".", -1, Microsoft.VisualBasic.CompareMethod.Text);
-                                        Manager.WriteLog("Phase 3 - " + filename1);
+                                        string[] delimstr = Microsoft.VisualBasic.Strings.Split(sFileNameOnly, ".", -1, Microsoft.VisualBasic.CompareMethod.Text);
+                                        Manager.WriteLog("Phase 3 - " + sFileNameOnly);
 
-                                        string sCompletePath = System.IO.Path.Combine((Manager.AppendBS(sCurItem)), filename1);
+                                        string sCompletePath = System.IO.Path.Combine((Manager.AppendBS(sCurItem)), sFileNameOnly);
                                         // sDestPath is replaced below by the PST name built from
                                         // pstfilename.
                                         string sDestPath = AppendBS(System.IO.Path.Combine(AppendBS(Exch2010RedirectLocation), sSourceExch)) + delimstr[0] + ".pst";

@@ -972,8 +972,8 @@ namespace Restore.UIControls
                             iSelectedNode_ChildCount = 0;
                             iUpdated_ChildCount = 0;
 
-                            string strCheckN = txtSearchString.Text.Trim();
-                            if (!string.IsNullOrEmpty(strCheckN) && strCheckN != "*.*")
+                            string strSearch = txtSearchString.Text.Trim();
+                            if (!string.IsNullOrEmpty(strSearch) && strSearch != "*.*")
                             {
                                 getCountAtLevel(tn, tnCurrentNode.Level, e.Node.Checked);
                             }

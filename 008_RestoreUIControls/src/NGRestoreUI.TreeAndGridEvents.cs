@@ -1061,7 +1061,7 @@ namespace Restore.UIControls
                             try
                             {
                                 List<string> sMailBoxs = new List<string>();
-                                string sEXs = string.Empty;
+                                string sMailbox = string.Empty;
                                 DataRow[] rowsExchangeServer = dtFolders.Select("IsPlugIn='Exchange Server'");
                                 if (rowsExchangeServer.Length > 0)
                                 {
@@ -1069,18 +1069,18 @@ namespace Restore.UIControls
                                     {
                                         if (rowExchangeServer["IsPlugIn"].ToString() == "Exchange Server")
                                         {
-                                            sEXs = rowExchangeServer["FolderName"].ToString();
+                                            sMailbox = rowExchangeServer["FolderName"].ToString();
                                             // The path is trimmed to begin at "Exchange Server"
                                             // and placed again under "Exchange
                                             // Server\\MailBoxes\\", so every mailbox row shares
                                             // one branch.
-                                            sEXs = sEXs.Substring(sEXs.IndexOf("Exchange Server"));
-                                            sEXs = sEXs.Replace("Exchange Server\\MailBoxes\\", "");
-                                            sMailBoxs.Add("Exchange Server\\MailBoxes\\" + sEXs);
+                                            sMailbox = sMailbox.Substring(sMailbox.IndexOf("Exchange Server"));
+                                            sMailbox = sMailbox.Replace("Exchange Server\\MailBoxes\\", "");
+                                            sMailBoxs.Add("Exchange Server\\MailBoxes\\" + sMailbox);
 
-                                            if (!sMailBoxs.Contains("Exchange Server\\MailBoxes\\" + sEXs))
+                                            if (!sMailBoxs.Contains("Exchange Server\\MailBoxes\\" + sMailbox))
                                             {
-                                                sMailBoxs.Add("Exchange Server\\MailBoxes\\" + sEXs);
+                                                sMailBoxs.Add("Exchange Server\\MailBoxes\\" + sMailbox);
                                             }
 
                                             rowExchangeServer.Delete();
