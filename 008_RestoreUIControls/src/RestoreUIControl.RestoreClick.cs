@@ -713,16 +713,16 @@ namespace Restore.UIControls
         void Restore_Tick()
         {
             Manager.WriteLog("Restore_Tick()", 3);
-            bool exit = false;
+            bool bFinished = false;
             EventArgs e = new EventArgs();
             try
             {
                 
 
-                while (!exit)
+                while (!bFinished)
                 {
 
-                    // Cancellation does not set exit, so the loop keeps running and logs out again
+                    // Cancellation does not set bFinished, so the loop keeps running and logs out again
                     // on each pass while ProcessCancelled stays true.
                     if (Manager.ProcessCancelled)
                     {
@@ -875,7 +875,7 @@ namespace Restore.UIControls
                                         {
                                             Manager.WriteLog("Restore Complete.", 0);
                                         }
-                                        exit = true;
+                                        bFinished = true;
                                         if (Manager.bSysStateRestoreCompleted)
                                         {
                                             Manager.WriteLog("The Machine has to be restarted for the System State Restore to take effect.", 0);
@@ -886,7 +886,7 @@ namespace Restore.UIControls
                             }
                         }
                     }
-                    if (!exit)
+                    if (!bFinished)
                     {
                         System.Threading.Thread.Sleep(100);
                     }

@@ -491,7 +491,7 @@ namespace Restore.UIControls
 			OleDbDataReader oleReader = null;
 
 			string strSQLrestore = null;
-			string strMask1 = null;
+			string strPattern = null;
 			string strWhere = null;
 			string strSetWhere = null;
 			string strExtensionWhere = null;
@@ -499,9 +499,9 @@ namespace Restore.UIControls
 			string strRestoreWhere;
 			string strQuery;
 			string sTable;
-			// strTmpP starts as " WHERE" and switches to " AND" once a condition is added, so
+			// strWhereOrAnd starts as " WHERE" and switches to " AND" once a condition is added, so
 			// later conditions join the same clause.
-			string strTmpP = " WHERE";
+			string strWhereOrAnd = " WHERE";
 			string strName = null;
 
 			// Dates are written in en-US form so that the #...# or quoted literals are read
@@ -626,13 +626,13 @@ namespace Restore.UIControls
 						{
 							if (intDBType == 0)
 							{
-								strRestoreQueryO = strRestoreQueryO + strTmpP + " FullCatalog.DateStamp <= #" + dtFrom.ToString(enUS) + "# ";
+								strRestoreQueryO = strRestoreQueryO + strWhereOrAnd + " FullCatalog.DateStamp <= #" + dtFrom.ToString(enUS) + "# ";
 							}
 							else if (intDBType == 1)
 							{
-								strRestoreQueryO = strRestoreQueryO + strTmpP + " FullCatalog.DateStamp <= '" + dtFrom.ToString(enUS) + "' ";
+								strRestoreQueryO = strRestoreQueryO + strWhereOrAnd + " FullCatalog.DateStamp <= '" + dtFrom.ToString(enUS) + "' ";
 							}
-							strTmpP = " AND";
+							strWhereOrAnd = " AND";
 						}
 						else
 						{
@@ -640,13 +640,13 @@ namespace Restore.UIControls
 							{
 								if (intDBType == 0)
 								{
-									strRestoreQueryO = strRestoreQueryO + strTmpP + " FullCatalog.DateStamp >= #" + dtFrom.ToString(enUS) + "# ";
+									strRestoreQueryO = strRestoreQueryO + strWhereOrAnd + " FullCatalog.DateStamp >= #" + dtFrom.ToString(enUS) + "# ";
 								}
 								else if (intDBType == 1)
 								{
-									strRestoreQueryO = strRestoreQueryO + strTmpP + " FullCatalog.DateStamp >= '" + dtFrom.ToString(enUS) + "' ";
+									strRestoreQueryO = strRestoreQueryO + strWhereOrAnd + " FullCatalog.DateStamp >= '" + dtFrom.ToString(enUS) + "' ";
 								}
-								strTmpP = " AND";
+								strWhereOrAnd = " AND";
 							}
 							if (sDateSearch == "Between Dates")
 							{
@@ -654,11 +654,11 @@ namespace Restore.UIControls
 								{
 									if (intDBType == 0)
 									{
-										strRestoreQueryO = strRestoreQueryO + strTmpP + " FullCatalog.DateStamp <= #" + dtTo.ToString(enUS) + "# ";
+										strRestoreQueryO = strRestoreQueryO + strWhereOrAnd + " FullCatalog.DateStamp <= #" + dtTo.ToString(enUS) + "# ";
 									}
 									else if (intDBType == 1)
 									{
-										strRestoreQueryO = strRestoreQueryO + strTmpP + " FullCatalog.DateStamp <= '" + dtTo.ToString(enUS) + "' ";
+										strRestoreQueryO = strRestoreQueryO + strWhereOrAnd + " FullCatalog.DateStamp <= '" + dtTo.ToString(enUS) + "' ";
 									}
 								}
 							}
@@ -670,13 +670,13 @@ namespace Restore.UIControls
 								dtTo = dtFrom.AddDays(1);
 								if (intDBType == 0)
 								{
-									strRestoreQueryO = strRestoreQueryO + strTmpP + " FullCatalog.DateStamp <= #" + dtTo.ToString(enUS) + "# ";
+									strRestoreQueryO = strRestoreQueryO + strWhereOrAnd + " FullCatalog.DateStamp <= #" + dtTo.ToString(enUS) + "# ";
 								}
 								else if (intDBType == 1)
 								{
-									strRestoreQueryO = strRestoreQueryO + strTmpP + " FullCatalog.DateStamp <= '" + dtTo.ToString(enUS) + "' ";
+									strRestoreQueryO = strRestoreQueryO + strWhereOrAnd + " FullCatalog.DateStamp <= '" + dtTo.ToString(enUS) + "' ";
 								}
-								strTmpP = " AND";
+								strWhereOrAnd = " AND";
 							}
 						}
 					}
@@ -691,18 +691,18 @@ namespace Restore.UIControls
 						{
 							if (sBackupLocation == "Local")
 							{
-								strRestoreQueryO = strRestoreQueryO + strTmpP + " Mid(FullCatalog.BackupLocation,2,1)='1' ";
+								strRestoreQueryO = strRestoreQueryO + strWhereOrAnd + " Mid(FullCatalog.BackupLocation,2,1)='1' ";
 							}
 							else if (sBackupLocation == "Cloud")
 							{
-								strRestoreQueryO = strRestoreQueryO + strTmpP + " Mid(FullCatalog.BackupLocation,3,1)='1' ";
+								strRestoreQueryO = strRestoreQueryO + strWhereOrAnd + " Mid(FullCatalog.BackupLocation,3,1)='1' ";
 							}
 							else if (sBackupLocation == "Server")
 							{
-								strRestoreQueryO = strRestoreQueryO + strTmpP + " Mid(FullCatalog.BackupLocation,1,1)='1' ";
+								strRestoreQueryO = strRestoreQueryO + strWhereOrAnd + " Mid(FullCatalog.BackupLocation,1,1)='1' ";
 							}
 						}
-						strTmpP = " AND";
+						strWhereOrAnd = " AND";
 					}
 
 					// qryGetLatest must be created before FullCatalogLatest, which joins on its ID
@@ -1026,7 +1026,7 @@ namespace Restore.UIControls
 								}
 							}
 						}
-						strTmpP = " AND";
+						strWhereOrAnd = " AND";
 						#endregion
 					}
 					#region where conditions
@@ -1059,12 +1059,12 @@ namespace Restore.UIControls
 								// Asterisks are removed, and each entry becomes a contains-match.
 								// For example, "*.doc" turns into LIKE '%.doc%'. Several entries
 								// are ORed together.
-								strMask1 = strName.Replace("*", "");
+								strPattern = strName.Replace("*", "");
 								if (strNameWhere != null)
 								{
 									strNameWhere = strNameWhere + " OR ";
 								}
-								strNameWhere = strNameWhere + "(" + sTable + ".OrigName Like '%" + strMask1 + "%')";
+								strNameWhere = strNameWhere + "(" + sTable + ".OrigName Like '%" + strPattern + "%')";
 							}
 							else
 							{

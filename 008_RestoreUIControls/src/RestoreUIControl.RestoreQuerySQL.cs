@@ -21,7 +21,7 @@ namespace Restore.UIControls
 		{
 			Manager.WriteLog("CALLING RestoreQuery_SQL(UI)...");
 			string sSQL = null;
-			string sS = null;
+			string sSetFilter = null;
 			string sQuery = null;
 			string sMaskNdFilter = null;
 			string sFilterOnly = null;
@@ -251,11 +251,11 @@ namespace Restore.UIControls
 					if (lngSetID != 0)
 					{
 						// The set ID is a long and is concatenated directly into the SQL text.
-						sS = "(" + sFilterDef + ".SetNameID = " + lngSetID + ")"; //Set was entered
+						sSetFilter = "(" + sFilterDef + ".SetNameID = " + lngSetID + ")"; //Set was entered
 					}
 					else
 					{
-						sS = null;
+						sSetFilter = null;
 					}
 					
 					// sFilterOnly is never assigned in this method, so the extension condition is
@@ -332,9 +332,9 @@ namespace Restore.UIControls
 					{
 						// Set was entered
 						sSQL = "SELECT " + sFilterDef + ".* from " + sFilterDef + " WHERE (";
-						if (sS != null)
+						if (sSetFilter != null)
 						{
-							sSQL += sS;	// Set ID
+							sSQL += sSetFilter;	// Set ID
 						}
 						if (sFilterOnly != null)
 						{

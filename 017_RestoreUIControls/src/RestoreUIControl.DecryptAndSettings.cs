@@ -35,10 +35,10 @@ namespace Restore.UIControls
                     string shex = CryptoSysAPI.Cnv.ToHex(sIn);
                     string skeyhex = CryptoSysAPI.Cnv.ToHex(sKey);
 
-                    string enc = new String(' ', shex.Length);
-                    enc = CryptoSysAPI.Des.Decrypt(shex, skeyhex, Mode.ECB, null);
+                    string sDecryptedHex = new String(' ', shex.Length);
+                    sDecryptedHex = CryptoSysAPI.Des.Decrypt(shex, skeyhex, Mode.ECB, null);
 
-                    decryptstr = CryptoSysAPI.Cnv.StringFromHex(enc);
+                    decryptstr = CryptoSysAPI.Cnv.StringFromHex(sDecryptedHex);
                     char[] i = new char[] { ' ', '\0' };
                     decryptstr = decryptstr.TrimEnd(i);
                 }

@@ -18,7 +18,7 @@ namespace Restore.UIControls {
         private void UpdateAllItems() {
             if (!bSilentInterface) {
                 GLItem GLItemItem = null;
-                cRestore Restor;
+                cRestore cRest;
                 System.Collections.ArrayList aList = new System.Collections.ArrayList();
                 // Guards against nested runs. A call made while a run is under way returns without
                 // doing anything.
@@ -32,14 +32,14 @@ namespace Restore.UIControls {
                         collectionEnumerator1.Reset();
                         while (collectionEnumerator1.MoveNext()) {
                             GLItemItem = (GLItem)(collectionEnumerator1.Current);
-                            Restor = (cRestore)GLItemItem.Tag;
-                            UpdateProgressItem(Restor, GLItemItem);
+                            cRest = (cRestore)GLItemItem.Tag;
+                            UpdateProgressItem(cRest, GLItemItem);
                             // Any status of 4 or above leaves the list. Only status 4, restore
                             // completed, marks the catalog record as restored; error states are
                             // dropped from view without a mark.
-                            if (Restor.Status >= 4) {
-                                if (Restor.Status == 4) {
-                                    MarkFileRestored(Restor.RcdID);
+                            if (cRest.Status >= 4) {
+                                if (cRest.Status == 4) {
+                                    MarkFileRestored(cRest.RcdID);
                                 }
                                 aList.Add(GLItemItem);
                             }
