@@ -71,9 +71,9 @@ namespace Restore.UIControls
         private static int iRestore_Error_Count = 0;
         private static double dblNot_Restored_Bytes = 0;
         private static double dblColl_Removed_Bytes = 0;
-        private static bool sRES_OMRV = false;
-        private static bool sRES_NTFS = false;
-        private static bool sRES_Show_NTFS = false;
+        private static bool bRES_OMRV = false;
+        private static bool bRES_NTFS = false;
+        private static bool bRES_Show_NTFS = false;
         private static TimeSpan tsRES_ElapsedTime = new TimeSpan();
 		private static string sSQLServiceName = "";
 		private static bool bForceRestart = false;
@@ -149,9 +149,9 @@ namespace Restore.UIControls
         #endregion
 
         #region "Exchange Changes"
-        private static string bExchangeUsername = "";
-        private static string bExchangePassword = "";
-        private static string bExchangeServerName = "";
+        private static string sExchangeUsername = "";
+        private static string sExchangePassword = "";
+        private static string sExchangeServerName = "";
         private static bool bExchangeExchDn = false;
         #endregion
 

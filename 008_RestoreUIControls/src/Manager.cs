@@ -227,18 +227,18 @@ namespace Restore.UIControls
         }
         public static bool RES_OMRV
         {
-            get { return sRES_OMRV; }
-            set { sRES_OMRV = value; }
+            get { return bRES_OMRV; }
+            set { bRES_OMRV = value; }
         }
         public static bool RES_NTFS
         {
-            get { return sRES_NTFS; }
-            set { sRES_NTFS = value; }
+            get { return bRES_NTFS; }
+            set { bRES_NTFS = value; }
         }
         public static bool RES_Show_NTFS
         {
-            get { return sRES_Show_NTFS; }
-            set { sRES_Show_NTFS = value; }
+            get { return bRES_Show_NTFS; }
+            set { bRES_Show_NTFS = value; }
         }
         public static TimeSpan RES_ElapsedTime
         {
@@ -587,18 +587,18 @@ namespace Restore.UIControls
         }
         public static string ExchangeUsername
         {
-            get { return bExchangeUsername; }
-            set { bExchangeUsername = value; }
+            get { return sExchangeUsername; }
+            set { sExchangeUsername = value; }
         }
         public static string ExchangePassword
         {
-            get { return bExchangePassword; }
-            set { bExchangePassword = value; }
+            get { return sExchangePassword; }
+            set { sExchangePassword = value; }
         }
         public static string ExchangeServerName
         {
-            get { return bExchangeServerName; }
-            set { bExchangeServerName = value; }
+            get { return sExchangeServerName; }
+            set { sExchangeServerName = value; }
         }
         public static bool ExchangeExchDn
         {

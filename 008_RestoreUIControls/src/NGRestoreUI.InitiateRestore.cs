@@ -697,7 +697,7 @@ namespace Restore.UIControls
 
                     // Plugin files ignore a redirect, so the user must confirm before going on.
                     // VM, Hyper-V and full image restores skip this question.
-                    if ((!sVM && !sHV) && strRedirect != "" && strRedirect != null && intPluginFiles > 0)
+                    if ((!bVM && !bHV) && strRedirect != "" && strRedirect != null && intPluginFiles > 0)
                     {
                         if (!bBMRItemSelected)
                         {

@@ -602,7 +602,7 @@ namespace Restore.UIControls
 
                 // Plugin warnings are shown only when the selection is not a VMware or Hyper-V
                 // backup. Cancelling either warning aborts the restore.
-                if (!sVM && !sHV) // only if we dont have tvwSelection to vmware backup
+                if (!bVM && !bHV) // only if we dont have tvwSelection to vmware backup
                 {
                     if ((strRedirect != "") && strRedirect != null)
                     {

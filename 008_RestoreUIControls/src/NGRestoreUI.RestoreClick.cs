@@ -435,7 +435,7 @@ namespace Restore.UIControls
                     // Plugin data ignores the redirect. The warning therefore appears only when a
                     // redirect is set, plugin files are selected, and the set is not VM, Hyper-V
                     // or image. No aborts the restore.
-                    if (!sVM && !sHV && strRedirect != "" && strRedirect != null && intPluginFiles > 0 && !bBMRItemSelected)
+                    if (!bVM && !bHV && strRedirect != "" && strRedirect != null && intPluginFiles > 0 && !bBMRItemSelected)
                     {
                         if (DialogResult.No == MessageBox.Show("Plugin Files(System State, Active Directory, SQL Server, Exchange Server, SharePoint)" + this.getcultureText(this.langfile, "NGRestore", "sMsg23", "will always be restored to the original location. Would you like to continue?"), this.getcultureText(this.langfile, "NGRestore", "sMsg24", "Plugin Restore"), MessageBoxButtons.YesNo, MessageBoxIcon.Question))
                         {

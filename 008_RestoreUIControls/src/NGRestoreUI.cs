@@ -178,8 +178,8 @@ namespace Restore.UIControls
         FileRestoreDoneEventHandler fileRestoreDoneHandler;
         RestoreDoneEventHandler restoreDoneHandler;
         EventArgs eTemp;
-        bool sVM;
-        bool sHV;
+        bool bVM;
+        bool bHV;
         string sDBDatabase;
         string sDBServer;
         string sDBUser;

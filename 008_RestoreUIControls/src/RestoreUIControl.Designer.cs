@@ -120,8 +120,8 @@ namespace Restore.UIControls
         private bool bExchItemSelected;
         private bool bBMRItemSelected;
         private bool bUpdateAllItemRunning;
-        private bool sVM;
-        private bool sHV;
+        private bool bVM;
+        private bool bHV;
         private bool bLoadCustom;
         private double dblBytesSelected;
         private int intDBType;

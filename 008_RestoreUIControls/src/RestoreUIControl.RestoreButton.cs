@@ -714,7 +714,7 @@ namespace Restore.UIControls
                 // Plugin data always goes back to its original place even when a redirect is set,
                 // so the user must confirm. The prompt is not shown for VM, Hyper-V or full-image
                 // restores.
-                if (sVM == false && sHV == false && strRedirect != "" && strRedirect != null)
+                if (bVM == false && bHV == false && strRedirect != "" && strRedirect != null)
                 {
                     if (intPluginFiles > 0 && bBMRItemSelected == false)
                     {

@@ -445,7 +445,7 @@ namespace Restore.UIControls
 
                     // Warns only for plain file restores that are redirected. VM and Hyper-V
                     // restores, and full-image restores, skip this warning.
-                    if (!sVM && !sHV && strRedirect != "" && strRedirect != null)
+                    if (!bVM && !bHV && strRedirect != "" && strRedirect != null)
                     {
                         if (intPluginFiles > 0 && !bBMRItemSelected)
                         {

@@ -216,15 +216,15 @@ namespace Restore.UIControls
                   bBMRItemSelected = true;
                 }
                 
-                // sVM and sHV stay set once any VM or Hyper-V item is checked. They suppress the
+                // bVM and bHV stay set once any VM or Hyper-V item is checked. They suppress the
                 // plugin location warning in btnRestore_Click.
                 if(cRest.PatchName == "VMBackup")
                 {
-                  sVM = true;
+                  bVM = true;
                 }
                 else if(cRest.PatchName == "Hyperv")
                 {
-                  sHV = true;
+                  bHV = true;
                 }
 
                 cRestoreList.Add(cRest);
