@@ -240,7 +240,7 @@ namespace Restore.UIControls
                 {
                     // DBType 1 selects SQL Server and 0 selects Access. Any other value builds no
                     // connection string here and opens no connection below.
-                    if (DBType == 1)
+                    if (DBType == eDataBaseType.MSSQL)
                     {
                         WriteLog("STEP 1");
 
@@ -262,7 +262,7 @@ namespace Restore.UIControls
                             _DBPath = "C:\\Program Files\\QuadaVio\\backup.mdb";
                         }
 
-                        if (intDBType == 0)
+                        if (intDBType == eDataBaseType.MDB)
                         {
                             // so we are accesing the test database        
                             _ConnString = "Provider=Microsoft.Jet.OLEDB.4.0;User ID=Admin;Data Source=" + DBPath;
@@ -294,7 +294,7 @@ namespace Restore.UIControls
                         _DBPath = "C:\\Program Files\\QuadaVio\\backup.mdb";
                     }
 
-                    if (intDBType == 0)
+                    if (intDBType == eDataBaseType.MDB)
                     {
                         // so we are accesing the test database        
                         _ConnString = "Provider=Microsoft.Jet.OLEDB.4.0;User ID=Admin;Data Source=" + _DBPath;
@@ -308,7 +308,7 @@ namespace Restore.UIControls
                 // The opened connection is kept in the oleDB or sqlConn field for later use.
                 // Failures are only logged, so callers must cope with an unopened or null
                 // connection.
-                if (DBType == 0)
+                if (DBType == eDataBaseType.MDB)
                 {
                     //Our access based scripts use oleDB connections while the SQL server bit uses SQLClient connections
                     //because SQLClient turns these things in around 5x faster for very little extra coding.
@@ -319,7 +319,7 @@ namespace Restore.UIControls
 
                     WriteLog("STEP 5 - OLEDB opened.");
                 }
-                else if (DBType == 1)
+                else if (DBType == eDataBaseType.MSSQL)
                 {
                     sqlConn = new SqlConnection(_ConnString);
                     sqlConn.Open();
@@ -362,7 +362,7 @@ namespace Restore.UIControls
                 WriteLog("QUERY - " + sSQL);
 
                 //if database type is microsoft access.
-                if (DBType == 0)
+                if (DBType == eDataBaseType.MDB)
                 {
                     // This uses its own connection rather than the shared field, so each query
                     // works apart from the long-lived one.
@@ -391,7 +391,7 @@ namespace Restore.UIControls
                         objOLEConnection = null;
                     }
                 }
-                else if (DBType == 1)//Microsoft SQL.
+                else if (DBType == eDataBaseType.MSSQL)//Microsoft SQL.
                 {
                     //if database type is SQL server.
 
@@ -490,7 +490,7 @@ namespace Restore.UIControls
                 WriteLog("QUERY - " + sSQL);
 
                 //if database type is microsoft access.
-                if (DBType == 0)
+                if (DBType == eDataBaseType.MDB)
                 {
                     OleDbConnection objOLEConnection = new OleDbConnection(sConnString1);
 
@@ -558,7 +558,7 @@ namespace Restore.UIControls
                         objOLEConnection = null;
                     }
                 }
-                else if (DBType == 1) //Microsoft SQL.
+                else if (DBType == eDataBaseType.MSSQL) //Microsoft SQL.
                 {
                     //if database type is SQL server.
 
@@ -687,7 +687,7 @@ namespace Restore.UIControls
                 WriteLog("QUERY - " + sSQL);
 
                 //if database type is microsoft access.
-                if (DBType == 0)
+                if (DBType == eDataBaseType.MDB)
                 {
                     OleDbConnection objOLEConnection = new OleDbConnection(sConnString);
 
@@ -713,7 +713,7 @@ namespace Restore.UIControls
                     }
 
                 }
-                else if (DBType == 1)//Microsoft SQL.
+                else if (DBType == eDataBaseType.MSSQL)//Microsoft SQL.
                 {
                     //if database type is SQL server.
 

@@ -459,7 +459,7 @@ namespace Restore.UIControls
                     iCurrCount++;
                     // DBType 0 is Access through OleDb and 1 is SQL Server. Any other value runs
                     // no query, leaves iRes at 0, and returns false after the retry.
-                    if (DBType == 0)
+                    if (DBType == eDataBaseType.MDB)
                     {
 
                         try
@@ -491,7 +491,7 @@ namespace Restore.UIControls
                             bReturn = false;
                         }
                     }
-                    else if (DBType == 1)
+                    else if (DBType == eDataBaseType.MSSQL)
                     {
                         try
                         {
@@ -552,7 +552,7 @@ namespace Restore.UIControls
                 sQry = "UPDATE [Catalog] SET [RStatus] = 1 Where [ID] = " + lngFileID;
                 WriteLog("QUERY - " + sQry);
 
-                if (DBType == 0)
+                if (DBType == eDataBaseType.MDB)
                 {
                     try
                     {
@@ -582,7 +582,7 @@ namespace Restore.UIControls
                         bReturn = false;
                     }
                 }
-                else if (DBType == 1)
+                else if (DBType == eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -640,7 +640,7 @@ namespace Restore.UIControls
                 strQuery = "ALTER TABLE [" + TableName + "] ADD " + FieldName + " " + SQLType;
                 strAccessQuery = "ALTER TABLE [" + TableName + "] ADD " + FieldName + " " + MDBType;
 
-                if (DBType == 0)
+                if (DBType == eDataBaseType.MDB)
                 {
                     System.Data.OleDb.OleDbConnection objConn = new System.Data.OleDb.OleDbConnection();
                     objConn.ConnectionString = ConnString;
@@ -711,7 +711,7 @@ namespace Restore.UIControls
                 // Value is an int, so the SET clause needs no quoting.
                 strQuery = "UPDATE [" + TableName + "] SET [" + FieldName + "] = " + Value;
 
-                if (DBType == 0)
+                if (DBType == eDataBaseType.MDB)
                 {
                     System.Data.OleDb.OleDbConnection objConn = new System.Data.OleDb.OleDbConnection();
                     objConn.ConnectionString = ConnString;

@@ -114,7 +114,7 @@ namespace Restore.UIControls
 
                             // DBType 0 reads FullCatalog without a join, so the bare [ID] is used.
                             // The other query joins LongPaths256, which needs the C alias.
-                            if (Manager.DBType == 0)
+                            if (Manager.DBType == Manager.eDataBaseType.MDB)
                                 sCndtn = " AND ([ID] < " + lngMinCatID + ") ";
                             else
                                 sCndtn = " AND (C.[ID] < " + lngMinCatID + ") ";
@@ -123,7 +123,7 @@ namespace Restore.UIControls
                         {
                             // Next batch: rows with IDs above the current maximum, in ascending
                             // order. For IDs 101..200 on screen, this loads 201..300.
-                            if (Manager.DBType == 0)
+                            if (Manager.DBType == Manager.eDataBaseType.MDB)
                                 sCndtn = " AND ([ID] > " + lngMaxCatID + ") ";
                             else
                                 sCndtn = " AND (C.[ID] > " + lngMaxCatID + ") ";
@@ -137,7 +137,7 @@ namespace Restore.UIControls
 
                 // In this schema a marked row has Restore = -1. The other schema below uses 1.
                 // get_Marked_Count accepts both values.
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                     sQuery = "Select TOP " + Manager.Grid_BatchSize + " [Restore] AS [Select], [ID] AS CatID, " +
                                 "'' AS [Filename], [Origname] AS FullPath, [DateStamp],  " +
                                 "PlugIn, '' AS FILES " +

@@ -516,7 +516,7 @@ namespace Restore.UIControls
 
                 sql = "";                
 
-                if (Manager.DBType == 0) { sqlCol = "[FileName]"; }
+                if (Manager.DBType == Manager.eDataBaseType.MDB) { sqlCol = "[FileName]"; }
                 else
         { sqlCol = "[FileName]"; }
 
@@ -536,7 +536,7 @@ namespace Restore.UIControls
                         {
                             var searchWord = searchItem.Replace("*", "");
                             if (!string.IsNullOrEmpty(sql)) { sql += " OR "; }
-                            if (Manager.DBType == 0)                            
+                            if (Manager.DBType == Manager.eDataBaseType.MDB)                            
                             { 
                                 // Single quotes are doubled so a name like O'Brien stays inside
                                 // the SQL string literal.
@@ -552,7 +552,7 @@ namespace Restore.UIControls
                         else
                         {
                             if (!string.IsNullOrEmpty(sql)) { sql += " OR "; }
-                            if (Manager.DBType == 0)
+                            if (Manager.DBType == Manager.eDataBaseType.MDB)
                             { 
                                 sql = sql + "(" + sqlCol + " LIKE " + "'%" + searchItem.Replace("'", "''") + "%')";
                             }
@@ -592,7 +592,7 @@ namespace Restore.UIControls
 				// DBType 1 takes quoted date strings and SUBSTRING. Any other type takes #date#
 				// literals and MID. Both sides format with cEnglishCulture so the text does not
 				// depend on the user's locale.
-				if (Manager.DBType == 1)
+				if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     strDate = "'" + strDate + "'";
                     strSetName = "'" + strSetName + "'";
@@ -631,7 +631,7 @@ namespace Restore.UIControls
                 }
 
                 string subStrFunc = "";
-                if (Manager.DBType == 1)
+                if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     subStrFunc = "SUBSTRING";
                 }
@@ -723,7 +723,7 @@ namespace Restore.UIControls
                 // later must keep its columns bracketed for this to apply.
                 if (Manager.ENH_RestoreAll)
                 {
-                    if(Manager.DBType == 0)
+                    if(Manager.DBType == Manager.eDataBaseType.MDB)
                     {
                         strFilters = strFilters.Replace("[", "FC.[");
                     }

@@ -37,7 +37,7 @@ namespace Restore.UIControls
 
                 // **********************************************************
                 // OLEDB ACCESS
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -64,7 +64,7 @@ namespace Restore.UIControls
 
                 // **********************************************************
                 // SQL SERVER CONN
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -125,7 +125,7 @@ namespace Restore.UIControls
 
                 // **********************************************************
                 // OLEDB ACCESS
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -149,7 +149,7 @@ namespace Restore.UIControls
 
                 // **********************************************************
                 // SQL SERVER CONN
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -208,7 +208,7 @@ namespace Restore.UIControls
             strSQL = "Select [ID] FROM SetNames WHERE Name= @Name";
             try
             {
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
 
                     try
@@ -243,7 +243,7 @@ namespace Restore.UIControls
                         Manager.WriteLog("Error in getBackupSetID() - " + excp.Message.ToString());
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -311,7 +311,7 @@ namespace Restore.UIControls
             Manager.WriteLog("QUERY - " + strSQL);
             try
             {
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     OleDbCommand cmd = new OleDbCommand();
                     try
@@ -336,7 +336,7 @@ namespace Restore.UIControls
                         Manager.WriteLog("Error in getBRefPath() - " + excp.Message.ToString());
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     SqlCommand cmd = new SqlCommand();
                     try
@@ -748,7 +748,7 @@ namespace Restore.UIControls
                             {
                                 // The Access dialect needs Mid where SQL Server uses Substring.
                                 // intDBType selects which one is used.
-                                if (intDBType == 0)
+                                if (intDBType == Manager.eDataBaseType.MDB)
                                 {
                                     if (sBackupLocation == "Local")
                                     {
@@ -763,7 +763,7 @@ namespace Restore.UIControls
                                         sSQL = sSQL + "AND Mid(FullCatalog.BackupLocation,1,1)='1' ";
                                     }
                                 }
-                                else if (intDBType == 1)
+                                else if (intDBType == Manager.eDataBaseType.MSSQL)
                                 {
                                     if (sBackupLocation == "Local")
                                     {
@@ -1246,7 +1246,7 @@ namespace Restore.UIControls
                 //Add new field Values
                 strSQL = "ALTER TABLE [" + TableName + "] ADD " + FieldName + " " + SQLType;
 
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                     {
                     try
                     {
@@ -1266,7 +1266,7 @@ namespace Restore.UIControls
                         Manager.WriteLog("Excp(AddFieldsWithDefault) - " + excp.Message.ToString());
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {

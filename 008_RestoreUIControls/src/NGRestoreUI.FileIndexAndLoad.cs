@@ -32,7 +32,7 @@ namespace Restore.UIControls
                 sQ = "UPDATE [" + (TableName ?? "").Replace("]", "]]") + "] SET [" + (FieldName ?? "").Replace("]", "]]") + "] = @Value";
                 // DBType 0 is the Access catalogue over OleDb and 1 is SQL Server. Any other value
                 // runs nothing, and the method returns 0.
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     //MS Access
                     try
@@ -54,7 +54,7 @@ namespace Restore.UIControls
                         Manager.WriteLog("Excp(UpdateFieldsWithDefault) - " + ex.Message.ToString());
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -927,7 +927,7 @@ namespace Restore.UIControls
             {
                 myquery = "SELECT * FROM [BackupSet] WHERE NTFSFileName <> ''";
                 Manager.WriteLog("QUERY - " + myquery);
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     //MS Access
                     OleDbConnection Connection = new OleDbConnection(ConnString);
@@ -947,7 +947,7 @@ namespace Restore.UIControls
                         Connection = null;
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     SqlConnection sqlConn1 = new SqlConnection(ConnString);
                     try
@@ -995,7 +995,7 @@ namespace Restore.UIControls
                     sDBPass = Manager.DBPass;
                     _DBPath = Manager.DBPath;
 
-                    if (Manager.DBType == 1)
+                    if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                     {
                         Manager.WriteLog("STEP 1");
                         // Windows authentication is used by default. A non-empty user name
@@ -1017,7 +1017,7 @@ namespace Restore.UIControls
                             _DBPath = @"C:\Program Files\QuadaVio\backup.mdb";
                         }
 
-                        if (intDBType == 0)
+                        if (intDBType == Manager.eDataBaseType.MDB)
                         {
                             _ConnString = "Provider=Microsoft.Jet.OLEDB.4.0;User ID=Admin;Data Source=" + _DBPath;
                         }
@@ -1043,7 +1043,7 @@ namespace Restore.UIControls
                         _DBPath = @"C:\Program Files\QuadaVio\backup.mdb";
                     }
 
-                    if (intDBType == 0)
+                    if (intDBType == Manager.eDataBaseType.MDB)
                     {
                         _ConnString = "Provider=Microsoft.Jet.OLEDB.4.0;User ID=Admin;Data Source=" + _DBPath;
                     }
@@ -1052,13 +1052,13 @@ namespace Restore.UIControls
                 // The password is masked before the connection string is logged.
                 Manager.WriteLog("STEP 4 - ConnString - " + (string.IsNullOrEmpty(sDBPass) ? _ConnString.ToString() : _ConnString.Replace(sDBPass, "*****")));
 
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     oleDB = new OleDbConnection(_ConnString);
                     oleDB.Open();
                     Manager.WriteLog("STEP 5 OLEDB Opened.");
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     sqlConn = new SqlConnection(_ConnString);
                     sqlConn.Open();
@@ -1086,7 +1086,7 @@ namespace Restore.UIControls
             {
                 myquery = "SELECT * FROM [Preferences]";
                 Manager.WriteLog("QUERY - " + myquery);
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -1113,7 +1113,7 @@ namespace Restore.UIControls
                         Manager.WriteLog("Error in GetClientTempPath() - " + ex.Message.ToString());
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     //MS SQL
                     try

@@ -426,7 +426,7 @@ namespace Restore.UIControls
                                 }
                                 // DBType 0 uses plain string literals. Otherwise the N prefix
                                 // makes the literal Unicode so non-ASCII paths still match.
-                                if (Manager.DBType == 0)
+                                if (Manager.DBType == Manager.eDataBaseType.MDB)
                                 {
                                     strTemp = strTemp + "([FileName] LIKE '" + sFolder.Replace("'", "''") + "%') OR ";
                                 }
@@ -451,7 +451,7 @@ namespace Restore.UIControls
                             {
                                 sPath = sPath + "\\";
                             }
-                            if (Manager.DBType == 0)
+                            if (Manager.DBType == Manager.eDataBaseType.MDB)
                             {
                                 sPath = " WHERE ([FileName] LIKE '" + sPath.Replace("'", "''") + "%') ";
                             }
@@ -524,7 +524,7 @@ namespace Restore.UIControls
 
                 if (bStatus)
                 {
-                    if (Manager.DBType == 0)
+                    if (Manager.DBType == Manager.eDataBaseType.MDB)
                     {
                         // DBType 0 stores true as -1 and the other database type as 1.
                         // update_LongPaths must use the same values.
@@ -551,7 +551,7 @@ namespace Restore.UIControls
                     }
                 }
 
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     if (chkLatest.Checked == false)
                     {
@@ -707,7 +707,7 @@ namespace Restore.UIControls
 
                 if (bStatus)
                 {
-                    if (Manager.DBType == 0)
+                    if (Manager.DBType == Manager.eDataBaseType.MDB)
                     {
                         strTempRestore = "[RESTORE] = -1";
                     }
@@ -723,7 +723,7 @@ namespace Restore.UIControls
                     sWhere = " WHERE " + sSetFilter + sNameFilter;
                 }
 
-                if (Manager.DBType == 1)
+                if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     if (chkLatest.Checked)
                     {

@@ -21,7 +21,7 @@ namespace Restore.UIControls
             try
             {
                 sViewName = "vw_Full_Catalog";
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     if (chkLatest.Checked)
                     {
@@ -75,7 +75,7 @@ namespace Restore.UIControls
                 // Access date literals are delimited with #, and SQL Server takes quoted strings.
                 // Both are formatted with cEnglishCulture so the literal does not change with the
                 // user's regional settings.
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     sFDate = "#" + sFDate + "#";
                     sTDate = "#" + sTDate + "#";
@@ -157,36 +157,36 @@ namespace Restore.UIControls
                         case "Local":
                             if (!sWhereClause.Contains("WHERE"))
                             {
-                                sWhereClause = sWhereClause + (Manager.DBType == 0 ?
+                                sWhereClause = sWhereClause + (Manager.DBType == Manager.eDataBaseType.MDB ?
                                     " WHERE Mid(BackupLocation, 2, 1) = '1' " : " WHERE Substring(BackupLocation, 2, 1) = '1' ");
                             }
                             else
                             {
-                                sWhereClause += Manager.DBType == 0 ?
+                                sWhereClause += Manager.DBType == Manager.eDataBaseType.MDB ?
                                     " AND MID(BackupLocation, 2, 1) = '1' " : " AND Substring(BackupLocation, 2, 1) = '1' ";
                             }
                             break;
                         case "Cloud":
                             if (!sWhereClause.Contains("WHERE"))
                             {
-                                sWhereClause = sWhereClause + (Manager.DBType == 0 ?
+                                sWhereClause = sWhereClause + (Manager.DBType == Manager.eDataBaseType.MDB ?
                                     " WHERE Mid(BackupLocation, 3, 1) = '1' " : " WHERE Substring(BackupLocation, 3, 1) = '1' ");
                             }
                             else
                             {
-                                sWhereClause += Manager.DBType == 0 ?
+                                sWhereClause += Manager.DBType == Manager.eDataBaseType.MDB ?
                                     " AND MID(BackupLocation, 3, 1) = '1' " : " AND Substring(BackupLocation, 3, 1) = '1' ";
                             }
                             break;
                         case "Server":
                             if (!sWhereClause.Contains("WHERE"))
                             {
-                                sWhereClause = sWhereClause + (Manager.DBType == 0 ?
+                                sWhereClause = sWhereClause + (Manager.DBType == Manager.eDataBaseType.MDB ?
                                     " WHERE Mid(BackupLocation, 1, 1) = '1' " : " WHERE Substring(BackupLocation, 1, 1) = '1' ");
                             }
                             else
                             {
-                                sWhereClause += Manager.DBType == 0 ?
+                                sWhereClause += Manager.DBType == Manager.eDataBaseType.MDB ?
                                     " AND MID(BackupLocation, 1, 1) = '1' " : " AND Substring(BackupLocation, 1, 1) = '1' ";
                             }
                             break;
@@ -323,7 +323,7 @@ namespace Restore.UIControls
                 {
                     // Both databases get the same GROUP BY. It must come last, after every WHERE
                     // condition.
-                    if (Manager.DBType == 0)
+                    if (Manager.DBType == Manager.eDataBaseType.MDB)
                         strQuery = strQuery + " GROUP BY FC.[ORIGNAME] ";
                     else
                         strQuery = strQuery + " GROUP BY FC.[ORIGNAME] ";
@@ -373,7 +373,7 @@ namespace Restore.UIControls
                     + " FROM [vw_Full_Catalog] "
                     + " WHERE [IsPlugIn] LIKE 'Full Image Backup'";
                 }
-                else if (Manager.DBType == 0)
+                else if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     // Mid starting at FileIndex + 2 skips the folder and its separator. For
                     // example, with FileIndex 7, "C:\Docs\a.txt" gives "a.txt".
@@ -381,7 +381,7 @@ namespace Restore.UIControls
                     + " IsPlugIn, Mid([Origname], FileIndex + 2) AS FILES "
                     + " FROM [vw_Full_Catalog] " + sPath;
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     // SQL Server takes the text after the last backslash by reversing the name and
                     // finding the first backslash in it.
@@ -685,7 +685,7 @@ namespace Restore.UIControls
 
                 // On SQL Server an existing vwGetMarkedCount view is dropped first, because CREATE
                 // VIEW fails if the view already exists.
-                if (Manager.DBType == 1)
+                if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     dt = get_Data(sQuery);
                     if (dt != null && dt.Rows.Count > 0)
@@ -700,7 +700,7 @@ namespace Restore.UIControls
                 {
                     // A selected row is stored as 1 in a SQL Server bit column and as -1 for a
                     // true value in Access.
-                    if (Manager.DBType == 1)
+                    if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                         sQuery = "SELECT Count(*) As Files, Sum(OrigSize) As Bytes "
                             + " FROM [Catalog] "
                             + " WHERE [Restore] = 1 ";
@@ -708,7 +708,7 @@ namespace Restore.UIControls
                         sQuery = "SELECT Count(*) As Files, Sum(OrigSize) As Bytes "
                             + " FROM [Catalog] "
                             + " WHERE [Restore] = -1 ";
-                    if (Manager.DBType == 1)
+                    if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                         sQuery = "CREATE VIEW vwGetMarkedCount AS " + sQuery;
                     else
                     {
@@ -877,7 +877,7 @@ namespace Restore.UIControls
 
                 Manager.WriteLog("sQuery - " + sQuery);
 
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     OleDbCommand oleDBCmd = new OleDbCommand();
 
@@ -907,7 +907,7 @@ namespace Restore.UIControls
                         Manager.WriteLog("Error in MarkFilesForRetore() - " + Ex.Message.ToString());
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {

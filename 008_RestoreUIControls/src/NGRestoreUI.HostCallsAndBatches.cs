@@ -235,7 +235,7 @@ namespace Restore.UIControls
                 // lngFileID is a long, so concatenating it puts only digits into the SQL text.
                 cmdText = "UPDATE [Catalog] Set [Status] = " + 3 + ", [Restore] = 0 Where [ID] = " + lngFileID;
                 Manager.WriteLog("QUERY - " + cmdText);
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -255,7 +255,7 @@ namespace Restore.UIControls
                     }
                     return bUpdated;
                 }
-                if (Manager.DBType == 1)
+                if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {

@@ -77,7 +77,7 @@ namespace Restore.UIControls
             try
             {
                 InitiateConnection();
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     System.Data.OleDb.OleDbConnection myConnOleDb;
                     System.Data.OleDb.OleDbCommand myCommandOleDb;
@@ -92,7 +92,7 @@ namespace Restore.UIControls
                     _count = Convert.ToInt32(myCommandOleDb.ExecuteScalar());
 
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     System.Data.SqlClient.SqlConnection myConnSql;
                     System.Data.SqlClient.SqlCommand myCommandSQL;

@@ -727,7 +727,7 @@ namespace Restore.UIControls
 
                         // DBType 1 loads the selection through the SQL query, and any other value
                         // uses the MDB query. ENH_LoadingFiles is true only while the load runs.
-                        if (Manager.DBType == 1)
+                        if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                         {
                             Manager.ENH_LoadingFiles = true;
                             Manager.WriteLog(@"Restore_Click..");

@@ -172,13 +172,13 @@ namespace Restore.UIControls
                             // intDBType 0 uses #...# date literals and 1 uses quoted strings.
                             // Other values add no date condition, but strWhereOrAnd still switches to "
                             // AND".
-                            if (intDBType == 0)
+                            if (intDBType == Manager.eDataBaseType.MDB)
                             {
                                 // The en-US culture fixes the month/day order of the literal, so
                                 // it does not depend on the machine's locale.
                                 strLatestSql = strLatestSql + strWhereOrAnd + " FullCatalog.DateStamp <= #" + dtFrom.ToString(cultureInfo) + "# ";
                             }
-                            else if (intDBType == 1)
+                            else if (intDBType == Manager.eDataBaseType.MSSQL)
                             {
                                 strLatestSql = strLatestSql + strWhereOrAnd + " FullCatalog.DateStamp <= '" + dtFrom.ToString(cultureInfo) + "' ";
                             }
@@ -190,11 +190,11 @@ namespace Restore.UIControls
                             // and a lower bound is always added here.
                             if (dtFrom.ToString() != null)
                             {
-                                if (intDBType == 0)
+                                if (intDBType == Manager.eDataBaseType.MDB)
                                 {
                                     strLatestSql = strLatestSql + strWhereOrAnd + " FullCatalog.DateStamp >= #" + dtFrom.ToString(cultureInfo) + "# ";
                                 }
-                                else if (intDBType == 1)
+                                else if (intDBType == Manager.eDataBaseType.MSSQL)
                                 {
                                     strLatestSql = strLatestSql + strWhereOrAnd + " FullCatalog.DateStamp >= '" + dtFrom.ToString(cultureInfo) + "' ";
                                 }
@@ -204,11 +204,11 @@ namespace Restore.UIControls
                             {
                                 if (dtTo.ToString() != null)
                                 {
-                                    if (intDBType == 0)
+                                    if (intDBType == Manager.eDataBaseType.MDB)
                                     {
                                         strLatestSql = strLatestSql + strWhereOrAnd + " FullCatalog.DateStamp <= #" + dtTo.ToString(cultureInfo) + "# ";
                                     }
-                                    else if (intDBType == 1)
+                                    else if (intDBType == Manager.eDataBaseType.MSSQL)
                                     {
                                         strLatestSql = strLatestSql + strWhereOrAnd + " FullCatalog.DateStamp <= '" + dtTo.ToString(cultureInfo) + "' ";
                                     }
@@ -221,11 +221,11 @@ namespace Restore.UIControls
                                 // upper bound of 3/6 00:00. dtTo is overwritten with this value,
                                 // and the later branches reassign it the same way.
                                 dtTo = dtFrom.AddDays(1.0);
-                                if (intDBType == 0)
+                                if (intDBType == Manager.eDataBaseType.MDB)
                                 {
                                     strLatestSql = strLatestSql + strWhereOrAnd + " FullCatalog.DateStamp <= #" + dtTo.ToString(cultureInfo) + "# ";
                                 }
-                                else if (intDBType == 1)
+                                else if (intDBType == Manager.eDataBaseType.MSSQL)
                                 {
                                     strLatestSql = strLatestSql + strWhereOrAnd + " FullCatalog.DateStamp <= '" + dtTo.ToString(cultureInfo) + "' ";
                                 }
@@ -240,7 +240,7 @@ namespace Restore.UIControls
                     // for any value that is not null.
                     if (sBackupLocation != null)
                     {
-                        if (intDBType == 0)
+                        if (intDBType == Manager.eDataBaseType.MDB)
                         {
                             if (sBackupLocation == "Local")
                             {
@@ -288,7 +288,7 @@ namespace Restore.UIControls
                             // The SELECT body is built only for intDBType 0. For any other type,
                             // strSql still holds the FullCatalogBySet text, and the conditions below
                             // are appended to that text.
-                            if (intDBType == 0)
+                            if (intDBType == Manager.eDataBaseType.MDB)
                             {
                                 strSql = "SELECT FullCatalog.OrigName AS OrigName, Max(FullCatalog.DateStamp) AS DateStamp, ";
                                 strSql = strSql + "Max(FullCatalog.ID) AS ID, First(FullCatalog.SetNameID) AS SetNameID, First(FullCatalog.Extension) AS Extension, ";
@@ -331,7 +331,7 @@ namespace Restore.UIControls
                                         strSql = strSql + "AND FullCatalog.DateStamp <= #" + dtTo.ToString(cultureInfo) + "# ";
                                     }
                                 }
-                                if (sBackupLocation != null && intDBType == 0)
+                                if (sBackupLocation != null && intDBType == Manager.eDataBaseType.MDB)
                                 {
                                     if (sBackupLocation == "Local")
                                     {
@@ -347,7 +347,7 @@ namespace Restore.UIControls
                                     }
                                 }
                             }
-                            else if (sBackupLocation != null && intDBType == 0)
+                            else if (sBackupLocation != null && intDBType == Manager.eDataBaseType.MDB)
                             {
                                 if (sBackupLocation == "Local")
                                 {
@@ -432,7 +432,7 @@ namespace Restore.UIControls
                             // Unlike the date conditions, these location conditions have no
                             // leading space. They rely on the trailing space left by the previous
                             // fragment.
-                            if (sBackupLocation != null && intDBType == 0)
+                            if (sBackupLocation != null && intDBType == Manager.eDataBaseType.MDB)
                             {
                                 if (sBackupLocation == "Local")
                                 {
@@ -462,7 +462,7 @@ namespace Restore.UIControls
                                 Manager.WriteLog("Error - " + ex.Message.ToString());
                             }
                             strTarget = "FullCatalogLatestBySet";
-                            if (intDBType == 0)
+                            if (intDBType == Manager.eDataBaseType.MDB)
                             {
                                 strSql = "SELECT FullCatalogBySet.OrigName AS OrigName, Max(FullCatalogBySet.DateStamp) AS DateStamp, ";
                                 strSql = strSql + "Max(FullCatalogBySet.ID) AS ID, First(FullCatalogBySet.SetNameID) AS SetNameID, ";
@@ -504,7 +504,7 @@ namespace Restore.UIControls
                         // strDateLocationFilter as a suffix that begins with AND. They are added to the final
                         // WHERE clause later instead of being stored in a view.
                         strTarget = "FullCatalog";
-                        string sDateDelim = (intDBType == 1) ? "'" : "#";
+                        string sDateDelim = (intDBType == Manager.eDataBaseType.MSSQL) ? "'" : "#";
                         if (!bAllDate)
                         {
                             if (sDateSearch == "Before Date")
@@ -533,7 +533,7 @@ namespace Restore.UIControls
                         }
                         if (sBackupLocation != null)
                         {
-                            if (intDBType == 0)
+                            if (intDBType == Manager.eDataBaseType.MDB)
                             {
                                 if (sBackupLocation == "Local")
                                 {

@@ -337,7 +337,7 @@ namespace Restore.UIControls
 
                 string strSQL = "";
                 string filealldubs = "";
-                if (Manager.DBType == 0 /* MS-Access */)
+                if (Manager.DBType == Manager.eDataBaseType.MDB /* MS-Access */)
                 {
                     // Access catalog: only rows with Restore = -1 (Access stores true as -1) whose
                     // original name contains the search text, with quotes doubled.

@@ -750,7 +750,7 @@ namespace Restore.UIControls
 				sSql = "SELECT * FROM [BackupSet] WHERE NTFSFileName <> ''";
 				Manager.WriteLog("QUERY - " + sSql);
 
-				if (Manager.DBType == 0)
+				if (Manager.DBType == Manager.eDataBaseType.MDB)
 				{
 					OleDbConnection conn = new OleDbConnection(cstrConnection);
 					try
@@ -774,7 +774,7 @@ namespace Restore.UIControls
 						conn = null;
 					}
 				}
-				else if (Manager.DBType == 1)
+				else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
 				{
 					SqlConnection conn = new SqlConnection(cstrConnection);
 					try

@@ -205,7 +205,7 @@ namespace Restore.UIControls
             {
                 if (String.IsNullOrEmpty(_ConnString))
                     InitiateConnection();
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     using (OleDbConnection m_Connection = new OleDbConnection(_ConnString))
                     {

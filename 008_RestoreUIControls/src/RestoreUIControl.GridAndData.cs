@@ -31,7 +31,7 @@ namespace Restore.UIControls
             {
                 strViewName = "vw_Full_Catalog";
 
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     if (chkLatest.Checked)
                     {
@@ -72,7 +72,7 @@ namespace Restore.UIControls
                 strDateSetting = cmbDate.Text;
 
 
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     // Access date literals are delimited by #, SQL Server ones by quotes. The
                     // values come from cEnglishCulture so the month/day order does not follow the
@@ -92,13 +92,13 @@ namespace Restore.UIControls
                         // An "On Date" range runs from midnight to the next midnight, both ends
                         // included. For example, 3/5 00:00 to 3/6 00:00.
                         dtTo = dtFrom.AddDays(1);
-                        if (Manager.DBType == 0)
+                        if (Manager.DBType == Manager.eDataBaseType.MDB)
                             strWherePath = " WHERE FC.DateStamp >= #" + dtFrom.ToString(cEnglishCulture) + "# AND FC.DateStamp <= #" + dtTo.ToString(cEnglishCulture) + "# ";
-                        else if (Manager.DBType == 1)
+                        else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                             strWherePath = " WHERE FC.DateStamp BETWEEN '" + dtFrom.ToString(cEnglishCulture) + "' AND '" + dtTo.ToString(cEnglishCulture) + "' ";
                         break;
                     case "Before Date":
-                        if (Manager.DBType == 0)
+                        if (Manager.DBType == Manager.eDataBaseType.MDB)
                             strWherePath = " WHERE FC.[DateStamp] <= #" + dtFrom.ToString(cEnglishCulture) + "# ";
                         else
                             strWherePath = " WHERE FC.[DateStamp] <='" + dtFrom.ToString(cEnglishCulture) + "'";
@@ -146,36 +146,36 @@ namespace Restore.UIControls
                         case "Local":
                             if (!sWhereClause.Contains("WHERE"))
                             {
-                                sWhereClause = sWhereClause + (Manager.DBType == 0 ?
+                                sWhereClause = sWhereClause + (Manager.DBType == Manager.eDataBaseType.MDB ?
                                    " WHERE Mid(BackupLocation, 2, 1) = '1' " : " WHERE Substring(BackupLocation, 2, 1) = '1' ");
                             }
                             else
                             {
-                                sWhereClause = sWhereClause + (Manager.DBType == 0 ?
+                                sWhereClause = sWhereClause + (Manager.DBType == Manager.eDataBaseType.MDB ?
                                 " AND MID(BackupLocation, 2, 1) = '1' " : " AND Substring(BackupLocation, 2, 1) = '1' ");
                             }
                             break;
                         case "Cloud":
                             if (!sWhereClause.Contains("WHERE"))
                             {
-                                sWhereClause = sWhereClause + (Manager.DBType == 0 ?
+                                sWhereClause = sWhereClause + (Manager.DBType == Manager.eDataBaseType.MDB ?
                                    " WHERE Mid(BackupLocation, 3, 1) = '1' " : " WHERE Substring(BackupLocation, 3, 1) = '1' ");
                             }
                             else
                             {
-                                sWhereClause = sWhereClause + (Manager.DBType == 0 ?
+                                sWhereClause = sWhereClause + (Manager.DBType == Manager.eDataBaseType.MDB ?
                                 " AND MID(BackupLocation, 3, 1) = '1' " : " AND Substring(BackupLocation, 3, 1) = '1' ");
                             }
                             break;
                         case "Server":
                             if (!sWhereClause.Contains("WHERE"))
                             {
-                                sWhereClause = sWhereClause + (Manager.DBType == 0 ?
+                                sWhereClause = sWhereClause + (Manager.DBType == Manager.eDataBaseType.MDB ?
                                    " WHERE Mid(BackupLocation, 1, 1) = '1' " : " WHERE Substring(BackupLocation, 1, 1) = '1' ");
                             }
                             else
                             {
-                                sWhereClause = sWhereClause + (Manager.DBType == 0 ?
+                                sWhereClause = sWhereClause + (Manager.DBType == Manager.eDataBaseType.MDB ?
                                 " AND MID(BackupLocation, 1, 1) = '1' " : " AND Substring(BackupLocation, 1, 1) = '1' ");
                             }
                             break;
@@ -203,7 +203,7 @@ namespace Restore.UIControls
                 {
                     // Access allows First() on columns outside GROUP BY. SQL Server needs every
                     // non-aggregated column listed, so Restore is added there.
-                    if (Manager.DBType == 0)
+                    if (Manager.DBType == Manager.eDataBaseType.MDB)
                     {
                         strQuery = strQuery + " GROUP BY ORIGNAME ";
                     }
@@ -252,14 +252,14 @@ namespace Restore.UIControls
                 // 1, with no date or path filter.
                 if (strResumeMask.Contains("-1"))
                 {
-                    if (Manager.DBType == 0)
+                    if (Manager.DBType == Manager.eDataBaseType.MDB)
                     {
                         // Mid is 1-based, so this returns the file name starting two characters
                         // after the FileIndex position.
                         strQuery = "Select [Restore] as [Select],[CatID],[DateStamp],Mid([Filename], FileIndex + 2) AS FILES from [vw_Full_Catalog]" +
                             "where [Restore]=-1 or [Restore]=1 ";
                     }
-                    else if (Manager.DBType == 1)
+                    else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                     {
                         // Takes the text after the last backslash. For "C:\Data\a.txt", REVERSE
                         // puts the backslash at position 6, and RIGHT(…, 5) gives "a.txt".
@@ -300,7 +300,7 @@ namespace Restore.UIControls
                         strQuery = "SELECT vw_Full_Catalog.[Restore] as [Select], vw_Full_Catalog_Latest.CatID, vw_Full_Catalog_Latest.DATESTAMP, vw_Full_Catalog_Latest.FILES  " +
                            "FROM vw_Full_Catalog_Latest, vw_Full_Catalog ";
                         sOrderByClause = " ORDER BY [Files] ";
-                        if (Manager.DBType == 0)
+                        if (Manager.DBType == Manager.eDataBaseType.MDB)
                         {
                             strFrom = "#" + strFrom + "#";
                             strTo = "#" + strTo + "#";
@@ -317,14 +317,14 @@ namespace Restore.UIControls
                             {
                                 case "On Date":
                                     dtTo = dtFrom.AddDays(1);
-                                    if (Manager.DBType == 0)
+                                    if (Manager.DBType == Manager.eDataBaseType.MDB)
                                         strWhereClause = " WHERE vw_Full_Catalog.CatID = vw_Full_Catalog_Latest.CatID AND " + sPath + " AND vw_Full_Catalog.DateStamp >= #" + dtFrom.ToString(cEnglishCulture) + "# AND vw_Full_Catalog.DateStamp <= #" + dtTo.ToString(cEnglishCulture) + "# ";
-                                    else if (Manager.DBType == 1)
+                                    else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                                         strWhereClause = " WHERE vw_Full_Catalog.CatID = vw_Full_Catalog_Latest.CatID AND " + sPath + " AND vw_Full_Catalog.DateStamp >= '" + dtFrom.ToString(cEnglishCulture) + "'" +
                                             "  AND vw_Full_Catalog.DateStamp <= '" + dtTo.ToString(cEnglishCulture) + "' ";
                                     break;
                                 case "Before Date":
-                                    if (Manager.DBType == 0)
+                                    if (Manager.DBType == Manager.eDataBaseType.MDB)
                                         strWhereClause = " WHERE vw_Full_Catalog.CatID = vw_Full_Catalog_Latest.CatID AND " + sPath + " AND vw_Full_Catalog.[DateStamp] <= #" + dtFrom.ToString(cEnglishCulture) + "# ";
                                     else
                                         strWhereClause = " WHERE vw_Full_Catalog.CatID = vw_Full_Catalog_Latest.CatID AND " + sPath + " AND vw_Full_Catalog.[DateStamp] <='" + dtFrom.ToString(cEnglishCulture) + "'";
@@ -365,14 +365,14 @@ namespace Restore.UIControls
                             {
                                 case "On Date":
                                     dtTo = dtFrom.AddDays(1);
-                                    if (Manager.DBType == 0)
+                                    if (Manager.DBType == Manager.eDataBaseType.MDB)
                                         strWhereClause = " WHERE vw_Full_Catalog.CatID = vw_Full_Catalog_Latest.CatID AND  (" + strPath + ") AND vw_Full_Catalog.DateStamp >= #" + dtFrom.ToString(cEnglishCulture) + "# AND vw_Full_Catalog.DateStamp <= #" + dtTo.ToString(cEnglishCulture) + "# ";
-                                    else if (Manager.DBType == 1)
+                                    else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                                         strWhereClause = " WHERE vw_Full_Catalog.CatID = vw_Full_Catalog_Latest.CatID AND  (" + strPath + ") AND vw_Full_Catalog.DateStamp >= '" + dtFrom.ToString(cEnglishCulture) + "'" +
                                             " AND vw_Full_Catalog.DateStamp <= '" + dtTo.ToString(cEnglishCulture) + "' ";
                                     break;
                                 case "Before Date":
-                                    if (Manager.DBType == 0)
+                                    if (Manager.DBType == Manager.eDataBaseType.MDB)
                                         strWhereClause = " WHERE vw_Full_Catalog.CatID = vw_Full_Catalog_Latest.CatID AND  (" + strPath + ") AND vw_Full_Catalog.[DateStamp] <= #" + dtFrom.ToString(cEnglishCulture) + "# ";
                                     else
                                         strWhereClause = " WHERE vw_Full_Catalog.CatID = vw_Full_Catalog_Latest.CatID AND  (" + strPath + ") AND vw_Full_Catalog.[DateStamp] <='" + dtFrom.ToString(cEnglishCulture) + "'";
@@ -691,7 +691,7 @@ namespace Restore.UIControls
             {
                 Manager.WriteLog("QUERY - " + sQuery);
 
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -712,7 +712,7 @@ namespace Restore.UIControls
                         Manager.WriteLog("Error in get_Data() - " + myAccesEx.Message.ToString());
                     }     
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -762,7 +762,7 @@ namespace Restore.UIControls
             {
                 Manager.WriteLog("QUERY - " + sQuery);
                 System.Windows.Forms.Application.DoEvents();
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
 
                     try
@@ -783,7 +783,7 @@ namespace Restore.UIControls
                         Manager.WriteLog("Error in set_Data() - " + myAccessEx.Message.ToString());
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -836,7 +836,7 @@ namespace Restore.UIControls
 
             try
             {
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -866,7 +866,7 @@ namespace Restore.UIControls
                         Manager.WriteLog("Error in getBackupSetID() - " + myAccessEx.Message.ToString());
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -927,7 +927,7 @@ namespace Restore.UIControls
 
             try
             {
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     OleDbCommand oCommand = new OleDbCommand();
                     try
@@ -950,7 +950,7 @@ namespace Restore.UIControls
                         Manager.WriteLog("Error in getBRefPath() - " + ex.Message.ToString());
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     SqlCommand mCommand = new SqlCommand();
                     try

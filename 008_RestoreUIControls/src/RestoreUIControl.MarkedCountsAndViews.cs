@@ -377,7 +377,7 @@ namespace Restore.UIControls
             {
                 string sQuery = "SELECT 1 FROM SYS.VIEWS WHERE [NAME] = 'vwGetMarkedCount'";
                 bool bViewExists = false;
-                if (Manager.DBType == 1)
+                if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     objTable = get_Data(sQuery);
                     if (objTable != null)
@@ -395,7 +395,7 @@ namespace Restore.UIControls
 
                 if (!bViewExists)
                 {
-                    if (Manager.DBType == 1)
+                    if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                     {
                         sQuery = "SELECT Count(*) As Files, Sum(OrigSize) As Bytes  FROM [Catalog]  WHERE [Restore] = 1 AND ((PLUGIN = '') Or (PLUGIN IS NULL))";
                     }
@@ -404,7 +404,7 @@ namespace Restore.UIControls
                         sQuery = "SELECT Count(*) As Files, Sum(OrigSize) As Bytes  FROM [Catalog]  WHERE [Restore] = -1 AND ((PLUGIN = '') Or (PLUGIN IS NULL))";
                     }
 
-                    if (Manager.DBType == 1)
+                    if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                     {
                         sQuery = "CREATE VIEW vwGetMarkedCount" + " AS " + sQuery;
                     }
@@ -649,7 +649,7 @@ namespace Restore.UIControls
                 Manager.WriteLog("CALLING DeleteQuery()...");
                 sQuery = "DROP VIEW " + sQuery;
                 Manager.WriteLog("QUERY - " + sQuery);
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -667,7 +667,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception) { }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     SqlCommand sqlCommand = new SqlCommand();
 
@@ -697,7 +697,7 @@ namespace Restore.UIControls
             string sCmdString = "";
             try
             {
-                if (Manager.DBType == 1)
+                if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     sCmdString = "SELECT 1 FROM SYS.VIEWS WHERE [NAME] = '" + sViewname + "'";
                     objTable = get_Data(sCmdString);
@@ -714,7 +714,7 @@ namespace Restore.UIControls
                     }
                 }
 
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     DeleteQuery(sViewname);
                     sCmdString = "CREATE PROC " + sViewname + " AS " + sQuery;
@@ -743,7 +743,7 @@ namespace Restore.UIControls
             {
                 sViewname = "vw_Full_Catalog";
 
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     //This will be MS-Access connection
                     sQuery = " " +
@@ -794,7 +794,7 @@ namespace Restore.UIControls
                 if (chkLatest.Checked)
                 {
                     // Get the latest file based on distinct filenames
-                    if (Manager.DBType == 0)
+                    if (Manager.DBType == Manager.eDataBaseType.MDB)
                     {
                         // This will be MS-Access connection
                         sQuery = "SELECT MAX(CatID) AS CatID, MAX(DATESTAMP) AS DATESTAMP, Mid([Filename], FileIndex + 2) AS FILES "
@@ -811,7 +811,7 @@ namespace Restore.UIControls
                 }
                 else
                 {
-                    if (Manager.DBType == 0)
+                    if (Manager.DBType == Manager.eDataBaseType.MDB)
                     {
                         //This will be MS-Access connection
                         sQuery = "SELECT CatID, DATESTAMP, Mid([Filename], FileIndex + 2) AS FILES "

@@ -289,7 +289,7 @@ namespace Restore.UIControls
                 // DBType 1 uses the SQL Server form of the restore query; any other value uses the
                 // default query builder. Both feed get_Million_Data, which fills cRestoreList and
                 // the selection totals.
-                if (Manager.DBType == 1)
+                if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     get_Million_Data(RestoreQuery_SQL(lngSetID, Convert.ToBoolean(chkLatest.Checked), "", dtFrom, dtTo, bAllSets, bAllDate, cmbDate.Text, sBackupLoc));
                 }

@@ -583,7 +583,7 @@ namespace Restore.UIControls
                     sDBPass = Manager.DBPass;
                     _DBPath = Manager.DBPath;
 
-                    if (Manager.DBType == 1)
+                    if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                     {
                         Manager.WriteLog("STEP 1");
                         _ConnString = @"Data Source=" + sDBServer + ";Initial Catalog=" + sDBDatabase + ";Integrated Security=SSPI;MultipleActiveResultSets=true;Connection Timeout=0;";
@@ -601,7 +601,7 @@ namespace Restore.UIControls
                         {
                             _DBPath = @"C:\Program Files\QuadaVio\backup.mdb";
                         }
-                        if (intDBType == 0)
+                        if (intDBType == Manager.eDataBaseType.MDB)
                         {
                             _ConnString = @"Provider=Microsoft.Jet.OLEDB.4.0;User ID=Admin;Data Source=" + _DBPath;
                         }
@@ -622,7 +622,7 @@ namespace Restore.UIControls
                     {
                         _DBPath = @"C:\Program Files\QuadaVio\backup.mdb";
                     }
-                    if (intDBType == 0)
+                    if (intDBType == Manager.eDataBaseType.MDB)
                     {
                         _ConnString = @"Provider=Microsoft.Jet.OLEDB.4.0;User ID=Admin;Data Source=" + _DBPath;
                     }
@@ -630,14 +630,14 @@ namespace Restore.UIControls
                 // The password is masked before logging. An empty password would make Replace
                 // throw, so the string is logged as is in that case.
                 Manager.WriteLog("STEP 4 - ConnString - " + (string.IsNullOrEmpty(sDBPass) ? _ConnString.ToString() : _ConnString.Replace(sDBPass, "****")));
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     this.oleDB = new OleDbConnection(_ConnString);
 
                     this.oleDB.Open();
                     Manager.WriteLog("STEP 5 OLEDB Opened.");
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     this.sqlConn = new SqlConnection(_ConnString);
                     this.sqlConn.Open();

@@ -459,7 +459,7 @@ namespace Restore.UIControls
                 // involved.
                 sqlSelect = "UPDATE [Catalog] Set [Status] = 3, [Restore] = 0 Where [ID] = " + lngFileID;
                 Manager.WriteLog("QUERY - " + sqlSelect);
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -478,7 +478,7 @@ namespace Restore.UIControls
                         status = false;
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -538,7 +538,7 @@ namespace Restore.UIControls
                 Manager.WriteLog("QUERY - " + sqlSelect);
                 if (String.IsNullOrEmpty(_ConnString))
                     InitiateConnection();
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -556,7 +556,7 @@ namespace Restore.UIControls
                         Manager.WriteLog("Excp(ClearMarkedFiles) - " + excp.Message.ToString(), 0);
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {

@@ -624,11 +624,11 @@ namespace Restore.UIControls
 					{
 						if (sDateSearch == "Before Date")
 						{
-							if (intDBType == 0)
+							if (intDBType == Manager.eDataBaseType.MDB)
 							{
 								strRestoreQueryO = strRestoreQueryO + strWhereOrAnd + " FullCatalog.DateStamp <= #" + dtFrom.ToString(enUS) + "# ";
 							}
-							else if (intDBType == 1)
+							else if (intDBType == Manager.eDataBaseType.MSSQL)
 							{
 								strRestoreQueryO = strRestoreQueryO + strWhereOrAnd + " FullCatalog.DateStamp <= '" + dtFrom.ToString(enUS) + "' ";
 							}
@@ -638,11 +638,11 @@ namespace Restore.UIControls
 						{
 							if (dtFrom.ToString() != null)
 							{
-								if (intDBType == 0)
+								if (intDBType == Manager.eDataBaseType.MDB)
 								{
 									strRestoreQueryO = strRestoreQueryO + strWhereOrAnd + " FullCatalog.DateStamp >= #" + dtFrom.ToString(enUS) + "# ";
 								}
-								else if (intDBType == 1)
+								else if (intDBType == Manager.eDataBaseType.MSSQL)
 								{
 									strRestoreQueryO = strRestoreQueryO + strWhereOrAnd + " FullCatalog.DateStamp >= '" + dtFrom.ToString(enUS) + "' ";
 								}
@@ -652,11 +652,11 @@ namespace Restore.UIControls
 							{
 								if (dtTo.ToString() != null)
 								{
-									if (intDBType == 0)
+									if (intDBType == Manager.eDataBaseType.MDB)
 									{
 										strRestoreQueryO = strRestoreQueryO + strWhereOrAnd + " FullCatalog.DateStamp <= #" + dtTo.ToString(enUS) + "# ";
 									}
-									else if (intDBType == 1)
+									else if (intDBType == Manager.eDataBaseType.MSSQL)
 									{
 										strRestoreQueryO = strRestoreQueryO + strWhereOrAnd + " FullCatalog.DateStamp <= '" + dtTo.ToString(enUS) + "' ";
 									}
@@ -668,11 +668,11 @@ namespace Restore.UIControls
 								// time on the next day. For example, midnight to midnight spans 24
 								// hours with both ends included.
 								dtTo = dtFrom.AddDays(1);
-								if (intDBType == 0)
+								if (intDBType == Manager.eDataBaseType.MDB)
 								{
 									strRestoreQueryO = strRestoreQueryO + strWhereOrAnd + " FullCatalog.DateStamp <= #" + dtTo.ToString(enUS) + "# ";
 								}
-								else if (intDBType == 1)
+								else if (intDBType == Manager.eDataBaseType.MSSQL)
 								{
 									strRestoreQueryO = strRestoreQueryO + strWhereOrAnd + " FullCatalog.DateStamp <= '" + dtTo.ToString(enUS) + "' ";
 								}
@@ -687,7 +687,7 @@ namespace Restore.UIControls
 						// BackupLocation is read as a flag string in which position 1 is server, 2
 						// is local and 3 is cloud, each set to '1' when present. Mid is 1-based.
 						// This filter is built only for Access.
-						if (intDBType == 0) //MS Access
+						if (intDBType == Manager.eDataBaseType.MDB) //MS Access
 						{
 							if (sBackupLocation == "Local")
 							{
@@ -737,7 +737,7 @@ namespace Restore.UIControls
 							sTable = "FullCatalogLatest";
 							DeleteQuery(sTable);
 
-							if (intDBType == 0) //OLEDB
+							if (intDBType == Manager.eDataBaseType.MDB) //OLEDB
 							{
 								strSQLrestore = "SELECT FullCatalog.OrigName AS OrigName, Max(FullCatalog.DateStamp) AS DateStamp, ";
 								strSQLrestore = strSQLrestore + "Max(FullCatalog.ID) AS ID, First(FullCatalog.SetNameID) AS SetNameID, First(FullCatalog.Extension) AS Extension, ";
@@ -777,7 +777,7 @@ namespace Restore.UIControls
 								}
 								if (sBackupLocation != null)
 								{
-									if (intDBType == 0)
+									if (intDBType == Manager.eDataBaseType.MDB)
 									{
 										if (sBackupLocation == "Local")
 										{
@@ -798,7 +798,7 @@ namespace Restore.UIControls
 							{
 								if (sBackupLocation != null)
 								{
-									if (intDBType == 0)
+									if (intDBType == Manager.eDataBaseType.MDB)
 									{
 										if (sBackupLocation == "Local")
 										{
@@ -898,7 +898,7 @@ namespace Restore.UIControls
 
 							if (sBackupLocation != null)
 							{
-								if (intDBType == 0) //MS Access
+								if (intDBType == Manager.eDataBaseType.MDB) //MS Access
 								{
 									if (sBackupLocation == "Local")
 									{
@@ -936,7 +936,7 @@ namespace Restore.UIControls
 
 							sTable = "FullCatalogLatestBySet";
 
-							if (intDBType == 0) //Access
+							if (intDBType == Manager.eDataBaseType.MDB) //Access
 							{
 								strSQLrestore = "SELECT FullCatalogBySet.OrigName AS OrigName, Max(FullCatalogBySet.DateStamp) AS DateStamp, ";
 								strSQLrestore = strSQLrestore + "Max(FullCatalogBySet.ID) AS ID, First(FullCatalogBySet.SetNameID) AS SetNameID, ";
@@ -1010,7 +1010,7 @@ namespace Restore.UIControls
 						}
 						if (sBackupLocation != null)
 						{
-							if (intDBType == 0) //MS Access
+							if (intDBType == Manager.eDataBaseType.MDB) //MS Access
 							{
 								if (sBackupLocation == "Local")
 								{

@@ -329,7 +329,7 @@ namespace Restore.UIControls
                             {
                                 // intDBType 0 uses the Mid function and 1 uses Substring. Any
                                 // other value adds no location clause.
-                                if (intDBType == 0)
+                                if (intDBType == Manager.eDataBaseType.MDB)
                                 {
                                     if (sBackupLocation == "Local")
                                     {
@@ -344,7 +344,7 @@ namespace Restore.UIControls
                                         filter = filter + "AND Mid(FullCatalog.BackupLocation,1,1)='1' ";
                                     }
                                 }
-                                else if (intDBType == 1)
+                                else if (intDBType == Manager.eDataBaseType.MSSQL)
                                 {
                                     if (sBackupLocation == "Local")
                                     {

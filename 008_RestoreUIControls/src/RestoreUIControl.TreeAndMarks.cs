@@ -204,14 +204,14 @@ namespace Restore.UIControls
                 // Here the user resume the restore operation in that case no need to update the file index table.
                 if (strMask.Contains("-1"))
                 {
-                    if (Manager.DBType == 0)
+                    if (Manager.DBType == Manager.eDataBaseType.MDB)
                     {
                         // DBType 0 is Access (Mid) and 1 is SQL Server (SubString). FileIndex
                         // holds the length of the folder part of the name, so the substring is the
                         // folder. Any other DBType leaves sQuery empty.
                         sQuery = "SELECT DISTINCT(Mid([Filename], 1, [FileIndex])) as FolderName FROM [Catalog] WHERE [Restore]= -1 or [Restore]= 1";
                     }
-                    else if (Manager.DBType == 1)
+                    else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                     {
                         sQuery = "SELECT DISTINCT(SubString([Filename], 1, [FileIndex])) as FolderName FROM [Catalog] WHERE [Restore]= -1 or [Restore]= 1";
                     }
@@ -271,7 +271,7 @@ namespace Restore.UIControls
 
                     sOrderByClause = " ORDER BY FolderName";
                     sWhereClause = "";
-                    if (Manager.DBType == 0)
+                    if (Manager.DBType == Manager.eDataBaseType.MDB)
                     {
                         sQuery = "SELECT DISTINCT(Mid([OrigName], 1, [FileIndex])) as FolderName  FROM VW_FULL_CATALOG ";
                     }
@@ -431,14 +431,14 @@ namespace Restore.UIControls
                 // applied.
                 if (strResumeMask.Contains("-1"))
                 {
-                    if (Manager.DBType == 0)
+                    if (Manager.DBType == Manager.eDataBaseType.MDB)
                     {
                         // FileIndex + 2 skips the folder and its backslash. This relies on
                         // FileIndex being one less than the position of that backslash.
                         lQry = "Select [Restore] as [Select],[CatID],[DateStamp],Mid([Filename], FileIndex + 2) AS FILES from [vw_Full_Catalog]" +
                             "where [Restore]=-1 or [Restore]=1 ";
                     }
-                    else if (Manager.DBType == 1)
+                    else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                     {
                         // This takes the text after the last backslash. A name with no backslash
                         // gives CHARINDEX 0, which makes the length -1, and RIGHT fails on that.
@@ -478,7 +478,7 @@ namespace Restore.UIControls
 
                     sOrderByClause = " ORDER BY [Files] ";
 
-                    if (Manager.DBType == 0)
+                    if (Manager.DBType == Manager.eDataBaseType.MDB)
                     {
                         // Access wraps date literals in #, and SQL Server uses quoted strings.
                         sDT1 = "#" + sDT1 + "#";
@@ -505,7 +505,7 @@ namespace Restore.UIControls
                                 // "On Date" covers a 24-hour window that starts at dtFrom. The
                                 // field dtTo is overwritten as a result.
                                 dtTo = dtFrom.AddDays(1);
-                                if (Manager.DBType == 0)
+                                if (Manager.DBType == Manager.eDataBaseType.MDB)
                                 {
                                     lQryFill = " WHERE vw_Full_Catalog.CatID = vw_Full_Catalog_Latest.CatID AND Filename Like '" + sPath
                                                + @"\%' AND vw_Full_Catalog.DateStamp >= #" + dtFrom.ToString(cEnglishCulture) + "#" +
@@ -513,7 +513,7 @@ namespace Restore.UIControls
 
                                     break;
                                 }
-                                else if (Manager.DBType == 1)
+                                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                                 {
                                     lQryFill = " WHERE vw_Full_Catalog.CatID = vw_Full_Catalog_Latest.CatID AND Filename Like '" + sPath +
                                                 @"\%'AND vw_Full_Catalog.DateStamp <= '" + dtFrom.ToString(cEnglishCulture) + "'" +
@@ -524,7 +524,7 @@ namespace Restore.UIControls
                                 break;
                             case "Before Date":
                                 // On SQL Server the date is inserted without quotes.
-                                if (Manager.DBType != 0)
+                                if (Manager.DBType != Manager.eDataBaseType.MDB)
                                 {
                                     lQryFill = " WHERE vw_Full_Catalog.CatID = vw_Full_Catalog_Latest.CatID AND Filename Like '" + sPath
                                               + @"\%' AND vw_Full_Catalog.[DateStamp] <=" + dtFrom.ToString(cEnglishCulture);
@@ -575,7 +575,7 @@ namespace Restore.UIControls
                         {
                             case "On Date":
                                 dtTo = dtFrom.AddDays(1);
-                                if (Manager.DBType == 0)
+                                if (Manager.DBType == Manager.eDataBaseType.MDB)
                                 {
                                     lQryFill = " WHERE vw_Full_Catalog.CatID = vw_Full_Catalog_Latest.CatID AND  (" + sMultiDrivesEx +
                                                     ") AND vw_Full_Catalog.DateStamp <= #" + dtFrom.ToString(cEnglishCulture) + "#" +
@@ -583,7 +583,7 @@ namespace Restore.UIControls
 
                                     break;
                                 }
-                                else if (Manager.DBType == 1)
+                                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                                 {
                                     lQryFill = " WHERE vw_Full_Catalog.CatID = vw_Full_Catalog_Latest.CatID AND  (" + sMultiDrivesEx +
                                              @") AND vw_Full_Catalog.DateStamp <= '" + dtFrom.ToString(cEnglishCulture) + "' AND vw_Full_Catalog.DateStamp <= '" + dtTo.ToString(cEnglishCulture) + "' ";
@@ -593,7 +593,7 @@ namespace Restore.UIControls
                                 break;
                             case "Before Date":
 
-                                if (Manager.DBType != 0)
+                                if (Manager.DBType != Manager.eDataBaseType.MDB)
                                 {
                                     lQryFill = " WHERE vw_Full_Catalog.CatID = vw_Full_Catalog_Latest.CatID AND  (" + sMultiDrivesEx +
                                                    ") AND vw_Full_Catalog.[DateStamp] <=" + dtFrom.ToString(cEnglishCulture);
@@ -833,7 +833,7 @@ namespace Restore.UIControls
                 Manager.WriteLog("sQuery - " + sUpdateQry);
 
                 OleDbCommand iCmd;
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     iCmd = new OleDbCommand();
                     try
@@ -866,7 +866,7 @@ namespace Restore.UIControls
                         Manager.WriteLog("Error in MarkFilesForRetore() - " + ex.Message.ToString());
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     // <--SQL SERVER
                     try
@@ -935,7 +935,7 @@ namespace Restore.UIControls
                 }
 
                 Manager.WriteLog("QUERY - " + sQry);
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
 
                     // <-- Access DB
@@ -962,7 +962,7 @@ namespace Restore.UIControls
                         Manager.WriteLog("Error in GetLongPaths256() - " + ex.Message.ToString());
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     // <-- SQL DB
                     try
