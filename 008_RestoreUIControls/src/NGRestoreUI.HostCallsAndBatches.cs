@@ -259,14 +259,14 @@ namespace Restore.UIControls
                 {
                     try
                     {
-                        using (SqlConnection connection2 = new SqlConnection(this._ConnString))
+                        using (SqlConnection connection = new SqlConnection(this._ConnString))
                         {
-                            SqlCommand command2 = new SqlCommand(cmdText, connection2);
-                            connection2.Open();
-                            command2.ExecuteNonQuery();
+                            SqlCommand command = new SqlCommand(cmdText, connection);
+                            connection.Open();
+                            command.ExecuteNonQuery();
                             bUpdated = true;
-                            connection2.Close();
-                            command2 = null;
+                            connection.Close();
+                            command = null;
                         }
                         return bUpdated;
                     }

@@ -150,12 +150,12 @@ namespace Restore.UIControls
 				bool bFound = false;
 				int divisor = 0;
 				int iValue = 0;
-				GLItem item1 = null;
+				GLItem progressItem = null;
 
 				foreach (GLItem item in ProgressGLList.Items)
 				{
-					item1 = item as GLItem;
-					cRestore cTmpRest = (cRestore)item1.Tag;
+					progressItem = item as GLItem;
+					cRestore cTmpRest = (cRestore)progressItem.Tag;
 					if (cTmpRest == cRest)
 					{
 						bFound = true;
@@ -164,48 +164,48 @@ namespace Restore.UIControls
 				}
 				if(!bFound)
 				{
-					item1 = ProgressGLList.Items.Add(FileNameOnly(cRest.FileName));
-					item1.SubItems[1].Text = FilePath(cRest.FileName);
-					item1.Tag = cRest;
+					progressItem = ProgressGLList.Items.Add(FileNameOnly(cRest.FileName));
+					progressItem.SubItems[1].Text = FilePath(cRest.FileName);
+					progressItem.Tag = cRest;
 				}
 				
-				item1.SubItems[2].Text = Manager.FileSize(cRest.OrigSize);
+				progressItem.SubItems[2].Text = Manager.FileSize(cRest.OrigSize);
 				if(cRest.Status == (int)Manager.RestoreStatus.RS_NONE)
 				{
                     if (bLoadCustom)
                     {
-                        item1.SubItems[3].Text = GetIniFileString(langfile, "restore", "Initializing", "Initializing");
+                        progressItem.SubItems[3].Text = GetIniFileString(langfile, "restore", "Initializing", "Initializing");
                     }
                     else
                     {
-                        item1.SubItems[3].Text = "Initializing";
+                        progressItem.SubItems[3].Text = "Initializing";
                     }
 				}
 				else if(cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOADING || cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOADED)
 				{
                     if (bLoadCustom)
                     {
-                        item1.SubItems[3].Text = GetIniFileString(langfile, "restore", "Download", "Download");
+                        progressItem.SubItems[3].Text = GetIniFileString(langfile, "restore", "Download", "Download");
                     }
                     else
                     {
-                        item1.SubItems[3].Text = "Download";
+                        progressItem.SubItems[3].Text = "Download";
                     }
 				}
 				else if(cRest.Status == (int)Manager.RestoreStatus.RS_EXTRACTING || cRest.Status == (int)Manager.RestoreStatus.RS_EXTRACTED)
 				{
                     if (bLoadCustom)
                     {
-                        item1.SubItems[3].Text = GetIniFileString(langfile, "restore", "Extract", "Extract");
+                        progressItem.SubItems[3].Text = GetIniFileString(langfile, "restore", "Extract", "Extract");
                     }
                     else
                     {
-                        item1.SubItems[3].Text = "Extract";
+                        progressItem.SubItems[3].Text = "Extract";
                     }
 				}
 				else if(cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOAD_FAILED || cRest.Status == (int)Manager.RestoreStatus.RS_RESTORE_FAILED)
 				{
-					item1.SubItems[3].Text = "Error in process";
+					progressItem.SubItems[3].Text = "Error in process";
 					if(Manager.RetryFailedFiles == true)
 					{
 						UpdateErrorProgressItem(cRest);
@@ -255,7 +255,7 @@ namespace Restore.UIControls
 
 				if(cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOADING || cRest.Status == (int)Manager.RestoreStatus.RS_EXTRACTING)
 				{
-					item1.SubItems[4].Text = "(" + iValue + "%) " + cRest.SubStatus;						
+					progressItem.SubItems[4].Text = "(" + iValue + "%) " + cRest.SubStatus;						
 				}
 				else if(cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOADED || cRest.Status == (int)Manager.RestoreStatus.RS_EXTRACTED)
 				{
@@ -263,11 +263,11 @@ namespace Restore.UIControls
                     {
                         if (bLoadCustom)
                         {
-                            item1.SubItems[4].Text = GetIniFileString(langfile, "restore", "DownloadCompleted", "Download Completed");
+                            progressItem.SubItems[4].Text = GetIniFileString(langfile, "restore", "DownloadCompleted", "Download Completed");
                         }
                         else
                         {
-                            item1.SubItems[4].Text = "Download Completed.";
+                            progressItem.SubItems[4].Text = "Download Completed.";
                         }
 
                     }
@@ -275,17 +275,17 @@ namespace Restore.UIControls
                     {
                         if (bLoadCustom)
                         {
-                            item1.SubItems[4].Text = GetIniFileString(langfile, "restore", "RestoreCompleted", "Restore Completed");
+                            progressItem.SubItems[4].Text = GetIniFileString(langfile, "restore", "RestoreCompleted", "Restore Completed");
                         }
                         else
                         {
-                            item1.SubItems[4].Text = "Restore Completed.";
+                            progressItem.SubItems[4].Text = "Restore Completed.";
                         }
                     }
 				}
 				else
 				{
-					item1.SubItems[4].Text = cRest.SubStatus;
+					progressItem.SubItems[4].Text = cRest.SubStatus;
 				}
 			}
         }
@@ -302,14 +302,14 @@ namespace Restore.UIControls
                 int divisor = 0;
                 int iValue = 0;
                 int itemIndex = 0;
-                GLItem item1 = null;
+                GLItem progressItem = null;
 
                 if (currentItem == null)
                 {
                     foreach (GLItem item in ProgressGLList.Items)
                     {
-                        item1 = item as GLItem;
-                        cRestore cTmpRest = (cRestore)item1.Tag;
+                        progressItem = item as GLItem;
+                        cRestore cTmpRest = (cRestore)progressItem.Tag;
                         if (cTmpRest == cRest)
                         {
                             bFound = true;
@@ -318,9 +318,9 @@ namespace Restore.UIControls
                     }
                     if (!bFound)
                     {
-                        item1 = ProgressGLList.Items.Add(FileNameOnly(cRest.FileName));
-                        item1.SubItems[1].Text = FilePath(cRest.FileName);
-                        item1.Tag = cRest;
+                        progressItem = ProgressGLList.Items.Add(FileNameOnly(cRest.FileName));
+                        progressItem.SubItems[1].Text = FilePath(cRest.FileName);
+                        progressItem.Tag = cRest;
                     }
                 }
                 else
@@ -328,46 +328,46 @@ namespace Restore.UIControls
                     // FindItemIndex is assumed to find currentItem. This overload is only called
                     // with rows taken from ProgressGLList itself.
                     itemIndex = ProgressGLList.Items.FindItemIndex(currentItem);
-                    item1 = ProgressGLList.Items[itemIndex];
+                    progressItem = ProgressGLList.Items[itemIndex];
                 }
 
-                item1.SubItems[2].Text = Manager.FileSize(cRest.OrigSize);
+                progressItem.SubItems[2].Text = Manager.FileSize(cRest.OrigSize);
                 if (cRest.Status == (int)Manager.RestoreStatus.RS_NONE)
                 {
                     if (bLoadCustom)
                     {
-                        item1.SubItems[3].Text = GetIniFileString(langfile, "restore", "Initializing", "Initializing");
+                        progressItem.SubItems[3].Text = GetIniFileString(langfile, "restore", "Initializing", "Initializing");
                     }
                     else
                     {
-                        item1.SubItems[3].Text = "Initializing";
+                        progressItem.SubItems[3].Text = "Initializing";
                     }
                 }
                 else if (cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOADING || cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOADED)
                 {
                     if (bLoadCustom)
                     {
-                        item1.SubItems[3].Text = GetIniFileString(langfile, "restore", "Download", "Download");
+                        progressItem.SubItems[3].Text = GetIniFileString(langfile, "restore", "Download", "Download");
                     }
                     else
                     {
-                        item1.SubItems[3].Text = "Download";
+                        progressItem.SubItems[3].Text = "Download";
                     }
                 }
                 else if (cRest.Status == (int)Manager.RestoreStatus.RS_EXTRACTING || cRest.Status == (int)Manager.RestoreStatus.RS_EXTRACTED)
                 {
                     if (bLoadCustom)
                     {
-                        item1.SubItems[3].Text = GetIniFileString(langfile, "restore", "Extract", "Extract");
+                        progressItem.SubItems[3].Text = GetIniFileString(langfile, "restore", "Extract", "Extract");
                     }
                     else
                     {
-                        item1.SubItems[3].Text = "Extract";
+                        progressItem.SubItems[3].Text = "Extract";
                     }
                 }
                 else if (cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOAD_FAILED || cRest.Status == (int)Manager.RestoreStatus.RS_RESTORE_FAILED)
                 {
-                    item1.SubItems[3].Text = "Error in process";
+                    progressItem.SubItems[3].Text = "Error in process";
                     if (Manager.RetryFailedFiles == true)
                     {
                         UpdateErrorProgressItem(cRest);
@@ -407,7 +407,7 @@ namespace Restore.UIControls
 
                 if (cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOADING || cRest.Status == (int)Manager.RestoreStatus.RS_EXTRACTING)
                 {
-                    item1.SubItems[4].Text = "(" + iValue + "%) " + cRest.SubStatus;
+                    progressItem.SubItems[4].Text = "(" + iValue + "%) " + cRest.SubStatus;
                 }
                 else if (cRest.Status == (int)Manager.RestoreStatus.RS_DOWNLOADED || cRest.Status == (int)Manager.RestoreStatus.RS_EXTRACTED)
                 {
@@ -415,11 +415,11 @@ namespace Restore.UIControls
                     {
                         if (bLoadCustom)
                         {
-                            item1.SubItems[4].Text = GetIniFileString(langfile, "restore", "DownloadCompleted", "Download Completed");
+                            progressItem.SubItems[4].Text = GetIniFileString(langfile, "restore", "DownloadCompleted", "Download Completed");
                         }
                         else
                         {
-                            item1.SubItems[4].Text = "Download Completed.";
+                            progressItem.SubItems[4].Text = "Download Completed.";
                         }
 
                     }
@@ -427,17 +427,17 @@ namespace Restore.UIControls
                     {
                         if (bLoadCustom)
                         {
-                            item1.SubItems[4].Text = GetIniFileString(langfile, "restore", "RestoreCompleted", "Restore Completed");
+                            progressItem.SubItems[4].Text = GetIniFileString(langfile, "restore", "RestoreCompleted", "Restore Completed");
                         }
                         else
                         {
-                            item1.SubItems[4].Text = "Restore Completed.";
+                            progressItem.SubItems[4].Text = "Restore Completed.";
                         }
                     }
                 }
                 else
                 {
-                    item1.SubItems[4].Text = cRest.SubStatus;
+                    progressItem.SubItems[4].Text = cRest.SubStatus;
                 }
 
             }

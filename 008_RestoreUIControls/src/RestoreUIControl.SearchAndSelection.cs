@@ -84,34 +84,34 @@ namespace Restore.UIControls
                         Manager.WriteLog("QUERY 2 - CREATE VIEW  FullCatalogBySet AS " + filter);
                         using (SqlConnection connection = new SqlConnection(_ConnString))
                         {
-                            SqlCommand command2 = new SqlCommand("CREATE VIEW  FullCatalogBySet AS " + filter, connection);
+                            SqlCommand command = new SqlCommand("CREATE VIEW  FullCatalogBySet AS " + filter, connection);
                             connection.Open();
-                            command2.ExecuteNonQuery();
+                            command.ExecuteNonQuery();
                             connection.Close();
-                            command2 = null;
+                            command = null;
                         }
                     }
-                    catch (Exception exception3)
+                    catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in QUERY 2 - " + exception3.Message.ToString());
+                        Manager.WriteLog("Error in QUERY 2 - " + ex.Message.ToString());
                     }
                     try
                     {
                         filter = "CREATE VIEW qryGetLatestBySet AS SELECT DISTINCT(LEFT([Filename], LEN([Filename]) - CHARINDEX('',REVERSE([Filename])))) AS FolderName" +
                             "  From FullCatalogBySet ";
                         Manager.WriteLog("QUERY 3 - " + filter);
-                        using (SqlConnection connection2 = new SqlConnection(_ConnString))
+                        using (SqlConnection connection = new SqlConnection(_ConnString))
                         {
-                            SqlCommand command3 = new SqlCommand(filter, connection2);
-                            connection2.Open();
-                            command3.ExecuteNonQuery();
-                            connection2.Close();
-                            command3 = null;
+                            SqlCommand command = new SqlCommand(filter, connection);
+                            connection.Open();
+                            command.ExecuteNonQuery();
+                            connection.Close();
+                            command = null;
                         }
                     }
-                    catch (Exception exception4)
+                    catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in QUERY 3 - " + exception4.Message.ToString());
+                        Manager.WriteLog("Error in QUERY 3 - " + ex.Message.ToString());
                     }
                     try
                     {
@@ -176,18 +176,18 @@ namespace Restore.UIControls
                             sJoin = " AND";
                         }
                         Manager.WriteLog("QUERY 4 - " + query);
-                        using (SqlConnection connection3 = new SqlConnection(_ConnString))
+                        using (SqlConnection connection = new SqlConnection(_ConnString))
                         {
-                            SqlCommand command4 = new SqlCommand(query, connection3);
-                            connection3.Open();
-                            command4.ExecuteNonQuery();
-                            connection3.Close();
-                            command4 = null;
+                            SqlCommand command = new SqlCommand(query, connection);
+                            connection.Open();
+                            command.ExecuteNonQuery();
+                            connection.Close();
+                            command = null;
                         }
                     }
-                    catch (Exception exception5)
+                    catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in QUERY 4 - " + exception5.Message.ToString());
+                        Manager.WriteLog("Error in QUERY 4 - " + ex.Message.ToString());
                     }
                     // With "latest only", a set ID of 0 means all sets and builds
                     // FullCatalogLatest. Any other ID builds FullCatalogBySet and then
@@ -264,18 +264,18 @@ namespace Restore.UIControls
                                     }
                                 }
                                 Manager.WriteLog("QUERY 5 - CREATE VIEW " + view + " AS " + filter);
-                                using (SqlConnection connection4 = new SqlConnection(_ConnString))
+                                using (SqlConnection connection = new SqlConnection(_ConnString))
                                 {
-                                    SqlCommand command5 = new SqlCommand("CREATE VIEW " + view + " AS " + filter, connection4);
-                                    connection4.Open();
-                                    command5.ExecuteNonQuery();
-                                    connection4.Close();
-                                    command5 = null;
+                                    SqlCommand command = new SqlCommand("CREATE VIEW " + view + " AS " + filter, connection);
+                                    connection.Open();
+                                    command.ExecuteNonQuery();
+                                    connection.Close();
+                                    command = null;
                                 }
                             }
-                            catch (Exception exception6)
+                            catch (Exception ex)
                             {
-                                Manager.WriteLog("Error in QUERY 5 - " + exception6.Message.ToString());
+                                Manager.WriteLog("Error in QUERY 5 - " + ex.Message.ToString());
                             }
                         }
                         else
@@ -363,18 +363,18 @@ namespace Restore.UIControls
                             try
                             {
                                 Manager.WriteLog("QUERY 6 - CREATE VIEW " + view + " AS " + filter);
-                                using (SqlConnection connection5 = new SqlConnection(_ConnString))
+                                using (SqlConnection connection = new SqlConnection(_ConnString))
                                 {
-                                    SqlCommand command6 = new SqlCommand("CREATE VIEW " + view + " AS " + filter, connection5);
-                                    connection5.Open();
-                                    command6.ExecuteNonQuery();
-                                    connection5.Close();
-                                    command6 = null;
+                                    SqlCommand command = new SqlCommand("CREATE VIEW " + view + " AS " + filter, connection);
+                                    connection.Open();
+                                    command.ExecuteNonQuery();
+                                    connection.Close();
+                                    command = null;
                                 }
                             }
-                            catch (Exception exception7)
+                            catch (Exception ex)
                             {
-                                Manager.WriteLog("Error in QUERY 6 - " + exception7.Message.ToString());
+                                Manager.WriteLog("Error in QUERY 6 - " + ex.Message.ToString());
                             }
                             // FullCatalogLatestBySet reads from the FullCatalogBySet view just
                             // rebuilt, so it must be created after QUERY 6.
@@ -385,18 +385,18 @@ namespace Restore.UIControls
                             try
                             {
                                 Manager.WriteLog("QUERY 7 - CREATE VIEW " + view + " AS " + filter);
-                                using (SqlConnection connection6 = new SqlConnection(_ConnString))
+                                using (SqlConnection connection = new SqlConnection(_ConnString))
                                 {
-                                    SqlCommand command7 = new SqlCommand("CREATE VIEW " + view + " AS " + filter, connection6);
-                                    connection6.Open();
-                                    command7.ExecuteNonQuery();
-                                    connection6.Close();
-                                    command7 = null;
+                                    SqlCommand command = new SqlCommand("CREATE VIEW " + view + " AS " + filter, connection);
+                                    connection.Open();
+                                    command.ExecuteNonQuery();
+                                    connection.Close();
+                                    command = null;
                                 }
                             }
-                            catch (Exception exception8)
+                            catch (Exception ex)
                             {
-                                Manager.WriteLog("Error in QUERY 7 - " + exception8.Message.ToString());
+                                Manager.WriteLog("Error in QUERY 7 - " + ex.Message.ToString());
                             }
                         }
                     }
@@ -544,19 +544,19 @@ namespace Restore.UIControls
                     try
                     {
                         Manager.WriteLog("QUERY 8 - " + filter);
-                        SqlConnection connection7 = new SqlConnection(_ConnString);
-                        SqlCommand command8 = new SqlCommand(filter, connection7);
-                        connection7.Open();
-                        reader = command8.ExecuteReader();
+                        SqlConnection connection = new SqlConnection(_ConnString);
+                        SqlCommand command = new SqlCommand(filter, connection);
+                        connection.Open();
+                        reader = command.ExecuteReader();
                     }
-                    catch (Exception exception9)
+                    catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in QUERY 8 - " + exception9.Message.ToString());
+                        Manager.WriteLog("Error in QUERY 8 - " + ex.Message.ToString());
                     }
                 }
-                catch (Exception exception10)
+                catch (Exception ex)
                 {
-                    Manager.WriteLog("Error in RestoreQuery_SQL() - " + exception10.Message);
+                    Manager.WriteLog("Error in RestoreQuery_SQL() - " + ex.Message);
                 }
             }
             // This returns null if the final query fails. Errors from every step are only written
