@@ -386,15 +386,15 @@ namespace Restore.UIControls
             Manager.WriteLog("CALLING RestoreQuery_SQL()...");
             int intPos;
             string sSQL = null,
-                sSQL2 = null,
-                sSQLA = null,
-                sSQLB = null,
-                sSQLC = null,
-                sSQLD = null,
-                sSQLE = null,
-                sSQLDR = null,
-                s = null,
-                s2 = null;
+                sExtension = null,
+                sSetClause = null,
+                sExtensionClause = null,
+                sNameClause = null,
+                sPattern = null,
+                sStatusClause = null,
+                sDateClause = null,
+                sView = null,
+                sItem = null;
 
             string sSQLWhere = " WHERE";
             SqlDataReader drFiles = null;
@@ -438,12 +438,12 @@ namespace Restore.UIControls
                 {
                 }
 
-                s = "FullCatalogBySet";
+                sView = "FullCatalogBySet";
 
                 try
                 {
                     // Same reason as above: the view must be gone before the CREATE VIEW below.
-                    this.DeleteQuery(s);
+                    this.DeleteQuery(sView);
 
                     try
                     {
@@ -606,8 +606,8 @@ namespace Restore.UIControls
 
                             try
                             {
-                                s = "FullCatalogLatest";
-                                this.DeleteQuery(s);
+                                sView = "FullCatalogLatest";
+                                this.DeleteQuery(sView);
 
                                 sSQL = "SELECT DISTINCT(LEFT([Filename], LEN([Filename]) - CHARINDEX('',REVERSE([Filename])))) AS FolderName " +
                                                " FROM FullCatalog INNER JOIN qryGetLatest " +
@@ -672,13 +672,13 @@ namespace Restore.UIControls
                                     }
                                 }
 
-                                Manager.WriteLog("QUERY 5 - CREATE VIEW " + s + " AS " + sSQL);
+                                Manager.WriteLog("QUERY 5 - CREATE VIEW " + sView + " AS " + sSQL);
 
                                 try
                                 {
                                     using (SqlConnection sqlConn = new SqlConnection(this._ConnString))
                                     {
-                                        SqlCommand cmd = new SqlCommand("CREATE VIEW " + s + " AS " + sSQL, sqlConn);
+                                        SqlCommand cmd = new SqlCommand("CREATE VIEW " + sView + " AS " + sSQL, sqlConn);
                                         sqlConn.Open();
                                         cmd.ExecuteNonQuery();
                                         sqlConn.Close();
@@ -698,8 +698,8 @@ namespace Restore.UIControls
                         }
                         else
                         {
-                            s = "FullCatalogBySet";
-                            this.DeleteQuery(s);
+                            sView = "FullCatalogBySet";
+                            this.DeleteQuery(sView);
                             sSQL = "SELECT DISTINCT(LEFT([Filename], LEN([Filename]) - CHARINDEX('',REVERSE([Filename])))) AS FolderName FROM SetNames INNER JOIN FullCatalog ON SetNames.ID = FullCatalog.SetNameID;";
 
                             
@@ -710,9 +710,9 @@ namespace Restore.UIControls
                             {
                                 intPos = sSQL.Length;
                             }
-                            if (sSQL2 != null)
+                            if (sExtension != null)
                             {
-                                sSQL = sSQL.Substring(0, intPos) + " WHERE FullCatalog.Extension " + sSQL2;
+                                sSQL = sSQL.Substring(0, intPos) + " WHERE FullCatalog.Extension " + sExtension;
                             }
                             else
                             {
@@ -781,13 +781,13 @@ namespace Restore.UIControls
                             }
                             try
                             {
-                                Manager.WriteLog("QUERY 6 - CREATE VIEW " + s + " AS " + sSQL);
+                                Manager.WriteLog("QUERY 6 - CREATE VIEW " + sView + " AS " + sSQL);
 
                                 try
                                 {
                                     using (SqlConnection sqlConn = new SqlConnection(this._ConnString))
                                     {
-                                        SqlCommand cmd = new SqlCommand("CREATE VIEW " + s + " AS " + sSQL, sqlConn);
+                                        SqlCommand cmd = new SqlCommand("CREATE VIEW " + sView + " AS " + sSQL, sqlConn);
                                         sqlConn.Open();
                                         cmd.ExecuteNonQuery();
                                         sqlConn.Close();
@@ -807,21 +807,21 @@ namespace Restore.UIControls
 
                             // This view builds on FullCatalogBySet, so FullCatalogBySet must be
                             // created first, as it is above.
-                            s = "FullCatalogLatestBySet";
-                            this.DeleteQuery(s);
+                            sView = "FullCatalogLatestBySet";
+                            this.DeleteQuery(sView);
 
                             sSQL = "SELECT DISTINCT(LEFT([Filename], LEN([Filename]) - CHARINDEX('',REVERSE([Filename])))) AS FolderName From FullCatalogBySet " +
                                           "WHERE FullCatalogBySet.Status = 2 ";
 
                             try
                             {
-                                Manager.WriteLog("QUERY 7 - CREATE VIEW " + s + " AS " + sSQL);
+                                Manager.WriteLog("QUERY 7 - CREATE VIEW " + sView + " AS " + sSQL);
 
                                 try
                                 {
                                     using (SqlConnection sqlConn = new SqlConnection(this._ConnString))
                                     {
-                                        SqlCommand cmd = new SqlCommand("CREATE VIEW " + s + " AS " + sSQL, sqlConn);
+                                        SqlCommand cmd = new SqlCommand("CREATE VIEW " + sView + " AS " + sSQL, sqlConn);
                                         sqlConn.Open();
                                         cmd.ExecuteNonQuery();
                                         sqlConn.Close();
@@ -843,33 +843,33 @@ namespace Restore.UIControls
                     else
                     {
                         // Without latest-only, the final query reads FullCatalog directly. The
-                        // date and location conditions are collected in sSQLDR, and each one
+                        // date and location conditions are collected in sDateClause, and each one
                         // starts with AND so it can follow the main WHERE.
-                        s = "FullCatalog";
+                        sView = "FullCatalog";
 
                         if (!bAllDate)
                         {
                             if (sDateSearch == "Before Date")
                             {
-                                sSQLDR = " AND FullCatalog.DateStamp <= '" + dtFrom.ToString(format) + "' ";
+                                sDateClause = " AND FullCatalog.DateStamp <= '" + dtFrom.ToString(format) + "' ";
                             }
                             else
                             {
                                 if (dtFrom.ToString() != null)
                                 {
-                                    sSQLDR = " AND FullCatalog.DateStamp >= '" + dtFrom.ToString(format) + "' ";
+                                    sDateClause = " AND FullCatalog.DateStamp >= '" + dtFrom.ToString(format) + "' ";
                                 }
                                 if (sDateSearch == "Between Dates")
                                 {
                                     if (dtTo.ToString() != null)
                                     {
-                                        sSQLDR = sSQLDR + " AND FullCatalog.DateStamp <= '" + dtTo.ToString(format) + "' ";
+                                        sDateClause = sDateClause + " AND FullCatalog.DateStamp <= '" + dtTo.ToString(format) + "' ";
                                     }
                                 }
                                 else if (sDateSearch == "On Date")
                                 {
                                     dtTo = dtFrom.AddDays(1);
-                                    sSQLDR = sSQLDR + " AND FullCatalog.DateStamp <= '" + dtTo.ToString(format) + "' ";
+                                    sDateClause = sDateClause + " AND FullCatalog.DateStamp <= '" + dtTo.ToString(format) + "' ";
                                 }
                             }
                         }
@@ -877,15 +877,15 @@ namespace Restore.UIControls
                         {
                             if (sBackupLocation == "Local")
                             {
-                                sSQLDR = sSQLDR + " And Substring(FullCatalog.BackupLocation,2,1)='1' ";
+                                sDateClause = sDateClause + " And Substring(FullCatalog.BackupLocation,2,1)='1' ";
                             }
                             else if (sBackupLocation == "Cloud")
                             {
-                                sSQLDR = sSQLDR + " And Substring(FullCatalog.BackupLocation,3,1)='1' ";
+                                sDateClause = sDateClause + " And Substring(FullCatalog.BackupLocation,3,1)='1' ";
                             }
                             else if (sBackupLocation == "Server")
                             {
-                                sSQLDR = sSQLDR + " And Substring(FullCatalog.BackupLocation,1,1)='1' ";
+                                sDateClause = sDateClause + " And Substring(FullCatalog.BackupLocation,1,1)='1' ";
                             }
                             sSQLWhere = " AND";
                         }
@@ -895,16 +895,16 @@ namespace Restore.UIControls
                     // means all sets.
                     if (lngSetID != 0)
                     {
-                        sSQLA = "(" + s + ".SetNameID = " + lngSetID + ")";
+                        sSetClause = "(" + sView + ".SetNameID = " + lngSetID + ")";
                     }
                     else
                     {
-                        sSQLA = null;
+                        sSetClause = null;
                     }
 
-                    if (sSQL2 != null)
+                    if (sExtension != null)
                     {
-                        sSQLB = "(" + s + ".Extension " + sSQL2 + ")";
+                        sExtensionClause = "(" + sView + ".Extension " + sExtension + ")";
                     }
 
                     // Each ';'-separated mask term becomes a contains-match on OrigName, and the
@@ -915,86 +915,86 @@ namespace Restore.UIControls
 
                     foreach (string ssVal in strList)
                     {
-                        s2 = ssVal;
-                        s2 = s2.Replace("'", "''");
-                        if (s2 == "")
+                        sItem = ssVal;
+                        sItem = sItem.Replace("'", "''");
+                        if (sItem == "")
                         {
                             // SKIP
                         }
-                        else if ((s2 == "*.*") ||
-                                (s2 == "*"))
+                        else if ((sItem == "*.*") ||
+                                (sItem == "*"))
                         {
                             // SKIP
                         }
-                        else if (s2.IndexOf('*') >= 0)
+                        else if (sItem.IndexOf('*') >= 0)
                         {
                             // Stars are removed rather than translated, so "a*b" becomes the
                             // contains-match '%ab%'.
-                            sSQLD = s2.Replace("*", "");
-                            if (sSQLC != null)
+                            sPattern = sItem.Replace("*", "");
+                            if (sNameClause != null)
                             {
-                                sSQLC = sSQLC + " OR ";
+                                sNameClause = sNameClause + " OR ";
                             }
-                            sSQLC = sSQLC + "(" + s + ".OrigName Like '%" + sSQLD + "%')";
+                            sNameClause = sNameClause + "(" + sView + ".OrigName Like '%" + sPattern + "%')";
                         }
                         else
                         {
-                            if (sSQLC != null)
+                            if (sNameClause != null)
                             {
-                                sSQLC = sSQLC + " OR ";
+                                sNameClause = sNameClause + " OR ";
                             }
-                            sSQLC = sSQLC + "(" + s + ".OrigName Like '%" + s2 + "%')";
+                            sNameClause = sNameClause + "(" + sView + ".OrigName Like '%" + sItem + "%')";
                         }
                     }
 
-                    if (sSQLC != null)
+                    if (sNameClause != null)
                     {
-                        sSQLC = "(" + sSQLC + ")";
+                        sNameClause = "(" + sNameClause + ")";
                     }
 
                     // Only rows with Status 2 are ever returned, whatever other filters are set.
-                    sSQLE = "(" + s + ".Status = 2) ";
+                    sStatusClause = "(" + sView + ".Status = 2) ";
 
                     if (lngSetID == 0)
                     {
-                        sSQL = "SELECT " + s + ".* from " + s;
+                        sSQL = "SELECT " + sView + ".* from " + sView;
                         // When the whole mask is a wildcard or empty, only the status filter goes
-                        // into the WHERE clause. sSQLDR then adds the date and location
+                        // into the WHERE clause. sDateClause then adds the date and location
                         // conditions.
                         if ((sMask == "") || (sMask == "*.*") || (sMask == "*"))
                         {
-                            sSQL = sSQL + " WHERE " + sSQLE;
+                            sSQL = sSQL + " WHERE " + sStatusClause;
                         }
                         else
                         {
-                            sSQL = sSQL + " WHERE (" + sSQLC + " AND " + sSQLE + ")";
+                            sSQL = sSQL + " WHERE (" + sNameClause + " AND " + sStatusClause + ")";
                         }
-                        if (sSQLDR != null)
+                        if (sDateClause != null)
                         {
-                            sSQL = sSQL + sSQLDR;
+                            sSQL = sSQL + sDateClause;
                         }
                     }
                     else
                     {
-                        // On this branch lngSetID is nonzero, so sSQLA is always set and every
+                        // On this branch lngSetID is nonzero, so sSetClause is always set and every
                         // later piece can safely start with AND.
-                        sSQL = "SELECT " + s + ".* from " + s + " WHERE (";
-                        if (sSQLA != null)
+                        sSQL = "SELECT " + sView + ".* from " + sView + " WHERE (";
+                        if (sSetClause != null)
                         {
-                            sSQL = sSQL + sSQLA;
+                            sSQL = sSQL + sSetClause;
                         }
-                        if (sSQLB != null)
+                        if (sExtensionClause != null)
                         {
-                            sSQL = sSQL + " AND " + sSQLB;
+                            sSQL = sSQL + " AND " + sExtensionClause;
                         }
-                        if (sSQLC != null)
+                        if (sNameClause != null)
                         {
-                            sSQL = sSQL + " AND " + sSQLC;
+                            sSQL = sSQL + " AND " + sNameClause;
                         }
-                        sSQL = sSQL + " AND " + sSQLE;
-                        if (sSQLDR != null)
+                        sSQL = sSQL + " AND " + sStatusClause;
+                        if (sDateClause != null)
                         {
-                            sSQL = sSQL + sSQLDR;
+                            sSQL = sSQL + sDateClause;
                         }
                         sSQL = sSQL + ") ";
 
