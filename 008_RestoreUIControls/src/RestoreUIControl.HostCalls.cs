@@ -49,7 +49,7 @@ namespace Restore.UIControls
         public void Restore_Start()
         {
             Manager.WriteLog("Restore_Start()",0);
-            bool b = true;
+            bool bStart = true;
             System.EventArgs e = new System.EventArgs();
             try
             {
@@ -59,8 +59,8 @@ namespace Restore.UIControls
                     // The retry count is copied onto the list just before the restore begins, so
                     // changes made after this point apply only to the next restore.
                     cRestoreList.DownloadRetryCount = intDownloadRetryCount;
-                    b = true;
-                    if (b == true)
+                    bStart = true;
+                    if (bStart == true)
                     {
                         // Clears the Exchange error flag at the start of every run, so errors from
                         // an earlier run are not reported again.

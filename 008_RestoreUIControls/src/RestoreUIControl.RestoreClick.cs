@@ -330,19 +330,19 @@ namespace Restore.UIControls
                                     sFormatVolume = "Would you like to format the target volume \"" + sVolumePath + "\"?";
                                 }
                             }
-                            string s;
+                            string sFormatCaption;
                             if (bLoadCustom)
                             {
-                                s = GetIniFileString(langfile, "restore", "FormatConfirmation", "Format Confirmation");
+                                sFormatCaption = GetIniFileString(langfile, "restore", "FormatConfirmation", "Format Confirmation");
                             }
                             else
                             {
-                                s = "Format Confirmation";
+                                sFormatCaption = "Format Confirmation";
                             }
 
                             // Answering No here leaves the earlier Manager location settings in
                             // place, but the restore is not started.
-                            if (DialogResult.No == MessageBox.Show(sFormatVolume, s,
+                            if (DialogResult.No == MessageBox.Show(sFormatVolume, sFormatCaption,
                                MessageBoxButtons.YesNo, MessageBoxIcon.Question))
                             {
                                 return;

@@ -17,9 +17,9 @@ namespace Restore.UIControls {
                 // matches, the current selection stays as it is.
                 for (int i = 0; i < cmbBackupset.Items.Count; i++)
                 {
-                    string s = cmbBackupset.GetItemText(cmbBackupset.Items[i]);
+                    string sItemText = cmbBackupset.GetItemText(cmbBackupset.Items[i]);
 
-                    if (s == sSetName)
+                    if (sItemText == sSetName)
                     {
                         cmbBackupset.SelectedIndex = i;
                         break;
