@@ -35,30 +35,30 @@ namespace CalbeZo
       string rcdplugin;           // Plug-in used for backup
       string dependantfolder;     // The sub folder containing the original backup for this file
       string preferredFPath;      // sub folder of the closest full backup to this file
-      bool basepatch;             // Flag to determine if the current file is a patch
+      bool patchexists;           // Whether the file's patch exists (cRestCopy.bPatchExists)
 
-      string new_f_longpath = null;  //variable for new thingy
-      string sourcefile = null;      //variable for new thingy
-      long catsetid = 0;              // variable for new thingy
-      DateTime catdate = new DateTime();  // variable for new thingy
-      string catext = null;           // Extension of the base file
-      string catattrib = null;        // variable for new thingy
-      int catsm = 0;                  // variable for new thingy
-      string catsn = null;            // variable for new thingy
-      int catem = 0;                  // variable for new thingy
-      string catsuf = null;           // variable for new thingy
-      double catos = 0;               // variable for new thingy
-      double catps = 0;               // variable for new thingy
-      string basepatchpath = null;    // variable for new thingy
-      string basepatchpath2 = null;   // variable for new thingy
-      string fli = null;              // variable for new thingy
-      long flpid = 0;                 // variable for new thingy
-      bool firstbaseexist = false;    // variable for new thingy
-      long iPID2 = 0;                 // variable for new thingy
-      bool hasSameFile = false;       // variable for new thingy
-      long FirstID = 0;               // variable for new thingy
-      string d_filename;              // variable for new thingy
-      long catalogid_long = 0;        // variable for new thingy
+      string base_filename = null;   // Name (or long path) of the full copy this file is based on
+      string sourcefile = null;      // Name the Patch rows are looked up by (cut to 250 characters)
+      long base_setnameid = 0;        // Set Name of the base file
+      DateTime base_datestamp = new DateTime();  // Date of the base file
+      string base_extension = null;           // Extension of the base file
+      string base_attrib = null;      // Attributes of the base file
+      int base_storemethod = 0;       // Compression method of the base file
+      string base_storename = null;   // Stored file name of the base file
+      int base_encryptmethod = 0;     // Encryption method of the base file
+      string base_subfolder = null;   // Sub folder of the base file
+      double base_origsize = 0;       // Original size of the base file
+      double base_prepsize = 0;       // Compressed encrypted size of the base file
+      string basepatchpath = null;    // Path of the base patch file
+      string basepatchpath2 = null;   // Path of the dependent parent's base patch file
+      string patchname = null;        // Patch name handed to the restore object (none here)
+      long base_catalogid = 0;        // Catalog ID of the base file
+      bool firstbaseexist = false;    // Whether the base patch file exists
+      long hasdependent = 0;          // 1 when the file depends on a full copy in another folder
+      bool haslongpath = false;       // The file's name is kept in the long-path table (cRestCopy.bPathID)
+      long parent_patch = 0;          // Patch column of the dependent parent's row
+      string short_filename;          // File name without its folder (cRestCopy.File)
+      long lpathid = 0;               // Long path ID of the file to restore
 
       Restore.UIControls.cRestore restcopy2;
 
@@ -87,9 +87,9 @@ namespace CalbeZo
       {
 			  // steal data from the cRestCopy object
 			  catalogid = cRestCopy.RcdID;
-			  hasSameFile = cRestCopy.bPathID;
+			  haslongpath = cRestCopy.bPathID;
 			  filename = cRestCopy.FileName;
-			  d_filename = cRestCopy.File;
+			  short_filename = cRestCopy.File;
 			  file_extension = cRestCopy.Ext;
 			  setnameid = cRestCopy.SNID;
 			  datestamp = cRestCopy.DateStamp;
@@ -104,8 +104,8 @@ namespace CalbeZo
 			  rcdplugin = cRestCopy.PlugIn;
 			  dependantfolder = cRestCopy.DependentFolder;
 			  preferredFPath = cRestCopy.FullPFolder;
-			  basepatch = cRestCopy.bPatchExists;
-			  catalogid_long = cRestCopy.LPathID;
+			  patchexists = cRestCopy.bPatchExists;
+			  lpathid = cRestCopy.LPathID;
 
 			  Manager.WriteLog("PatchType - " + patch_id.ToString());
 			  Manager.WriteLog("FileName - " + cRestCopy.FileName);
@@ -153,22 +153,22 @@ namespace CalbeZo
 						  while (sqlReader1.Read())
 						  {
 							  Manager.WriteLog("step 1 - " + catalogid.ToString());
-							  long temppid = 0;
+							  long patch_catalogid = 0;
 							  // A NULL CatalogID becomes 0. It then matches only when catalogid is
 							  // also 0.
 							  if ((sqlReader1["CatalogID"] == null) || ((sqlReader1["CatalogID"] == System.DBNull.Value)))
 							  {
-								  temppid = 0;
+								  patch_catalogid = 0;
 							  }
 							  else
 							  {
-								  temppid = Convert.ToInt32(sqlReader1["CatalogID"]);
+								  patch_catalogid = Convert.ToInt32(sqlReader1["CatalogID"]);
 							  }
 
 							  // The base patch path is taken only from the Patch row that belongs
 							  // to this catalog entry. It is built from getPatchRefPath with a
 							  // trailing backslash plus BasePatchName.
-							  if (catalogid == temppid)
+							  if (catalogid == patch_catalogid)
 							  {
 								  Manager.WriteLog("step 2");
                   basepatchpath = GarleVikUI.AppendBS(this.getPatchRefPath()) + sqlReader1.GetString(sqlReader1.GetOrdinal("BasePatchName"));
@@ -224,7 +224,7 @@ namespace CalbeZo
 
 						  // A positive LPathID means the entry uses a long path, so the short name
 						  // in cRestCopy.File is matched instead of FileName.
-						  if (catalogid_long > 0)
+						  if (lpathid > 0)
 						  {
 							  sqlCommand.CommandText = "SELECT * FROM FullCatalog " +
 								" WHERE [Filename] = '" + cRestCopy.File.Replace("'","''") + "'" +
@@ -242,7 +242,7 @@ namespace CalbeZo
 					  else
 					  {
 
-						  if (catalogid_long > 0)
+						  if (lpathid > 0)
 						  {
 							  sqlCommand.CommandText = "SELECT * FROM FullCatalog " +
 								" WHERE [Filename] = '" + cRestCopy.File.Replace("'","''") + "'" +
@@ -274,17 +274,17 @@ namespace CalbeZo
 						  {
 
 							  Manager.WriteLog("sqlReader1.HasRows(1) - " + sqlReader1.HasRows.ToString());
-							  // The retry keys on LPathID instead of Filename when catalogid_long
+							  // The retry keys on LPathID instead of Filename when lpathid
 							  // is positive.
 							  if (preferredFPath != "")
 							  {
 								  string testPath;
 								  testPath = FirstSlash(preferredFPath);
 
-								  if (catalogid_long > 0)
+								  if (lpathid > 0)
 								  {
 									  sqlCommand.CommandText = "SELECT * FROM FullCatalog" +
-										  " WHERE LPathID = " + catalogid_long + " AND SetNameID = " + setnameid + " AND SubFolder = '" + testPath.Replace("'", "''") + "' AND Patch = 1 ORDER BY DateStamp DESC"; //We need to narrow down the search for cases where we have different paths
+										  " WHERE LPathID = " + lpathid + " AND SetNameID = " + setnameid + " AND SubFolder = '" + testPath.Replace("'", "''") + "' AND Patch = 1 ORDER BY DateStamp DESC"; //We need to narrow down the search for cases where we have different paths
 								  }
 								  else
 								  {
@@ -296,10 +296,10 @@ namespace CalbeZo
 							  else
 							  {
 
-								  if (catalogid_long > 0)
+								  if (lpathid > 0)
 								  {
 									  sqlCommand.CommandText = "SELECT * FROM FullCatalog" +
-											" WHERE LPathID = " + catalogid_long + " AND SetNameID = " + setnameid + " AND ID < " + catalogid + " AND Patch = 1 ORDER BY DateStamp DESC";
+											" WHERE LPathID = " + lpathid + " AND SetNameID = " + setnameid + " AND ID < " + catalogid + " AND Patch = 1 ORDER BY DateStamp DESC";
 								  }
 								  else
 								  {
@@ -311,7 +311,6 @@ namespace CalbeZo
 							  // The first reader must be closed before the same command runs again
 							  // on the shared connection.
 							  sqlReader1.Close();
-							  sqlCommand.CommandText = sqlCommand.CommandText;
 							  Manager.WriteLog("QUERY 3 - " + sqlCommand.CommandText);
 
 							  if (sqlCommand.Connection.State != ConnectionState.Open)
@@ -347,47 +346,47 @@ namespace CalbeZo
 						  //everything is holding strings
 						  if (sqlReader1.Read())
 						  {
-							  long tempathid = 0;
+							  long base_lpathid = 0;
 
 							  try
 							  {
 								  if ((sqlReader1["ID"] == null) || ((sqlReader1["ID"] == System.DBNull.Value))) //Empty
 								  {
-									  flpid = 0;
+									  base_catalogid = 0;
 								  }
 								  else //Has Value
 								  {
-									  flpid = Convert.ToInt32(sqlReader1["ID"]);
+									  base_catalogid = Convert.ToInt32(sqlReader1["ID"]);
 								  }
 
 								  Manager.WriteLog("step 1.1");
 
 								  // A NULL Filename means the name lives in LongPaths. LPathID is
-								  // read again below in every case, so tempathid always follows
+								  // read again below in every case, so base_lpathid always follows
 								  // the row's LPathID.
 								  if ((sqlReader1.GetValue(sqlReader1.GetOrdinal("Filename")) == System.DBNull.Value)) //Empty
 								  {
 									  if ((sqlReader1["LPathID"] == null) || ((sqlReader1["LPathID"] == System.DBNull.Value))) //Empty
 									  {
-										  tempathid = 0;
+										  base_lpathid = 0;
 									  }
 									  else //Has Value
 									  {
-										  tempathid = Convert.ToInt32(sqlReader1["LPathID"]);
+										  base_lpathid = Convert.ToInt32(sqlReader1["LPathID"]);
 									  }
 								  }
 								  else
 								  {
-									  new_f_longpath = sqlReader1.GetString(sqlReader1.GetOrdinal("Filename"));
+									  base_filename = sqlReader1.GetString(sqlReader1.GetOrdinal("Filename"));
 								  }
 
 								  if ((sqlReader1["LPathID"] == null) || ((sqlReader1["LPathID"] == System.DBNull.Value))) //Empty
 								  {
-									  tempathid = 0;
+									  base_lpathid = 0;
 								  }
 								  else //Has Value
 								  {
-									  tempathid = Convert.ToInt32(sqlReader1["LPathID"]);
+									  base_lpathid = Convert.ToInt32(sqlReader1["LPathID"]);
 								  }
 							  }
 							  catch (Exception excp)
@@ -399,69 +398,69 @@ namespace CalbeZo
 							  // Extension and Attributes are read without a NULL check. A NULL
 							  // there throws, and the outer catch then turns the whole call into a
 							  // HasFullInformation = 2 result.
-							  catext = sqlReader1.GetString(sqlReader1.GetOrdinal("Extension"));
-							  catsetid = sqlReader1.GetInt32(sqlReader1.GetOrdinal("SetNameID"));
-							  catdate = sqlReader1.GetDateTime(sqlReader1.GetOrdinal("DateStamp"));
+							  base_extension = sqlReader1.GetString(sqlReader1.GetOrdinal("Extension"));
+							  base_setnameid = sqlReader1.GetInt32(sqlReader1.GetOrdinal("SetNameID"));
+							  base_datestamp = sqlReader1.GetDateTime(sqlReader1.GetOrdinal("DateStamp"));
 							  // Attributes are stored encrypted in the catalog and are decrypted
 							  // before being handed to AddBaseInfo.
-							  catattrib = GarleVikUI.DecryptString(sqlReader1.GetString(sqlReader1.GetOrdinal("Attributes")));
+							  base_attrib = GarleVikUI.DecryptString(sqlReader1.GetString(sqlReader1.GetOrdinal("Attributes")));
 
 							  if ((sqlReader1["StoreMethod"] == null) || ((sqlReader1["StoreMethod"] == System.DBNull.Value)))
 							  {
-								  catsm = 0;
+								  base_storemethod = 0;
 							  }
 							  else
 							  {
-								  catsm = Convert.ToInt32(sqlReader1["StoreMethod"]);
+								  base_storemethod = Convert.ToInt32(sqlReader1["StoreMethod"]);
 							  }
 
 							  if ((sqlReader1["EncryptMethod"] == null) || ((sqlReader1["EncryptMethod"] == System.DBNull.Value)))
 							  {
-								  catem = 0;
+								  base_encryptmethod = 0;
 							  }
 							  else
 							  {
-								  catem = Convert.ToInt32(sqlReader1["EncryptMethod"]);
+								  base_encryptmethod = Convert.ToInt32(sqlReader1["EncryptMethod"]);
 							  }
 
 							  if ((sqlReader1["SubFolder"] == null) || ((sqlReader1["SubFolder"] == System.DBNull.Value))) //Empty
 							  {
-								  catsuf = "";
+								  base_subfolder = "";
 							  }
 							  else //Has Value
 							  {
-								  catsuf = Convert.ToString(sqlReader1["SubFolder"]);
+								  base_subfolder = Convert.ToString(sqlReader1["SubFolder"]);
 							  }
 
 							  // StoreMethod 0 means the file was stored as is. Its store name is
 							  // built from Filename, a dot and the extension of the file being
 							  // restored, for example "report" + "." + "docx" giving
 							  // "report.docx".
-							  if (catsm == 0)
+							  if (base_storemethod == 0)
 							  {
-								  catsn = sqlReader1.GetString(sqlReader1.GetOrdinal("Filename")) + "." + file_extension;
+								  base_storename = sqlReader1.GetString(sqlReader1.GetOrdinal("Filename")) + "." + file_extension;
 							  }
 							  else
 							  {
-								  catsn = sqlReader1.GetString(sqlReader1.GetOrdinal("StoreName"));
+								  base_storename = sqlReader1.GetString(sqlReader1.GetOrdinal("StoreName"));
 							  }
 
 							  if ((sqlReader1["OrigSize"] == null) || ((sqlReader1["OrigSize"] == System.DBNull.Value))) //Empty
 							  {
-								  catos = 0;
+								  base_origsize = 0;
 							  }
 							  else //Has Value
 							  {
-								  catos = Convert.ToDouble(sqlReader1["OrigSize"]);
+								  base_origsize = Convert.ToDouble(sqlReader1["OrigSize"]);
 							  }
 
 							  if ((sqlReader1["PrepSize"] == null) || ((sqlReader1["PrepSize"] == System.DBNull.Value))) //Empty
 							  {
-								  catps = 0;
+								  base_prepsize = 0;
 							  }
 							  else //Has Value
 							  {
-								  catps = Convert.ToDouble(sqlReader1["PrepSize"]);
+								  base_prepsize = Convert.ToDouble(sqlReader1["PrepSize"]);
 							  }
 
 							  sqlReader1.Close();
@@ -474,9 +473,9 @@ namespace CalbeZo
 							  // A positive LPathID replaces any Filename already read with the
 							  // LongPath text. That text is what the patch lookup below matches
 							  // on.
-							  if (tempathid > 0)
+							  if (base_lpathid > 0)
 							  {
-								  sqlCommand.CommandText = "SELECT * FROM LongPaths WHERE PathID = " + tempathid;
+								  sqlCommand.CommandText = "SELECT * FROM LongPaths WHERE PathID = " + base_lpathid;
 								  Manager.WriteLog("QUERY 4 - " + sqlCommand.CommandText);
 
 								  if (sqlCommand.Connection.State != ConnectionState.Open)
@@ -490,7 +489,7 @@ namespace CalbeZo
 								  {
 									  if (sqlReader3.Read())
 									  {
-										  new_f_longpath = sqlReader3.GetString(sqlReader3.GetOrdinal("LongPath"));
+										  base_filename = sqlReader3.GetString(sqlReader3.GetOrdinal("LongPath"));
 									  }
 									  sqlReader3.Close();
 								  }
@@ -503,17 +502,17 @@ namespace CalbeZo
 
 							  // The same 255-character rule as for the restore file applies, now
 							  // to the base copy's name.
-							  if (new_f_longpath.Length > 255)
+							  if (base_filename.Length > 255)
 							  {
 								  sqlCommand.CommandText = "SELECT Top 1 P.* FROM Patch P " +
 													   " LEFT OUTER JOIN [Catalog] C ON C.SetNameID = P.SetNameID AND P.FileName = C.FileName " +
 													   " LEFT OUTER JOIN LongPaths256 L ON L.SetNameID = C.SetNameID AND L.LPathID = C.LPathID " +
-													   " WHERE (L.SourceFolder + '\\' + L.SourceFile) = '" + new_f_longpath.Replace("'", "''") + "'" +
+													   " WHERE (L.SourceFolder + '\\' + L.SourceFile) = '" + base_filename.Replace("'", "''") + "'" +
 													   " AND L.SetNameID = " + setnameid + " AND P.PatchStatus = 0";
 							  }
 							  else
 							  {
-								  sqlCommand.CommandText = "SELECT * FROM Patch WHERE FileName = '" + new_f_longpath.Replace("'", "''") +
+								  sqlCommand.CommandText = "SELECT * FROM Patch WHERE FileName = '" + base_filename.Replace("'", "''") +
 													   "' AND SetNameID = " + setnameid + " AND PatchStatus = 0";
 							  }
 							  Manager.WriteLog("QUERY 5 - " + sqlCommand.CommandText);
@@ -533,7 +532,7 @@ namespace CalbeZo
 									  {
 										  // Only the Patch row whose CatalogID equals the full
 										  // copy's ID sets the base patch path and existence flag.
-										  if (flpid == Convert.ToInt32(sqlReader2["CatalogID"]))
+										  if (base_catalogid == Convert.ToInt32(sqlReader2["CatalogID"]))
 										  {
 											  basepatchpath = GarleVikUI.AppendBS(this.getPatchRefPath()) + sqlReader2.GetString(sqlReader2.GetOrdinal("BasePatchName"));
 											  if (System.IO.File.Exists(basepatchpath))
@@ -639,14 +638,14 @@ namespace CalbeZo
 			  }
 			  else if ((dependantfolder != "") && (dependantfolder != null) && (dependantfolder != "Full") && (!(dependantfolder == "Full")))
 			  {
-				  // iPID2 = 1 later causes base info to be added and marks the result as having a
+				  // hasdependent = 1 later causes base info to be added and marks the result as having a
 				  // dependent file.
-				  iPID2 = 1;
-				  if (hasSameFile == true)
+				  hasdependent = 1;
+				  if (haslongpath == true)
 				  {
 					  // With bPathID set, the row is matched by LongPathID instead of Filename.
 					  sqlCommand.CommandText = "SELECT * FROM FullCatalog" +
-									  " WHERE LongPathID = " + catalogid_long +
+									  " WHERE LongPathID = " + lpathid +
 									  " AND SetNameID = " + setnameid + " AND SubFolder LIKE '" + dependantfolder.Replace("'", "''") + "' ORDER BY DateStamp DESC";
 				  }
 				  else
@@ -676,10 +675,10 @@ namespace CalbeZo
 						  string testPath;
 						  testPath = FirstSlash(dependantfolder);
 
-						  if (hasSameFile == true)
+						  if (haslongpath == true)
 						  {
 							  sqlCommand.CommandText = "SELECT * FROM FullCatalog" +
-								  " WHERE LongPathID = " + catalogid_long + " AND SetNameID = " + setnameid + " AND SubFolder = '" + testPath.Replace("'", "''") + "' ORDER BY DateStamp DESC";
+								  " WHERE LongPathID = " + lpathid + " AND SetNameID = " + setnameid + " AND SubFolder = '" + testPath.Replace("'", "''") + "' ORDER BY DateStamp DESC";
 						  }
 						  else
 						  {
@@ -699,7 +698,6 @@ namespace CalbeZo
 					  sqlReader1.Close();
 				  }
 
-				  sqlCommand.CommandText = sqlCommand.CommandText;
 
 				  Manager.WriteLog("QUERY 8 - " + sqlCommand.CommandText);
 
@@ -714,17 +712,17 @@ namespace CalbeZo
 				  {
 					  if (sqlReader1.Read())
 					  {
-						  long tempathid = 0;
+						  long base_lpathid = 0;
 
 						  try
 						  {
 							  if ((sqlReader1["ID"] == null) || ((sqlReader1["ID"] == System.DBNull.Value))) //Empty
 							  {
-								  flpid = 0;
+								  base_catalogid = 0;
 							  }
 							  else //Has Value
 							  {
-								  flpid = Convert.ToInt32(sqlReader1["ID"]);
+								  base_catalogid = Convert.ToInt32(sqlReader1["ID"]);
 							  }
 
 							  Manager.WriteLog("step 1.1");
@@ -733,110 +731,110 @@ namespace CalbeZo
 							  {
 								  if ((sqlReader1["LPathID"] == null) || ((sqlReader1["LPathID"] == System.DBNull.Value))) //Empty
 								  {
-									  tempathid = 0;
+									  base_lpathid = 0;
 								  }
 								  else //Has Value
 								  {
-									  tempathid = Convert.ToInt32(sqlReader1["LPathID"]);
+									  base_lpathid = Convert.ToInt32(sqlReader1["LPathID"]);
 								  }
 							  }
 							  else
 							  {
-								  new_f_longpath = sqlReader1.GetString(sqlReader1.GetOrdinal("Filename"));
+								  base_filename = sqlReader1.GetString(sqlReader1.GetOrdinal("Filename"));
 							  }
 
 							  if ((sqlReader1["LPathID"] == null) || ((sqlReader1["LPathID"] == System.DBNull.Value))) //Empty
 							  {
-								  tempathid = 0;
+								  base_lpathid = 0;
 							  }
 							  else //Has Value
 							  {
-								  tempathid = Convert.ToInt32(sqlReader1["LPathID"]);
+								  base_lpathid = Convert.ToInt32(sqlReader1["LPathID"]);
 							  }
 						  }
 						  catch (Exception excp)
 						  {
 							  Manager.WriteLog("Excp - " + excp.Message.ToString());
 						  }
-						  catext = sqlReader1.GetString(sqlReader1.GetOrdinal("Extension"));
-						  catsetid = sqlReader1.GetInt32(sqlReader1.GetOrdinal("SetNameID"));
-						  catdate = sqlReader1.GetDateTime(sqlReader1.GetOrdinal("DateStamp"));
-						  catattrib = GarleVikUI.DecryptString(sqlReader1.GetString(sqlReader1.GetOrdinal("Attributes")));
+						  base_extension = sqlReader1.GetString(sqlReader1.GetOrdinal("Extension"));
+						  base_setnameid = sqlReader1.GetInt32(sqlReader1.GetOrdinal("SetNameID"));
+						  base_datestamp = sqlReader1.GetDateTime(sqlReader1.GetOrdinal("DateStamp"));
+						  base_attrib = GarleVikUI.DecryptString(sqlReader1.GetString(sqlReader1.GetOrdinal("Attributes")));
 
 						  if ((sqlReader1["StoreMethod"] == null) || ((sqlReader1["StoreMethod"] == System.DBNull.Value)))
 						  {
-							  catsm = 0;
+							  base_storemethod = 0;
 						  }
 						  else
 						  {
-							  catsm = Convert.ToInt32(sqlReader1["StoreMethod"]);
+							  base_storemethod = Convert.ToInt32(sqlReader1["StoreMethod"]);
 						  }
 
 						  if ((sqlReader1["EncryptMethod"] == null) || ((sqlReader1["EncryptMethod"] == System.DBNull.Value)))
 						  {
-							  catem = 0;
+							  base_encryptmethod = 0;
 						  }
 						  else
 						  {
-							  catem = Convert.ToInt32(sqlReader1["EncryptMethod"]);
+							  base_encryptmethod = Convert.ToInt32(sqlReader1["EncryptMethod"]);
 						  }
 
 						  if ((sqlReader1["SubFolder"] == null) || ((sqlReader1["SubFolder"] == System.DBNull.Value))) //Empty
 						  {
-							  catsuf = "";
+							  base_subfolder = "";
 						  }
 						  else //Has Value
 						  {
-							  catsuf = Convert.ToString(sqlReader1["SubFolder"]);
+							  base_subfolder = Convert.ToString(sqlReader1["SubFolder"]);
 						  }
 
-						  if (catsm == 0)
+						  if (base_storemethod == 0)
 						  {
-							  catsn = sqlReader1.GetString(sqlReader1.GetOrdinal("Filename")) + "." + file_extension;
+							  base_storename = sqlReader1.GetString(sqlReader1.GetOrdinal("Filename")) + "." + file_extension;
 						  }
 						  else
 						  {
-							  catsn = sqlReader1.GetString(sqlReader1.GetOrdinal("StoreName"));
+							  base_storename = sqlReader1.GetString(sqlReader1.GetOrdinal("StoreName"));
 						  }
 
 						  if ((sqlReader1["OrigSize"] == null) || ((sqlReader1["OrigSize"] == System.DBNull.Value))) //Empty
 						  {
-							  catos = 0;
+							  base_origsize = 0;
 						  }
 						  else //Has Value
 						  {
-							  catos = Convert.ToDouble(sqlReader1["OrigSize"]);
+							  base_origsize = Convert.ToDouble(sqlReader1["OrigSize"]);
 						  }
 
 						  if ((sqlReader1["PrepSize"] == null) || ((sqlReader1["PrepSize"] == System.DBNull.Value))) //Empty
 						  {
-							  catps = 0;
+							  base_prepsize = 0;
 						  }
 						  else //Has Value
 						  {
-							  catps = Convert.ToDouble(sqlReader1["PrepSize"]);
+							  base_prepsize = Convert.ToDouble(sqlReader1["PrepSize"]);
 						  }
 
 						  // A Patch column value of 1 on the dependent full copy means a base
 						  // patch record should also be looked up for it.
 						  if ((sqlReader1.GetValue(sqlReader1.GetOrdinal("Patch")) == System.DBNull.Value))
 						  {
-							  FirstID = 0;
+							  parent_patch = 0;
 						  }
 						  else
 						  {
-							  FirstID = sqlReader1.GetInt32(sqlReader1.GetOrdinal("Patch"));
+							  parent_patch = sqlReader1.GetInt32(sqlReader1.GetOrdinal("Patch"));
 						  }
 
 						  // Names longer than 255 characters are cut to their first 250. For
 						  // example, a 300-character path keeps characters 0 to 249.
-						  if (new_f_longpath.Length > 255)
+						  if (base_filename.Length > 255)
 						  {
-							  sourcefile = new_f_longpath.Substring(0, 250);
+							  sourcefile = base_filename.Substring(0, 250);
 						  }
 						  else
 						  {
-							  sourcefile = new_f_longpath;
+							  sourcefile = base_filename;
 						  }
 
 						  sqlReader1.Close();
@@ -848,7 +846,7 @@ namespace CalbeZo
 					  sqlReader1.Close();
 				  }
 
-				  if (FirstID == 1)
+				  if (parent_patch == 1)
 				  {
 					  // For the Patch lookup, the restore file's own name replaces the name taken
 					  // from the full copy, with the same 250-character cut.
@@ -878,7 +876,7 @@ namespace CalbeZo
 						  {
 							  while (sqlReader1.Read())
 							  {
-								  if (flpid == Convert.ToInt32(sqlReader1["CatalogID"]))
+								  if (base_catalogid == Convert.ToInt32(sqlReader1["CatalogID"]))
 								  {
 									  basepatchpath2 = GarleVikUI.AppendBS(this.getPatchRefPath()) + sqlReader1.GetString(sqlReader1.GetOrdinal("BasePatchName"));
 									  firstbaseexist = System.IO.File.Exists(basepatchpath2);
@@ -978,14 +976,14 @@ namespace CalbeZo
                                                                           storename,
                                                                           encryptmethod,
                                                                           rcdplugin,
-                                                                          d_filename,
+                                                                          short_filename,
                                                                           origsize,
                                                                           prepsize,
                                                                           patch_id,
-                                                                          fli,
-                                                                          basepatch,
+                                                                          patchname,
+                                                                          patchexists,
                                                                           basepatchpath, //This was base_path, but is now basepatchpath because might have changed
-                                                                          catalogid_long);
+                                                                          lpathid);
 
 			  restcopy2.SQLInstance = sql_instance_name;
 			  restcopy2.SQLUser = sql_user_name;
@@ -993,22 +991,22 @@ namespace CalbeZo
 
 			  // Base info is attached for patch type 2 and for dependent full copies. Patch type 1
 			  // only records whether its base patch file exists.
-			  if ((patch_id == 2) || (iPID2 == 1))
+			  if ((patch_id == 2) || (hasdependent == 1))
 			  {
 				  restcopy2.AddBaseInfo(
-                      flpid,
-                      new_f_longpath,
-                      catext,
-                      catsuf,
-                      catsetid,
-                      catdate,
-                      catattrib,
-                      new_f_longpath,
-                      catsm,
-                      catsn,
-                      catem,
-                      catos,
-                      catps,
+                      base_catalogid,
+                      base_filename,
+                      base_extension,
+                      base_subfolder,
+                      base_setnameid,
+                      base_datestamp,
+                      base_attrib,
+                      base_filename,
+                      base_storemethod,
+                      base_storename,
+                      base_encryptmethod,
+                      base_origsize,
+                      base_prepsize,
                       firstbaseexist);
 			  }
 			  else if (patch_id == 1)
@@ -1017,7 +1015,7 @@ namespace CalbeZo
 			  }
 
 			  // DependentFolder is copied only when the dependent-folder branch ran.
-			  if (iPID2 == 1)
+			  if (hasdependent == 1)
 			  {
 				  restcopy2.HasDependentFile = true;
 				  restcopy2.DependentFolder = dependantfolder;
