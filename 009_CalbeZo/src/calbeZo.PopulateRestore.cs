@@ -46,19 +46,19 @@ namespace CalbeZo
             string sqlBasePatchName = null;
             string sqlDependentFolder = null;
             string sqlFile = null;
-            string tempFilename;
-            string tempns;
-            string tempFsn;
+            string parentBasePatchName;
+            string patchLookupName;
+            string machineName;
             cRestore cRestore;
-            bool tempBase = false;
+            bool baseExists = false;
             bool bPatchExists = false;
-            bool bMasterFixed = false;
-            long TempLPathID = 0;
+            bool bHasLongPath = false;
+            long sqlLPathID = 0;
             bool bDependent = false;
-            string tempFP;
-            long sqlPatch = 0;
-            string sqlFP = null;
-            long templpath = 0;
+            string exactSubFolder;
+            long parentPatch = 0;
+            string sqlFullPFolder = null;
+            long baseLPathID = 0;
             string SQLInstance = "";
             string SQLUser = "";
             string SQLPass = "";
@@ -71,7 +71,7 @@ namespace CalbeZo
             {
                 cmd.Connection = oleDB;
                 sqlCatalogID = cRestCopy.RcdID;
-                bMasterFixed = cRestCopy.bPathID;
+                bHasLongPath = cRestCopy.bPathID;
                 sqlPath = cRestCopy.FileName;
                 sqlFile = cRestCopy.File;
                 sqlExt = cRestCopy.Ext;
@@ -87,9 +87,9 @@ namespace CalbeZo
                 sqlPatchType = cRestCopy.PatchType;
                 sqlPlugIn = cRestCopy.PlugIn;
                 sqlDependentFolder = cRestCopy.DependentFolder;
-                sqlFP = cRestCopy.FullPFolder;
+                sqlFullPFolder = cRestCopy.FullPFolder;
                 bPatchExists = cRestCopy.bPatchExists;
-                TempLPathID = cRestCopy.LPathID;
+                sqlLPathID = cRestCopy.LPathID;
                 Restore.UIControls.Manager.WriteLog("PatchType - " + sqlPatchType.ToString());
                 Restore.UIControls.Manager.WriteLog("FileName - " + cRestCopy.FileName);
                 Restore.UIControls.Manager.WriteLog("File - " + cRestCopy.File);
@@ -125,7 +125,7 @@ namespace CalbeZo
                         if (oleReader.HasRows)
                         {
                             // Rows are read until the one whose CatalogID matches; the loop stops
-                            // there, so that row decides tempBase.
+                            // there, so that row decides baseExists.
                             while (oleReader.Read())
                             {
                                 Restore.UIControls.Manager.WriteLog("step 1");
@@ -139,26 +139,26 @@ namespace CalbeZo
                                     Restore.UIControls.Manager.WriteLog("step 3 - " + sqlBasePatchName);
                                     if (System.IO.File.Exists(sqlBasePatchName))
                                     {
-                                        tempBase = true;
+                                        baseExists = true;
                                     }
                                     else
                                     {
-                                        tempBase = false;
+                                        baseExists = false;
                                     }
                                     break;
                                 }
                                 else
                                 {
-                                    tempBase = false;
+                                    baseExists = false;
                                 }
                             }
                         }
                         else
                         {
-                            tempBase = false;
+                            baseExists = false;
                         }
 
-                        Restore.UIControls.Manager.WriteLog("BaseExists - " + tempBase.ToString());
+                        Restore.UIControls.Manager.WriteLog("BaseExists - " + baseExists.ToString());
                         oleReader.Close();
                     }
                     catch (Exception ex)
@@ -175,29 +175,29 @@ namespace CalbeZo
                 // 1) is found first, and then that full version's base patch file is checked.
                 if (sqlPatchType == 2)
                 {
-                    Restore.UIControls.Manager.WriteLog("FullPFolder - " + sqlFP.ToString());
+                    Restore.UIControls.Manager.WriteLog("FullPFolder - " + sqlFullPFolder.ToString());
                     try
                     {
                         // With a full-version folder (FullPFolder) known, the search is restricted
                         // to that SubFolder; without one, only catalog entries with a lower ID
                         // than this entry are considered, which are assumed to be earlier backups.
-                        if (sqlFP != "")
+                        if (sqlFullPFolder != "")
                         {
                             // A positive LPathID means the entry has a long path, so the short
                             // File name is matched rather than the full FileName.
-                            if (TempLPathID > 0)
+                            if (sqlLPathID > 0)
                             {
                                 // LIKE is used with no wildcards added, so this behaves as an
                                 // equality match except that any % or _ already in the folder name
                                 // acts as a pattern.
-                                cmd.CommandText = "SELECT * FROM FullCatalog " + " WHERE [Filename] = '" + cRestCopy.File.Replace("'", "''") + "'" + " AND SetNameID = " + sqlSetNameID + " AND SubFolder LIKE '" + sqlFP.Replace("'", "''") + "'" + " AND Patch = 1" + " ORDER BY DateStamp DESC";
+                                cmd.CommandText = "SELECT * FROM FullCatalog " + " WHERE [Filename] = '" + cRestCopy.File.Replace("'", "''") + "'" + " AND SetNameID = " + sqlSetNameID + " AND SubFolder LIKE '" + sqlFullPFolder.Replace("'", "''") + "'" + " AND Patch = 1" + " ORDER BY DateStamp DESC";
                             }
                             else
                             {
-                                cmd.CommandText = "SELECT * FROM FullCatalog " + " WHERE [Filename] = '" + sqlPath.Replace("'", "''") + "'" + " AND SetNameID = " + sqlSetNameID + " AND SubFolder LIKE '" + sqlFP.Replace("'", "''") + "'" + " AND Patch = 1" + " ORDER BY DateStamp DESC";
+                                cmd.CommandText = "SELECT * FROM FullCatalog " + " WHERE [Filename] = '" + sqlPath.Replace("'", "''") + "'" + " AND SetNameID = " + sqlSetNameID + " AND SubFolder LIKE '" + sqlFullPFolder.Replace("'", "''") + "'" + " AND Patch = 1" + " ORDER BY DateStamp DESC";
                             }
                         }
-                        else if (TempLPathID > 0)
+                        else if (sqlLPathID > 0)
                         {
                             cmd.CommandText = "SELECT * FROM FullCatalog " + " WHERE [Filename] = '" + cRestCopy.File.Replace("'", "''") + "'" + " AND SetNameID = " + sqlSetNameID + " AND ID < " + sqlCatalogID + " AND Patch = 1" + " ORDER BY DateStamp DESC";
                         }
@@ -224,21 +224,21 @@ namespace CalbeZo
                             if (!oleReader.HasRows)
                             {
                                 Restore.UIControls.Manager.WriteLog("sqlReader1.HasRows(1) - " + oleReader.HasRows.ToString());
-                                if (sqlFP != "")
+                                if (sqlFullPFolder != "")
                                 {
-                                    tempFP = FirstSlash(sqlFP);
-                                    if (TempLPathID > 0)
+                                    exactSubFolder = FirstSlash(sqlFullPFolder);
+                                    if (sqlLPathID > 0)
                                     {
-                                        cmd.CommandText = "SELECT * FROM FullCatalog" + " WHERE LPathID = " + TempLPathID + " AND" + " SetNameID = " + sqlSetNameID + " AND SubFolder = '" + tempFP.Replace("'", "''") + "'" + " AND Patch = 1" + " ORDER BY DateStamp DESC";
+                                        cmd.CommandText = "SELECT * FROM FullCatalog" + " WHERE LPathID = " + sqlLPathID + " AND" + " SetNameID = " + sqlSetNameID + " AND SubFolder = '" + exactSubFolder.Replace("'", "''") + "'" + " AND Patch = 1" + " ORDER BY DateStamp DESC";
                                     }
                                     else
                                     {
-                                        cmd.CommandText = "SELECT * FROM FullCatalog" + " WHERE [Filename] = '" + sqlPath.Replace("'", "''") + "'" + " AND" + " SetNameID = " + sqlSetNameID + " AND SubFolder = '" + tempFP.Replace("'", "''") + "'" + " AND Patch = 1" + " ORDER BY DateStamp DESC";
+                                        cmd.CommandText = "SELECT * FROM FullCatalog" + " WHERE [Filename] = '" + sqlPath.Replace("'", "''") + "'" + " AND" + " SetNameID = " + sqlSetNameID + " AND SubFolder = '" + exactSubFolder.Replace("'", "''") + "'" + " AND Patch = 1" + " ORDER BY DateStamp DESC";
                                     }
                                 }
-                                else if (TempLPathID > 0)
+                                else if (sqlLPathID > 0)
                                 {
-                                    cmd.CommandText = "SELECT * FROM FullCatalog" + " WHERE LPathID = " + TempLPathID + " AND" + " SetNameID = " + sqlSetNameID + " AND ID < " + sqlCatalogID + " AND Patch = 1" + " ORDER BY DateStamp DESC";
+                                    cmd.CommandText = "SELECT * FROM FullCatalog" + " WHERE LPathID = " + sqlLPathID + " AND" + " SetNameID = " + sqlSetNameID + " AND ID < " + sqlCatalogID + " AND Patch = 1" + " ORDER BY DateStamp DESC";
                                 }
                                 else
                                 {
@@ -277,7 +277,7 @@ namespace CalbeZo
                         Restore.UIControls.Manager.WriteLog("sqlReader1.HasRows(2) - " + oleReader.HasRows.ToString());
                         if (oleReader.Read())
                         {
-                            templpath = 0;
+                            baseLPathID = 0;
                             Restore.UIControls.Manager.WriteLog("step - 1");
                             if (oleReader["ID"] == null || oleReader["ID"] == DBNull.Value)
                             {
@@ -295,11 +295,11 @@ namespace CalbeZo
                             {
                                 if (oleReader["LPathID"] == null || oleReader["LPathID"] == DBNull.Value)
                                 {
-                                    templpath = 0;
+                                    baseLPathID = 0;
                                 }
                                 else
                                 {
-                                    templpath = System.Convert.ToInt32(oleReader["LPathID"]);
+                                    baseLPathID = System.Convert.ToInt32(oleReader["LPathID"]);
                                 }
                             }
                             else
@@ -310,11 +310,11 @@ namespace CalbeZo
                             Restore.UIControls.Manager.WriteLog("step - 2");
                             if (oleReader["LPathID"] == null || oleReader["LPathID"] == DBNull.Value)
                             {
-                                templpath = 0;
+                                baseLPathID = 0;
                             }
                             else
                             {
-                                templpath = System.Convert.ToInt32(oleReader["LPathID"]);
+                                baseLPathID = System.Convert.ToInt32(oleReader["LPathID"]);
                             }
 
                             // Extension, SetNameID, DateStamp and Attributes are read without null
@@ -396,9 +396,9 @@ namespace CalbeZo
                             Restore.UIControls.Manager.WriteLog("LPathID - " + cRestCopy.LPathID);
                             // For a long-path base, the full path is taken from LongPaths and
                             // replaces any Filename read above.
-                            if (templpath > 0)
+                            if (baseLPathID > 0)
                             {
-                                cmd.CommandText = "SELECT * FROM LongPaths WHERE PathID = " + templpath;
+                                cmd.CommandText = "SELECT * FROM LongPaths WHERE PathID = " + baseLPathID;
                                 Restore.UIControls.Manager.WriteLog("QUERY 4 - " + cmd.CommandText);
                                 if (cmd.Connection.State != System.Data.ConnectionState.Open)
                                 {
@@ -449,29 +449,29 @@ namespace CalbeZo
                                     {
                                         // The patch row must belong to the base catalog ID found
                                         // above; as with QUERY 1, the matching row decides
-                                        // tempBase.
+                                        // baseExists.
                                         if (baseCatalogID == System.Convert.ToInt32(oleReader2["CatalogID"]))
                                         {
                                             sqlBasePatchName = GarleVikUI.AppendBS(getPatchRefPath()) + oleReader2.GetString(oleReader2.GetOrdinal("BasePatchName"));
                                             if (System.IO.File.Exists(sqlBasePatchName))
                                             {
-                                                tempBase = true;
+                                                baseExists = true;
                                             }
                                             else
                                             {
-                                                tempBase = false;
+                                                baseExists = false;
                                             }
                                             break;
                                         }
                                         else
                                         {
-                                            tempBase = false;
+                                            baseExists = false;
                                         }
                                     }
                                 }
                                 else
                                 {
-                                    tempBase = false;
+                                    baseExists = false;
                                 }
 
                                 oleReader2.Close();
@@ -518,21 +518,21 @@ namespace CalbeZo
                                     sqlBasePatchName = GarleVikUI.AppendBS(getPatchRefPath()) + oleReader2.GetString(oleReader2.GetOrdinal("BasePatchName"));
                                     if (System.IO.File.Exists(sqlBasePatchName))
                                     {
-                                        tempBase = true;
+                                        baseExists = true;
                                     }
                                     else
                                     {
-                                        tempBase = false;
+                                        baseExists = false;
                                     }
                                 }
                                 else
                                 {
-                                    tempBase = false;
+                                    baseExists = false;
                                 }
                             }
                             else
                             {
-                                tempBase = false;
+                                baseExists = false;
                             }
 
                             oleReader2.Close();
@@ -547,11 +547,11 @@ namespace CalbeZo
                 else if (sqlDependentFolder != "" && sqlDependentFolder != null && sqlDependentFolder != "Full")
                 {
                     bDependent = true;
-                    if (bMasterFixed)
+                    if (bHasLongPath)
                     {
-                        // bMasterFixed selects matching by long path ID. This query filters on the
+                        // bHasLongPath selects matching by long path ID. This query filters on the
                         // LongPathID column, whereas the PatchType 2 queries filter on LPathID.
-                        cmd.CommandText = "SELECT * FROM FullCatalog WHERE LongPathID = " + TempLPathID + " AND SetNameID = " + sqlSetNameID + " AND SubFolder LIKE '" + sqlDependentFolder.Replace("'", "''") + "' ORDER BY DateStamp DESC";
+                        cmd.CommandText = "SELECT * FROM FullCatalog WHERE LongPathID = " + sqlLPathID + " AND SetNameID = " + sqlSetNameID + " AND SubFolder LIKE '" + sqlDependentFolder.Replace("'", "''") + "' ORDER BY DateStamp DESC";
                     }
                     else
                     {
@@ -578,16 +578,16 @@ namespace CalbeZo
 
                     if (!oleReader.HasRows)
                     {
-                        // FirstSlash is applied to sqlFP, the full-version folder, rather than to
+                        // FirstSlash is applied to sqlFullPFolder, the full-version folder, rather than to
                         // sqlDependentFolder.
-                        tempFP = FirstSlash(sqlFP);
-                        if (bMasterFixed)
+                        exactSubFolder = FirstSlash(sqlFullPFolder);
+                        if (bHasLongPath)
                         {
-                            cmd.CommandText = "SELECT * FROM FullCatalog WHERE LongPathID = " + TempLPathID + " AND SetNameID = " + sqlSetNameID + " AND SubFolder = '" + tempFP.Replace("'", "''") + "' ORDER BY DateStamp DESC";
+                            cmd.CommandText = "SELECT * FROM FullCatalog WHERE LongPathID = " + sqlLPathID + " AND SetNameID = " + sqlSetNameID + " AND SubFolder = '" + exactSubFolder.Replace("'", "''") + "' ORDER BY DateStamp DESC";
                         }
                         else
                         {
-                            cmd.CommandText = "SELECT * FROM FullCatalog WHERE Filename = '" + sqlPath.Replace("'", "''") + "' AND SetNameID = " + sqlSetNameID + " AND SubFolder = '" + tempFP.Replace("'", "''") + "' ORDER BY DateStamp DESC";
+                            cmd.CommandText = "SELECT * FROM FullCatalog WHERE Filename = '" + sqlPath.Replace("'", "''") + "' AND SetNameID = " + sqlSetNameID + " AND SubFolder = '" + exactSubFolder.Replace("'", "''") + "' ORDER BY DateStamp DESC";
                         }
                         
                         oleReader.Close();
@@ -605,7 +605,7 @@ namespace CalbeZo
                     // set.
                     if (oleReader.Read())
                     {
-                        templpath = 0;
+                        baseLPathID = 0;
                         if (oleReader["ID"] == null || oleReader["ID"] == DBNull.Value)
                         {
                             baseCatalogID = 0;
@@ -619,11 +619,11 @@ namespace CalbeZo
                         {
                             if (oleReader["LPathID"] == null || oleReader["LPathID"] == DBNull.Value)
                             {
-                                templpath = 0;
+                                baseLPathID = 0;
                             }
                             else
                             {
-                                templpath = System.Convert.ToInt32(oleReader["LPathID"]);
+                                baseLPathID = System.Convert.ToInt32(oleReader["LPathID"]);
                             }
                         }
                         else
@@ -633,11 +633,11 @@ namespace CalbeZo
 
                         if (oleReader["LPathID"] == null || oleReader["LPathID"] == DBNull.Value)
                         {
-                            templpath = 0;
+                            baseLPathID = 0;
                         }
                         else
                         {
-                            templpath = System.Convert.ToInt32(oleReader["LPathID"]);
+                            baseLPathID = System.Convert.ToInt32(oleReader["LPathID"]);
                         }
 
                         baseExt = oleReader.GetString(oleReader.GetOrdinal("Extension"));
@@ -702,41 +702,41 @@ namespace CalbeZo
                         // below runs; when no row was read it stays 0.
                         if (oleReader.GetValue(oleReader.GetOrdinal("Patch")) == DBNull.Value)
                         {
-                            sqlPatch = 0;
+                            parentPatch = 0;
                         }
                         else
                         {
-                            sqlPatch = oleReader.GetInt32(oleReader.GetOrdinal("Patch"));
+                            parentPatch = oleReader.GetInt32(oleReader.GetOrdinal("Patch"));
                         }
 
                         // long paths
                         if (basePath.Length > 255)
                         {
-                            tempns = basePath.Substring(0, 250);
+                            patchLookupName = basePath.Substring(0, 250);
                         }
                         else
                         {
-                            tempns = basePath;
+                            patchLookupName = basePath;
                         }
                         
                         oleReader.Close();
                     }
 
-                    if (sqlPatch == 1)
+                    if (parentPatch == 1)
                     {
                         // long paths
                         if (cRestCopy.FileName.Length > 255)
                         {
-                            tempns = cRestCopy.FileName.Substring(0, 250);
+                            patchLookupName = cRestCopy.FileName.Substring(0, 250);
                         }
                         else
                         {
-                            tempns = cRestCopy.FileName;
+                            patchLookupName = cRestCopy.FileName;
                         }
                         
-                        // tempns is recomputed above from this entry's FileName, so the value
+                        // patchLookupName is recomputed above from this entry's FileName, so the value
                         // taken from basePath just before is not used in this query.
-                        cmd.CommandText = "SELECT * FROM Patch WHERE FileName = '" + tempns.Replace("'", "''") + "' AND SetNameID = " + sqlSetNameID + " AND PatchStatus = 0";
+                        cmd.CommandText = "SELECT * FROM Patch WHERE FileName = '" + patchLookupName.Replace("'", "''") + "' AND SetNameID = " + sqlSetNameID + " AND PatchStatus = 0";
                         Restore.UIControls.Manager.WriteLog("QUERY 9 - " + cmd.CommandText);
                         if (cmd.Connection.State != System.Data.ConnectionState.Open)
                         {
@@ -750,10 +750,10 @@ namespace CalbeZo
                             {
                                 if (baseCatalogID == System.Convert.ToInt32(oleReader["CatalogID"]))
                                 {
-                                    tempFilename = GarleVikUI.AppendBS(getPatchRefPath()) + oleReader.GetString(oleReader.GetOrdinal("BasePatchName"));
-                                    // The existence result decides tempBase, which is passed to
+                                    parentBasePatchName = GarleVikUI.AppendBS(getPatchRefPath()) + oleReader.GetString(oleReader.GetOrdinal("BasePatchName"));
+                                    // The existence result decides baseExists, which is passed to
                                     // AddBaseInfo for dependent files.
-                                    tempBase = System.IO.File.Exists(tempFilename);
+                                    baseExists = System.IO.File.Exists(parentBasePatchName);
                                 }
                             }
                         }
@@ -765,8 +765,8 @@ namespace CalbeZo
                 // Plug-in names are compared as exact, case-sensitive strings.
                 if (sqlPlugIn == "Active Directory")
                 {
-                    tempFsn = System.Environment.MachineName;
-                    if (GarleVikUI.hasActDir(tempFsn))
+                    machineName = System.Environment.MachineName;
+                    if (GarleVikUI.hasActDir(machineName))
                     {
                     }
                 }
@@ -827,7 +827,7 @@ namespace CalbeZo
 
                 // sqlPath is passed twice, for the file name and the position where the base
                 // record also repeats its path.
-                cRestore = new cRestore(sqlCatalogID, sqlPath, sqlExt, sqlSubFolder, sqlSetNameID, sqlDateStamp, sqlAttributes, sqlPath, sqlStoreMethod, sqlStoreName, sqlEncryptMethod, sqlPlugIn, sqlFile, sqlOrigSize, sqlPrepSize, sqlPatchType, sqlLastSetName, bPatchExists, sqlBasePatchName, TempLPathID);
+                cRestore = new cRestore(sqlCatalogID, sqlPath, sqlExt, sqlSubFolder, sqlSetNameID, sqlDateStamp, sqlAttributes, sqlPath, sqlStoreMethod, sqlStoreName, sqlEncryptMethod, sqlPlugIn, sqlFile, sqlOrigSize, sqlPrepSize, sqlPatchType, sqlLastSetName, bPatchExists, sqlBasePatchName, sqlLPathID);
                 cRestore.SQLInstance = SQLInstance;
                 cRestore.SQLUser = SQLUser;
                 cRestore.SQLPass = SQLPass;
@@ -835,11 +835,11 @@ namespace CalbeZo
                 // entry carries only the flag recording whether its base file exists.
                 if (sqlPatchType == 2 || bDependent)
                 {
-                    cRestore.AddBaseInfo(baseCatalogID, basePath, baseExt, baseSubFolder, baseSetNameID, baseDateStamp, baseAttributes, basePath, baseStoreMethod, baseStoreName, baseEncryptMethod, baseOrigSize, basePrepSize, tempBase);
+                    cRestore.AddBaseInfo(baseCatalogID, basePath, baseExt, baseSubFolder, baseSetNameID, baseDateStamp, baseAttributes, basePath, baseStoreMethod, baseStoreName, baseEncryptMethod, baseOrigSize, basePrepSize, baseExists);
                 }
                 else if (sqlPatchType == 1)
                 {
-                    cRestore.bBaseExists = tempBase;
+                    cRestore.bBaseExists = baseExists;
                 }
 
                 if (bDependent)
@@ -854,7 +854,7 @@ namespace CalbeZo
                 }
                 else if (sqlPlugIn == "Active Directory")
                 {
-                    tempFsn = System.Environment.MachineName;
+                    machineName = System.Environment.MachineName;
                 }
 
                 // A value of 1 tells callers that the catalog lookup completed; 2 is set only in
