@@ -13,11 +13,11 @@ namespace CalbeZo
     {
         private void AddMarkedFilestoRestore()
         {
-            long eventID = 0;
+            long catalogID = 0;
 
             Manager.WriteLog("CALLING AddMarkedFilestoRestore()...");
 
-            int filRecs = 0;
+            int queuedFiles = 0;
             cRestore FileToRestore;
             string strFilename;
             string strInputFile;
@@ -51,7 +51,6 @@ namespace CalbeZo
                 // The temporary path parameters are set before the catalog is read, so they are in
                 // place when items are queued.
                 GarleVikUI.setTempPathParams(this.getRefPath(), "");
-                strSQLCatalog = "SELECT * From [Catalog] Where Restore=-1";
                 strSQLCatalog = "SELECT * From [Catalog] Where ([Restore] = -1 Or [Restore] = 1) And [Filename] Not Like 'C:\\Temp\\p@%'";
 
                 Manager.WriteLog("QUERY - " + strSQLCatalog);
@@ -77,17 +76,17 @@ namespace CalbeZo
                                     // GetInt32 needs a non-null integer ID. A DBNull or other type
                                     // throws, which ends the loop in the catch below. Rows already
                                     // queued stay queued.
-                                    eventID = dbOleDataReader.GetInt32(dbOleDataReader.GetOrdinal("ID"));
+                                    catalogID = dbOleDataReader.GetInt32(dbOleDataReader.GetOrdinal("ID"));
 
                                     // Both branches assign the same value, so strLPBSID always
                                     // ends up holding the ID of the last row read.
                                     if (Manager.strLPBSID == "")
                                     {
-                                        Manager.strLPBSID = eventID.ToString();
+                                        Manager.strLPBSID = catalogID.ToString();
                                     }
                                     else
                                     {
-                                        Manager.strLPBSID = eventID.ToString();
+                                        Manager.strLPBSID = catalogID.ToString();
                                     }
 
                                     if (dbOleDataReader.GetValue(dbOleDataReader.GetOrdinal("LongPathID")) == DBNull.Value)
@@ -227,7 +226,7 @@ namespace CalbeZo
                                     // and once for the argument after the attribute string. The
                                     // trailing empty strings and false are fixed defaults for
                                     // every catalog row.
-                                    FileToRestore = new cRestore(eventID, strFilename, extension, strSubFolder, setNameID, DateStamp, encrAttribStr, strFilename, StoreMethod, StoreName, EncryptMethod, strPlugin, strInputFile, origsize, prepsize, patch, "", false, "", lngLPathID);
+                                    FileToRestore = new cRestore(catalogID, strFilename, extension, strSubFolder, setNameID, DateStamp, encrAttribStr, strFilename, StoreMethod, StoreName, EncryptMethod, strPlugin, strInputFile, origsize, prepsize, patch, "", false, "", lngLPathID);
                                     FileToRestore.bPathID = bPathID;
                                     FileToRestore.FullPFolder = FullPFolder;
                                     FileToRestore.PatchName = strPatchName;
@@ -240,7 +239,7 @@ namespace CalbeZo
                                     // Each row is queued as soon as it is built, so a failure on a
                                     // later row does not remove earlier entries.
                                     GarleVikUI.AddItemToRestore(FileToRestore);
-                                    filRecs = filRecs + 1;
+                                    queuedFiles = queuedFiles + 1;
                                 }
                                 dbOleDataReader.Close();
                             }
@@ -277,15 +276,15 @@ namespace CalbeZo
                             {
                                 while (dbSQLDataReader.Read())
                                 {
-                                    eventID = dbSQLDataReader.GetInt32(dbSQLDataReader.GetOrdinal("ID"));
+                                    catalogID = dbSQLDataReader.GetInt32(dbSQLDataReader.GetOrdinal("ID"));
 
                                     if (Manager.strLPBSID == "")
                                     {
-                                        Manager.strLPBSID = eventID.ToString();
+                                        Manager.strLPBSID = catalogID.ToString();
                                     }
                                     else
                                     {
-                                        Manager.strLPBSID = eventID.ToString();
+                                        Manager.strLPBSID = catalogID.ToString();
                                     }
 
                                     if (dbSQLDataReader.GetValue(dbSQLDataReader.GetOrdinal("LongPathID")) == DBNull.Value)
@@ -404,7 +403,7 @@ namespace CalbeZo
 
                                     bPatchExists = strPatchName != null && System.IO.File.Exists(strPatchName);
 
-                                    FileToRestore = new cRestore(eventID, strFilename, extension, strSubFolder, setNameID, DateStamp, encrAttribStr, strFilename, StoreMethod, StoreName, EncryptMethod, strPlugin, strInputFile, origsize, prepsize, patch, "", false, "", lngLPathID);
+                                    FileToRestore = new cRestore(catalogID, strFilename, extension, strSubFolder, setNameID, DateStamp, encrAttribStr, strFilename, StoreMethod, StoreName, EncryptMethod, strPlugin, strInputFile, origsize, prepsize, patch, "", false, "", lngLPathID);
                                     FileToRestore.bPathID = bPathID;
                                     FileToRestore.FullPFolder = FullPFolder;
                                     FileToRestore.PatchName = strPatchName;
@@ -415,7 +414,7 @@ namespace CalbeZo
                                     string J = FileToRestore.PlugIn;
 
                                     GarleVikUI.AddItemToRestore(FileToRestore);
-                                    filRecs = filRecs + 1;
+                                    queuedFiles = queuedFiles + 1;
                                 }
                                 dbSQLDataReader.Close();
                             }
@@ -576,7 +575,7 @@ namespace CalbeZo
             return dsVMs;
         }
 
-        private void GetLongPaths256_OLD(string lngSetID, string lngCatID)
+        private void GetLongPaths256_OLD(string sSetIDs, string sCatIDs)
         {
             Manager.WriteLog("CALLING GetLongPaths256()...");
 
@@ -587,31 +586,31 @@ namespace CalbeZo
                 dsLPaths256 = new DataTable();
 
                 // A set ID of "0" is treated the same as no set filter.
-                if (lngSetID.Trim() == "0")
+                if (sSetIDs.Trim() == "0")
                 {
-                    lngSetID = "";
+                    sSetIDs = "";
                 }
 
-                if (lngSetID == "")
+                if (sSetIDs == "")
                 {
-                    if (lngCatID == "")
+                    if (sCatIDs == "")
                     {
                         strSQLLPaths256 = "Select Cat.LPathID, SourceFolder, SourceFile, DestFolder, DestFile, [File], StoreName, SubFolder, Cat.ID from [Catalog] Cat INNER JOIN LongPaths256 LP On Cat.LPathID = LP.LPathID Where Cat.LPathID > 0";
                     }
                     else
                     {
-                        strSQLLPaths256 = "Select Cat.LPathID, SourceFolder, SourceFile, DestFolder, DestFile, [File], StoreName, SubFolder, Cat.ID from [Catalog] Cat INNER JOIN LongPaths256 LP On Cat.LPathID = LP.LPathID Where Cat.LPathID > 0 And Cat.ID in (" + SanitizeIdList(lngCatID) + ")";
+                        strSQLLPaths256 = "Select Cat.LPathID, SourceFolder, SourceFile, DestFolder, DestFile, [File], StoreName, SubFolder, Cat.ID from [Catalog] Cat INNER JOIN LongPaths256 LP On Cat.LPathID = LP.LPathID Where Cat.LPathID > 0 And Cat.ID in (" + SanitizeIdList(sCatIDs) + ")";
                     }
                 }
                 else
                 {
-                    if (lngCatID == "")
+                    if (sCatIDs == "")
                     {
-                        strSQLLPaths256 = "Select Cat.LPathID, SourceFolder, SourceFile, DestFolder, DestFile, [File], StoreName, SubFolder, Cat.ID from [Catalog] Cat INNER JOIN LongPaths256 LP On Cat.LPathID = LP.LPathID Where Cat.LPathID > 0 And Cat.SetNameID = " + SanitizeIdList(lngSetID);
+                        strSQLLPaths256 = "Select Cat.LPathID, SourceFolder, SourceFile, DestFolder, DestFile, [File], StoreName, SubFolder, Cat.ID from [Catalog] Cat INNER JOIN LongPaths256 LP On Cat.LPathID = LP.LPathID Where Cat.LPathID > 0 And Cat.SetNameID = " + SanitizeIdList(sSetIDs);
                     }
                     else
                     {                        
-                        strSQLLPaths256 = "Select Cat.LPathID, SourceFolder, SourceFile, DestFolder, DestFile, [File], StoreName, SubFolder, Cat.ID from [Catalog] Cat INNER JOIN LongPaths256 LP On Cat.LPathID = LP.LPathID Where Cat.LPathID > 0 And Cat.SetNameID = " + SanitizeIdList(lngSetID) + " And Cat.ID in (" + SanitizeIdList(lngCatID) + ")";
+                        strSQLLPaths256 = "Select Cat.LPathID, SourceFolder, SourceFile, DestFolder, DestFile, [File], StoreName, SubFolder, Cat.ID from [Catalog] Cat INNER JOIN LongPaths256 LP On Cat.LPathID = LP.LPathID Where Cat.LPathID > 0 And Cat.SetNameID = " + SanitizeIdList(sSetIDs) + " And Cat.ID in (" + SanitizeIdList(sCatIDs) + ")";
                     }
                 }
                 Manager.WriteLog("QUERY - " + strSQLLPaths256);
@@ -746,7 +745,7 @@ namespace CalbeZo
             }
         }
 
-        private void GetLongPaths256(string lngSetID, string lngCatID)
+        private void GetLongPaths256(string sSetIDs, string sCatIDs)
         {
             Manager.WriteLog("CALLING GetLongPaths256()...");
 
@@ -760,36 +759,36 @@ namespace CalbeZo
 
                 // A set ID of "0", even with surrounding spaces, means no set filter. The query
                 // then falls back to the catalog-ID form or the unfiltered form.
-                if (lngSetID.Trim() == "0")
+                if (sSetIDs.Trim() == "0")
                 {
-                    lngSetID = "";
+                    sSetIDs = "";
                 }
 
-                if (lngSetID == "")
+                if (sSetIDs == "")
                 {
-                    if (lngCatID == "")
+                    if (sCatIDs == "")
                     {
                         strSQLLPaths256 = "Select Cat.LPathID, SourceFolder, SourceFile, DestFolder, DestFile, [File], StoreName, SubFolder, Cat.ID from [Catalog] Cat INNER JOIN LongPaths256 LP On Cat.LPathID = LP.LPathID Where Cat.LPathID > 0";
                     }
                     else
                     {
-                        strSQLLPaths256 = "Select Cat.LPathID, SourceFolder, SourceFile, DestFolder, DestFile, [File], StoreName, SubFolder, Cat.ID from [Catalog] Cat INNER JOIN LongPaths256 LP On Cat.LPathID = LP.LPathID Where Cat.LPathID > 0 And Cat.ID in (" + SanitizeIdList(lngCatID) + ")";
+                        strSQLLPaths256 = "Select Cat.LPathID, SourceFolder, SourceFile, DestFolder, DestFile, [File], StoreName, SubFolder, Cat.ID from [Catalog] Cat INNER JOIN LongPaths256 LP On Cat.LPathID = LP.LPathID Where Cat.LPathID > 0 And Cat.ID in (" + SanitizeIdList(sCatIDs) + ")";
                     }
                 }
                 else
                 {
-                    if (lngCatID == "")
+                    if (sCatIDs == "")
                     {
-                        strSQLLPaths256 = "Select Cat.LPathID, SourceFolder, SourceFile, DestFolder, DestFile, [File], StoreName, SubFolder, Cat.ID from [Catalog] Cat INNER JOIN LongPaths256 LP On Cat.LPathID = LP.LPathID Where Cat.LPathID > 0 And Cat.SetNameID = " + SanitizeIdList(lngSetID);
+                        strSQLLPaths256 = "Select Cat.LPathID, SourceFolder, SourceFile, DestFolder, DestFile, [File], StoreName, SubFolder, Cat.ID from [Catalog] Cat INNER JOIN LongPaths256 LP On Cat.LPathID = LP.LPathID Where Cat.LPathID > 0 And Cat.SetNameID = " + SanitizeIdList(sSetIDs);
                         // This assignment replaces the join query just built. With a set but no
                         // catalog IDs, the rows come straight from LongPaths256. The literal
                         // columns keep the same nine column names as the join form, so readers of
                         // dsLPaths256 see one shape either way.
-                        strSQLLPaths256 = "Select LPathID, SourceFolder, SourceFile, DestFolder, DestFile, '' as [File], '' as StoreName, '' as SubFolder, 0 as ID from LongPaths256 LP Where SetNameID = " + SanitizeIdList(lngSetID);
+                        strSQLLPaths256 = "Select LPathID, SourceFolder, SourceFile, DestFolder, DestFile, '' as [File], '' as StoreName, '' as SubFolder, 0 as ID from LongPaths256 LP Where SetNameID = " + SanitizeIdList(sSetIDs);
                     }
                     else
                     {
-                        strSQLLPaths256 = "Select Cat.LPathID, SourceFolder, SourceFile, DestFolder, DestFile, [File], StoreName, SubFolder, Cat.ID from [Catalog] Cat INNER JOIN LongPaths256 LP On Cat.LPathID = LP.LPathID Where Cat.LPathID > 0 And Cat.SetNameID = " + SanitizeIdList(lngSetID) + " And Cat.ID in (" + SanitizeIdList(lngCatID) + ")";
+                        strSQLLPaths256 = "Select Cat.LPathID, SourceFolder, SourceFile, DestFolder, DestFile, [File], StoreName, SubFolder, Cat.ID from [Catalog] Cat INNER JOIN LongPaths256 LP On Cat.LPathID = LP.LPathID Where Cat.LPathID > 0 And Cat.SetNameID = " + SanitizeIdList(sSetIDs) + " And Cat.ID in (" + SanitizeIdList(sCatIDs) + ")";
                     }
                 }
                 Manager.WriteLog("QUERY - " + strSQLLPaths256);
