@@ -79,12 +79,12 @@ namespace CalbeZo
                 // outer empty catch swallows the failure, leaving the form partly set up.
                 RegistryKey adminBase = Registry.LocalMachine;
                 RegistryKey rk = adminBase.OpenSubKey(REG_CLIENT_SETTINGS);
-                string cdb = rk.GetValue("ClientDB").ToString();
-                _DBPath = System.IO.Path.Combine(cdb, "backup.mdb");
+                string sClientDBPath = rk.GetValue("ClientDB").ToString();
+                _DBPath = System.IO.Path.Combine(sClientDBPath, "backup.mdb");
 
-                if (System.IO.File.Exists(System.IO.Path.Combine(cdb, "rbicon.ico")))
+                if (System.IO.File.Exists(System.IO.Path.Combine(sClientDBPath, "rbicon.ico")))
                 {
-                    Icon ic = new Icon(System.IO.Path.Combine(cdb, "rbicon.ico"));
+                    Icon ic = new Icon(System.IO.Path.Combine(sClientDBPath, "rbicon.ico"));
                     this.Icon = ic;
                 }
                 try
@@ -274,15 +274,15 @@ namespace CalbeZo
             RegistryKey adminBase2 = Registry.LocalMachine;
             // The 32-bit view under Wow6432Node is checked first and wins whenever that key
             // exists. Both keys are opened writable, so this needs write access to HKLM.
-            RegistryKey rk2 = adminBase2.OpenSubKey(REG_CLIENT_SETTINGS_64, true);
-            if (rk2 != null)
+            RegistryKey rkWow64 = adminBase2.OpenSubKey(REG_CLIENT_SETTINGS_64, true);
+            if (rkWow64 != null)
             {
-                Manager.DisAES256 = rk2.GetValue("DisAES256", "False").ToString();
+                Manager.DisAES256 = rkWow64.GetValue("DisAES256", "False").ToString();
             }
             else
             {
-                RegistryKey rk1 = adminBase2.OpenSubKey(REG_CLIENT_SETTINGS, true);
-                Manager.DisAES256 = rk1.GetValue("DisAES256", "False").ToString();
+                RegistryKey rkSettings = adminBase2.OpenSubKey(REG_CLIENT_SETTINGS, true);
+                Manager.DisAES256 = rkSettings.GetValue("DisAES256", "False").ToString();
             }
             //************ DIS 256 BIT CODE --END- *************//
 
@@ -314,10 +314,10 @@ namespace CalbeZo
                 if (MessageBox.Show(sMsg1, sMsg2, MessageBoxButtons.YesNo) == DialogResult.Yes)
                 {
                     colRestore.SChecked = true;
-                    frmLoading LoadFiles = new frmLoading();
-                    LoadFiles.Show();
+                    frmLoading loadingForm = new frmLoading();
+                    loadingForm.Show();
                     GarleVikUI.Bind_Treeview(0, false, "", DateTime.Now, DateTime.Now, false, true, "", "", "-1");
-                    LoadFiles.Close();
+                    loadingForm.Close();
                 }
                 else
                 {
@@ -335,8 +335,8 @@ namespace CalbeZo
         }
         public void StartFileLoading()
         {
-            frmLoading LoadFiles = new frmLoading();
-            LoadFiles.ShowDialog();
+            frmLoading loadingForm = new frmLoading();
+            loadingForm.ShowDialog();
         }
 
         private void GarleVikUI_Cancel(object sender, System.EventArgs e)
@@ -346,24 +346,24 @@ namespace CalbeZo
 
         private void GarleVikUI_FileInfoRequested(object sender, FileEventArgs e)
         {
-            cRestore LRestore = null;
-            cRestore retableFiles = e.RestoreList;
+            cRestore fullRestore = null;
+            cRestore requestedFile = e.RestoreList;
             Manager.WriteLog("CALLING GarleVikUI_FileInfoRequested()...");
-            if (retableFiles != null)
+            if (requestedFile != null)
             {
                 // DBType 0 means Access (OLE DB) and 1 means SQL Server. Any other value leaves
-                // LRestore null, and null is then passed on.
+                // fullRestore null, and null is then passed on.
                 if (Manager.DBType == 0)
-                    LRestore = PopulateRestore(retableFiles);
+                    fullRestore = PopulateRestore(requestedFile);
                 else if (Manager.DBType == 1)
-                    LRestore = PopulateRestore_forSQLDB(retableFiles);
+                    fullRestore = PopulateRestore_forSQLDB(requestedFile);
 
                 // The silent mode has no UI thread message loop to marshal to, so it updates
                 // directly.
                 if (bSilentInterface)
-                    GarleVikUI.UpdateFileInformation(LRestore);
+                    GarleVikUI.UpdateFileInformation(fullRestore);
                 else
-                    GarleVikUI.UpdateFileDelegate(LRestore);
+                    GarleVikUI.UpdateFileDelegate(fullRestore);
             }
         }
 
@@ -405,49 +405,49 @@ namespace CalbeZo
                     // flagged as finished.
                     if (Manager.strVMBackupPath != "")
                     {
-                        DataTable objBS = new DataTable();
-                        objBS = GetVMFiles(Manager.strLPBSID);
-                        if (objBS != null && objBS.Rows.Count > 0)
+                        DataTable vmFiles = new DataTable();
+                        vmFiles = GetVMFiles(Manager.strLPBSID);
+                        if (vmFiles != null && vmFiles.Rows.Count > 0)
                         {
-                            for (int i = 0; i < objBS.Rows.Count; i++)
+                            for (int i = 0; i < vmFiles.Rows.Count; i++)
                             {
-                                string strOther = "";
+                                string strVMFolder = "";
                                 string strVMFilePath = "";
-                                strOther = objBS.Rows[i].ItemArray[0].ToString();
+                                strVMFolder = vmFiles.Rows[i].ItemArray[0].ToString();
                                 // Drops the drive root so the stored source path can be placed
                                 // under the VM backup folder. Example: "C:\VMs\Disk1\a.vhd"
                                 // becomes "VMs\Disk1\a.vhd".
-                                strOther = strOther.Replace(Path.GetPathRoot(strOther), "");
+                                strVMFolder = strVMFolder.Replace(Path.GetPathRoot(strVMFolder), "");
                                 // Removes "\" plus the file name, leaving only the folder part,
                                 // e.g. "VMs\Disk1". Replace removes every match, so a folder named
                                 // the same as the file is cut as well.
-                                strOther = strOther.Replace("\\" + GarleVikUI.FileNameOnly(strOther), "");
+                                strVMFolder = strVMFolder.Replace("\\" + GarleVikUI.FileNameOnly(strVMFolder), "");
                                 // Folder under the VM backup path that mirrors the original folder
                                 // structure of the VM file.
-                                strOther = Manager.AppendBS(Manager.strVMBackupPath) + strOther;
-                                // Takes the last folder of strOther by cutting the leaf name off a
+                                strVMFolder = Manager.AppendBS(Manager.strVMBackupPath) + strVMFolder;
+                                // Takes the last folder of strVMFolder by cutting the leaf name off a
                                 // copy and slicing from the last backslash left. Example:
                                 // "D:\VM\Disks\Vm1" gives "\Disks", so strVMFilePath becomes
                                 // strVMBackupPath + "\Disks".
-                                strVMFilePath = Manager.strVMBackupPath + (strOther.Substring(strOther.Replace("\\" + strOther.Substring(strOther.LastIndexOf("\\"), (strOther.Length - strOther.LastIndexOf("\\"))).Replace("\\", ""), "").LastIndexOf("\\"), strOther.Replace("\\" + strOther.Substring(strOther.LastIndexOf("\\"), (strOther.Length - strOther.LastIndexOf("\\"))).Replace("\\", ""), "").Length - strOther.Replace("\\" + strOther.Substring(strOther.LastIndexOf("\\"), (strOther.Length - strOther.LastIndexOf("\\"))).Replace("\\", ""), "").LastIndexOf("\\")));
+                                strVMFilePath = Manager.strVMBackupPath + (strVMFolder.Substring(strVMFolder.Replace("\\" + strVMFolder.Substring(strVMFolder.LastIndexOf("\\"), (strVMFolder.Length - strVMFolder.LastIndexOf("\\"))).Replace("\\", ""), "").LastIndexOf("\\"), strVMFolder.Replace("\\" + strVMFolder.Substring(strVMFolder.LastIndexOf("\\"), (strVMFolder.Length - strVMFolder.LastIndexOf("\\"))).Replace("\\", ""), "").Length - strVMFolder.Replace("\\" + strVMFolder.Substring(strVMFolder.LastIndexOf("\\"), (strVMFolder.Length - strVMFolder.LastIndexOf("\\"))).Replace("\\", ""), "").LastIndexOf("\\")));
                                 // Adds the leaf folder back on. With the example above, "\Vm1" is
                                 // appended and the result is strVMBackupPath + "\Disks\Vm1".
-                                strVMFilePath = strVMFilePath + (strOther.Substring(strOther.LastIndexOf("\\"), (strOther.Length - strOther.LastIndexOf("\\"))));
+                                strVMFilePath = strVMFilePath + (strVMFolder.Substring(strVMFolder.LastIndexOf("\\"), (strVMFolder.Length - strVMFolder.LastIndexOf("\\"))));
 
-                                if (Directory.Exists(strOther))
+                                if (Directory.Exists(strVMFolder))
                                 {
                                     if (!Directory.Exists(strVMFilePath))
                                         Directory.CreateDirectory(strVMFilePath);
                                     // The restored VM file lands flat in the backup root first. It
                                     // is moved into its mirrored folder before that folder is
                                     // moved to strVMFilePath.
-                                    if (File.Exists(Manager.AppendBS(Manager.strVMBackupPath) + GarleVikUI.FileNameOnly(objBS.Rows[i].ItemArray[0].ToString())))
-                                        File.Move(Manager.AppendBS(Manager.strVMBackupPath) + GarleVikUI.FileNameOnly(objBS.Rows[i].ItemArray[0].ToString()), Manager.AppendBS(strOther) + GarleVikUI.FileNameOnly(objBS.Rows[i].ItemArray[0].ToString()));
+                                    if (File.Exists(Manager.AppendBS(Manager.strVMBackupPath) + GarleVikUI.FileNameOnly(vmFiles.Rows[i].ItemArray[0].ToString())))
+                                        File.Move(Manager.AppendBS(Manager.strVMBackupPath) + GarleVikUI.FileNameOnly(vmFiles.Rows[i].ItemArray[0].ToString()), Manager.AppendBS(strVMFolder) + GarleVikUI.FileNameOnly(vmFiles.Rows[i].ItemArray[0].ToString()));
                                     // This call moves files rather than copying them, so after it
-                                    // strOther's files are gone. Subfolders are left behind as
+                                    // strVMFolder's files are gone. Subfolders are left behind as
                                     // empty shells.
                                     if (Directory.Exists(strVMFilePath))
-                                        DirectoryCopy(strOther, strVMFilePath, true);
+                                        DirectoryCopy(strVMFolder, strVMFilePath, true);
                                 }
                             }
                             // The Temp folder is deleted only when it holds no files at the top
@@ -480,7 +480,7 @@ namespace CalbeZo
                 {
                     RegistryKey adminBase = Registry.LocalMachine;
                     RegistryKey rk = adminBase.OpenSubKey(REG_CLIENT_SETTINGS);
-                    string value3 = rk.GetValue("SwitchSQL").ToString();
+                    string sSwitchSQL = rk.GetValue("SwitchSQL").ToString();
                     Manager.WriteLog("_DBPath - " + _DBPath.ToString());
                     Manager.WriteLog("intDBType - " + intDBType.ToString());
                     Manager.WriteLog("sDBServer - " + sDBServer.ToString());
@@ -571,22 +571,22 @@ namespace CalbeZo
             GarleVikUI.Restore_Start();
         }
 
-        public string FirstSlash(string strA)
+        public string FirstSlash(string strPath)
         {
-            string strB = null;
-            if (strA != "")
+            string strResult = null;
+            if (strPath != "")
             {
                 // Cuts the last two characters off a path that already starts with "/", and
                 // otherwise prefixes "/". A string of only "/" has length 1, so Substring throws
                 // on it.
-                if (strA.StartsWith("/"))
-                    strB = strA.Substring(0, strA.Length - 2);
+                if (strPath.StartsWith("/"))
+                    strResult = strPath.Substring(0, strPath.Length - 2);
                 else
-                    strB = '/' + strA;
+                    strResult = '/' + strPath;
             }
             else
-                strB = strA;
-            return strB;
+                strResult = strPath;
+            return strResult;
         }
 
         public string GetCultureCode(string c)
@@ -754,47 +754,47 @@ namespace CalbeZo
                         // Column 1 holds the original folder and column 2 the file name; they are
                         // rebuilt under the new root without the drive. Column 4 names the file
                         // inside the temp folder.
-                        string str1 = Manager.AppendBS(sDPathNew) + GetFolderNamewithoutRootName(sPat);
-                        string str2 = Manager.AppendBS(sDPathTmp) + Manager.objds256.Rows[intLoop1].ItemArray[4].ToString();
+                        string strDestFolder = Manager.AppendBS(sDPathNew) + GetFolderNamewithoutRootName(sPat);
+                        string strTempFile = Manager.AppendBS(sDPathTmp) + Manager.objds256.Rows[intLoop1].ItemArray[4].ToString();
 
-                        string destinationPath = Manager.AppendBS(str1) + Manager.objds256.Rows[intLoop1].ItemArray[2].ToString();
+                        string destinationPath = Manager.AppendBS(strDestFolder) + Manager.objds256.Rows[intLoop1].ItemArray[2].ToString();
 
 
                         Manager.WriteLog("sPat : " + sPat);
-                        Manager.WriteLog("str1 : " + str1);
-                        Manager.WriteLog("str2 : " + str2);
+                        Manager.WriteLog("str1 : " + strDestFolder);
+                        Manager.WriteLog("str2 : " + strTempFile);
                         Manager.WriteLog("sDpathTemps : " + sDPathTmp);
                         Manager.WriteLog("sDpathNew : " + sDPathNew);
                         Manager.WriteLog("destinationPath : " + destinationPath);
                         // Long-path APIs are used here because the destination is a redirected
                         // root plus the full original folder chain, which can go past MAX_PATH.
-                        if (LongPathFile.Exists(str2) && destinationPath != "")
+                        if (LongPathFile.Exists(strTempFile) && destinationPath != "")
                         {
-                            if (LongPathDirectory.Exists(str1))
+                            if (LongPathDirectory.Exists(strDestFolder))
                             {
-                                LongPathFile.Copy(str2, destinationPath, true);
+                                LongPathFile.Copy(strTempFile, destinationPath, true);
                                 Manager.WriteLog("File copied(1).");
 
                                 // Deletion happens only after a successful overwrite copy. A
                                 // failing copy throws out of the loop, which leaves the temp file
                                 // and skips the remaining rows.
-                                LongPathFile.Delete(str2);
-                                Manager.WriteLog("File deleted(1) - " + str2);
+                                LongPathFile.Delete(strTempFile);
+                                Manager.WriteLog("File deleted(1) - " + strTempFile);
                             }
-                            else if (CreateNewDir(str1))
+                            else if (CreateNewDir(strDestFolder))
                             {
-                                LongPathFile.Copy(str2, destinationPath, true);
+                                LongPathFile.Copy(strTempFile, destinationPath, true);
                                 Manager.WriteLog("File copied(2).");
 
-                                LongPathFile.Delete(str2);
-                                Manager.WriteLog("File deleted(2) - " + str2);
+                                LongPathFile.Delete(strTempFile);
+                                Manager.WriteLog("File deleted(2) - " + strTempFile);
                             }
                         }
                     }
                     if (!string.IsNullOrEmpty(strPath))
                     {
-                        string sVal1 = "";
-                        string sVal2 = "";
+                        string sTempFolderName = "";
+                        string sTempRoot = "";
 
                         // The second segment of the stored TempPath is the folder name to cut at.
                         // A path with no backslash falls back to "RBackup".
@@ -802,23 +802,23 @@ namespace CalbeZo
 
                         if (sArr.Length > 1)
                         {
-                            sVal1 = sArr[1];
+                            sTempFolderName = sArr[1];
                         }
                         else
                         {
-                            sVal1 = "RBackup";
+                            sTempFolderName = "RBackup";
                         }
-                        // Trims the temp path down to and including the first folder named sVal1.
-                        // Example: sDPathTmp "D:\x\RBackup\a\", sVal1 "RBackup" gives
+                        // Trims the temp path down to and including the first folder named sTempFolderName.
+                        // Example: sDPathTmp "D:\x\RBackup\a\", sTempFolderName "RBackup" gives
                         // "D:\x\RBackup". If that folder is missing, IndexOf is -1 and Substring
                         // throws, which the outer catch logs.
-                        sVal2 = sDPathTmp.Substring(0, (sDPathTmp.IndexOf("\\" + sVal1 + "\\") + sVal1.Length + 1));
+                        sTempRoot = sDPathTmp.Substring(0, (sDPathTmp.IndexOf("\\" + sTempFolderName + "\\") + sTempFolderName.Length + 1));
 
-                        Manager.WriteLog("sVal2 - " + sVal2);
+                        Manager.WriteLog("sVal2 - " + sTempRoot);
                         // Recursive delete of the whole restore temp tree. It runs only after
                         // every row has been handled, whether or not each file was moved.
-                        if (Directory.Exists(sVal2))
-                            Directory.Delete(sVal2, true);
+                        if (Directory.Exists(sTempRoot))
+                            Directory.Delete(sTempRoot, true);
                     }
 
                 }
