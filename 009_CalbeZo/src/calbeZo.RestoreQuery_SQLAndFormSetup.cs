@@ -16,7 +16,7 @@ namespace CalbeZo
         private SqlDataReader RestoreQuery_SQL(long lngSetID, Boolean bLatestOnly, string sMask, DateTime dtFrom, DateTime dtTo, Boolean bAllSets, Boolean bAllDate, string sDateSearch, string sBackupLocation) 
         {
             Restore.UIControls.Manager.WriteLog("CALLING RestoreQuery_SQL()...");
-            int a;
+            int iSemicolon;
             string sSQL = null;
             string sExt = null;
             string sSetQuery = null;
@@ -358,21 +358,21 @@ namespace CalbeZo
                             // IndexOf returns -1 when there is no ';' and 0 only when the text
                             // begins with one, so this branch is not reached for the text built
                             // above.
-                            a = sSQL.IndexOf(';');
-                            if (a == 0)
+                            iSemicolon = sSQL.IndexOf(';');
+                            if (iSemicolon == 0)
                             {
                                 // no where clause
-                                a = sSQL.Length;
+                                iSemicolon = sSQL.Length;
                             }
                             // sExt is never assigned in this method and so stays null here. This
                             // means the set filter is the one that gets applied.
                             if (sExt != null)
                             {
-                                sSQL = sSQL.Substring(0, a) + " WHERE FullCatalog.Extension " + sExt;
+                                sSQL = sSQL.Substring(0, iSemicolon) + " WHERE FullCatalog.Extension " + sExt;
                             }
                             else
                             {
-                                sSQL = sSQL.Substring(0, a) + " WHERE FullCatalog.SetNameID = " + lngSetID;
+                                sSQL = sSQL.Substring(0, iSemicolon) + " WHERE FullCatalog.SetNameID = " + lngSetID;
                             }
 
                             // Add the date query - choose the table where the dates are stored
