@@ -21,21 +21,21 @@ namespace CalbeZo
             try
             {
                 Restore.UIControls.Manager.WriteLog("CALLING get_Million_Data(SQL(ctrl))...");
-                long k;
-                long NovRecords = 0;
+                long lCatalogID;
+                long lRowCount = 0;
                 long id1sbase = 0;
                 long tempid2sbase = 0;
                 string sFile = "";
                 bool bPathIDExists = false;
-                long sPathID = 0;
+                long lPathID = 0;
                 string sFileOnly, sExt, sAttr, sStoreName;
-                string sFolder = "";
-                long lSetNameViewid;
-                int mtd;
-                int ekey = 0;
-                DateTime ddate;
+                string sSubFolder = "";
+                long lSetNameID;
+                int iStoreMethod;
+                int iEncryptMethod = 0;
+                DateTime dtDateStamp;
                 double dOrgSize, dPrepSize;
-                int intPatchKey;
+                int intPatchType;
                 string sPluginName, sDependentFolder, sFullPFolder, sPatchName;
                 string sVMFile = "";
                 string sVMFilePath = "";
@@ -57,28 +57,28 @@ namespace CalbeZo
                         // outside the int range, and that exception ends the whole load through
                         // the catch below.
                         if (!(sqlReader["ID"].Equals(System.DBNull.Value)) && Convert.ToString(sqlReader["ID"]) != "")
-                            k = Convert.ToInt32(sqlReader["ID"]);
+                            lCatalogID = Convert.ToInt32(sqlReader["ID"]);
                         else
-                            k = 0;
+                            lCatalogID = 0;
 
                         sFile = "";
                         if (Manager.strLPBSID == "")
-                            Manager.strLPBSID = k.ToString();
+                            Manager.strLPBSID = lCatalogID.ToString();
                         else
-                            Manager.strLPBSID = k.ToString();
+                            Manager.strLPBSID = lCatalogID.ToString();
 
                         string sLPathID = Convert.ToString(sqlReader.GetValue(sqlReader.GetOrdinal("LPathID")));
 
                         bPathIDExists = false;
-                        sPathID = 0;
+                        lPathID = 0;
                         // "0", whitespace around "0", an empty value and DBNull all mean the row
                         // has no long-path entry; only other values switch on the dsLPaths256
                         // lookup.
                         if (!string.IsNullOrEmpty(sLPathID) && sLPathID.Trim() != "0")
                         {
                             bPathIDExists = true;
-                            sPathID = Convert.ToInt32(sLPathID);
-                            Manager.WriteLog("LPathID - " + sPathID.ToString());
+                            lPathID = Convert.ToInt32(sLPathID);
+                            Manager.WriteLog("LPathID - " + lPathID.ToString());
                         }
                         sFile = sqlReader.GetString(sqlReader.GetOrdinal("OrigName"));
 
@@ -91,7 +91,7 @@ namespace CalbeZo
                         {
                             for (int pdb = 0; pdb < dsLPaths256.Rows.Count; pdb++)
                             {
-                                if (sPathID == (Convert.ToInt32(dsLPaths256.Rows[pdb]["LPathID"])))
+                                if (lPathID == (Convert.ToInt32(dsLPaths256.Rows[pdb]["LPathID"])))
                                 {
                                     sFile = Convert.ToString(dsLPaths256.Rows[pdb]["SourceFolder"]) + "\\" + Convert.ToString(dsLPaths256.Rows[pdb]["SourceFile"]);
                                     break;
@@ -139,16 +139,16 @@ namespace CalbeZo
                             sExt = "";
 
                         if (!(sqlReader["SetNameID"].Equals(System.DBNull.Value)) && Convert.ToString(sqlReader["SetNameID"]) != "")
-                            lSetNameViewid = Convert.ToInt32(sqlReader["SetNameID"]);
+                            lSetNameID = Convert.ToInt32(sqlReader["SetNameID"]);
                         else
-                            lSetNameViewid = 0;
+                            lSetNameID = 0;
 
                         // A missing DateStamp falls back to the current local time, so such rows
                         // sort and filter as if they were just backed up.
                         if (!(sqlReader["DateStamp"].Equals(System.DBNull.Value)) && Convert.ToString(sqlReader["DateStamp"]) != "")
-                            ddate = Convert.ToDateTime(sqlReader["DateStamp"]);
+                            dtDateStamp = Convert.ToDateTime(sqlReader["DateStamp"]);
                         else
-                            ddate = System.DateTime.Now;
+                            dtDateStamp = System.DateTime.Now;
 
                         // Attributes are stored encrypted and are decrypted here per row. An empty
                         // or DBNull value skips decryption and yields an empty string.
@@ -158,14 +158,14 @@ namespace CalbeZo
                             sAttr = "";
 
                         if (!(sqlReader["StoreMethod"].Equals(System.DBNull.Value)) && Convert.ToString(sqlReader["StoreMethod"]) != "")
-                            mtd = Convert.ToInt16(sqlReader["StoreMethod"]);
+                            iStoreMethod = Convert.ToInt16(sqlReader["StoreMethod"]);
                         else
-                            mtd = 0;
+                            iStoreMethod = 0;
 
                         // StoreMethod 0 means the stored name is built from Filename plus "." plus
                         // the extension. With an empty extension this still appends a trailing
                         // dot, for example "abc.". Any other method takes StoreName as stored.
-                        if (mtd == 0)
+                        if (iStoreMethod == 0)
                         {
                             if (!(sqlReader["Filename"].Equals(System.DBNull.Value)) && Convert.ToString(sqlReader["Filename"]) != "")
                                 sStoreName = Convert.ToString(sqlReader["Filename"]) + "." + sExt;
@@ -181,14 +181,14 @@ namespace CalbeZo
                         }
 
                         if (!(sqlReader["EncryptMethod"].Equals(System.DBNull.Value)) && Convert.ToString(sqlReader["EncryptMethod"]) != "")
-                            ekey = Convert.ToInt16(sqlReader["EncryptMethod"]);
+                            iEncryptMethod = Convert.ToInt16(sqlReader["EncryptMethod"]);
                         else
-                            ekey = 0;
+                            iEncryptMethod = 0;
 
                         if (!(sqlReader["SubFolder"].Equals(System.DBNull.Value)) && Convert.ToString(sqlReader["SubFolder"]) != "")
-                            sFolder = Convert.ToString(sqlReader["SubFolder"]);
+                            sSubFolder = Convert.ToString(sqlReader["SubFolder"]);
                         else
-                            sFolder = "";
+                            sSubFolder = "";
 
                         if (!(sqlReader["OrigSize"].Equals(System.DBNull.Value)) && Convert.ToString(sqlReader["OrigSize"]) != "")
                             dOrgSize = Convert.ToDouble(sqlReader["OrigSize"]);
@@ -201,9 +201,9 @@ namespace CalbeZo
                             dPrepSize = 0;
 
                         if (!(sqlReader["Patch"].Equals(System.DBNull.Value)) && Convert.ToString(sqlReader["Patch"]) != "")
-                            intPatchKey = Convert.ToInt32(sqlReader["Patch"]);
+                            intPatchType = Convert.ToInt32(sqlReader["Patch"]);
                         else
-                            intPatchKey = 0;
+                            intPatchType = 0;
 
                         if (!(sqlReader["Plugin"].Equals(System.DBNull.Value)) && Convert.ToString(sqlReader["Plugin"]) != "")
                             sPluginName = Convert.ToString(sqlReader["Plugin"]);
@@ -264,7 +264,7 @@ namespace CalbeZo
                             string sVMwareName = "VMware - " + GarleVikUI.FileNameOnly(sVMFile).Replace(".vmx", "");
                             if (sPatchName != null)
                                 sPatchName = sPatchName.Replace("BitBackup", "VMBackup");
-                            sPatchName = "VMBackup";//BIT-5473
+                            sPatchName = "VMBackup";
                             // vmList keeps each plugin name once; Contains is a linear scan of the
                             // ArrayList, so the cost grows with the number of distinct VMware
                             // entries.
@@ -294,26 +294,26 @@ namespace CalbeZo
 						// id fill the remaining constructor slots; keep the argument order exactly
 						// as the constructor declares it.
 						Restore.UIControls.cRestore oRst = new Restore.UIControls.cRestore(
-							k,
+							lCatalogID,
 							sFileOnly,
 							sExt,
-							sFolder,
-							lSetNameViewid,
-							ddate,
+							sSubFolder,
+							lSetNameID,
+							dtDateStamp,
 							sAttr,
 							sFile,
-							mtd,
+							iStoreMethod,
 							sStoreName,
-                            ekey,
+                            iEncryptMethod,
 							sPluginName,
 							sFile,
 							dOrgSize,
 							dPrepSize,
-                            intPatchKey,
+                            intPatchType,
                             "",
                             false,
                             "",
-							sPathID
+							lPathID
 							);
                         oRst.bPathID = bPathIDExists;
                         oRst.FullPFolder = sFullPFolder;
@@ -324,7 +324,7 @@ namespace CalbeZo
 						DateTime sDDate = oRst.DateStamp;
 
                         GarleVikUI.cRestoreList.Add(oRst);
-                        NovRecords = NovRecords + 1;
+                        lRowCount = lRowCount + 1;
 						// The loading message is re-read from the language file for every row when
 						// a custom language is loaded; the status text shows the running row
 						// count, for example "Loading Please Wait ... (1200)".
@@ -335,7 +335,7 @@ namespace CalbeZo
 						else
 							sMsg1 = "Loading Please Wait ...";
 
-						GarleVikUI.AddStatus(sMsg1 + " (" + NovRecords + ")");
+						GarleVikUI.AddStatus(sMsg1 + " (" + lRowCount + ")");
 
                     }
                     // Closing the reader also closes its connection only if the reader was opened
