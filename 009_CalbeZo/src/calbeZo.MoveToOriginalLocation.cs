@@ -33,17 +33,17 @@ namespace CalbeZo
                     Manager.WriteLog("MF-STEP 2");
                     string strFullDestinationFileName = "";
                     string strFolderName = "";
-                    string strPath = "";
+                    string strRestoredFile = "";
                     for (int iFile = 0; iFile < Manager.objds256.Rows.Count; iFile++)
                     {
                         strFullDestinationFileName = Manager.objds256.Rows[iFile].ItemArray[1].ToString()
                                                     + Manager.objds256.Rows[iFile].ItemArray[2].ToString();
                         strFolderName = Manager.objds256.Rows[iFile].ItemArray[1].ToString();
-                        strPath = Manager.AppendBS(Manager.objds256.Rows[iFile].ItemArray[3].ToString())
+                        strRestoredFile = Manager.AppendBS(Manager.objds256.Rows[iFile].ItemArray[3].ToString())
                                     + Manager.objds256.Rows[iFile].ItemArray[4].ToString();
                         // Rows whose restored file is no longer on disk, or which have an empty
                         // destination, are skipped silently.
-                        if (Microsoft.Experimental.IO.LongPathFile.Exists(strPath))
+                        if (Microsoft.Experimental.IO.LongPathFile.Exists(strRestoredFile))
                         {
                             if (strFullDestinationFileName != "")
                             {
@@ -51,7 +51,7 @@ namespace CalbeZo
                                 {
                                     // When the original folder still exists the file is
                                     // overwritten there and the restored copy is left in place.
-                                    Microsoft.Experimental.IO.LongPathFile.Copy(strPath, strFullDestinationFileName, true);
+                                    Microsoft.Experimental.IO.LongPathFile.Copy(strRestoredFile, strFullDestinationFileName, true);
                                 }
                                 else
                                 {
@@ -60,8 +60,8 @@ namespace CalbeZo
                                     bool bCreateDir = CreateNewDir(strFolderName);
                                     if (bCreateDir) //In Case user delete newly created Directory after Restore folder.
                                     {
-                                        Microsoft.Experimental.IO.LongPathFile.Copy(strPath, strFullDestinationFileName, true);
-                                        Microsoft.Experimental.IO.LongPathFile.Delete(strPath);
+                                        Microsoft.Experimental.IO.LongPathFile.Copy(strRestoredFile, strFullDestinationFileName, true);
+                                        Microsoft.Experimental.IO.LongPathFile.Delete(strRestoredFile);
                                     }
                                     else
                                     {
@@ -181,7 +181,7 @@ namespace CalbeZo
         /// <returns></returns>
         private bool CreateNewDir(string sPat)
         {
-            string sp = "", strPat = "";
+            string sDirPath = "", strPat = "";
             string[] strArray;
             int j;
             try
@@ -210,14 +210,14 @@ namespace CalbeZo
                                 // part already used.
                                 if (j == 0)
                                 {
-                                    sp = Manager.AppendBS(strArray[0].ToString()) + strArray[1].ToString();
-                                    Microsoft.Experimental.IO.LongPathDirectory.Create(sp);
+                                    sDirPath = Manager.AppendBS(strArray[0].ToString()) + strArray[1].ToString();
+                                    Microsoft.Experimental.IO.LongPathDirectory.Create(sDirPath);
                                     j++;
                                 }
                                 else
                                 {
-                                    sp = Manager.AppendBS(sp) + strArray[j].ToString();
-                                    Microsoft.Experimental.IO.LongPathDirectory.Create(sp);
+                                    sDirPath = Manager.AppendBS(sDirPath) + strArray[j].ToString();
+                                    Microsoft.Experimental.IO.LongPathDirectory.Create(sDirPath);
                                 }
                             }
                         }
@@ -242,19 +242,19 @@ namespace CalbeZo
         private bool GetLocalBackupPath(ref string strPath, string strKey)
         {
             bool blnRetVal = false;
-            string key = default(string);
+            string sEnabled = default(string);
             try
             {
-                RegistryKey remoteKey = Registry.LocalMachine;
-                RegistryKey newKey = remoteKey.OpenSubKey(REG_CLIENT_SETTINGS);
+                RegistryKey localMachineKey = Registry.LocalMachine;
+                RegistryKey settingsKey = localMachineKey.OpenSubKey(REG_CLIENT_SETTINGS);
 
                 try
                 {
                     // A missing value makes ToString throw, which the inner catch turns into false
                     // with an empty path.
-                    key = newKey.GetValue(strKey).ToString();
+                    sEnabled = settingsKey.GetValue(strKey).ToString();
                     // Only the text "true", in any letter case, counts as enabled.
-                    if (key.ToLower() == "true")
+                    if (sEnabled.ToLower() == "true")
                     {
                         blnRetVal = true;
                     }
@@ -264,7 +264,7 @@ namespace CalbeZo
                     }
                     // The path is read from a second value named after the key with "Path"
                     // appended.
-                    strPath = newKey.GetValue(strKey + "Path").ToString();
+                    strPath = settingsKey.GetValue(strKey + "Path").ToString();
                 }
                 catch (Exception ex)
                 {
@@ -284,31 +284,31 @@ namespace CalbeZo
         /// <returns></returns>
         private string GetRestoreOverrideStatus(string strKey)
         {
-            string strPath = default(string);
+            string strStatus = default(string);
             try
             {
-                RegistryKey remoteKey = Registry.LocalMachine;
-                RegistryKey newKey = remoteKey.OpenSubKey(REG_CLIENT_SETTINGS);
+                RegistryKey localMachineKey = Registry.LocalMachine;
+                RegistryKey settingsKey = localMachineKey.OpenSubKey(REG_CLIENT_SETTINGS);
 
                 try
                 {
                     // An empty or missing value is reported as "0"; the result is null only if the
                     // registry itself cannot be opened.
-                    strPath = newKey.GetValue(strKey).ToString();
-                    if (strPath == "")
+                    strStatus = settingsKey.GetValue(strKey).ToString();
+                    if (strStatus == "")
                     {
-                        strPath = "0";
+                        strStatus = "0";
                     }
                 }
                 catch (Exception ex)
                 {
-                    strPath = "0";
+                    strStatus = "0";
                 }
             }
             catch (Exception ex)
             { }
 
-            return strPath;
+            return strStatus;
         }
 
         /// <summary>

@@ -519,15 +519,15 @@ namespace CalbeZo
 				Restore.UIControls.Manager.WriteLog("CALLING process_Million_Data((ctrl))...");
 
 				string ftpLogin , ftpPassword , serverIP, portNumber, authType, patchPath, refPath;
-				bool moveToCloud = true;
-				string moveToPath = "";
-				string source2BMoved="";
-				// The return value decides moveToCloud and is passed on unchanged. moveToPath is
+				bool localTransfer = true;
+				string localTransferPath = "";
+				string csBackupPath="";
+				// The return value decides localTransfer and is passed on unchanged. localTransferPath is
 				// filled through ref.
-				moveToCloud = GetLocalBackupPath(ref moveToPath, "LocalTransfer");
+				localTransfer = GetLocalBackupPath(ref localTransferPath, "LocalTransfer");
 
-                // source2BMoved is filled here but is not passed on in this method.
-                GetLocalBackupPath(ref source2BMoved, "CS");
+                // csBackupPath is filled here but is not passed on in this method.
+                GetLocalBackupPath(ref csBackupPath, "CS");
 
 				string sReqFrmData = "SELECT FTPLogin, FTPPassword, ServerURL, FTPPort, Authentication FROM Preferences";
 
@@ -571,7 +571,7 @@ namespace CalbeZo
 							patchPath = getPatchRefPath();
 							refPath = getRefPath();
 
-							GarleVikUI.FTPParameters(ftpLogin, ftpPassword, serverIP, portNumber, authType, refPath, patchPath, moveToCloud, moveToPath);
+							GarleVikUI.FTPParameters(ftpLogin, ftpPassword, serverIP, portNumber, authType, refPath, patchPath, localTransfer, localTransferPath);
 						}
 						// The shared connection is closed after reading, so the next user of it
 						// must reopen it.
@@ -616,7 +616,7 @@ namespace CalbeZo
 							patchPath = getPatchRefPath();
 							refPath = getRefPath();
 
-							GarleVikUI.FTPParameters(ftpLogin, ftpPassword, serverIP, portNumber, authType, refPath, patchPath, moveToCloud, moveToPath);
+							GarleVikUI.FTPParameters(ftpLogin, ftpPassword, serverIP, portNumber, authType, refPath, patchPath, localTransfer, localTransferPath);
 						}
 						// Closing here matches the OleDb branch, so sqlConn is always reopened on
 						// the next call.

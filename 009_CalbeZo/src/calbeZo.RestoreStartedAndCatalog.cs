@@ -17,15 +17,15 @@ namespace CalbeZo
         {
             Restore.UIControls.Manager.WriteLog("CALLING GarleVikUI_RestoreStarted()...");
             string sFTPUser, sFTPPass, sFTPServerURL, sFTPPort, sAuth, sPatchRefPath, sTempPath;
-            bool status = true;
+            bool bLocalTransfer = true;
             string sBackupPath = "";
             string sCSBackupPath = "";
 
             // Check if we're using local transfer, if so we need to remove ftp phase.
-            status = GetLocalBackupPath(ref sBackupPath, "LocalTransfer");
+            bLocalTransfer = GetLocalBackupPath(ref sBackupPath, "LocalTransfer");
 
             // The result of this lookup is discarded. Only the LocalTransfer result above is
-            // passed on, as status, and sCSBackupPath is not used afterwards in this method.
+            // passed on, as bLocalTransfer, and sCSBackupPath is not used afterwards in this method.
             GetLocalBackupPath(ref sCSBackupPath, "CS");
 
             string sQuery = "SELECT FTPLogin, FTPPassword, ServerURL, FTPPort, Authentication FROM Preferences";
@@ -66,7 +66,7 @@ namespace CalbeZo
                         //Path the location where the patches are located for restore
                         sTempPath = getRefPath();
                         
-                        GarleVikUI.FTPParameters(sFTPUser, sFTPPass, sFTPServerURL, sFTPPort, sAuth, sTempPath, sPatchRefPath,status, sBackupPath);
+                        GarleVikUI.FTPParameters(sFTPUser, sFTPPass, sFTPServerURL, sFTPPort, sAuth, sTempPath, sPatchRefPath,bLocalTransfer, sBackupPath);
                     }
                     // Closing the connection also ends the open reader. The next caller reconnects
                     // through the state checks above.
@@ -107,7 +107,7 @@ namespace CalbeZo
                         //Path the location where the patches are located for restore
                         sTempPath = getRefPath();
                         
-                        GarleVikUI.FTPParameters(sFTPUser, sFTPPass, sFTPServerURL, sFTPPort, sAuth, sTempPath, sPatchRefPath, status, sBackupPath);
+                        GarleVikUI.FTPParameters(sFTPUser, sFTPPass, sFTPServerURL, sFTPPort, sAuth, sTempPath, sPatchRefPath, bLocalTransfer, sBackupPath);
                     }
                     sqlConn.Close();
                 }
