@@ -32,7 +32,7 @@ namespace CalbeZo
             String sFromSQL = "FullCatalog";
             OleDbCommand strFilesCommand = new OleDbCommand();
             OleDbDataReader myOleDbDataReader = null;
-            String strTemp = null;
+            String sDateLocationSQL = null;
             string dateCmp = " WHERE";
             string strMaskTemp = null;
             string mask = null;
@@ -389,25 +389,25 @@ namespace CalbeZo
                     {
                         if (sDateSearch == "Before Date")
                         {
-                            strTemp = " AND FullCatalog.DateStamp <= #" + dtFrom.ToString(objCultureInfo) + "# ";
+                            sDateLocationSQL = " AND FullCatalog.DateStamp <= #" + dtFrom.ToString(objCultureInfo) + "# ";
                         }
                         else
                         {
                             if (dtFrom.ToString() != null)
                             {
-                                strTemp = " AND FullCatalog.DateStamp >= #" + dtFrom.ToString(objCultureInfo) + "# ";
+                                sDateLocationSQL = " AND FullCatalog.DateStamp >= #" + dtFrom.ToString(objCultureInfo) + "# ";
                             }
                             if (sDateSearch == "Between Dates")
                             {
                                 if (dtTo.ToString() != null)
                                 {
-                                    strTemp = strTemp + " AND FullCatalog.DateStamp <= #" + dtTo.ToString(objCultureInfo) + "# ";
+                                    sDateLocationSQL = sDateLocationSQL + " AND FullCatalog.DateStamp <= #" + dtTo.ToString(objCultureInfo) + "# ";
                                 }
                             }
                             else if (sDateSearch == "On Date")
                             {
                                 dtTo = dtFrom.AddDays(1);
-                                strTemp = strTemp + " AND FullCatalog.DateStamp <= #" + dtTo.ToString(objCultureInfo) + "# ";
+                                sDateLocationSQL = sDateLocationSQL + " AND FullCatalog.DateStamp <= #" + dtTo.ToString(objCultureInfo) + "# ";
                             }
                         }
                     }
@@ -416,11 +416,11 @@ namespace CalbeZo
                         if (intDBType == (int)Constants.eDatabaseType.Access)
                         {
                             if (sBackupLocation == "Local")
-                                strTemp += " And Mid(FullCatalog.BackupLocation,2,1)='1' ";
+                                sDateLocationSQL += " And Mid(FullCatalog.BackupLocation,2,1)='1' ";
                             else if (sBackupLocation == "Cloud")
-                                strTemp += " And Mid(FullCatalog.BackupLocation,3,1)='1' ";
+                                sDateLocationSQL += " And Mid(FullCatalog.BackupLocation,3,1)='1' ";
                             else if (sBackupLocation == "Server")
-                                strTemp += " And Mid(FullCatalog.BackupLocation,1,1)='1' ";
+                                sDateLocationSQL += " And Mid(FullCatalog.BackupLocation,1,1)='1' ";
                         }
                         dateCmp = " AND";
                     }
@@ -484,8 +484,8 @@ namespace CalbeZo
                         strSQL = strSQL + " WHERE (" + sMaskSQL + " AND " + sStatSQL + ")";
                     }
 
-                    if (strTemp != null)
-                        strSQL = strSQL + strTemp;
+                    if (sDateLocationSQL != null)
+                        strSQL = strSQL + sDateLocationSQL;
                 }
                 else
                 {
@@ -504,9 +504,9 @@ namespace CalbeZo
                         strSQL = strSQL + " AND " + sMaskSQL;
                     }
                     strSQL = strSQL + " AND " + sStatSQL;
-                    if (strTemp != null)
+                    if (sDateLocationSQL != null)
                     {
-                        strSQL = strSQL + strTemp;
+                        strSQL = strSQL + sDateLocationSQL;
                     }
                     strSQL = strSQL + ") ";
                 }
