@@ -669,7 +669,7 @@ namespace CalbeZo
                             {
                                 // intDBType 0 writes the location test with Mid and 1 with
                                 // Substring. Any other value adds no location condition.
-                                if (intDBType == 0)
+                                if (intDBType == Manager.eDataBaseType.MDB)
                                 {
                                     if (sBackupLocation == "Local")
                                     {
@@ -684,7 +684,7 @@ namespace CalbeZo
                                         sQuery = sQuery + "AND Mid(FullCatalog.BackupLocation,1,1)='1' ";
                                     }
                                 }
-                                else if (intDBType == 1)
+                                else if (intDBType == Manager.eDataBaseType.MSSQL)
                                 {
                                     if (sBackupLocation == "Local")
                                     {

@@ -55,7 +55,7 @@ namespace CalbeZo
 
                 Manager.WriteLog("QUERY - " + strSQLCatalog);
 
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     OleDbConnection oleConn = new OleDbConnection();
                     try
@@ -257,7 +257,7 @@ namespace CalbeZo
                         oleConn = null;
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     SqlConnection sqlDB = new SqlConnection(_ConnString);
                     try
@@ -446,7 +446,7 @@ namespace CalbeZo
                 strSQLLongPaths = "Select [PathID], [LongPath] from [LongPaths]";
                 Manager.WriteLog("QUERY - " + strSQLLongPaths);
 
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -473,7 +473,7 @@ namespace CalbeZo
                         Manager.WriteLog("Error in GetLongPaths() - " + Ex.Message.ToString());
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -525,7 +525,7 @@ namespace CalbeZo
                 strSQLVMs = "Select [Filename] from [Catalog] Where [ID] in (" + SanitizeIdList(strID) + ")";
                 Manager.WriteLog("QUERY - " + strSQLVMs);
 
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     OleDbConnection connection = new OleDbConnection(strConn);
                     
@@ -546,7 +546,7 @@ namespace CalbeZo
                         connection = null;
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     SqlConnection connection = new SqlConnection(strConn);
 
@@ -615,7 +615,7 @@ namespace CalbeZo
                 }
                 Manager.WriteLog("QUERY - " + strSQLLPaths256);
 
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -640,7 +640,7 @@ namespace CalbeZo
                         Manager.WriteLog("Error in GetLongPaths256() - " + Ex.Message.ToString());
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -687,7 +687,7 @@ namespace CalbeZo
                 strSQLTempPath = "Select [TempPath] from [Preferences]";
                 Manager.WriteLog("QUERY - " + strSQLTempPath);
 
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -711,7 +711,7 @@ namespace CalbeZo
                         Manager.WriteLog("Error in GetTempPath() - " + Ex.Message.ToString());
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -793,7 +793,7 @@ namespace CalbeZo
                 }
                 Manager.WriteLog("QUERY - " + strSQLLPaths256);
 
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -818,7 +818,7 @@ namespace CalbeZo
                         Manager.WriteLog("Error in GetLongPaths256() - " + Ex.Message.ToString());
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {

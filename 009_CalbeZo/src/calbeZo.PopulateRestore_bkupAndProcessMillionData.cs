@@ -535,7 +535,7 @@ namespace CalbeZo
 
 				// DBType 0 uses the OleDb connection and 1 uses SqlClient. Any other value reads
 				// no settings at all.
-				if (Restore.UIControls.Manager.DBType == 0)
+				if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
 				{
 					System.Data.OleDb.OleDbCommand oSQL_Command = new System.Data.OleDb.OleDbCommand();
 					try
@@ -587,7 +587,7 @@ namespace CalbeZo
 					}
 				}
 
-				else if (Restore.UIControls.Manager.DBType == 1)
+				else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
 				{
 					System.Data.SqlClient.SqlCommand oSQL_Command = new System.Data.SqlClient.SqlCommand();
 					try

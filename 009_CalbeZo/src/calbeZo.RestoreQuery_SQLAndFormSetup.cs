@@ -413,7 +413,7 @@ namespace CalbeZo
                                 // and any other value adds no location filter. The clauses start
                                 // with "AND" and no space, while the date clauses above end with a
                                 // space.
-                                if (intDBType == 0)
+                                if (intDBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                                 {
                                     if (sBackupLocation == "Local")
                                     {
@@ -428,7 +428,7 @@ namespace CalbeZo
                                         sSQL = sSQL + "AND Mid(FullCatalog.BackupLocation,1,1)='1' ";
                                     }
                                 }
-                                else if (intDBType == 1)
+                                else if (intDBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                                 {
                                     if (sBackupLocation == "Local")
                                     {

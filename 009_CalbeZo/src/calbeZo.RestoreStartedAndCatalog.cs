@@ -33,7 +33,7 @@ namespace CalbeZo
 
             // DBType 0 selects the Access/OleDb path and 1 selects SqlClient. Any other value does
             // nothing here.
-            if (Restore.UIControls.Manager.DBType == 0)
+            if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
             {
                 OleDbCommand oleDBGetPrefs = new OleDbCommand();
                 try
@@ -81,7 +81,7 @@ namespace CalbeZo
                     oleDBGetPrefs = null;
                 }
             }
-            else if (Restore.UIControls.Manager.DBType == 1)
+            else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
             {
                 SqlCommand sqlDBGetPrefs = new SqlCommand();
                 try
@@ -175,7 +175,7 @@ namespace CalbeZo
                     sDBPass = Restore.UIControls.Manager.DBPass;
                     _DBPath = Restore.UIControls.Manager.DBPath;
 
-                    if (Restore.UIControls.Manager.DBType == 1)
+                    if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                     {
                         Restore.UIControls.Manager.WriteLog("STEP 1");
                         Restore.UIControls.Manager.WriteLog("sDBServer - " + sDBServer);
@@ -204,7 +204,7 @@ namespace CalbeZo
                         // Falls back to the default Access file when no path is configured.
                         if (_DBPath == null)
                             _DBPath = @"C:\Program Files\QuadaVio\backup.mdb";
-                        if (intDBType == 0)
+                        if (intDBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                             _ConnString = "Provider=Microsoft.Jet.OLEDB.4.0;User ID=Admin;Data Source=" + _DBPath;
                     }
                 }
@@ -221,7 +221,7 @@ namespace CalbeZo
                 {
                     if (_DBPath == null)
                         _DBPath = @"C:\Program Files\QuadaVio\backup.mdb";
-                    if (intDBType == 0)
+                    if (intDBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                         _ConnString = "Provider=Microsoft.Jet.OLEDB.4.0;User ID=Admin;Data Source=" + _DBPath;
                 }
                 // The password is masked by plain text replacement before the string is logged.
@@ -230,13 +230,13 @@ namespace CalbeZo
 
                 // The connection that is opened follows DBType. For other values nothing is opened
                 // and the shared fields keep their previous objects.
-                if (Restore.UIControls.Manager.DBType == 0)
+                if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                 {
                         oleDB = new OleDbConnection(_ConnString);
                         oleDB.Open();
                         Restore.UIControls.Manager.WriteLog("STEP 5 - OLEDB opened.");
                 }
-                else if (Restore.UIControls.Manager.DBType == 1)
+                else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                 {
                         sqlConn = new SqlConnection(_ConnString);
                         sqlConn.Open();
@@ -269,9 +269,9 @@ namespace CalbeZo
                 {
                     if (_DBPath == null)
                         _DBPath = @"C:\Program Files\QuadaVio\backup.mdb";
-                    if (intDBType == 0)
+                    if (intDBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                         _ConnString = @"Provider=Microsoft.Jet.OLEDB.4.0;User ID=Admin;Data Source=" + _DBPath;
-                    else if (intDBType == 1)
+                    else if (intDBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                     {
                         if (sDBUser == null || sDBUser == "")
                             _ConnString = @"Provider=SQLOLEDB;Data Source=" + sDBServer + ";Initial Catalog=" + sDBDatabase + ";UserId=" + sDBUser + ";Password=" + sDBPass + ";";
@@ -348,7 +348,7 @@ namespace CalbeZo
                 sQuery = "DROP VIEW " + sQuery;
                 Restore.UIControls.Manager.WriteLog("QUERY - " + sQuery);
 
-                if (Restore.UIControls.Manager.DBType == 0)
+                if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -367,7 +367,7 @@ namespace CalbeZo
                     }
                 }
 
-                if (Restore.UIControls.Manager.DBType == 1)
+                if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                 {
                     SqlCommand cmdSQL = new SqlCommand();
                     try
@@ -408,7 +408,7 @@ namespace CalbeZo
             Restore.UIControls.Manager.WriteLog("QUERY - " + sQuery);
             try
             {
-                if (Restore.UIControls.Manager.DBType == 0)
+                if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -436,7 +436,7 @@ namespace CalbeZo
                         Restore.UIControls.Manager.WriteLog("Error in getBackupSetID() - " + ex.Message.ToString());
                     }
                 }
-                else if (Restore.UIControls.Manager.DBType == 1)
+                else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -484,7 +484,7 @@ namespace CalbeZo
             Restore.UIControls.Manager.WriteLog("QUERY - " + sQuery);
             try
             {
-                if (Restore.UIControls.Manager.DBType == 0)
+                if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                 {
                     OleDbCommand cmdOleDB = new OleDbCommand();
                     try
@@ -508,7 +508,7 @@ namespace CalbeZo
                         Restore.UIControls.Manager.WriteLog("Error in getBRefPath() - " + ex.Message.ToString());
                     }
                 }
-                else if (Restore.UIControls.Manager.DBType == 1)
+                else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                 {
                     SqlCommand cmdSQL = new SqlCommand();
                     try
@@ -551,7 +551,7 @@ namespace CalbeZo
             Restore.UIControls.Manager.WriteLog("QUERY - " + sQuery);
             try
             {
-                if (Restore.UIControls.Manager.DBType == 0)
+                if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -576,7 +576,7 @@ namespace CalbeZo
                         Restore.UIControls.Manager.WriteLog("Error in getBackupLoc() - " + ex.Message.ToString());
                     }
                 }
-                else if (Restore.UIControls.Manager.DBType == 1)
+                else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -623,7 +623,7 @@ namespace CalbeZo
             Restore.UIControls.Manager.WriteLog("QUERY - " + sQuery);
             try
             {
-                if (Restore.UIControls.Manager.DBType == 0)
+                if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -648,7 +648,7 @@ namespace CalbeZo
                         Restore.UIControls.Manager.WriteLog("Error in getRefPath() - " + ex.Message.ToString());
                     }
                 }
-                else if (Restore.UIControls.Manager.DBType == 1)
+                else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -701,7 +701,7 @@ namespace CalbeZo
             Restore.UIControls.Manager.WriteLog("QUERY - " + sQuery);
             try
             {
-                if (Restore.UIControls.Manager.DBType == 0)
+                if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -726,7 +726,7 @@ namespace CalbeZo
                         retVal = DateTime.Now;
                     }
                 }
-                else if (Restore.UIControls.Manager.DBType == 1)
+                else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -774,7 +774,7 @@ namespace CalbeZo
             {
                 Restore.UIControls.Manager.WriteLog("QUERY - " + sQuery);
 
-                if (Restore.UIControls.Manager.DBType == 0)
+                if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                 {
                     sQuery = "SELECT [Filename] From [Catalog] Where [Restore]=-1";
 
@@ -802,7 +802,7 @@ namespace CalbeZo
                         Restore.UIControls.Manager.WriteLog("Error in MarkedForRestore() - " + ex.Message.ToString());
                     }
                 }
-                else if (Restore.UIControls.Manager.DBType == 1)
+                else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                 {
                     sQuery = "SELECT [Filename] From [Catalog] Where [Restore]= 1";
 
@@ -851,7 +851,7 @@ namespace CalbeZo
             Restore.UIControls.Manager.WriteLog("QUERY - " + sQuery);
             try
             {
-                if (Restore.UIControls.Manager.DBType == 0)
+                if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                 {
                     OleDbCommand cmdOleDB = new OleDbCommand();
                     try
@@ -871,7 +871,7 @@ namespace CalbeZo
                         retVal = false;
                     }
                 }
-                else if (Restore.UIControls.Manager.DBType == 1)
+                else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                 {
                     SqlCommand cmdSQL = new SqlCommand();
                     try
@@ -911,7 +911,7 @@ namespace CalbeZo
             {
                 sQuery = "UPDATE [Catalog] Set [Restore]= 0 Where [ID] = " + lngFileID;
                 Restore.UIControls.Manager.WriteLog("QUERY - " + sQuery);
-                if (Restore.UIControls.Manager.DBType == 0)
+                if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -930,7 +930,7 @@ namespace CalbeZo
                         retVal = false;
                     }
                 }
-                else if (Restore.UIControls.Manager.DBType == 1)
+                else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {
@@ -969,7 +969,7 @@ namespace CalbeZo
             Restore.UIControls.Manager.WriteLog("QUERY - " + sQuery);
             try
             {
-                if (Restore.UIControls.Manager.DBType == 0)
+                if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MDB)
                 {
                     try
                     {
@@ -993,7 +993,7 @@ namespace CalbeZo
                         Restore.UIControls.Manager.WriteLog("Error in getBackupsets() - " + ex.Message.ToString());
                     }
                 }
-                else if (Restore.UIControls.Manager.DBType == 1)
+                else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
                 {
                     try
                     {

@@ -104,7 +104,7 @@ namespace CalbeZo
                 Manager.WriteLog("Trace : DBType = " + Manager.DBType.ToString());
                 // DBType 0 selects the OleDb catalog and DBType 1 selects SQL Server. Any other
                 // value lists nothing and never calls SearchFinishedDelegate.
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     // A null connection and a closed connection are both handled by calling
                     // InitiateConnection. Afterwards the field is expected to hold an open
@@ -118,7 +118,7 @@ namespace CalbeZo
                         InitiateConnection();
                     }
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     if (sqlConn == null)
                     {
@@ -167,7 +167,7 @@ namespace CalbeZo
 
             // The OleDb and SQL branches below build the same list, with different null handling
             // for each column.
-            if (Manager.DBType == 0)
+            if (Manager.DBType == Manager.eDataBaseType.MDB)
             {
                 try
                 {
@@ -747,7 +747,7 @@ namespace CalbeZo
                     oleDB.Close();
                 }
             }
-            else if (Manager.DBType == 1)
+            else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
             {
                 try
                 {
@@ -1309,7 +1309,7 @@ namespace CalbeZo
                             sQuery = "UPDATE [Catalog] Set [Restore]=-1 Where [ID]=@ID";
                             Manager.WriteLog("QUERY - " + sQuery);
                             #region Mark File of Restore in Database
-                            if (Manager.DBType == 0)
+                            if (Manager.DBType == Manager.eDataBaseType.MDB)
                             {
                                 OleDbCommand oCmd = new OleDbCommand();
                                 try
@@ -1340,7 +1340,7 @@ namespace CalbeZo
                                     Manager.WriteLog("Error in GarleVikUI_Checked() - " + ex.Message.ToString());
                                 }
                             }
-                            else if (Manager.DBType == 1)
+                            else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                             {
                                 SqlCommand sqlCommand = new SqlCommand();
                                 try

@@ -29,7 +29,7 @@ namespace CalbeZo
         private bool bResumeRestore = false;
         private bool bSilentInterface = false;
         private bool bRestoreFinished = false;
-        private int intDBType = 0;
+        private int intDBType = Manager.eDataBaseType.MDB;
         private string sDBDatabase;
         private string sDBServer;
         private string sDBUser;
@@ -92,7 +92,7 @@ namespace CalbeZo
                     // A missing or non-numeric DBType falls back to 0 (Access).
                     intDBType = Convert.ToInt32(rk.GetValue("DBType"));
                 }
-                catch (Exception ex) { intDBType = 0; }
+                catch (Exception ex) { intDBType = Manager.eDataBaseType.MDB; }
                 try
                 {
                     sDBDatabase = rk.GetValue("DBName").ToString();
@@ -175,7 +175,7 @@ namespace CalbeZo
                     {
                         intDBType = Convert.ToInt32(rk.GetValue("DBType"));
                     }
-                    catch (Exception ex) { intDBType = 0; }
+                    catch (Exception ex) { intDBType = Manager.eDataBaseType.MDB; }
                     try
                     {
                         sDBDatabase = rk.GetValue("DBName").ToString();
@@ -353,9 +353,9 @@ namespace CalbeZo
             {
                 // DBType 0 means Access (OLE DB) and 1 means SQL Server. Any other value leaves
                 // fullRestore null, and null is then passed on.
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                     fullRestore = PopulateRestore(requestedFile);
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                     fullRestore = PopulateRestore_forSQLDB(requestedFile);
 
                 // The silent mode has no UI thread message loop to marshal to, so it updates
@@ -489,7 +489,7 @@ namespace CalbeZo
                     // GetValue on a missing value returns null, and ToString then throws. The
                     // inner catch logs "ERROR STEP 3" and falls through to the defaults below.
                     if (String.IsNullOrEmpty(rk.GetValue("DBType").ToString()))
-                        intDBType = 0;
+                        intDBType = Manager.eDataBaseType.MDB;
                     else
                         intDBType = Convert.ToInt32(rk.GetValue("DBType").ToString());
                     Manager.DBType = intDBType;
@@ -499,7 +499,7 @@ namespace CalbeZo
                     else
                         Manager.sDEVLOG = rk.GetValue("DLog").ToString().ToUpper();
 
-                    if (intDBType == 1) //MSSQL
+                    if (intDBType == Manager.eDataBaseType.MSSQL) //MSSQL
                     {
                         Manager.WriteLog("STEP 1");
                         if (!String.IsNullOrEmpty(rk.GetValue("DBServer").ToString()))
@@ -518,7 +518,7 @@ namespace CalbeZo
                         if (_DBPath == null)
                             _DBPath = "C:\\Program Files\\QuadaVio\\backup.mdb";
 
-                        if (intDBType == 0)
+                        if (intDBType == Manager.eDataBaseType.MDB)
                             _ConnString = "Provider=Microsoft.Jet.OLEDB.4.0;User ID=Admin;Data Source=" + _DBPath;
                     }
                 }
@@ -537,18 +537,18 @@ namespace CalbeZo
                     if (_DBPath == null)
                         _DBPath = "C:\\Program Files\\QuadaVio\\backup.mdb";
 
-                    if (intDBType == 0)
+                    if (intDBType == Manager.eDataBaseType.MDB)
                         _ConnString = "Provider=Microsoft.Jet.OLEDB.4.0;User ID=Admin;Data Source=" + _DBPath;
                 }
                 Manager.WriteLog("InitiateConnection() _ConnString - " + _ConnString.ToString());
-                if (Manager.DBType == 0)
+                if (Manager.DBType == Manager.eDataBaseType.MDB)
                 {
                     //Connect to the Database
                     oleDB = new OleDbConnection(_ConnString);
                     oleDB.Open();
                     Manager.WriteLog("oleDB opened.");
                 }
-                else if (Manager.DBType == 1)
+                else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
                     sqlConn = new SqlConnection(_ConnString);
                     sqlConn.Open();
