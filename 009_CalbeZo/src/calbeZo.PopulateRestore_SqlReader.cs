@@ -20,14 +20,14 @@ public partial class calbeZo : System.Windows.Forms.Form
 
 			// # Variables # //
 
-			string FileName = null, Extension, FRFileName, FREncrypted, FRSubFolder, FRFullPFolder, FRPlugin;
-			string PRFileName = null, RExtension = null, REncrypted = null, RFileName = null, RSubFolder = null;
+			string FileName = null, Extension, FRStoreName, FRAttributes, FRSubFolder, FRFullPFolder, FRPlugin;
+			string PRFileName = null, RExtension = null, RAttributes = null, RStoreName = null, RSubFolder = null;
 			int StoreMethod, FREncryptM, RStoreMethod = 0, REncryptM = 0;
-			long SetID, FRStatus, PRID = 0, RSetID = 0;
+			long SetID, FRPatch, PRID = 0, RSetID = 0;
 			double FROrigSize, FRPrepSize, ROrigSize = 0, RPrepSize = 0;
 			// These R values keep their defaults (null or 0) unless a multipatch lookup finds a
 			// row, and they are still handed to AddBaseInfo for status 2.
-			DateTime RRDT = default(DateTime);
+			DateTime RDateStamp = default(DateTime);
 
 			long FRID;
 
@@ -41,10 +41,10 @@ public partial class calbeZo : System.Windows.Forms.Form
 
 			long PRLongID = 0;
 
-			bool hasLid = false;
+			bool hasLongPathID = false;
 			long FRLongPathID = 0;
 
-			string path, Query, Query2;
+			string path, Query, FirstSlashFolder;
 
 			// # End Varibles # //
 			
@@ -60,11 +60,11 @@ public partial class calbeZo : System.Windows.Forms.Form
 				//LongPathID
 				if (sqlReader.GetValue(sqlReader.GetOrdinal("LongPathID")) == DBNull.Value)
 				{
-					hasLid = false;
+					hasLongPathID = false;
 				}
 				else
 				{
-					hasLid = true;
+					hasLongPathID = true;
 					FRLongPathID = sqlReader.GetInt32(sqlReader.GetOrdinal("LongPathID"));
 				}
 
@@ -82,7 +82,7 @@ public partial class calbeZo : System.Windows.Forms.Form
 				DateTime SDT = sqlReader.GetDateTime(sqlReader.GetOrdinal("DateStamp"));
 
 				//Attributes
-				FREncrypted = this.GarleVikUI.DecryptString(sqlReader.GetString(sqlReader.GetOrdinal("Attributes")));
+				FRAttributes = this.GarleVikUI.DecryptString(sqlReader.GetString(sqlReader.GetOrdinal("Attributes")));
 
 				//StoreMethod
 				if (sqlReader.GetValue(sqlReader.GetOrdinal("StoreMethod")) == DBNull.Value)
@@ -101,11 +101,11 @@ public partial class calbeZo : System.Windows.Forms.Form
 					// StoreMethod 0 stores the file under its own name plus extension. For
 					// example, Filename "report" with Extension "docx" gives "report.docx", and an
 					// empty extension gives "report.". Any other method uses StoreName.
-					FRFileName = sqlReader.GetString(sqlReader.GetOrdinal("Filename")) + "." + Extension;
+					FRStoreName = sqlReader.GetString(sqlReader.GetOrdinal("Filename")) + "." + Extension;
 				}
 				else
 				{
-					FRFileName = sqlReader.GetString(sqlReader.GetOrdinal("StoreName"));
+					FRStoreName = sqlReader.GetString(sqlReader.GetOrdinal("StoreName"));
 				}
 
 				//EncryptMethod
@@ -151,11 +151,11 @@ public partial class calbeZo : System.Windows.Forms.Form
 				//Patch
 				if (sqlReader.GetValue(sqlReader.GetOrdinal("Patch")) == DBNull.Value)
 				{
-					FRStatus = 0;
+					FRPatch = 0;
 				}
 				else
 				{
-					FRStatus = sqlReader.GetInt32(sqlReader.GetOrdinal("Patch"));
+					FRPatch = sqlReader.GetInt32(sqlReader.GetOrdinal("Patch"));
 				}
 
 				//Plugin
@@ -183,7 +183,7 @@ public partial class calbeZo : System.Windows.Forms.Form
 				sqlReader.Close();
 
 				//sets fileexists if patch and patch exists
-				if (FRStatus == 1)
+				if (FRPatch == 1)
 				{
 					string QueryPName;
 
@@ -250,7 +250,7 @@ public partial class calbeZo : System.Windows.Forms.Form
 				FRPatchReference = "";
 
 				//sets fileexists if multipatch and multipatch exists
-				if (FRStatus == 2)
+				if (FRPatch == 2)
 				{
 					// All five parameters are added once, so the fallback below can change
 					// @SubFolder in place. Each query text uses only some of them.
@@ -265,7 +265,7 @@ public partial class calbeZo : System.Windows.Forms.Form
 					// as a wildcard.
 					if (FRFullPFolder != "")
 					{
-						if (hasLid)
+						if (hasLongPathID)
 						{
 							// Sorting newest first matters because only the first row is read
 							// below. That row is the latest earlier patch entry.
@@ -278,7 +278,7 @@ public partial class calbeZo : System.Windows.Forms.Form
 					}
 					else
 					{
-						if (hasLid)
+						if (hasLongPathID)
 						{
 							// Without a folder, the candidates are limited to catalog rows whose
 							// ID is lower than this entry's.
@@ -306,11 +306,11 @@ public partial class calbeZo : System.Windows.Forms.Form
 
 						if (FRFullPFolder != "")
 						{
-							Query2 = FirstSlash(FRFullPFolder);
+							FirstSlashFolder = FirstSlash(FRFullPFolder);
 							// The ?? "" keeps the parameter non-null, because a SqlParameter whose
 							// value is null is treated as not supplied and the query fails.
-							sqlComm.Parameters["@SubFolder"].Value = Query2 ?? "";
-							if (hasLid)
+							sqlComm.Parameters["@SubFolder"].Value = FirstSlashFolder ?? "";
+							if (hasLongPathID)
 							{
 								Query = "SELECT * FROM Catalog WHERE LongPathID = @LongPathID AND SetNameID = @SetNameID AND SubFolder = @SubFolder AND Patch = 1 ORDER BY DateStamp DESC";
 							}
@@ -321,7 +321,7 @@ public partial class calbeZo : System.Windows.Forms.Form
 						}
 						else
 						{
-							if (hasLid)
+							if (hasLongPathID)
 							{
 								Query = "SELECT * FROM Catalog WHERE LongPathID = @LongPathID AND SetNameID = @SetNameID AND ID < @ID AND Patch = 1 ORDER BY DateStamp DESC";
 							}
@@ -396,10 +396,10 @@ public partial class calbeZo : System.Windows.Forms.Form
 							RSetID = rreader.GetInt32(rreader.GetOrdinal("SetNameID"));
 
 							//DateStamp
-							RRDT = rreader.GetDateTime(rreader.GetOrdinal("DateStamp"));
+							RDateStamp = rreader.GetDateTime(rreader.GetOrdinal("DateStamp"));
 
 							//Attributes
-							REncrypted = this.GarleVikUI.DecryptString(rreader.GetString(rreader.GetOrdinal("Attributes")));
+							RAttributes = this.GarleVikUI.DecryptString(rreader.GetString(rreader.GetOrdinal("Attributes")));
 
 							//StoreMethod
 							if (rreader.GetValue(rreader.GetOrdinal("StoreMethod")) == DBNull.Value)
@@ -413,11 +413,11 @@ public partial class calbeZo : System.Windows.Forms.Form
 
 							if (RStoreMethod == 0)
 							{
-								RFileName = rreader.GetString(rreader.GetOrdinal("Filename")) + "." + Extension;
+								RStoreName = rreader.GetString(rreader.GetOrdinal("Filename")) + "." + Extension;
 							}
 							else
 							{
-								RFileName = rreader.GetString(rreader.GetOrdinal("StoreName"));
+								RStoreName = rreader.GetString(rreader.GetOrdinal("StoreName"));
 							}
 
 							//EncryptMethod
@@ -653,15 +653,15 @@ public partial class calbeZo : System.Windows.Forms.Form
 				}
 
 				//assembles restore information
-				cRestore rest = new cRestore(FRID, FileName, Extension, FRSubFolder, SetID, SDT, FREncrypted, FileName, StoreMethod, FRFileName, FREncryptM, FRPlugin, path, FROrigSize, FRPrepSize, FRStatus, FRPatchReference, MultiPatch, FRBaseReference, FRLongPathID);
+				cRestore rest = new cRestore(FRID, FileName, Extension, FRSubFolder, SetID, SDT, FRAttributes, FileName, StoreMethod, FRStoreName, FREncryptM, FRPlugin, path, FROrigSize, FRPrepSize, FRPatch, FRPatchReference, MultiPatch, FRBaseReference, FRLongPathID);
 
 				// Only status 2 carries a separate base entry. Status 1 records just whether its
 				// base file exists, and any other status leaves the base fields as constructed.
-				if (FRStatus == 2)
+				if (FRPatch == 2)
 				{
-					rest.AddBaseInfo(PRID, PRFileName, RExtension, RSubFolder, RSetID, RRDT, REncrypted, PRFileName, RStoreMethod, RFileName, REncryptM, ROrigSize, RPrepSize, PBaseExists);
+					rest.AddBaseInfo(PRID, PRFileName, RExtension, RSubFolder, RSetID, RDateStamp, RAttributes, PRFileName, RStoreMethod, RStoreName, REncryptM, ROrigSize, RPrepSize, PBaseExists);
 				}
-				else if (FRStatus == 1)
+				else if (FRPatch == 1)
 				{
 					rest.bBaseExists = PBaseExists;
 				}
