@@ -32,13 +32,13 @@ namespace CalbeZo
 			string SpecPath = null;
 			string FullPFolder = null;
 			string PathToBase = null;
-			string MachineSource = null;
+			string LocalMachineName = null;
 			string FileName = null;
 			string QueryT = null;
 			bool DependentFileExists = false;
 			long PatchType = 0;
-			long PID = 0;
-			long PathID = 0;
+			long BaseRcdID = 0;
+			long BaseLPathID = 0;
 			string BaseFileName = null;
 			string BaseExt = null;
 			long BaseSNID = 0;
@@ -53,7 +53,7 @@ namespace CalbeZo
 			bool bPatchExists = false;
 			bool bBaseExists = false;
 			string BaseFilePath = null;
-			string setFileName = null;
+			string PatchLookupName = null;
 			string SQLInstance = "";
 			string SQLUser = "";
 			string SQLPass = "";
@@ -272,11 +272,11 @@ namespace CalbeZo
 							{
 								// Only the first, newest row is used because of ORDER BY DateStamp
 								// DESC.
-								PathID = 0;
-								PID = oRead.GetInt32(oRead.GetOrdinal("ID")); //get fullcatalog.fullcatalogid
+								BaseLPathID = 0;
+								BaseRcdID = oRead.GetInt32(oRead.GetOrdinal("ID")); //get fullcatalog.fullcatalogid
 								if (oRead.GetValue(oRead.GetOrdinal("Filename")) == DBNull.Value)
                                 {
-									PathID = oRead.GetInt32(oRead.GetOrdinal("LongpathID"));
+									BaseLPathID = oRead.GetInt32(oRead.GetOrdinal("LongpathID"));
 								}
                                 else
                                 {
@@ -284,7 +284,7 @@ namespace CalbeZo
                                 }
 								// LPathID is read whether or not Filename was null, so it replaces
 								// any LongpathID value taken just above.
-								PathID = oRead.GetInt32(oRead.GetOrdinal("LPathID"));
+								BaseLPathID = oRead.GetInt32(oRead.GetOrdinal("LPathID"));
 								BaseExt = oRead.GetString(oRead.GetOrdinal("Extension"));
 								BaseSNID = oRead.GetInt32(oRead.GetOrdinal("SetNameID"));
 								BaseDateStamp = oRead.GetDateTime(oRead.GetOrdinal("DateStamp"));
@@ -352,11 +352,11 @@ namespace CalbeZo
 								Restore.UIControls.Manager.WriteLog("File - " + cRestCopy.File);
 								Restore.UIControls.Manager.WriteLog("LPathID - " + cRestCopy.LPathID);
 
-								// A positive PathID means the full name is held in LongPaths, and
+								// A positive BaseLPathID means the full name is held in LongPaths, and
 								// that value replaces BaseFileName.
-								if (PathID > 0)
+								if (BaseLPathID > 0)
 								{
-									oCmd.CommandText = "SELECT * FROM LongPaths WHERE PathID = " + PathID;
+									oCmd.CommandText = "SELECT * FROM LongPaths WHERE PathID = " + BaseLPathID;
 									Restore.UIControls.Manager.WriteLog("QUERY 4 - " + oCmd.CommandText);
 									 
 									if (oCmd.Connection.State != System.Data.ConnectionState.Open)
@@ -408,9 +408,9 @@ namespace CalbeZo
 										while (oRead2.Read())
 										{
 											// The patch row must point at the base catalog row
-											// (PID). As in the first loop, the matching row
+											// (BaseRcdID). As in the first loop, the matching row
 											// decides bBaseExists.
-											if (PID == oRead2.GetInt32(oRead2.GetOrdinal("CatalogID")))
+											if (BaseRcdID == oRead2.GetInt32(oRead2.GetOrdinal("CatalogID")))
 											{
 												PathToBase = GarleVikUI.AppendBS(getPatchRefPath()) + oRead2.GetString(oRead2.GetOrdinal("BasePatchName"));
 												if (System.IO.File.Exists(PathToBase))
@@ -575,17 +575,17 @@ namespace CalbeZo
                     {
 						if (oRead.Read())
 						{
-							PathID = 0;
-							PID = oRead.GetInt32(oRead.GetOrdinal("ID")); //get fullcatalog.fullcatalogid
+							BaseLPathID = 0;
+							BaseRcdID = oRead.GetInt32(oRead.GetOrdinal("ID")); //get fullcatalog.fullcatalogid
 							if (oRead.GetValue(oRead.GetOrdinal("Filename")) == DBNull.Value)
 							{
-								PathID = oRead.GetInt32(oRead.GetOrdinal("LongpathID"));
+								BaseLPathID = oRead.GetInt32(oRead.GetOrdinal("LongpathID"));
 							}
 							else
 							{
 								BaseFileName = oRead.GetString(oRead.GetOrdinal("Filename"));
 							}
-							PathID = oRead.GetInt32(oRead.GetOrdinal("LPathID"));
+							BaseLPathID = oRead.GetInt32(oRead.GetOrdinal("LPathID"));
 							BaseExt = oRead.GetString(oRead.GetOrdinal("Extension"));
 							BaseSNID = oRead.GetInt32(oRead.GetOrdinal("SetNameID"));
 							BaseDateStamp = oRead.GetDateTime(oRead.GetOrdinal("DateStamp"));
@@ -652,11 +652,11 @@ namespace CalbeZo
 							// Query 9 matches on this truncated form.
 							if ((BaseFileName.Length > 255))
 							{
-								setFileName = BaseFileName.Substring(0, 250);
+								PatchLookupName = BaseFileName.Substring(0, 250);
 							}
 							else
 							{
-								setFileName = BaseFileName;
+								PatchLookupName = BaseFileName;
 							}
 
 							oRead.Close();
@@ -673,20 +673,20 @@ namespace CalbeZo
 
 					if (HasDependent)
 					{
-						// setFileName from the base row above is overwritten here, so query 9
+						// PatchLookupName from the base row above is overwritten here, so query 9
 						// matches the restored entry's own name, cut at 250 characters when longer
 						// than 255.
 						if ((cRestCopy.FileName.Length > 255))
 						{
-							setFileName = cRestCopy.FileName.Substring(0, 250);
+							PatchLookupName = cRestCopy.FileName.Substring(0, 250);
 						}
 						else
 						{
-							setFileName = cRestCopy.FileName;
+							PatchLookupName = cRestCopy.FileName;
 						}
 						QueryT = "SELECT * FROM Patch WHERE FileName = @FileName AND SetNameID = " + SNID + " AND PatchStatus = 0";
 						oCmd.Parameters.Clear();
-						oCmd.Parameters.AddWithValue("@FileName", setFileName);
+						oCmd.Parameters.AddWithValue("@FileName", PatchLookupName);
 
 						oCmd.CommandText = QueryT;
 						Restore.UIControls.Manager.WriteLog("QUERY 9 - " + oCmd.CommandText);
@@ -703,7 +703,7 @@ namespace CalbeZo
 							{
 								while (oRead.Read())
 								{
-									if (PID == oRead.GetInt32(oRead.GetOrdinal("CatalogID")))
+									if (BaseRcdID == oRead.GetInt32(oRead.GetOrdinal("CatalogID")))
 									{
 										BaseFilePath = GarleVikUI.AppendBS(getPatchRefPath()) + oRead.GetString(oRead.GetOrdinal("BasePatchName"));
 										// The existence result decides bBaseExists, which is passed
@@ -723,8 +723,8 @@ namespace CalbeZo
 				// The Active Directory check has no effect here; MachineName is only read.
 				if (PlugIn == "Active Directory")
 				{
-					MachineSource = System.Environment.MachineName;
-					if (GarleVikUI.hasActDir(MachineSource))
+					LocalMachineName = System.Environment.MachineName;
+					if (GarleVikUI.hasActDir(LocalMachineName))
 					{
 					}
 				}
@@ -773,10 +773,10 @@ namespace CalbeZo
 				cRest.SQLPass = SQLPass;
 
 				// Base info is attached for patches and for dependents, even when no base row was
-				// read; then PID is 0 and the names are null.
+				// read; then BaseRcdID is 0 and the names are null.
 				if (PatchType == 2 || DependentFileExists)
 				{
-					cRest.AddBaseInfo(PID, BaseFileName, BaseExt, BaseSubFolder, BaseSNID, BaseDateStamp, BaseAttrib, BaseFileName, BaseStoreMethod, BaseStoreName, BaseEncryptMethod, BaseOrigSize, BasePrepSize, bBaseExists);
+					cRest.AddBaseInfo(BaseRcdID, BaseFileName, BaseExt, BaseSubFolder, BaseSNID, BaseDateStamp, BaseAttrib, BaseFileName, BaseStoreMethod, BaseStoreName, BaseEncryptMethod, BaseOrigSize, BasePrepSize, bBaseExists);
 				}
 				else if (PatchType == 1)
 				{
@@ -792,7 +792,7 @@ namespace CalbeZo
 				}
 				else if (PlugIn == "Active Directory")
 				{
-					MachineSource = System.Environment.MachineName;
+					LocalMachineName = System.Environment.MachineName;
 				}
 				// 1 marks a complete lookup; the catch path uses 2 on a blank record so callers
 				// can tell a failure apart.
