@@ -41,7 +41,7 @@ namespace CalbeZo
                 bool bOrigPatchExists;
                 long pathID = 0;
                 string strFilePath;
-                string PICheck;
+                string LookupName;
                 bool bDepFile = false;
                 string dependFolder;
                 string FullPFolder;
@@ -106,15 +106,15 @@ namespace CalbeZo
                     //demand check...
                     if (FileName.Length > 255)
                     {
-                        PICheck = FileName.Substring(0, 250);
+                        LookupName = FileName.Substring(0, 250);
                     }
                     else
                     {
-                        PICheck = FileName;
+                        LookupName = FileName;
                     }
 
                     command.Parameters.Clear();
-                    command.Parameters.AddWithValue("@FileName", PICheck);
+                    command.Parameters.AddWithValue("@FileName", LookupName);
                     command.CommandText = "SELECT * FROM Patch WHERE FileName = @FileName AND SetNameID = " + SetNameID + " AND PatchStatus = 0";
                     Manager.WriteLog("QUERY 1 - " + command.CommandText);
                     if (command.Connection.State != ConnectionState.Open)
@@ -204,8 +204,8 @@ namespace CalbeZo
                         command.Parameters.Clear();
                         if (FullPFolder != "")
                         {
-                            PICheck = FirstSlash(FullPFolder);
-                            command.Parameters.AddWithValue("@SubFolder", PICheck);
+                            LookupName = FirstSlash(FullPFolder);
+                            command.Parameters.AddWithValue("@SubFolder", LookupName);
                             if (bPathID)
                             {
                                 command.CommandText = "SELECT * FROM FullCatalog WHERE LongPathID = " + lPathID + " AND SetNameID = " + SetNameID + " AND SubFolder = @SubFolder AND Patch = 1 ORDER BY DateStamp DESC";
@@ -324,11 +324,11 @@ namespace CalbeZo
                             //demand check...
                             if (baseFileName != null && baseFileName.Length > 255)
                             {
-                                PICheck = baseFileName.Substring(0, 250);
+                                LookupName = baseFileName.Substring(0, 250);
                             }
                             else
                             {
-                                PICheck = baseFileName;
+                                LookupName = baseFileName;
                             }
                             // Closed here because the LongPaths and Patch queries below need the
                             // connection free.
@@ -348,7 +348,7 @@ namespace CalbeZo
                                 if (reader2.Read())
                                 {
                                     baseFileName = reader2.GetString(reader2.GetOrdinal("LongPath"));
-                                    PICheck = baseFileName.Length > 255 ? baseFileName.Substring(0, 250) : baseFileName;
+                                    LookupName = baseFileName.Length > 255 ? baseFileName.Substring(0, 250) : baseFileName;
                                 }
 
                                 reader2.Close();
@@ -357,7 +357,7 @@ namespace CalbeZo
                             // This Patch lookup is keyed by the base entry's catalog ID, lCatID,
                             // not by RecID. As above, the matching row decides bPatchExists.
                             command.Parameters.Clear();
-                            command.Parameters.AddWithValue("@FileName", PICheck);
+                            command.Parameters.AddWithValue("@FileName", LookupName);
                             command.CommandText = "SELECT * FROM Patch WHERE FileName = @FileName AND SetNameID = " + SetNameID + " AND PatchStatus = 0";
                             Manager.WriteLog("QUERY 5 - " + command.CommandText);
                             if (command.Connection.State != ConnectionState.Open)
@@ -406,15 +406,15 @@ namespace CalbeZo
                         //demand check...
                         if (FileName.Length > 255)
                         {
-                            PICheck = FileName.Substring(0, 250);
+                            LookupName = FileName.Substring(0, 250);
                         }
                         else
                         {
-                            PICheck = FileName;
+                            LookupName = FileName;
                         }
 
                         command.Parameters.Clear();
-                        command.Parameters.AddWithValue("@FileName", PICheck);
+                        command.Parameters.AddWithValue("@FileName", LookupName);
                         command.CommandText = "SELECT * FROM Patch WHERE FileName = @FileName AND SetNameID = " + SetNameID + " AND PatchStatus = 0";
                         Manager.WriteLog("QUERY 6 - " + command.CommandText);
                         if (command.Connection.State != ConnectionState.Open)
@@ -470,9 +470,9 @@ namespace CalbeZo
                     {
                         // The fallback exact match is built from FullPFolder, not from
                         // dependFolder.
-                        PICheck = FirstSlash(FullPFolder);
+                        LookupName = FirstSlash(FullPFolder);
                         command.Parameters.Clear();
-                        command.Parameters.AddWithValue("@SubFolder", PICheck);
+                        command.Parameters.AddWithValue("@SubFolder", LookupName);
                         if (bPathID)
                         {
                             command.CommandText = "SELECT * FROM FullCatalog WHERE LongPathID = " + lPathID + " AND SetNameID = " + SetNameID + " AND SubFolder = @SubFolder ORDER BY DateStamp DESC";
@@ -576,11 +576,11 @@ namespace CalbeZo
                         //demand check...
                         if (baseFileName.Length > 255)
                         {
-                            PICheck = baseFileName.Substring(0, 250);
+                            LookupName = baseFileName.Substring(0, 250);
                         }
                         else
                         {
-                            PICheck = baseFileName;
+                            LookupName = baseFileName;
                         }
                         // Closed before the optional Patch query runs on the same connection.
                         reader.Close();
@@ -591,15 +591,15 @@ namespace CalbeZo
                             //demand check...
                             if (cRestCopy.FileName.Length > 255)
                             {
-                                PICheck = cRestCopy.FileName.Substring(0, 250);
+                                LookupName = cRestCopy.FileName.Substring(0, 250);
                             }
                             else
                             {
-                                PICheck = cRestCopy.FileName;
+                                LookupName = cRestCopy.FileName;
                             }
 
                             command.Parameters.Clear();
-                            command.Parameters.AddWithValue("@FileName", PICheck);
+                            command.Parameters.AddWithValue("@FileName", LookupName);
                             command.CommandText = "SELECT * FROM Patch WHERE FileName = @FileName AND SetNameID = " + SetNameID + " AND PatchStatus = 0";
                             Manager.WriteLog("QUERY 9 - " + command.CommandText);
                             if (command.Connection.State != ConnectionState.Open)
