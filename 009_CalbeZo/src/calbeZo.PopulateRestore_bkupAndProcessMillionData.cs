@@ -45,16 +45,16 @@ namespace CalbeZo
 			double baseOrigSize = 0, basePrepSize = 0;
 			string basePath=null,
 				dependPath=null,
-				depSubFolder=null,
+				exactSubFolder=null,
 				basePatchName=null,
 				fullPFolder;
 			bool baseExists=false;
-			bool bpExists = false;
-			bool rBPathID;
+			bool patchExists = false;
+			bool hasLongPath;
 			long patch = 0;
 			string depFolder=null;
 			bool bHasDepFolder = false;
-			long pathIDD = 0;
+			long baseLPathID = 0;
 			string SQLInstance, SQLUser, SQLPass;
 			SQLInstance = "";
 			SQLUser = "";
@@ -66,7 +66,7 @@ namespace CalbeZo
 				oleCmd.Connection = oleDB;
 
 				rcdID = cRestCopy.RcdID;
-				rBPathID = cRestCopy.bPathID;
+				hasLongPath = cRestCopy.bPathID;
 				fileName = cRestCopy.FileName;
 				fullPath = cRestCopy.File;
 				extension = cRestCopy.Ext;
@@ -86,7 +86,7 @@ namespace CalbeZo
 
 				fullPFolder = cRestCopy.FullPFolder;
 
-				bpExists = cRestCopy.bPatchExists;
+				patchExists = cRestCopy.bPatchExists;
 
 				//normal file with patch
 				if (patchType == 1)
@@ -135,12 +135,12 @@ namespace CalbeZo
 					// condition.
 					if ((fullPFolder != ""))
 					{
-						if (rBPathID)
+						if (hasLongPath)
 							sqlQuery = string.Concat("SELECT * FROM FullCatalog WHERE LongPathID = ", pathID, " AND SetNameID = ", snID, " AND SubFolder LIKE '", (fullPFolder ?? "").Replace("'", "''"), "' AND Patch = 1 ORDER BY DateStamp DESC");
 						else
 							sqlQuery = "SELECT * FROM FullCatalog WHERE Filename = '" + fileName.Replace("'", "''") + "' AND SetNameID = " + snID + " AND SubFolder LIKE '" + (fullPFolder ?? "").Replace("'", "''") + "' AND Patch = 1 ORDER BY DateStamp DESC";
 					}
-					else if (rBPathID)
+					else if (hasLongPath)
 						sqlQuery = string.Concat("SELECT * FROM FullCatalog WHERE LongPathID = ", pathID, " AND SetNameID = ", snID, " AND ID < ", rcdID, " AND Patch = 1 ORDER BY DateStamp DESC");
 					else
 						sqlQuery = "SELECT * FROM FullCatalog WHERE Filename = '" + fileName.Replace("'", "''") + "' AND SetNameID = " + snID + " AND ID < " + rcdID + " AND Patch = 1 ORDER BY DateStamp DESC";
@@ -159,13 +159,13 @@ namespace CalbeZo
 					{
 						if ((fullPFolder != ""))
 						{
-							depSubFolder = FirstSlash(fullPFolder);
-							if (rBPathID)
-								sqlQuery = string.Concat("SELECT * FROM FullCatalog WHERE LongPathID = ", pathID, " AND SetNameID = ", snID, " AND SubFolder = '", depSubFolder.Replace("'", "''"), "' AND Patch = 1 ORDER BY DateStamp DESC");
+							exactSubFolder = FirstSlash(fullPFolder);
+							if (hasLongPath)
+								sqlQuery = string.Concat("SELECT * FROM FullCatalog WHERE LongPathID = ", pathID, " AND SetNameID = ", snID, " AND SubFolder = '", exactSubFolder.Replace("'", "''"), "' AND Patch = 1 ORDER BY DateStamp DESC");
 							else
-								sqlQuery = "SELECT * FROM FullCatalog WHERE Filename = '" + fileName.Replace("'", "''") + "' AND SetNameID = " + snID + " AND SubFolder = '" + depSubFolder.Replace("'", "''") + "' AND Patch = 1 ORDER BY DateStamp DESC";
+								sqlQuery = "SELECT * FROM FullCatalog WHERE Filename = '" + fileName.Replace("'", "''") + "' AND SetNameID = " + snID + " AND SubFolder = '" + exactSubFolder.Replace("'", "''") + "' AND Patch = 1 ORDER BY DateStamp DESC";
 						}
-						else if (rBPathID)
+						else if (hasLongPath)
 							sqlQuery = string.Concat("SELECT * FROM FullCatalog WHERE LongPathID = ", pathID, " AND SetNameID = ", snID, " AND ID < ", rcdID, " AND Patch = 1 ORDER BY DateStamp DESC");
 						else
 							sqlQuery = "SELECT * FROM FullCatalog WHERE Filename = '" + fileName.Replace("'", "''") + "' AND SetNameID = " + snID + " AND ID < " + rcdID + " AND Patch = 1 ORDER BY DateStamp DESC";
@@ -188,12 +188,12 @@ namespace CalbeZo
 						if (oleRd1.Read())
 						{
 							string nameNow;
-							pathIDD = 0;
+							baseLPathID = 0;
 							baseID = oleRd1.GetInt32(oleRd1.GetOrdinal("ID"));
 							// A null Filename means the name is stored in LongPaths. The path ID
 							// is kept here and resolved after this reader is closed.
 							if ((oleRd1.GetValue(oleRd1.GetOrdinal("Filename")) == System.DBNull.Value))
-								pathIDD = oleRd1.GetInt32(oleRd1.GetOrdinal("LongpathID"));
+								baseLPathID = oleRd1.GetInt32(oleRd1.GetOrdinal("LongpathID"));
 							else
 								baseName = oleRd1.GetString(oleRd1.GetOrdinal("Filename"));
 							baseExt = oleRd1.GetString(oleRd1.GetOrdinal("Extension"));
@@ -237,9 +237,9 @@ namespace CalbeZo
 							// on the same connection.
 							oleRd1.Close();
 
-							if (pathIDD > 0)
+							if (baseLPathID > 0)
 							{
-								oleCmd.CommandText = "SELECT * FROM LongPaths WHERE PathID = " + pathIDD;
+								oleCmd.CommandText = "SELECT * FROM LongPaths WHERE PathID = " + baseLPathID;
 
 								Restore.UIControls.Manager.WriteLog("QUERY 4 - " + oleCmd.CommandText);
 
@@ -313,7 +313,7 @@ namespace CalbeZo
 				else if ((depFolder != "" && (depFolder != null) && (depFolder != "Full")))
 				{
 					bHasDepFolder = true;
-					if (rBPathID)
+					if (hasLongPath)
 						sqlQuery = string.Concat("SELECT * FROM FullCatalog WHERE LongPathID = ", pathID, " AND SetNameID = ", snID, " AND SubFolder LIKE '", depFolder.Replace("'", "''"), "' ORDER BY DateStamp DESC");
 					else
 						sqlQuery = "SELECT * FROM FullCatalog WHERE Filename = '" + fileName.Replace("'", "''") + "' AND SetNameID = " + snID + " AND SubFolder LIKE '" + depFolder.Replace("'", "''") + "' ORDER BY DateStamp DESC";
@@ -329,11 +329,11 @@ namespace CalbeZo
 					// FirstSlash unchanged.
 					if (!oleRd1.HasRows)
 					{
-						depSubFolder = FirstSlash(fullPFolder);
-						if (rBPathID)
-							sqlQuery = string.Concat("SELECT * FROM FullCatalog WHERE LongPathID = ", pathID, " AND SetNameID = ", snID, " AND SubFolder = '", depSubFolder.Replace("'", "''"), "' ORDER BY DateStamp DESC");
+						exactSubFolder = FirstSlash(fullPFolder);
+						if (hasLongPath)
+							sqlQuery = string.Concat("SELECT * FROM FullCatalog WHERE LongPathID = ", pathID, " AND SetNameID = ", snID, " AND SubFolder = '", exactSubFolder.Replace("'", "''"), "' ORDER BY DateStamp DESC");
 						else
-							sqlQuery = "SELECT * FROM FullCatalog WHERE Filename = '" + fileName.Replace("'", "''") + "' AND SetNameID = " + snID + " AND SubFolder = '" + depSubFolder.Replace("'", "''") + "' ORDER BY DateStamp DESC";
+							sqlQuery = "SELECT * FROM FullCatalog WHERE Filename = '" + fileName.Replace("'", "''") + "' AND SetNameID = " + snID + " AND SubFolder = '" + exactSubFolder.Replace("'", "''") + "' ORDER BY DateStamp DESC";
 						oleRd1.Close();
 						oleCmd.CommandText = sqlQuery;
 
@@ -347,10 +347,10 @@ namespace CalbeZo
 					// their initial values.
 					if (oleRd1.Read())
 					{
-						pathIDD = 0;
+						baseLPathID = 0;
 						baseID = oleRd1.GetInt32(oleRd1.GetOrdinal("ID"));
 						if ((oleRd1.GetValue(oleRd1.GetOrdinal("Filename")) == System.DBNull.Value))
-							pathIDD = oleRd1.GetInt32(oleRd1.GetOrdinal("LongpathID"));
+							baseLPathID = oleRd1.GetInt32(oleRd1.GetOrdinal("LongpathID"));
 						else
 							baseName = oleRd1.GetString(oleRd1.GetOrdinal("Filename"));
 						baseExt = oleRd1.GetString(oleRd1.GetOrdinal("Extension"));
@@ -470,7 +470,7 @@ namespace CalbeZo
 				}
 
 				// fileName is passed in two argument positions of the constructor.
-				myRestore = new Restore.UIControls.cRestore(rcdID, fileName, extension, subfolder, snID, dateStamp, fileAttrib, fileName, storeMethod, storeLoc, encryptMethod, plugIn, fullPath, origSize, prepSize, patchType, basePath, bpExists, basePatchName, pathID);
+				myRestore = new Restore.UIControls.cRestore(rcdID, fileName, extension, subfolder, snID, dateStamp, fileAttrib, fileName, storeMethod, storeLoc, encryptMethod, plugIn, fullPath, origSize, prepSize, patchType, basePath, patchExists, basePatchName, pathID);
 				myRestore.SQLInstance = SQLInstance;
 				myRestore.SQLUser = SQLUser;
 				myRestore.SQLPass = SQLPass;
