@@ -33,31 +33,31 @@ namespace CalbeZo
             int iEncyrptMethod;
             string SubFolder;
             double OrigSize, PrepSize;
-            string sPlugin, PrefixPath;
+            string sPlugin, sFullPFolder;
             string sFile;
 
-            string sSubFolder__1, sSubFolder__2;
+            string sExactSubFolder, sSubFolder__2;
             string PatchName = null;
-            string strLongPath = null;
-            long BasePatchID = 0;
-            long iLongCatalogID = 0, iLongSetNameID = 0;
-            DateTime dateTimeLongCatalog;
-            dateTimeLongCatalog = default(System.DateTime);
-            string strAttributes2 = null;
-            int iStoreMethod2 = 0;
-            string sStoreName2 = null;
-            int iEncryptMethod2 = 0;
-            string strSubFolder2 = null;
-            double iOrigSize2 = 0;
-            double iPrepSize2 = 0;
-            string sOldestLLCatalog = null;
-            string strWin;
-            string strUID;
+            string strBaseFileName = null;
+            long iBaseCatalogID = 0;
+            long iPatchType = 0, iBaseSetNameID = 0;
+            DateTime dtBaseDateStamp;
+            dtBaseDateStamp = default(System.DateTime);
+            string strBaseAttributes = null;
+            int iBaseStoreMethod = 0;
+            string sBaseStoreName = null;
+            int iBaseEncryptMethod = 0;
+            string strBaseSubFolder = null;
+            double dBaseOrigSize = 0;
+            double dBasePrepSize = 0;
+            string sBaseExtension = null;
+            string strEncryptedAttributes;
+            string strMachineName;
             string strQry;
 
             long iLongPathID;
 
-            bool llAddFlag = false;
+            bool bBaseFileExists = false;
 
             //Long Paths Version 2.6.12 this is the computed PathID from the LongPaths Database for the LongPath in question.
             bool _LongPathOn;
@@ -164,11 +164,11 @@ namespace CalbeZo
                 // 0, which skips both patch branches.
                 if (oleReader.GetValue(oleReader.GetOrdinal("Patch")) == DBNull.Value)
                 {
-                    iLongCatalogID = 0;
+                    iPatchType = 0;
                 }
                 else
                 {
-                    iLongCatalogID = oleReader.GetInt32(oleReader.GetOrdinal("Patch"));
+                    iPatchType = oleReader.GetInt32(oleReader.GetOrdinal("Patch"));
                 }
 
                 if (oleReader.GetValue(oleReader.GetOrdinal("Plugin")) == DBNull.Value)
@@ -182,11 +182,11 @@ namespace CalbeZo
 
                 if (oleReader.GetValue(oleReader.GetOrdinal("FullPFolder")) == DBNull.Value)
                 {
-                    PrefixPath = "";
+                    sFullPFolder = "";
                 }
                 else
                 {
-                    PrefixPath = oleReader.GetString(oleReader.GetOrdinal("FullPFolder"));
+                    sFullPFolder = oleReader.GetString(oleReader.GetOrdinal("FullPFolder"));
                 }
 
 
@@ -194,7 +194,7 @@ namespace CalbeZo
                 // must not read from it after this call.
                 oleReader.Close();
 
-                if (iLongCatalogID == 1)
+                if (iPatchType == 1)
                 {
                     //patch file name can never exceed 250 characters...
                     string PatchFileName;
@@ -235,33 +235,33 @@ namespace CalbeZo
                                 PatchName = GarleVikUI.AppendBS(getPatchRefPath()) + oleRead.GetString(oleRead.GetOrdinal("BasePatchName"));
                                 if (File.Exists(PatchName) == true)
                                 {
-                                    llAddFlag = true;
+                                    bBaseFileExists = true;
                                 }
                                 else
                                 { // Patch file does not exist, So it should download the whole file anyways...
-                                    llAddFlag = false;
+                                    bBaseFileExists = false;
                                 }
                                 break;
                             }
                             else
                             {
-                                llAddFlag = false;
+                                bBaseFileExists = false;
                             }
                         }
                     }
                     else
                     {
-                        llAddFlag = false;
+                        bBaseFileExists = false;
                     }
 
                     oleRead.Close();
                 }
                 bool isLLCatalogFullPath = false;
                 sSubFolder__2 = "";
-                if (iLongCatalogID == 2)
+                if (iPatchType == 2)
                 {
                     // based on full P as we need to find the new Base file
-                    if (PrefixPath != "")
+                    if (sFullPFolder != "")
                     {
                         if (_LongPathOn == true)
                         {
@@ -293,7 +293,7 @@ namespace CalbeZo
                     // added.
                     cmdTables.Parameters.Clear();
                     if (_LongPathOn == false) cmdTables.Parameters.AddWithValue("@Filename", sOrigName);
-                    if (PrefixPath != "") cmdTables.Parameters.AddWithValue("@SubFolder", PrefixPath);
+                    if (sFullPFolder != "") cmdTables.Parameters.AddWithValue("@SubFolder", sFullPFolder);
                     cmdTables.CommandText = strQry;
                     Manager.WriteLog("QUERY 2 - " + cmdTables.CommandText);
 
@@ -301,15 +301,15 @@ namespace CalbeZo
                     oleRead = cmdTables.ExecuteReader();
 
                     // When the first lookup finds no base, the query is rebuilt so that SubFolder
-                    // is compared exactly with what FirstSlash returns for PrefixPath. The open
+                    // is compared exactly with what FirstSlash returns for sFullPFolder. The open
                     // reader is closed before the command runs again.
                     if (oleRead.HasRows == false)
                     {
-                        sSubFolder__1 = "";
-                        if (PrefixPath != "")
+                        sExactSubFolder = "";
+                        if (sFullPFolder != "")
                         {
                             // in case there is no match lets try the filename
-                            sSubFolder__1 = FirstSlash(PrefixPath);
+                            sExactSubFolder = FirstSlash(sFullPFolder);
                             if (_LongPathOn == true)
                             {
                                 strQry = "SELECT * FROM Catalog WHERE LongPathID = " + _LongPathID + " AND SetNameID = " + iSetNameID + " AND SubFolder = ? AND Patch = 1 ORDER BY DateStamp DESC";
@@ -334,7 +334,7 @@ namespace CalbeZo
 
                         cmdTables.Parameters.Clear();
                         if (_LongPathOn == false) cmdTables.Parameters.AddWithValue("@Filename", sOrigName);
-                        if (PrefixPath != "") cmdTables.Parameters.AddWithValue("@SubFolder", sSubFolder__1);
+                        if (sFullPFolder != "") cmdTables.Parameters.AddWithValue("@SubFolder", sExactSubFolder);
                         cmdTables.CommandText = strQry;
                         Manager.WriteLog("QUERY 3 - " + cmdTables.CommandText);
                         if (cmdTables.Connection.State != ConnectionState.Open) cmdTables.Connection.Open();
@@ -346,7 +346,7 @@ namespace CalbeZo
                     {
                         if (oleRead.Read())
                         {
-                            BasePatchID = oleRead.GetInt32(oleRead.GetOrdinal("ID"));
+                            iBaseCatalogID = oleRead.GetInt32(oleRead.GetOrdinal("ID"));
                             //  Version 2.5.11 - Long Paths Adjustments
                             if (oleRead.GetValue(oleRead.GetOrdinal("Filename")) == System.DBNull.Value)
                             {
@@ -362,100 +362,100 @@ namespace CalbeZo
 
                                 if (oleRead_Version.Read() == true)
                                 {
-                                    strLongPath = oleRead_Version.GetString(oleRead_Version.GetOrdinal("LongPath"));
+                                    strBaseFileName = oleRead_Version.GetString(oleRead_Version.GetOrdinal("LongPath"));
                                 }
 
                                 oleRead_Version.Close();
                             }
                             else
                             {
-                                strLongPath = oleRead.GetString(oleRead.GetOrdinal("Filename"));
+                                strBaseFileName = oleRead.GetString(oleRead.GetOrdinal("Filename"));
                             }
 
-                            // The base entry's extension is kept in sOldestLLCatalog and passed to
+                            // The base entry's extension is kept in sBaseExtension and passed to
                             // AddBaseInfo as that entry's extension.
-                            sOldestLLCatalog = oleRead.GetString(oleRead.GetOrdinal("Extension"));
-                            iLongSetNameID = oleRead.GetInt32(oleRead.GetOrdinal("SetNameID"));
-                            dateTimeLongCatalog = oleRead.GetDateTime(oleRead.GetOrdinal("DateStamp"));
-                            strWin = oleRead.GetString(oleRead.GetOrdinal("Attributes"));
+                            sBaseExtension = oleRead.GetString(oleRead.GetOrdinal("Extension"));
+                            iBaseSetNameID = oleRead.GetInt32(oleRead.GetOrdinal("SetNameID"));
+                            dtBaseDateStamp = oleRead.GetDateTime(oleRead.GetOrdinal("DateStamp"));
+                            strEncryptedAttributes = oleRead.GetString(oleRead.GetOrdinal("Attributes"));
                             // Attributes are stored encrypted in the catalog and are decrypted
                             // before use, the same as for the current row.
-                            strAttributes2 = GarleVikUI.DecryptString(strWin);
+                            strBaseAttributes = GarleVikUI.DecryptString(strEncryptedAttributes);
                             if (oleRead.GetValue(oleRead.GetOrdinal("StoreMethod")) == DBNull.Value)
                             {
-                                iStoreMethod2 = 0;
+                                iBaseStoreMethod = 0;
                             }
                             else
                             {
-                                iStoreMethod2 = oleRead.GetInt32(oleRead.GetOrdinal("StoreMethod"));
+                                iBaseStoreMethod = oleRead.GetInt32(oleRead.GetOrdinal("StoreMethod"));
                             }
 
-                            if (iStoreMethod2 == 0)
+                            if (iBaseStoreMethod == 0)
                             {
                                 // With StoreMethod 0, the base's store name is its Filename plus
                                 // the extension read from the current row, not from the base row.
                                 // For example, "report" and "docx" give "report.docx".
-                                sStoreName2 = oleRead.GetString(oleRead.GetOrdinal("Filename")) + "." + sExtension;
+                                sBaseStoreName = oleRead.GetString(oleRead.GetOrdinal("Filename")) + "." + sExtension;
                             }
                             else
                             {
-                                sStoreName2 = oleRead.GetString(oleRead.GetOrdinal("StoreName"));
+                                sBaseStoreName = oleRead.GetString(oleRead.GetOrdinal("StoreName"));
                             }
 
                             if (oleRead.GetValue(oleRead.GetOrdinal("EncryptMethod")) == DBNull.Value)
                             {
-                                iEncryptMethod2 = 0;
+                                iBaseEncryptMethod = 0;
                             }
                             else
                             {
-                                iEncryptMethod2 = oleRead.GetInt32(oleRead.GetOrdinal("EncryptMethod"));
+                                iBaseEncryptMethod = oleRead.GetInt32(oleRead.GetOrdinal("EncryptMethod"));
                             }
 
                             if (oleRead.GetValue(oleRead.GetOrdinal("SubFolder")) == DBNull.Value)
                             {
-                                strSubFolder2 = "";
+                                strBaseSubFolder = "";
                             }
                             else
                             {
-                                strSubFolder2 = oleRead.GetString(oleRead.GetOrdinal("SubFolder"));
+                                strBaseSubFolder = oleRead.GetString(oleRead.GetOrdinal("SubFolder"));
                             }
 
                             if (oleRead["OrigSize"] == null)
                             {
-                                iOrigSize2 = 0;
+                                dBaseOrigSize = 0;
                             }
                             else if (oleRead["OrigSize"] == DBNull.Value)
                             {
-                                iOrigSize2 = 0;
+                                dBaseOrigSize = 0;
                             }
                             else
                             {
-                                iOrigSize2 = Convert.ToDouble(oleRead["OrigSize"]);
+                                dBaseOrigSize = Convert.ToDouble(oleRead["OrigSize"]);
                             }
 
                             if (oleRead["PrepSize"] == null)
                             {
-                                iPrepSize2 = 0;
+                                dBasePrepSize = 0;
                             }
                             else if (oleRead["PrepSize"] == DBNull.Value)
                             {
-                                iPrepSize2 = 0;
+                                dBasePrepSize = 0;
                             }
                             else
                             {
-                                iPrepSize2 = Convert.ToDouble(oleRead["PrepSize"]);
+                                dBasePrepSize = Convert.ToDouble(oleRead["PrepSize"]);
                             }
 
                             //make sure the patch name wont have a path longer than 255 - must be same as the patch processing (cCatalog.SaveFilesPatches)
                             //patch file name can never exceed 250 characters...
                             string PatchFileName;
-                            if (strLongPath.Length > 255)
+                            if (strBaseFileName.Length > 255)
                             {
-                                PatchFileName = strLongPath.Substring(0, 250);
+                                PatchFileName = strBaseFileName.Substring(0, 250);
                             }
                             else
                             {
-                                PatchFileName = strLongPath;
+                                PatchFileName = strBaseFileName;
                             }
 
                             string str = "SELECT * FROM Patch WHERE FileName = ? AND SetNameID = " + iSetNameID + " AND PatchStatus = 0";
@@ -470,31 +470,31 @@ namespace CalbeZo
                             {
                                 while (oleRead_Version.Read())
                                 {
-                                    // The match here is against BasePatchID, the catalog ID of the
+                                    // The match here is against iBaseCatalogID, the catalog ID of the
                                     // base entry found above, not the ID of the file being
                                     // restored.
-                                    if (BasePatchID == oleRead_Version.GetInt32(oleRead_Version.GetOrdinal("CatalogID")))
+                                    if (iBaseCatalogID == oleRead_Version.GetInt32(oleRead_Version.GetOrdinal("CatalogID")))
                                     { // The ID of the file is the one to restore otherwise a patch does not need to be done on this file
                                         PatchName = GarleVikUI.AppendBS(getPatchRefPath()) + oleRead_Version.GetString(oleRead_Version.GetOrdinal("BasePatchName"));
                                         if (File.Exists(PatchName) == true)
                                         {
-                                            llAddFlag = true;
+                                            bBaseFileExists = true;
                                         }
                                         else
                                         { // Patch file does not exist, So it should download the whole file anyways...
-                                            llAddFlag = false;
+                                            bBaseFileExists = false;
                                         }
                                         break;
                                     }
                                     else
                                     {
-                                        llAddFlag = false;
+                                        bBaseFileExists = false;
                                     }
                                 }
                             }
                             else
                             {
-                                llAddFlag = false;
+                                bBaseFileExists = false;
                             }
 
                             oleRead_Version.Close();
@@ -530,21 +530,21 @@ namespace CalbeZo
                                 PatchName = GarleVikUI.AppendBS(getPatchRefPath()) + oleRead_Version.GetString(oleRead_Version.GetOrdinal("BasePatchName"));
                                 if (File.Exists(PatchName) == true)
                                 {
-                                    llAddFlag = true;
+                                    bBaseFileExists = true;
                                 }
                                 else
                                 { // Patch file does not exist, So it should download the whole file anyways...
-                                    llAddFlag = false;
+                                    bBaseFileExists = false;
                                 }
                             }
                             else
                             {
-                                llAddFlag = false;
+                                bBaseFileExists = false;
                             }
                         }
                         else
                         {
-                            llAddFlag = false;
+                            bBaseFileExists = false;
                         }
 
                         oleRead_Version.Close();
@@ -558,8 +558,8 @@ namespace CalbeZo
                 // default cRestore returned on errors.
                 if (sPlugin == "Active Directory")
                 {
-                    strUID = Environment.MachineName;
-                    if (GarleVikUI.hasActDir(strUID) == true)
+                    strMachineName = Environment.MachineName;
+                    if (GarleVikUI.hasActDir(strMachineName) == true)
                     {
                         MessageBox.Show("Active Directory is Online, please restart the System in Safe Mode: Directory Services Repair Mode to restore Active Directory");
                         return null;
@@ -600,23 +600,23 @@ namespace CalbeZo
                 //  Get the Catalog Information...
                 cRestoreTmp = new cRestore(iCatalogID, sOrigName, sExtension, SubFolder, iSetNameID, DateStamp,
                                             Attributes, sOrigName, iStoreMethod, StoreName, iEncyrptMethod,
-                                            sPlugin, sFile, OrigSize, PrepSize, iLongCatalogID, sSubFolder__2,
+                                            sPlugin, sFile, OrigSize, PrepSize, iPatchType, sSubFolder__2,
                                             isLLCatalogFullPath, PatchName, _LongPathID);
 
                 //  Build the additional File Restore Information
-                if (iLongCatalogID == 2)
+                if (iPatchType == 2)
                 {
-                    // Base details are attached only for Patch = 2. llAddFlag tells whether the
+                    // Base details are attached only for Patch = 2. bBaseFileExists tells whether the
                     // base patch file exists under the patch reference folder.
-                    cRestoreTmp.AddBaseInfo(BasePatchID, strLongPath, sOldestLLCatalog, strSubFolder2, iLongSetNameID, dateTimeLongCatalog,
-                                            strAttributes2, strLongPath, iStoreMethod2, sStoreName2, iEncryptMethod2,
-                                            iOrigSize2, iPrepSize2, llAddFlag);
+                    cRestoreTmp.AddBaseInfo(iBaseCatalogID, strBaseFileName, sBaseExtension, strBaseSubFolder, iBaseSetNameID, dtBaseDateStamp,
+                                            strBaseAttributes, strBaseFileName, iBaseStoreMethod, sBaseStoreName, iBaseEncryptMethod,
+                                            dBaseOrigSize, dBasePrepSize, bBaseFileExists);
                 }
-                else if (iLongCatalogID == 1)
+                else if (iPatchType == 1)
                 { // Bares Metal use Special Flag...
                     // For Patch = 1 only the flag is set, telling whether this entry's own patch
                     // file is on disk.
-                    cRestoreTmp.bBaseExists = llAddFlag;
+                    cRestoreTmp.bBaseExists = bBaseFileExists;
                 }
 
                 return cRestoreTmp;
