@@ -37,7 +37,7 @@ namespace CalbeZo
             long longPathID = 0;
             bool bPathID = false;
             string lPath;
-            long catalogID = 0;
+            long rCatalogID = 0;
             string filename = null;
             string rName = null;
             string patchRefPath = null;
@@ -45,30 +45,30 @@ namespace CalbeZo
             long setnameID = 0;
             DateTime rDate = new DateTime();
             string rAttrib = null;
-            int store = 0;
+            int rStoreMethod = 0;
             string rStoreName = null;
-            int encryption = 0;
+            int rEncryptMethod = 0;
             string rSubFolder = null;
             double rOrigSize = 0;
             double rPrepSize = 0;
             string rPath = null;
-            string activeDomain = null;
+            string machineName = null;
 
             bool bBase = false;
             long rSetNameID = 0;
-            string tFileName;
+            string exactSubFolder;
             long rLongPathID = 0;
             string rExtension = null;
             bool bDepFolder = false;
             long lPatch = 0;
-            string rPath2 = null;
+            string parentBasePatchPath = null;
 
             Restore.UIControls.cRestore restore;
 
 
             try
             {
-                string Instance2 = ""; string User2 = ""; string Pass2 = "";
+                string sqlInstance = ""; string sqlUser = ""; string sqlPass = "";
 
                 SqlCommand iCmd = new SqlCommand();
                 iCmd.Connection = sqlConn;
@@ -218,14 +218,14 @@ namespace CalbeZo
                             {
                                 // FirstSlash derives the alternative SubFolder from the full patch
                                 // folder. This fallback uses exact equality rather than LIKE.
-                                tFileName = FirstSlash(fullPFolder);
+                                exactSubFolder = FirstSlash(fullPFolder);
                                 if (bPathID)
                                 {
-                                    script = "SELECT * FROM FullCatalog WHERE LongPathID = " + longPathID + " AND SetNameID = " + setnameID + " AND SubFolder = '" + tFileName.Replace("'", "''") + "' AND Patch = 1 ORDER BY DateStamp DESC";
+                                    script = "SELECT * FROM FullCatalog WHERE LongPathID = " + longPathID + " AND SetNameID = " + setnameID + " AND SubFolder = '" + exactSubFolder.Replace("'", "''") + "' AND Patch = 1 ORDER BY DateStamp DESC";
                                 }
                                 else
                                 {
-                                    script = "SELECT * FROM FullCatalog WHERE Filename = '" + filename.Replace("'", "''") + "' AND SetNameID = " + setnameID + " AND SubFolder = '" + tFileName.Replace("'", "''") + "' AND Patch = 1 ORDER BY DateStamp DESC";
+                                    script = "SELECT * FROM FullCatalog WHERE Filename = '" + filename.Replace("'", "''") + "' AND SetNameID = " + setnameID + " AND SubFolder = '" + exactSubFolder.Replace("'", "''") + "' AND Patch = 1 ORDER BY DateStamp DESC";
                                 }
 
                             }
@@ -269,7 +269,7 @@ namespace CalbeZo
                             if (iReader.Read())
                             {
                                 rLongPathID = 0;
-                                catalogID = iReader.GetInt32(iReader.GetOrdinal("ID"));
+                                rCatalogID = iReader.GetInt32(iReader.GetOrdinal("ID"));
 
                                 //determine the patch alignments
                                 if (iReader.GetValue(iReader.GetOrdinal("Filename")) == System.DBNull.Value)
@@ -292,13 +292,13 @@ namespace CalbeZo
                                 rAttrib = GarleVikUI.DecryptString(iReader.GetString(iReader.GetOrdinal("Attributes")));
                                 if (iReader.GetValue(iReader.GetOrdinal("StoreMethod")) == System.DBNull.Value)
                                 {
-                                    store = 0;
+                                    rStoreMethod = 0;
                                 }
                                 else
                                 {
-                                    store = iReader.GetInt32(iReader.GetOrdinal("StoreMethod"));
+                                    rStoreMethod = iReader.GetInt32(iReader.GetOrdinal("StoreMethod"));
                                 }
-                                if (store == 0)
+                                if (rStoreMethod == 0)
                                 {
                                     // StoreMethod 0, or null, means the file was stored under its
                                     // own name, so the store name is Filename plus the extension
@@ -312,11 +312,11 @@ namespace CalbeZo
                                 }
                                 if (iReader.GetValue(iReader.GetOrdinal("EncryptMethod")) == System.DBNull.Value)
                                 {
-                                    encryption = 0;
+                                    rEncryptMethod = 0;
                                 }
                                 else
                                 {
-                                    encryption = iReader.GetInt32(iReader.GetOrdinal("EncryptMethod"));
+                                    rEncryptMethod = iReader.GetInt32(iReader.GetOrdinal("EncryptMethod"));
                                 }
                                 if (iReader.GetValue(iReader.GetOrdinal("SubFolder")) == System.DBNull.Value)
                                 {
@@ -391,7 +391,7 @@ namespace CalbeZo
                                         // As in query 1, the matching row decides bBase.
                                         while (pReader.Read())
                                         {
-                                            if (catalogID == pReader.GetInt32(pReader.GetOrdinal("CatalogID")))
+                                            if (rCatalogID == pReader.GetInt32(pReader.GetOrdinal("CatalogID")))
                                             {
                                                 rPatchName = GarleVikUI.AppendBS(getPatchRefPath()) + pReader.GetString(pReader.GetOrdinal("BasePatchName"));
 
@@ -503,14 +503,14 @@ namespace CalbeZo
                         if (!iReader.HasRows)
                         {
                             //the patch name will be a "FULL" subfolder pattern
-                            tFileName = FirstSlash(fullPFolder);
+                            exactSubFolder = FirstSlash(fullPFolder);
                             if (bPathID)
                             {
-                                script = "SELECT * FROM FullCatalog WHERE LongPathID = " + longPathID + " AND SetNameID = " + setnameID + " AND SubFolder = '" + tFileName.Replace("'", "''") + "' ORDER BY DateStamp DESC";
+                                script = "SELECT * FROM FullCatalog WHERE LongPathID = " + longPathID + " AND SetNameID = " + setnameID + " AND SubFolder = '" + exactSubFolder.Replace("'", "''") + "' ORDER BY DateStamp DESC";
                             }
                             else
                             {
-                                script = "SELECT * FROM FullCatalog WHERE Filename = '" + filename.Replace("'", "''") + "' AND SetNameID = " + setnameID + " AND SubFolder = '" + tFileName.Replace("'", "''") + "' ORDER BY DateStamp DESC";
+                                script = "SELECT * FROM FullCatalog WHERE Filename = '" + filename.Replace("'", "''") + "' AND SetNameID = " + setnameID + " AND SubFolder = '" + exactSubFolder.Replace("'", "''") + "' ORDER BY DateStamp DESC";
                             }
 
                             /*We do not need to read anything from the record becuase we already have this information - we are using the information to see if ANY rows return*/
@@ -537,7 +537,7 @@ namespace CalbeZo
                         if (iReader.Read())
                         {
                             rLongPathID = 0;
-                            catalogID = iReader.GetInt32(iReader.GetOrdinal("ID"));
+                            rCatalogID = iReader.GetInt32(iReader.GetOrdinal("ID"));
 
                             if (iReader.GetValue(iReader.GetOrdinal("Filename")) == System.DBNull.Value)
                             {
@@ -554,13 +554,13 @@ namespace CalbeZo
                             rAttrib = GarleVikUI.DecryptString(iReader.GetString(iReader.GetOrdinal("Attributes")));
                             if (iReader.GetValue(iReader.GetOrdinal("StoreMethod")) == System.DBNull.Value)
                             {
-                                store = 0;
+                                rStoreMethod = 0;
                             }
                             else
                             {
-                                store = iReader.GetInt32(iReader.GetOrdinal("StoreMethod"));
+                                rStoreMethod = iReader.GetInt32(iReader.GetOrdinal("StoreMethod"));
                             }
-                            if (store == 0)
+                            if (rStoreMethod == 0)
                             {
                                 rStoreName = iReader.GetString(iReader.GetOrdinal("Filename")) + "." + extension;
                             }
@@ -570,11 +570,11 @@ namespace CalbeZo
                             }
                             if (iReader.GetValue(iReader.GetOrdinal("EncryptMethod")) == System.DBNull.Value)
                             {
-                                encryption = 0;
+                                rEncryptMethod = 0;
                             }
                             else
                             {
-                                encryption = iReader.GetInt32(iReader.GetOrdinal("EncryptMethod"));
+                                rEncryptMethod = iReader.GetInt32(iReader.GetOrdinal("EncryptMethod"));
                             }
                             if (iReader.GetValue(iReader.GetOrdinal("SubFolder")) == System.DBNull.Value)
                             {
@@ -644,13 +644,13 @@ namespace CalbeZo
                             {
                                 while (pReader.Read())
                                 {
-                                    if (catalogID == pReader.GetInt32(pReader.GetOrdinal("CatalogID")))
+                                    if (rCatalogID == pReader.GetInt32(pReader.GetOrdinal("CatalogID")))
                                     {
-                                        rPath2 = GarleVikUI.AppendBS(getPatchRefPath()) + pReader.GetString(pReader.GetOrdinal("BasePatchName"));
+                                        parentBasePatchPath = GarleVikUI.AppendBS(getPatchRefPath()) + pReader.GetString(pReader.GetOrdinal("BasePatchName"));
 
                                         // The existence result decides bBase, which is passed to
                                         // AddBaseInfo.
-                                        bBase = File.Exists(rPath2);
+                                        bBase = File.Exists(parentBasePatchPath);
                                     }
                                 }
                             }
@@ -664,13 +664,13 @@ namespace CalbeZo
                     }
                 }
 
-                // The Active Directory branch only computes activeDomain and calls hasActDir;
+                // The Active Directory branch only computes machineName and calls hasActDir;
                 // neither result is placed in the record.
                 if (plugin == "Active Directory")
                 {
-                    activeDomain = System.Environment.MachineName;
+                    machineName = System.Environment.MachineName;
 
-                    if (GarleVikUI.hasActDir(activeDomain))
+                    if (GarleVikUI.hasActDir(machineName))
                     {
                     }
                 }
@@ -692,32 +692,32 @@ namespace CalbeZo
                             {
                                 if (iReader.GetValue(iReader.GetOrdinal("SQLInstance")) == System.DBNull.Value)
                                 {
-                                    Instance2 = "";
+                                    sqlInstance = "";
                                 }
                                 else
                                 {
-                                    Instance2 = iReader.GetString(iReader.GetOrdinal("SQLInstance"));
+                                    sqlInstance = iReader.GetString(iReader.GetOrdinal("SQLInstance"));
                                 }
 
                                 if (iReader.GetValue(iReader.GetOrdinal("SQLUser")) == System.DBNull.Value)
                                 {
-                                    User2 = "";
+                                    sqlUser = "";
                                 }
                                 else
                                 {
                                     // User name and password are stored encrypted and are
                                     // decrypted before they are put on the record, so the record
                                     // holds them in clear text.
-                                    User2 = GarleVikUI.StringDecrypt(iReader.GetString(iReader.GetOrdinal("SQLUser")));
+                                    sqlUser = GarleVikUI.StringDecrypt(iReader.GetString(iReader.GetOrdinal("SQLUser")));
                                 }
 
                                 if (iReader.GetValue(iReader.GetOrdinal("SQLPass")) == System.DBNull.Value)
                                 {
-                                    Pass2 = "";
+                                    sqlPass = "";
                                 }
                                 else
                                 {
-                                    Pass2 = GarleVikUI.StringDecrypt(iReader.GetString(iReader.GetOrdinal("SQLPass")));
+                                    sqlPass = GarleVikUI.StringDecrypt(iReader.GetString(iReader.GetOrdinal("SQLPass")));
                                 }
                             }
 
@@ -738,10 +738,10 @@ namespace CalbeZo
                     patchRefPath, bPatchExists, rPatchName, longPathID);
 
                 //initial information (SQL Instance Info)
-                restore.SQLInstance = Instance2;
+                restore.SQLInstance = sqlInstance;
                 // These values are set even for non-SQL plugins, where they remain empty.
-                restore.SQLUser = User2;
-                restore.SQLPass = Pass2;
+                restore.SQLUser = sqlUser;
+                restore.SQLPass = sqlPass;
 
 
                 // Base information is attached when a lower patch or dependent parent was searched
@@ -749,8 +749,8 @@ namespace CalbeZo
                 // date.
                 if (patchType == 2 || bDepFolder)
                 {
-                    restore.AddBaseInfo(catalogID, rName, rExtension, rSubFolder, rSetNameID, rDate, rAttrib, rName, 
-                        store, rStoreName, encryption, rOrigSize, rPrepSize, bBase);
+                    restore.AddBaseInfo(rCatalogID, rName, rExtension, rSubFolder, rSetNameID, rDate, rAttrib, rName, 
+                        rStoreMethod, rStoreName, rEncryptMethod, rOrigSize, rPrepSize, bBase);
                 }
                 else if (patchType == 1)
                 {
@@ -773,7 +773,7 @@ namespace CalbeZo
                 }
                 else if (plugin == "Active Directory")
                 {
-                    activeDomain = System.Environment.MachineName;
+                    machineName = System.Environment.MachineName;
                 }
 
                 //SUCCESS
