@@ -23,7 +23,7 @@ namespace CalbeZo
         OleDbDataReader RestoreQuery_OLD(long lngSetID, bool bLatestOnly, string sMask, DateTime dtFrom, DateTime dtTo, bool bAllSets, bool bAllDate, string sDateSearch, string sBackupLocation)
         {
             Manager.WriteLog("CALLING RestoreQuery()...");
-            int I;
+            int iSemicolon;
             string sql = null;
             string theSqlStr = null;
             string theExtensions = null;
@@ -88,7 +88,7 @@ namespace CalbeZo
                     DeleteQuery(queryName);
                     try
                     {
-                        if (intDBType == 0)
+                        if (intDBType == Manager.eDataBaseType.MDB)
                         {
                             // OrigName is the long path when one exists, otherwise Filename. It is
                             // the key that later groups all versions of one file and the column
@@ -97,18 +97,18 @@ namespace CalbeZo
                             // set still exists.
                             fullcatsql = "SELECT FullCatalog.ID, FullCatalog.DateStamp, FullCatalog.SetNameID, FullCatalog.Extension, FullCatalog.[File], FullCatalog.[Restore], FullCatalog.Status, FullCatalog.Attributes, FullCatalog.Filename, FullCatalog.StoreMethod, FullCatalog.StoreName, FullCatalog.LongPathID, FullCatalog.OrigSize, FullCatalog.PrepSize, FullCatalog.TrfResult, FullCatalog.PrepResult, FullCatalog.Patch, FullCatalog.FullPFolder, LongPaths.LongPath, IIF(IsNull(LongPaths.[LongPath]),FullCatalog.[Filename],LongPaths.[LongPath]) AS OrigName, SetNames.Name AS SetName, FullCatalog.SubFolder, FullCatalog.EncryptMethod, FullCatalog.Plugin, FullCatalog.ModifiedDate, FullCatalog.PatchName, FullCatalog.DependentFolder, FullCatalog.BackupLocation, FullCatalog.LPathID ";
                         }
-                        else if (intDBType == 1)
+                        else if (intDBType == Manager.eDataBaseType.MSSQL)
                         {
                             // Server form of the same OrigName rule: IsNull(a, b) takes the place
                             // of IIF(IsNull(a), b, a).
                             fullcatsql = "SELECT FullCatalog.ID, FullCatalog.DateStamp, FullCatalog.SetNameID, FullCatalog.Extension, FullCatalog.[File], FullCatalog.[Restore], FullCatalog.Status, FullCatalog.Attributes, FullCatalog.Filename, FullCatalog.StoreMethod, FullCatalog.StoreName, FullCatalog.LongPathID, FullCatalog.OrigSize, FullCatalog.PrepSize, FullCatalog.TrfResult, FullCatalog.PrepResult, FullCatalog.Patch, FullCatalog.FullPFolder, LongPaths.LongPath, CAST(IsNull(LongPaths.[LongPath],FullCatalog.[Filename])  AS nvarchar) AS OrigName, SetNames.Name AS SetName, FullCatalog.SubFolder, FullCatalog.EncryptMethod, FullCatalog.Plugin, FullCatalog.ModifiedDate, FullCatalog.PatchName, FullCatalog.DependentFolder, FullCatalog.BackupLocation, FullCatalog.LPathID ";
                         }
                         fullcatsql += "FROM SetNames INNER JOIN (LongPaths RIGHT JOIN [FullCatalog] ON LongPaths.PathID = FullCatalog.LongPathID) ON SetNames.ID = FullCatalog.SetNameID";
-                        if (intDBType == 0)
+                        if (intDBType == Manager.eDataBaseType.MDB)
                         {
                             Maincmd.CommandText = "CREATE PROC FullCatalogBySet AS " + fullcatsql;
                         }
-                        else if (intDBType == 1)
+                        else if (intDBType == Manager.eDataBaseType.MSSQL)
                         {
                             Maincmd.CommandText = "CREATE VIEW  FullCatalogBySet AS " + fullcatsql;
                         }
@@ -123,7 +123,7 @@ namespace CalbeZo
                     {
                     }
 
-                    if (intDBType == 0)
+                    if (intDBType == Manager.eDataBaseType.MDB)
                     {
                         // For each OrigName this gives the latest DateStamp and the highest ID,
                         // taken independently of each other. Joins against it match on ID. The row
@@ -131,7 +131,7 @@ namespace CalbeZo
                         // agrees with the newest date only when later backups receive higher IDs.
                         Maincmd.CommandText = "CREATE PROC qryGetLatestBySet AS SELECT FullCatalogBySet.OrigName AS OrigName, Max(FullCatalogBySet.DateStamp) AS DateStamp, Max(FullCatalogBySet.ID) AS ID From FullCatalogBySet GROUP BY FullCatalogBySet.OrigName;";
                     }
-                    else if (intDBType == 1)
+                    else if (intDBType == Manager.eDataBaseType.MSSQL)
                     {
                         Maincmd.CommandText = "CREATE VIEW qryGetLatestBySet AS SELECT FullCatalogBySet.OrigName AS OrigName, Max(FullCatalogBySet.DateStamp) AS DateStamp, Max(FullCatalogBySet.[ID]) AS [ID] From FullCatalogBySet GROUP BY FullCatalogBySet.OrigName";
                     }
@@ -142,14 +142,14 @@ namespace CalbeZo
                     }
                     Maincmd.ExecuteNonQuery();
 
-                    if (intDBType == 0)
+                    if (intDBType == Manager.eDataBaseType.MDB)
                     {
                         // Unlike qryGetLatestBySet, qryGetLatest takes the date and location
                         // filters below before grouping. "Latest" here means latest inside the
                         // chosen range and location, not latest overall.
                         onlylatestSQL = "CREATE PROC qryGetLatest AS SELECT FullCatalog.OrigName AS OrigName, Max(FullCatalog.DateStamp) AS DateStamp, Max(FullCatalog.ID) AS ID FROM FullCatalog ";
                     }
-                    else if (intDBType == 1)
+                    else if (intDBType == Manager.eDataBaseType.MSSQL)
                     {
                         onlylatestSQL = "CREATE VIEW qryGetLatest AS SELECT FullCatalog.OrigName AS OrigName, Max(FullCatalog.DateStamp) AS DateStamp, Max(FullCatalog.ID) AS ID FROM FullCatalog ";
                     }
@@ -163,14 +163,14 @@ namespace CalbeZo
                         // ignored. In every other mode dtFrom is an inclusive lower bound.
                         if (sDateSearch == "Before Date")
                         {
-                            if (intDBType == 0)
+                            if (intDBType == Manager.eDataBaseType.MDB)
                             {
                                 // Dates are formatted with the en-US culture so the literal is
                                 // month/day/year whatever the machine's locale. The file database
                                 // needs the value wrapped in # and the server needs it in quotes.
                                 onlylatestSQL = onlylatestSQL + mastwhere + " FullCatalog.DateStamp <= #" + dtFrom.ToString(provider) + "# ";
                             }
-                            else if (intDBType == 1)
+                            else if (intDBType == Manager.eDataBaseType.MSSQL)
                             {
                                 onlylatestSQL = onlylatestSQL + mastwhere + " FullCatalog.DateStamp <= '" + dtFrom.ToString(provider) + "' ";
                             }
@@ -181,11 +181,11 @@ namespace CalbeZo
                         {
                             if (dtFrom.ToString() != null)
                             {
-                                if (intDBType == 0)
+                                if (intDBType == Manager.eDataBaseType.MDB)
                                 {
                                     onlylatestSQL = onlylatestSQL + mastwhere + " FullCatalog.DateStamp >= #" + dtFrom.ToString(provider) + "# ";
                                 }
-                                else if (intDBType == 1)
+                                else if (intDBType == Manager.eDataBaseType.MSSQL)
                                 {
                                     onlylatestSQL = onlylatestSQL + mastwhere + " FullCatalog.DateStamp >= '" + dtFrom.ToString(provider) + "' ";
                                 }
@@ -196,11 +196,11 @@ namespace CalbeZo
                             {
                                 if (dtTo.ToString() != null)
                                 {
-                                    if (intDBType == 0)
+                                    if (intDBType == Manager.eDataBaseType.MDB)
                                     {
                                         onlylatestSQL = onlylatestSQL + mastwhere + " FullCatalog.DateStamp <= #" + dtTo.ToString(provider) + "# ";
                                     }
-                                    else if (intDBType == 1)
+                                    else if (intDBType == Manager.eDataBaseType.MSSQL)
                                     {
 
                                         onlylatestSQL = onlylatestSQL + mastwhere + " FullCatalog.DateStamp <= '" + dtTo.ToString(provider) + "' ";
@@ -215,11 +215,11 @@ namespace CalbeZo
                                 // gives the range D 00:00 to D+1 00:00. A row stamped exactly at
                                 // midnight of the next day is also included.
                                 dtTo = dtFrom.AddDays(1);
-                                if (intDBType == 0)
+                                if (intDBType == Manager.eDataBaseType.MDB)
                                 {
                                     onlylatestSQL = onlylatestSQL + mastwhere + " FullCatalog.DateStamp <= #" + dtTo.ToString(provider) + "# ";
                                 }
-                                else if (intDBType == 1)
+                                else if (intDBType == Manager.eDataBaseType.MSSQL)
                                 {
                                     onlylatestSQL = onlylatestSQL + mastwhere + " FullCatalog.DateStamp <= '" + dtTo.ToString(provider) + "' ";
                                 }
@@ -229,7 +229,7 @@ namespace CalbeZo
                     }
                     if (sBackupLocation != null)
                     {
-                        if (intDBType == 0)
+                        if (intDBType == Manager.eDataBaseType.MDB)
                         {
                             // BackupLocation is read as a string of '1' flags, counted from 1:
                             // position 1 is Server, 2 is Local, 3 is Cloud. A value of "011"
@@ -248,7 +248,7 @@ namespace CalbeZo
                                 onlylatestSQL = onlylatestSQL + mastwhere + " Mid(FullCatalog.BackupLocation,1,1)='1' ";
                             }
                         }
-                        else if (intDBType == 1)
+                        else if (intDBType == Manager.eDataBaseType.MSSQL)
                         {
                             if (sBackupLocation == "Local")
                             {
@@ -290,7 +290,7 @@ namespace CalbeZo
                         {
                             queryName = "FullCatalogLatest";
                             DeleteQuery(queryName);
-                            if (intDBType == 0)
+                            if (intDBType == Manager.eDataBaseType.MDB)
                             {
                                 // Only one row per OrigName survives the INNER JOIN to
                                 // qryGetLatest on ID. The aggregates around each column are there
@@ -309,7 +309,7 @@ namespace CalbeZo
                                 // WHERE already being present.
                                 theSqlStr += "qryGetLatest.ID = FullCatalog.ID WHERE FullCatalog.Status = 2 ";
                             }
-                            else if (intDBType == 1)
+                            else if (intDBType == Manager.eDataBaseType.MSSQL)
                             {
                                 theSqlStr = "SELECT FullCatalog.OrigName AS OrigName, Max(FullCatalog.DateStamp) AS DateStamp, ";
                                 theSqlStr += "Min(FullCatalog.ID) AS ID, Min(FullCatalog.SetNameID) AS SetNameID, Min(FullCatalog.Extension) AS Extension, ";
@@ -331,11 +331,11 @@ namespace CalbeZo
                             {
                                 if (sDateSearch == "Before Date")
                                 {
-                                    if (intDBType == 0)
+                                    if (intDBType == Manager.eDataBaseType.MDB)
                                     {
                                         theSqlStr += "AND FullCatalog.DateStamp <= #" + dtFrom.ToString(provider) + "# ";
                                     }
-                                    else if (intDBType == 1)
+                                    else if (intDBType == Manager.eDataBaseType.MSSQL)
                                     {
                                         theSqlStr += "AND FullCatalog.DateStamp <= '" + dtFrom.ToString(provider) + "' ";
                                     }
@@ -344,11 +344,11 @@ namespace CalbeZo
                                 {
                                     if (dtFrom.ToString() != null)
                                     {
-                                        if (intDBType == 0)
+                                        if (intDBType == Manager.eDataBaseType.MDB)
                                         {
                                             theSqlStr += "AND FullCatalog.DateStamp >= #" + dtFrom.ToString(provider) + "# ";
                                         }
-                                        else if (intDBType == 1)
+                                        else if (intDBType == Manager.eDataBaseType.MSSQL)
                                         {
                                             theSqlStr += "AND FullCatalog.DateStamp >= '" + dtFrom.ToString(provider) + "' ";
                                         }
@@ -358,11 +358,11 @@ namespace CalbeZo
                                     {
                                         if (dtTo.ToString() != null)
                                         {
-                                            if (intDBType == 0)
+                                            if (intDBType == Manager.eDataBaseType.MDB)
                                             {
                                                 theSqlStr += "AND FullCatalog.DateStamp <= #" + dtTo.ToString(provider) + "# ";
                                             }
-                                            else if (intDBType == 1)
+                                            else if (intDBType == Manager.eDataBaseType.MSSQL)
                                             {
                                                 theSqlStr += "AND FullCatalog.DateStamp <= '" + dtTo.ToString(provider) + "' ";
                                             }
@@ -371,11 +371,11 @@ namespace CalbeZo
                                     else if (sDateSearch == "On Date")
                                     {
                                         dtTo = dtFrom.AddDays(1);
-                                        if (intDBType == 0)
+                                        if (intDBType == Manager.eDataBaseType.MDB)
                                         {
                                             theSqlStr += "AND FullCatalog.DateStamp <= #" + dtTo.ToString(provider) + "# ";
                                         }
-                                        else if (intDBType == 1)
+                                        else if (intDBType == Manager.eDataBaseType.MSSQL)
                                         {
                                             theSqlStr += "AND FullCatalog.DateStamp <= '" + dtTo.ToString(provider) + "' ";
                                         }
@@ -383,7 +383,7 @@ namespace CalbeZo
                                 }
                                 if (sBackupLocation != null)
                                 {
-                                    if (intDBType == 0)
+                                    if (intDBType == Manager.eDataBaseType.MDB)
                                     {
                                         if (sBackupLocation == "Local")
                                         {
@@ -398,7 +398,7 @@ namespace CalbeZo
                                             theSqlStr += "AND Mid(FullCatalog.BackupLocation,1,1)='1' ";
                                         }
                                     }
-                                    else if (intDBType == 1)
+                                    else if (intDBType == Manager.eDataBaseType.MSSQL)
                                     {
                                         if (sBackupLocation == "Local")
                                         {
@@ -417,7 +417,7 @@ namespace CalbeZo
                             }
                             else if (sBackupLocation != null)
                             {
-                                if (intDBType == 0)
+                                if (intDBType == Manager.eDataBaseType.MDB)
                                 {
                                     if (sBackupLocation == "Local")
                                     {
@@ -432,7 +432,7 @@ namespace CalbeZo
                                         theSqlStr += "AND Mid(FullCatalog.BackupLocation,1,1)='1' ";
                                     }
                                 }
-                                else if (intDBType == 1)
+                                else if (intDBType == Manager.eDataBaseType.MSSQL)
                                 {
                                     if (sBackupLocation == "Local")
                                     {
@@ -448,22 +448,22 @@ namespace CalbeZo
                                     }
                                 }
                             }
-                            if (intDBType == 0)
+                            if (intDBType == Manager.eDataBaseType.MDB)
                             {
                                 // Only the file-database query keeps an ORDER BY: newest first,
                                 // then highest ID. A server view cannot carry ORDER BY without
                                 // TOP, so the server version ends at GROUP BY.
                                 theSqlStr += "GROUP BY FullCatalog.OrigName ORDER BY First(FullCatalog.DateStamp) DESC, First(FullCatalog.ID) DESC;";
                             }
-                            else if (intDBType == 1)
+                            else if (intDBType == Manager.eDataBaseType.MSSQL)
                             {
                                 theSqlStr += "GROUP BY FullCatalog.OrigName, FullCatalog.[Restore]";
                             }
-                            if (intDBType == 0)
+                            if (intDBType == Manager.eDataBaseType.MDB)
                             {
                                 Maincmd.CommandText = "CREATE PROC " + queryName + " AS " + theSqlStr;
                             }
-                            else if (intDBType == 1)
+                            else if (intDBType == Manager.eDataBaseType.MSSQL)
                             {
                                 Maincmd.CommandText = "CREATE VIEW " + queryName + " AS " + theSqlStr;
                             }
@@ -485,32 +485,32 @@ namespace CalbeZo
                             queryName = "FullCatalogBySet";
                             DeleteQuery(queryName);
 
-                            if (intDBType == 0)
+                            if (intDBType == Manager.eDataBaseType.MDB)
                             {
                                 theSqlStr = "SELECT FullCatalog.ID, FullCatalog.DateStamp, FullCatalog.SetNameID, FullCatalog.Extension, FullCatalog.[File], FullCatalog.[Restore], FullCatalog.Status, FullCatalog.Attributes, FullCatalog.Filename, FullCatalog.StoreMethod, FullCatalog.StoreName, FullCatalog.LongPathID, FullCatalog.OrigSize, FullCatalog.PrepSize, FullCatalog.TrfResult, FullCatalog.PrepResult, FullCatalog.Patch, FullCatalog.FullPFolder, LongPaths.LongPath, IIF(IsNull([LongPaths.LongPath]),[FullCatalog.Filename],[LongPaths.LongPath]) AS OrigName, SetNames.Name AS SetName, FullCatalog.SubFolder, FullCatalog.EncryptMethod, FullCatalog.Plugin, FullCatalog.ModifiedDate, FullCatalog.PatchName, FullCatalog.DependentFolder ";
                             }
-                            else if (intDBType == 1)
+                            else if (intDBType == Manager.eDataBaseType.MSSQL)
                             {
                                 theSqlStr = "SELECT FullCatalog.ID, FullCatalog.DateStamp, FullCatalog.SetNameID, FullCatalog.Extension, FullCatalog.[File], FullCatalog.[Restore], FullCatalog.Status, FullCatalog.Attributes, FullCatalog.Filename, FullCatalog.StoreMethod, FullCatalog.StoreName, FullCatalog.LongPathID, FullCatalog.OrigSize, FullCatalog.PrepSize, FullCatalog.TrfResult, FullCatalog.PrepResult, FullCatalog.Patch, FullCatalog.FullPFolder, LongPaths.LongPath, CAST(IsNull(LongPaths.[LongPath],FullCatalog.[Filename])  AS nvarchar) AS OrigName, SetNames.Name AS SetName, FullCatalog.SubFolder, FullCatalog.EncryptMethod, FullCatalog.Plugin, FullCatalog.ModifiedDate, FullCatalog.PatchName, FullCatalog.DependentFolder ";
                             }
                             theSqlStr += "FROM SetNames INNER JOIN (LongPaths RIGHT JOIN [FullCatalog] ON LongPaths.PathID = FullCatalog.LongPathID) ON SetNames.ID = FullCatalog.SetNameID;";
                             // The statement is cut at its first ';' so a WHERE clause can be
                             // appended after the FROM part.
-                            I = theSqlStr.IndexOf(';');
+                            iSemicolon = theSqlStr.IndexOf(';');
 
-                            if (I == 0)
+                            if (iSemicolon == 0)
                             {
-                                I = theSqlStr.Length;
+                                iSemicolon = theSqlStr.Length;
                             }
                             if (theExtensions != null)
                             {
-                                theSqlStr = theSqlStr.Substring(0, I) + " WHERE FullCatalog.Extension " + theExtensions;
+                                theSqlStr = theSqlStr.Substring(0, iSemicolon) + " WHERE FullCatalog.Extension " + theExtensions;
                             }
                             else
                             {
                                 // lngSetID is appended as a number straight into the view text.
                                 // This gives a condition such as "SetNameID = 7".
-                                theSqlStr = theSqlStr.Substring(0, I) + " WHERE FullCatalog.SetNameID = " + lngSetID;
+                                theSqlStr = theSqlStr.Substring(0, iSemicolon) + " WHERE FullCatalog.SetNameID = " + lngSetID;
                             }
                             // Date conditions here start with " AND" because the WHERE is already
                             // in place from the set filter above.
@@ -518,11 +518,11 @@ namespace CalbeZo
                             {
                                 if (sDateSearch == "Before Date")
                                 {
-                                    if (intDBType == 0)
+                                    if (intDBType == Manager.eDataBaseType.MDB)
                                     {
                                         theSqlStr += " AND FullCatalog.DateStamp <= #" + dtFrom.ToString(provider) + "# ";
                                     }
-                                    else if (intDBType == 1)
+                                    else if (intDBType == Manager.eDataBaseType.MSSQL)
                                     {
                                         theSqlStr += " AND FullCatalog.DateStamp <= '" + dtFrom.ToString(provider) + "' ";
                                     }
@@ -531,11 +531,11 @@ namespace CalbeZo
                                 {
                                     if (dtFrom.ToString() != null)
                                     {
-                                        if (intDBType == 0)
+                                        if (intDBType == Manager.eDataBaseType.MDB)
                                         {
                                             theSqlStr += " AND FullCatalog.DateStamp >= #" + dtFrom.ToString(provider) + "# ";
                                         }
-                                        else if (intDBType == 1)
+                                        else if (intDBType == Manager.eDataBaseType.MSSQL)
                                         {
                                             theSqlStr += " AND FullCatalog.DateStamp >= '" + dtFrom.ToString(provider) + "' ";
 
@@ -547,11 +547,11 @@ namespace CalbeZo
                                     {
                                         if (dtTo.ToString() != null)
                                         {
-                                            if (intDBType == 0)
+                                            if (intDBType == Manager.eDataBaseType.MDB)
                                             {
                                                 theSqlStr += " AND FullCatalog.DateStamp <= #" + dtTo.ToString(provider) + "# ";
                                             }
-                                            else if (intDBType == 1)
+                                            else if (intDBType == Manager.eDataBaseType.MSSQL)
                                             {
                                                 theSqlStr += " AND FullCatalog.DateStamp <= '" + dtTo.ToString(provider) + "' ";
                                             }
@@ -560,11 +560,11 @@ namespace CalbeZo
                                     else if (sDateSearch == "On Date")
                                     {
                                         dtTo = dtFrom.AddDays(1);
-                                        if (intDBType == 0)
+                                        if (intDBType == Manager.eDataBaseType.MDB)
                                         {
                                             theSqlStr += " AND FullCatalog.DateStamp <= #" + dtTo.ToString(provider) + "# ";
                                         }
-                                        else if (intDBType == 1)
+                                        else if (intDBType == Manager.eDataBaseType.MSSQL)
                                         {
                                             theSqlStr += " AND FullCatalog.DateStamp <= '" + dtTo.ToString(provider) + "' ";
                                         }
@@ -573,7 +573,7 @@ namespace CalbeZo
                             }
                             if (sBackupLocation != null)
                             {
-                                if (intDBType == 0)
+                                if (intDBType == Manager.eDataBaseType.MDB)
                                 {
                                     if (sBackupLocation == "Local")
                                     {
@@ -588,7 +588,7 @@ namespace CalbeZo
                                         theSqlStr += "AND Mid(FullCatalog.BackupLocation,1,1)='1' ";
                                     }
                                 }
-                                else if (intDBType == 1)
+                                else if (intDBType == Manager.eDataBaseType.MSSQL)
                                 {
                                     if (sBackupLocation == "Local")
                                     {
@@ -604,11 +604,11 @@ namespace CalbeZo
                                     }
                                 }
                             }
-                            if (intDBType == 0)
+                            if (intDBType == Manager.eDataBaseType.MDB)
                             {
                                 Maincmd.CommandText = "CREATE PROC " + queryName + " AS " + theSqlStr;
                             }
-                            else if (intDBType == 1)
+                            else if (intDBType == Manager.eDataBaseType.MSSQL)
                             {
                                 Maincmd.CommandText = "CREATE VIEW " + queryName + " AS " + theSqlStr;
                             }
@@ -625,7 +625,7 @@ namespace CalbeZo
                             // it reads from it.
                             queryName = "FullCatalogLatestBySet";
 
-                            if (intDBType == 0)
+                            if (intDBType == Manager.eDataBaseType.MDB)
                             {
                                 theSqlStr = "SELECT FullCatalogBySet.OrigName AS OrigName, Max(FullCatalogBySet.DateStamp) AS DateStamp, ";
                                 theSqlStr += "First(FullCatalogBySet.ID) AS ID, First(FullCatalogBySet.SetNameID) AS SetNameID, ";
@@ -638,7 +638,7 @@ namespace CalbeZo
 
                                 theSqlStr += "From FullCatalogBySet INNER JOIN qryGetLatestBySet ON FullCatalogBySet.ID = qryGetLatestBySet.ID WHERE FullCatalogBySet.Status = 2 ";
                             }
-                            else if (intDBType == 1)
+                            else if (intDBType == Manager.eDataBaseType.MSSQL)
                             {
                                 theSqlStr = "SELECT FullCatalogBySet.OrigName AS OrigName, Max(FullCatalogBySet.DateStamp) AS DateStamp, ";
                                 theSqlStr += "Min(FullCatalogBySet.ID) AS ID, Min(FullCatalogBySet.SetNameID) AS SetNameID, ";
@@ -650,20 +650,20 @@ namespace CalbeZo
                                 theSqlStr += "Min(FullCatalogBySet.Plugin) AS Plugin, Min(FullCatalogBySet.PatchName) AS PatchName, Min(FullCatalogBySet.DependentFolder) as DependentFolder, Min(FullCatalogBySet.Patch) AS Patch, Min(FullCatalogBySet.SubFolder) AS SubFolder, Min(FullCatalogBySet.EncryptMethod) AS EncryptMethod ";
                                 theSqlStr += "From FullCatalogBySet INNER JOIN qryGetLatestBySet ON FullCatalogBySet.ID = qryGetLatestBySet.ID WHERE FullCatalogBySet.Status = 2 ";
                             }
-                            if (intDBType == 0)
+                            if (intDBType == Manager.eDataBaseType.MDB)
                             {
                                 theSqlStr += "GROUP BY FullCatalogBySet.OrigName ORDER BY First(FullCatalogBySet.DateStamp) DESC;";
                             }
-                            else if (intDBType == 1)
+                            else if (intDBType == Manager.eDataBaseType.MSSQL)
                             {
                                 theSqlStr += "GROUP BY FullCatalogBySet.OrigName, FullCatalogBySet.[Restore]";
                             }
                             DeleteQuery(queryName);
-                            if (intDBType == 0)
+                            if (intDBType == Manager.eDataBaseType.MDB)
                             {
                                 Maincmd.CommandText = "CREATE PROC " + queryName + " AS " + theSqlStr;
                             }
-                            else if (intDBType == 1)
+                            else if (intDBType == Manager.eDataBaseType.MSSQL)
                             {
                                 Maincmd.CommandText = "CREATE VIEW " + queryName + " AS " + theSqlStr;
                             }
@@ -690,11 +690,11 @@ namespace CalbeZo
                         {
                             if (sDateSearch == "Before Date")
                             {
-                                if (intDBType == 0)
+                                if (intDBType == Manager.eDataBaseType.MDB)
                                 {
                                     theDateQuery = " AND FullCatalog.DateStamp <= #" + dtFrom.ToString(provider) + "# ";
                                 }
-                                else if (intDBType == 1)
+                                else if (intDBType == Manager.eDataBaseType.MSSQL)
                                 {
                                     theDateQuery = " AND FullCatalog.DateStamp <= '" + dtFrom.ToString(provider) + "' ";
                                 }
@@ -703,11 +703,11 @@ namespace CalbeZo
                             {
                                 if (dtFrom.ToString() != null)
                                 {
-                                    if (intDBType == 0)
+                                    if (intDBType == Manager.eDataBaseType.MDB)
                                     {
                                         theDateQuery = " AND FullCatalog.DateStamp >= #" + dtFrom.ToString(provider) + "# ";
                                     }
-                                    else if (intDBType == 1)
+                                    else if (intDBType == Manager.eDataBaseType.MSSQL)
                                     {
                                         theDateQuery = " AND FullCatalog.DateStamp >= '" + dtFrom.ToString(provider) + "' ";
                                     }
@@ -717,11 +717,11 @@ namespace CalbeZo
                                 {
                                     if (dtTo.ToString() != null)
                                     {
-                                        if (intDBType == 0)
+                                        if (intDBType == Manager.eDataBaseType.MDB)
                                         {
                                             theDateQuery += " AND FullCatalog.DateStamp <= #" + dtTo.ToString(provider) + "# ";
                                         }
-                                        else if (intDBType == 1)
+                                        else if (intDBType == Manager.eDataBaseType.MSSQL)
                                         {
                                             theDateQuery += " AND FullCatalog.DateStamp <= '" + dtTo.ToString(provider) + "' ";
                                         }
@@ -730,11 +730,11 @@ namespace CalbeZo
                                 else if (sDateSearch == "On Date")
                                 {
                                     dtTo = dtFrom.AddDays(1);
-                                    if (intDBType == 0)
+                                    if (intDBType == Manager.eDataBaseType.MDB)
                                     {
                                         theDateQuery += " AND FullCatalog.DateStamp <= #" + dtTo.ToString(provider) + "# ";
                                     }
-                                    else if (intDBType == 1)
+                                    else if (intDBType == Manager.eDataBaseType.MSSQL)
                                     {
                                         theDateQuery += " AND FullCatalog.DateStamp <= '" + dtTo.ToString(provider) + "' ";
                                     }
@@ -743,7 +743,7 @@ namespace CalbeZo
                         }
                         if (sBackupLocation != null)
                         {
-                            if (intDBType == 0)
+                            if (intDBType == Manager.eDataBaseType.MDB)
                             {
                                 if (sBackupLocation == "Local")
                                 {
@@ -758,7 +758,7 @@ namespace CalbeZo
                                     theDateQuery += " And Mid(FullCatalog.BackupLocation,1,1)='1' ";
                                 }
                             }
-                            else if (intDBType == 1)
+                            else if (intDBType == Manager.eDataBaseType.MSSQL)
                             {
                                 if (sBackupLocation == "Local")
                                 {

@@ -403,7 +403,7 @@ namespace CalbeZo
 									// intDBType picks the dialect: 0 uses Mid() and 1 uses
 									// SUBSTRING(). Both are 1-based, so the flag positions stay
 									// the same.
-									if (intDBType == 0)
+									if (intDBType == Manager.eDataBaseType.MDB)
 									{
 										if (sBackupLocation == "Local")
 										{
@@ -418,7 +418,7 @@ namespace CalbeZo
 											sSQL += "AND Mid(FullCatalog.BackupLocation,1,1)='1' ";
 										}
 									}
-									else if (intDBType == 1)
+									else if (intDBType == Manager.eDataBaseType.MSSQL)
 									{
 										if (sBackupLocation == "Local")
 										{
