@@ -30,7 +30,7 @@ namespace CalbeZo
             String sStatSQL = null;
             String strGetLatest = null;
             String sFromSQL = "FullCatalog";
-            OleDbCommand strFilesCommand = new OleDbCommand();
+            OleDbCommand filesCommand = new OleDbCommand();
             OleDbDataReader myOleDbDataReader = null;
             String sDateLocationSQL = null;
             string dateCmp = " WHERE";
@@ -42,14 +42,14 @@ namespace CalbeZo
             {
                 try
                 {
-                    strFilesCommand.Connection = this.oleDB;
-                    strFilesCommand.CommandText = "SELECT * FROM FullCatalog WHERE [Restore] = -1 AND [Status] = 2";
-                    Manager.WriteLog("QUERY 1 - " + strFilesCommand.CommandText);
-                    if (strFilesCommand.Connection.State != ConnectionState.Open)
+                    filesCommand.Connection = this.oleDB;
+                    filesCommand.CommandText = "SELECT * FROM FullCatalog WHERE [Restore] = -1 AND [Status] = 2";
+                    Manager.WriteLog("QUERY 1 - " + filesCommand.CommandText);
+                    if (filesCommand.Connection.State != ConnectionState.Open)
                     {
-                        strFilesCommand.Connection.Open();
+                        filesCommand.Connection.Open();
                     }
-                    myOleDbDataReader = strFilesCommand.ExecuteReader();
+                    myOleDbDataReader = filesCommand.ExecuteReader();
                 }
                 catch (Exception ex)
                 {
@@ -59,7 +59,7 @@ namespace CalbeZo
                 return myOleDbDataReader;
             }
 
-            strFilesCommand.Connection = this.oleDB;
+            filesCommand.Connection = this.oleDB;
             try
             {
                 DeleteQuery("qryGetLatestBySet");
@@ -81,27 +81,27 @@ namespace CalbeZo
                             "SetNames.Name AS SetName, FullCatalog.SubFolder, FullCatalog.EncryptMethod, FullCatalog.Plugin, FullCatalog.ModifiedDate, " +
                             "FullCatalog.PatchName, FullCatalog.DependentFolder, FullCatalog.BackupLocation ";
                     strSQL = strSQL + "FROM SetNames INNER JOIN FullCatalog ON SetNames.ID = FullCatalog.SetNameID ";
-                    strFilesCommand.CommandText = "CREATE PROC FullCatalogBySet AS " + strSQL;
-                    Manager.WriteLog("QUERY 2 - " + strFilesCommand.CommandText);
-                    if (strFilesCommand.Connection.State != ConnectionState.Open)
+                    filesCommand.CommandText = "CREATE PROC FullCatalogBySet AS " + strSQL;
+                    Manager.WriteLog("QUERY 2 - " + filesCommand.CommandText);
+                    if (filesCommand.Connection.State != ConnectionState.Open)
                     {
-                        strFilesCommand.Connection.Open();
+                        filesCommand.Connection.Open();
                     }
-                    strFilesCommand.ExecuteNonQuery();
+                    filesCommand.ExecuteNonQuery();
                 }
                 catch (Exception ex)
                 { Manager.WriteLog("Error - " + ex.Message.ToString()); }
                 
                 try
                 {
-                    strFilesCommand.CommandText = "CREATE PROC qryGetLatestBySet AS SELECT FullCatalogBySet.OrigName AS OrigName, " +
+                    filesCommand.CommandText = "CREATE PROC qryGetLatestBySet AS SELECT FullCatalogBySet.OrigName AS OrigName, " +
                                     "Max(FullCatalogBySet.DateStamp) AS DateStamp, Max(FullCatalogBySet.ID) AS ID From FullCatalogBySet GROUP BY FullCatalogBySet.OrigName;";
-                    Manager.WriteLog("QUERY 3 - " + strFilesCommand.CommandText);
-                    if (strFilesCommand.Connection.State != ConnectionState.Open)
+                    Manager.WriteLog("QUERY 3 - " + filesCommand.CommandText);
+                    if (filesCommand.Connection.State != ConnectionState.Open)
                     {
-                        strFilesCommand.Connection.Open();
+                        filesCommand.Connection.Open();
                     }
-                    strFilesCommand.ExecuteNonQuery();
+                    filesCommand.ExecuteNonQuery();
                 }
                 catch (Exception ex) { Manager.WriteLog("Error - " + ex.Message.ToString()); }
 
@@ -184,13 +184,13 @@ namespace CalbeZo
 
                 try
                 {
-                    strFilesCommand.CommandText = strGetLatest;
-                    Manager.WriteLog("QUERY 4 - " + strFilesCommand.CommandText);
-                    if (strFilesCommand.Connection.State != ConnectionState.Open)
+                    filesCommand.CommandText = strGetLatest;
+                    Manager.WriteLog("QUERY 4 - " + filesCommand.CommandText);
+                    if (filesCommand.Connection.State != ConnectionState.Open)
                     {
-                        strFilesCommand.Connection.Open();
+                        filesCommand.Connection.Open();
                     }
-                    strFilesCommand.ExecuteNonQuery();
+                    filesCommand.ExecuteNonQuery();
                 }
                 catch (Exception ex)
                 { Manager.WriteLog("Error - " + ex.Message.ToString()); }
@@ -262,15 +262,15 @@ namespace CalbeZo
                             }
                         }
                         strSQL = strSQL + "GROUP BY FullCatalog.OrigName ORDER BY First(FullCatalog.DateStamp) DESC, First(FullCatalog.ID) DESC;";
-                        strFilesCommand.CommandText = "CREATE PROC " + sFromSQL + " AS " + strSQL;
-                        Manager.WriteLog("QUERY 5 - " + strFilesCommand.CommandText);
-                        if (strFilesCommand.Connection.State != ConnectionState.Open)
+                        filesCommand.CommandText = "CREATE PROC " + sFromSQL + " AS " + strSQL;
+                        Manager.WriteLog("QUERY 5 - " + filesCommand.CommandText);
+                        if (filesCommand.Connection.State != ConnectionState.Open)
                         {
-                            strFilesCommand.Connection.Open();
+                            filesCommand.Connection.Open();
                         }
                         try
                         {
-                            strFilesCommand.ExecuteNonQuery();
+                            filesCommand.ExecuteNonQuery();
                         }
                         catch (Exception ex)
                         { Manager.WriteLog("Error - " + ex.Message.ToString()); }
@@ -334,15 +334,15 @@ namespace CalbeZo
                             else if (sBackupLocation == "Server")
                                 strSQL += "AND Mid(FullCatalog.BackupLocation,1,1)='1' ";
                         }
-                        strFilesCommand.CommandText = "CREATE PROC " + sFromSQL + " AS " + strSQL;
-                        Manager.WriteLog("QUERY 6 - " + strFilesCommand.CommandText);
-                        if (strFilesCommand.Connection.State != ConnectionState.Open)
+                        filesCommand.CommandText = "CREATE PROC " + sFromSQL + " AS " + strSQL;
+                        Manager.WriteLog("QUERY 6 - " + filesCommand.CommandText);
+                        if (filesCommand.Connection.State != ConnectionState.Open)
                         {
-                            strFilesCommand.Connection.Open();
+                            filesCommand.Connection.Open();
                         }
                         try
                         {
-                            strFilesCommand.ExecuteNonQuery();
+                            filesCommand.ExecuteNonQuery();
                         }
                         catch (Exception ex)
                         { Manager.WriteLog("Error - " + ex.Message.ToString()); }
@@ -365,15 +365,15 @@ namespace CalbeZo
                         strSQL = strSQL + "GROUP BY FullCatalogBySet.OrigName ORDER BY First(FullCatalogBySet.DateStamp) DESC;";
 
                         DeleteQuery(sFromSQL);
-                        strFilesCommand.CommandText = "CREATE PROC " + sFromSQL + " AS " + strSQL;
-                        Manager.WriteLog("QUERY 7 - " + strFilesCommand.CommandText);
-                        if (strFilesCommand.Connection.State != ConnectionState.Open)
+                        filesCommand.CommandText = "CREATE PROC " + sFromSQL + " AS " + strSQL;
+                        Manager.WriteLog("QUERY 7 - " + filesCommand.CommandText);
+                        if (filesCommand.Connection.State != ConnectionState.Open)
                         {
-                            strFilesCommand.Connection.Open();
+                            filesCommand.Connection.Open();
                         }
                         try
                         {
-                            strFilesCommand.ExecuteNonQuery();
+                            filesCommand.ExecuteNonQuery();
                         }
                         catch (Exception ex)
                         { Manager.WriteLog("Error - " + ex.Message.ToString()); }
@@ -512,15 +512,15 @@ namespace CalbeZo
                 }
 
                 strSQL = strSQL + " ORDER BY " + sFromSQL + ".OrigName ";
-                strFilesCommand.CommandText = strSQL;
-                Manager.WriteLog("QUERY 8 - " + strFilesCommand.CommandText);
-                if (strFilesCommand.Connection.State != ConnectionState.Open)
+                filesCommand.CommandText = strSQL;
+                Manager.WriteLog("QUERY 8 - " + filesCommand.CommandText);
+                if (filesCommand.Connection.State != ConnectionState.Open)
                 {
-                    strFilesCommand.Connection.Open();
+                    filesCommand.Connection.Open();
                 }
                 try
                 {
-                    myOleDbDataReader = strFilesCommand.ExecuteReader();
+                    myOleDbDataReader = filesCommand.ExecuteReader();
                 }
                 catch (Exception ex)
                 {
