@@ -23,9 +23,9 @@ namespace CalbeZo
 		{
             Dart.PowerTCP.Ftp.Listing lRootFolders = null;
             Dart.PowerTCP.Ftp.Listing lCatalogFiles= null;
-            DateTime  dLatestRootFolder=DateTime.MinValue, dLatestCatalog;
+            DateTime  dLatestCatalogDate=DateTime.MinValue, dLatestCatalog;
             string sLatestFoldertoRestore=null;
-            string[] sRetVal;
+            string[] sTimeStampParts;
             string sCatalogdatetime=null;
             setDisplayText("Searching for latest catalog on Server(frmEK)...");
             try
@@ -94,12 +94,12 @@ namespace CalbeZo
 												// Convert.ToDateTime as they stand.
 												if(catalog.TimeStamp.IndexOf(":")>0)
 												{
-													sRetVal = catalog.TimeStamp.Split(' ');
-													// The check is only for two parts, yet sRetVal[2] is
+													sTimeStampParts = catalog.TimeStamp.Split(' ');
+													// The check is only for two parts, yet sTimeStampParts[2] is
 													// also read; any exception here is caught below and
 													// the catalog is then dated DateTime.MinValue.
-													if(sRetVal.Length >= 2)
-														sCatalogdatetime = sRetVal[0] + " " + sRetVal[1] + " " + System.DateTime.Now.Year.ToString() + " " + sRetVal[2];
+													if(sTimeStampParts.Length >= 2)
+														sCatalogdatetime = sTimeStampParts[0] + " " + sTimeStampParts[1] + " " + System.DateTime.Now.Year.ToString() + " " + sTimeStampParts[2];
 													else
 														sCatalogdatetime = "Jan 01 1990 12:00";
 												}
@@ -115,9 +115,9 @@ namespace CalbeZo
 										// The >= means that among equal timestamps the last one
 										// listed wins, and a catalog whose date could not be read
 										// still gets picked when nothing newer has been seen.
-										if(dLatestCatalog >= dLatestRootFolder)
+										if(dLatestCatalog >= dLatestCatalogDate)
 										{
-											dLatestRootFolder = dLatestCatalog;
+											dLatestCatalogDate = dLatestCatalog;
 											sLatestFoldertoRestore = rootFolder.Name;
 											strLatestMDB = catalog.Name;
 										}
@@ -144,9 +144,9 @@ namespace CalbeZo
 											{
 												if(catalog.TimeStamp.IndexOf(":")>0)
 												{
-													sRetVal = catalog.TimeStamp.Split(' ');
-													if(sRetVal.Length >=2)
-														sCatalogdatetime = sRetVal[0] + " " + sRetVal[1] + " " + System.DateTime.Now.Year.ToString() + " " + sRetVal[2];
+													sTimeStampParts = catalog.TimeStamp.Split(' ');
+													if(sTimeStampParts.Length >=2)
+														sCatalogdatetime = sTimeStampParts[0] + " " + sTimeStampParts[1] + " " + System.DateTime.Now.Year.ToString() + " " + sTimeStampParts[2];
 													else
 														sCatalogdatetime = "Jan 01 1990 12:00";
 												}
@@ -159,9 +159,9 @@ namespace CalbeZo
 												dLatestCatalog = DateTime.MinValue;
 											}
 										}
-										if(dLatestCatalog >= dLatestRootFolder)
+										if(dLatestCatalog >= dLatestCatalogDate)
 										{
-											dLatestRootFolder = dLatestCatalog;
+											dLatestCatalogDate = dLatestCatalog;
 											sLatestFoldertoRestore = rootFolder.Name;
 											strLatestMDB = catalog.Name;
 										}
@@ -260,8 +260,8 @@ namespace CalbeZo
 			string zComment = null;
 			string zErr = null;
 			//--
-			string tmpStr = null;
-			string keyTest = strKey;
+			string sSpecialChar = null;
+			string strEnteredKey = strKey;
 			char strSpecialChar = 'Û';
 			object oBase;
 			Boolean bReWriteComm = false;
@@ -280,7 +280,7 @@ namespace CalbeZo
 				// chosen method; selection index 1 is handled the same way as index 0.
 				if (bTextFormat == false)
 				{
-					strKey = Manager.ConvertKeytoText(keyTest);
+					strKey = Manager.ConvertKeytoText(strEnteredKey);
 				}
 				// *************** SREST: supporting new Key
 				else
@@ -290,21 +290,21 @@ namespace CalbeZo
 						methodIndex = 0;
 					else
 						methodIndex = processMethod;
-					modifiedKey = Manager.CheckandAddKeyLength(keyTest, methodIndex);
+					modifiedKey = Manager.CheckandAddKeyLength(strEnteredKey, methodIndex);
 					strKey = modifiedKey;
 				}
 
 				//Array strkey is converted intothe string strKey now looop for entire string (rather then doing for strKey[0]) to check for the special char
-				tmpStr = strSpecialChar.ToString();
+				sSpecialChar = strSpecialChar.ToString();
 				if (Manager.DevLog.ToUpper() == "TRUE" || Manager.DevLog.ToUpper() == "SREST")
 				{
-					Manager.WriteLog("strSpecialChar - " + tmpStr, 3);
+					Manager.WriteLog("strSpecialChar - " + sSpecialChar, 3);
 				}
 				//********* SREST :Checking the Key ends with special character or contains unicode character || Fix issue with unicode char String entered 
 				// **** get the filename(decompressed file) and comment data (session file path) From restorecontrol *****
 
 				// if key ends with 'û' or the same key contains unicode char
-				if (strKey.EndsWith(tmpStr) == true || Manager.HasUnicodeChar(strKey) == true)
+				if (strKey.EndsWith(sSpecialChar) == true || Manager.HasUnicodeChar(strKey) == true)
 				{
 					// This part of code will be used if the SREST key contains unicode char or ends with "û"
 					if (Manager.DevLog.ToUpper() == "TRUE" || Manager.DevLog.ToUpper() == "SREST")
@@ -498,27 +498,27 @@ namespace CalbeZo
         {
             int Char_ptr;
             string RetrievedValue=null;
-            string s;
+            string line;
             try
             {
                 // sSection is not used: the first line in the whole file that begins with "key="
                 // wins, whatever section it is in. A missing file gives null, and the reader stays
                 // open if an exception is thrown partway through.
-                StreamReader o = new StreamReader(sFile);
-                while (!o.EndOfStream)
+                StreamReader reader = new StreamReader(sFile);
+                while (!reader.EndOfStream)
                 {
-                    s = o.ReadLine();
-                    if (s.StartsWith(sKey+"="))
+                    line = reader.ReadLine();
+                    if (line.StartsWith(sKey+"="))
                     {
                         // The text after "key=" is returned with nothing trimmed; for example,
                         // "Key=abc" read with key "Key" starts at index 4 and gives "abc". The
                         // match is case-sensitive.
                         Char_ptr = sKey.Length + 1;
-                        RetrievedValue = s.Substring(Char_ptr, (s.Length - Char_ptr));
+                        RetrievedValue = line.Substring(Char_ptr, (line.Length - Char_ptr));
                         break;
                     }
                 }
-                o.Close();
+                reader.Close();
             }
             catch (Exception)
             {
@@ -538,25 +538,25 @@ namespace CalbeZo
         {
             int Char_ptr;
             string RetrievedValue=null;
-            string s;
-            StringReader o = new StringReader(sStr);
+            string line;
+            StringReader reader = new StringReader(sStr);
             try
             {
-                s = o.ReadLine();
-                while(s!=null)
+                line = reader.ReadLine();
+                while(line!=null)
                 {
                     // This follows the same rule as ReadString: sSection is ignored and the first
                     // line matching "key=" wins, with the comparison case-sensitive and nothing
                     // trimmed.
-                    if (s.StartsWith(sKey + "="))
+                    if (line.StartsWith(sKey + "="))
                     {
                         Char_ptr = sKey.Length + 1;
-                        RetrievedValue = s.Substring(Char_ptr, (s.Length - Char_ptr));
+                        RetrievedValue = line.Substring(Char_ptr, (line.Length - Char_ptr));
                         break;
                     }
-                    s = o.ReadLine();
+                    line = reader.ReadLine();
                 }
-                o.Close();
+                reader.Close();
             }
             catch (Exception)
             {
