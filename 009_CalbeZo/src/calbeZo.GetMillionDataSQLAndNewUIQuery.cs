@@ -320,8 +320,6 @@ namespace CalbeZo
                         oRst.PatchName = sPatchName;
                         oRst.bPatchExists = bPatchExists;
                         oRst.DependentFolder = sDependentFolder;
-						string sName = oRst.FileName;
-						DateTime sDDate = oRst.DateStamp;
 
                         GarleVikUI.cRestoreList.Add(oRst);
                         lRowCount = lRowCount + 1;

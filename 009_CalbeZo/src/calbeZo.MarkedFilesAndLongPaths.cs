@@ -232,9 +232,6 @@ namespace CalbeZo
                                     FileToRestore.PatchName = strPatchName;
                                     FileToRestore.bPatchExists = bPatchExists;
 
-                                    string E = FileToRestore.FileName;
-                                    string F = FileToRestore.DateStamp.ToString();
-                                    string J = FileToRestore.PlugIn;
 
                                     // Each row is queued as soon as it is built, so a failure on a
                                     // later row does not remove earlier entries.
@@ -409,9 +406,6 @@ namespace CalbeZo
                                     FileToRestore.PatchName = strPatchName;
                                     FileToRestore.bPatchExists = bPatchExists;
 
-                                    string E = FileToRestore.FileName;
-                                    string F = FileToRestore.DateStamp.ToString();
-                                    string J = FileToRestore.PlugIn;
 
                                     GarleVikUI.AddItemToRestore(FileToRestore);
                                     queuedFiles = queuedFiles + 1;
