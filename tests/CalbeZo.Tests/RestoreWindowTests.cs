@@ -223,7 +223,6 @@ namespace CalbeZo.Tests
             }
         }
 
-        /// <summary>The names of the files that the window's grid lists.</summary>
         /// <summary>The user's Search button, then a tick of the files' folder C:\Data once the tree shows it.</summary>
         private static void SearchAndTickTheDataFolder(RestoreUIControl control)
         {
@@ -232,6 +231,7 @@ namespace CalbeZo.Tests
             Tree(control).Single(node => node.FullPath == @"Data Files\C:\Data").Checked = true;
         }
 
+        /// <summary>The names of the files that the window's grid lists.</summary>
         private static string[] Listed(RestoreUIControl control) =>
             Host.Get<DataGridView>(control, "sgFiles").Rows.Cast<DataGridViewRow>().Where(row => !row.IsNewRow).Select(row => Convert.ToString(row.Cells[3].Value)).OrderBy(name => name).ToArray();
 
