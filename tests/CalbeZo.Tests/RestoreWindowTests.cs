@@ -105,31 +105,23 @@ namespace CalbeZo.Tests
             int file = Host.AddFile(sql, set, @"C:\SQL\sales.bak", "Q0003", "A4", 10);
             sql.Execute("UPDATE [Catalog] SET Plugin = 'SQL Server' WHERE ID = @p0", file);
 
-            using (var window = Open())
-            {
-                RestoreUIControl control = Control(window);
-                Host.Get<ComboBox>(control, "cmbBackupset").SelectedItem = "Databases";
-                control.SearchFiles("sales", 1);
-                // The file as the tree holds it, queued for restore as a tick does.
-                cRestore entry = (cRestore)Tree(control).Single(node => node.Text.StartsWith("SQL Server/sales - ")).Tag;
-                control.AddItemToRestore(entry);
-
-                Host.Call(control, "OnFileInfoRequested", new FileEventArgs(entry));
-
-                Assert.Equal(1, entry.HasFullInformation);
-                Assert.Equal("SQLEXPRESS", entry.SQLInstance);
-            }
+            cRestore entry = Details("Databases", "sales", "SQL Server/sales - ");
+            Assert.Equal(1, entry.HasFullInformation);
+            Assert.Equal("SQLEXPRESS", entry.SQLInstance);
         }
 
-        /// <summary>The details of the file report.txt of the set, as a tick asks for them.</summary>
-        private static cRestore Details(SqlServerStandIn sql, int set)
+        /// <summary>
+        /// The details of a file that a search of the set finds, as a tick asks for them: the file as the tree holds
+        /// it (its node's text starting with <paramref name="node"/>), queued for restore as a tick does.
+        /// </summary>
+        private static cRestore Details(string set, string search, string node)
         {
             using (var window = Open())
             {
                 RestoreUIControl control = Control(window);
-                Host.Get<ComboBox>(control, "cmbBackupset").SelectedItem = "Documents";
-                control.SearchFiles("report", 1);
-                cRestore entry = (cRestore)Tree(control).Single(node => node.Text.StartsWith("report.txt - ")).Tag;
+                Host.Get<ComboBox>(control, "cmbBackupset").SelectedItem = set;
+                control.SearchFiles(search, 1);
+                cRestore entry = (cRestore)Tree(control).Single(n => n.Text.StartsWith(node)).Tag;
                 control.AddItemToRestore(entry);
                 Host.Call(control, "OnFileInfoRequested", new FileEventArgs(entry));
                 return entry;
@@ -150,7 +142,7 @@ namespace CalbeZo.Tests
                 sql.Execute("INSERT INTO Patch (SetNameID, CatalogID, [FileName], BasePatchName, PatchStatus) VALUES (@p0, @p1, @p2, 'report.base', 0)", set, file, @"C:\Data\report.txt");
                 sql.Execute("INSERT INTO Patch (SetNameID, CatalogID, [FileName], BasePatchName, PatchStatus) VALUES (@p0, @p1, @p2, 'later.base', 0)", set, file + 1, @"C:\Data\report.txt");
 
-                cRestore entry = Details(sql, set);
+                cRestore entry = Details("Documents", "report", "report.txt - ");
                 Assert.Equal(1, entry.HasFullInformation);
                 Assert.True(entry.bBaseExists);
             }
@@ -165,7 +157,7 @@ namespace CalbeZo.Tests
             int file = Host.AddFile(sql, set, @"C:\Data\report.txt", "Q0002", "A2", 10);
             sql.Execute("UPDATE [Catalog] SET DependentFolder = 'Q0001', DateStamp = @p1 WHERE ID = @p0", file, DateTime.Today.AddDays(1));
 
-            cRestore entry = Details(sql, set);
+            cRestore entry = Details("Documents", "report", "report.txt - ");
             Assert.Equal(1, entry.HasFullInformation);
             Assert.True(entry.HasDependentFile);
             Assert.Equal(parent, entry.bRcdID);
