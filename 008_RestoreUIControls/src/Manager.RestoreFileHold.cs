@@ -551,6 +551,7 @@ namespace Restore.UIControls
                             //bin\Debug is the only known case
                             try
                             {
+                                string strReportedPath = strTempSourcePath;
                                 // strTempSourcePath is forced to the bare name of cRest.FileName.
                                 // If the unzip reported a different name, the expected output path
                                 // follows that bare name.
@@ -567,7 +568,7 @@ namespace Restore.UIControls
                                 // This handles an output nested under a folder inside sDest. The
                                 // file is moved up to sUnZipFile and sDest is then deleted. Any
                                 // failure here is swallowed.
-                                if (File.Exists(Path.Combine(sDest, strTempSourcePath)) && strTempSourcePath!=FileNameOnly(strTempSourcePath))
+                                if (File.Exists(Path.Combine(sDest, strReportedPath)) && strReportedPath!=FileNameOnly(strReportedPath))
                                 {
                                     WriteLog("Special Case...");
                                     if(File.Exists(sUnZipFile))
@@ -575,7 +576,7 @@ namespace Restore.UIControls
                                         WriteLog("Step A");
                                         File.Delete(sUnZipFile);
                                     }
-                                    File.Move(Path.Combine(sDest, strTempSourcePath), sUnZipFile);
+                                    File.Move(Path.Combine(sDest, strReportedPath), sUnZipFile);
                                     WriteLog("Step B");
                                     DeleteDirectory(sDest);
                                 }
@@ -632,6 +633,7 @@ namespace Restore.UIControls
                                 {
                                     ZippedFile zItem = (ZippedFile)zSourceFile;
                                     zSourceFile.CopyTo(zEvents, oDummy, zstrSource, true);
+                                    sUnZipFile = AppendBS(sDest) + FileNameOnly(sFileName);
                                     strUnZipFileName = sUnZipFile;
                                     // sFullBasePath is first taken from the archive comment and
                                     // then replaced by each entry's comment, so the last entry's
@@ -675,6 +677,7 @@ namespace Restore.UIControls
                             {
                                 ZippedFile zItem = (ZippedFile)zSourceFile;
                                 zSourceFile.CopyTo(zEvents, oDummy, zstrSource, true);
+                                sUnZipFile = AppendBS(sDest) + FileNameOnly(sFileName);
                                 strUnZipFileName = sUnZipFile;
                                 sFullBasePath = zItem.Comment;
                             }
@@ -736,6 +739,7 @@ namespace Restore.UIControls
                             {
                                 ZippedFile zItem = (ZippedFile)zSourceFile;
                                 zSourceFile.CopyTo(zEvents, oDummy, zstrSource, true);
+                                sUnZipFile = AppendBS(sDest) + FileNameOnly(sFileName);
                                 strUnZipFileName = sUnZipFile;
                                 sFullBasePath = zItem.Comment;
                             }
