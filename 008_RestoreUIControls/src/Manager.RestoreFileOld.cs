@@ -113,7 +113,7 @@ namespace Restore.UIControls
                 sUnZipFile = strDestPath;
                 try
                 {
-                    fEncrypt.CopyTo(strDestPath);
+                    fEncrypt.CopyTo(strDestPath, true);
                 }
                 catch (Exception)
                 { }
@@ -145,7 +145,7 @@ namespace Restore.UIControls
                     case 1:
                         try
                         {
-                            fEncrypt.CopyTo(strFileToDecryptHome);
+                            fEncrypt.CopyTo(strFileToDecryptHome, true);
                         }
                         catch (Exception ex)
                         {
@@ -720,7 +720,7 @@ namespace Restore.UIControls
             {
                 strRet = AppendBS(strRefPath) + "Exchange Server\\" + cExchFile;
             }
-            else if (sPlugin.Length >= 15)
+            else if (sPlugin != null && sPlugin.Length >= 15)
             {
                 if (sPlugin.Substring(0, 15) == "Exchange Server")
                 {
@@ -871,6 +871,8 @@ namespace Restore.UIControls
                         else
                         {
                             ///3. patch is completed successfullly, But restored file doesnt exists
+                            cCurrRestore.SubStatus = "Error on Applying Patch: restored file doesn't exist, Filename: " + cCurrRestore.FileName;
+                            bCheckFlg = true;
                         } 
                     }
                     else
@@ -948,9 +950,14 @@ namespace Restore.UIControls
                 if (bReturnVal == true)
                 {
                     cCurrRestore.SubStatus = "Reboot the Computer in Normal Mode for the Active Directory to take effect.";
-                    // This delete is not wrapped, so a non-empty folder throws out of
-                    // PluginRestore after the restore itself has succeeded.
-                    Directory.Delete(sPath);
+                    // As for System State, a non-empty folder makes this delete throw; the
+                    // exception is swallowed and the folder is left behind.
+                    try
+                    {
+                        Directory.Delete(sPath);
+                    }
+                    catch (Exception ex)
+                    { }
                 }
                 else
                 {
