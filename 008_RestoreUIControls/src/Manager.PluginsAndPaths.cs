@@ -255,7 +255,7 @@ namespace Restore.UIControls
 							try
 							{
 								RegistryKey oRegistryM = Registry.LocalMachine;
-								RegistryKey oKey = oRegistryM.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Plugins\\SQL Server");
+								RegistryKey oKey = oRegistryM.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Plugins\\SQL Server", true);
 								if (oKey != null)
 								{
 									// After a successful restore, ForceFull is set so the next
@@ -308,7 +308,7 @@ namespace Restore.UIControls
 				if ((sSPRestoreSite != null) && (sSPRestoreSite != ""))
 				{
 					// An explicit target site overrides the site name derived from the file name.
-					sCmdLine = sD + "o restore " + sD + "url " + sQ + sSPRestoreSite + sQ + " " + sD + "filename " + sQ + strFile + sQ + " " + sD + "hostheaderwebapplicationurl" + sQ + SPRestoreSite + sQ + " " + sD + "overwrite";
+					sCmdLine = sD + "o restore " + sD + "url " + sQ + sSPRestoreSite + sQ + " " + sD + "filename " + sQ + strFile + sQ + " " + sD + "hostheaderwebapplicationurl " + sQ + SPRestoreSite + sQ + " " + sD + "overwrite";
 				}
 				else
 				{
@@ -398,6 +398,8 @@ namespace Restore.UIControls
 				else
 				{
 					WriteLog("User Impersonation Failed, Please enter valid username, password", 0);
+					cCurrRestore.SubStatus = "User Impersonation Failed, Please enter valid username, password";
+					return false;
 				}
 			}
 			else
@@ -546,11 +548,11 @@ namespace Restore.UIControls
 				try
 				{
 					RegistryKey oRegistryM = Registry.LocalMachine;
-					RegistryKey oKey = oRegistryM.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Plugins\\Exchange Server(VSS)");
+					RegistryKey oKey = oRegistryM.OpenSubKey("Software\\FennoVik, Inc.\\QuadaVio\\Plugins\\Exchange Server(VSS)", true);
 					if (oKey == null)
 					{
 						// The Wow6432Node path covers a 32-bit registry view on 64-bit Windows.
-						oKey = oRegistryM.OpenSubKey("Software\\Wow6432Node\\FennoVik, Inc.\\QuadaVio\\Plugins\\Exchange Server(VSS)");
+						oKey = oRegistryM.OpenSubKey("Software\\Wow6432Node\\FennoVik, Inc.\\QuadaVio\\Plugins\\Exchange Server(VSS)", true);
 					}
 					if (oKey != null)
 					{
