@@ -247,7 +247,7 @@ namespace Restore.UIControls
                         // Connect Timeout=0 makes SqlClient wait with no limit when opening.
                         // Integrated security is the default. It is replaced by a SQL login only
                         // when a user name is set.
-                        _ConnString = "Data Source=" + sDBServer + ";Initial Catalog=" + DBServer + ";Integrated Security=SSPI;MultipleActiveResultSets=true;Connect Timeout=0;";
+                        _ConnString = "Data Source=" + sDBServer + ";Initial Catalog=" + DBName + ";Integrated Security=SSPI;MultipleActiveResultSets=true;Connect Timeout=0;";
                         if (!String.IsNullOrEmpty(sDBUser))
                             _ConnString = "Data Source=" + DBServer + ";user id=" + DBUser + ";password=" + DBPass + ";Initial Catalog=" + DBName + ";MultipleActiveResultSets=true;Connect Timeout=0;";
                     }
@@ -473,7 +473,7 @@ namespace Restore.UIControls
                 sConnString = "Provider=Microsoft.Jet.OLEDB.4.0;User ID=Admin;Data Source=" + sSourcePath;
             }
 
-            // Both branches below use this Access-style connection string.
+            // The Access branch below uses this Access-style connection string.
             string sConnString1 = sConnString;
 
 
@@ -562,7 +562,12 @@ namespace Restore.UIControls
                 {
                     //if database type is SQL server.
 
-                    SqlConnection sqlConnection = new SqlConnection(sConnString1);
+                    if (_ConnString == null)
+                    {
+                        InitiateConnection();
+                    }
+
+                    SqlConnection sqlConnection = new SqlConnection(_ConnString);
 
                     try
                     {
