@@ -307,11 +307,10 @@ namespace Restore.UIControls
                                     extracted = RestoreFile(cCurrRestore, cCurrRestore.FileName, cCurrRestore.bAttrib, cCurrRestore.bStoreName, cCurrRestore.EncryptMethod, 1, cCurrRestore.PlugIn, "zqx", strDestpath, true, ref strSetupFileName, ref strSetupStoreName, strLongPathDestPath, cCurrRestore.LocalFile, cCurrRestore.CSFile, cCurrRestore.bSubFolder);
                                     if (extracted)
                                     {
-                                        // Only BasePatchName is set on this path, not
-                                        // strBasePatchName. The existence check below therefore
-                                        // sees a null base name and reports the item as missing
-                                        // its base or patch file.
+                                        // strBasePatchName points at the downloaded base, as in the
+                                        // branch below, for the existence check below.
                                         cCurrRestore.BasePatchName = AppendBS(strPatchRefPath) + FileNameOnly(strSetupFileName);
+                                        strBasePatchName = (DisAES256 == "False" && cCurrRestore.EncryptMethod == 7) ? strSetupFileName : cCurrRestore.BasePatchName;
                                     }
                                     else
                                     {
@@ -697,7 +696,7 @@ namespace Restore.UIControls
                         // path.
                         return;
                     }
-                    else if (cCurrRestore.PlugIn.Length >= 14)
+                    else if (cCurrRestore.PlugIn != null && cCurrRestore.PlugIn.Length >= 14)
                     {
                         if (cCurrRestore.PlugIn.Substring(1, 15) == "Exchange Server")
                         {
