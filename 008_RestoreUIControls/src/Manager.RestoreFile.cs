@@ -1047,6 +1047,12 @@ namespace Restore.UIControls
 						}
 						Result = true;
 					}
+					else if (diskFile.Exists)
+					{
+						sUnZipFile = AppendBS(sTempFolder) + sFile;
+						strUnZipFileName = sUnZipFile;
+						Result = true;
+					}
 					else if(!diskFile.Exists)
 					{
 						WriteLog("File not exists - " + diskFile.Name,0);
