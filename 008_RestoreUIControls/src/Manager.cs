@@ -70,6 +70,8 @@ namespace Restore.UIControls
         private static bool bCSBackup = false;
 
         private string sUnZipFile = "";
+        private string sUnZipByteItem = "";
+        private long lUnZipLastProcessed = 0;
         private string sFullBasePath = "";
         private string strUnZipFileName = "";
         private static string sBackupLocation;
@@ -1278,15 +1280,22 @@ namespace Restore.UIControls
                 // bExtractCompleted; otherwise they go to ExtractCompleted. A non-bool value
                 // throws here.
                 bool bRestore = (bool)e.UserData;
+                long lProcessed = e.CurrentFileBytes.Processed;
+                if (e.TargetItem.FullName != sUnZipByteItem || lProcessed < lUnZipLastProcessed)
+                {
+                    sUnZipByteItem = e.TargetItem.FullName;
+                    lUnZipLastProcessed = 0;
+                }
+                long lDelta = lProcessed - lUnZipLastProcessed;
+                lUnZipLastProcessed = lProcessed;
                 if (bRestore == true)
                 {
-                    // Adds Processed on every progress event, so the counter grows across each
-                    // file's events.
-                    cCurrRestore.bExtractCompleted = cCurrRestore.bExtractCompleted + e.CurrentFileBytes.Processed;
+                    // Adds only the bytes processed since the previous event for the same file.
+                    cCurrRestore.bExtractCompleted = cCurrRestore.bExtractCompleted + lDelta;
                 }
                 else
                 {
-                    cCurrRestore.ExtractCompleted = cCurrRestore.ExtractCompleted + e.CurrentFileBytes.Processed;
+                    cCurrRestore.ExtractCompleted = cCurrRestore.ExtractCompleted + lDelta;
                 }
             }
         }
