@@ -322,9 +322,9 @@ namespace Restore.UIControls
             {
                 if (cNode == null)
                 {
-                    // The search starts after the first backslash, because the root segment has
+                    // The search starts at the first backslash, because the root segment has
                     // already been consumed.
-                    intIndex = sNodeTag.IndexOf("\\", intIndex + 1);
+                    intIndex = sNodeTag.IndexOf("\\", Math.Max(intIndex, 0));
                     while (intIndex > 0)
                     {
                         strChild = GetChild(sNodeTag, intIndex);
