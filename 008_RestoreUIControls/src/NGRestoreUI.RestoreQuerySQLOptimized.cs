@@ -163,7 +163,7 @@ namespace Restore.UIControls
 
                                 sCommand = "CREATE PROC spFullCatalogLatest(@input nvarchar(1000), @TopValue Varchar(15)) "
                                 + "AS BEGIN "
-                                + "DECLARE @sqlCommand nvarchar(1000) " 
+                                + "DECLARE @sqlCommand nvarchar(max) " 
                                 + " IF @TopValue > 0 SET @TopValue = 'TOP ' + @TopValue  ELSE SET @TopValue = '' "
                                 + " SET @sqlCommand = "
                                 + "'SET NOCOUNT ON SELECT " + "' + @TopValue + ' "
@@ -201,6 +201,10 @@ namespace Restore.UIControls
                         }
                         sAlias = "FC";
                         #endregion
+                    }
+                    if (Manager.Start_RestoreAll)
+                    {
+                        sAlias = "FC";
                     }
                     if (sAlias != "FC")
                     {
@@ -452,7 +456,7 @@ namespace Restore.UIControls
                         dbCommand1.Parameters.Add("@TopValue", SqlDbType.VarChar, 15).Value = sTopValue;
                         dbCommand1.CommandTimeout = 0;
                         dbConnection1.Open();
-                        Result = dbCommand1.ExecuteReader();
+                        Result = dbCommand1.ExecuteReader(CommandBehavior.CloseConnection);
                     }
                     catch (Exception ex)
                     {
