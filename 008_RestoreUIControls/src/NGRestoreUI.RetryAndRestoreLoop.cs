@@ -149,6 +149,7 @@ namespace Restore.UIControls
                                                     this.cRestoreList.UpdateLocations(this.cRestItem.SubFolder, this.cRestItem.StoreName, this.cRestItem.BackupLoc);
                                                     if (this.cRestoreList.bLocal || this.cRestoreList.bCloud)
                                                     {
+                                                        this.cRestItem.RetryDone = true;
                                                         ThreadPool.QueueUserWorkItem(new WaitCallback(this.cRestoreList.RestoreFTP), this.state);
                                                     }
                                                     else if (!this.cRestoreList.bSkipServerAuth)
@@ -159,22 +160,24 @@ namespace Restore.UIControls
                                                         }
                                                         if (this.cRestoreList.FTPConnected())
                                                         {
+                                                            this.cRestItem.RetryDone = true;
                                                             ThreadPool.QueueUserWorkItem(new WaitCallback(this.cRestoreList.RestoreFTP), this.state);
                                                         }
                                                         else
                                                         {
                                                             this.AddStatus(CultureText.s_Unabletoconnect);
                                                             this.cRestoreList.DownloadinProgress = false;
+                                                            this.cRestItem.Status = (int)Manager.RestoreStatus.RS_DOWNLOAD_FAILED;
                                                             this.DoLogin(false);
                                                             this.DoLogin(true);
                                                             this.cRestoreList.FTPConnected();
                                                         }
                                                     }
                                                     Manager.WriteLog("Retrying - " + this.cRestItem.FileName);
-                                                    // Marks the item so the retry pass does not pick it
+                                                    // The item is marked above only when its download
+                                                    // is queued, so the retry pass does not pick it
                                                     // again. Base items in the branch above are not
                                                     // marked.
-                                                    this.cRestItem.RetryDone = true;
                                                     this.UpdateProgressItem(this.cRestItem);
                                                 }
                                             }
@@ -393,6 +396,7 @@ namespace Restore.UIControls
                                                     this.cRestoreList.UpdateLocations(this.cRestItem.SubFolder, this.cRestItem.StoreName, this.cRestItem.BackupLoc);
                                                     if (this.cRestoreList.bLocal || this.cRestoreList.bCloud)
                                                     {
+                                                        this.cRestItem.RetryDone = true;
                                                         ThreadPool.QueueUserWorkItem(new WaitCallback(this.cRestoreList.RestoreFTP), this.state);
                                                     }
                                                     else if (!this.cRestoreList.bSkipServerAuth)
@@ -403,19 +407,20 @@ namespace Restore.UIControls
                                                         }
                                                         if (this.cRestoreList.FTPConnected())
                                                         {
+                                                            this.cRestItem.RetryDone = true;
                                                             ThreadPool.QueueUserWorkItem(new WaitCallback(this.cRestoreList.RestoreFTP), this.state);
                                                         }
                                                         else
                                                         {
                                                             this.AddStatus(CultureText.s_Unabletoconnect);
                                                             this.cRestoreList.DownloadinProgress = false;
+                                                            this.cRestItem.Status = (int)Manager.RestoreStatus.RS_DOWNLOAD_FAILED;
                                                             this.DoLogin(false);
                                                             this.DoLogin(true);
                                                             this.cRestoreList.FTPConnected();
                                                         }
                                                     }
                                                     Manager.WriteLog("Retrying - " + this.cRestItem.FileName);
-                                                    this.cRestItem.RetryDone = true;
                                                     this.UpdateProgressItem(this.cRestItem);
                                                 }
                                             }
