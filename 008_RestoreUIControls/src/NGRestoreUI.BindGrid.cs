@@ -492,6 +492,8 @@ namespace Restore.UIControls
                                 // rows and a page size of 100, it is 2.
                                 iCustom_GridCounter = dtFiles.Rows.Count / Manager.Grid_PageSize;
 
+                                bindingNavigatorMoveNextItem.Click -= new System.EventHandler(bindingNavigatorMoveNextItem_Click);
+                                bindingNavigatorMovePreviousItem.Click -= new System.EventHandler(bindingNavigatorMovePreviousItem_Click);
                                 bindingNavigatorMoveNextItem.Click += new System.EventHandler(bindingNavigatorMoveNextItem_Click);
                                 bindingNavigatorMovePreviousItem.Click += new System.EventHandler(bindingNavigatorMovePreviousItem_Click);
 
@@ -812,7 +814,7 @@ namespace Restore.UIControls
 
                     Manager.WriteLog("Gridview files count(ST) - " + dtFiles.Rows.Count);
                     bGridSearchEvent = false;
-                    txtSearchFile.Enabled = true;
+                    this.BeginInvoke(new Action(() => { txtSearchFile.Enabled = true; }));
                 }
                 else
                 {
@@ -824,10 +826,9 @@ namespace Restore.UIControls
                     if (bGridSearchEvent && MessageBox.Show(sGridSearch_NoData_Msg, "", MessageBoxButtons.OK) == DialogResult.OK)
                     {
                         bGridSearchEvent = false;
-                        txtSearchFile.Text = "";
-
                         this.BeginInvoke(new Action(() =>
                         {
+                            txtSearchFile.Text = "";
                             sgFiles.DataSource = null;
                             sgFiles.Rows.Clear();
                             sgFiles.Columns.Clear();
@@ -841,7 +842,7 @@ namespace Restore.UIControls
                         iGridBatch_Counter = 0;
                         lngMinCatID = 0;
                         lngMaxCatID = 0;
-                        BindGrid_NEW(false);
+                        this.BeginInvoke(new Action(() => BindGrid_NEW(false)));
                     }
 
                     if (Manager.ENH_Status != "GE-NextBatch")
