@@ -146,14 +146,16 @@ namespace Restore.UIControls
 
                                     DataTable dtFilter = new DataTable();
                                     // Quotes are doubled so a name like O'Brien stays inside the
-                                    // RowFilter string literal. The % and * wildcard characters
-                                    // are not escaped, so they keep their LIKE meaning. Example: a
+                                    // RowFilter string literal. Leading and trailing % and *
+                                    // are dropped, as the pattern already matches any text there;
+                                    // brackets and inner % and * are bracket-escaped so they match
+                                    // literally. Example: a
                                     // search for "rep" matches any FullPath that contains "rep".
                                     DataView dvwFilter = new DataView(dtFiles);
                                     // This assignment is overwritten two lines below by the
                                     // filtered table.
                                     dtFilter = dtFiles.DefaultView.ToTable();
-                                    dvwFilter.RowFilter = "[FullPath] LIKE '%" + txtSearchFile.Text.Replace("'", "''") + "%'";
+                                    dvwFilter.RowFilter = "[FullPath] LIKE '%" + string.Concat(txtSearchFile.Text.Replace("'", "''").Trim('*', '%').Select(c => c == '[' || c == ']' || c == '*' || c == '%' ? "[" + c + "]" : c.ToString())) + "%'";
                                     dtFilter = dvwFilter.ToTable();
 
                                     if (sgFiles != null)
@@ -741,21 +743,23 @@ namespace Restore.UIControls
                     }
 
                     // A result that is only part of the catalog gets custom paging: the page count
-                    // is rows divided by page size, with integer division. Example: 250 rows at
-                    // 100 per page shows "of 2", so a last partial page is not counted.
+                    // is rows divided by page size, rounded up. Example: 250 rows at
+                    // 100 per page shows "of 3", so a last partial page is counted.
                     if (dtFiles.Rows.Count != Manager.ENH_Total_Files_Count)
                     {
                         try
                         {
                             BeginInvoke((Action)(delegate
                             {
-                                iCustom_GridCounter = dtFiles.Rows.Count / Manager.Grid_PageSize;
+                                iCustom_GridCounter = (dtFiles.Rows.Count + Manager.Grid_PageSize - 1) / Manager.Grid_PageSize;
 
                                 bindingNavigatorCountItem.Text = "of " + iCustom_GridCounter.ToString();
 
-                                // These handlers are added on every partial search and never
-                                // removed. Repeated searches stack them, so one click can run a
-                                // handler more than once.
+                                // These handlers are removed before being added on every partial
+                                // search, so repeated searches do not stack them and one click
+                                // runs each handler once.
+                                bindingNavigatorMoveNextItem.Click -= bindingNavigatorMoveNextItem_Click;
+                                bindingNavigatorMovePreviousItem.Click -= bindingNavigatorMovePreviousItem_Click;
                                 bindingNavigatorMoveNextItem.Click += bindingNavigatorMoveNextItem_Click;
                                 bindingNavigatorMovePreviousItem.Click += bindingNavigatorMovePreviousItem_Click;
 
@@ -834,10 +838,10 @@ namespace Restore.UIControls
 
 
         /// <summary>
-        /// Ticking a folder hands the marking work to a background thread. The exception is
-        /// Manager.RUN_Via_SourceCode, where it runs inline on the UI thread. Folders_Check reads
-        /// e.Node and sets tree and control state, so on the thread path those touches happen off
-        /// the UI thread.
+        /// Ticking a folder hands the marking work to a background thread, which queues
+        /// Folders_Check onto the UI thread. The exception is Manager.RUN_Via_SourceCode, where it
+        /// runs inline on the UI thread. Folders_Check reads e.Node and sets tree and control
+        /// state, so it always runs on the UI thread.
         /// </summary>
         private void tvwSelection_AfterCheck(object sender, TreeViewEventArgs e)
         {
@@ -847,7 +851,7 @@ namespace Restore.UIControls
                 {
                     ThreadStart TreeThreadStart = delegate
                     {
-                        Folders_Check(e);
+                        Delegeates(e);
                     };
 
                     thMain = new Thread(TreeThreadStart);
@@ -1265,8 +1269,8 @@ namespace Restore.UIControls
         }
 
         /// <summary>
-        /// Queues Folders_Check onto the UI thread. This differs from tvwSelection_AfterCheck,
-        /// which may run it on a worker thread.
+        /// Queues Folders_Check onto the UI thread. tvwSelection_AfterCheck uses it from its
+        /// worker thread.
         /// </summary>
         private void Delegeates(TreeViewEventArgs e)
         {
