@@ -616,6 +616,8 @@ namespace Restore.UIControls
         /// </summary>
         private void CheckUncheckTreeNodes(TreeNodeCollection trNodeCollection, bool isCheck)
         {
+            bool bPrevUpdating = bUpdating_ChildNodes;
+            bool bPrevOtherEvent = bOTHER_EVENT_IN_PROGRESS;
             tvwSelection.Enabled = false;
             bUpdating_ChildNodes = true;
             bOTHER_EVENT_IN_PROGRESS = true;
@@ -661,10 +663,11 @@ namespace Restore.UIControls
             {
                 Manager.WriteLog("Excp(CheckUncheckTreeNodes) - " + ex.Message.ToString());
             }
-            // The flags are reset after the try/catch, so they are cleared even if the walk fails.
-            bUpdating_ChildNodes = false;
-            bOTHER_EVENT_IN_PROGRESS = false;
-            tvwSelection.Enabled = true;
+            // The flags are restored after the try/catch, so the outer call clears them even if the walk fails.
+            bUpdating_ChildNodes = bPrevUpdating;
+            bOTHER_EVENT_IN_PROGRESS = bPrevOtherEvent;
+            if (!bPrevUpdating)
+                tvwSelection.Enabled = true;
         }
 
         private void sgFiles_CellContentDoubleClick(object sender, DataGridViewCellEventArgs e)
@@ -1003,6 +1006,7 @@ namespace Restore.UIControls
                                     sHyperv = "";
                                     foreach (DataRow rowHyperv in rowsHyperv)
                                     {
+                                        sHyperv = rowHyperv["FolderName"].ToString();
                                         rowHyperv.Delete();
                                     }
                                     if (string.IsNullOrEmpty(sHyperv) == false)
@@ -1034,6 +1038,7 @@ namespace Restore.UIControls
                                     {
                                         if (rowVMBackup["IsPlugIn"].ToString() == "VMBackup")
                                         {
+                                            sVMBackup = rowVMBackup["FolderName"].ToString();
                                             rowVMBackup.Delete();
                                         }
                                     }
