@@ -90,7 +90,9 @@ namespace Restore.UIControls
                 {
                     case "On Date":
                         dtTo = dtFrom.AddDays(1);
-                        strWhereClause = " WHERE FC.DateStamp >= " + sFDate + "  AND FC.DateStamp <= " + sTDate + " ";
+                        string sNDate = dtpFrom.Value.Date.AddDays(1).ToString(cEnglishCulture);
+                        sNDate = Manager.DBType == 0 ? "#" + sNDate + "#" : "'" + sNDate + "'";
+                        strWhereClause = " WHERE FC.DateStamp >= " + sFDate + "  AND FC.DateStamp < " + sNDate + " ";
                         break;
                     case "Before Date":
                         // "Before Date" compares against midnight at the start of the From day, so
@@ -291,9 +293,9 @@ namespace Restore.UIControls
                 }
                 if (!string.IsNullOrEmpty(strWhereClauseX))
                 {
-                    // A single term is wrapped in parentheses before it is ANDed to the rest of
+                    // The terms are wrapped in parentheses before they are ANDed to the rest of
                     // the query.
-                    if (!strWhereClauseX.Contains(" OR "))
+                    if (strWhereClauseX.Length > 0)
                     {
                         strWhereClauseX = " (" + strWhereClauseX + ") ";
                     }
