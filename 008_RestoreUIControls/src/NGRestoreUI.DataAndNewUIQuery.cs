@@ -405,7 +405,7 @@ namespace Restore.UIControls
             if (sMask == "-1")
             {
                 // Restore=-1 is the marked-for-restore flag, since Access stores true as -1.
-                sSQL = "SELECT DISTINCT(LEFT([Filename], LEN([Filename]) - CHARINDEX('',REVERSE([Filename])))) AS FolderName FROM FullCatalog WHERE Restore=-1";
+                sSQL = "SELECT DISTINCT(LEFT([Filename], LEN([Filename]) - CHARINDEX('\\',REVERSE([Filename])))) AS FolderName FROM FullCatalog WHERE Restore=-1";
 
                 Manager.WriteLog("QUERY 1 - " + sSQL);
 
@@ -447,7 +447,7 @@ namespace Restore.UIControls
 
                     try
                     {
-                        sSQL = "SELECT DISTINCT(LEFT([Filename], LEN([Filename]) - CHARINDEX('',REVERSE([Filename])))) AS FolderName " +
+                        sSQL = "SELECT FullCatalog.* " +
                                " FROM SetNames INNER JOIN FullCatalog " +
                                "ON SetNames.ID = FullCatalog.SetNameID ";
 
@@ -481,7 +481,7 @@ namespace Restore.UIControls
                     try
                     {
                         sSQL = "CREATE VIEW qryGetLatestBySet AS " +
-                                        "SELECT DISTINCT(LEFT([Filename], LEN([Filename]) - CHARINDEX('',REVERSE([Filename])))) AS FolderName  From FullCatalogBySet ";
+                                        "SELECT FullCatalogBySet.OrigName AS OrigName, Max(FullCatalogBySet.DateStamp) AS DateStamp, Max(FullCatalogBySet.[ID]) AS [ID] From FullCatalogBySet GROUP BY FullCatalogBySet.OrigName";
 
 
 
@@ -514,7 +514,7 @@ namespace Restore.UIControls
                     {
                         // Date and location conditions are appended to this view. sSQLWhere holds
                         // " WHERE" until the first condition is added, then " AND".
-                        sSQL = "CREATE VIEW qryGetLatest AS SELECT DISTINCT(LEFT([Filename], LEN([Filename]) - CHARINDEX('',REVERSE([Filename])))) AS FolderName  FROM FullCatalog ";
+                        sSQL = "CREATE VIEW qryGetLatest AS SELECT FullCatalog.OrigName AS OrigName, Max(FullCatalog.DateStamp) AS DateStamp, Max(FullCatalog.ID) AS ID FROM FullCatalog ";
 
                         if (!bAllDate)
                         {
@@ -574,6 +574,7 @@ namespace Restore.UIControls
                             sSQLWhere = " AND";
                         }
 
+                        sSQL = sSQL + " GROUP BY FullCatalog.OrigName";
                         Manager.WriteLog("QUERY 4 - " + sSQL);
                         using (SqlConnection sqlConn = new SqlConnection(this._ConnString))
                         {
@@ -609,7 +610,7 @@ namespace Restore.UIControls
                                 sView = "FullCatalogLatest";
                                 this.DeleteQuery(sView);
 
-                                sSQL = "SELECT DISTINCT(LEFT([Filename], LEN([Filename]) - CHARINDEX('',REVERSE([Filename])))) AS FolderName " +
+                                sSQL = "SELECT FullCatalog.* " +
                                                " FROM FullCatalog INNER JOIN qryGetLatest " +
                                                              "ON qryGetLatest.ID = FullCatalog.ID " +
                                             "WHERE FullCatalog.Status = 2 ";
@@ -700,7 +701,7 @@ namespace Restore.UIControls
                         {
                             sView = "FullCatalogBySet";
                             this.DeleteQuery(sView);
-                            sSQL = "SELECT DISTINCT(LEFT([Filename], LEN([Filename]) - CHARINDEX('',REVERSE([Filename])))) AS FolderName FROM SetNames INNER JOIN FullCatalog ON SetNames.ID = FullCatalog.SetNameID;";
+                            sSQL = "SELECT FullCatalog.* FROM SetNames INNER JOIN FullCatalog ON SetNames.ID = FullCatalog.SetNameID;";
 
                             
                             // The trailing semicolon is cut off so that a WHERE clause can be
@@ -810,7 +811,7 @@ namespace Restore.UIControls
                             sView = "FullCatalogLatestBySet";
                             this.DeleteQuery(sView);
 
-                            sSQL = "SELECT DISTINCT(LEFT([Filename], LEN([Filename]) - CHARINDEX('',REVERSE([Filename])))) AS FolderName From FullCatalogBySet " +
+                            sSQL = "SELECT FullCatalogBySet.* From FullCatalogBySet INNER JOIN qryGetLatestBySet ON FullCatalogBySet.ID = qryGetLatestBySet.ID " +
                                           "WHERE FullCatalogBySet.Status = 2 ";
 
                             try
@@ -1011,7 +1012,7 @@ namespace Restore.UIControls
                             sqlConn.Open();
                             // The connection stays open while the caller reads. It is tied to this
                             // reader.
-                            drFiles = cmd.ExecuteReader();
+                            drFiles = cmd.ExecuteReader(CommandBehavior.CloseConnection);
                         }
                         catch (Exception excp)
                         {
@@ -1156,7 +1157,7 @@ namespace Restore.UIControls
         /// </summary>
         private void add_FileIndex_Column()
         {
-            DataTable dTable = new DataTable();
+            DataTable dTable = get_Data("SELECT TOP 1 * FROM Catalog");
 
             string strFieldName = "";
 
