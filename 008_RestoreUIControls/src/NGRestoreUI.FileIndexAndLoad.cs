@@ -157,17 +157,16 @@ namespace Restore.UIControls
 
         /// <summary>
         /// Server-side form of the same index for SQL Server, done in one statement. For
-        /// "C:\Dir\a.txt", REVERSE gives "txt.a\riD\:C" and the first "\" is at 6. SUBSTRING from 0
-        /// with length 6 yields the 5 characters "txt.a", which reversed is "a.txt". CHARINDEX
-        /// finds "a.txt" at 1-based position 8, and 8 - 2 = 6. That equals the zero-based
-        /// LastIndexOf result the client-side methods write.
+        /// "C:\Dir\a.txt", REVERSE gives "txt.a\riD\:C" and the first "\" is at 6. The length 12
+        /// minus 6 gives 6. That equals the zero-based LastIndexOf result the client-side methods
+        /// write. A name without "\" gets -2.
         /// </summary>
         private void Update_FileIndex_BackEnd()
         {
             string squery = ""; ;
             try
             {
-                squery = "UPDATE [Catalog]  SET FileIndex = (CHARINDEX(REVERSE(SUBSTRING(REVERSE([Filename]),0,CHARINDEX('\\',REVERSE([Filename])))), [Filename]) - 2)  WHERE (LPathID IS NULL OR LPathID = 0) AND ([FileName] IS NOT NULL) AND (FileIndex IS NULL OR FileIndex = 0 OR [FileIndex]= -2) ";
+                squery = "UPDATE [Catalog]  SET FileIndex = (CASE WHEN CHARINDEX('\\',REVERSE([Filename])) = 0 THEN -2 ELSE (LEN([Filename] + '.') - 1 - CHARINDEX('\\',REVERSE([Filename]))) END)  WHERE (LPathID IS NULL OR LPathID = 0) AND ([FileName] IS NOT NULL) AND (FileIndex IS NULL OR FileIndex = 0 OR [FileIndex]= -2) ";
                 int i = set_Data(squery);
                 // set_Data's return value is logged as the number of rows changed.
                 Manager.WriteLog("Records affected - " + i);
@@ -549,9 +548,9 @@ namespace Restore.UIControls
                             Manager.WriteLog("LPathID - " + lngPathID);
                         }
 
-                        // GetString throws on DBNull. Any exception ends the whole loop through
+                        // A DBNull OrigName is read as "". Any exception ends the whole loop through
                         // the outer catch, so the rows already read stay in cRestoreList.
-                        sOrigName = oleReader.GetString(oleReader.GetOrdinal("OrigName"));
+                        sOrigName = oleReader.IsDBNull(oleReader.GetOrdinal("OrigName")) ? "" : oleReader.GetString(oleReader.GetOrdinal("OrigName"));
 
                         if (sOrigName == string.Empty)
                         {
@@ -811,7 +810,7 @@ namespace Restore.UIControls
                                 sPlugIn = sVMPatchName.Replace(FileNameOnly(sVMPatchName), FileNameOnly(sOrigName));
                             }
 
-                            sPatchPathWithName = sPatchPathWithName.Replace("BitBackup", "VMBackup");
+                            sPatchPathWithName = (sPatchPathWithName ?? "").Replace("BitBackup", "VMBackup");
                             sPatchPathWithName = "VMBackup";
 
                             if (alVMPatchName.Count > 0)
@@ -949,7 +948,7 @@ namespace Restore.UIControls
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
-                    SqlConnection sqlConn1 = new SqlConnection(ConnString);
+                    SqlConnection sqlConn1 = new SqlConnection(_ConnString);
                     try
                     {
                         SqlCommand sqlComm;
