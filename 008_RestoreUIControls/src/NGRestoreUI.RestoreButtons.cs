@@ -382,8 +382,8 @@ namespace Restore.UIControls
                         }
                         else
                         {
-                            Manager.BmrRestoreLocation = fldrRestore.SelectedPath;
-                            Manager.RestoreLocation = fldrRestore.SelectedPath;
+                            Manager.BmrRestoreLocation = strRedirect;
+                            Manager.RestoreLocation = strRedirect;
                             Manager.IsVhdRestore = true;
                         }
 
@@ -700,6 +700,7 @@ namespace Restore.UIControls
                         else if (DialogResult.Cancel == ExchResult)
                         {
                             IsOkay = false;
+                            return;
                         }
                     }
                 }
