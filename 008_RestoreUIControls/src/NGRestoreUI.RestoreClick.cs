@@ -644,7 +644,7 @@ namespace Restore.UIControls
                 Manager.RestoreAll = false;
                 btnRestore.Visible = true;
                 btnSearch.Text = "Search";
-                if (Manager.RestoreAll)
+                if (((CheckBox)sender).Checked)
                 {
                     Manager.RestoreAll = true;
                     btnRestore.Visible = false;
