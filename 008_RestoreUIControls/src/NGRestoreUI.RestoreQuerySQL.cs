@@ -64,18 +64,20 @@ namespace Restore.UIControls
 			{
 				sql = "SELECT * FROM [FullCatalog]  WHERE [Restore]=1  AND [Status]=2";
 				Manager.WriteLog("QUERY(RESUME) - " + sql);
+				SqlConnection connection = null;
 				try
 				{
 					// This connection is not disposed here because the reader returned below still
 					// needs it open.
-					SqlConnection connection = new SqlConnection(_ConnString);
+					connection = new SqlConnection(_ConnString);
 					SqlCommand command = new SqlCommand(sql, connection);
 					connection.Open();
-					sqlDataReader = command.ExecuteReader();
+					sqlDataReader = command.ExecuteReader(CommandBehavior.CloseConnection);
 					return sqlDataReader;
 				}
 				catch (Exception ex)
 				{
+					connection?.Close();
 					Manager.WriteLog("Error in QUERY 1 - " + ex.Message.ToString());
 					return sqlDataReader;
 				}
@@ -525,7 +527,7 @@ namespace Restore.UIControls
 					SqlCommand command = new SqlCommand(sql, connection);
 					command.CommandTimeout = 0;
 					connection.Open();
-					sqlDataReader = command.ExecuteReader();
+					sqlDataReader = command.ExecuteReader(CommandBehavior.CloseConnection);
 				}
 				catch (Exception ex)
 				{
