@@ -1071,7 +1071,7 @@ namespace Restore.UIControls
                 Manager.WriteLog("Excp(get_Data) - " + ex.Message.ToString());
             }
 
-            return dataSet.Tables[0];
+            return dataSet.Tables.Count > 0 ? dataSet.Tables[0] : dttable;
         }
 
         #endregion
