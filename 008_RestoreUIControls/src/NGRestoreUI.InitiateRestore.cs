@@ -87,9 +87,13 @@ namespace Restore.UIControls
                     // A CommandTimeout of 0 means the count waits as long as the database needs,
                     // with no time limit.
                     myCommandOleDb.CommandTimeout = 0;
-                    myConnOleDb.Open();
+                    using (myConnOleDb)
+                    using (myCommandOleDb)
+                    {
+                        myConnOleDb.Open();
 
-                    _count = Convert.ToInt32(myCommandOleDb.ExecuteScalar());
+                        _count = Convert.ToInt32(myCommandOleDb.ExecuteScalar());
+                    }
 
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -103,8 +107,12 @@ namespace Restore.UIControls
                     // A CommandTimeout of 0 removes the time limit here as well, matching the
                     // OleDb branch.
                     myCommandSQL.CommandTimeout = 0;
-                    myConnSql.Open();
-                    _count = Convert.ToInt32(myCommandSQL.ExecuteScalar());
+                    using (myConnSql)
+                    using (myCommandSQL)
+                    {
+                        myConnSql.Open();
+                        _count = Convert.ToInt32(myCommandSQL.ExecuteScalar());
+                    }
 
                 }
             }
@@ -300,8 +308,8 @@ namespace Restore.UIControls
                         {
                             // Only the first two characters of the registry folder are kept, which
                             // is the drive. For example, "D:\App" gives
-                            // "D:RestoreControloverride".
-                            raPath = raPath.Substring(0, 2) + @"RestoreControloverride";
+                            // "D:\RestoreControloverride".
+                            raPath = raPath.Substring(0, 2) + @"\RestoreControloverride";
                             if (!System.IO.Directory.Exists(raPath))
                             {
                                 // If the folder on the install drive does not exist, the fixed
@@ -528,10 +536,10 @@ namespace Restore.UIControls
                             }
                             else
                             {
-                                // In this branch RestoreLocation is left untouched, so the drive
-                                // letter below comes from whatever value it held before.
+                                // In this branch RestoreLocation takes the redirect, so the drive
+                                // letter below comes from it.
                                 Manager.BmrRestoreLocation = strRedirect;
-                                Manager.BmrRestoreLocation = strRedirect;
+                                Manager.RestoreLocation = strRedirect;
                                 Manager.IsVhdRestore = false;
                             }
 
@@ -813,8 +821,8 @@ namespace Restore.UIControls
         /// runs InitiateRestore, reconnects if needed, and in Restore All mode polls until
         /// bRestoreinProgress becomes false, then adds the batch totals into Manager. Everything
         /// runs on the UI thread: the sleeps are paired with DoEvents so the form still paints and
-        /// handles clicks. Any exception ends every remaining batch without a message or a log
-        /// entry.
+        /// handles clicks. Any exception ends every remaining batch without a message, but the
+        /// error is logged.
         /// </summary>
         private void RestoreAll(string strVal, Int32 intBatSize, EventArgs e)
         {
@@ -911,10 +919,13 @@ namespace Restore.UIControls
                     string searchField = txtSearchString.Text;
                     SearchFiles(searchField, 0);
 
-                    // In Restore All mode InitiateRestore runs again below after the reconnect
-                    // check, so each batch goes through the prompts twice. Most prompts only
+                    // In Restore All mode InitiateRestore runs below after the reconnect
+                    // check instead, so each batch goes through the prompts once. Most prompts only
                     // appear on batch 0.
-                    InitiateRestore(e);
+                    if (!Manager.IsRestoreAll)
+                    {
+                        InitiateRestore(e);
+                    }
 
                     if (strVal == "Retry")
                     {
@@ -946,6 +957,10 @@ namespace Restore.UIControls
                         Manager.WriteLog("cRestoreList Count - " + Manager.raRestoreCount);
 
                         InitiateRestore(e);
+                        if (cRestoreList.Count > 0 && !tmrRestore.Enabled && !tmrRetryRestore.Enabled)
+                        {
+                            return;
+                        }
                         tmrRestore.Enabled = true;
                         Manager.WriteLog("From - RestoreAll");
                         OnRestoreStarted(e);
@@ -1036,6 +1051,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
+                Manager.WriteLog("Error in RestoreAll() - " + ex.Message.ToString(), 3);
             }
         }
 
