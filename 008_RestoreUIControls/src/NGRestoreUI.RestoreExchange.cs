@@ -122,6 +122,7 @@ namespace Restore.UIControls
                         {
                             string item = (string)itemEnum.Current;
                             Manager.WriteLog("Restore Exchange Item " + item, 0);
+                            bRestoreFail = false;
                             // Re-fetching the list after each item makes the loop always start
                             // from the head of the current queue, so every branch must take the
                             // processed item off the queue, or the same item would be picked
@@ -379,6 +380,7 @@ namespace Restore.UIControls
                                     this.Invoke(new UpdateStatus(AddThreadStatus), new object[] { "Error in Updating Exchange Objects,Error: " + e.Message});
                                 }
                                 hasExchangeRestoreErrors = true;
+                                bErrorFail = true;
                             }
                             // The enumerator is rebuilt because RemoveExchangeItem has changed the
                             // queue; an ArrayList enumerator taken before that change throws on
@@ -432,7 +434,7 @@ namespace Restore.UIControls
                 }
             }
             // The final flag follows bErrorFail alone; an exception caught inside the item loop
-            // sets hasExchangeRestoreErrors but not bErrorFail, so it is reset to false here.
+            // also sets bErrorFail, so it is kept here.
             if (bErrorFail)
             {
                 hasExchangeRestoreErrors = true;
@@ -526,6 +528,7 @@ namespace Restore.UIControls
                     {
                         string item = (string)itemEnum.Current;
                         Manager.WriteLog("Restore Exchange Item " + item, 0);
+                        bRestoreFail = false;
                         string itempath;
                         // The item name is joined under the "Exchange Server" folder of the
                         // reference path; the Public Folders check below depends on this layout.
@@ -703,6 +706,7 @@ namespace Restore.UIControls
                                 this.Invoke(new UpdateStatus(AddThreadStatus), new object[] { "Error in Updating Exchange Objects,Error: " + e.Message });
                             }
                             hasExchangeRestoreErrors = true;
+                            bErrorFail = true;
                         }
                         // Rebuilt after each item because the queue was changed by
                         // RemoveExchangeItem; the next MoveNext then yields whatever item is now
@@ -746,8 +750,8 @@ namespace Restore.UIControls
                     catch (Exception e) { }
                 }
             }
-            // Overwrites the flag from bErrorFail, so errors that only set
-            // hasExchangeRestoreErrors in the item catch block do not survive past this point.
+            // Overwrites the flag from bErrorFail, which the item catch block also sets, so
+            // errors caught there survive past this point.
             if (bErrorFail)
             {
                 hasExchangeRestoreErrors = true;
