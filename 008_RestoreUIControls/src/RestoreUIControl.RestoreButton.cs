@@ -323,7 +323,7 @@ namespace Restore.UIControls
                 try
                 {
                     // The override folder is built on the same drive as the application folder,
-                    // e.g. "D:\App\..." gives "D:RestoreControloverride". If that folder does not
+                    // e.g. "D:\App\..." gives "D:\RestoreControloverride". If that folder does not
                     // exist, or the registry read fails, C:\RestoreControloverride is used
                     // instead.
                     RegistryKey OurBaseKey = Registry.LocalMachine;
@@ -331,7 +331,7 @@ namespace Restore.UIControls
                     strPath = OurKey.GetValue("ApplicationFolder").ToString();
                     if (!string.IsNullOrEmpty(strPath))
                     {
-                        strPath = strPath.Substring(0, 2) + "RestoreControloverride";
+                        strPath = strPath.Substring(0, 2) + "\\RestoreControloverride";
                         if (!Directory.Exists(strPath))
                         {
                             strPath = "C:\\RestoreControloverride";
@@ -479,10 +479,9 @@ namespace Restore.UIControls
                         else
                         {
                             // With a redirect already set, the location is taken from
-                            // fldrRestore.SelectedPath, i.e. the dialog's last selection, not from
                             // strRedirect.
-                            Manager.BmrRestoreLocation = fldrRestore.SelectedPath;
-                            Manager.RestoreLocation = fldrRestore.SelectedPath;
+                            Manager.BmrRestoreLocation = strRedirect;
+                            Manager.RestoreLocation = strRedirect;
                             Manager.IsVhdRestore = true;
                         }
 
