@@ -98,9 +98,9 @@ namespace Restore.UIControls
 						#endregion
 
 						#region origname
-						// GetString reads the column directly, so a DBNull OrigName raises here
-						// and the outer catch ends the whole load.
-						origName = oleReader.GetString(oleReader.GetOrdinal("OrigName"));
+						// Convert.ToString reads a DBNull OrigName as an empty string, so such a
+						// row is still loaded.
+						origName = Convert.ToString(oleReader["OrigName"]);
 						if (origName == String.Empty)
 						{
 							if (!oleReader["OrigName"].Equals(System.DBNull.Value) && Convert.ToString(oleReader["OrigName"]) != "")
@@ -1090,7 +1090,7 @@ namespace Restore.UIControls
 						strQuery = "SELECT " + sTable + ".* from " + sTable;
 						// An all-files mask skips the name condition, since strNameWhere would be
 						// null.
-						if (sMask == "" || sMask == "*.*" || sMask == "*")
+						if (strNameWhere == null)
 						{
 							strQuery = strQuery + " WHERE " + strRestoreWhere;
 						}
