@@ -18,12 +18,12 @@ namespace Restore.UIControls
     {
         /// <summary>
         /// Adds an integer FileIndex column to Catalog, set to 0 on every row, unless the column
-        /// already exists. The table is created empty just above and never filled, so the row-count
-        /// check fails and nothing is added.
+        /// already exists. The table is filled with at most one row of Catalog, so nothing is added
+        /// while Catalog has no rows.
         /// </summary>
         void add_FileIndex_Column()
         {
-            DataTable dtCatalog = new DataTable();
+            DataTable dtCatalog = get_Data("SELECT TOP 1 * FROM Catalog");
             string colExists = "";
             int retVal = 0;
             int retFDVal = 0;
