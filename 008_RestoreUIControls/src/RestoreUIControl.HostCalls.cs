@@ -492,14 +492,13 @@ namespace Restore.UIControls
 
 
 
-                        // This range starts at 6, one lower than the tagging checks above. The
-                        // cast throws when the tag is not a colRestore, and that failure is logged
-                        // rather than shown.
+                        // This range starts at 6, one lower than the tagging checks above. A tag
+                        // that is not a colRestore is replaced by a new collection.
                         if (i >= 6 && i < 12)
                         {
                             try
                             {
-                                tmpColRestore = (colRestore)node.Tag;
+                                tmpColRestore = node.Tag as colRestore;
                                 if (tmpColRestore == null)
                                 {
                                     tmpColRestore = new colRestore();
