@@ -516,18 +516,18 @@ namespace Restore.UIControls
                                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                                 {
                                     lQryFill = " WHERE vw_Full_Catalog.CatID = vw_Full_Catalog_Latest.CatID AND Filename Like '" + sPath +
-                                                @"\%'AND vw_Full_Catalog.DateStamp <= '" + dtFrom.ToString(cEnglishCulture) + "'" +
+                                                @"\%'AND vw_Full_Catalog.DateStamp >= '" + dtFrom.ToString(cEnglishCulture) + "'" +
                                                 "  AND vw_Full_Catalog.DateStamp <= '" + dtTo.ToString(cEnglishCulture) + "' ";
 
                                     break;
                                 }
                                 break;
                             case "Before Date":
-                                // On SQL Server the date is inserted without quotes.
+                                // On SQL Server the date is quoted; Access wraps it in #.
                                 if (Manager.DBType != Manager.eDataBaseType.MDB)
                                 {
                                     lQryFill = " WHERE vw_Full_Catalog.CatID = vw_Full_Catalog_Latest.CatID AND Filename Like '" + sPath
-                                              + @"\%' AND vw_Full_Catalog.[DateStamp] <=" + dtFrom.ToString(cEnglishCulture);
+                                              + @"\%' AND vw_Full_Catalog.[DateStamp] <= '" + dtFrom.ToString(cEnglishCulture) + "'";
 
                                     break;
                                 }
@@ -578,7 +578,7 @@ namespace Restore.UIControls
                                 if (Manager.DBType == Manager.eDataBaseType.MDB)
                                 {
                                     lQryFill = " WHERE vw_Full_Catalog.CatID = vw_Full_Catalog_Latest.CatID AND  (" + sMultiDrivesEx +
-                                                    ") AND vw_Full_Catalog.DateStamp <= #" + dtFrom.ToString(cEnglishCulture) + "#" +
+                                                    ") AND vw_Full_Catalog.DateStamp >= #" + dtFrom.ToString(cEnglishCulture) + "#" +
                                                     " AND vw_Full_Catalog.DateStamp <= #" + dtTo.ToString(cEnglishCulture) + "# ";
 
                                     break;
@@ -586,7 +586,7 @@ namespace Restore.UIControls
                                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                                 {
                                     lQryFill = " WHERE vw_Full_Catalog.CatID = vw_Full_Catalog_Latest.CatID AND  (" + sMultiDrivesEx +
-                                             @") AND vw_Full_Catalog.DateStamp <= '" + dtFrom.ToString(cEnglishCulture) + "' AND vw_Full_Catalog.DateStamp <= '" + dtTo.ToString(cEnglishCulture) + "' ";
+                                             @") AND vw_Full_Catalog.DateStamp >= '" + dtFrom.ToString(cEnglishCulture) + "' AND vw_Full_Catalog.DateStamp <= '" + dtTo.ToString(cEnglishCulture) + "' ";
                                     break;
                                 }
 
@@ -596,7 +596,7 @@ namespace Restore.UIControls
                                 if (Manager.DBType != Manager.eDataBaseType.MDB)
                                 {
                                     lQryFill = " WHERE vw_Full_Catalog.CatID = vw_Full_Catalog_Latest.CatID AND  (" + sMultiDrivesEx +
-                                                   ") AND vw_Full_Catalog.[DateStamp] <=" + dtFrom.ToString(cEnglishCulture);
+                                                   ") AND vw_Full_Catalog.[DateStamp] <= '" + dtFrom.ToString(cEnglishCulture) + "'";
 
                                     break;
                                 }
@@ -606,7 +606,7 @@ namespace Restore.UIControls
                                 break;
                             case "After Date":
                                 lQryFill = " WHERE vw_Full_Catalog.CatID = vw_Full_Catalog_Latest.CatID AND  (" + sMultiDrivesEx + ")" +
-                                               " AND  vw_Full_Catalog.[DateStamp] >=" + dtFrom.ToString(cEnglishCulture);
+                                               " AND  vw_Full_Catalog.[DateStamp] >=" + sDT1;
                                 break;
                             case "Between Dates":
                                 lQryFill = " WHERE vw_Full_Catalog.CatID = vw_Full_Catalog_Latest.CatID AND  (" + sMultiDrivesEx + ")" +
@@ -825,9 +825,8 @@ namespace Restore.UIControls
                 }
                 else if (!string.IsNullOrEmpty(sPath))
                 {
-                    // The path branch always sets -1 and ignores sStatus, so it can only mark
-                    // rows, never unmark them.
-                    sUpdateQry = "UPDATE [CATALOG] SET [Restore] = -1 WHERE [Filename] LIKE '" + sPath.Replace("'", "''") + "%'";
+                    // The path branch applies the requested status to every file under the path.
+                    sUpdateQry = "UPDATE [CATALOG] SET [Restore] = " + sStatus + " WHERE [Filename] LIKE '" + sPath.Replace("'", "''") + "%'";
                 }
 
                 Manager.WriteLog("sQuery - " + sUpdateQry);
