@@ -85,7 +85,7 @@ namespace Restore.UIControls
                             Manager.WriteLog("LPathID - " + nLpathID.ToString());
                         }
 
-                        strOrigName = sqlReader.GetString(sqlReader.GetOrdinal("OrigName"));
+                        strOrigName = Convert.ToString(sqlReader.GetValue(sqlReader.GetOrdinal("OrigName")));
                         if (strOrigName == string.Empty)
                         {
                             if (!sqlReader["OrigName"].Equals(DBNull.Value) && (Convert.ToString(sqlReader["OrigName"]) != ""))
@@ -284,6 +284,7 @@ namespace Restore.UIControls
                             strPatchPath = null;
                         }
 
+                        bExists = false;
                         if (strPatchPath != null && File.Exists(strPatchPath))
                         {
                             bExists = true;
@@ -859,7 +860,7 @@ namespace Restore.UIControls
                         " Catalog.Attributes, Catalog.[Filename], Catalog.StoreMethod, Catalog.StoreName, Catalog.LongPathID, Catalog.OrigSize, Catalog.PrepSize, " +
                         " Catalog.TrfResult, Catalog.PrepResult, Catalog.Patch, Catalog.FullPFolder, '' AS LongPath, " +
                         " CASE WHEN Catalog.LPathID > 0 AND Catalog.Extension = L.Extension AND Catalog.SetNameID = L.SetNameID THEN " +
-                        " (L.SourceFolder + '' + L.SourceFile) ELSE Catalog.Filename END AS OrigName, Catalog.SubFolder, Catalog.EncryptMethod, Catalog.Plugin, " +
+                        " (L.SourceFolder + '\\' + L.SourceFile) ELSE Catalog.Filename END AS OrigName, Catalog.SubFolder, Catalog.EncryptMethod, Catalog.Plugin, " +
                         " Catalog.ModifiedDate, Catalog.PatchName, Catalog.DependentFolder, Catalog.BackupLocation, Catalog.LPathID, Catalog.[Delete], " +
                         " Catalog.[FileIndex], SetNames.[Name] AS SetName " +
                         " FROM SetNames INNER JOIN (LongPaths256 L RIGHT JOIN [Catalog] ON L.LPathID = Catalog.LPathID) ON SetNames.ID = Catalog.SetNameID ";
