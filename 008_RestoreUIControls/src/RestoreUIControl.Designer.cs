@@ -154,13 +154,13 @@ namespace Restore.UIControls
         public static extern bool Restore(string BackupPath);
 
         [DllImport("PWCE2A.DLL", EntryPoint = "PwaEnableThreadMode")]
-        public static extern void PwaEnableThreadMode(long bEnable);
+        public static extern void PwaEnableThreadMode(int bEnable);
 
         [DllImport("PWCE2A.DLL", EntryPoint = "PwaSetThreadPriority")]
-        public static extern long PwaSetThreadPriority(long nPriority);
+        public static extern int PwaSetThreadPriority(int nPriority);
 
         [DllImport("PWCE2A.DLL", EntryPoint = "PwaApplyPatch")]
-        public static extern long PwaApplyPatch(string pszPatchFilePath, string pszOriginalFilePath, string pszOutputFilePath);
+        public static extern int PwaApplyPatch(string pszPatchFilePath, string pszOriginalFilePath, string pszOutputFilePath);
 
         [DllImport("PWCE2A.DLL", EntryPoint = "PwaGetRunningStatus")]
         public static extern long PwaGetRunningStatus();
