@@ -357,8 +357,9 @@ namespace CalbeZo
                                 Manager.WriteLog("QUERY 4 - " + cmdTables.CommandText);
                                 if (cmdTables.Connection.State != ConnectionState.Open) cmdTables.Connection.Open();
                                 // oleRead stays open on the base row during this lookup, and its
-                                // remaining fields are read after it.
-                                oleRead_Version = cmdTables.ExecuteReader();
+                                // remaining fields are read after it, so the lookup runs on a copy
+                                // of the command.
+                                oleRead_Version = cmdTables.Clone().ExecuteReader();
 
                                 if (oleRead_Version.Read() == true)
                                 {
@@ -460,6 +461,7 @@ namespace CalbeZo
 
                             string str = "SELECT * FROM Patch WHERE FileName = ? AND SetNameID = " + iSetNameID + " AND PatchStatus = 0";
 
+                            oleRead.Close();
                             cmdTables.Parameters.Clear();
                             cmdTables.Parameters.AddWithValue("@FileName", PatchFileName);
                             cmdTables.CommandText = str;
@@ -516,6 +518,7 @@ namespace CalbeZo
                         }
                         string str = "SELECT * FROM Patch WHERE FileName = ? AND SetNameID = " + iSetNameID + " AND PatchStatus = 0";
 
+                        oleRead.Close();
                         cmdTables.Parameters.Clear();
                         cmdTables.Parameters.AddWithValue("@FileName", PatchFileName);
                         cmdTables.CommandText = str;
