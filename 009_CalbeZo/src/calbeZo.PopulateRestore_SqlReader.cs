@@ -129,7 +129,7 @@ public partial class calbeZo : System.Windows.Forms.Form
 				}
 
 				//OrigSize
-                if (sqlReader["OrigSize"] == null && sqlReader["OrigSize"] == DBNull.Value)
+                if (sqlReader["OrigSize"] == null || sqlReader["OrigSize"] == DBNull.Value)
 				{
 					FROrigSize = 0;
 				}
@@ -139,7 +139,7 @@ public partial class calbeZo : System.Windows.Forms.Form
 				}
 
 				//PrepSize
-                if (sqlReader["PrepSize"] == null && sqlReader["PrepSize"] == DBNull.Value)
+                if (sqlReader["PrepSize"] == null || sqlReader["PrepSize"] == DBNull.Value)
 				{
 					FRPrepSize = 0;
 				}
@@ -441,7 +441,7 @@ public partial class calbeZo : System.Windows.Forms.Form
 							}
 
 							//OrigSize
-							if (rreader["OrigSize"] == null && rreader["OrigSize"] == DBNull.Value)
+							if (rreader["OrigSize"] == null || rreader["OrigSize"] == DBNull.Value)
 							{
 								ROrigSize = 0;
 							}
@@ -451,7 +451,7 @@ public partial class calbeZo : System.Windows.Forms.Form
 							}
 
 							//PrepSize
-							if (rreader["PrepSize"] == null && rreader["PrepSize"] == DBNull.Value)
+							if (rreader["PrepSize"] == null || rreader["PrepSize"] == DBNull.Value)
 							{
 								RPrepSize = 0;
 							}
