@@ -337,8 +337,8 @@ namespace CalbeZo
 
                     }
                     // Closing the reader also closes its connection only if the reader was opened
-                    // with CommandBehavior.CloseConnection, which the "-1" mask path of
-                    // RestoreQuery_SQL_NewUI does.
+                    // with CommandBehavior.CloseConnection, which both paths of
+                    // RestoreQuery_SQL_NewUI do.
                     sqlReader.Close();
                 }
             }
@@ -376,11 +376,11 @@ namespace CalbeZo
             string sPart = null;
             string sNextPart = null;
             System.Globalization.CultureInfo provider = new System.Globalization.CultureInfo("en-US");
-            // A mask of "-1" skips every view and filter and reads straight from FullCatalog rows
-            // whose Restore flag is -1.
+            // A mask of "-1" skips every view and filter and returns the folders of the
+            // FullCatalog rows whose Restore flag is -1.
             if (sMask == "-1")
             {
-                sQuery = "SELECT DISTINCT(LEFT([Filename], LEN([Filename]) - CHARINDEX('',REVERSE([Filename])))) AS FolderName FROM FullCatalog WHERE Restore=-1";
+                sQuery = "SELECT DISTINCT(LEFT([Filename], LEN([Filename]) - CHARINDEX('\\',REVERSE([Filename])))) AS FolderName FROM FullCatalog WHERE Restore=-1";
                 Manager.WriteLog("QUERY 1 - " + sQuery);
                 try
                 {
@@ -887,9 +887,9 @@ namespace CalbeZo
                         SqlConnection oConn = new SqlConnection(this._ConnString);
                         SqlCommand oCmd = new SqlCommand(sQuery, oConn);
                         oConn.Open();
-                        // Unlike the "-1" path, this reader is opened without CloseConnection, so
-                        // closing it does not close oConn.
-                        _SqlReader = oCmd.ExecuteReader();
+                        // As in the "-1" path, this reader is opened with CloseConnection, so
+                        // closing it also closes oConn.
+                        _SqlReader = oCmd.ExecuteReader(CommandBehavior.CloseConnection);
                     }
                     catch (System.Exception ex)
                     {
