@@ -103,9 +103,9 @@ namespace CalbeZo
                             Manager.WriteLog("LPathID - " + lLPathID.ToString());
                         }
 
-                        // GetString throws on a DBNull OrigName, which aborts the whole load. The
-                        // empty-string fallback below therefore only re-reads the same column.
-                        strCurrFolder = oleReader.GetString(oleReader.GetOrdinal("OrigName"));
+                        // A DBNull OrigName is read as an empty string. The empty-string fallback
+                        // below then only re-reads the same column.
+                        strCurrFolder = oleReader.IsDBNull(oleReader.GetOrdinal("OrigName")) ? "" : oleReader.GetString(oleReader.GetOrdinal("OrigName"));
                         if (bLPExists)
                         {
                             // A non-zero LPathID swaps OrigName for SourceFolder + "\" +
@@ -307,12 +307,11 @@ namespace CalbeZo
                                 }
                             }
                             //----------
-                            strPatchPath = strPatchPath.Replace("BitBackup", "VMBackup");
+                            if (strPatchPath != null) { strPatchPath = strPatchPath.Replace("BitBackup", "VMBackup"); }
                             // This assignment overwrites the Replace above, so every VMware row
                             // always carries the literal "VMware" folder tag "VMBackup" as its
                             // PatchName. When the row had no PatchName, strPatchPath is null here
-                            // and the Replace above throws, ending the whole load through the
-                            // catch.
+                            // and the Replace above is skipped.
                             strPatchPath = "VMBackup";
                             //--------------
                             if (strVMFolderAry.Count > 0)
