@@ -42,16 +42,13 @@ namespace CalbeZo
                 Restore.UIControls.Manager.WriteLog("QUERY 1 - " + sSQL);
                 try
                 {
-                    // The reader returned here belongs to a connection that the using block
-                    // disposes on return, so the caller gets a reader whose connection is already
-                    // closed.
-                    using (_SQLconn = new SqlConnection(_ConnString))
-                    {
-                        objSQLcmd = new SqlCommand(sSQL, _SQLconn);
-                        _SQLconn.Open();
-                        objSQLdr = objSQLcmd.ExecuteReader();
-                        return objSQLdr;
-                    }
+                    // The reader returned here keeps its connection open, and closing the reader
+                    // also closes that connection.
+                    _SQLconn = new SqlConnection(_ConnString);
+                    objSQLcmd = new SqlCommand(sSQL, _SQLconn);
+                    _SQLconn.Open();
+                    objSQLdr = objSQLcmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection);
+                    return objSQLdr;
                 }
                 catch (Exception ex)
                 {
