@@ -280,7 +280,7 @@ namespace CalbeZo
                             {
                                 sSubFolder = rd.GetString(rd.GetOrdinal("SubFolder"));
                             }
-                            if (rd["OrigSize"] == null && rd["OrigSize"] == System.DBNull.Value)
+                            if (rd["OrigSize"] == null || rd["OrigSize"] == System.DBNull.Value)
                             {
                                 OrigSize = 0.0;
                             }
@@ -289,7 +289,7 @@ namespace CalbeZo
                                 OrigSize = Convert.ToDouble(rd["OrigSize"]);
                             }
 
-                            if (rd["PrepSize"] == null && rd["PrepSize"] == System.DBNull.Value)
+                            if (rd["PrepSize"] == null || rd["PrepSize"] == System.DBNull.Value)
                             {
                                 PrepSize = 0.0;
                             }
@@ -355,6 +355,7 @@ namespace CalbeZo
 
                             // bPatchExists is set only when the built patch path exists on disk
                             // under the patch reference folder.
+                            bPatchExists = false;
                             if (sPatchPath != null && File.Exists(sPatchPath))
                             {
                                 bPatchExists = true;
@@ -806,7 +807,7 @@ namespace CalbeZo
                             }
 
                             
-                            sFileName = rdSQL.GetString(rdSQL.GetOrdinal("OrigName"));
+                            sFileName = Convert.ToString(rdSQL["OrigName"]);
                             if (sFileName == string.Empty)
                             {
                                 if (!rdSQL["OrigName"].Equals(DBNull.Value) && Convert.ToString(rdSQL["OrigName"]) != "")
@@ -993,6 +994,7 @@ namespace CalbeZo
                                 sPatchPath = null;
                             }
 
+                            bPatchExists = false;
                             if (sPatchPath != null && File.Exists(sPatchPath))
                             {
                                 bPatchExists = true;
@@ -1182,7 +1184,7 @@ namespace CalbeZo
 
                                 // This branch tests only for VMware, so Hyper-V rows read from SQL
                                 // Server take the general listing path below.
-                                if (rdSQL.GetString(rdSQL.GetOrdinal("SetName")) == "VMware")
+                                if (Convert.ToString(rdSQL["SetName"]) == "VMware")
                                 {
                                     if (searchID != 0)
                                     {
@@ -1205,7 +1207,7 @@ namespace CalbeZo
                                     // are counted but not listed.
                                     if (searchID == 0)
                                     {
-                                        if (!(rdSQL.GetString(rdSQL.GetOrdinal("SetName")) == "Full Image Backup"))
+                                        if (!(Convert.ToString(rdSQL["SetName"]) == "Full Image Backup"))
                                         {
 
                                             // The same 12-character prefix swap as the OleDb
