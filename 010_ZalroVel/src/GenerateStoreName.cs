@@ -35,7 +35,7 @@ namespace ZalroVel
         public string sSubfldr;
 
         /// <summary>
-        /// Older layout with no file size field. Layout: [prefix_]yyyyMMddhhmm.CRC + count(7) +
+        /// Older layout with no file size field. Layout: [prefix_]yyyyMMddHHmm.CRC + count(7) +
         /// drive code + type + source + link + last 3 ext chars + ".rbx".
         /// </summary>
         public string StoreNameCreate_Old(string strOrigName, string sExt, long lCount, int BackupType, int ResultCode,
@@ -101,9 +101,9 @@ namespace ZalroVel
             }
 
             DateTime dtNow = DateTime.Now;
-            // "hh" is the two-digit hour on a 12-hour clock, so the twelve characters are date
+            // "HH" is the two-digit hour on a 24-hour clock, so the twelve characters are date
             // plus hour and minute.
-            tSname = Strings.Format(dtNow, "yyyyMMdd") + Strings.Format(dtNow, "hhmm");
+            tSname = Strings.Format(dtNow, "yyyyMMdd") + Strings.Format(dtNow, "HHmm");
             // Count padded to at least seven digits, e.g. 42 -> "0000042". Larger counts widen the
             // field.
             sSubpath = lCount.ToString("0000000");
@@ -272,7 +272,7 @@ namespace ZalroVel
             }
 
             DateTime dtNow = DateTime.Now;
-            tSname = Strings.Format(dtNow, "yyyyMMdd") + Strings.Format(dtNow, "hhmm");
+            tSname = Strings.Format(dtNow, "yyyyMMdd") + Strings.Format(dtNow, "HHmm");
             sSubpath = lFileCount.ToString("0000000");
 
             long lFilesize;
@@ -498,7 +498,7 @@ namespace ZalroVel
             }
 
             DateTime dtNow = DateTime.Now;
-            tSname = Strings.Format(dtNow, "yyyyMMdd") + Strings.Format(dtNow, "hhmm");
+            tSname = Strings.Format(dtNow, "yyyyMMdd") + Strings.Format(dtNow, "HHmm");
             sSubpath = lFileCount.ToString("0000000");
 
             long lFilesize;
@@ -855,7 +855,7 @@ namespace ZalroVel
             }
 
             DateTime dtNow = DateTime.Now;
-            tSname = Strings.Format(dtNow, "yyyyMMdd") + Strings.Format(dtNow, "hhmm");
+            tSname = Strings.Format(dtNow, "yyyyMMdd") + Strings.Format(dtNow, "HHmm");
             sSubpath = lCount.ToString("0000000");
             sFilesize = "000000000000";
             int iPath;
@@ -1047,7 +1047,7 @@ namespace ZalroVel
             }
 
             DateTime dtNow = DateTime.Now;
-            tSname = Strings.Format(dtNow, "yyyyMMdd") + Strings.Format(dtNow, "hhmm");
+            tSname = Strings.Format(dtNow, "yyyyMMdd") + Strings.Format(dtNow, "HHmm");
             sSubpath = lCount.ToString("0000000");
             sFilesize = "000000000000";
             int iPath;
