@@ -75,11 +75,11 @@ namespace ZalroVel
             {
                 return bVssBackupStarted;
             }
-            // The setter ignores the value it is given. Once assigned, the flag is always true and
-            // cannot be cleared.
+            // The setter stores the value it is given. Once assigned, the flag keeps that value
+            // until it is assigned again.
             set
             {
-                bVssBackupStarted = true;
+                bVssBackupStarted = value;
             }
         }
         public bool VssBackupFinished
