@@ -343,9 +343,20 @@ namespace ZalroVel
                                     long lngsize = fileinfo.Length;
                                     if (lngsize > 0)
                                     {
-                                        //File operation without progress will be faster.
-                                        fileinfo.MoveTo(citem.VssOriginalFilename);
-                                        IncrementVssFileCopyDoneCount(); // file operation completed sucessfully
+                                        try
+                                        {
+                                            //File operation without progress will be faster.
+                                            fileinfo.MoveTo(citem.VssOriginalFilename);
+                                            IncrementVssFileCopyDoneCount(); // file operation completed sucessfully
+                                        }
+                                        catch (Exception)
+                                        {
+                                            IncrementVssFileCopyErrorCount();
+                                            IncrementFilesNotPrepared();
+                                            citem.PrepFinished = true;
+                                            citem.ErrorNumber = 528;
+                                            citem.ErrorString = "VSS Open File Backup Failed";
+                                        }
                                     }
                                     else
                                     {
