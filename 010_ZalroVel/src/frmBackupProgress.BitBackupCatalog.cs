@@ -105,9 +105,8 @@ namespace ZalroVel
                             catch { }
 
                             // Polls every second until the background copy reports "BBCompleted"
-                            // or "VSS file". If the copy thread throws without a locked-file
-                            // message, ThreadStatus stays "BBRunning" and this loop has no other
-                            // exit.
+                            // or "VSS file". Any exception in the copy thread reports "VSS file",
+                            // so this loop always gets an exit.
                             while (true)
                             {
                                 // "VSS file" is checked before sleeping, so a locked source ends
@@ -144,9 +143,9 @@ namespace ZalroVel
 
                 objBitBkup.FileName = f.FullName.ToString();
                 objBitBkup.FileExt = f.Extension.ToString();
-                // The staged copy may not exist yet, so this read can throw and jump to the outer
-                // catch. In that case the file is never catalogued or counted as skipped.
-                objBitBkup.FileSize = new Delimon.Win32.IO.FileInfo(AppendBS(BITBACKUP_TEMPPATH) + objBitBkup.BasePatchName).Length;
+                // The staged copy may not exist yet, so the size is read only when it is present;
+                // otherwise it is 0 and the skip path below handles the file.
+                objBitBkup.FileSize = File.Exists(AppendBS(BITBACKUP_TEMPPATH) + objBitBkup.BasePatchName) ? new Delimon.Win32.IO.FileInfo(AppendBS(BITBACKUP_TEMPPATH) + objBitBkup.BasePatchName).Length : 0;
                 objBitBkup.Patch = 1;
                 objBitBkup.PatchName = "";
                 objBitBkup.FullPFolder = "Full";
@@ -169,7 +168,7 @@ namespace ZalroVel
 
                 // Size is read again after the wait so that the quota check and OrigSize use the
                 // length of the staged copy, not the source.
-                objBitBkup.FileSize = new Delimon.Win32.IO.FileInfo(AppendBS(BITBACKUP_TEMPPATH) + objBitBkup.BasePatchName).Length;
+                objBitBkup.FileSize = File.Exists(AppendBS(BITBACKUP_TEMPPATH) + objBitBkup.BasePatchName) ? new Delimon.Win32.IO.FileInfo(AppendBS(BITBACKUP_TEMPPATH) + objBitBkup.BasePatchName).Length : 0;
                 if (objBitBkup.FileSize == 0)
                 {
                     log.WriteLog("Base file size is zero - " + AppendBS(BITBACKUP_TEMPPATH) + objBitBkup.BasePatchName, LOG0, BACKUP_LOG, "S");
@@ -1048,14 +1047,18 @@ namespace ZalroVel
             {
                 log.WriteLog("Excp(FileCopy) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
 
-                // Only the English locked-file message maps to "VSS file". Any other exception
-                // leaves the status at "BBRunning".
+                // The English locked-file message maps to "VSS file". Any other exception is
+                // also reported as "VSS file" so the wait loop ends and the file is skipped.
                 if (!string.IsNullOrEmpty(ex.Message.ToString()))
                 {
                     if (ex.Message.ToString().Contains("The process cannot access the file because it is being used by another process"))
                     {
                         ThreadStatus = "VSS file";
                     }
+                }
+                if (ThreadStatus == "BBRunning")
+                {
+                    ThreadStatus = "VSS file";
                 }
             }
         }
