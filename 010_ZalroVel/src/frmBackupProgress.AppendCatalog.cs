@@ -717,9 +717,9 @@ namespace ZalroVel
                 // This splits off the file name after the last backslash. For example,
                 // C:\a\b\f.txt gives f.txt and C:\a\b.
                 string sSFile = sSPath.Substring(sSPath.LastIndexOf("\\") + 1);
-                // Replace takes out every occurrence of the file name, not only the last one. A
-                // folder segment with the same text as the file name is also removed.
-                string sSFolder = sSPath.Replace(sSFile, "");
+                // The folder is everything before the last backslash, so a folder segment with
+                // the same text as the file name is kept.
+                string sSFolder = sSPath.Substring(0, sSPath.LastIndexOf("\\") + 1);
                 if (sSFolder.EndsWith("\\"))
                 {
                     sSFolder = sSFolder.TrimEnd('\\');
