@@ -175,10 +175,10 @@ namespace ZalroVel
             int iLetterPos = 3;
             try
             {
-                if (sCurrFolder.LastIndexOf("\\",0) > 0)
+                if (sCurrFolder.LastIndexOf("\\") > 0)
                 {
-                    folder = Strings.Left(sCurrFolder, sCurrFolder.LastIndexOf("\\", 0));
-                    sCurrFolder = Strings.Right(sCurrFolder, sCurrFolder.Length - (sCurrFolder.LastIndexOf("\\", 0)));
+                    folder = Strings.Left(sCurrFolder, sCurrFolder.LastIndexOf("\\") + 1);
+                    sCurrFolder = Strings.Right(sCurrFolder, sCurrFolder.Length - (sCurrFolder.LastIndexOf("\\") + 1));
                 }
                 else if (Strings.Left(sCurrFolder, 1) == "/")
                 {
