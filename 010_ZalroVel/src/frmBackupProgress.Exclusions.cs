@@ -487,6 +487,7 @@ namespace ZalroVel
                                             oCommand.Parameters.AddWithValue("@StoreMethod", 1);
                                             oCommand.Parameters.AddWithValue("@DependentFolder", "");
                                             oCommand.Parameters.AddWithValue("@DependentSN", "");
+                                            oCommand.ExecuteNonQuery();
 
                                             // Counters move only after every parameter has been
                                             // added. A failure in this block counts the file under
