@@ -171,7 +171,7 @@ namespace ZalroVel
                             // For example, a SizeLimit of 10 gives 10 * 1024 * 1024 * 0.99 =
                             // 10380902.4 bytes. When SizeLimit is 0 or negative,
                             // SessionQuotaLimit_99Percent is left as it was.
-                            SessionQuotaLimit_99Percent = (Sch_Prop.SizeLimitSessionQuota * 1024 * 1024 * 0.99);
+                            SessionQuotaLimit_99Percent = ((double)Sch_Prop.SizeLimitSessionQuota * 1024 * 1024 * 0.99);
                         }
 
                         // This runs after the stored value has been normalised, so on resume the
@@ -640,10 +640,11 @@ namespace ZalroVel
                             {
                                 try
                                 {
-                                    // Dates are sent as formatted text, not DateTime values. The
-                                    // database has to parse "MM/dd/yyyy h:mm:ss tt" under its own
-                                    // language settings.
-                                    cmdSQLDB.Parameters.AddWithValue("@DateStamp", System.DateTime.Now.ToString("MM/dd/yyyy h:mm:ss tt"));
+                                    // The date stamp is sent as a DateTime value. The modified
+                                    // date is sent as formatted text, which the database has to
+                                    // parse as "MM/dd/yyyy h:mm:ss tt" under its own language
+                                    // settings.
+                                    cmdSQLDB.Parameters.AddWithValue("@DateStamp", System.DateTime.Now);
                                     cmdSQLDB.Parameters.AddWithValue("@SetNameID", BackupSet_Info.SetNameID);
                                     cmdSQLDB.Parameters.AddWithValue("@Extension", BackupSet_Info.Next_Extension);
                                     cmdSQLDB.Parameters.AddWithValue("@File", oFile.Filepath.ToUpper().ToString());
