@@ -930,10 +930,10 @@ namespace ZalroVel
 
             // remove the file name and extension and keep the correct folder names
 
-            if (sCurrFolder.LastIndexOf("\\", 0) > 0)
+            if (sCurrFolder.LastIndexOf("\\") > 0)
             {
-                sFldPath = Strings.Left(sCurrFolder, sCurrFolder.LastIndexOf("\\", 0));
-                sFldID = Strings.Right(sCurrFolder, sCurrFolder.Length - sCurrFolder.LastIndexOf("\\", 0));
+                sFldPath = Strings.Left(sCurrFolder, sCurrFolder.LastIndexOf("\\") + 1);
+                sFldID = Strings.Right(sCurrFolder, sCurrFolder.Length - sCurrFolder.LastIndexOf("\\") - 1);
             }
             else if (Strings.Left(sCurrFolder, 1) == "/")
             {
