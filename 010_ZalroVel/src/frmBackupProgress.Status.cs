@@ -67,7 +67,7 @@ namespace ZalroVel
                     objTransfer.Timeout = Convert.ToInt32(sTimeout);
                     try
                     {
-                        if (Convert.ToInt32(sThrottle) * 8 > Int32.MaxValue)
+                        if ((long)Convert.ToInt32(sThrottle) * 8 > Int32.MaxValue)
                         {
                             objTransfer.Throttle = Int32.MaxValue;
                         }
