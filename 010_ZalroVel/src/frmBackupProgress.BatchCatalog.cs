@@ -270,7 +270,7 @@ namespace ZalroVel
 
         /// <summary>
         /// This is the SQL Server counterpart of the MDB method. It follows the same rules for
-        /// optional columns, empty numbers and per-row failures, but reformats the two date fields.
+        /// optional columns, empty numbers and per-row failures, but converts the two date fields.
         /// </summary>
         private bool InsertPrimaryCatalogforTransBatch_SQL(string sConnString)
         {
@@ -339,11 +339,10 @@ namespace ZalroVel
                                 {
                                     try
                                     {
-                                        // The date is parsed and rewritten in the pattern
-                                        // "MM/dd/yyyy h:mm:ss tt", so a time of 14:07:09 becomes
-                                        // "2:07:09 PM". An empty or unparseable DateStamp throws,
-                                        // and the row is skipped.
-                                        cmd.Parameters.AddWithValue("@DateStamp", Convert.ToDateTime(dtTemp.Rows[i]["DateStamp"].ToString()).ToString("MM/dd/yyyy h:mm:ss tt"));
+                                        // The date is parsed and passed as a DateTime value. An
+                                        // empty or unparseable DateStamp throws, and the row is
+                                        // skipped.
+                                        cmd.Parameters.AddWithValue("@DateStamp", Convert.ToDateTime(dtTemp.Rows[i]["DateStamp"].ToString()));
 
                                         // Empty numeric text becomes 0, and anything else goes
                                         // through Convert.ToInt32. Non-numeric text or a value
@@ -378,17 +377,17 @@ namespace ZalroVel
                                         else
                                             cmd.Parameters.AddWithValue("@LongPathID", System.Convert.ToInt32(dtTemp.Rows[i]["LongPathID"].ToString()));
 
-                                        // OrigSize and PrepSize must fit in 32 bits. Larger values
-                                        // make the conversion throw, and the row is skipped.
+                                        // OrigSize and PrepSize are converted as 64-bit values, so
+                                        // sizes above 2 GB are kept.
                                         if (dtTemp.Rows[i]["OrigSize"].ToString() == "")
                                             cmd.Parameters.AddWithValue("@OrigSize", 0);
                                         else
-                                            cmd.Parameters.AddWithValue("@OrigSize", System.Convert.ToInt32(dtTemp.Rows[i]["OrigSize"].ToString()));
+                                            cmd.Parameters.AddWithValue("@OrigSize", System.Convert.ToInt64(dtTemp.Rows[i]["OrigSize"].ToString()));
 
                                         if (dtTemp.Rows[i]["PrepSize"].ToString() == "")
                                             cmd.Parameters.AddWithValue("@PrepSize", 0);
                                         else
-                                            cmd.Parameters.AddWithValue("@PrepSize", System.Convert.ToInt32(dtTemp.Rows[i]["PrepSize"].ToString()));
+                                            cmd.Parameters.AddWithValue("@PrepSize", System.Convert.ToInt64(dtTemp.Rows[i]["PrepSize"].ToString()));
 
                                         if (dtTemp.Rows[i]["PrepResult"].ToString() == "")
                                             cmd.Parameters.AddWithValue("@PrepResult", 0);
@@ -430,10 +429,9 @@ namespace ZalroVel
                                         cmd.Parameters.AddWithValue("@BackupLocation", dtTemp.Rows[i]["BackupLocation"].ToString());
                                         cmd.Parameters.AddWithValue("@DependentFolder", dtTemp.Rows[i]["DependentFolder"].ToString());
                                         cmd.Parameters.AddWithValue("@DependentSN", dtTemp.Rows[i]["DependentSN"].ToString());
-                                        // ModifiedDate is reformatted with the same pattern as
-                                        // DateStamp. An empty value throws, and the row is
-                                        // skipped.
-                                        cmd.Parameters.AddWithValue("@ModifiedDate", Convert.ToDateTime(dtTemp.Rows[i]["ModifiedDate"].ToString()).ToString("MM/dd/yyyy h:mm:ss tt"));
+                                        // ModifiedDate is converted in the same way. An empty
+                                        // value throws, and the row is skipped.
+                                        cmd.Parameters.AddWithValue("@ModifiedDate", Convert.ToDateTime(dtTemp.Rows[i]["ModifiedDate"].ToString()));
 
                                         if (dtTemp.Rows[i]["PatchResult"].ToString() == "")
                                             cmd.Parameters.AddWithValue("@PatchResult", 0);
