@@ -460,8 +460,8 @@ namespace ZalroVel
                 // stage 2 and stage 4 counts.
                 objPrepSet.FilesPrepared = lnPrepCount + lnCPrepCount_Temp + lnTransCount_Temp;
                 objPrepSet.BA_BytesPrepared = lnPrepOrigSize + lnCPrepOrigSize_Temp + lnTransOrigSize_Temp;
-                objPrepSet.BA_SkippedBytes = lnPrepCount_Temp;
-                objPrepSet.FilesNotPrepared = lnPrepOrigSize_Temp;
+                objPrepSet.BA_SkippedBytes = lnPrepOrigSize_Temp;
+                objPrepSet.FilesNotPrepared = lnPrepCount_Temp;
 
                 intTotalFilesTransferred = lnTransCount + lnTransCount_Temp;
                 lngTraTotOrigSize = lnTransOrigSize + lnTransOrigSize_Temp;
