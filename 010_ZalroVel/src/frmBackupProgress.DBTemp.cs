@@ -440,7 +440,7 @@ namespace ZalroVel
                 {
                     if (string.IsNullOrEmpty(sTempDBName))
                     {
-                        log.WriteLog("ST_TempdbNameforTransfer() -- sTempDBName : " + sTempDBName.ToString(), LOG3, SESSION_LOG, "T");
+                        log.WriteLog("ST_TempdbNameforTransfer() -- sTempDBName : " + sTempDBName, LOG3, SESSION_LOG, "T");
                         if (IsPrepCompleted == true)
                         {
                             ST_TransCompleted = true;
