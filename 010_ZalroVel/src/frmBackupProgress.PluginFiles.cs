@@ -500,7 +500,7 @@ namespace ZalroVel
 
                             cmdScanDetails.Parameters.AddWithValue("@DateStamp", DateTime.Now.ToString());
                             cmdScanDetails.Parameters.AddWithValue("@SetNameID", BackupSet_Info.SetNameID);
-                            cmdScanDetails.Parameters.AddWithValue("@Extension", BackupSet_Info.Next_SubFolder);
+                            cmdScanDetails.Parameters.AddWithValue("@Extension", BackupSet_Info.Next_Extension);
                             cmdScanDetails.Parameters.AddWithValue("@File", sFile.ToUpper());
                             cmdScanDetails.Parameters.AddWithValue("@Attributes", Preferences.EncryptPW.ToString());
                             cmdScanDetails.Parameters.AddWithValue("@Filename", sFile);
