@@ -720,14 +720,15 @@ namespace ZalroVel
 									}
 									catch (Exception Ex)
 									{
-										// On the first failure the method only logs a retry and
+										// On the first failure the method logs a retry and
 										// waits 5 seconds. The failure is counted in
-										// Files_Inserted_Excp only when iRetry is already 1.
+										// Files_Inserted_Excp.
 										if (iRetry == 0)
 										{
 											iRetry++;
 											log.WriteLog("Retry File - " + sFilepath + " => " + Ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
 											Thread.Sleep(5000);
+											Counter.Files_Inserted_Excp++;
 										}
 										else
 										{
@@ -744,6 +745,7 @@ namespace ZalroVel
 										iRetry++;
 										log.WriteLog("Retry File - " + sFilepath + " => " + Ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
 										Thread.Sleep(5000);
+										Counter.Files_Inserted_Excp++;
 									}
 									else
 									{
@@ -894,7 +896,7 @@ namespace ZalroVel
 		/// <summary>
 		/// This returns the size field of the drive whose letter matches sFilename's first
 		/// character, or an empty string. An Online mode becomes Offline when that drive is
-		/// removable and sFilename equals its root.
+		/// removable and sFilename, in its .vhd form, names its root.
 		/// </summary>
 		private string update_BMR_Mode(string sFilename)
 		{
@@ -953,7 +955,7 @@ namespace ZalroVel
 										{
 										}
 
-										if ((sFilename == sDriveList[0] + "\\") && (sDriveList[2] == "Removable"))
+										if ((sFilename.Replace(".vhd", "\\") == sDriveList[0] + "\\") && (sDriveList[2] == "Removable"))
 										{
 											BMR_Prop.Image_Bkup_Mode = "Offline";
 										}
