@@ -724,9 +724,10 @@ namespace ZalroVel
 
                 objBitBkup.FileName = f.FullName.ToString();
                 objBitBkup.FileExt = f.Extension.ToString();
-                // Fails with an exception if the copy never created the base file, for example in
-                // the snapshot case. The outer catch then logs it and nothing is catalogued.
-                objBitBkup.FileSize = new Delimon.Win32.IO.FileInfo(AppendBS(BITBACKUP_TEMPPATH) + objBitBkup.BasePatchName).Length;
+                // Read only if the copy created the base file; in the snapshot case it may not
+                // exist, and the skip branch below handles it.
+                if (System.IO.File.Exists(AppendBS(BITBACKUP_TEMPPATH) + objBitBkup.BasePatchName))
+                    objBitBkup.FileSize = new Delimon.Win32.IO.FileInfo(AppendBS(BITBACKUP_TEMPPATH) + objBitBkup.BasePatchName).Length;
                 objBitBkup.Patch = 1;
                 objBitBkup.PatchName = "";
                 objBitBkup.FullPFolder = "Full";
@@ -751,9 +752,12 @@ namespace ZalroVel
                     System.Threading.Thread.Sleep(1000);
                 }
 
-                objBitBkup.FileSize = new Delimon.Win32.IO.FileInfo(AppendBS(BITBACKUP_TEMPPATH) + objBitBkup.BasePatchName).Length;
-                if (objBitBkup.FileSize == 0)
-                    log.WriteLog("Base file size is zero - " + AppendBS(BITBACKUP_TEMPPATH) + objBitBkup.BasePatchName, LOG0, BACKUP_LOG, "S");
+                if (System.IO.File.Exists(AppendBS(BITBACKUP_TEMPPATH) + objBitBkup.BasePatchName))
+                {
+                    objBitBkup.FileSize = new Delimon.Win32.IO.FileInfo(AppendBS(BITBACKUP_TEMPPATH) + objBitBkup.BasePatchName).Length;
+                    if (objBitBkup.FileSize == 0)
+                        log.WriteLog("Base file size is zero - " + AppendBS(BITBACKUP_TEMPPATH) + objBitBkup.BasePatchName, LOG0, BACKUP_LOG, "S");
+                }
 
                 #endregion
 
