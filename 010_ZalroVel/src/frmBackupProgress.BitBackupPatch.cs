@@ -342,10 +342,10 @@ namespace ZalroVel
                     return;
                 }
 
-                // Despite the region name, this branch runs for paths at or below the limit. Its
+                // This branch runs for paths above the limit. Its
                 // lookup result is passed into process_LongPath_Delimon as the existing store
                 // name, and an exception here abandons the file.
-                if(objBitBkup.FileName.Length <= Counter.LongPathFile_CharLimit)
+                if(objBitBkup.FileName.Length > Counter.LongPathFile_CharLimit)
                 {
                     #region Long Path file
                     
