@@ -489,7 +489,7 @@ namespace JalriLin
                             }
                             else
                             {
-                                sSetQry = sSetQry.Substring(0, iComaPos) + " WHERE FullCatalog.SetNameID = " + lngSetID;
+                                sSetQry = sSetQry.Substring(0, iComaPos) + " WHERE FullCatalog.SetNameID = " + lngSetID + " ";
                             }
 
                             if (!bAllDate)
@@ -590,12 +590,13 @@ namespace JalriLin
                         // collected in subqry. Each one starts with " AND" and they are appended
                         // after the status condition of the main query.
                         sBodyClause = "FullCatalog";
+                        string sDateDelim = (intDBType == 1) ? "'" : "#";
 
                         if (!bAllDate)
                         {
                             if (sDateSearch == "Before Date")
                             {
-                                subqry = " AND FullCatalog.DateStamp <= #" + dtFrom.ToString(MyCultureInfo) + "# ";
+                                subqry = " AND FullCatalog.DateStamp <= " + sDateDelim + dtFrom.ToString(MyCultureInfo) + sDateDelim + " ";
                             }
                             else
                             {
@@ -603,19 +604,19 @@ namespace JalriLin
                                 // here first, and "Between Dates" and "On Date" append to it.
                                 if (dtFrom.ToString() != null)
                                 {
-                                    subqry = " AND FullCatalog.DateStamp >= #" + dtFrom.ToString(MyCultureInfo) + "# ";
+                                    subqry = " AND FullCatalog.DateStamp >= " + sDateDelim + dtFrom.ToString(MyCultureInfo) + sDateDelim + " ";
                                 }
                                 if (sDateSearch == "Between Dates")
                                 {
                                     if (dtTo.ToString() != null)
                                     {
-                                        subqry = subqry + " AND FullCatalog.DateStamp <= #" + dtTo.ToString(MyCultureInfo) + "# ";
+                                        subqry = subqry + " AND FullCatalog.DateStamp <= " + sDateDelim + dtTo.ToString(MyCultureInfo) + sDateDelim + " ";
                                     }
                                 }
                                 else if (sDateSearch == "On Date")
                                 {
                                     dtTo = dtFrom.AddDays(1.0);
-                                    subqry = subqry + " AND FullCatalog.DateStamp <= #" + dtTo.ToString(MyCultureInfo) + "# ";
+                                    subqry = subqry + " AND FullCatalog.DateStamp <= " + sDateDelim + dtTo.ToString(MyCultureInfo) + sDateDelim + " ";
                                 }
                             }
                         }
