@@ -340,11 +340,11 @@ namespace JalriLin
                                 if (intDBType == Manager.eDataBaseType.MDB)
                                 {
                                     if (sBackupLocation == "Local")
-                                    { sSQL = sSQL + "AND Mid(FullCatalog.BackupLocation,2,1)='1' "; }
+                                    { sSQL = sSQL + " AND Mid(FullCatalog.BackupLocation,2,1)='1' "; }
                                     else if (sBackupLocation == "Cloud")
-                                    { sSQL = sSQL + "AND Mid(FullCatalog.BackupLocation,3,1)='1' "; }
+                                    { sSQL = sSQL + " AND Mid(FullCatalog.BackupLocation,3,1)='1' "; }
                                     else if (sBackupLocation == "Server")
-                                    { sSQL = sSQL + "AND Mid(FullCatalog.BackupLocation,1,1)='1' "; }
+                                    { sSQL = sSQL + " AND Mid(FullCatalog.BackupLocation,1,1)='1' "; }
                                 }
                             }
                             oleDBCommand1.CommandText = "CREATE PROC " + sTable + " AS " + sSQL;
