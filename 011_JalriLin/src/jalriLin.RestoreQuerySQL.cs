@@ -39,6 +39,8 @@ namespace JalriLin
             string sAnd = null;
             string sMask2 = null;
             CultureInfo culture = new CultureInfo("en-US");
+            culture.DateTimeFormat.ShortDatePattern = "yyyyMMdd";
+            culture.DateTimeFormat.LongTimePattern = "HH:mm:ss";
 
             try
             {
@@ -72,18 +74,20 @@ namespace JalriLin
             {
                 sSQL = "SELECT * FROM FullCatalog WHERE [Delete] =1 AND [Status]=2";
                 Manager.WriteLog("RestoreQuery_SQL Command(2) : " + sSQL, 3);
+                SqlConnection oConn = null;
                 try
                 {
-                    SqlConnection oConn = new SqlConnection(_ConnString);
+                    oConn = new SqlConnection(_ConnString);
                     SqlCommand oCmd = new SqlCommand(sSQL, oConn);
                     oConn.Open();
-                    SqlDataReader oDRef = oCmd.ExecuteReader();
+                    SqlDataReader oDRef = oCmd.ExecuteReader(CommandBehavior.CloseConnection);
 
                     oDR = oDRef;
                 }
                 catch (Exception ex)
                 {
                     Manager.WriteLog("Error in RestoreQuery_SQL(2) : " + ex.Message.ToString(), 0);
+                    if (oConn != null) oConn.Close();
                 }
             }
             else
@@ -157,9 +161,9 @@ namespace JalriLin
                         {
                             if (sDateSearch == "Before Date")
                             {
-                                // Dates are written in en-US format (month/day/year) whatever the
-                                // user's culture, so the text passed to the server looks the same
-                                // on every machine.
+                                // Dates are written as yyyyMMdd HH:mm:ss whatever the user's
+                                // culture, so the server reads the text the same under any
+                                // language setting.
                                 sSQL = sSQL + sWhere + " FullCatalog.DateStamp <= '" + dtFrom.ToString(culture) + "' ";
                                 sWhere = " AND";
                             }
@@ -657,24 +661,25 @@ namespace JalriLin
 
                     }
 
+                    SqlConnection oConn = null;
                     try
                     {
                         // Newest entries come first. CommandTimeout 0 lets the query run without a
                         // time limit on a large catalog.
                         sSQL = sSQL + " ORDER BY " + sViewName + ".ID  DESC";
                         Manager.WriteLog("QUERY 8 - " + sSQL);
-                        SqlConnection oConn = new SqlConnection(_ConnString);
+                        oConn = new SqlConnection(_ConnString);
                         SqlCommand oCmd = new SqlCommand(sSQL, oConn);
                         oCmd.CommandTimeout = 0;
                         oConn.Open();
 
-                        // The reader is kept open and returned. oConn is not closed here, so the
-                        // reader can still be read.
-                        oDR = oCmd.ExecuteReader();
+                        // The reader is kept open and returned. Closing it also closes oConn.
+                        oDR = oCmd.ExecuteReader(CommandBehavior.CloseConnection);
                     }
                     catch (Exception ex)
                     {
                         Manager.WriteLog("Error in QUERY 8 - " + ex.Message.ToString());
+                        if (oConn != null) oConn.Close();
                     }
                 }
 
