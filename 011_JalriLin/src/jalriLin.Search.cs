@@ -287,7 +287,8 @@ namespace JalriLin
 
                             if (!bLPPresent)
                             {
-                                strLongPathName = drBackupSet.GetString(drBackupSet.GetOrdinal("OrigName"));
+                                if (string.IsNullOrEmpty(strLongPathName))
+                                    strLongPathName = drBackupSet.GetString(drBackupSet.GetOrdinal("OrigName"));
                             }
                             else
                             {
@@ -441,6 +442,7 @@ namespace JalriLin
                                     PatchName = GarleVikUI.AppendBS(getPatchRefPath()) + sPatchName;
                                 }
                             }
+                            bPatchExists = false;
                             if (PatchName != null && File.Exists(PatchName))
                                 bPatchExists = true;
 
@@ -772,14 +774,15 @@ namespace JalriLin
 
 
                     // The UI is told the search has finished before the connection is closed. On
-                    // an exception, the catch closes the connection but does not call
-                    // SearchFinishedDelegate.
+                    // an exception, the catch also calls SearchFinishedDelegate before closing the
+                    // connection.
                     GarleVikUI.SearchFinishedDelegate();
                     oleDB.Close();
                 }
                 catch (Exception ex)
                 {
                     Manager.WriteLog("ERROR in GarleVikUI_SearchStarted() - " + ex.Message.ToString());
+                    GarleVikUI.SearchFinishedDelegate();
                     oleDB.Close();
                 }
             }
@@ -844,7 +847,8 @@ namespace JalriLin
 
                             if (!bLPPresent)
                             {
-                                strLongPathName = drBackupSetSQL.GetString(drBackupSetSQL.GetOrdinal("OrigName"));
+                                if (string.IsNullOrEmpty(strLongPathName))
+                                    strLongPathName = drBackupSetSQL.GetString(drBackupSetSQL.GetOrdinal("OrigName"));
                             }
                             else
                             {
@@ -981,9 +985,10 @@ namespace JalriLin
                             }
                             else
                             {
-                                // In this branch the PatchName column is read into strPatchName.
-                                // PatchName itself is not assigned from that column here.
+                                // In this branch the PatchName column is read into strPatchName,
+                                // then resolved against the patch reference path.
                                 strPatchName = drBackupSetSQL.GetString(drBackupSetSQL.GetOrdinal("PatchName"));
+                                PatchName = GarleVikUI.AppendBS(getPatchRefPath()) + strPatchName;
                             }
 
                             if (PatchName != null && File.Exists(PatchName))
