@@ -668,8 +668,9 @@ namespace JalriLin
             string superBasePluginVersion = "";
             long lngPathID;
             OleDbCommand oleCmd = new OleDbCommand();
-            // All follow-up lookups share this one command, so its Parameters are cleared before
-            // each new query text so that one query's values never carry into the next.
+            // Follow-up lookups share this command, or a fresh one on the same connection while a
+            // base reader is open, so its Parameters are cleared before each new query text so
+            // that one query's values never carry into the next.
             oleCmd.Connection = getConnection();
 
 
@@ -949,6 +950,9 @@ namespace JalriLin
                         oleCmd.CommandText = strQry;
                         oleBaseReader = oleCmd.ExecuteReader();
                     }
+
+                    // oleBaseReader stays open below, so later lookups run on a separate command.
+                    oleCmd = new OleDbCommand(null, oleCmd.Connection);
 
                     // Only the first, newest row is used; older Patch = 1 entries are ignored.
                     if (oleBaseReader.HasRows)
