@@ -530,7 +530,7 @@ namespace lanriVik
             {
                 // The date bounds are strict (-gt and -lt), so mail received exactly at from or at
                 // to is not exported. The dates are written with DateTimeFormat.
-                ExectedCommand = "New-MailboxExportRequest -Mailbox " + QuoteArgument(MailboxName) + " -ContentFilter {(Received -gt \"" + from.ToString(DateTimeFormat) + "\") -and (Received -lt \"" + to.ToString(DateTimeFormat) + "\")} -IncludeFolders " + QuoteFolderList(IncludeFolders) + " -FilePath " + QuotePath(StorePath);
+                ExectedCommand = "New-MailboxExportRequest -Mailbox " + QuoteArgument(MailboxName) + " -ContentFilter {(Received -gt \"" + from.ToString(DateTimeFormat, System.Globalization.CultureInfo.InvariantCulture) + "\") -and (Received -lt \"" + to.ToString(DateTimeFormat, System.Globalization.CultureInfo.InvariantCulture) + "\")} -IncludeFolders " + QuoteFolderList(IncludeFolders) + " -FilePath " + QuotePath(StorePath);
                 Mailbox.WriteLog("ExectedCommand : " + ExectedCommand, LOGTYPE.MESSAGE);
                 Collection<PSObject> results = ExecExchangeCommand(ExectedCommand);
                 foreach (PSObject psObject in results)
@@ -568,7 +568,7 @@ namespace lanriVik
             {
                 // Same as the include variant, except that -ExcludeFolders takes the folder list.
                 // The date bounds are still exclusive.
-                ExectedCommand = "New-MailboxExportRequest -Mailbox " + QuoteArgument(MailboxName) + " -ContentFilter {(Received -gt \"" + from.ToString(DateTimeFormat) + "\") -and (Received -lt \"" + to.ToString(DateTimeFormat) + "\")} -ExcludeFolders " + QuoteFolderList(ExcludeFolders) + " -FilePath " + QuotePath(StorePath);
+                ExectedCommand = "New-MailboxExportRequest -Mailbox " + QuoteArgument(MailboxName) + " -ContentFilter {(Received -gt \"" + from.ToString(DateTimeFormat, System.Globalization.CultureInfo.InvariantCulture) + "\") -and (Received -lt \"" + to.ToString(DateTimeFormat, System.Globalization.CultureInfo.InvariantCulture) + "\")} -ExcludeFolders " + QuoteFolderList(ExcludeFolders) + " -FilePath " + QuotePath(StorePath);
                 Mailbox.WriteLog("ExectedCommand : " + ExectedCommand, LOGTYPE.MESSAGE);
                 Collection<PSObject> results = ExecExchangeCommand(ExectedCommand);
                 foreach (PSObject psObject in results)
@@ -609,7 +609,7 @@ namespace lanriVik
             {
                 // Both folder lists are passed. The strings from QuoteFolderList are already
                 // quoted, so they are inserted as they are.
-                string backupCommand = "New-MailboxExportRequest -Mailbox " + QuoteArgument(MailboxName) + " -ContentFilter {(Received -gt \"" + from.ToString(DateTimeFormat) + "\") -and (Received -lt \"" + to.ToString(DateTimeFormat) + "\")} -ExcludeFolders " + QuoteFolderList(ExcludeFolders) + " -IncludeFolders " + QuoteFolderList(IncludeFolders) + " -FilePath " + QuotePath(StorePath);
+                string backupCommand = "New-MailboxExportRequest -Mailbox " + QuoteArgument(MailboxName) + " -ContentFilter {(Received -gt \"" + from.ToString(DateTimeFormat, System.Globalization.CultureInfo.InvariantCulture) + "\") -and (Received -lt \"" + to.ToString(DateTimeFormat, System.Globalization.CultureInfo.InvariantCulture) + "\")} -ExcludeFolders " + QuoteFolderList(ExcludeFolders) + " -IncludeFolders " + QuoteFolderList(IncludeFolders) + " -FilePath " + QuotePath(StorePath);
                 ExectedCommand = backupCommand;
                 Mailbox.WriteLog("IncrementalBackupMailbox : " + backupCommand, LOGTYPE.MESSAGE);
                 Collection<PSObject> results = ExecExchangeCommand(backupCommand);
@@ -645,7 +645,7 @@ namespace lanriVik
             try
             {
                 // Only the date filter limits this export. No folder filter is added.
-                ExectedCommand = "New-MailboxExportRequest -Mailbox " + QuoteArgument(MailboxName) + " -ContentFilter {(Received -gt \"" + from.ToString(DateTimeFormat) + "\") -and (Received -lt \"" + to.ToString(DateTimeFormat) + "\")} -FilePath " + QuotePath(StorePath);
+                ExectedCommand = "New-MailboxExportRequest -Mailbox " + QuoteArgument(MailboxName) + " -ContentFilter {(Received -gt \"" + from.ToString(DateTimeFormat, System.Globalization.CultureInfo.InvariantCulture) + "\") -and (Received -lt \"" + to.ToString(DateTimeFormat, System.Globalization.CultureInfo.InvariantCulture) + "\")} -FilePath " + QuotePath(StorePath);
                 Mailbox.WriteLog("ExectedCommand : " + ExectedCommand, LOGTYPE.MESSAGE);
                 Collection<PSObject> results = ExecExchangeCommand(ExectedCommand);
                 foreach (PSObject psObject in results)
