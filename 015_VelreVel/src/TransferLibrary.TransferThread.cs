@@ -1,5 +1,6 @@
 using System;
 using System.Data.SqlClient;
+using System.Globalization;
 using System.Net.Sockets;
 using System.IO;
 using System.Windows.Forms;
@@ -74,7 +75,7 @@ namespace VelreVel
                                 // Dates are sent as text in month-first 12-hour form, e.g.
                                 // 03/07/2024 2:05:09 PM. The server must read that form as a date.
                                 // An empty or unparsable DateStamp throws before the insert.
-                                msverSql.Parameters.AddWithValue("@DateStamp", Convert.ToDateTime(objDTtransfer.Rows[count]["DateStamp"].ToString()).ToString("MM/dd/yyyy h:mm:ss tt"));
+                                msverSql.Parameters.AddWithValue("@DateStamp", Convert.ToDateTime(objDTtransfer.Rows[count]["DateStamp"].ToString()).ToString("MM/dd/yyyy h:mm:ss tt", CultureInfo.InvariantCulture));
 
                                 // Each numeric column uses the same rule. An empty string is
                                 // stored as 0, and anything else must parse as an integer or
@@ -121,7 +122,7 @@ namespace VelreVel
                                 msverSql.Parameters.AddWithValue("@DependentFolder", objDTtransfer.Rows[count]["DependentFolder"].ToString());
                                 msverSql.Parameters.AddWithValue("@DependentSN", objDTtransfer.Rows[count]["DependentSN"].ToString());
 
-                                msverSql.Parameters.AddWithValue("@ModifiedDate", Convert.ToDateTime(objDTtransfer.Rows[count]["ModifiedDate"].ToString()).ToString("MM/dd/yyyy h:mm:ss tt"));
+                                msverSql.Parameters.AddWithValue("@ModifiedDate", Convert.ToDateTime(objDTtransfer.Rows[count]["ModifiedDate"].ToString()).ToString("MM/dd/yyyy h:mm:ss tt", CultureInfo.InvariantCulture));
 
                                 if (objDTtransfer.Rows[count]["PatchResult"].ToString() == "") msverSql.Parameters.AddWithValue("@PatchResult", 0); else msverSql.Parameters.AddWithValue("@PatchResult", Convert.ToInt32(objDTtransfer.Rows[count]["PatchResult"].ToString()));
 
@@ -188,6 +189,7 @@ namespace VelreVel
                                 WriteLogFile("Excp(InsertPrimaryCatalogforServerTransfer_SQL()). Ex -- " + ex.Message.ToString());
                                 WriteLogFile("InsertPrimaryCatalogforServerTransfer_SQL() --> Trans. ConnectionString : " + MaskTransConnectionString(sTransConnectionString));
                                 WriteLogFile("InsertPrimaryCatalogforServerTransfer_SQL() --> Query : " + strSQL);
+                                return (false);
                             }
                         }
                         // Closing is guarded on its own so that a failure while closing only gets
