@@ -63,10 +63,10 @@ namespace VelreVel
                 }
                 else if (SQLUserName != "")
                 {
-                    // When a SQL user name is set, the uid and password are appended alongside
-                    // integrated security.
+                    // When a SQL user name is set, the uid and password are used for SQL Server
+                    // authentication.
                     strTransConnString = "Initial Catalog=SOLLAVAN;Data Source=" + SQLServerName + ";uid="
-                    + SQLUserName + ";password=" + SQLPassword + ";integrated security=SSPI;persist security info=false;";
+                    + SQLUserName + ";password=" + SQLPassword + ";persist security info=false;";
                 }
                 else
                 {
@@ -325,7 +325,8 @@ namespace VelreVel
                                     }
                                     else if (BackupProgressStatus == "Pause")
                                     {
-                                        i = i - 1;
+                                        // This row is finished here. The pause takes effect at the
+                                        // top of the loop, before the next row.
                                     }
 
                                     WriteLogFile("StartTransfer(). --> ST_VerifyFileinServer : " + ST_VerifyFileinServer, gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
@@ -483,7 +484,8 @@ namespace VelreVel
                                     }
                                     else if (BackupProgressStatus == "Pause")
                                     {
-                                        i = i - 1;
+                                        // This row is finished here. The pause takes effect at the
+                                        // top of the loop, before the next row.
                                     }
                                     IsFileTransferred = false;
                                     ClearCatalogTempforServerTransfer_MDB(strChkConnString, intFileID, bIsOverrideNGTransfer);
@@ -611,8 +613,8 @@ namespace VelreVel
                                                             // turns DBNull into an empty string.
                                                             sBasePatchName = Convert.ToString(objFTPPatchDT.Rows[0]["BasePatchName"] ?? "");
                                                             strPatchSetType = Convert.ToString(objFTPPatchDT.Rows[0]["LastBaseName"] ?? "");
-                                                            iPatchCount = Convert.ToInt32(objFTPPatchDT.Rows[0]["PatchCount"] ?? "0");
-                                                            iPatchStatus = Convert.ToInt32(objFTPPatchDT.Rows[0]["PatchStatus"] ?? "0");
+                                                            iPatchCount = objFTPPatchDT.Rows[0]["PatchCount"] == DBNull.Value ? 0 : Convert.ToInt32(objFTPPatchDT.Rows[0]["PatchCount"]);
+                                                            iPatchStatus = objFTPPatchDT.Rows[0]["PatchStatus"] == DBNull.Value ? 0 : Convert.ToInt32(objFTPPatchDT.Rows[0]["PatchStatus"]);
                                                         }
                                                     }
                                                 }
@@ -680,8 +682,8 @@ namespace VelreVel
                                                         {
                                                             sBasePatchName = Convert.ToString(objAllPatchDT.Rows[0]["BasePatchName"] ?? "");
                                                             strPatchSetType = Convert.ToString(objAllPatchDT.Rows[0]["LastBaseName"] ?? "");
-                                                            iPatchCount = Convert.ToInt32(objAllPatchDT.Rows[0]["PatchCount"] ?? "0");
-                                                            iPatchStatus = Convert.ToInt32(objAllPatchDT.Rows[0]["PatchStatus"] ?? "0");
+                                                            iPatchCount = objAllPatchDT.Rows[0]["PatchCount"] == DBNull.Value ? 0 : Convert.ToInt32(objAllPatchDT.Rows[0]["PatchCount"]);
+                                                            iPatchStatus = objAllPatchDT.Rows[0]["PatchStatus"] == DBNull.Value ? 0 : Convert.ToInt32(objAllPatchDT.Rows[0]["PatchStatus"]);
                                                         }
                                                     }
                                                 }
