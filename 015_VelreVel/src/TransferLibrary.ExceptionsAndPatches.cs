@@ -198,7 +198,7 @@ namespace VelreVel
                        strExtension = strSourceFileName.Substring(0, 3).ToString().Replace("'", "''");
                        // Same row as the Access version, except the text columns use N'' literals
                        // so SQL Server keeps non-ASCII characters in file names and messages.
-                       query = "INSERT INTO [BackupAuditLog] ([DateStamp], [SetNameID], [Extension], [File], [Filename], [Exception], [ExcepCode], [Status]) Values ('" + DateTime.Now.ToString("MM/dd/yyyy h:mm:ss tt") + "'," + SetID + ",'" + strExtension + "',N'" + sFile.Replace("'", "''") + "',N'" + sFileName.Replace("'", "''") + "',N'" + sErrorMessage.Replace("'", "''") + "'," + sErrorCode + ", 1)";
+                       query = "INSERT INTO [BackupAuditLog] ([DateStamp], [SetNameID], [Extension], [File], [Filename], [Exception], [ExcepCode], [Status]) Values ('" + DateTime.Now.ToString("MM/dd/yyyy h:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + "'," + SetID + ",'" + strExtension + "',N'" + sFile.Replace("'", "''") + "',N'" + sFileName.Replace("'", "''") + "',N'" + sErrorMessage.Replace("'", "''") + "'," + sErrorCode + ", 1)";
 
                         if (strNpLog == "True" || strNpLog == "Trans")
                         {
