@@ -347,7 +347,7 @@ namespace VelreVel
 
         /// <summary>
         /// Copies each stage 4 Catalog_Temp row of the set into Catalog on the transfer database,
-        /// deleting each temp row after its insert attempt.
+        /// deleting each temp row after its insert succeeds.
         /// </summary>
         private bool InsertPrimaryCatalogforTransBatch_MDB(string sBatchConnString, int setID, string sTransConnString)
         {
@@ -376,8 +376,10 @@ namespace VelreVel
                     // callers cannot tell an empty batch from an error.
                     if (dsData != null && dsData.Rows.Count > 0)
                     {
+                        bool blnAllInserted = true;
                         for (int i = 0; i < dsData.Rows.Count; i++)
                         {
+                            bool blnRowInserted = false;
                             // The connection is opened and closed once per row; Close leaves the
                             // pooled connection reusable for the next Open.
                             conn.Open();
@@ -586,6 +588,7 @@ namespace VelreVel
 
                                     cmd.CommandTimeout = intCommandTimeOut;
                                     cmd.ExecuteNonQuery();
+                                    blnRowInserted = true;
 
                                     try
                                     {
@@ -598,9 +601,8 @@ namespace VelreVel
                                 }
                                 catch (Exception ex)
                                 {
-                                    // A failed insert is only logged; the loop still goes on to
-                                    // delete the temp record for this row, so a row that fails
-                                    // here leaves neither a catalog copy nor a temp record.
+                                    // A failed insert is logged and its temp record is kept, so
+                                    // the row is not lost from both tables.
                                     WriteLogFile("Excp(InsertPrimaryCatalogforTransBatch_MDB()). Ex -- " + ex.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                                     WriteLogFile("InsertPrimaryCatalogforTransBatch_MDB() --> Trans ConnString : " + sTransConnString, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                                     WriteLogFile("InsertPrimaryCatalogforTransBatch_MDB() --> Batch ConnString : " + sBatchConnString, gCATEGORY_OFF, gLOGMODE_VERBOSE);
@@ -617,7 +619,11 @@ namespace VelreVel
                             }
 
                             //delete the processing catalog_temp record 
-                            if (!DeleteCatalogTempforTranspBatch_MDB(sBatchConnString, Convert.ToInt32(dsData.Rows[i]["ID"].ToString())))
+                            if (!blnRowInserted)
+                            {
+                                blnAllInserted = false;
+                            }
+                            else if (!DeleteCatalogTempforTranspBatch_MDB(sBatchConnString, Convert.ToInt32(dsData.Rows[i]["ID"].ToString())))
                             {
                                 DeleteCatalogTempforTranspBatch_MDB(sBatchConnString, Convert.ToInt32(dsData.Rows[i]["ID"].ToString()));
                             }
@@ -628,9 +634,9 @@ namespace VelreVel
                         }
                         catch (Exception exc) { }
 
-                        // True only means the loop ran over at least one row; individual insert
-                        // failures do not change it.
-                        return true;
+                        // True only when the loop ran over at least one row and every insert
+                        // succeeded.
+                        return blnAllInserted;
                     }
                     else
                     {
