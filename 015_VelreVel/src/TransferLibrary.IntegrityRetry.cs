@@ -18,8 +18,8 @@ namespace VelreVel
         #region RetryIntegrityFailedFiles
         /// <summary>
         /// Uploads sFile again, compares the size reported by VerifyServer with lngTraPrepSize, and
-        /// calls itself while they differ. Returns false on cancel, or when an exception arrives
-        /// after the counter has reached FTPFileRetry; otherwise returns true.
+        /// calls itself while they differ. Returns false on cancel, or when an exception or a size
+        /// mismatch arrives after the counter has reached FTPFileRetry; otherwise returns true.
         /// </summary>
         private bool RetryIntegrityFailedFiles(string sFile, string sSubFolder, string sDestFileName, int Throttle, int Timeout, string sOrgFilename, long lngTraPrepSize)
         {
@@ -38,12 +38,6 @@ namespace VelreVel
                 if (this.intIntegrityMaxRetry > 0)
                 {
                     this.mlngFTPFileRetry = this.intIntegrityMaxRetry;
-                }
-                else
-                {
-                    // With no integrity limit set, the counter restarts at zero on every call, so
-                    // the count logged below is 1 each time.
-                    this.mlngFileRetryCNT = 0;
                 }
 
                 // The counter is a field shared by every recursive call, so each nested attempt
@@ -153,9 +147,16 @@ namespace VelreVel
                             }
                         }
 
-                        // The nested call's return value is not used. This call returns its own
-                        // bRst, which only its own catch can set to false.
-                        RetryIntegrityFailedFiles(sFile, sSubFolder, sDestFileName, Throttle, Timeout, sOrgFilename, lngTraPrepSize);
+                        // The nested call's result becomes this call's result. Once the counter
+                        // has reached FTPFileRetry, no further attempt is made and false is returned.
+                        if (mlngFileRetryCNT < FTPFileRetry)
+                        {
+                            bRst = RetryIntegrityFailedFiles(sFile, sSubFolder, sDestFileName, Throttle, Timeout, sOrgFilename, lngTraPrepSize);
+                        }
+                        else
+                        {
+                            bRst = false;
+                        }
                     }
 
                     if (strNpLog == "True" || strNpLog == "Trans")
@@ -228,7 +229,14 @@ namespace VelreVel
                                 }
                             }
 
-                            RetryIntegrityFailedFiles(sFile, sSubFolder, sDestFileName, Throttle, Timeout, sOrgFilename, lngTraPrepSize);
+                            if (mlngFileRetryCNT < FTPFileRetry)
+                            {
+                                bRst = RetryIntegrityFailedFiles(sFile, sSubFolder, sDestFileName, Throttle, Timeout, sOrgFilename, lngTraPrepSize);
+                            }
+                            else
+                            {
+                                bRst = false;
+                            }
                         }
                     }
                     else
@@ -466,8 +474,8 @@ namespace VelreVel
                     catch (Exception Excp)
                     {
                         // A second launch with MDBPath as the working directory happens only on
-                        // this exact English message. Other failures are swallowed and polling
-                        // still runs.
+                        // this exact English message. Other failures are logged and the method
+                        // returns false.
                         if (Excp.Message.ToString() == "The system cannot find the file specified")
                         {
                             ProcessStartInfo Info = new ProcessStartInfo();
@@ -485,6 +493,11 @@ namespace VelreVel
                             Process Start = new Process();
                             Start.StartInfo = Info;
                             Start.Start();
+                        }
+                        else
+                        {
+                            WriteLogFile("Excp(RetryIntegrityFailedFileswithOldClient). Ex : " + Excp.Message.ToString(), (int)enumLogType.Normal, 1);
+                            return false;
                         }
                     }
                 }
@@ -548,6 +561,7 @@ namespace VelreVel
                         // Cancel is signalled to the tool through the file, and the loop exits
                         // without waiting for the tool to stop.
                         objCfg.IniWriteValue("Backup", "IsCancelled", "True");
+                        bRst = false;
                         break;
                     }
 
@@ -633,8 +647,11 @@ namespace VelreVel
                     WriteLogFile("Ftp is connected!", (int)enumLogType.Normal, gLOGMODE_VERBOSE);
                 }
 
-                // The result is not used, so this path returns true whatever the server size is.
-                VerifyServer(AppendFS(sFTPDirectory, sSubFolder) + sDestFileName, lngTraPrepSize);
+                // A server size other than lngTraPrepSize makes this path return false.
+                if (VerifyServer(AppendFS(sFTPDirectory, sSubFolder) + sDestFileName, lngTraPrepSize) != lngTraPrepSize)
+                {
+                    bRst = false;
+                }
             }
             catch (Exception Excp)
             {
