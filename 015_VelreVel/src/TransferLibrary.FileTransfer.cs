@@ -690,7 +690,7 @@ namespace VelreVel
                         if ((SQLUserName != ""))
                         {
                             sTransConnString = "Initial Catalog=RBBACKUP;" +
-                                                          "Data Source=" + SQLServerName + ";" + "uid=" + SQLUserName + ";password=" + SQLPassword + ";" + "integrated security=SSPI;persist security info=false;";
+                                                          "Data Source=" + SQLServerName + ";" + "uid=" + SQLUserName + ";password=" + SQLPassword + ";" + "persist security info=false;";
                         }
                         else
                         {
