@@ -270,7 +270,7 @@ namespace VelreVel
         /// <summary>
         /// Copies the single row at index count of objDTtransfer into the main Catalog table. It
         /// returns false when objDTtransfer is null or empty. count must be a valid row index. An
-        /// error while binding or executing is only logged and the method still returns true.
+        /// error while binding or executing is logged and the method returns false.
         /// </summary>
         private bool InsertPrimaryCatalogforServerTransfer_MDB(string sTransConnString, int count)
         {
@@ -528,6 +528,7 @@ namespace VelreVel
                                 WriteLogFile("Excp(InsertPrimaryCatalogforServerTransfer_MDB()). Ex -- " + e.Message.ToString());
                                 WriteLogFile("InsertPrimaryCatalogforServerTransfer_MDB() --> Trans. ConnString : " + sTransConnString);
                                 WriteLogFile("InsertPrimaryCatalogforServerTransfer_MDB() --> Query : " + sqlStatement);
+                                return false;
                             }
                         }
                         try
