@@ -177,7 +177,7 @@ namespace RemoteExchClient
                         bChannelSucces = checkChannel("ipc");
                         if (bChannelSucces == true)
                             break;
-                        props["portName"] = strRBSPort;
+                        props["portName"] = "Client";
                         props["authorizedGroup"] = "Everyone";
                         props["exclusiveAddressUse"] = "false";
                         IpcChannel ipcchan = new IpcChannel(props, clientProv, serverProv);
