@@ -83,6 +83,7 @@ Public Class EstimateFiles
                                     ' not counted twice.
                                     If oFile.nMode = 1 And oFileDetails.nMode = 2 Then
                                         clsProperty.FileList.Add(oFileDetails)
+                                        nIdx = clsProperty.FileList.Count - 1
                                         oFile.NCount -= oFileDetails.NCount
                                         oFile.NSize -= oFileDetails.NSize
                                         clsProperty.TotalFiles -= oFileDetails.NCount
@@ -102,7 +103,7 @@ Public Class EstimateFiles
                     oFileDetails.Extn = sType
                     oFileDetails.nMode = Mode
                     oFileDetails.NCount = 1
-                    oFileDetails.NSize = GetFileSize(sPath)
+                    oFileDetails.NSize = sFile.Length
 
                     ' A file with a specific pattern is added directly. Only a "*.*" file is
                     ' checked against a selected ancestor.
@@ -126,9 +127,10 @@ Public Class EstimateFiles
                             Dim oFile As New cFile
                             oFile = clsProperty.FileList.Item(nParentIndex)
                             If oFile.nMode <> Mode Then
-                                ' A file excluded under an included ancestor is listed, and one
-                                ' file and its size are taken off the ancestor and the totals.
-                                If oFile.nMode = 1 And (oFileDetails.nMode = 2 Or oFileDetails.nMode = 3) Then
+                                ' A mode 2 file under an included ancestor is listed, a mode 3 file
+                                ' is not, and one file and its size are taken off the ancestor and
+                                ' the totals.
+                                If oFile.nMode = 1 And oFileDetails.nMode = 2 Then
                                     clsProperty.FileList.Add(oFileDetails)
                                     nIdx = clsProperty.FileList.Count - 1
                                     oFile.NCount -= 1
@@ -147,6 +149,7 @@ Public Class EstimateFiles
                 End If
             End If
         Catch ex As Exception
+            clog.WriteLog(Date.Now.ToString, "GetFileEstimate", "Error: " & ex.Message)
         End Try
         ' nIdx is set only when this call listed an entry. Calls that only adjusted an ancestor
         ' skip the completion step.
@@ -192,7 +195,6 @@ Public Class EstimateFiles
             ' completes.
             While objCfile.State <> ProcessState.Completed
                 Threading.Thread.Sleep(200)
-                objCfile = clsProperty.FileList.Item(nIdx)
             End While
             clog.WriteLog(Date.Now.ToString, "isAlreadyExist", "Thread Status Completed")
             If objCfile.State = ProcessState.Completed Then
@@ -217,7 +219,7 @@ Public Class EstimateFiles
                             clsProperty.TotalFiles -= objCfile.NCount
                             clsProperty.TotalSize -= objCfile.NSize
                         End If
-                        clsProperty.FileList.RemoveAt(nIdx)
+                        clsProperty.FileList.Remove(objCfile)
                         clog.WriteLog(Date.Now.ToString, "isAlreadyExist", "cleared")
                         isAlreadyExist = True
                     End If
@@ -347,6 +349,7 @@ Public Class EstimateFiles
             Next
             getArrayIndex = nIdx
         Catch ex As Exception
+            getArrayIndex = -1
         End Try
 
     End Function
