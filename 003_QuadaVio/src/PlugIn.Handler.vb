@@ -40,20 +40,20 @@ Public Class PlugIn
 (ByVal lptstrFilename As String, _
  ByVal dwhandle As Integer, _
  ByVal dwlen As Integer, _
- ByVal lpData As Object) As Integer
+ ByRef lpData As Byte) As Integer
 
     Private Declare Function GetFileVersionInfoSize Lib "Version.dll" Alias "GetFileVersionInfoSizeA" _
  (ByVal lptstrFilename As String, _
  ByVal lpdwHandle As Integer) As Integer
 
     Private Declare Function VerQueryValue Lib "Version.dll" Alias "VerQueryValueA" _
- (ByVal pBlock As Object, _
+ (ByRef pBlock As Byte, _
  ByVal lpSubBlock As String, _
- ByVal lplpBuffer As Object, _
- ByVal puLen As Integer) As Integer
+ ByRef lplpBuffer As Integer, _
+ ByRef puLen As Integer) As Integer
 
     Private Declare Sub MoveMemory Lib "kernel32" Alias "RtlMoveMemory" _
- (ByVal dest As Object, _
+ (ByRef dest As Byte, _
  ByVal Source As Integer, _
  ByVal Length As Integer)
 
@@ -266,14 +266,15 @@ PluginObject_Error:
             strBuffer = Mid(strBuffer, 1, InStr(strBuffer, Chr(0)) - 1)
             Select Case iPos
                 Case 0
+                    tFileInfo.CompanyName = strBuffer
                 Case 1
-
+                    tFileInfo.FileDescription = strBuffer
                 Case 2
                     tFileInfo.FileVersion = strBuffer
                 Case 3
                     tFileInfo.InternalName = strBuffer
                 Case 4
-
+                    tFileInfo.LegalCopyright = strBuffer
                 Case 5
                     tFileInfo.originalFilename = strBuffer
                 Case 6
@@ -341,6 +342,7 @@ Public Class PluginHandler
 
             Next
         End If
+        rkey.Close()
 
 
     End Sub
