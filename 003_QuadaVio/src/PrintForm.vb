@@ -102,6 +102,7 @@ Public Class PrintForm
             ' load the image into the label; this is the company logo that will be displayed on the printed page
             Dim frmIcon As Icon = New Icon(Application.StartupPath & "\rbicon.ico")
             Me.picIcon.Image = CType(frmIcon.ToBitmap, Image)
+            frmIcon.Dispose()
             lblDateTime.Text = lblDateTime.Text
 
             lblToday.Text = FormatDateTime(Now, DateFormat.LongDate) & " " & FormatDateTime(Now, DateFormat.ShortTime)
@@ -109,7 +110,7 @@ Public Class PrintForm
         Catch ex As Exception
             ' Any exception ends the remaining load steps. For example, a missing rbicon.ico makes
             ' New Icon throw, which leaves lblToday empty.
-            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "Print Form [Loaded]")
+            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "Print Form Load " & ex.Message.ToString)
         End Try
     End Sub
 
@@ -126,6 +127,7 @@ Public Class PrintForm
         btnClose.Visible = False
         ' The menu and buttons are hidden before the capture so they are left out of the printed
         ' image.
+        Me.Refresh()
         m_PrintBitmap = GetFormImage()
 
         ' Create the PrintDocument to print the Bitmap.
@@ -138,7 +140,11 @@ Public Class PrintForm
             m_PrintDocument.Print()
             'v3.3.32.3 De allocates the extensive memory consumed by this form
             Me.Close()
-
+        Else
+            MenuStrip1.Visible = True
+            ToolStripMenuItem1.Visible = True
+            btnPrint.Visible = True
+            btnClose.Visible = True
         End If
 
     End Sub
@@ -172,6 +178,9 @@ Public Class PrintForm
 
         ' Release the Bitmap's device context.
         bitmap_graphics.ReleaseHdc(bitmap_dc)
+
+        bitmap_graphics.Dispose()
+        form_graphics.Dispose()
 
         Return form_bitmap
     End Function
@@ -229,6 +238,7 @@ Public Class PrintForm
         ToolStripMenuItem1.Visible = False
         btnPrint.Visible = False
         btnClose.Visible = False
+        Me.Refresh()
         m_PrintBitmap = GetFormImage()
 
         ' Create the PrintDocument to print the Bitmap.
@@ -240,6 +250,11 @@ Public Class PrintForm
             ' Print the bitmap.
             m_PrintDocument.Print()
             Me.Close()
+        Else
+            MenuStrip1.Visible = True
+            ToolStripMenuItem1.Visible = True
+            btnPrint.Visible = True
+            btnClose.Visible = True
         End If
 
     End Sub
