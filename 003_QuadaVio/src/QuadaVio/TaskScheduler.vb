@@ -49,7 +49,7 @@ Namespace QuadaVio
                 _applicationExe = Value
             End Set
         End Property
-        Dim cLog As ClientLog
+        Dim cLog As New ClientLog
         ''' <summary>
         ''' Adds the "rb-" prefix itself, so callers pass the bare job name. itTaskStatus returns
         ''' the raw code, and the text describes it.
@@ -133,10 +133,15 @@ Namespace QuadaVio
                     End If
                     'Now set the schedule flags
                     TaskName = "rb-" & strTaskName
-                    SetScheduleFlags(TaskName, strFlags)
+                    itResult = SetScheduleFlags(TaskName, strFlags)
+                    If itResult <> 0 Then
+                        cLog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & cFunctionName & ": TaskName:rb-" & strTaskName & " " & Err.Description)
+                    End If
                     'Now set the User name, pass and type
                     If strUser = "" Or strPass = "" Then
                         itResult = ChangeUser("rb-" & strTaskName, "P", "P", 0)
+                    Else
+                        itResult = ChangeUser("rb-" & strTaskName, strUser, strPass, 0)
                     End If
                     If itResult = 0 Then
                         bSuccess = True
@@ -178,7 +183,7 @@ ErrorHandler:
                     ' decides whether the task is usable.
                     itResult = createTask(strTaskName)
                     If itResult = 1 Then
-                        strTaskStatus = getTaskStatus(strTaskName, itStatus)
+                        strTaskStatus = getTaskStatus(Mid(strTaskName, 4), itStatus)
                         If itStatus = 1 Then
                             If bSilent Then
                                 cLog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & cFunctionName & " : Error in creating Scheduled Task, Name: " & strTaskName)
