@@ -357,7 +357,7 @@ Partial Public Class frmBackupSet
                 pBackupSetID = RDAL.GetMaxID("ID", "SetNames")
 
                 'Do the INSERTS into the table
-                RDAL.InsertSet(pBackupSetID, txtBSName.Text.ToString, pStoreMethod, pAutoSelect)
+                RDAL.InsertSet(pBackupSetID, Trim(txtBSName.Text), pStoreMethod, pAutoSelect)
 
             ElseIf rbEditBackupSet.Checked Then
 
@@ -698,6 +698,7 @@ ErrorHandler:
         Try
 
             Dim intCount As Integer = 0
+            ReDim arrBackupSet(-1)
             BsReader = RDAL.ExecReader("Name", "SetNames", "ID")
             While BsReader.Read
                 ' The array grows by one element per row read, keeping earlier names.
