@@ -275,6 +275,11 @@ CleanExit:
 
 ErrHandler:
             cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Procedure: " & sProcName & " : " & Err.Description)
+            If Not IsNothing(odbSched) Then
+                odbSched.Close()
+                odbSched.Dispose()
+            End If
+            RDAL.CloseConnection()
             ' Any failure is logged and ends the load. Controls already filled keep the values set
             ' before the failure.
             Resume CleanExit
@@ -454,8 +459,10 @@ ErrHandler:
                             ElseIf odbSet("Status") = 1 Then
                                 item = New ListViewItem(sFTypeName, 2)
                             End If
-                            item.SubItems.Add(odbSet("FileExt"))
-                            lvUserTypes.Items.Add(item)
+                            If Not IsNothing(item) Then
+                                item.SubItems.Add(odbSet("FileExt"))
+                                lvUserTypes.Items.Add(item)
+                            End If
                         End If
 
                         ' A type already in arrFileTypes is replaced, so the last row for it wins.
@@ -640,6 +647,7 @@ ErrHandler:
                             ' images added.
                             nIndex += 1
                         End If
+                        agentkey.Close()
                     End If
                 Next
                 AddImgIconList1()
