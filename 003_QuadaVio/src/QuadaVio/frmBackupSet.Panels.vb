@@ -115,6 +115,7 @@ Namespace QuadaVio
                     arrPreBackupSet(IntCount) = srStreamR.ReadLine()
                     IntCount += 1
                 End While
+                srStreamR.Close()
             End If
         End Sub
 
@@ -203,9 +204,8 @@ Namespace QuadaVio
                             strFileExtList = arrPreBackupSet(j).Substring(istart + 1).ToString()
 
                             ' The first extension is taken up to the first comma. With no comma,
-                            ' IndexOf returns -1 and Substring throws; the catch logs it and no
-                            ' later lines are listed.
-                            strFileExt = strFileExtList.Substring(0, arrPreBackupSet(j).Substring(istart + 1).IndexOf(","))
+                            ' the whole list is the first extension.
+                            strFileExt = strFileExtList.Split(","c)(0)
                             itmIcon = clsFileIcon.GetDefaultIcon(strFileExt, clsFileIcon.IconSize.LargeIcon, "")
                             ImgIconList2.Images.Add(itmIcon)
                             lvFileSet = New ListViewItem(arrPreBackupSet(j).Substring(0, istart), intImgCount)
