@@ -28,7 +28,7 @@ Partial Public Class frmBackupSet
             ' and are passed over before a FileInfo is built.
             Do Until cNode Is Nothing
                 'if child is a folder, continue
-                If cNode.Path.Substring(0, 2).ToString = "::" Then
+                If cNode.Path = "" OrElse cNode.Path.StartsWith("::") Then
                     cNode = cNode.NextSibling()
                     Continue Do
                 End If
@@ -235,6 +235,7 @@ Partial Public Class frmBackupSet
             lblFTypeIncluded.Text = ""
 
             imgIconList1.Images.Clear()
+            imgIconList.Images.Clear()
             For Each FTypes In arrFileTypes
                 iconImage = clsFileIcon.GetDefaultIcon(FTypes.FileTypeExt, clsFileIcon.IconSize.LargeIcon, "")
                 ' One icon per file type, added in list order, so icon positions follow the order
@@ -527,8 +528,6 @@ Partial Public Class frmBackupSet
             If chkSunday.Checked = True Or chkMonday.Checked = True Or chkTuesday.Checked = True Or _
                 chkWednesday.Checked = True Or chkThursday.Checked = True Or chkFriday.Checked = True Or _
                 chkSaturday.Checked = True Then
-
-                bReturn = True
 
                 IsNormal(False)
             Else
