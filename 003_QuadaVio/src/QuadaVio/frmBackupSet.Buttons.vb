@@ -125,8 +125,14 @@ Partial Public Class frmBackupSet
             RDAL.DeleteBackupSet(RDAL.BUSetID, 0)
             PopulateBackupSet()
             ' This raises SelectedIndexChanged, which loads the new first set. If the list is
-            ' empty this line throws, and the Catch only logs it.
-            cmbBSName.SelectedIndex = 0
+            ' empty the stored set is cleared and the form is emptied.
+            If cmbBSName.Items.Count > 0 Then
+                cmbBSName.SelectedIndex = 0
+            Else
+                RDAL.BUSetID = 0
+                RDAL.BUSetName = ""
+                ClearForms()
+            End If
         Catch e1 As Exception
             cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & StrProcName & " : " & e1.Message.ToString)
         End Try
