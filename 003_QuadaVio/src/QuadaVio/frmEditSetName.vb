@@ -88,23 +88,27 @@ Public Class frmEditSetName
                 Exit Sub
             End If
 
-            ' The text is saved untrimmed, while both checks used the trimmed form.
-            RDAL.UpdateSetName(BackupSetID, txtSetName.Text)
+            ' The text is saved trimmed, matching the form both checks used.
+            RDAL.UpdateSetName(BackupSetID, Trim(txtSetName.Text))
             MessageBox.Show(GetLanguageValues(strLangPath.ToString, "SimpleInterface", "BackupSetRenamedMsg", "Backupset Renamed Successfully"), GetLanguageValues(strLangPath.ToString, "SimpleInterface", "Information", "Information"), MessageBoxButtons.OK)
             cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "Backup Renamed Successfull")
             ' Must be set before btnCancel_Click so the dialog returns OK.
             changeFlag = True
             btnCancel_Click(sender, e)
         Catch ex As Exception
-            ' Failures are only logged; no message is shown and the form stays open.
+            ' Failures are logged and shown to the user; the form stays open.
             cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " + ModuleName + " : " + ex.Message.ToString)
+            MessageBox.Show(ex.Message, GetLanguageValues(strLangPath.ToString, "SimpleInterface", "BackupSet", "Backup Set"), MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
     Private Sub frmEditSetName_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
-        ' Closing by any route goes through btnCancel_Click, so the result always follows
-        ' changeFlag.
-        btnCancel_Click(sender, e)
+        ' Closing by any route sets the result from changeFlag.
+        If changeFlag = True Then
+            Me.DialogResult = Windows.Forms.DialogResult.OK
+        Else
+            Me.DialogResult = Windows.Forms.DialogResult.Cancel
+        End If
     End Sub
 
     Private Sub btnCancel_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnCancel.Click
@@ -113,8 +117,8 @@ Public Class frmEditSetName
         Else
             Me.DialogResult = Windows.Forms.DialogResult.Cancel
         End If
-        ' The form is disposed here, so each instance can be shown only once.
-        Me.Dispose(True)
+        ' The form is closed here.
+        Me.Close()
     End Sub
     Private Sub ChangeCulture()
         Me.Text = GetLanguageValues(strLangPath.ToString, "SimpleInterface", "frmEditSetName", "Change Backup Set Name")
