@@ -213,7 +213,7 @@ Partial Class frmSettings
         '
         Me.txtPort.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle
         Me.txtPort.Location = New System.Drawing.Point(187, 117)
-        Me.txtPort.MaxLength = 4
+        Me.txtPort.MaxLength = 5
         Me.txtPort.Name = "txtPort"
         Me.txtPort.PasswordChar = Global.Microsoft.VisualBasic.ChrW(42)
         Me.txtPort.Size = New System.Drawing.Size(161, 21)
