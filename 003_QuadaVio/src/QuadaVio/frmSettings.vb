@@ -95,7 +95,7 @@ Public Class frmSettings
 
             ' Opened writable because the save and advanced-mode handlers write through root. If
             ' the key does not exist, root is Nothing and the next line throws. The Catch then
-            ' skips the database load and lock setup.
+            ' reports the error and closes the form.
             root = Registry.LocalMachine.OpenSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Settings", True)
             ' Trace "True" wins over LogLevel and maps to index 3. Otherwise LogLevel is the
             ' index, and it has to be 0-3 or SelectedIndex throws. Example: LogLevel "2" with
@@ -151,6 +151,7 @@ Public Class frmSettings
             If IDr IsNot Nothing Then
                 IDr.Dispose()
                 RDAL.CloseConnection()
+                IDr = Nothing
             End If
 
             ''Initialise valriables.
@@ -197,7 +198,15 @@ Public Class frmSettings
             RDAL = Nothing
         Catch ex As Exception
             cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & sFuncName & " : " & ex.Message.ToString)
+            If root Is Nothing Then
+                MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                Me.Close()
+            End If
         Finally
+            If IDr IsNot Nothing Then
+                IDr.Dispose()
+                RDAL.CloseConnection()
+            End If
         End Try
     End Sub
 
@@ -304,8 +313,9 @@ Public Class frmSettings
                             ' pfonly value skips it.
                             If root.GetValue("pfonly") = "False" Then
                                 If MessageBox.Show(GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "EncryptionChangedMsg", "Your encryption Key or other settings have been changed.  Would you like to create an updated emergency key File?"), GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "CreateKeyFile", "Create Key File"), MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = Windows.Forms.DialogResult.Yes Then
-                                    folderbrowserDlg.ShowDialog()
-                                    Dim ret As Boolean = clsEscrow.CreateRecoveryDisk(folderbrowserDlg.SelectedPath.ToString)
+                                    If folderbrowserDlg.ShowDialog() = Windows.Forms.DialogResult.OK Then
+                                        Dim ret As Boolean = clsEscrow.CreateRecoveryDisk(folderbrowserDlg.SelectedPath.ToString)
+                                    End If
 
                                 End If
                             End If
@@ -449,6 +459,7 @@ Public Class frmSettings
             While sr.EndOfStream = False
                 ddlLanguage.Items.Add(sr.ReadLine())
             End While
+            sr.Close()
         End If
     End Sub
 
