@@ -394,6 +394,8 @@ PROC_ERR:
             Me.Cursor = Cursors.Default
         Catch ex As Exception
             cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Procedure: " & PROCNAME & " : " + ex.Message)
+        Finally
+            Me.Cursor = Cursors.Default
         End Try
     End Sub
 
@@ -418,12 +420,13 @@ PROC_ERR:
                 Dim strPath As String = currNode.Parent.Path.ToString
                 If Not bBold Then
                     For Each fs In arrSelectedFilePath
-                        If InStr(fs.FilePath, strPath, CompareMethod.Text) Then
+                        If InStr(fs.FilePath & IO.Path.DirectorySeparatorChar, strPath.TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar, CompareMethod.Text) = 1 Then
                             ' When unbolding, the climb stops and the parent stays bold if any
-                            ' selected entry has a status other than 3 and its path contains the
-                            ' parent path. InStr is a case-insensitive substring test, e.g. parent
-                            ' "C:\Data" matches the entry "C:\Data\Docs\a.txt".
-                            If fs.IEStatus <> 3 Then
+                            ' selected entry has a status other than 3 or 4 and its path is the
+                            ' parent path or lies under it. InStr is a case-insensitive prefix test
+                            ' at a folder boundary, e.g. parent "C:\Data" matches the entry
+                            ' "C:\Data\Docs\a.txt" but not "C:\Database\a.txt".
+                            If fs.IEStatus <> 3 And fs.IEStatus <> 4 Then
                                 Exit Sub
                             End If
                         End If
