@@ -420,7 +420,7 @@ Partial Public Class frmBackup
                     If sFileTypesIncluded = "" Then
                         sFileTypesIncluded = objType.FileTypeExt
                     Else
-                        If InStr(sFileTypesIncluded, objType.FileTypeExt) <= 0 Then
+                        If InStr("," & sFileTypesIncluded & ",", "," & objType.FileTypeExt & ",") <= 0 Then
                             sFileTypesIncluded = sFileTypesIncluded & "," & objType.FileTypeExt
                         End If
                     End If
@@ -429,7 +429,7 @@ Partial Public Class frmBackup
                     If sFileTypesExcluded = "" Then
                         sFileTypesExcluded = objType.FileTypeExt
                     Else
-                        If InStr(sFileTypesExcluded, objType.FileTypeExt) <= 0 Then
+                        If InStr("," & sFileTypesExcluded & ",", "," & objType.FileTypeExt & ",") <= 0 Then
                             sFileTypesExcluded = sFileTypesExcluded & "," & objType.FileTypeExt
                         End If
                     End If
@@ -440,7 +440,7 @@ Partial Public Class frmBackup
                     If sFileTypesIncluded = "" Then
                         sFileTypesIncluded = objType.FileTypeExt
                     Else
-                        If InStr(sFileTypesIncluded, objType.FileTypeExt) <= 0 Then
+                        If InStr("," & sFileTypesIncluded & ",", "," & objType.FileTypeExt & ",") <= 0 Then
                             sFileTypesIncluded = sFileTypesIncluded & "," & objType.FileTypeExt
                         End If
                     End If
@@ -449,7 +449,7 @@ Partial Public Class frmBackup
                     If sFileTypesExcluded = "" Then
                         sFileTypesExcluded = objType.FileTypeExt
                     Else
-                        If InStr(sFileTypesExcluded, objType.FileTypeExt) <= 0 Then
+                        If InStr("," & sFileTypesExcluded & ",", "," & objType.FileTypeExt & ",") <= 0 Then
                             sFileTypesExcluded = sFileTypesExcluded & "," & objType.FileTypeExt
                         End If
                     End If
