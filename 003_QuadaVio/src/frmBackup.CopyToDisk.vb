@@ -36,6 +36,7 @@ Partial Public Class frmBackup
                 Exit Do
             End If
         Loop
+        r.Close()
 
         Try
             ' Only the exact text "True" counts as suspended. The suspended branch below repeats
