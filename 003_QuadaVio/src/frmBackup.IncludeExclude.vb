@@ -73,7 +73,7 @@ Partial Public Class frmBackup
                         e.ShellMenu.AddItem("Clear")
                     End If
 
-                    If e.Node.DisplayName = "Exchange Server" And (gExchConnected = False Or gExch2010Connected = False) Then
+                    If e.Node.DisplayName = "Exchange Server" And (gExchConnected = False And gExch2010Connected = False) Then
                         e.ShellMenu.AddItem("Connect Exchange Server")
                     Else
                         e.ShellMenu.AddItem("").Separator = True
@@ -380,7 +380,7 @@ Partial Public Class frmBackup
             End If
 
             If clsProperty.RunNowLOCK = True Then
-                Me.btnRunNow.Enabled = True
+                Me.btnRunNow.Enabled = False
             End If
 
             ValidateMapNetworkDriveLOCK()
