@@ -20,6 +20,7 @@ Partial Public Class frmBackup
     'variable used objects config values for Language
 
 #Region "variables..."
+    Private bInFolderViewSelect As Boolean
 #End Region
 
 #Region "SimpleLayout"
@@ -27,6 +28,8 @@ Partial Public Class frmBackup
     Private Sub folderView_AfterSelect(ByVal sender As Object, ByVal e As LogicNP.FolderViewControl.FolderViewEventArgs) Handles folderView.AfterSelect
 
         Dim strExchange As String = String.Empty
+        If bInFolderViewSelect Then Exit Sub
+        bInFolderViewSelect = True
 
         Try
             If e.Node.IsCustom() And (e.Node.UserData <> Nothing) Then
@@ -79,6 +82,8 @@ Partial Public Class frmBackup
             End If
         Catch ex As Exception
             cLog.WriteLog(Date.Now.ToString, QuadaVio.clsProperty.ProductVersion, "folderView_AfterSelect : Error : " & ex.Message.ToString)
+        Finally
+            bInFolderViewSelect = False
         End Try
     End Sub
 
@@ -190,17 +195,19 @@ Partial Public Class frmBackup
                     Dim strPath As String = e.Node.Path.ToString
 
                     ' Paths that begin with ":" are not checked against the disk.
-                    If Not strPath.Substring(0, 1) = ":" Then
+                    If strPath <> "" AndAlso Not strPath.Substring(0, 1) = ":" Then
 
                         Dim objFileInfo As New IO.FileInfo(strPath)
                         Dim objFolderInfo As New IO.DirectoryInfo(strPath)
                         ' DriveInfo takes the root of the path, so every node is tested by its
-                        ' drive. "C:\Data\a.txt" gives "C:\". A UNC path throws here and lands in
-                        ' the catch, which deletes the node.
-                        Dim objDriveInfo As New IO.DriveInfo(strPath)
+                        ' drive. "C:\Data\a.txt" gives "C:\". A UNC path has no drive letter and
+                        ' skips this test.
+                        If Not strPath.StartsWith("\\") Then
+                            Dim objDriveInfo As New IO.DriveInfo(strPath)
 
-                        If isDriveMatchesWildCard(objDriveInfo.Name) Then
-                            e.Node.Delete()
+                            If isDriveMatchesWildCard(objDriveInfo.Name) Then
+                                e.Node.Delete()
+                            End If
                         End If
 
                         If objFileInfo.Exists Then
@@ -308,9 +315,8 @@ Partial Public Class frmBackup
 
                         ' Any filter containing "." matches when the file's extension appears
                         ' anywhere in the filter text. "*.bak" matches ".bak". A file with no
-                        ' extension passes "" to InStr, which returns 1, so every dotted filter
-                        ' matches it.
-                        If InStr(strExclusionFilter, ".") > 0 Then
+                        ' extension skips this test.
+                        If InStr(strExclusionFilter, ".") > 0 And FileExt <> "" Then
                             If InStr(strExclusionFilter.ToLower, FileExt.ToLower) > 0 Then
                                 Return True
                             End If
