@@ -229,7 +229,11 @@ Partial Public Class frmBackup
 
                     If prevFileInfo.Exists Then
                         If isFileMatchesWildCard(prevFileInfo.Name, prevFileInfo.Extension) Then
-                            clickednode.Delete()
+                            Dim fileNode As LogicNP.FolderViewControl.FOVTreeNode
+                            fileNode = clickednode
+                            clickednode = clickednode.NextSibling
+                            fileNode.Delete()
+                            bnodeisdeleted = True
                         End If
                     End If
 
@@ -346,6 +350,7 @@ LOOP_DOWN:
         Try
             foundRows = clsProperty.dtBackupset.Select(whereFilter)
             For Each dr As DataRow In foundRows
+                Try
                 'reset folderview selection
                 folderView.SelectNode(folderView.GetFirstNode.Path, True)
                 'active directory
@@ -400,7 +405,7 @@ LOOP_DOWN:
                                 ' Example: with a prefix of "C:\Temp\SQL Server\" (19 characters),
                                 ' the FileName "C:\Temp\SQL Server\Sales.rbsql" gives
                                 ' "Sales.rbsql" and then "Sales". A name with no dot makes
-                                ' Substring throw, and the empty Catch drops the remaining rows.
+                                ' Substring throw, and only that row is skipped.
                                 Dim pos1 As Integer = FilePath.Length
                                 Dim strdbname As String = dr("FileName").ToString
                                 strdbname = strdbname.Substring(pos1)
@@ -498,6 +503,9 @@ LOOP_DOWN:
                     End If
                 End If
 
+                Catch rowEx As Exception
+                    cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Procedure SelectPluignsInFolderView() " & rowEx.Message)
+                End Try
             Next
 
         Catch ex As Exception
