@@ -159,11 +159,15 @@ Partial Public Class frmBackup
     End Function
 
     Public Sub InitPlugIns()
-        ' Every failing statement below is skipped silently, so a plugin handler that fails to
-        ' initialise leaves colPlugs as it was.
+        ' Every failing statement below is skipped, so a plugin handler that fails to
+        ' initialise leaves colPlugs as it was. That initialisation failure is logged.
         On Error Resume Next
         cPluginHandler = New PluginHandler()
         cPluginHandler.Init("Software\FennoVik, Inc.\QuadaVio", False)
+        If Err.Number <> 0 Then
+            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "Failed To Initialise The Plugins: " & Err.Description)
+            Err.Clear()
+        End If
         mcolPlugIns = cPluginHandler.Plugins
         ' This uses the CurrPlugIn field as the loop variable, so after the loop the field holds
         ' the last plugin in the collection.
