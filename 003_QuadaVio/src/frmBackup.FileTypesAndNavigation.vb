@@ -62,11 +62,11 @@ Partial Public Class frmBackup
             End If
         Next
 
-        If sFileTypesIncluded.Length >= 120 Then
+        If lblFTypeIncluded.Text.Length >= 120 Then
             lblFTypeIncluded.Text = lblFTypeIncluded.Text.Substring(0, 120) & "..."
         End If
 
-        If sFileTypesExcluded.Length >= 120 Then
+        If lblFTypeExcluded.Text.Length >= 120 Then
             lblFTypeExcluded.Text = lblFTypeExcluded.Text.Substring(0, 120) & "..."
         End If
 
@@ -245,6 +245,11 @@ Partial Public Class frmBackup
                 index = getTypeIndex(ftObj, arrFileTypes)
                 If index >= 0 Then
                     arrFileTypes.RemoveAt(index)
+                End If
+
+                index = getTypeIndex(ftObj, arrFileTypes1)
+                If index >= 0 Then
+                    arrFileTypes1.RemoveAt(index)
                 End If
 
                 arrFileTypes.Add(ftObj)
