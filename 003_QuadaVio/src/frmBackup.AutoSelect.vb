@@ -341,6 +341,8 @@ Partial Public Class frmBackup
 
     Private Sub bgrLoadFileTypes_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles bgrLoadFileTypes.RunWorkerCompleted
         prgFileTypes.Visible = False
+        CheckFileType(0)
+        ShowPanel()
     End Sub
 
     Private Sub btnAutoSelect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAutoSelect.Click
