@@ -327,14 +327,14 @@ Partial Public Class frmBackup
                 iBackupSetID = RDAL.GetSetID(RDAL.BUSetName)
                 RDAL.UpdateSet(iBackupSetID, cmbBSName.Text.ToString(), iBackupType, iUserDefined, SQLConn.SQLInstanceName, clsProperty.strEncSQLUser, clsProperty.strEncSQLPass)
             End If
-            ' This runs only when every call above returns normally. An exception in GetMaxID,
-            ' InsertSet, GetSetID or UpdateSet jumps straight to the Catch, past this line.
-            RDAL.CloseConnection()
         Catch ex As Exception
             ' Save failures are always logged, whatever DLog holds. The exception is not rethrown
             ' and nothing is shown to the user, so the caller cannot tell that the save did not
             ' happen.
             cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Procedure: " & sProcName & " : " & ex.Message.ToString())
+        Finally
+            ' The connection is closed whether the calls above return normally or throw.
+            RDAL.CloseConnection()
         End Try
     End Sub
 
