@@ -170,7 +170,7 @@ namespace Restore.UIControls
 
 				try
 				{
-					fEncrypt.CopyTo(sNewName);
+					fEncrypt.CopyTo(sNewName, true);
 				}
 				catch (Exception)
 				{
@@ -276,7 +276,7 @@ namespace Restore.UIControls
 					case (int)EncryptMethod.NoEncryption:
 						try
 						{
-							fEncrypt.CopyTo(CompressedFN);
+							fEncrypt.CopyTo(CompressedFN, true);
 						}
 						catch (Exception ex)
 						{

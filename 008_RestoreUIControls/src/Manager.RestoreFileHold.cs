@@ -180,9 +180,8 @@ namespace Restore.UIControls
                 sUnZipFile = sCompressed;
                 try
                 {
-                    // CopyTo does not overwrite, so an existing file throws here. The exception is
-                    // swallowed and the existing file still satisfies the check below.
-                    oOrigFile.CopyTo(sCompressed);
+                    // An existing file at the destination is overwritten.
+                    oOrigFile.CopyTo(sCompressed, true);
                 }
                 catch (Exception)
                 {
@@ -278,13 +277,12 @@ namespace Restore.UIControls
                             }
                         }
                         break;
-                    // Unencrypted files are copied straight to the intermediate path. CopyTo does
-                    // not overwrite, so a leftover intermediate file makes this throw. That is
-                    // only logged, and the leftover file is then used.
+                    // Unencrypted files are copied straight to the intermediate path, over any
+                    // leftover intermediate file.
                     case (short)EnumEncryptMethod.ENUM_NOTENCRYPTED:
                         try
                         {
-                            oOrigFile.CopyTo(sCompressedData);
+                            oOrigFile.CopyTo(sCompressedData, true);
                         }
                         catch (Exception ex)
                         {
