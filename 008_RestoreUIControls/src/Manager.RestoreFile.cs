@@ -667,6 +667,7 @@ namespace Restore.UIControls
 
 							try
 							{
+								string sReportedPath = sDcmpPath;
 								if (string.IsNullOrEmpty(sDcmpPath))
 								{
 									sDcmpPath = FileNameOnly(cRest.FileName);
@@ -677,10 +678,10 @@ namespace Restore.UIControls
 									sUnZipFile = Path.Combine(sNewName, sDcmpPath);
 								}
 
-								// This applies only when sDcmpPath still holds a relative
+								// This applies only when the unzip reported a relative
 								// sub-path. The nested file is moved up to sUnZipFile and the
 								// emptied folder tree is removed.
-								if (File.Exists(Path.Combine(sNewName, sDcmpPath)) && sDcmpPath != FileNameOnly(sDcmpPath))
+								if (File.Exists(Path.Combine(sNewName, sReportedPath)) && sReportedPath != FileNameOnly(sReportedPath))
 								{
 									WriteLog("Special Case...");
 									if (File.Exists(sUnZipFile))
@@ -690,7 +691,7 @@ namespace Restore.UIControls
 										File.Delete(sUnZipFile);
 									}
 
-									File.Move(Path.Combine(sNewName, sDcmpPath), sUnZipFile);
+									File.Move(Path.Combine(sNewName, sReportedPath), sUnZipFile);
 
 									WriteLog("Step B");
 									DeleteDirectory(sNewName);
