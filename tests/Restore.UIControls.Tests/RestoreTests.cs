@@ -86,4 +86,44 @@ public class RestoreTests
             Assert.StartsWith("SQL Server", database.SubStatus);
         }
     }
+
+    /// <summary>A zero-length stored copy is restored over the file that stands in its place, as every other file is.</summary>
+    [Fact]
+    public void AnEmptyFileRestoredOverAnExistingFileReplacesIt()
+    {
+        using (var host = new Host())
+        using (var server = new BackupServerStandIn())
+        {
+            Directory.CreateDirectory(Path.GetDirectoryName(server.FileOf("/Q0003/EMPTY1.rbx")));
+            File.WriteAllBytes(server.FileOf("/Q0003/EMPTY1.rbx"), new byte[0]);
+            Directory.CreateDirectory(host.Restored("Data"));
+            File.WriteAllText(host.Restored("Data/empty.txt"), "changed since the backup");
+            var ui = host.SilentControl(server);
+            ui.AddItemToRestore(Host.File(3, @"C:\Data\empty.txt", "Q0003", "EMPTY1.rbx", 0));
+
+            Host.RunSilent(ui);
+
+            Assert.Equal(0, new FileInfo(host.Restored("Data/empty.txt")).Length);
+        }
+    }
+
+    /// <summary>A file of no plug-in, as a host may hand it (PlugIn null), restores as a plain file.</summary>
+    [Fact]
+    public void AFileWithNoPlugInNamedRestoresAsAPlainFile()
+    {
+        using (var host = new Host())
+        using (var server = new BackupServerStandIn())
+        {
+            long size = host.Store(server.FileOf("/Q0004/PLAIN1.rbx"), "plain.txt", "no plug-in");
+            var ui = host.SilentControl(server);
+            cRestore file = Host.File(4, @"C:\Data\plain.txt", "Q0004", "PLAIN1.rbx", size);
+            file.PlugIn = null;
+            ui.AddItemToRestore(file);
+
+            Host.RunSilent(ui);
+
+            Assert.Equal("no plug-in", File.ReadAllText(host.Restored("Data/plain.txt")));
+            Assert.Equal((int)Manager.RestoreStatus.RS_EXTRACTED, file.Status);
+        }
+    }
 }
