@@ -43,7 +43,7 @@ namespace Restore.UIControls
             // returned reader, so closing the reader also closes the connection.
             if (sMask == "-1")
             {
-                filter = "SELECT DISTINCT(LEFT([Filename], LEN([Filename]) - CHARINDEX('',REVERSE([Filename])))) AS FolderName FROM FullCatalog WHERE Restore=-1";
+                filter = "SELECT DISTINCT(LEFT([Filename], LEN([Filename]) - CHARINDEX('\\',REVERSE([Filename])))) AS FolderName FROM FullCatalog WHERE Restore=-1";
                 Manager.WriteLog("QUERY 1 - " + filter);
                 try
                 {
