@@ -163,7 +163,7 @@ namespace Restore.UIControls
         public static extern int PwaApplyPatch(string pszPatchFilePath, string pszOriginalFilePath, string pszOutputFilePath);
 
         [DllImport("PWCE2A.DLL", EntryPoint = "PwaGetRunningStatus")]
-        public static extern long PwaGetRunningStatus();
+        public static extern int PwaGetRunningStatus();
 
         [DllImport("KERNEL32.DLL", EntryPoint = "GetPrivateProfileStringW", ExactSpelling = true, CharSet = CharSet.Unicode, SetLastError = true, CallingConvention = CallingConvention.StdCall)]
         public static extern int GetPrivateProfileString(string lpAppName, string lpKeyName, string lpDefault, string lpReturnString, int nSize, string lpFilename);
