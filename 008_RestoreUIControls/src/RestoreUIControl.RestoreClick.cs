@@ -52,9 +52,9 @@ namespace Restore.UIControls
                         if (!string.IsNullOrEmpty(sOVPath))
                         {
                             // Keeps only the drive part of the application folder. For example,
-                            // "D:\Apps\RB" becomes "D:RestoreControloverride". If that folder does
+                            // "D:\Apps\RB" becomes "D:\RestoreControloverride". If that folder does
                             // not exist, the fixed C: path is used.
-                            sOVPath = sOVPath.Substring(0, 2) + "RestoreControloverride";
+                            sOVPath = sOVPath.Substring(0, 2) + "\\RestoreControloverride";
                             if (!Directory.Exists(sOVPath))
                             {
                                 sOVPath = @"C:\RestoreControloverride";
