@@ -203,11 +203,10 @@ namespace Restore.UIControls
                             }
                             else
                             {
-                                // Here the redirect is already set, but the location is taken from
-                                // the folder dialog's last SelectedPath rather than from
+                                // Here the redirect is already set, and the location is taken from
                                 // strRedirect.
-                                Manager.BmrRestoreLocation = fldrRestore.SelectedPath;
-                                Manager.RestoreLocation = fldrRestore.SelectedPath;
+                                Manager.BmrRestoreLocation = strRedirect;
+                                Manager.RestoreLocation = strRedirect;
                                 Manager.IsVhdRestore = true;
                             }
                             if (Manager.BmrRestoreLocation != "" || Manager.BmrRestoreLocation != null)
