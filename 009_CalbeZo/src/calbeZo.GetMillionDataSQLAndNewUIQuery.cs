@@ -80,7 +80,7 @@ namespace CalbeZo
                             lPathID = Convert.ToInt32(sLPathID);
                             Manager.WriteLog("LPathID - " + lPathID.ToString());
                         }
-                        sFile = sqlReader.GetString(sqlReader.GetOrdinal("OrigName"));
+                        sFile = Convert.ToString(sqlReader["OrigName"]);
 
                         // A non-zero LPathID means the real path was too long for the OrigName
                         // column. The full path is rebuilt from the matching row of dsLPaths256 as
