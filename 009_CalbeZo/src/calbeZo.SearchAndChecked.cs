@@ -219,10 +219,10 @@ namespace CalbeZo
                             }
 
 
-                            sFileName = rd.GetString(rd.GetOrdinal("OrigName"));
+                            sFileName = Convert.ToString(rd["OrigName"]);
                             if (sFileName == string.Empty)
                             {
-                                sFileName = rd.GetString(rd.GetOrdinal("OrigName"));
+                                sFileName = Convert.ToString(rd["OrigName"]);
                             }
 
                             // A row with no File value uses OrigName as its file path.
