@@ -374,7 +374,7 @@ public partial class calbeZo : System.Windows.Forms.Form
 									sqlComm.Connection.Open();
 								}
 
-								SqlDataReader sqlReader2 = sqlComm.ExecuteReader();
+								SqlDataReader sqlReader2 = sqlComm.Clone().ExecuteReader();
 
 								if (sqlReader2.Read())
 								{
@@ -472,6 +472,7 @@ public partial class calbeZo : System.Windows.Forms.Form
 								QueryPName = PRFileName;
 							}
 							Query = "SELECT * FROM Patch WHERE FileName = @FileName AND SetNameID = @SetNameID AND PatchStatus = 0";
+							rreader.Close();
 							sqlComm.Parameters.Clear();
 							sqlComm.Parameters.AddWithValue("@FileName", QueryPName);
 							sqlComm.Parameters.AddWithValue("@SetNameID", SetID);
@@ -534,6 +535,7 @@ public partial class calbeZo : System.Windows.Forms.Form
 							QueryPName = FileName;
 						}
 						Query = "SELECT * FROM Patch WHERE FileName = @FileName AND SetNameID = @SetNameID AND PatchStatus = 0";
+						rreader.Close();
 						sqlComm.Parameters.Clear();
 						sqlComm.Parameters.AddWithValue("@FileName", QueryPName);
 						sqlComm.Parameters.AddWithValue("@SetNameID", SetID);
