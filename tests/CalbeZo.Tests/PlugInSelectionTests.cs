@@ -54,14 +54,35 @@ namespace CalbeZo.Tests
             }
         }
 
+        /// <summary>A full image restored as a VHD file, with the restore already redirected, goes to the redirect folder.</summary>
+        [Fact]
+        public void AFullImageRestoredAsAVhdFileGoesToTheRedirectFolder()
+        {
+            var sql = Host.Catalogue();
+            int set = Host.AddSet(sql, "Plug-ins");
+            sql.Execute("UPDATE [Catalog] SET Plugin = 'Full Image Backup' WHERE ID = @p0", Host.AddFile(sql, set, @"Full Image Backup\Volume C", "Q0009", "E2", 10));
+            try
+            {
+                Assert.Contains(AskedOnRestore(sql, "VOLUME C - ", DialogResult.Yes), text => text.StartsWith("Full Image Backup - Restore to VHD file?"));
+                Assert.Equal(sql.Folder, Manager.BmrRestoreLocation);
+                Assert.Equal(sql.Folder, Manager.RestoreLocation);
+            }
+            finally
+            {
+                Manager.RestoreLocation = null;
+                Manager.BmrRestoreLocation = null;
+                Manager.IsVhdRestore = false;
+            }
+        }
+
         /// <summary>
         /// In a window opened as the COM host opens it, over the set's files as the host's search lists them, ticks the
-        /// item whose name starts with item and clicks Restore, answering No; returns the message boxes seen.
+        /// item whose name starts with item and clicks Restore, answering No (or answer); returns the message boxes seen.
         /// </summary>
-        private static List<string> AskedOnRestore(TestSupport.SqlServerStandIn sql, string item)
+        private static List<string> AskedOnRestore(TestSupport.SqlServerStandIn sql, string item, DialogResult answer = DialogResult.No)
         {
             sql.Execute("UPDATE [Catalog] SET [Restore] = 0");
-            using (var boxes = new MessageBoxes(DialogResult.No))
+            using (var boxes = new MessageBoxes(answer))
             using (var window = new calbeZo())
             {
                 window.Show();
