@@ -110,6 +110,30 @@ namespace CalbeZo.Tests
             Assert.Equal("SQLEXPRESS", entry.SQLInstance);
         }
 
+        [Fact]
+        public void ASearchMarksOnlyAFileWhosePatchIsOnDiskAsHavingItsPatch()
+        {
+            var sql = Host.Catalogue();
+            using (var work = new TempFolder())
+            {
+                sql.Execute("UPDATE Preferences SET PatchRefPath = @p0", work.Path);
+                File.WriteAllText(Path.Combine(work.Sub("BitBackup"), "alpha.patch"), "patch");
+                int set = Host.AddSet(sql, "Documents");
+                sql.Execute("UPDATE [Catalog] SET PatchName = 'alpha.patch' WHERE ID = @p0", Host.AddFile(sql, set, @"C:\Data\alpha.txt", "Q0001", "A1", 10));
+                Host.AddFile(sql, set, @"C:\Data\beta.txt", "Q0001", "A2", 10);
+
+                using (var window = Open())
+                {
+                    RestoreUIControl control = Control(window);
+                    Host.Get<ComboBox>(control, "cmbBackupset").SelectedItem = "Documents";
+                    control.SearchFiles(".txt", 1);
+                    TreeNode[] tree = Tree(control);
+                    Assert.True(((cRestore)tree.Single(n => n.Text.StartsWith("alpha.txt - ")).Tag).bPatchExists);
+                    Assert.False(((cRestore)tree.Single(n => n.Text.StartsWith("beta.txt - ")).Tag).bPatchExists);
+                }
+            }
+        }
+
         /// <summary>
         /// The details of a file that a search of the set finds, as a tick asks for them: the file as the tree holds
         /// it (its node's text starting with <paramref name="node"/>), queued for restore as a tick does.
