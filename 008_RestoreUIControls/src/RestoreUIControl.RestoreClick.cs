@@ -95,7 +95,7 @@ namespace Restore.UIControls
                                 // Stores the chosen folder as RestoreFolder. A failed write is
                                 // ignored, so the redirect still applies to this session.
                                 RegistryKey reRestore = Registry.LocalMachine;
-                                RegistryKey redistregRestore = reRestore.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
+                                RegistryKey redistregRestore = reRestore.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings", true);
                                 try
                                 {
                                     redistregRestore.SetValue("RestoreFolder", strRedirect);
@@ -381,7 +381,7 @@ namespace Restore.UIControls
                                     Manager.sDPathNew = this.strRedirect;
 
                                     RegistryKey reRestore = Registry.LocalMachine;
-                                    RegistryKey redistregRestore = reRestore.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
+                                    RegistryKey redistregRestore = reRestore.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings", true);
                                     try
                                     {
                                         redistregRestore.SetValue("RestoreFolder", strRedirect);
