@@ -237,7 +237,7 @@ namespace Restore.UIControls
                 {
                     // The override folder sits on the same drive as the application folder.
                     // Substring(0, 2) keeps only the drive letter and colon, so "D:\Apps\Backup"
-                    // gives "D:RestoreControloverride", with no backslash after the colon.
+                    // gives "D:\RestoreControloverride".
                     RegistryKey baseKey = RegistryKey.OpenRemoteBaseKey(RegistryHive.LocalMachine, "");
                     RegistryKey regKey = baseKey.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
 
@@ -245,7 +245,7 @@ namespace Restore.UIControls
                     if (!string.IsNullOrEmpty(sOverrideFolder))
                     {
                         sOverrideFolder = sOverrideFolder.Substring(0, 2);
-                        sOverrideFolder = sOverrideFolder + "RestoreControloverride";
+                        sOverrideFolder = sOverrideFolder + "\\RestoreControloverride";
                         // The drive-local folder is used only if it already exists. Otherwise
                         // C:\RestoreControloverride is used. If ApplicationFolder is empty, spath
                         // stays "".
