@@ -110,7 +110,7 @@ namespace Restore.UIControls
                     SqlConnection dbConnection = new SqlConnection(_ConnString);
                     SqlCommand dbCommand = new SqlCommand(sSQL, dbConnection);
                     dbConnection.Open();
-                    Result = dbCommand.ExecuteReader();
+                    Result = dbCommand.ExecuteReader(CommandBehavior.CloseConnection);
                 }
                 catch (Exception ex)
                 {
