@@ -50,7 +50,7 @@ namespace Restore.UIControls
                 try
                 {                    
                     sCommand = "CREATE PROC spFullCatalog(@input nvarchar(1000), @TopValue Varchar(15))"
-                            + " AS BEGIN DECLARE @sqlCommand nvarchar(1000) "
+                            + " AS BEGIN DECLARE @sqlCommand nvarchar(max) "
                             + " IF @TopValue > 0 SET @TopValue = 'TOP ' + @TopValue " 
                             + " ELSE SET @TopValue = '' " 
                             + " SET @sqlCommand = 'SET NOCOUNT ON "
