@@ -450,10 +450,10 @@ namespace Restore.UIControls
                             }
                             else
                             {
-                                // With a redirect already set, the location comes from the folder
-                                // dialog's last SelectedPath, not from strRedirect.
-                                Manager.BmrRestoreLocation = fldrRestore.SelectedPath;
-                                Manager.RestoreLocation = fldrRestore.SelectedPath;
+                                // With a redirect already set, the location is taken from
+                                // strRedirect.
+                                Manager.BmrRestoreLocation = strRedirect;
+                                Manager.RestoreLocation = strRedirect;
                                 Manager.IsVhdRestore = true;
                             }
 
