@@ -192,10 +192,10 @@ namespace Restore.UIControls
                             }
                             else
                             {
-                                // With a redirect already set, the location is taken from the
-                                // folder dialog's last SelectedPath, not from strRedirect.
-                                Manager.BmrRestoreLocation = this.fldrRestore.SelectedPath;
-                                Manager.RestoreLocation = this.fldrRestore.SelectedPath;
+                                // With a redirect already set, the location is taken from
+                                // strRedirect.
+                                Manager.BmrRestoreLocation = this.strRedirect;
+                                Manager.RestoreLocation = this.strRedirect;
                                 Manager.IsVhdRestore = true;
                             }
                             bool bLocationSet = Manager.BmrRestoreLocation != "" || Manager.BmrRestoreLocation != null;
