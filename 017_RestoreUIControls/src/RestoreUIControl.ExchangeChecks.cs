@@ -140,7 +140,7 @@ namespace Restore.UIControls
 			{
 				if (cNode == null)
 				{                    
-					pos = sNodeTag.IndexOf("\\", pos + 1);
+					pos = sNodeTag.IndexOf("\\", Math.Max(pos, 0));
 					while (pos > 0)
 					{
 						strRoot = GetChild(sNodeTag, pos);
