@@ -353,6 +353,7 @@ namespace Restore.UIControls {
 
                                         if (cRestoreList.bLocal || cRestoreList.bCloud)
                                         {
+                                            cRestItem.RetryDone = true;
                                             System.Threading.ThreadPool.QueueUserWorkItem(new System.Threading.WaitCallback(cRestoreList.RestoreFTP), state);
                                         }
                                         else if (!cRestoreList.bSkipServerAuth)
@@ -361,21 +362,22 @@ namespace Restore.UIControls {
 
                                             if (cRestoreList.FTPConnected())
                                             {
+                                                cRestItem.RetryDone = true;
                                                 System.Threading.ThreadPool.QueueUserWorkItem(new System.Threading.WaitCallback(cRestoreList.RestoreFTP), state);
                                             }
                                             else
                                             {
                                                 AddStatus("Unable to connect to server..");
                                                 cRestoreList.DownloadinProgress = false;
+                                                cRestItem.Status = (int)Manager.RestoreStatus.RS_DOWNLOAD_FAILED;
                                                 DoLogin(false);
                                                 DoLogin(true);
                                                 cRestoreList.FTPConnected();
                                             }
                                         }
+                                        // RetryDone is set above only when the download is queued, so an item whose
+                                        // connection failed is picked again by getNextDownload_Retry.
                                         Manager.WriteLog("Retrying - " + cRestItem.FileName);
-                                        // RetryDone marks this item as already retried, so
-                                        // getNextDownload_Retry can skip it next time.
-                                        cRestItem.RetryDone = true;
                                         UpdateProgressItem(cRestItem);
                                     }
 
