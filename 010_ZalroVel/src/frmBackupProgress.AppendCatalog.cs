@@ -665,7 +665,7 @@ namespace ZalroVel
                             {
                                 try
                                 {
-                                    oCmd.Parameters.AddWithValue("@DateStamp", System.DateTime.Now.ToString());
+                                    oCmd.Parameters.AddWithValue("@DateStamp", System.DateTime.Now);
                                     oCmd.Parameters.AddWithValue("@SetNameID", BackupSet_Info.SetNameID);
                                     oCmd.Parameters.AddWithValue("@Extension", BackupSet_Info.Next_Extension);
                                     oCmd.Parameters.AddWithValue("@File", sFilename.ToUpper().ToString());

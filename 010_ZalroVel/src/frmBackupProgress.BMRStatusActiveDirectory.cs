@@ -500,7 +500,7 @@ namespace ZalroVel
                                     // SqlClient binds by parameter name, but keeping the same
                                     // order as the OleDb branch keeps the two lists easy to
                                     // compare.
-                                    dbCmd.Parameters.AddWithValue("@DateStamp", DateTime.Now.ToString());
+                                    dbCmd.Parameters.AddWithValue("@DateStamp", DateTime.Now);
                                     dbCmd.Parameters.AddWithValue("@SetNameID", BackupSet_Info.SetNameID);
                                     dbCmd.Parameters.AddWithValue("@Extension", BackupSet_Info.Next_SubFolder);
                                     dbCmd.Parameters.AddWithValue("@File", sFilepath.ToUpper());

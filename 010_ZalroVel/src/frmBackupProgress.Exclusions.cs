@@ -610,11 +610,11 @@ namespace ZalroVel
                                     oCommand.Parameters.AddWithValue("@Status", 1);
                                     oCommand.Parameters.AddWithValue("@Attributes", Preferences.EncryptPW.ToString());
                                     oCommand.Parameters.AddWithValue("@SubFolder", "/" + BackupSet_Info.Next_Extension);
-                                    // SQL Server receives the timestamps in a fixed "MM/dd/yyyy
-                                    // h:mm:ss tt" format, while the OleDb path uses the current
-                                    // culture's default DateTime text.
-                                    oCommand.Parameters.AddWithValue("@StartTimeStamp", System.DateTime.Now.ToString("MM/dd/yyyy h:mm:ss tt"));
-                                    oCommand.Parameters.AddWithValue("@DateStamp", System.DateTime.Now.ToString("MM/dd/yyyy h:mm:ss tt"));
+                                    // SQL Server receives the timestamps as DateTime values,
+                                    // while the OleDb path uses the current culture's default
+                                    // DateTime text.
+                                    oCommand.Parameters.AddWithValue("@StartTimeStamp", System.DateTime.Now);
+                                    oCommand.Parameters.AddWithValue("@DateStamp", System.DateTime.Now);
                                     oCommand.ExecuteNonQuery();
                                     bSetAudit = true;
                                 }

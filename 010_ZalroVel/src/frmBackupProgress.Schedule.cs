@@ -804,7 +804,7 @@ namespace ZalroVel
                         {
                             try
                             {
-                                cmdSQLDB.Parameters.AddWithValue("@DateStamp", System.DateTime.Now.ToString());
+                                cmdSQLDB.Parameters.AddWithValue("@DateStamp", System.DateTime.Now);
                                 cmdSQLDB.Parameters.AddWithValue("@Selected", lFilesSelected);
                                 cmdSQLDB.Parameters.AddWithValue("@SelectedBytes", lSelectedBytes);
                                 cmdSQLDB.Parameters.AddWithValue("@SetNameID", BackupSet_Info.SetNameID);

@@ -734,7 +734,7 @@ namespace ZalroVel
                             {
                                 try
                                 {
-                                    objSQLCmdWEE.Parameters.AddWithValue("@DateStamp", DateTime.Now.ToString());
+                                    objSQLCmdWEE.Parameters.AddWithValue("@DateStamp", DateTime.Now);
                                     objSQLCmdWEE.Parameters.AddWithValue("@SetNameID", BackupSet_Info.SetNameID);
                                     objSQLCmdWEE.Parameters.AddWithValue("@Extension", BackupSet_Info.Next_Extension);
                                     objSQLCmdWEE.Parameters.AddWithValue("@File", sFileName);
