@@ -415,7 +415,7 @@ namespace ZalroVel
                                     // list in strInsertTemp.
                                     dbCmd.Parameters.AddWithValue("@DateStamp", DateTime.Now.ToString());
                                     dbCmd.Parameters.AddWithValue("@SetNameID", BackupSet_Info.SetNameID);
-                                    dbCmd.Parameters.AddWithValue("@Extension", BackupSet_Info.Next_SubFolder);
+                                    dbCmd.Parameters.AddWithValue("@Extension", BackupSet_Info.Next_Extension);
                                     dbCmd.Parameters.AddWithValue("@File", sFilepath.ToUpper());
                                     dbCmd.Parameters.AddWithValue("@Attributes", "89D58DD912730220");
                                     dbCmd.Parameters.AddWithValue("@Filename", sFilepath);
@@ -502,7 +502,7 @@ namespace ZalroVel
                                     // compare.
                                     dbCmd.Parameters.AddWithValue("@DateStamp", DateTime.Now);
                                     dbCmd.Parameters.AddWithValue("@SetNameID", BackupSet_Info.SetNameID);
-                                    dbCmd.Parameters.AddWithValue("@Extension", BackupSet_Info.Next_SubFolder);
+                                    dbCmd.Parameters.AddWithValue("@Extension", BackupSet_Info.Next_Extension);
                                     dbCmd.Parameters.AddWithValue("@File", sFilepath.ToUpper());
                                     dbCmd.Parameters.AddWithValue("@Attributes", "89D58DD912730220");
                                     dbCmd.Parameters.AddWithValue("@Filename", sFilepath);

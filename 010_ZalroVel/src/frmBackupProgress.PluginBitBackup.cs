@@ -265,10 +265,7 @@ namespace ZalroVel
                                 // the INSERT statement.
                                 cmd.Parameters.AddWithValue("@DateStamp", DateTime.Now.ToString());
                                 cmd.Parameters.AddWithValue("@SetNameID", BackupSet_Info.SetNameID);
-                                // The Extension column receives the current subfolder value, and
-                                // the SubFolder column below receives the same value prefixed with
-                                // "/".
-                                cmd.Parameters.AddWithValue("@Extension", BackupSet_Info.Next_SubFolder);
+                                cmd.Parameters.AddWithValue("@Extension", BackupSet_Info.Next_Extension);
                                 cmd.Parameters.AddWithValue("@File", objSQLPlugin.FilePath.ToUpper());
                                 cmd.Parameters.AddWithValue("@Attributes", Preferences.EncryptPW.ToString());
                                 cmd.Parameters.AddWithValue("@Filename", objSQLPlugin.FilePath);
