@@ -673,8 +673,8 @@ namespace ZalroVel
                                 {
                                     // FileCopyThread runs in the background. ThreadStatus reports
                                     // "VSS file" if the source turns out to be open in another
-                                    // program, and "BBCompleted" when the copy is done. No other
-                                    // status ends this loop.
+                                    // program or the copy fails, and "BBCompleted" when the copy
+                                    // is done. No other status ends this loop.
                                     FileCopyThread(lPFilename, AppendBS(BITBACKUP_TEMPPATH) + objBitBkup.BasePatchName);
                                 }
                                 else
@@ -742,7 +742,7 @@ namespace ZalroVel
                 log.WriteLog("Full Routine - Phase - " + iPhase, LOG3, DEBUG_LOG, "S");
 
                 // This waits until the base file appears. Only bIsVSSFile can break the loop
-                // early, so a copy that fails without a status keeps this thread waiting.
+                // early; a failed copy sets it through the "VSS file" status.
                 while (System.IO.File.Exists(AppendBS(BITBACKUP_TEMPPATH) + objBitBkup.BasePatchName) == false)
                 {
                     if (bIsVSSFile == true)
