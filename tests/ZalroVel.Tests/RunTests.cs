@@ -55,7 +55,7 @@ namespace ZalroVel.Tests
         }
 
         /// <summary>Starts rbclient.exe; a <paramref name="bufferSize"/> (bytes a second) slows the transfer down.</summary>
-        private void Start(string arguments, string bufferSize = "6553600")
+        private void Start(string arguments, string bufferSize = "6553600", string lang = null)
         {
             // The path as 003 starts it: AppFolder & "\rbclient.exe".
             var start = new ProcessStartInfo("mono", "\"" + Path.Combine(SqlServerStandIn.FindRoot(), "out") + "\\rbclient.exe\" " + arguments)
@@ -67,6 +67,7 @@ namespace ZalroVel.Tests
             };
             start.EnvironmentVariables["MONO_IOMAP"] = "all";
             start.EnvironmentVariables["MONO_REGISTRY_PATH"] = registry;
+            if (lang != null) start.EnvironmentVariables["LANG"] = lang;
             // SqlClient's integrated-security login under Mono (see SqlServerStandIn.WriteSettings).
             File.WriteAllText(Path.Combine(sql.Folder, "ntlm-users"), "WORKGROUP:" + SqlServerStandIn.DBUser + ":" + SqlServerStandIn.DBPass + "\n");
             start.EnvironmentVariables["NTLM_USER_FILE"] = Path.Combine(sql.Folder, "ntlm-users");
@@ -149,6 +150,31 @@ namespace ZalroVel.Tests
             AssertStored(sub => server.FileOf(sub));
             Assert.Contains("BackupSet Name         : Daily (SetID: 1, Ext: 001)", File.ReadAllText(BackupLog()));
             Assert.Equal("Daily", new INIFile(server.FileOf("%session$info.ini")).IniReadValue("Session", "SetName"));
+        }
+
+        [Fact]
+        public void RunWithASessionQuotaOf4096MBStoresEveryFile()
+        {
+            sql.Execute("UPDATE Schedule SET SizeLimit = 4096 WHERE SetNameID = 1");
+            Start("run Daily");
+
+            WaitForFinishedSession();
+
+            AssertStored(sub => server.FileOf(sub));
+        }
+
+        [Fact]
+        public void RunUnderAThaiSystemStampsTheSessionWithTodaysDate()
+        {
+            // The Thai culture counts years in the Buddhist era, 543 years ahead of the server.
+            Start("run Daily", lang: "th_TH.UTF-8");
+
+            WaitForFinishedSession();
+
+            AssertStored(sub => server.FileOf(sub));
+            var audit = sql.Query("SELECT StartTimeStamp, DateStamp FROM BackupAudit WHERE SetNameID = 1").Rows[0];
+            Assert.Equal(DateTime.Now.Year, Convert.ToDateTime(audit["StartTimeStamp"]).Year);
+            Assert.Equal(DateTime.Now.Year, Convert.ToDateTime(audit["DateStamp"]).Year);
         }
 
         [Fact]
