@@ -590,15 +590,13 @@ namespace Restore.UIControls
             string sqlSelect = "";
             try
             {
-                // SUBSTRING with start 0 returns one character fewer than requested, so this
-                // yields the name without the backslash. The result is its 1-based position minus
-                // 2. For C:\a\b.txt, b.txt starts at 6, so the index is 4, the 0-based position of
-                // the last backslash. A name with no backslash gives -2, which FileIndex_Reset
-                // later sets back to 0.
+                // The length less the 1-based position of the first backslash in the reversed
+                // name is the 0-based position of the last backslash: for C:\a\b.txt, 10 - 6 = 4.
+                // (LEN drops trailing spaces, hence the added '.'.) A name with no backslash gives
+                // -2, which FileIndex_Reset later sets back to 0.
                 sqlSelect = "UPDATE [Catalog] " +
-                    " SET FileIndex = (CHARINDEX(REVERSE(SUBSTRING(REVERSE([Filename])," +
-                    "0," +
-                    "CHARINDEX('\\',REVERSE([Filename])))), [Filename]) - 2) " +
+                    " SET FileIndex = (CASE WHEN CHARINDEX('\\',REVERSE([Filename])) = 0 THEN -2" +
+                    " ELSE (LEN([Filename] + '.') - 1 - CHARINDEX('\\',REVERSE([Filename]))) END) " +
                     " WHERE (LPathID IS NULL OR LPathID = 0)" +
                     " AND ([FileName] IS NOT NULL)" +
                     " AND (FileIndex IS NULL OR FileIndex = 0) ";
