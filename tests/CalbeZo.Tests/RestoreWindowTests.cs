@@ -239,6 +239,24 @@ namespace CalbeZo.Tests
             }
         }
 
+        /// <summary>A catalogue whose rows have no FileIndex yet: the Search button fills it in, at the last backslash.</summary>
+        [Fact]
+        public void TheSearchButtonPutsAFileNamedLikeItsFolderInThatFolder()
+        {
+            var sql = Host.Catalogue();
+            int file = Host.AddFile(sql, Host.AddSet(sql, "Documents"), @"C:\Data\Data", "Q0001", "A1", 10);
+            sql.Execute("UPDATE [Catalog] SET FileIndex = NULL WHERE ID = @p0", file);
+
+            using (var window = Open())
+            {
+                RestoreUIControl control = Control(window);
+                SearchAndTickTheDataFolder(control);
+                Host.Pump();
+                Assert.Equal(7, Convert.ToInt32(sql.Scalar("SELECT FileIndex FROM [Catalog] WHERE ID = @p0", file)));
+                Assert.Equal(new[] { "Data" }, Listed(control));
+            }
+        }
+
         /// <summary>The user's Search button, then a tick of the files' folder C:\Data once the tree shows it.</summary>
         private static void SearchAndTickTheDataFolder(RestoreUIControl control)
         {
