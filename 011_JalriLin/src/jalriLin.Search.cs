@@ -991,6 +991,7 @@ namespace JalriLin
                                 PatchName = GarleVikUI.AppendBS(getPatchRefPath()) + strPatchName;
                             }
 
+                            bPatchExists = false;
                             if (PatchName != null && File.Exists(PatchName))
                                 bPatchExists = true;
 
@@ -1278,6 +1279,7 @@ namespace JalriLin
                 catch (Exception ex)
                 {
                     Manager.WriteLog("ERROR in GarleVikUI_SearchStarted() - " + ex.Message.ToString());
+                    GarleVikUI.SearchFinishedDelegate();
                     sqlConn.Close();
                 }
             }
