@@ -53,8 +53,9 @@ namespace JalriLin
             long patch;
 
             string query;
-            // One command and one connection serve every query below. Parameters are cleared
-            // before each new query, so no value carries over from the previous one.
+            // One connection serves every query below, through this command or a fresh one while
+            // a base reader is open. Parameters are cleared before each new query, so no value
+            // carries over from the previous one.
             SqlCommand queryDB = new SqlCommand();
             queryDB.Connection = getSQLConnection();
 
@@ -271,6 +272,8 @@ namespace JalriLin
                         dbRdr = queryDB.ExecuteReader();
                     }
 
+                    // dbRdr stays open below, so later lookups run on a separate command.
+                    queryDB = new SqlCommand(null, queryDB.Connection);
 
                     if (dbRdr.HasRows)
                     {
