@@ -425,11 +425,10 @@ namespace VelreVel
                                 {
                                     try
                                     {
-                                        // The dates are sent as "MM/dd/yyyy h:mm:ss tt" strings.
-                                        // Parsing depends on the current culture both here and on
-                                        // the server. An empty date throws and fails only this
-                                        // row.
-                                        command.Parameters.AddWithValue("@DateStamp", System.Convert.ToDateTime(objDT.Rows[dtRow]["DateStamp"].ToString()).ToString("MM/dd/yyyy h:mm:ss tt"));
+                                        // The dates are sent as "MM/dd/yyyy h:mm:ss tt" strings,
+                                        // with slashes and AM/PM whatever the current culture. An
+                                        // empty date throws and fails only this row.
+                                        command.Parameters.AddWithValue("@DateStamp", System.Convert.ToDateTime(objDT.Rows[dtRow]["DateStamp"].ToString()).ToString("MM/dd/yyyy h:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture));
                                         // For numeric columns, an empty text becomes 0. Any other
                                         // text must parse, or the row's insert is skipped and only
                                         // logged.
@@ -536,7 +535,7 @@ namespace VelreVel
                                         command.Parameters.AddWithValue("@BackupLocation", objDT.Rows[dtRow]["BackupLocation"].ToString());
                                         command.Parameters.AddWithValue("@DependentFolder", objDT.Rows[dtRow]["DependentFolder"].ToString());
                                         command.Parameters.AddWithValue("@DependentSN", objDT.Rows[dtRow]["DependentSN"].ToString());
-                                        command.Parameters.AddWithValue("@ModifiedDate", System.Convert.ToDateTime(objDT.Rows[dtRow]["ModifiedDate"].ToString()).ToString("MM/dd/yyyy h:mm:ss tt"));
+                                        command.Parameters.AddWithValue("@ModifiedDate", System.Convert.ToDateTime(objDT.Rows[dtRow]["ModifiedDate"].ToString()).ToString("MM/dd/yyyy h:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture));
                                         if(objDT.Rows[dtRow]["PatchResult"].ToString() == "")
                                         {
                                             command.Parameters.AddWithValue("@PatchResult", 0);
