@@ -387,8 +387,10 @@ namespace VelreVel
                     {
                         if(objDT.Rows.Count > 0)
                         {
+                            bool blnAllInserted = true;
                             for(int dtRow = 0; dtRow <= objDT.Rows.Count - 1; dtRow++)
                             {
+                                bool blnRowInserted = false;
                                 con.Open();
                                 strQry = "INSERT INTO [Catalog] ([DateStamp], [SetNameID], [Extension], [File], [Restore], [Status], [Attributes], [Filename], [StoreMethod], [StoreName], [LongPathID], [OrigSize], [PrepSize], [PrepResult], [TrfResult], [EncryptMethod], [SubFolder], [Patch], ";
                                 // PatchName and Plugin are left out of the column list when empty.
@@ -581,6 +583,7 @@ namespace VelreVel
                                             command.CommandTimeout = intCommandTimeOut;
                                             command.ExecuteNonQuery();
                                         }
+                                        blnRowInserted = true;
 
                                         try
                                         {
@@ -609,10 +612,14 @@ namespace VelreVel
                                     WriteLogFile("Excp(InsertPrimaryCatalogforTransBatch_SQL(con.Close)). Exx -- " + excp.Message.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                                 }
 
-                                // The batch row is deleted once after a failed insert as well. If
+                                // The batch row is deleted only after its insert succeeds. If
                                 // the first delete returns false, it is tried one more time, and
                                 // the result of the retry is ignored.
-                                if(DeleteCatalogTempforTranspBatch_MDB(sBatchConnString, Convert.ToInt32(objDT.Rows[dtRow]["ID"].ToString())) == false)
+                                if(!blnRowInserted)
+                                {
+                                    blnAllInserted = false;
+                                }
+                                else if(DeleteCatalogTempforTranspBatch_MDB(sBatchConnString, Convert.ToInt32(objDT.Rows[dtRow]["ID"].ToString())) == false)
                                 {
                                     DeleteCatalogTempforTranspBatch_MDB(sBatchConnString, Convert.ToInt32(objDT.Rows[dtRow]["ID"].ToString()));
                                 }
@@ -625,7 +632,7 @@ namespace VelreVel
                             {
 
                             }
-                            return true;
+                            return blnAllInserted;
                         }
                         else
                         {
