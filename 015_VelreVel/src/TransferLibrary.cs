@@ -490,14 +490,14 @@ namespace VelreVel
             string strErrorMessage;
             try
             {
-                // A non-empty user name adds uid and password, but integrated security=SSPI is
-                // still included in both forms.
+                // A non-empty user name gives a SQL Server login with uid and password; otherwise
+                // integrated security is used.
                 if (strUserName != "")
                 {
                     gSQLConnectionString = "Initial Catalog=" + strDBName +
                                            ";Data Source=" + strSerName + ";uid=" +
                                            strUserName + ";password=" +
-                                           strPassword + ";integrated security=SSPI;persist security info=false;";
+                                           strPassword + ";persist security info=false;";
 
                 }
                 else
@@ -936,7 +936,7 @@ namespace VelreVel
                     gSQLConnectionString = "Initial Catalog=" + strDBName +
                                            ";Data Source=" + strSerName + ";uid=" +
                                            strUserName + ";password=" +
-                                           strPassword + ";integrated security=SSPI;persist security info=false;";
+                                           strPassword + ";persist security info=false;";
 
                 }
                 else
@@ -1149,7 +1149,7 @@ namespace VelreVel
                     gSQLConnectionString = "Initial Catalog=" + sDBName +
                                            ";Data Source=" + sServerName + ";uid=" +
                                            sUserName + ";password=" +
-                                           sPassword + ";integrated security=SSPI;persist security info=false;";
+                                           sPassword + ";persist security info=false;";
 
                 }
                 else
