@@ -70,6 +70,25 @@ public class JalriLinTests
     }
 
     [Fact]
+    public void AMarkedFileNamedOnlyInTheOldLongPathTableIsOfferedOnLoad()
+    {
+        using (var store = new DeleteWindow())
+        {
+            // A row of an earlier client: no name of its own, its path in LongPaths.
+            int old = store.AddFile(@"C:\Data\old.txt", "00000003.A1F", marked: true);
+            store.Sql.Execute("INSERT INTO LongPaths (LongPath) VALUES (@p0)", @"C:\Data\Archive\old.txt");
+            store.Sql.Execute("UPDATE [Catalog] SET [Filename] = NULL, LPathID = NULL, LongPathID = (SELECT MAX(PathID) FROM LongPaths) WHERE ID = @p0", old);
+            DeleteWindow.OnWindowThread(() =>
+            {
+                var window = Open();
+                Assert.True(DeleteWindow.Node(window, "old.txt").Checked);
+                Assert.NotNull(DeleteWindow.Node(window, @"C:\Data\Archive"));
+                window.Close();
+            }, DialogResult.Yes);
+        }
+    }
+
+    [Fact]
     public void CheckingMarksTheFilesAndUncheckingClearsTheMark()
     {
         using (var store = new DeleteWindow())
