@@ -76,6 +76,22 @@ namespace VelreVel.Tests
         }
 
         [Fact]
+        public void IntegrityRetryOfACopyWhoseServerSizeKeepsDifferingStopsAtTheRetryLimitAndFails()
+        {
+            Assert.True(transfer.ConnectFTP());
+            Assert.True(transfer.DoMakeDirectory("A1F"));
+            string local = Path.Combine(work, "Cache", "A1F", "doc_201901011200.rbx");
+            Directory.CreateDirectory(Path.GetDirectoryName(local));
+            File.WriteAllBytes(local, new byte[5000]);
+            transfer.bOverrideTransfer = true;
+            transfer.FTPFileRetry = 3;
+
+            // The catalogue's prepared size is not the prepared copy's, so every upload's size check differs.
+            Assert.False((bool)Call("FileTransfer", local, "A1F", "doc_201901011200.rbx", "C:\\Data\\doc.txt", 6000L, true));
+            Assert.Equal(5000, new FileInfo(server.FileOf("/A1F/doc_201901011200.rbx")).Length);
+        }
+
+        [Fact]
         public void SessionInfoFileGoesToTheServerAndComesBack()
         {
             Assert.True(transfer.ConnectFTP());
