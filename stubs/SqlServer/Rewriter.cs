@@ -40,7 +40,7 @@ sealed class Rewriter
         ["SPACE"] = "tsql_space", ["REPLICATE"] = "tsql_replicate", ["ISNUMERIC"] = "tsql_isnumeric", ["YEAR"] = "tsql_year",
         ["MONTH"] = "tsql_month", ["DAY"] = "tsql_day", ["POWER"] = "tsql_power", ["SQUARE"] = "tsql_square", ["ROUND"] = "tsql_round",
     };
-    static readonly Regex DateLiteral = new Regex(@"^\s*(\d{1,2}/\d{1,2}/\d{4}|\d{4}-\d{1,2}-\d{1,2})([ T]\d{1,2}:\d{2}(:\d{2}(\.\d{1,7})?)?\s*([AaPp][Mm])?)?\s*$");
+    static readonly Regex DateLiteral = new Regex(@"^\s*((\d{1,2}/\d{1,2}/\d{4}|\d{4}-\d{1,2}-\d{1,2})([ T]\d{1,2}:\d{2}(:\d{2}(\.\d{1,7})?)?\s*([AaPp][Mm])?)?|\d{8} \d{2}:\d{2}:\d{2})\s*$");
 
     readonly Session session;
     readonly Scope scope;
