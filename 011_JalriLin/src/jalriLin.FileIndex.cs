@@ -227,11 +227,11 @@ namespace JalriLin
             try
             {
                 // Worked example for [Filename] 'C:\dir\a.txt': the reversed name has its first
-                // backslash at 6, SUBSTRING(...,0,6) yields 5 characters 'txt.a', reversed back to
-                // 'a.txt', found at 1-based position 8, minus 2 gives 6. That is the same 0-based
-                // last-backslash index that LastIndexOf returns in the other routines. A name with
-                // no backslash comes out as -2, which FileIndex_Reset turns back into 0.
-                cmdText = "UPDATE [Catalog]  SET FileIndex = (CHARINDEX(REVERSE(SUBSTRING(REVERSE([Filename]),0,CHARINDEX('\\',REVERSE([Filename])))), [Filename]) - 2)  WHERE (LPathID IS NULL OR LPathID = 0) AND ([FileName] IS NOT NULL) AND (FileIndex IS NULL OR FileIndex = 0) ";
+                // backslash at 6, and the length 12 less 6 gives 6, the same 0-based
+                // last-backslash index that LastIndexOf returns in the other routines (LEN drops
+                // trailing spaces, hence the added '.'). A name with no backslash comes out as -2,
+                // which FileIndex_Reset turns back into 0.
+                cmdText = "UPDATE [Catalog]  SET FileIndex = (CASE WHEN CHARINDEX('\\',REVERSE([Filename])) = 0 THEN -2 ELSE (LEN([Filename] + '.') - 1 - CHARINDEX('\\',REVERSE([Filename]))) END)  WHERE (LPathID IS NULL OR LPathID = 0) AND ([FileName] IS NOT NULL) AND (FileIndex IS NULL OR FileIndex = 0) ";
                 int i = this.set_Data(cmdText);
                 Manager.WriteLog("Records affected - " + i, 3);
             }
