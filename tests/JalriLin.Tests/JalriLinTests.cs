@@ -1,3 +1,4 @@
+using System;
 using System.Data;
 using System.IO;
 using System.Windows.Forms;
@@ -66,6 +67,23 @@ public class JalriLinTests
                 Assert.Null(DeleteWindow.Node(window, "notes.txt"));
                 window.Close();
             });
+        }
+    }
+
+    [Fact]
+    public void SearchFillsInTheFileIndexOfAFileNamedLikeItsFolderAtTheLastBackslash()
+    {
+        using (var store = new DeleteWindow())
+        {
+            int data = store.AddFile(@"C:\Data\Data", "00000001.A1F");
+            DeleteWindow.OnWindowThread(() =>
+            {
+                var window = Open();
+                Search(window, "Data");
+                Assert.NotNull(DeleteWindow.Node(window, "Data"));
+                window.Close();
+            });
+            Assert.Equal(7, Convert.ToInt32(store.Sql.Scalar("SELECT FileIndex FROM [Catalog] WHERE ID = @p0", data)));
         }
     }
 
