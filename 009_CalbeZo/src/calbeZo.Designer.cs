@@ -297,7 +297,7 @@ namespace CalbeZo
                         }
                         else
                         {
-                            strSQL = strSQL.Substring(0, intSemiPos) + " WHERE FullCatalog.SetNameID = " + lngSetID;
+                            strSQL = strSQL.Substring(0, intSemiPos) + " WHERE FullCatalog.SetNameID = " + lngSetID + " ";
                         }
                         if (!bAllDate)
                         {
