@@ -184,7 +184,7 @@ Public Class DBModule
 
             If strUserName <> "" Then
                 ' A connect timeout of 0 makes Open wait without limit for the server.
-                gConnectionString = "Initial Catalog=" + strDBName + ";Data Source=" + strSerName + ";uid=" + strUserName + ";password=" + strPassword + ";integrated security=SSPI;persist security info=false;Connection Timeout=0"
+                gConnectionString = "Initial Catalog=" + strDBName + ";Data Source=" + strSerName + ";uid=" + strUserName + ";password=" + strPassword + ";persist security info=false;Connection Timeout=0"
             Else
                 gConnectionString = "Initial Catalog=" + strDBName + ";Data Source=" + strSerName + ";integrated security=SSPI;persist security info=false;Connection Timeout=0"
             End If
