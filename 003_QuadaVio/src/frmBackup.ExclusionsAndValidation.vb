@@ -525,7 +525,6 @@ Partial Public Class frmBackup
             If Me.chkSunday.Checked = True Or Me.chkMonday.Checked = True Or Me.chkTuesday.Checked = True _
                Or Me.chkWednesday.Checked = True Or Me.chkThursday.Checked = True Or Me.chkFriday.Checked = True _
                Or Me.chkSaturday.Checked = True Then
-                bValid = True
                 Me.IsNormal(False)
             Else
 
