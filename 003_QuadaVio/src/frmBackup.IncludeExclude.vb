@@ -219,10 +219,8 @@ Partial Public Class frmBackup
                     Do While Not currChildNode Is Nothing
 
 
-                        ' Substring(0, 2) throws on a path shorter than two characters. The
-                        ' Catch below logs it, and the remaining siblings are then left
-                        ' unmarked.
-                        If currChildNode.Path.Substring(0, 2).ToString <> "::" Then
+                        ' Empty and "::" paths are not file system paths and are skipped.
+                        If currChildNode.Path <> "" AndAlso Not currChildNode.Path.StartsWith("::") Then
                             ' Children that no longer exist on disk keep their current overlay
                             ' and bold.
                             If File.Exists(currChildNode.Path) = True Or Directory.Exists(currChildNode.Path) = True Then

@@ -523,10 +523,9 @@ PROC_ERR:
 
             While Not currChildNode Is Nothing
 
-                ' Paths starting with "::" are not file system paths and are skipped. A path
-                ' shorter than two characters makes Substring throw, and the catch then ends the
-                ' walk over the remaining siblings.
-                If currChildNode.Path.Substring(0, 2).ToString <> "::" Then
+                ' Empty paths and paths starting with "::" are not file system paths and are
+                ' skipped.
+                If currChildNode.Path <> "" AndAlso Not currChildNode.Path.StartsWith("::") Then
                     fileInfo = New System.IO.FileInfo(currChildNode.Path)
                     If fileInfo.Exists Then
                         ' Extension includes the leading dot, e.g. "Report.Docx" gives ".Docx",
@@ -644,10 +643,10 @@ PROC_ERR:
         Try
             If currChildNode IsNot Nothing Then
                 While currChildNode IsNot Nothing
-                    ' Only direct children are checked, and "::" paths are skipped. Each child is
+                    ' Only direct children are checked, and empty and "::" paths are skipped. Each child is
                     ' looked up first as a folder, then as a file, against the first column of
                     ' dtClearedItems with an exact, case-sensitive match.
-                    If currChildNode.Path.Substring(0, 2).ToString <> "::" Then
+                    If currChildNode.Path <> "" AndAlso Not currChildNode.Path.StartsWith("::") Then
 
                         Dim di As New DirectoryInfo(currChildNode.Path)
                         If di.Exists Then
