@@ -159,6 +159,7 @@ Partial Public Class frmBackup
                     arrPreBackupSet(i) = objReader.ReadLine()
                     i = i + 1
                 Loop
+                objReader.Close()
             End If
             bPredefinedSetLoaded = True
             ' InitCompleted is also raised by PopulateFileSet, so handlers get one call for each
