@@ -319,7 +319,7 @@ Partial Public Class frmBackup
                 ' A new set takes its name from txtBSName, while an edited set takes it from
                 ' cmbBSName. The backup type and user-defined flag computed above go to both calls
                 ' unchanged.
-                RDAL.InsertSet(iBackupSetID, txtBSName.Text.ToString(), iBackupType, iUserDefined, SQLConn.SQLInstanceName, clsProperty.strEncSQLUser, clsProperty.strEncSQLPass)
+                RDAL.InsertSet(iBackupSetID, Trim(txtBSName.Text), iBackupType, iUserDefined, SQLConn.SQLInstanceName, clsProperty.strEncSQLUser, clsProperty.strEncSQLPass)
             ElseIf rbEditBackupSet.Checked Then
                 ' For an edit, the row is found by RDAL.BUSetName, not by the combo text. The name
                 ' written to that row is cmbBSName.Text, so a changed combo text renames the set

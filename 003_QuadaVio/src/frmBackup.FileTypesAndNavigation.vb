@@ -622,8 +622,8 @@ L1:
         SaveSchedule()
         val_result = 2
         If rbCreateBackupSet.Checked = True Then
-            RDAL.BUSetID = RDAL.GetSetID(txtBSName.Text.ToString)
-            strBSName = txtBSName.Text.ToString
+            RDAL.BUSetID = RDAL.GetSetID(Trim(txtBSName.Text))
+            strBSName = Trim(txtBSName.Text)
             SaveBackupExclusions(RDAL.BUSetID)
         Else
             strBSName = cmbBSName.Text.ToString

@@ -162,8 +162,8 @@ Partial Public Class frmBackup
         If rbCreateBackupSet.Checked Then
             ' In edit mode RDAL.BUSetID is not reassigned here, so every call below uses the ID
             ' already held when Finish was pressed.
-            RDAL.BUSetID = RDAL.GetSetID(txtBSName.Text.ToString)
-            BSlastselected = txtBSName.Text.ToString
+            RDAL.BUSetID = RDAL.GetSetID(Trim(txtBSName.Text))
+            BSlastselected = Trim(txtBSName.Text)
         Else
             BSlastselected = cmbBSName.Text.ToString
         End If
