@@ -46,6 +46,7 @@ Partial Public Class frmBackup
                         ' including those for which no icon was found.
                         nIndex += 1
                     End If
+                    rsubkey.Close()
                 End If
             Next
             ' Appends the two fixed icons after all registry icons, at positions taken from
