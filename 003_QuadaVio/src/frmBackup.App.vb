@@ -470,6 +470,7 @@ initialize:
                 Exit While
             End If
         End While
+        dr.Close()
 
         If IsSuspend = "True" Then
             Dim str As String = GetLanguageValues(strLangPath.ToString, "SimpleInterface", "Suspend", "The BackupSet selected is suspended ,Click 'Yes' to run the BackupJob and 'No' to exit the Operation")
