@@ -386,8 +386,9 @@ Public Class frmEncryption
             If root.GetValue("pfonly") = False Then
                 If MessageBox.Show(GetLanguageValues(strLangPath.ToString, "SimpleInterface", "EncryptionChangedMsg", "Your encryption Key or other settings have been changed.  Would you like to create an updated emergency key File?"), GetLanguageValues(strLangPath.ToString, "SimpleInterface", "CreateKeyFile", "Create Key File"), MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = DialogResult.Yes Then
                     'put up folder browser dialog to capture where to put the key file
-                    folderbrowserDlg.ShowDialog()
-                    Dim bRet As Boolean = clsEscrow.CreateRecoveryDisk(folderbrowserDlg.SelectedPath.ToString)
+                    If folderbrowserDlg.ShowDialog() = Windows.Forms.DialogResult.OK Then
+                        Dim bRet As Boolean = clsEscrow.CreateRecoveryDisk(folderbrowserDlg.SelectedPath.ToString)
+                    End If
                 End If
             End If
 
