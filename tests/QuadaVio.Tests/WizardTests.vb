@@ -127,6 +127,55 @@ Public Class WizardTests
     End Sub
 
     <Fact>
+    Public Sub WizardSavesANewSetUnderItsNameWithoutOuterSpaces()
+        Dim source As String = Path.Combine(Path.GetTempPath(), "qv-trim-" & Guid.NewGuid().ToString("N").Substring(0, 8))
+        Directory.CreateDirectory(source)
+        Dim name As String = "Spaced " & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Dim client = StartClient()
+        Dim b = OpenWizard(client)
+        Using w As New DialogWatcher()
+            b.rbCreateBackupSet.Checked = True
+            b.txtBSName.Text = " " & name & " "
+            Click(b.lblNext)
+            Assert.NotNull(b.folderView.SelectNode(source, True))
+            b.btnInclude.PerformClick()
+            Click(b.lblNext)
+            b.rbDaily.Checked = True
+            b.chkSystem.Checked = True
+            Click(b.lblFinish)
+            ProgramFolder.Pump(500)
+        End Using
+        ' The set, its folder and its schedule are all found under the name the task runs.
+        Dim id As Integer = CInt(Sql.Scalar("SELECT ID FROM SetNames WHERE [Name] = @p0", name))
+        Assert.Equal(1, CInt(Sql.Scalar("SELECT COUNT(*) FROM BackupSet WHERE SetNameID = @p0 AND [FileName] = @p1", id, Path.GetFileName(source))))
+        Assert.Equal(0, CInt(Sql.Scalar("SELECT Frequency FROM Schedule WHERE SetNameID = @p0", id)))
+        Assert.Contains("Parameters=run " & name, File.ReadAllText(Path.Combine(TaskFolder, "rb-" & name & ".task")))
+    End Sub
+
+    <Fact>
+    Public Sub WildcardExclusionLeavesFilesWithoutAnExtensionInTheTree()
+        Dim source As String = Path.Combine(Path.GetTempPath(), "qv-wild-" & Guid.NewGuid().ToString("N").Substring(0, 8))
+        Directory.CreateDirectory(source)
+        File.WriteAllText(Path.Combine(source, "notes"), "n")
+        File.WriteAllText(Path.Combine(source, "old.bak"), "o")
+        Dim name As String = NewSet("Wildcard")
+        Dim id As Integer = CInt(Sql.Scalar("SELECT ID FROM SetNames WHERE [Name] = @p0", name))
+        Sql.Execute("INSERT INTO BackupSet (SetNameID, FilePath, FileName) VALUES (@p0, 'WILDCARDS', '*.bak')", id)
+        Dim client = StartClient()
+        client.RefreshDB()
+        Dim b = OpenWizard(client)
+        Try
+            b.rbEditBackupSet.Checked = True
+            b.cmbBSName.SelectedIndex = b.cmbBSName.FindStringExact(name)
+            ProgramFolder.Pump(1000)
+            Assert.Null(b.folderView.SelectNode(Path.Combine(source, "old.bak"), True))
+            Assert.NotNull(b.folderView.SelectNode(Path.Combine(source, "notes"), True))
+        Finally
+            b.Close()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub WizardRenamesAndDeletesASet()
         Dim name As String = NewSet("Rename")
         NewSet("Other")
