@@ -133,6 +133,25 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
+    Public Sub CancellingThePrintDialogGivesTheKeyPageItsButtonsBack()
+        StartClient()
+        Dim shown As Boolean = False
+        Using w As New DialogWatcher(Sub(f)
+                                         If TypeOf f Is Global.QuadaVio.PrintForm Then
+                                             Dim p = CType(f, Global.QuadaVio.PrintForm)
+                                             p.btnPrint.PerformClick()
+                                             shown = p.btnPrint.Visible AndAlso p.btnClose.Visible AndAlso p.MenuStrip1.Visible
+                                             p.Close()
+                                         ElseIf f.Text = "Print" Then
+                                             f.DialogResult = DialogResult.Cancel
+                                         End If
+                                     End Sub)
+            Global.QuadaVio.clsEscrow.ShowPrintForm()
+        End Using
+        Assert.True(shown, "the key page kept its print and close buttons hidden")
+    End Sub
+
+    <Fact>
     Public Sub BackupOptionsMoveTheBitBackupFolder()
         Dim root As String = Path.Combine(Path.GetTempPath(), "qv-bit-" & Guid.NewGuid().ToString("N").Substring(0, 8))
         Dim oldFolder As String = Path.Combine(root, "old"), newFolder As String = Path.Combine(root, "new")
