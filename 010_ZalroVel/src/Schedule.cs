@@ -16,7 +16,7 @@ namespace ZalroVel
         public int PatchMode;
         public int PatchNumber;
         public int PatchThreshold;
-        public int SizeLimitSessionQuota;
+        public long SizeLimitSessionQuota;
         public int StoreMethod;
         public int WinLogShut;
         public int Window;

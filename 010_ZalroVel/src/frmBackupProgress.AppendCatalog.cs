@@ -193,10 +193,10 @@ namespace ZalroVel
                                             // 10,485,760 bytes. A file is inserted only if the
                                             // running total plus its size stays at or under that
                                             // figure.
-                                            if (Counter.Bytes_Inserted < ((long)Sch_Prop.SizeLimitSessionQuota * 1024 * 1024))
+                                            if (Counter.Bytes_Inserted < (Sch_Prop.SizeLimitSessionQuota * 1024 * 1024))
                                             {
                                                 if (((lstBatch[i].FileSize + (Counter.Bytes_Inserted))
-                                                        <= ((long)Sch_Prop.SizeLimitSessionQuota * 1024 * 1024)))
+                                                        <= (Sch_Prop.SizeLimitSessionQuota * 1024 * 1024)))
                                                 {
                                                     oCmd.ExecuteNonQuery(); //backup catalog updated
                                                     iRetry = 0;
@@ -470,10 +470,10 @@ namespace ZalroVel
                                         // byte limit.
                                         if (Counter.Files_Inserted > 0 && Sch_Prop.SizeLimitSessionQuota > 0)
                                         {
-                                            if (Counter.Bytes_Inserted < ((long)Sch_Prop.SizeLimitSessionQuota * 1024 * 1024))
+                                            if (Counter.Bytes_Inserted < (Sch_Prop.SizeLimitSessionQuota * 1024 * 1024))
                                             {
                                                 if (((lstFinalList[i].FileSize + (Counter.Bytes_Inserted))
-                                                        <= ((long)Sch_Prop.SizeLimitSessionQuota * 1024 * 1024)))
+                                                        <= (Sch_Prop.SizeLimitSessionQuota * 1024 * 1024)))
                                                 {
                                                     oCmd.ExecuteNonQuery(); //backup catalog updated
                                                     iRetry = 0;

@@ -775,11 +775,11 @@ namespace ZalroVel
                     // fit can be stored after it.
                     if (Counter.Files_Inserted > 0 && Sch_Prop.SizeLimitSessionQuota > 0)
                     {
-                        // The multiplication is done in 64 bits, so quotas of 2048 MiB or more
-                        // do not overflow.
-                        if (Counter.Bytes_Inserted < (long)Sch_Prop.SizeLimitSessionQuota * (1024 * 1024))
+                        // The multiplication is done in the type of SizeLimitSessionQuota, which is
+                        // 64-bit, so quotas of 2048 MiB or more do not overflow.
+                        if (Counter.Bytes_Inserted < Sch_Prop.SizeLimitSessionQuota * (1024 * 1024))
                         {
-                            if (objBitBkup.FileSize + Counter.Bytes_Inserted <= (long)Sch_Prop.SizeLimitSessionQuota * (1024 * 1024))
+                            if (objBitBkup.FileSize + Counter.Bytes_Inserted <= Sch_Prop.SizeLimitSessionQuota * (1024 * 1024))
                             {
                                 log.WriteLog("Base size - " + objBitBkup.FileSize.ToString(), LOG3, SESSION_LOG, "S");
                                 // The Patch entry is written only when the catalog insert returns

@@ -183,12 +183,12 @@ namespace ZalroVel
                     {
                         // SizeLimitSessionQuota is in megabytes. For example, a quota of 500 gives
                         // 500 * 1024 * 1024 = 524,288,000 bytes.
-                        if (Counter.Bytes_Inserted < ((long)Sch_Prop.SizeLimitSessionQuota * 1024 * 1024))
+                        if (Counter.Bytes_Inserted < (Sch_Prop.SizeLimitSessionQuota * 1024 * 1024))
                         {
                             // A file is added only if the running total plus this file stays
                             // within the quota. For example, with 400 MB used and a 500 MB quota,
                             // a 150 MB file is skipped while a 90 MB file is added.
-                            if ((objBitBkup.FileSize + Counter.Bytes_Inserted) <= ((long)Sch_Prop.SizeLimitSessionQuota * 1024 * 1024))
+                            if ((objBitBkup.FileSize + Counter.Bytes_Inserted) <= (Sch_Prop.SizeLimitSessionQuota * 1024 * 1024))
                             {
                                 log.WriteLog("Base size - " + objBitBkup.FileSize.ToString(), LOG3, SESSION_LOG, "S");
 

@@ -201,9 +201,9 @@ namespace ZalroVel
                         // SizeLimitSessionQuota is in megabytes, so 500 means 524,288,000 bytes. A
                         // patch is accepted only if the bytes already inserted plus this patch fit
                         // within that.
-                        if (Counter.Bytes_Inserted < ((long)Sch_Prop.SizeLimitSessionQuota * 1024 * 1024))
+                        if (Counter.Bytes_Inserted < (Sch_Prop.SizeLimitSessionQuota * 1024 * 1024))
                         {
-                            if ((objBitBkup.FileSize + Counter.Bytes_Inserted) <= (((long)Sch_Prop.SizeLimitSessionQuota * 1024 * 1024)))
+                            if ((objBitBkup.FileSize + Counter.Bytes_Inserted) <= ((Sch_Prop.SizeLimitSessionQuota * 1024 * 1024)))
                             {
                                 iPhase = 7;
 

@@ -574,11 +574,11 @@ namespace ZalroVel
                     // 1024 = 524,288,000 bytes.
                     if (Counter.Files_Inserted > 0 && Sch_Prop.SizeLimitSessionQuota > 0)
                     {
-                        if (Counter.Bytes_Inserted < ((long)Sch_Prop.SizeLimitSessionQuota * 1024 * 1024))
+                        if (Counter.Bytes_Inserted < (Sch_Prop.SizeLimitSessionQuota * 1024 * 1024))
                         {
                             // A file that would push the total past the quota is skipped rather
                             // than split. Smaller files that come later can still fit.
-                            if ((objBitBkup.FileSize + Counter.Bytes_Inserted) <= ((long)Sch_Prop.SizeLimitSessionQuota * 1024 * 1024))
+                            if ((objBitBkup.FileSize + Counter.Bytes_Inserted) <= (Sch_Prop.SizeLimitSessionQuota * 1024 * 1024))
                             {
                                 log.WriteLog("Base size - " + objBitBkup.FileSize.ToString(), LOG3, SESSION_LOG, "S");
                                 // The Patch table row is written only when the catalog insert
@@ -709,9 +709,9 @@ namespace ZalroVel
                     // is compared with the size of the patch copy, not the size of the base.
                     if (Counter.Files_Inserted > 0 && Sch_Prop.SizeLimitSessionQuota > 0)
                     {
-                        if (Counter.Bytes_Inserted < ((long)Sch_Prop.SizeLimitSessionQuota * 1024 * 1024))
+                        if (Counter.Bytes_Inserted < (Sch_Prop.SizeLimitSessionQuota * 1024 * 1024))
                         {
-                            if ((objBitBkup.FileSize + Counter.Bytes_Inserted) <= ((long)Sch_Prop.SizeLimitSessionQuota * 1024 * 1024))
+                            if ((objBitBkup.FileSize + Counter.Bytes_Inserted) <= (Sch_Prop.SizeLimitSessionQuota * 1024 * 1024))
                             {
                                 if (Append_Catalog_BB_Plugins(objBitBkup) > 0)
                                 {

@@ -555,9 +555,9 @@ namespace ZalroVel
                                 // one that lands exactly on the limit is accepted.
                                 if (Sch_Prop.SizeLimitSessionQuota > 0)
                                 {
-                                    if (Counter.Bytes_Inserted < (long)Sch_Prop.SizeLimitSessionQuota * 1024 * 1024)
+                                    if (Counter.Bytes_Inserted < Sch_Prop.SizeLimitSessionQuota * 1024 * 1024)
                                     {
-                                        if (FILESIZE + Counter.Bytes_Inserted <= (long)Sch_Prop.SizeLimitSessionQuota * 1024 * 1024)
+                                        if (FILESIZE + Counter.Bytes_Inserted <= Sch_Prop.SizeLimitSessionQuota * 1024 * 1024)
                                         {
                                             // iResult stays 0 unless a row is actually written.
                                             // Process_Plugins_BB relies on a value above 0 before
