@@ -295,10 +295,7 @@ namespace Restore.UIControls
                 {
                     // The terms are wrapped in parentheses before they are ANDed to the rest of
                     // the query.
-                    if (strWhereClauseX.Length > 0)
-                    {
-                        strWhereClauseX = " (" + strWhereClauseX + ") ";
-                    }
+                    strWhereClauseX = " (" + strWhereClauseX + ") ";
 
                     if (!strQuery.Contains("WHERE"))
                     {
