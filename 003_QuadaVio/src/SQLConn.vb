@@ -35,8 +35,6 @@ Public Class SQLConn
             strdb = Nothing
         Finally
             If dr IsNot Nothing AndAlso Not dr.IsClosed Then dr.Close()
-            Dim dsDisposable As IDisposable = TryCast(CObj(dal), IDisposable)
-            If dsDisposable IsNot Nothing Then dsDisposable.Dispose()
         End Try
         Return strdb
     End Function
