@@ -391,7 +391,6 @@ PROC_ERR:
                 currNode.Bold = False
                 boldParent(currNode, False, True)
             End If
-            Me.Cursor = Cursors.Default
         Catch ex As Exception
             cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Procedure: " & PROCNAME & " : " + ex.Message)
         Finally
