@@ -272,12 +272,14 @@ Partial Public Class frmBackup
                 deleteTask(sTaskName2)
             End If
 
-            ' With the system account checked, the public strTaskUser and strTaskPass fields keep
-            ' whatever they already held.
+            ' With the system account checked, the public strTaskUser and strTaskPass fields are
+            ' cleared.
             If chkSystem.Checked = False Then
                 strTaskUser = txtUserName.Text
                 strTaskPass = txtPassword.Text
-
+            Else
+                strTaskUser = ""
+                strTaskPass = ""
             End If
             TS.CreateWindowsTask(strBackupSetName, strTaskUser, strTaskPass, "001", 0, False)
 
