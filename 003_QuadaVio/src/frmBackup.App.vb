@@ -444,10 +444,11 @@ initialize:
             Me.bBSLoaded = True
         Catch ex As Exception
             cLog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Procedure: " & "LoadSettings() " & ex.Message.ToString)
+            Me.Cursor = Cursors.Default
         End Try
         ' Init2Completed is raised outside the Try, so listeners are notified even when loading
         ' failed.
-        RaiseEvent Init2Completed(True)
+        RaiseEvent Init2Completed(Me.bBSLoaded)
     End Sub
 
 #End Region
