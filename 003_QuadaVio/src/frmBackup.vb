@@ -174,7 +174,7 @@ Partial Public Class frmBackup
     ''' </summary>
     Private Declare Function GetComputerName Lib "kernel32" Alias _
 "GetComputerNameA" (ByVal lpBuffer As String, _
-ByVal nSize As Int32) As Int32
+ByRef nSize As Int32) As Int32
 
     ''' <summary>
     ''' Takes the address of a null-terminated Unicode string and returns its length in
