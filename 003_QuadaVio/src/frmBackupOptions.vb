@@ -32,10 +32,9 @@ Partial Public Class frmBackupOptions
     Public strLangPath As String
 
     Private Sub btnTempPath_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnTempPath.Click
-        ' The dialog result is not checked. Only a non-empty SelectedPath is copied, and because
-        ' both browse buttons share this dialog, it can still hold the folder picked earlier.
-        folderbrowserDlg.ShowDialog()
-        If Not folderbrowserDlg.SelectedPath = "" Then
+        ' Only an OK result with a non-empty SelectedPath is copied, because both browse buttons
+        ' share this dialog and it can still hold the folder picked earlier.
+        If folderbrowserDlg.ShowDialog() = DialogResult.OK AndAlso Not folderbrowserDlg.SelectedPath = "" Then
             txtTempPath.Text = folderbrowserDlg.SelectedPath
             btnMode = "Apply"
             ChangeButtonCaption()
@@ -43,8 +42,7 @@ Partial Public Class frmBackupOptions
     End Sub
 
     Private Sub btnBitBackup_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBitBackup.Click
-        folderbrowserDlg.ShowDialog()
-        If Not folderbrowserDlg.SelectedPath = "" Then
+        If folderbrowserDlg.ShowDialog() = DialogResult.OK AndAlso Not folderbrowserDlg.SelectedPath = "" Then
             txtBitBackupPath.Text = folderbrowserDlg.SelectedPath
             btnMode = "Apply"
             ChangeButtonCaption()
@@ -52,9 +50,9 @@ Partial Public Class frmBackupOptions
     End Sub
 
     Private Sub GetBackupOptions()
+        Dim rdr As IDataReader = Nothing
         Try
 
-            Dim rdr As IDataReader = Nothing
 
             ' Only the exact string "True" selects index 1, "File by File"; a missing or other
             ' value falls back to index 0, "At End".
@@ -88,6 +86,8 @@ Partial Public Class frmBackupOptions
         Catch ex As Exception
             cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, _
                           "[Failure] in Module : frmBackupOptions.GetBackupOptions : " & ex.Message)
+        Finally
+            If rdr IsNot Nothing Then rdr.Close()
         End Try
     End Sub
 
@@ -225,7 +225,7 @@ Partial Public Class frmBackupOptions
 
     ''' <summary>
     ''' The source folder is deleted only after the copy reports success. If the delete throws, the
-    ''' error is logged and CloseForm is not called, so the form stays open.
+    ''' error is logged and reported as a failure through CloseForm.
     ''' </summary>
     Private Sub CompletedCopying() Handles CopyStuff.Successful
         Try
@@ -238,6 +238,9 @@ Partial Public Class frmBackupOptions
             CloseForm()
         Catch ex As Exception
             cLog.WriteLog(Now, clsProperty.ProductVersion, "Failed To Delete BitBackup Source Dir :" + ex.Message)
+            MoveMsg = GetLanguageValues(strLangPath.ToString, "SimpleInterface", "FailedToDeleteBitBackupSourceMsg", "Failed To Delete BitBackup Source Dir") + " " + SourceDir + ":" + ex.Message
+            MoveStatus = False
+            CloseForm()
         End Try
     End Sub
 
@@ -261,7 +264,7 @@ Partial Public Class frmBackupOptions
                 ' Shrinks the form back before the message box is shown and the form closes.
                 Me.Height = 319
                 lblMove.Text = "Completed"
-                MessageBox.Show(MoveMsg, GetLanguageValues(strLangPath.ToString, "SimpleInterface", "Information", "Information"), MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                MessageBox.Show(MoveMsg, GetLanguageValues(strLangPath.ToString, "SimpleInterface", "Information", "Information"), MessageBoxButtons.OK, MessageBoxIcon.Information)
             Else
                 Me.moveSpinProgress.Enabled = False
                 Me.Height = 319
