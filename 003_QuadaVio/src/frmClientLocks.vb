@@ -414,7 +414,11 @@ Public Class frmClientLocks
             root.SetValue("BitMaxMemoryUsage", cmbMaxMemory.Text.ToString)
             root.SetValue("BitSpeedLevel", cmbSpeedLevel.Text.ToString)
             root.SetValue("LogFolder", txtLogFolder.Text.ToString)
-            MessageBox.Show(GetLanguageValues(strLangPath.ToString, "SimpleInterface", "AdminOptionsMsg", "Admin Options") & " " & GetLanguageValues(strLangPath.ToString, "SimpleInterface", "UpdatedMsg", "Updated Successfully"), "Information", MessageBoxButtons.OK)
+            If Val = True Then
+                MessageBox.Show(GetLanguageValues(strLangPath.ToString, "SimpleInterface", "AdminOptionsMsg", "Admin Options") & " " & GetLanguageValues(strLangPath.ToString, "SimpleInterface", "UpdatedMsg", "Updated Successfully"), "Information", MessageBoxButtons.OK)
+            Else
+                cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & ProcName & " : SaveClientLocks returned False")
+            End If
         Catch Excep As Exception
             cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & ProcName & " : " & Excep.Message.ToString)
         End Try
@@ -476,7 +480,8 @@ Public Class frmClientLocks
     ''' </summary>
     Private Sub txtQueueLimit_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtQueueLimit.TextChanged
         If Not txtQueueLimit.Text = "" Then
-            If CInt(txtQueueLimit.Text) < 1 Or CInt(txtQueueLimit.Text) > 10000 Then
+            Dim nValue As Integer
+            If (Not Integer.TryParse(txtQueueLimit.Text, nValue)) OrElse nValue < 1 OrElse nValue > 10000 Then
                 MessageBox.Show(GetLanguageValues(strLangPath.ToString, "SimpleInterface", "EnterQueueLimitMsg", "Enter Queue Limit Within The Range Of (1 - 10000)"), GetLanguageValues(strLangPath.ToString, "SimpleInterface", "Warning", "Warning"), MessageBoxButtons.OK)
                 txtQueueLimit.Text = nQueueLimit
             End If
@@ -546,9 +551,9 @@ Public Class frmClientLocks
     End Sub
 
     ''' <summary>
-    ''' The range is 3-365 days, checked on each change.
+    ''' The range is 3-365 days, checked on LostFocus so that "1" on the way to "10" is not rejected.
     ''' </summary>
-    Private Sub txtRetainLogs_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtRetainLogs.TextChanged
+    Private Sub txtRetainLogs_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtRetainLogs.LostFocus
         If Not txtRetainLogs.Text = "" Then
             If CInt(txtRetainLogs.Text) < 3 Or CInt(txtRetainLogs.Text) > 365 Then
                 MessageBox.Show(GetLanguageValues(strLangPath.ToString, "SimpleInterface", "EnterRetainLogMsg", "Enter Retain Logs Within The Range Of (3 - 365)"), GetLanguageValues(strLangPath.ToString, "SimpleInterface", "Warning", "Warning"), MessageBoxButtons.OK)
@@ -750,6 +755,8 @@ Public Class frmClientLocks
                 Loop
 
                 MessageBox.Show(GetLanguageValues(strLangPath.ToString, "SimpleInterface", "FileExclusionsMsg", "File Exclusions") & " " & GetLanguageValues(strLangPath.ToString, "SimpleInterface", "UpdatedMsg", "Updated Successfully"), GetLanguageValues(strLangPath.ToString, "SimpleInterface", "FileExclusionsMsg", "File Exclusions"), MessageBoxButtons.OK)
+                rsBk.Close()
+                cnBackupDB.Close()
                 Exit Sub
             End If
 
@@ -909,6 +916,8 @@ Public Class frmClientLocks
                 Loop
 
                 MessageBox.Show(GetLanguageValues(strLangPath.ToString, "SimpleInterface", "FolderExclusionsMsg", "Folder Exclusions") & " " & GetLanguageValues(strLangPath.ToString, "SimpleInterface", "UpdatedMsg", "Updated Successfully"), GetLanguageValues(strLangPath.ToString, "SimpleInterface", "FolderExclusionsMsg", "Folder Exclusions"), MessageBoxButtons.OK)
+                rsBk.Close()
+                cnBackupDB.Close()
                 Exit Sub
             End If
 
@@ -962,6 +971,15 @@ Public Class frmClientLocks
                  "[Failure] in Procedure: btnUpdateFolderExclusions : " & ex.Message)
         End Try
         RDAL.CloseConnection()
+
+        Try
+            rsBk.Close()
+            rsBk = Nothing
+            cnBackupDB.Close()
+            cnBackupDB = Nothing
+        Catch ex As Exception
+
+        End Try
 
     End Sub
 
