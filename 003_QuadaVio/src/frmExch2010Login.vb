@@ -152,7 +152,7 @@ L0:
         ' after the third, the failure is reported.
         If Err.Number = 429 Then
             If counter < 3 Then
-                Call RegNetDLL(counter, AppendBS(Application.ExecutablePath) & "RBExch2010")
+                Call RegNetDLL(counter, AppendBS(Application.StartupPath) & "RBExch2010")
                 counter += 1
                 Resume
             End If
@@ -162,9 +162,9 @@ L0:
             End If
         Else
             If bSupressErrors = True Then
-                clog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "Error in connecting to Exchange Server. Error: " & strError)
+                clog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "Error in connecting to Exchange Server. Error: " & Err.Description)
             Else
-                MsgBox("Error occured: " & gExchSession.sessionerror, MsgBoxStyle.Critical)
+                MsgBox("Error occured: " & Err.Description, MsgBoxStyle.Critical)
             End If
         End If
 
