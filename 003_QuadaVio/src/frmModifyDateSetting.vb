@@ -75,9 +75,15 @@ Public Class frmModifyDateSetting
             Try
                 ' The read-only flag is cleared before the time is set and put back after it.
                 If (oFile.Attributes And FileAttributes.ReadOnly) = FileAttributes.ReadOnly Then
-                    File.SetAttributes(oFile.FullName, FileAttributes.Normal)
-                    File.SetLastWriteTime(oFile.FullName, dtModified)
-                    File.SetAttributes(oFile.FullName, FileAttributes.ReadOnly)
+                    Dim faOriginal As FileAttributes = oFile.Attributes
+                    Dim faCleared As FileAttributes = faOriginal And Not FileAttributes.ReadOnly
+                    If faCleared = 0 Then faCleared = FileAttributes.Normal
+                    File.SetAttributes(oFile.FullName, faCleared)
+                    Try
+                        File.SetLastWriteTime(oFile.FullName, dtModified)
+                    Finally
+                        File.SetAttributes(oFile.FullName, faOriginal)
+                    End Try
                 Else
                     File.SetLastWriteTime(oFile.FullName, dtModified)
                 End If
