@@ -100,15 +100,17 @@ Public Class vmwaretasks
     ''' </summary>
     Public Function BackupVirtualMachines(ByVal strPathName As String) As Boolean
         Try
-            Dim virtualHost As New VMWareVirtualHost()
-            virtualHost.ConnectToVMWareWorkstation()
-            Dim virtualMachine As VMWareVirtualMachine = virtualHost.Open(strPathName)
-            ' The name carries the current time in the machine's culture format. FullSnapshotClone
-            ' looks its snapshot up again by this exact name.
-            Dim strName As String = "ObraVik_" & System.DateTime.Now.ToString
-            Dim strDescription As String = strName
-            virtualMachine.Snapshots.CreateSnapshot(strName, strDescription, 1, 120)
-            virtualHost.Disconnect()
+            Using virtualHost As New VMWareVirtualHost()
+                virtualHost.ConnectToVMWareWorkstation()
+                Using virtualMachine As VMWareVirtualMachine = virtualHost.Open(strPathName)
+                    ' The name carries the current time in the machine's culture format. FullSnapshotClone
+                    ' looks its snapshot up again by this exact name.
+                    Dim strName As String = "ObraVik_" & System.DateTime.Now.ToString
+                    Dim strDescription As String = strName
+                    virtualMachine.Snapshots.CreateSnapshot(strName, strDescription, 1, 120)
+                    virtualHost.Disconnect()
+                End Using
+            End Using
             Return True
         Catch x As Exception
             strLastErrMsg = x.Message & " in BackupVirtualMachines()"
@@ -244,55 +246,57 @@ Public Class vmwaretasks
         Try
             VMStatus = "Started"
             VMProgress = 0
-            Dim virtualHost As New VMWareVirtualHost()
-            virtualHost.ConnectToVMWareWorkstation()
-            Dim virtualMachine As VMWareVirtualMachine = virtualHost.Open(strPathName)
-            VMStatus = "Running"
-            VMProgress = 10
+            Using virtualHost As New VMWareVirtualHost()
+                virtualHost.ConnectToVMWareWorkstation()
+                Using virtualMachine As VMWareVirtualMachine = virtualHost.Open(strPathName)
+                    VMStatus = "Running"
+                    VMProgress = 10
 
-            'Take the Snapshot
-            Dim strName As String = "ObraVik_" & System.DateTime.Now.ToString
-            Dim strDescription As String = strName
-            virtualMachine.Snapshots.CreateSnapshot(strName, strDescription, 1, 120)
-            VMStatus = "Running"
-            VMProgress = 20
+                    'Take the Snapshot
+                    Dim strName As String = "ObraVik_" & System.DateTime.Now.ToString
+                    Dim strDescription As String = strName
+                    virtualMachine.Snapshots.CreateSnapshot(strName, strDescription, 1, 120)
+                    VMStatus = "Running"
+                    VMProgress = 20
 
-            'Create the Clone
-            System.IO.Directory.CreateDirectory(strClonePath)
-            VMStatus = "Running"
-            VMProgress = 30
-            Dim strCloneFileName As String = ""
+                    'Create the Clone
+                    System.IO.Directory.CreateDirectory(strClonePath)
+                    VMStatus = "Running"
+                    VMProgress = 30
+                    Dim strCloneFileName As String = ""
 
-            If strPathName.LastIndexOf("\") > 0 Then
-                ' This keeps only the file name after the last backslash, e.g.
-                ' "C:\VMs\Win\Win.vmx" gives "Win.vmx". A path with no backslash, or one only at
-                ' position 0, falls back to "Clone.vmx".
-                strCloneFileName = strPathName.Substring(strPathName.LastIndexOf("\")).Replace("\", "")
-            Else
-                strCloneFileName = "Clone.vmx"
-            End If
+                    If strPathName.LastIndexOf("\") > 0 Then
+                        ' This keeps only the file name after the last backslash, e.g.
+                        ' "C:\VMs\Win\Win.vmx" gives "Win.vmx". A path with no backslash, or one only at
+                        ' position 0, falls back to "Clone.vmx".
+                        strCloneFileName = strPathName.Substring(strPathName.LastIndexOf("\")).Replace("\", "")
+                    Else
+                        strCloneFileName = "Clone.vmx"
+                    End If
 
-            Dim strClonePathFile As String = System.IO.Path.Combine(strClonePath, strCloneFileName)
+                    Dim strClonePathFile As String = System.IO.Path.Combine(strClonePath, strCloneFileName)
 
-            VMStatus = "Running"
-            VMProgress = 40
+                    VMStatus = "Running"
+                    VMProgress = 40
 
-            Using snapShot As VMWareSnapshot = virtualMachine.Snapshots.GetNamedSnapshot(strName)
-                VMStatus = "Running"
-                VMProgress = 50
-                ' The clone is taken from the current snapshot, which is the one created just
-                ' above. Creating another snapshot between these steps would change what gets
-                ' cloned.
-                virtualMachine.Snapshots.GetCurrentSnapshot().Clone(VMWareVirtualMachineCloneType.Full, strClonePathFile, 1800)
-                snapShot.Dispose()
-                VMStatus = "Running"
-                VMProgress = 90
+                    Using snapShot As VMWareSnapshot = virtualMachine.Snapshots.GetNamedSnapshot(strName)
+                        VMStatus = "Running"
+                        VMProgress = 50
+                        ' The clone is taken from the current snapshot, which is the one created just
+                        ' above. Creating another snapshot between these steps would change what gets
+                        ' cloned.
+                        virtualMachine.Snapshots.GetCurrentSnapshot().Clone(VMWareVirtualMachineCloneType.Full, strClonePathFile, 1800)
+                        snapShot.Dispose()
+                        VMStatus = "Running"
+                        VMProgress = 90
+                    End Using
+                    virtualHost.Disconnect()
+
+                    ' EditvmxFile logs its own errors and never throws, so a failed rewrite still ends in
+                    ' "Completed".
+                    EditvmxFile(strClonePathFile)
+                End Using
             End Using
-            virtualHost.Disconnect()
-
-            ' EditvmxFile logs its own errors and never throws, so a failed rewrite still ends in
-            ' "Completed".
-            EditvmxFile(strClonePathFile)
 
             VMStatus = "Completed"
             VMProgress = 100
@@ -340,13 +344,14 @@ Public Class vmwaretasks
     End Sub
     Public Function ReadvmxFile(ByVal fileName As String) As String
         Try
+            ReadvmxFile = ""
             Dim list As New List(Of String)()
             Using sr As New System.IO.StreamReader(fileName)
                 Dim _line As String
-                _line = sr.ReadLine()
+                _line = ""
                 While ((_line IsNot Nothing))
                     _line = sr.ReadLine()
-                    If (_line.Contains("displayName = ")) Then
+                    If (_line IsNot Nothing AndAlso _line.Contains("displayName = ")) Then
                         MsgBox(_line.Replace("displayName = ", ""))
                         ReadvmxFile = _line.Replace("displayName = ", "")
                         ReadvmxFile = ReadvmxFile.Replace("""", "")
@@ -421,10 +426,10 @@ Public Class vmwaretasks
             End If
             Using sr As New System.IO.StreamReader(strTempFile)
                 Dim _line As String
-                _line = sr.ReadLine()
+                _line = ""
                 While ((_line IsNot Nothing))
                     _line = sr.ReadLine()
-                    If (_line.Contains("displayName = ")) Then
+                    If (_line IsNot Nothing AndAlso _line.Contains("displayName = ")) Then
                         ReadvmxFileforRunningVirtualMachines = _line.Replace("displayName = ", "")
                         ' Quotes are stripped, e.g. displayName = "Win10" gives Win10.
                         ReadvmxFileforRunningVirtualMachines = ReadvmxFileforRunningVirtualMachines.Replace("""", "")
