@@ -497,7 +497,8 @@ Public Class frmClientLocks
 
     Private Sub txtSubFolderLimit_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtSubFolderLimit.TextChanged
         If Not txtSubFolderLimit.Text = "" Then
-            If CInt(txtSubFolderLimit.Text) < 1 Or CInt(txtSubFolderLimit.Text) > 10000 Then
+            Dim nValue As Integer
+            If (Not Integer.TryParse(txtSubFolderLimit.Text, nValue)) OrElse nValue < 1 OrElse nValue > 10000 Then
                 MessageBox.Show(GetLanguageValues(strLangPath.ToString, "SimpleInterface", "EnterSubFolderLimitMsg", "Enter Sub Folder Limit Within The Range Of (1 - 10000)"), GetLanguageValues(strLangPath.ToString, "SimpleInterface", "Warning", "Warning"), MessageBoxButtons.OK)
                 txtSubFolderLimit.Text = nSubFolderLimit
             End If
@@ -517,7 +518,8 @@ Public Class frmClientLocks
     ''' </summary>
     Private Sub txtTimeOut_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtTimeOut.LostFocus
         If Not txtTimeOut.Text = "" Then
-            If CInt(txtTimeOut.Text) < 60 Or CInt(txtTimeOut.Text) > 6000 Then
+            Dim nValue As Integer
+            If (Not Integer.TryParse(txtTimeOut.Text, nValue)) OrElse nValue < 60 OrElse nValue > 6000 Then
                 MessageBox.Show(GetLanguageValues(strLangPath.ToString, "SimpleInterface", "EnterTimeOutMsg", "Enter Timeout Limit Within The Range Of (60 - 6000)"), GetLanguageValues(strLangPath.ToString, "SimpleInterface", "Warning", "Warning"), MessageBoxButtons.OK)
                 txtTimeOut.Text = nTimeOut
             End If
@@ -536,7 +538,8 @@ Public Class frmClientLocks
     ''' </summary>
     Private Sub txtStoreNameChars_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtStoreNameChars.TextChanged
         If Not txtStoreNameChars.Text = "" Then
-            If CInt(txtStoreNameChars.Text) > 55 Then
+            Dim nValue As Integer
+            If (Not Integer.TryParse(txtStoreNameChars.Text, nValue)) OrElse nValue > 55 Then
                 MessageBox.Show(GetLanguageValues(strLangPath.ToString, "SimpleInterface", "EnterStoreNameMsg", "Enter Store Name Character Limit Within The Range Of (0 - 55)"), GetLanguageValues(strLangPath.ToString, "SimpleInterface", "Warning", "Warning"), MessageBoxButtons.OK)
                 txtStoreNameChars.Text = nStoreNameChars
             End If
@@ -555,7 +558,8 @@ Public Class frmClientLocks
     ''' </summary>
     Private Sub txtRetainLogs_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtRetainLogs.LostFocus
         If Not txtRetainLogs.Text = "" Then
-            If CInt(txtRetainLogs.Text) < 3 Or CInt(txtRetainLogs.Text) > 365 Then
+            Dim nValue As Integer
+            If (Not Integer.TryParse(txtRetainLogs.Text, nValue)) OrElse nValue < 3 OrElse nValue > 365 Then
                 MessageBox.Show(GetLanguageValues(strLangPath.ToString, "SimpleInterface", "EnterRetainLogMsg", "Enter Retain Logs Within The Range Of (3 - 365)"), GetLanguageValues(strLangPath.ToString, "SimpleInterface", "Warning", "Warning"), MessageBoxButtons.OK)
                 txtRetainLogs.Text = nRetainLogs
             End If
@@ -575,7 +579,8 @@ Public Class frmClientLocks
     ''' </summary>
     Private Sub txtBitBackupFolder_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtBitBackupFolder.LostFocus
         If Not txtBitBackupFolder.Text = "" Then
-            If CInt(txtBitBackupFolder.Text) < 100 Or CInt(txtBitBackupFolder.Text) > 10000 Then
+            Dim nValue As Integer
+            If (Not Integer.TryParse(txtBitBackupFolder.Text, nValue)) OrElse nValue < 100 OrElse nValue > 10000 Then
                 MessageBox.Show(GetLanguageValues(strLangPath.ToString, "SimpleInterface", "EnterBitBackupFolderLimitMsg", "Enter Bit Backup Folder Limit Within The Range Of (100 - 10000)"), GetLanguageValues(strLangPath.ToString, "SimpleInterface", "Warning", "Warning"), MessageBoxButtons.OK)
                 txtBitBackupFolder.Text = nBitBackupFolder
             End If
