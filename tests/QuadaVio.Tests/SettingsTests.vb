@@ -84,6 +84,35 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
+    Public Sub ClientLocksTakeLogDaysTypedDigitByDigitAndRefuseAnOverlongQueueLimit()
+        Dim client = StartClient()
+        Dim s = OpenUnlockedPreferences(client)
+        Dim thrown As Exception = Nothing
+        Try
+        Using w As New DialogWatcher(Sub(f)
+                                         Dim locks = CType(f, Global.QuadaVio.frmClientLocks)
+                                         Try
+                                             locks.txtRetainLogs.Text = "1"
+                                             locks.txtRetainLogs.AppendText("0")
+                                             locks.txtQueueLimit.Text = "99999999999"
+                                             locks.btnOK.PerformClick()
+                                         Catch ex As Exception
+                                             thrown = ex
+                                             locks.Close()
+                                         End Try
+                                     End Sub)
+            s.mnuClientLocks.PerformClick()
+            Assert.Null(thrown)
+            Assert.Equal({"Warning: Enter Queue Limit Within The Range Of (1 - 10000)", "Information: Admin Options Updated Successfully"}, w.Messages)
+        End Using
+        Assert.Equal("10", Settings.GetValue("RetainLogs"))
+        Assert.Equal("100", Settings.GetValue("QueueLimit"))
+        Finally
+            s.Close()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub EncryptionKeyIsGeneratedAndStoredEncrypted()
         Dim client = StartClient()
         Dim s = OpenUnlockedPreferences(client)

@@ -46,6 +46,14 @@ Public Class VMTasksTests
     End Sub
 
     <Fact>
+    Public Sub ListsARunningMachineByTheDisplayNameOnTheFirstLineOfItsSettings()
+        Directory.Delete(win10 & ".lck")
+        File.WriteAllLines(ubuntu, {"displayName = ""Ubuntu Server""", "memsize = ""1024"""})
+        Directory.CreateDirectory(ubuntu & ".lck")
+        Assert.Equal({"Ubuntu Server"}, tasks.GetRunningVirtualMachinesDisplayName())
+    End Sub
+
+    <Fact>
     Public Sub ClonesAMachineInTheBackgroundWithoutCloneOfInItsSettings()
         Dim folder As String = tasks.GeneratePath(Path.Combine(root, "Backup"))
         Assert.True(tasks.CreateSnapShot(win10, folder))
