@@ -117,11 +117,11 @@ namespace Restore.UIControls
                 bAllSets = false;
 
                 // When "All" is selected, lngSetID keeps whatever value it already had.
-                if (Convert.ToString(cmbBackupset.Text.Trim()) != "All")
+                if (cmbBackupset.Text.Trim() != "All")
                     lngSetID = getBackupSetID(cmbBackupset.Text.Trim());
                 Manager.WriteLog("lngSetID - " + lngSetID.ToString());
 
-                sBackupLoc = Convert.ToString(cmbBackupLocation.Text);
+                sBackupLoc = cmbBackupLocation.Text;
                 Manager.BackupLocation = sBackupLoc;
 
                 if (cmbDate.Text == "All")
