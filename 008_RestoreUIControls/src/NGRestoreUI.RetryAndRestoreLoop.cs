@@ -322,7 +322,7 @@ namespace Restore.UIControls
                                         Manager.CollRestore = this.cRestoreList.GetList;
                                         Manager.NullCounter_Extract = 0;
                                         Manager.NullCounter_Download = 0;
-                                        this.Adjust_Counters((int)this.cRestoreList.Count);
+                                        this.Adjust_Counters(this.cRestoreList.Count);
                                     }
                                     // Restores done and failed in this list plus those from
                                     // earlier batches, capped at the total selected. For example,
