@@ -639,8 +639,7 @@ namespace Restore.UIControls
                     {
                         File.Delete(sStoreName);
                     }
-                    string sSource = strFName;
-                    FileInfo fi = new FileInfo(sSource);
+                    FileInfo fi = new FileInfo(strFName);
                     fi.MoveTo(sStoreName);
                     // After a successful move the source normally no longer exists. This check
                     // only removes a copy that is still left.
