@@ -1358,8 +1358,7 @@ namespace Restore.UIControls
                         // Substring(3) drops a drive root such as "C:\". For example, Dest
                         // "C:\Data\a.txt" with RestoreLocation "D:\R" becomes "D:\R\Data\a.txt".
                         // Dest must be at least three characters long.
-                        string sName = AppendBS(Manager.RestoreLocation) + Dest.Substring(3);
-                        Dest = sName;
+                        Dest = AppendBS(Manager.RestoreLocation) + Dest.Substring(3);
                     }
                     WriteLog("Source - " + Source + " - Dest - " + Dest);
                 }
