@@ -416,8 +416,7 @@ namespace Restore.UIControls
                     sqlConn.Open();
                     // CloseConnection ties the connection's lifetime to the reader, so closing the
                     // returned reader also closes the connection.
-                    SqlDataReader dr = cmd.ExecuteReader(CommandBehavior.CloseConnection);
-                    drFiles = dr;
+                    drFiles = cmd.ExecuteReader(CommandBehavior.CloseConnection);
                 }
                 catch (Exception excp)
                 {
