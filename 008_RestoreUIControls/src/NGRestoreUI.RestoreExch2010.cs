@@ -95,8 +95,7 @@ namespace Restore.UIControls
                         // connect attempt still runs.
                         if (sUserName.Substring((sUserName.Length - 1), 1) == "\\")
                         {
-                            string userM = sUserName.Substring(0, (sUserName.Length - 1));
-                            sUserName = userM;
+                            sUserName = sUserName.Substring(0, (sUserName.Length - 1));
                             Manager.WriteLog("RestoreExch2010() => : strUser(1) : " + sUserName.ToString(), 0);
                         }
                     }
