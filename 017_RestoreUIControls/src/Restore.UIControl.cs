@@ -264,8 +264,7 @@ namespace Restore.UIControls
             {
                 if (bLoadCustom)
                 {
-                    string sLbl = GetIniFileString(langfile, "restore", "lblRedirect", "Restore to: Original Location");
-                    lblRedirect.Text = sLbl;
+                    lblRedirect.Text = GetIniFileString(langfile, "restore", "lblRedirect", "Restore to: Original Location");
                     txtRedirectLocation.Text = GetIniFileString(langfile, "restore", "txtRedirectLocation", "Original Location");
                 }
                 else
