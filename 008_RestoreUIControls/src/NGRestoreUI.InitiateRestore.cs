@@ -916,8 +916,7 @@ namespace Restore.UIControls
                         cmbBatch.Text = Manager.SelectedBatch;
                     }
 
-                    string searchField = txtSearchString.Text;
-                    SearchFiles(searchField, 0);
+                    SearchFiles(txtSearchString.Text, 0);
 
                     // In Restore All mode InitiateRestore runs below after the reconnect
                     // check instead, so each batch goes through the prompts once. Most prompts only
