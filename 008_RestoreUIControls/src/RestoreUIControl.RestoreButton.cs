@@ -448,7 +448,7 @@ namespace Restore.UIControls
                                           GetIniFileString(langfile, "restore", "VHDMessage3", @"Select 'No' to restore as a Volume.") + "\n\n" +
                                           GetIniFileString(langfile, "restore", "VHDMessage4", @"Warning :  Volume Restore will format the destination (target) volume before restoring the data.") +
                                           GetIniFileString(langfile, "restore", "VHDMessage5", @"All existing data will be over-written with the data in the backup file.") + "\n" +
-                                          GetIniFileString(langfile, "restore", "VHDMessage6", @"Note : Minimum free space required for restore is ") + lblBytesSelected.Text.ToString();
+                                          GetIniFileString(langfile, "restore", "VHDMessage6", @"Note : Minimum free space required for restore is ") + lblBytesSelected.Text;
                         sChoice = "Full Image Backup -" + GetIniFileString(langfile, "restore", "Restore", "Restore") + GetIniFileString(langfile, "restore", "to", "to") + " VHD " + GetIniFileString(langfile, "restore", "file", "file") + "?";
                     }
                     else
@@ -457,7 +457,7 @@ namespace Restore.UIControls
                                           " back to the original or a different volume.\nSelect 'Yes' to restore the selected volume as a VHD file.\n" +
                                           "Select 'No' to restore as a Volume.\n\n" +
                                           "Warning :  Volume Restore will format the destination (target) volume before restoring the data. All existing data will be over-written with the data in the backup file.\n" +
-                                          "Note : Minimum free space required for restore is " + lblBytesSelected.Text.ToString();
+                                          "Note : Minimum free space required for restore is " + lblBytesSelected.Text;
                         sChoice = "Full Image Backup - Restore to VHD file?";
                     }
 
@@ -495,7 +495,7 @@ namespace Restore.UIControls
                         int intCount = 0;
                         try
                         {
-                            if (string.IsNullOrEmpty(lblFilesSelected.Text.ToString()))
+                            if (string.IsNullOrEmpty(lblFilesSelected.Text))
                             {
                                 intCount = 0;
                             }
@@ -504,7 +504,7 @@ namespace Restore.UIControls
                                 // The file count is parsed from the label text; a non-numeric
                                 // label throws, and the empty catch lets the volume restore go on
                                 // without the multiple-volume check.
-                                intCount = Convert.ToInt32(lblFilesSelected.Text.ToString());
+                                intCount = Convert.ToInt32(lblFilesSelected.Text);
                             }
 
                             // A volume restore handles one volume at a time, so more than one
