@@ -167,7 +167,7 @@ namespace Restore.UIControls
                             GetIniFileString(langfile, "restore", "VHDMessage3", "Select 'No' to restore as a Volume.") + "\n\n" +
                             GetIniFileString(langfile, "restore", "VHDMessage4", "Warning :  Volume Restore will format the destination (target) volume before restoring the data.") +
                             GetIniFileString(langfile, "restore", "VHDMessage5", "All existing data will be over-written with the data in the backup file.") + "\n" +
-                            GetIniFileString(langfile, "restore", "VHDMessage6", "Note : Minimum free space required for restore is ") + lblBytesSelected.Text.ToString();
+                            GetIniFileString(langfile, "restore", "VHDMessage6", "Note : Minimum free space required for restore is ") + lblBytesSelected.Text;
                             sVHDMessageTitle = "Full Image Backup -" + GetIniFileString(langfile, "restore", "Restore", "Restore") + GetIniFileString(langfile, "restore", "to", "to") + " VHD " + GetIniFileString(langfile, "restore", "file", "file") + "?";
                         }
                         else
@@ -178,7 +178,7 @@ namespace Restore.UIControls
                             "Select 'No' to restore as a Volume." + "\n\n" +
                             "Warning :  Volume Restore will format the destination (target) volume before restoring the data." +
                             " All existing data will be over-written with the data in the backup file." + "\n" +
-                            "Note : Minimum free space required for restore is " + lblBytesSelected.Text.ToString();
+                            "Note : Minimum free space required for restore is " + lblBytesSelected.Text;
                             sVHDMessageTitle = "Full Image Backup - Restore to VHD file?";
                         }
                         // Choosing Yes restores the full image to a VHD file in a chosen folder.
@@ -223,13 +223,13 @@ namespace Restore.UIControls
                             int iTotalFilesSelected = 0;
                             try
                             {
-                                if (String.IsNullOrEmpty(lblFilesSelected.Text.ToString()))
+                                if (String.IsNullOrEmpty(lblFilesSelected.Text))
                                 {
                                     iTotalFilesSelected = 0;
                                 }
                                 else
                                 {
-                                    iTotalFilesSelected = Convert.ToInt32(lblFilesSelected.Text.ToString());
+                                    iTotalFilesSelected = Convert.ToInt32(lblFilesSelected.Text);
                                 }
 
                                 if (iTotalFilesSelected > 1)
