@@ -355,12 +355,12 @@ namespace Restore.UIControls
 
                     if (bLoadCustom == true)
                     {
-                        sQuestion1 = getcultureText(langfile, "NGRestore", "sMsg4", @"Full Image Backups can be restored to a VHD file instead of restoring  back to the original or a different volume.") + "\n" + getcultureText(langfile, "NGRestore", "sMsg4.1", "Select 'Yes' to restore the selected volume as a VHD file.") + "\n" + getcultureText(langfile, "NGRestore", "sMsg4.2", @"Select 'No' to restore as a Volume.") + "\n\n" + getcultureText(langfile, "NGRestore", "sMsg4.3", "Warning : Volume Restore will format the destination (target) volume before restoring the data.") + getcultureText(langfile, "NGRestore", "sMsg4.5", "All existing data will be over-written with the data in the backup file.") + "\n" + getcultureText(langfile, "NGRestore", "sMsg4.4", "Note : Minimum free space required for restore is") + lblBytesSelected.Text.ToString();
+                        sQuestion1 = getcultureText(langfile, "NGRestore", "sMsg4", @"Full Image Backups can be restored to a VHD file instead of restoring  back to the original or a different volume.") + "\n" + getcultureText(langfile, "NGRestore", "sMsg4.1", "Select 'Yes' to restore the selected volume as a VHD file.") + "\n" + getcultureText(langfile, "NGRestore", "sMsg4.2", @"Select 'No' to restore as a Volume.") + "\n\n" + getcultureText(langfile, "NGRestore", "sMsg4.3", "Warning : Volume Restore will format the destination (target) volume before restoring the data.") + getcultureText(langfile, "NGRestore", "sMsg4.5", "All existing data will be over-written with the data in the backup file.") + "\n" + getcultureText(langfile, "NGRestore", "sMsg4.4", "Note : Minimum free space required for restore is") + lblBytesSelected.Text;
                         sCaption1 = getcultureText(langfile, "NGRestore", "sMsg5", "Full Image Backup - Restore to VHD file?");
                     }
                     else
                     {
-                        sQuestion1 = @"Full Image Backups can be restored to a VHD file instead of restoring  back to the original or a different volume." + "\n" + "Select 'Yes' to restore the selected volume as a VHD file." + "\n" + @"Select 'No' to restore as a Volume." + "\n\n" + "Warning :  Volume Restore will format the destination (target) volume before restoring the data." + " All existing data will be over-written with the data in the backup file." + "\n" + @"Note : Minimum free space required for restore is " + lblBytesSelected.Text.ToString();
+                        sQuestion1 = @"Full Image Backups can be restored to a VHD file instead of restoring  back to the original or a different volume." + "\n" + "Select 'Yes' to restore the selected volume as a VHD file." + "\n" + @"Select 'No' to restore as a Volume." + "\n\n" + "Warning :  Volume Restore will format the destination (target) volume before restoring the data." + " All existing data will be over-written with the data in the backup file." + "\n" + @"Note : Minimum free space required for restore is " + lblBytesSelected.Text;
                         sCaption1 = "Full Image Backup - Restore to VHD file?";
                     }
                     if (DialogResult.Yes == MessageBox.Show(sQuestion1, sCaption1, MessageBoxButtons.YesNo, MessageBoxIcon.Question))
@@ -398,10 +398,10 @@ namespace Restore.UIControls
                         int intLen = 0;
                         try
                         {
-                            if (string.IsNullOrEmpty(lblFilesSelected.Text.ToString()))
+                            if (string.IsNullOrEmpty(lblFilesSelected.Text))
                                 intLen = 0;
                             else
-                                intLen = Convert.ToInt32(lblFilesSelected.Text.ToString());
+                                intLen = Convert.ToInt32(lblFilesSelected.Text);
                             if (intLen > 1)
                             {
                                 sQuestion1 = getcultureText(langfile, "NGRestore", "sMsg6", "You cannot restore multiple volume at the same time.");
