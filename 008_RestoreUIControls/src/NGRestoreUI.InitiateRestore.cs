@@ -421,14 +421,14 @@ namespace Restore.UIControls
 
                         if (bLoadCustom == true)
                         {
-                            raRedirectPath = GetIniFileString(langfile, "restore", "VHDMessage1", "Full Image Backups can be restored to a VHD file instead of restoring  back to the original or a different volume.") + "\n" + GetIniFileString(langfile, "restore", "VHDMessage2", "Select 'Yes' to restore the selected volume as a VHD file.") + "\n" + GetIniFileString(langfile, "restore", "VHDMessage3", "Select 'No' to restore as a Volume.") + "\n\n" + GetIniFileString(langfile, "restore", "VHDMessage4", "Warning :  Volume Restore will format the destination (target) volume before restoring the data.") + GetIniFileString(langfile, "restore", "VHDMessage5", "All existing data will be over-written with the data in the backup file.") + "\n" + GetIniFileString(langfile, "restore", "VHDMessage6", "Note : Minimum free space required for restore is ") + lblBytesSelected.Text.ToString();
+                            raRedirectPath = GetIniFileString(langfile, "restore", "VHDMessage1", "Full Image Backups can be restored to a VHD file instead of restoring  back to the original or a different volume.") + "\n" + GetIniFileString(langfile, "restore", "VHDMessage2", "Select 'Yes' to restore the selected volume as a VHD file.") + "\n" + GetIniFileString(langfile, "restore", "VHDMessage3", "Select 'No' to restore as a Volume.") + "\n\n" + GetIniFileString(langfile, "restore", "VHDMessage4", "Warning :  Volume Restore will format the destination (target) volume before restoring the data.") + GetIniFileString(langfile, "restore", "VHDMessage5", "All existing data will be over-written with the data in the backup file.") + "\n" + GetIniFileString(langfile, "restore", "VHDMessage6", "Note : Minimum free space required for restore is ") + lblBytesSelected.Text;
                             strValue = "Full Image Backup -" + GetIniFileString(langfile, "restore", "Restore", "Restore") + GetIniFileString(langfile, "restore", "to", "to") + " VHD " + GetIniFileString(langfile, "restore", "file", "file") + "?";
 
 
                         }
                         else
                         {
-                            raRedirectPath = "Full Image Backups can be restored to a VHD file instead of restoring  back to the original or a different volume.\nSelect 'Yes' to restore the selected volume as a VHD file.\nSelect 'No' to restore as a Volume.\n\nWarning :  Volume Restore will format the destination (target) volume before restoring the data. All existing data will be over-written with the data in the backup file.\nNote : Minimum free space required for restore is " + lblBytesSelected.Text.ToString();
+                            raRedirectPath = "Full Image Backups can be restored to a VHD file instead of restoring  back to the original or a different volume.\nSelect 'Yes' to restore the selected volume as a VHD file.\nSelect 'No' to restore as a Volume.\n\nWarning :  Volume Restore will format the destination (target) volume before restoring the data. All existing data will be over-written with the data in the backup file.\nNote : Minimum free space required for restore is " + lblBytesSelected.Text;
                             strValue = "Full Image Backup - Restore to VHD file?";
                         }
 
@@ -468,7 +468,7 @@ namespace Restore.UIControls
                             int iFilesSelected = 0;
                             try
                             {
-                                if (string.IsNullOrEmpty(lblFilesSelected.Text.ToString()))
+                                if (string.IsNullOrEmpty(lblFilesSelected.Text))
                                 {
                                     iFilesSelected = 0;
                                 }
@@ -477,7 +477,7 @@ namespace Restore.UIControls
                                     // The count comes from the label text. Non-numeric text
                                     // throws, the exception is swallowed, and the volume restore
                                     // goes on as if only one item were selected.
-                                    iFilesSelected = Convert.ToInt32(lblFilesSelected.Text.ToString());
+                                    iFilesSelected = Convert.ToInt32(lblFilesSelected.Text);
                                 }
                                 // More than one selected item ends the volume restore, because
                                 // volumes are restored one at a time.
