@@ -160,13 +160,13 @@ namespace Restore.UIControls
                         DialogResult dlgrslt;
                         if (this.bLoadCustom)
                         {
-                            string msg = this.GetIniFileString(this.langfile, "restore", "VHDMessage1", "Full Image Backups can be restored to a VHD file instead of restoring  back to the original or a different volume.") + "\n" + this.GetIniFileString(this.langfile, "restore", "VHDMessage2", "Select 'Yes' to restore the selected volume as a VHD file.") + "\n" + this.GetIniFileString(this.langfile, "restore", "VHDMessage3", "Select 'No' to restore as a Volume.") + "\n\n" + this.GetIniFileString(this.langfile, "restore", "VHDMessage4", "Warning :  Volume Restore will format the destination (target) volume before restoring the data.") + this.GetIniFileString(this.langfile, "restore", "VHDMessage5", "All existing data will be over-written with the data in the backup file.") + "\n" + this.GetIniFileString(this.langfile, "restore", "VHDMessage6", "Note : Minimum free space required for restore is ") + this.lblBytesSelected.Text.ToString();
+                            string msg = this.GetIniFileString(this.langfile, "restore", "VHDMessage1", "Full Image Backups can be restored to a VHD file instead of restoring  back to the original or a different volume.") + "\n" + this.GetIniFileString(this.langfile, "restore", "VHDMessage2", "Select 'Yes' to restore the selected volume as a VHD file.") + "\n" + this.GetIniFileString(this.langfile, "restore", "VHDMessage3", "Select 'No' to restore as a Volume.") + "\n\n" + this.GetIniFileString(this.langfile, "restore", "VHDMessage4", "Warning :  Volume Restore will format the destination (target) volume before restoring the data.") + this.GetIniFileString(this.langfile, "restore", "VHDMessage5", "All existing data will be over-written with the data in the backup file.") + "\n" + this.GetIniFileString(this.langfile, "restore", "VHDMessage6", "Note : Minimum free space required for restore is ") + this.lblBytesSelected.Text;
                             sCaption = "Full Image Backup -" + this.GetIniFileString(this.langfile, "restore", "Restore", "Restore") + this.GetIniFileString(this.langfile, "restore", "to", "to") + " VHD " + this.GetIniFileString(this.langfile, "restore", "file", "file") + "?";
                             dlgrslt = MessageBox.Show(msg, sCaption, MessageBoxButtons.YesNo, MessageBoxIcon.Question);
                         }
                         else
                         {
-                            string msg = "Full Image Backups can be restored to a VHD file instead of restoring  back to the original or a different volume.\nSelect 'Yes' to restore the selected volume as a VHD file.\nSelect 'No' to restore as a Volume.\n\nWarning :  Volume Restore will format the destination (target) volume before restoring the data. All existing data will be over-written with the data in the backup file.\nNote : Minimum free space required for restore is " + this.lblBytesSelected.Text.ToString();
+                            string msg = "Full Image Backups can be restored to a VHD file instead of restoring  back to the original or a different volume.\nSelect 'Yes' to restore the selected volume as a VHD file.\nSelect 'No' to restore as a Volume.\n\nWarning :  Volume Restore will format the destination (target) volume before restoring the data. All existing data will be over-written with the data in the backup file.\nNote : Minimum free space required for restore is " + this.lblBytesSelected.Text;
                             sCaption = "Full Image Backup - Restore to VHD file?";
                             dlgrslt = MessageBox.Show(msg, sCaption, MessageBoxButtons.YesNo, MessageBoxIcon.Question);
                         }
@@ -215,13 +215,13 @@ namespace Restore.UIControls
                             int selectedCheckBoxItems = 0;
                             try
                             {
-                                if (string.IsNullOrEmpty(lblFilesSelected.Text.ToString()))
+                                if (string.IsNullOrEmpty(lblFilesSelected.Text))
                                 {
                                     selectedCheckBoxItems = 0;
                                 }
                                 else
                                 {
-                                    selectedCheckBoxItems = Convert.ToInt32(lblFilesSelected.Text.ToString());
+                                    selectedCheckBoxItems = Convert.ToInt32(lblFilesSelected.Text);
                                 }
                                 // More than one selected item blocks the restore. If the label
                                 // text does not parse, the exception is swallowed and the restore
