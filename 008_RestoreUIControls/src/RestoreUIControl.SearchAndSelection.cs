@@ -757,7 +757,7 @@ namespace Restore.UIControls
                         // so nothing more is marked here.
                         if (!e.Node.Parent.Checked)
                         {
-                            string fullPath = e.Node.FullPath.ToString();
+                            string fullPath = e.Node.FullPath;
                             // "Data Files\\" is the display root of the tree and is not part of
                             // the catalogue path, so it is stripped before the path is used.
                             if (fullPath.StartsWith("Data Files\\"))
@@ -784,7 +784,7 @@ namespace Restore.UIControls
                             Application.DoEvents();
                             try
                             {
-                                path = e.Node.Nodes[index].FullPath.ToString();
+                                path = e.Node.Nodes[index].FullPath;
                                 if (path.StartsWith("Data Files\\"))
                                 {
                                     path = path.Replace("Data Files\\", "");
@@ -822,7 +822,7 @@ namespace Restore.UIControls
                     {
                         if (!e.Node.Parent.Checked)
                         {
-                            string sNodePath = e.Node.FullPath.ToString();
+                            string sNodePath = e.Node.FullPath;
                             if (sNodePath.StartsWith("Data Files\\"))
                             {
                                 sNodePath = sNodePath.Replace("Data Files\\", "");
@@ -834,7 +834,7 @@ namespace Restore.UIControls
                         }
                         else
                         {
-                            string nodePath = e.Node.FullPath.ToString();
+                            string nodePath = e.Node.FullPath;
                             if (nodePath.StartsWith("Data Files\\"))
                             {
                                 nodePath = nodePath.Replace("Data Files\\", "");
@@ -853,7 +853,7 @@ namespace Restore.UIControls
                             Application.DoEvents();
                             try
                             {
-                                childPath = e.Node.Nodes[childIndex].FullPath.ToString();
+                                childPath = e.Node.Nodes[childIndex].FullPath;
                                 if (childPath.StartsWith("Data Files\\"))
                                 {
                                     childPath = childPath.Replace("Data Files\\", "");
