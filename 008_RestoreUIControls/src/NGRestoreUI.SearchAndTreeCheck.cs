@@ -908,7 +908,7 @@ namespace Restore.UIControls
                         Manager.TVChecked = e.Node.Checked;
                         tvwSelection.SelectedNode = e.Node;
                         Manager.WriteLog("FC-Node - " + e.Node);
-                        string sPath = e.Node.FullPath.ToString();
+                        string sPath = e.Node.FullPath;
                         string sPlugIn = "";
 
                         if (e.Node.Tag != null)
@@ -922,7 +922,7 @@ namespace Restore.UIControls
 
                         // The top node marks the whole catalog through UpdateFiles. Any other node
                         // marks by its path through MarkFilesForRestore.
-                        if (e.Node.FullPath.ToString() == strTopNode)
+                        if (e.Node.FullPath == strTopNode)
                         {
                             TreeNode tn = e.Node;
                             tnCurrentNode = tn;
