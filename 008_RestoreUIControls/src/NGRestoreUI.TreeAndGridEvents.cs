@@ -389,7 +389,7 @@ namespace Restore.UIControls
                 {
                     try
                     {
-                        if (node.FullPath.ToString() == sPath)
+                        if (node.FullPath == sPath)
                         {
                             if (bStatus)
                                 node.Checked = false;
