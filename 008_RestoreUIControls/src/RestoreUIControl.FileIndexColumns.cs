@@ -595,31 +595,31 @@ namespace Restore.UIControls
                 }
 
                 gli.SubItems[2].Text = Manager.FileSize(cRest.OrigSize);
-                if (cRest.Status == 0)
+                if (cRest.Status == RestoreStatus.Pending)
                 {
                     if (bLoadCustom) gli.SubItems[3].Text = GetIniFileString(langfile, "restore", "Initializing", "Initializing");
                     else gli.SubItems[3].Text = "Initializing";
                 }
-                else if (cRest.Status == 1 || cRest.Status == 2)
+                else if (cRest.Status == RestoreStatus.Download || cRest.Status == RestoreStatus.DownloadComp)
                 {
                     if (bLoadCustom) gli.SubItems[3].Text = GetIniFileString(langfile, "restore", "Download", "Download");
                     else gli.SubItems[3].Text = "Download";
                 }
-                else if (cRest.Status == 3 || cRest.Status == 4)
+                else if (cRest.Status == RestoreStatus.Extract || cRest.Status == RestoreStatus.ExtractComp)
                 {
                     if (bLoadCustom) gli.SubItems[3].Text = GetIniFileString(langfile, "restore", "Extract", "Extract");
                     else gli.SubItems[3].Text = "Extract";
                 }
-                else if (cRest.Status == 5 || cRest.Status == 7)
+                else if (cRest.Status == RestoreStatus.ErrorsInCRC || cRest.Status == RestoreStatus.ErrorsInSize)
                 {
                     gli.SubItems[3].Text = "Error in process";
 
                     UpdateErrorProgressItem(cRest);
                 }
 
-                if (cRest.Status == 0)
+                if (cRest.Status == RestoreStatus.Pending)
                     Progress = 0;
-                else if (cRest.Status == 1)
+                else if (cRest.Status == RestoreStatus.Download)
                 {
                     // The percentage is the bytes downloaded divided by the total prepared size.
                     // For example, 50 of 200 gives 25%. If these sizes are integer types, the
@@ -629,7 +629,7 @@ namespace Restore.UIControls
                     else if (cRest.TotalDownload <= 0)
                         Progress = 100;
                 }
-                else if (cRest.Status == 3)
+                else if (cRest.Status == RestoreStatus.Extract)
                 {
                     // The guard checks the original sizes, but the divisor also adds the prepared
                     // sizes. For example, 300 extracted out of 100 prepared plus 500 original
@@ -639,7 +639,7 @@ namespace Restore.UIControls
                     else if (cRest.TotalExtract <= 0)
                         Progress = 100;
                 }
-                else if (cRest.Status == 2 || cRest.Status == 4 || cRest.Status == 5)
+                else if (cRest.Status == RestoreStatus.DownloadComp || cRest.Status == RestoreStatus.ExtractComp || cRest.Status == RestoreStatus.ErrorsInCRC)
                     Progress = 100;
 
                 if (Progress > 100)
@@ -649,11 +649,11 @@ namespace Restore.UIControls
                 else
                     PerCent = Progress;
 
-                if (cRest.Status == 1 || cRest.Status == 3)
+                if (cRest.Status == RestoreStatus.Download || cRest.Status == RestoreStatus.Extract)
                     gli.SubItems[4].Text = "(" + PerCent + "%) " + cRest.SubStatus;
-                else if (cRest.Status == 2 || cRest.Status == 4)
+                else if (cRest.Status == RestoreStatus.DownloadComp || cRest.Status == RestoreStatus.ExtractComp)
                 {
-                    if (cRest.Status == 2)
+                    if (cRest.Status == RestoreStatus.DownloadComp)
                     {
                         if (bLoadCustom) gli.SubItems[4].Text = GetIniFileString(langfile, "restore", "DownloadCompleted", "Download Completed");
                         else gli.SubItems[4].Text = "Download Completed.";
@@ -716,45 +716,45 @@ namespace Restore.UIControls
                 }
 
                 gli.SubItems[2].Text = Manager.FileSize(cRest.OrigSize);
-                if (cRest.Status == 0)
+                if (cRest.Status == RestoreStatus.Pending)
                 {
                     if (bLoadCustom) gli.SubItems[3].Text = GetIniFileString(langfile, "restore", "Initializing", "Initializing");
                     else gli.SubItems[3].Text = "Initializing";
                 }
-                else if (cRest.Status == 1 || cRest.Status == 2)
+                else if (cRest.Status == RestoreStatus.Download || cRest.Status == RestoreStatus.DownloadComp)
                 {
                     if (bLoadCustom) gli.SubItems[3].Text = GetIniFileString(langfile, "restore", "Download", "Download");
                     else gli.SubItems[3].Text = "Download";
                 }
-                else if (cRest.Status == 3 || cRest.Status == 4)
+                else if (cRest.Status == RestoreStatus.Extract || cRest.Status == RestoreStatus.ExtractComp)
                 {
                     if (bLoadCustom) gli.SubItems[3].Text = GetIniFileString(langfile, "restore", "Extract", "Extract");
                     else gli.SubItems[3].Text = "Extract";
                 }
-                else if (cRest.Status == 5 || cRest.Status == 7)
+                else if (cRest.Status == RestoreStatus.ErrorsInCRC || cRest.Status == RestoreStatus.ErrorsInSize)
                 {
                     gli.SubItems[3].Text = "Error in process";
 
                     UpdateErrorProgressItem(cRest);
                 }
 
-                if (cRest.Status == 0)
+                if (cRest.Status == RestoreStatus.Pending)
                     Progress = 0;
-                else if (cRest.Status == 1)
+                else if (cRest.Status == RestoreStatus.Download)
                 {
                     if ((cRest.PrepSize + cRest.bPrepSize) > 0)
                         Progress = Convert.ToInt32((((cRest.TotalDownload) / (cRest.PrepSize + cRest.bPrepSize)) * 100));
                     else if (cRest.TotalDownload <= 0)
                         Progress = 100;
                 }
-                else if (cRest.Status == 3)
+                else if (cRest.Status == RestoreStatus.Extract)
                 {
                     if ((cRest.OrigSize + cRest.bOrigSize) > 0)
                         Progress = Convert.ToInt32((((cRest.TotalExtract) / (cRest.PrepSize + cRest.bPrepSize + cRest.OrigSize + cRest.bOrigSize)) * 100));
                     else if (cRest.TotalExtract <= 0)
                         Progress = 100;
                 }
-                else if (cRest.Status == 2 || cRest.Status == 4 || cRest.Status == 5)
+                else if (cRest.Status == RestoreStatus.DownloadComp || cRest.Status == RestoreStatus.ExtractComp || cRest.Status == RestoreStatus.ErrorsInCRC)
                     Progress = 100;
 
                 if (Progress > 100)
@@ -764,11 +764,11 @@ namespace Restore.UIControls
                 else
                     PerCent = Progress;
 
-                if (cRest.Status == 1 || cRest.Status == 3)
+                if (cRest.Status == RestoreStatus.Download || cRest.Status == RestoreStatus.Extract)
                     gli.SubItems[4].Text = "(" + PerCent + "%) " + cRest.SubStatus;
-                else if (cRest.Status == 2 || cRest.Status == 4)
+                else if (cRest.Status == RestoreStatus.DownloadComp || cRest.Status == RestoreStatus.ExtractComp)
                 {
-                    if (cRest.Status == 2)
+                    if (cRest.Status == RestoreStatus.DownloadComp)
                     {
                         if (bLoadCustom) gli.SubItems[4].Text = GetIniFileString(langfile, "restore", "DownloadCompleted", "Download Completed");
                         else gli.SubItems[4].Text = "Download Completed.";
