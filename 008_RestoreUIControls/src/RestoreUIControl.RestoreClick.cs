@@ -938,7 +938,7 @@ namespace Restore.UIControls
 
                 glItem1.SubItems[2].Text = Manager.FileSize(cRest.OrigSize);
 
-                if (cRest.Status == 0)
+                if (cRest.Status == RestoreStatus.Pending)
                 {
                     if (bLoadCustom)
                     {
@@ -949,7 +949,7 @@ namespace Restore.UIControls
                         glItem1.SubItems[3].Text = "Initializing";
                     }
                 }
-                else if (cRest.Status == 1 || cRest.Status == 2)
+                else if (cRest.Status == RestoreStatus.Download || cRest.Status == RestoreStatus.DownloadComp)
                 {
                     if (bLoadCustom)
                     {
@@ -960,7 +960,7 @@ namespace Restore.UIControls
                         glItem1.SubItems[3].Text = "Download";
                     }
                 }
-                else if (cRest.Status == 3 || cRest.Status == 4)
+                else if (cRest.Status == RestoreStatus.Extract || cRest.Status == RestoreStatus.ExtractComp)
                 {
                     if (bLoadCustom)
                     {
@@ -971,19 +971,19 @@ namespace Restore.UIControls
                         glItem1.SubItems[3].Text = "Extract";
                     }
                 }
-                else if (cRest.Status == 7)
+                else if (cRest.Status == RestoreStatus.ErrorsInSize)
                 {
                     glItem1.SubItems[3].Text = "Error in process";
                 }
                 // Statuses 1 and 3 show live detail text. Statuses 2 and 4 show a completion
                 // message.
-                if (cRest.Status == 1 || cRest.Status == 3)
+                if (cRest.Status == RestoreStatus.Download || cRest.Status == RestoreStatus.Extract)
                 {
                     glItem1.SubItems[4].Text = cRest.SubStatus;
                 }
-                else if (cRest.Status == 2 || cRest.Status == 4)
+                else if (cRest.Status == RestoreStatus.DownloadComp || cRest.Status == RestoreStatus.ExtractComp)
                 {
-                    if (cRest.Status == 2)
+                    if (cRest.Status == RestoreStatus.DownloadComp)
                     {
                         if (bLoadCustom)
                         {
