@@ -129,7 +129,7 @@ namespace Restore.UIControls
 
                 // Status 3 marks the item as in progress. The error handler at the end relies on
                 // Status staying below 4 until the item is finished.
-                cCurrRestore.Status = 3;
+                cCurrRestore.Status = (int)RestoreStatus.RS_EXTRACTING;
 
 
                 // Failing to create the folder is not fatal here. The restore below may still be
@@ -289,14 +289,14 @@ namespace Restore.UIControls
                                     cCurrRestore.bStoreMethod = cCurrRestore.StoreMethod;
                                     cCurrRestore.bEncryptMethod = cCurrRestore.EncryptMethod;
                                     cCurrRestore.bAttrib = cCurrRestore.Attrib;
-                                    cCurrRestore.Status = 1;
+                                    cCurrRestore.Status = (int)RestoreStatus.RS_DOWNLOADING;
                                     cCurrRestore.SubStatus = "Collecting Information to download Base File";
 
                                     // The base download is queued elsewhere. This thread polls
                                     // once a second until that work moves Status off 1. If Status
                                     // is never changed, this loop never ends.
                                     cRestList.AddBaseDownload(cCurrRestore);
-                                    while (cCurrRestore.Status == 1)
+                                    while (cCurrRestore.Status == (int)RestoreStatus.RS_DOWNLOADING)
                                     {
                                         WriteLog("Delay 1");
                                         System.Threading.Thread.Sleep(1000);
@@ -786,7 +786,7 @@ namespace Restore.UIControls
                 if (fileSucceed)
                 {
                     WriteLog("File Restored : " + cCurrRestore.FileName, 3);
-                    cCurrRestore.Status = 4; //  Completed the operation for single file
+                    cCurrRestore.Status = (int)RestoreStatus.RS_EXTRACTED; //  Completed the operation for single file
                     cRestList.AddRestoredBytes(cCurrRestore.OrigSize);
                     cRestList.IncrementRestoreCount();
                     string sFullpath = "";
@@ -803,7 +803,7 @@ namespace Restore.UIControls
                         File.Delete(strRefPath + "\\Cache\\" + cCurrRestore.StoreName + ".zqx");
                     }
                     ResetMarkedFile(cCurrRestore.RcdID);
-                    if (cCurrRestore.Status == 4)
+                    if (cCurrRestore.Status == (int)RestoreStatus.RS_EXTRACTED)
                     {
                         MoveLongPathFileToDest(strLongPathDestPath);
                     }
@@ -816,21 +816,21 @@ namespace Restore.UIControls
                     {
                         cRestList.AddRestoredBytes(cCurrRestore.OrigSize);
                         cRestList.IncrementRestoreCount();
-                        cCurrRestore.Status = 4; //Completed Vm restore as Success;
+                        cCurrRestore.Status = (int)RestoreStatus.RS_EXTRACTED; //Completed Vm restore as Success;
                         ResetMarkedFile(cCurrRestore.RcdID);
                     }
                     else if (cCurrRestore.PatchName == "Hyperv")
                     {
                         cRestList.AddRestoredBytes(cCurrRestore.OrigSize);
                         cRestList.IncrementRestoreCount();
-                        cCurrRestore.Status = 4; //Completed Vm restore as Success;
+                        cCurrRestore.Status = (int)RestoreStatus.RS_EXTRACTED; //Completed Vm restore as Success;
                         ResetMarkedFile(cCurrRestore.RcdID);
                     }
                     else if (cCurrRestore.PlugIn == "Full Image Backup")
                     {
                         cRestList.AddRestoredBytes(cCurrRestore.OrigSize);
                         cRestList.IncrementRestoreCount();
-                        cCurrRestore.Status = 4; //Completed image restore as Success;
+                        cCurrRestore.Status = (int)RestoreStatus.RS_EXTRACTED; //Completed image restore as Success;
                         ResetMarkedFile(cCurrRestore.RcdID);
                     }
                     else
@@ -865,7 +865,7 @@ namespace Restore.UIControls
                     if (fileSucceed)
                     {
                         WriteLog("File restored(ex) - " + cCurrRestore.FileName);
-                        cCurrRestore.Status = 4; //  Completed the operation for single file
+                        cCurrRestore.Status = (int)RestoreStatus.RS_EXTRACTED; //  Completed the operation for single file
                         cRestList.AddRestoredBytes(cCurrRestore.OrigSize);
                         cRestList.IncrementRestoreCount();
                         ResetMarkedFile(cCurrRestore.RcdID);
