@@ -165,7 +165,7 @@ namespace Restore.UIControls
                     mg.cRestoreList = cRestoreList;
                     mg.CRestoreClass = cTmpRest;
                     mg.DestPath = strRedirect;
-                    cTmpRest.Status = 3;
+                    cTmpRest.Status = (int)Manager.RestoreStatus.RS_EXTRACTING;
                     cTmpRest.ExtractinProgress = true;
                     System.Threading.ThreadPool.QueueUserWorkItem(new WaitCallback(mg.ProcessRestore), state);
                     UpdateProgressItem(cTmpRest);
