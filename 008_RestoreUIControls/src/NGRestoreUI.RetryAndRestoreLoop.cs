@@ -585,7 +585,7 @@ namespace Restore.UIControls
                     Manager.WriteLog("SR : Status - " + cRestore.Status, 4);
                     // Status 3 marks the item as extracting. Adjust_Counters will not rebuild the
                     // counters while any item holds this status, and RestoreLoop skips such items.
-                    cRestore.Status = 3;
+                    cRestore.Status = (int)Manager.RestoreStatus.RS_EXTRACTING;
                     // Show_CurrentFile_Progress reads this item to show the extract percentage.
                     this.cRestCurrentItem = cRestore;
                     cRestore.ExtractinProgress = true;
@@ -695,7 +695,7 @@ namespace Restore.UIControls
             {
                 int percent = 0;
                 int displayPercent = 0;
-                if ((this.cRestCurrentItem != null) && (this.cRestCurrentItem.Status == 3))
+                if ((this.cRestCurrentItem != null) && (this.cRestCurrentItem.Status == (int)Manager.RestoreStatus.RS_EXTRACTING))
                 {
                     if ((this.cRestCurrentItem.OrigSize + this.cRest.bOrigSize) > 0.0)
                     {
@@ -812,7 +812,7 @@ namespace Restore.UIControls
                         // Items with status 3 are already being extracted, so they are not
                         // downloaded again. The item is still set as RestoreClass, and
                         // DownloadinProgress stays set.
-                        if (this.cRestItem.Status != 3)
+                        if (this.cRestItem.Status != (int)Manager.RestoreStatus.RS_EXTRACTING)
                         {
                             this.cRestoreList.UpdateLocations(this.cRestItem.SubFolder, this.cRestItem.StoreName, this.cRestItem.BackupLoc);
                             if (this.cRestoreList.bLocal || this.cRestoreList.bCloud)
