@@ -34,7 +34,7 @@ namespace Restore.UIControls
 
                         // Only items whose Status is 4 leave the collection. Every other status
                         // stays for later passes.
-                        if(cItem.Status == 4)
+                        if(cItem.Status == (int)Manager.RestoreStatus.RS_EXTRACTED)
                         {
                             try
                             {
