@@ -91,7 +91,7 @@ namespace Restore.UIControls
                     case "On Date":
                         dtTo = dtFrom.AddDays(1);
                         string sNDate = dtpFrom.Value.Date.AddDays(1).ToString(cEnglishCulture);
-                        sNDate = Manager.DBType == 0 ? "#" + sNDate + "#" : "'" + sNDate + "'";
+                        sNDate = Manager.DBType == Manager.eDataBaseType.MDB ? "#" + sNDate + "#" : "'" + sNDate + "'";
                         strWhereClause = " WHERE FC.DateStamp >= " + sFDate + "  AND FC.DateStamp < " + sNDate + " ";
                         break;
                     case "Before Date":
