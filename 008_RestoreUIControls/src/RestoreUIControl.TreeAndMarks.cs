@@ -233,7 +233,7 @@ namespace Restore.UIControls
                     lblStatus.Text = "Updating File Index, Please Wait...";
                     switch (Manager.DBType)
                     {
-                        case 0:
+                        case Manager.eDataBaseType.MDB:
                             // Update_FileIndex_MDB works in batches and is expected to set
                             // lngFileIndexCatID to the next ID, or to 0 when it is finished. The
                             // loop repeats until that value is 0.
@@ -255,7 +255,7 @@ namespace Restore.UIControls
 
                             break;
 
-                        case 1:
+                        case Manager.eDataBaseType.MSSQL:
                             this.Update_FileIndex_BackEnd();
                             break;
                     }
