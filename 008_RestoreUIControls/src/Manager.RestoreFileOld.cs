@@ -140,9 +140,9 @@ namespace Restore.UIControls
             {
                 switch (iEncryptMethod)
                 {
-                    case 0:
+                    case (int)EncryptMethod.RBSEncryption:
                         break;
-                    case 1:
+                    case (int)EncryptMethod.NoEncryption:
                         try
                         {
                             fEncrypt.CopyTo(strFileToDecryptHome, true);
@@ -209,7 +209,7 @@ namespace Restore.UIControls
 
                 // Method 0 is skipped in the switch above and handled here, so it is the only
                 // method that passes through the blocking gate.
-                if (iEncryptMethod == 0)
+                if (iEncryptMethod == (int)EncryptMethod.RBSEncryption)
                 {
                     // Method 0 decryption is serialised through the shared bBlockingDecryption
                     // flag, and this loop polls it every 100 ms. The flag must be cleared on both
