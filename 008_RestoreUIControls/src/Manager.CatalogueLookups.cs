@@ -272,7 +272,7 @@ namespace Restore.UIControls
                 catch (Exception ex)
                 {
                     WriteLog("STEP 3");
-                    WriteLog("Error - " + ex.Message.ToString());
+                    WriteLog("Error - " + ex.Message);
                 }
 
                 WriteLog("STEP 4 - (DBType) - " + DBType.ToString());
@@ -386,7 +386,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        WriteLog("Error in GetNTFSPermissionFileInfo() - " + ex.Message.ToString());
+                        WriteLog("Error in GetNTFSPermissionFileInfo() - " + ex.Message);
                         objOLEConnection.Dispose();
                         objOLEConnection = null;
                     }
@@ -413,7 +413,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        WriteLog("Error in GetNTFSPermissionFileInfo() - " + ex.Message.ToString());
+                        WriteLog("Error in GetNTFSPermissionFileInfo() - " + ex.Message);
                         sqlConnection.Dispose();
                     }
                 }
@@ -423,7 +423,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                WriteLog("Error in GetNTFSPermissionFileInfo() - " + ex.Message.ToString());
+                WriteLog("Error in GetNTFSPermissionFileInfo() - " + ex.Message);
 
                 return dtNTFSPermission;
             }
@@ -553,7 +553,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        WriteLog("Error in GetCatalogueAndLongPaths() - " + ex.Message.ToString());
+                        WriteLog("Error in GetCatalogueAndLongPaths() - " + ex.Message);
                         objOLEConnection.Dispose();
                         objOLEConnection = null;
                     }
@@ -625,7 +625,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        WriteLog("Error in GetCatalogueAndLongPaths() - " + ex.Message.ToString());
+                        WriteLog("Error in GetCatalogueAndLongPaths() - " + ex.Message);
                         sqlConnection.Dispose();
                     }
 
@@ -651,7 +651,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                WriteLog("Error in GetCatalogueAndLongPaths() - " + ex.Message.ToString());
+                WriteLog("Error in GetCatalogueAndLongPaths() - " + ex.Message);
             }
         }
 
@@ -711,7 +711,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        WriteLog("Error in GetTempPath() - " + ex.Message.ToString());
+                        WriteLog("Error in GetTempPath() - " + ex.Message);
                         objOLEConnection.Dispose();
                         objOLEConnection = null;
                     }
@@ -739,7 +739,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        WriteLog("Error in GetTempPath() - " + ex.Message.ToString());
+                        WriteLog("Error in GetTempPath() - " + ex.Message);
                         sqlConnection.Dispose();
                     }
 
@@ -749,7 +749,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                WriteLog("Error in GetTempPath() - " + ex.Message.ToString());
+                WriteLog("Error in GetTempPath() - " + ex.Message);
 
                 return dsDTempPath;
             }
