@@ -121,7 +121,7 @@ namespace Restore.UIControls
 				}
 				catch (Exception e)
 				{
-					WriteLog("Error - " + e.Message.ToString());
+					WriteLog("Error - " + e.Message);
 				}
 				WriteLog("STEP 4");
 				if (Convert.ToInt32(ObjectStateEnum.adStateOpen) == objCon.State)
@@ -750,7 +750,7 @@ namespace Restore.UIControls
 				// A failed decryption returns "", which callers treat as no value.
 				if ((sResult == null) || (sResult == ""))
 				{
-					WriteLog("Error in decryption, Error Information: " + ex.Message.ToString(), 0);
+					WriteLog("Error in decryption, Error Information: " + ex.Message, 0);
 				}
 			}
 			return sResult;
