@@ -117,7 +117,7 @@ namespace Restore.UIControls
                 }
                 catch (Exception ex)
                 {
-                    WriteLog("Excp(PR) - " + ex.Message.ToString() , 0);
+                    WriteLog("Excp(PR) - " + ex.Message , 0);
                 }
 
                 WriteLog("DPath - " + strDestpath);
