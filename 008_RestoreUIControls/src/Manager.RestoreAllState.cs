@@ -400,7 +400,7 @@ namespace Restore.UIControls
                             }
                             catch (Exception ex)
                             {
-                                WriteLog("Excp(LP Call-1) - " + ex.Message.ToString(),0);
+                                WriteLog("Excp(LP Call-1) - " + ex.Message,0);
                             }
                         }
                         else
@@ -422,13 +422,13 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        WriteLog("Excp(LP Call-2) - " + ex.Message.ToString(),0);
+                        WriteLog("Excp(LP Call-2) - " + ex.Message,0);
                     }
                 }
             }
             catch (Exception ex)
             {
-                WriteLog("Excp(LP Call-3) - " + ex.Message.ToString(),0);
+                WriteLog("Excp(LP Call-3) - " + ex.Message,0);
             }
         }
 
@@ -487,7 +487,7 @@ namespace Restore.UIControls
                         }
                         catch (System.Exception excp)
                         {
-                            WriteLog("Excp(ResetMarkedFile) - " + excp.Message.ToString());
+                            WriteLog("Excp(ResetMarkedFile) - " + excp.Message);
                             bReturn = false;
                         }
                     }
@@ -517,7 +517,7 @@ namespace Restore.UIControls
                         }
                         catch (System.Exception excp)
                         {
-                            WriteLog("Excp(ResetMarkedFile) - " + excp.Message.ToString());
+                            WriteLog("Excp(ResetMarkedFile) - " + excp.Message);
                             bReturn = false;
                         }
                     }
@@ -578,7 +578,7 @@ namespace Restore.UIControls
                     }
                     catch (System.Exception excp)
                     {
-                        WriteLog("Excp(UpdateFailedStatus) - " + excp.Message.ToString());
+                        WriteLog("Excp(UpdateFailedStatus) - " + excp.Message);
                         bReturn = false;
                     }
                 }
@@ -608,7 +608,7 @@ namespace Restore.UIControls
                     }
                     catch (System.Exception excp)
                     {
-                        WriteLog("Excp(UpdateFailedStatus) - " + excp.Message.ToString());
+                        WriteLog("Excp(UpdateFailedStatus) - " + excp.Message);
                         bReturn = false;
                     }
 
