@@ -721,7 +721,7 @@ namespace Restore.UIControls
 					}
 					catch (Exception ex)
 					{
-						WriteLog("*** Error : " + ex.Message.ToString());
+						WriteLog("*** Error : " + ex.Message);
 					}
 
 					if (result == false)
@@ -792,7 +792,7 @@ namespace Restore.UIControls
 				}
 				catch (Exception ex)
 				{
-					WriteLog("Excp - " + ex.Message.ToString());
+					WriteLog("Excp - " + ex.Message);
 				}
 
 				if (bBase == true)
