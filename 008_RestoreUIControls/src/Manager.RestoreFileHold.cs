@@ -864,7 +864,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                WriteLog("Excp(DecryptFiles_Xceed_Aes()) Ex: " + ex.Message.ToString(), (int)EnumLog.LOG_ERROR);
+                WriteLog("Excp(DecryptFiles_Xceed_Aes()) Ex: " + ex.Message, (int)EnumLog.LOG_ERROR);
                 return 1;
             }
             return 0;
@@ -881,7 +881,7 @@ namespace Restore.UIControls
             }
             catch(Exception ex)
             {
-                WriteLog("Excp(OnlyCompression()) Ex: " + ex.Message.ToString(), (int)EnumLog.LOG_ERROR);
+                WriteLog("Excp(OnlyCompression()) Ex: " + ex.Message, (int)EnumLog.LOG_ERROR);
                 return 1;
             }
             return 0;
