@@ -1401,7 +1401,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                WriteLog("Excp(MoveLongPathFile) - " + ex.Message.ToString(),0);
+                WriteLog("Excp(MoveLongPathFile) - " + ex.Message,0);
             }
         }
         #endregion
