@@ -716,7 +716,7 @@ namespace Restore.UIControls
             }
             catch (Exception e)
             {
-                Manager.WriteLog("Excp(GetFilePath()) - Ex : " + e.Message.ToString());
+                Manager.WriteLog("Excp(GetFilePath()) - Ex : " + e.Message);
                 Manager.WriteLog("GetFilePath() => sFilePath : " + sFilePath.ToString());
             }
             return fileDir;
