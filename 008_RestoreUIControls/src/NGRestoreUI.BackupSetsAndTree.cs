@@ -45,7 +45,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(AddColumn_RStatus_In_Catalog) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(AddColumn_RStatus_In_Catalog) - " + ex.Message);
             }
         }
 
@@ -71,7 +71,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(Update_SetNames_Status) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(Update_SetNames_Status) - " + ex.Message);
             }
         }
 
@@ -147,12 +147,12 @@ namespace Restore.UIControls
                 }
                 catch(Exception ex)
                 {
-                    Manager.WriteLog("Excp(BindBackupSets) - " + ex.Message.ToString());
+                    Manager.WriteLog("Excp(BindBackupSets) - " + ex.Message);
                 }
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(BindBackupSets) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(BindBackupSets) - " + ex.Message);
             }
         }
         
@@ -193,7 +193,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception exx)
                     {
-                        Manager.WriteLog("Excp(getBackupsets) - " + exx.Message.ToString());
+                        Manager.WriteLog("Excp(getBackupsets) - " + exx.Message);
                     }
                 }
                 else if (Manager.DBType == (int)Manager.dbType.MSSQL)
@@ -220,13 +220,13 @@ namespace Restore.UIControls
                     }
                     catch (Exception exms)
                     {
-                        Manager.WriteLog("Excp(getBackupsets) - " + exms.Message.ToString());
+                        Manager.WriteLog("Excp(getBackupsets) - " + exms.Message);
                     }
                 }
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Error in getBackupsets() - " + ex.Message.ToString());
+                Manager.WriteLog("Error in getBackupsets() - " + ex.Message);
             }
         }
 
@@ -248,7 +248,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(Update_FileIndex_BMR) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(Update_FileIndex_BMR) - " + ex.Message);
             }
         }
 
@@ -335,7 +335,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(BuildQuery_ForBindTree) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(BuildQuery_ForBindTree) - " + ex.Message);
             }
         }
         
@@ -391,7 +391,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Excp(FIB) " + ex.Message.ToString());
+                        Manager.WriteLog("Excp(FIB) " + ex.Message);
                     }
                     try
                     {
@@ -437,7 +437,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Excp(Hyper-V) " + ex.Message.ToString());
+                        Manager.WriteLog("Excp(Hyper-V) " + ex.Message);
                     }
                     try
                     {
@@ -478,7 +478,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Excp(VMBackup) " + ex.Message.ToString());
+                        Manager.WriteLog("Excp(VMBackup) " + ex.Message);
                     }
 
                     try
@@ -524,7 +524,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Excp(VMBackup) " + ex.Message.ToString());
+                        Manager.WriteLog("Excp(VMBackup) " + ex.Message);
                     }
                     // More than 100,000 folder rows triggers Shrink_DB before the list is built.
                     if (dtFolders.Rows.Count > 100000)
@@ -553,7 +553,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(Try_Binding_Tree) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(Try_Binding_Tree) - " + ex.Message);
             }
         }
 
@@ -579,7 +579,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(get_Filename_For_Plugin) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(get_Filename_For_Plugin) - " + ex.Message);
             }
 
             return dt;
@@ -609,7 +609,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(add_CatalogFolders) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(add_CatalogFolders) - " + ex.Message);
             }
         }
 
@@ -647,7 +647,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(Bind_Folders) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(Bind_Folders) - " + ex.Message);
             }
         }
 
@@ -694,7 +694,7 @@ namespace Restore.UIControls
                         }
                         catch (Exception e)
                         {
-                            Manager.WriteLog("Excp(Try_New) - " + e.Message.ToString());
+                            Manager.WriteLog("Excp(Try_New) - " + e.Message);
                         }
 
                         if (!string.IsNullOrEmpty(f.PlugInType))
@@ -923,7 +923,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Excp(Try_New) - " + ex.Message.ToString());
+                        Manager.WriteLog("Excp(Try_New) - " + ex.Message);
                     }
                 }
                 bWildCardSearch = false;
@@ -937,7 +937,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(Try_New) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(Try_New) - " + ex.Message);
             }
             // The status line is cleared only after grid-triggered rebuilds. After a normal bind,
             // Bind_Folders clears it.
@@ -1039,7 +1039,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception exx)
                     {
-                        Manager.WriteLog("Excp(get_Data(M)) - " + exx.Message.ToString());
+                        Manager.WriteLog("Excp(get_Data(M)) - " + exx.Message);
                     }
                 }
                 else if (Manager.DBType == (int)Manager.dbType.MSSQL)
@@ -1062,13 +1062,13 @@ namespace Restore.UIControls
                     }
                     catch (Exception exms)
                     {
-                        Manager.WriteLog("Excp(get_Data(M)) - " + exms.Message.ToString());
+                        Manager.WriteLog("Excp(get_Data(M)) - " + exms.Message);
                     }
                 }
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(get_Data) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(get_Data) - " + ex.Message);
             }
 
             return dataSet.Tables.Count > 0 ? dataSet.Tables[0] : dttable;
