@@ -363,7 +363,7 @@ namespace Restore.UIControls
                         }
                         catch (Exception ex)
                         {
-                            Manager.WriteLog("Excp(BindGrid_NEW(1)) - " + ex.Message.ToString());
+                            Manager.WriteLog("Excp(BindGrid_NEW(1)) - " + ex.Message);
                         }
                     }
                     
@@ -504,7 +504,7 @@ namespace Restore.UIControls
                             }
                             catch (Exception ex)
                             {
-                                Manager.WriteLog("Excp(BindGrid_NEW(2)) - " + ex.Message.ToString());
+                                Manager.WriteLog("Excp(BindGrid_NEW(2)) - " + ex.Message);
                             }
                         }));
                     }
@@ -658,7 +658,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(BindGrid_NEW) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(BindGrid_NEW) - " + ex.Message);
             }
         }
 
@@ -787,7 +787,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(getMarked_Count) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(getMarked_Count) - " + ex.Message);
             }
         }
 
@@ -853,7 +853,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(startThread): " + ex.Message.ToString());
+                Manager.WriteLog("Excp(startThread): " + ex.Message);
             }
         }
         #endregion
