@@ -485,7 +485,7 @@ namespace Restore.UIControls
             }
             catch (System.Exception ex)
             {
-                Manager.WriteLog("Excp(Add_Header_CheckBox) - " + ex.Message.ToString(), 0);
+                Manager.WriteLog("Excp(Add_Header_CheckBox) - " + ex.Message, 0);
             }
         }
         private string checkFilters()
@@ -737,7 +737,7 @@ namespace Restore.UIControls
             {
                 // strFilters is built only after all the parts succeed. An exception before that
                 // point returns an empty filter.
-                Manager.WriteLog("Excp(checkFilters) - " + excp.Message.ToString());
+                Manager.WriteLog("Excp(checkFilters) - " + excp.Message);
             }
             // The result has no leading WHERE. The caller places it in the query.
             return strFilters;
@@ -758,7 +758,7 @@ namespace Restore.UIControls
             }
             catch (System.Exception excp)
             {
-                Manager.WriteLog("Excp(Update_DB) - " + excp.Message.ToString());
+                Manager.WriteLog("Excp(Update_DB) - " + excp.Message);
             }
         }
 
@@ -800,7 +800,7 @@ namespace Restore.UIControls
             }
             catch (System.Exception excp)
             {
-                Manager.WriteLog("Excp(AddColumn_RestoreStatus) - " + excp.Message.ToString());
+                Manager.WriteLog("Excp(AddColumn_RestoreStatus) - " + excp.Message);
             }
         }
     }
