@@ -58,7 +58,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception excp)
                     {
-                        Manager.WriteLog("Excp(get_Data) - " + excp.Message.ToString(), 0);
+                        Manager.WriteLog("Excp(get_Data) - " + excp.Message, 0);
                     }
                 }
 
@@ -85,13 +85,13 @@ namespace Restore.UIControls
                     }
                     catch (Exception excp)
                     {
-                        Manager.WriteLog("Excp(get_Data) - " + excp.Message.ToString(), 0);
+                        Manager.WriteLog("Excp(get_Data) - " + excp.Message, 0);
                     }
                 }
             }
             catch (Exception excp)
             {
-                Manager.WriteLog("Excp(get_Data) - " + excp.Message.ToString(), 0);
+                Manager.WriteLog("Excp(get_Data) - " + excp.Message, 0);
             }
 
             // A failed fill or an unknown DBType leaves the DataSet with no tables, and that case
@@ -143,7 +143,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception excp)
                     {
-                        Manager.WriteLog("Excp(set_Data) - " + excp.Message.ToString(), 0);
+                        Manager.WriteLog("Excp(set_Data) - " + excp.Message, 0);
                     }
                 }
 
@@ -166,13 +166,13 @@ namespace Restore.UIControls
                     }
                     catch (Exception excp)
                     {
-                        Manager.WriteLog("Excp(set_Data) - " + excp.Message.ToString(), 0);
+                        Manager.WriteLog("Excp(set_Data) - " + excp.Message, 0);
                     }
                 }
             }
             catch (Exception excp)
             {
-                Manager.WriteLog("Excp(set_Data) - " + excp.Message.ToString(), 0);
+                Manager.WriteLog("Excp(set_Data) - " + excp.Message, 0);
             }
 
             Application.DoEvents();
@@ -240,7 +240,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception excp)
                     {
-                        Manager.WriteLog("Error in getBackupSetID() - " + excp.Message.ToString());
+                        Manager.WriteLog("Error in getBackupSetID() - " + excp.Message);
                     }
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -270,13 +270,13 @@ namespace Restore.UIControls
                     }
                     catch (Exception excp)
                     {
-                        Manager.WriteLog("Error in getBackupSetID() - " + excp.Message.ToString());
+                        Manager.WriteLog("Error in getBackupSetID() - " + excp.Message);
                     }
                 }
             }
             catch (Exception excp)
             {
-                Manager.WriteLog("Error in getBackupSetID() - " + excp.Message.ToString());
+                Manager.WriteLog("Error in getBackupSetID() - " + excp.Message);
             }
 
             return intSetID;
@@ -333,7 +333,7 @@ namespace Restore.UIControls
                         // Closing the shared connection here means the next caller that uses
                         // this.oleDB has to reopen it.
                         this.oleDB.Close();
-                        Manager.WriteLog("Error in getBRefPath() - " + excp.Message.ToString());
+                        Manager.WriteLog("Error in getBRefPath() - " + excp.Message);
                     }
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -356,14 +356,14 @@ namespace Restore.UIControls
                         strBackupRef = "C:\\Temp\\Rbackup\\BitBackup";
                         cmd = null;
                         this.sqlConn.Close();
-                        Manager.WriteLog("Error in getBRefPath() - " + excp.Message.ToString());
+                        Manager.WriteLog("Error in getBRefPath() - " + excp.Message);
 
                     }
                 }
             }
             catch (Exception excp)
             {
-                Manager.WriteLog("Error in getBRefPath() - " + excp.Message.ToString());
+                Manager.WriteLog("Error in getBRefPath() - " + excp.Message);
 
                 strBackupRef = "C:\\Temp\\Rbackup\\BitBackup";
             }
@@ -420,7 +420,7 @@ namespace Restore.UIControls
                 }
                 catch (Exception excp)
                 {
-                    Manager.WriteLog("Error in QUERY 1 - " + excp.Message.ToString());
+                    Manager.WriteLog("Error in QUERY 1 - " + excp.Message);
                 }
             }
             else // *************** THE HARD ONE ***************
@@ -464,7 +464,7 @@ namespace Restore.UIControls
                         }
                         catch (Exception excp)
                         {
-                            Manager.WriteLog("Error in QUERY 2 - " + excp.Message.ToString());
+                            Manager.WriteLog("Error in QUERY 2 - " + excp.Message);
                         }
 
 
@@ -472,7 +472,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception excp)
                     {
-                        Manager.WriteLog("Error in QUERY 2 - " + excp.Message.ToString());
+                        Manager.WriteLog("Error in QUERY 2 - " + excp.Message);
                     }
 
 
@@ -498,13 +498,13 @@ namespace Restore.UIControls
                         }
                         catch (Exception excp)
                         {
-                            Manager.WriteLog("Error in QUERY 3 - " + excp.Message.ToString());
+                            Manager.WriteLog("Error in QUERY 3 - " + excp.Message);
                         }
 
                     }
                     catch (Exception excp)
                     {
-                        Manager.WriteLog("Error in QUERY 3 - " + excp.Message.ToString());
+                        Manager.WriteLog("Error in QUERY 3 - " + excp.Message);
                     }
 
 
@@ -587,7 +587,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception excp)
                     {
-                        Manager.WriteLog("Error in QUERY 4 - " + excp.Message.ToString());
+                        Manager.WriteLog("Error in QUERY 4 - " + excp.Message);
                     }
 
                     if (bLatestOnly)
@@ -687,13 +687,13 @@ namespace Restore.UIControls
                                 }
                                 catch (Exception excp)
                                 {
-                                    Manager.WriteLog("Error in QUERY 5 - " + excp.Message.ToString());
+                                    Manager.WriteLog("Error in QUERY 5 - " + excp.Message);
                                 }
 
                             }
                             catch (Exception excp)
                             {
-                                Manager.WriteLog("Error in QUERY 5 - " + excp.Message.ToString());
+                                Manager.WriteLog("Error in QUERY 5 - " + excp.Message);
                             }
                         }
                         else
@@ -796,13 +796,13 @@ namespace Restore.UIControls
                                 }
                                 catch (Exception excp)
                                 {
-                                    Manager.WriteLog("Error in QUERY 6 - " + excp.Message.ToString());
+                                    Manager.WriteLog("Error in QUERY 6 - " + excp.Message);
                                 }
 
                             }
                             catch (Exception excp)
                             {
-                                Manager.WriteLog("Error in QUERY 6 - " + excp.Message.ToString());
+                                Manager.WriteLog("Error in QUERY 6 - " + excp.Message);
                             }
 
                             // This view builds on FullCatalogBySet, so FullCatalogBySet must be
@@ -830,13 +830,13 @@ namespace Restore.UIControls
                                 }
                                 catch (Exception excp)
                                 {
-                                    Manager.WriteLog("Error in QUERY 7 - " + excp.Message.ToString());
+                                    Manager.WriteLog("Error in QUERY 7 - " + excp.Message);
                                 }
 
                             }
                             catch (Exception excp)
                             {
-                                Manager.WriteLog("Error in QUERY 7 - " + excp.Message.ToString());
+                                Manager.WriteLog("Error in QUERY 7 - " + excp.Message);
                             }
                         }
                     }
@@ -1015,7 +1015,7 @@ namespace Restore.UIControls
                         }
                         catch (Exception excp)
                         {
-                            Manager.WriteLog("Error in QUERY 8 - " + excp.Message.ToString());
+                            Manager.WriteLog("Error in QUERY 8 - " + excp.Message);
                         }
 
 
@@ -1023,7 +1023,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception excp)
                     {
-                        Manager.WriteLog("Error in RestoreQuery. " + excp.Message.ToString());
+                        Manager.WriteLog("Error in RestoreQuery. " + excp.Message);
                     }
                 }
                 catch (Exception excp)
@@ -1182,7 +1182,7 @@ namespace Restore.UIControls
                         }
                         catch (System.Exception ex)
                         {
-                            Manager.WriteLog("Excp(add_FileIndex) - " + ex.Message.ToString());
+                            Manager.WriteLog("Excp(add_FileIndex) - " + ex.Message);
                         }
 
                         Manager.WriteLog("Column FileIndex added successfully to Catalog table.");
@@ -1191,7 +1191,7 @@ namespace Restore.UIControls
             }
             catch (System.Exception ex)
             {
-                Manager.WriteLog("Excp(add_FileIndex) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(add_FileIndex) - " + ex.Message);
             }
         }
 
@@ -1263,7 +1263,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception excp)
                     {
-                        Manager.WriteLog("Excp(AddFieldsWithDefault) - " + excp.Message.ToString());
+                        Manager.WriteLog("Excp(AddFieldsWithDefault) - " + excp.Message);
                     }
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -1284,13 +1284,13 @@ namespace Restore.UIControls
                     }
                     catch (Exception excp)
                     {
-                        Manager.WriteLog("Excp(AddFieldsWithDefault) - " + excp.Message.ToString());
+                        Manager.WriteLog("Excp(AddFieldsWithDefault) - " + excp.Message);
                     }
                 }
             }
             catch (System.Exception ex)
             {
-                Manager.WriteLog("Excp(AddFieldsWithDefault) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(AddFieldsWithDefault) - " + ex.Message);
 
                 if (ex.Message == "")
                 {
