@@ -51,7 +51,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Excp(UpdateFieldsWithDefault) - " + ex.Message.ToString());
+                        Manager.WriteLog("Excp(UpdateFieldsWithDefault) - " + ex.Message);
                     }
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -73,7 +73,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Excp(UpdateFieldsWithDefault) - " + ex.Message.ToString());
+                        Manager.WriteLog("Excp(UpdateFieldsWithDefault) - " + ex.Message);
                     }
                 }
             }
@@ -144,14 +144,14 @@ namespace Restore.UIControls
                         }
                         catch (Exception ex)
                         {
-                            Manager.WriteLog("Excp(add_FileIndex) - " + ex.Message.ToString());
+                            Manager.WriteLog("Excp(add_FileIndex) - " + ex.Message);
                         }
                     }
                 }
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(add_FileIndex) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(add_FileIndex) - " + ex.Message);
             }
         }
 
@@ -173,7 +173,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(Update_FileIndex_BackEnd) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(Update_FileIndex_BackEnd) - " + ex.Message);
             }
         }
 
@@ -280,7 +280,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(Update_FileIndex_MDB) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(Update_FileIndex_MDB) - " + ex.Message);
             }
         }
 
@@ -304,7 +304,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(FileIndex_Reset) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(FileIndex_Reset) - " + ex.Message);
             }
         }
 
@@ -372,7 +372,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(get_LongPathFolders) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(get_LongPathFolders) - " + ex.Message);
             }
         }
 
@@ -411,7 +411,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Error in  ConcatenateMultiDrives(return string)" + ex.Message.ToString(), 3);
+                Manager.WriteLog("Error in  ConcatenateMultiDrives(return string)" + ex.Message, 3);
             }
             return tempSql;
         }
@@ -879,7 +879,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(get_Million_Data(UI)) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(get_Million_Data(UI)) - " + ex.Message);
             }
         }
 
@@ -907,7 +907,7 @@ namespace Restore.UIControls
             }
             catch (Exception e)
             {
-                Manager.WriteLog("Error in GetNTFSPermissionFileInfo() - " + e.Message.ToString());
+                Manager.WriteLog("Error in GetNTFSPermissionFileInfo() - " + e.Message);
             }
             if (sConn == null)
             {
@@ -941,7 +941,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in GetNTFSPermissionFileInfo() - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in GetNTFSPermissionFileInfo() - " + ex.Message);
                         Connection.Dispose();
                         Connection = null;
                     }
@@ -961,7 +961,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in GetNTFSPermissionFileInfo() - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in GetNTFSPermissionFileInfo() - " + ex.Message);
                         sqlConn1.Dispose();
                     }
                 }
@@ -969,7 +969,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Error in GetNTFSPermissionFileInfo() - " + ex.Message.ToString());
+                Manager.WriteLog("Error in GetNTFSPermissionFileInfo() - " + ex.Message);
                 return dtNTFSPermission;
             }
         }
@@ -1025,7 +1025,7 @@ namespace Restore.UIControls
                 catch (Exception ex)
                 {
                     Manager.WriteLog("STEP 3");
-                    Manager.WriteLog("Error - " + ex.Message.ToString());
+                    Manager.WriteLog("Error - " + ex.Message);
                 }
                 Manager.WriteLog("STEP 4 - DBType - " + Manager.DBType.ToString());
 
@@ -1109,7 +1109,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in GetClientTempPath() - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in GetClientTempPath() - " + ex.Message);
                     }
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -1135,13 +1135,13 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in GetClientTempPath() - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in GetClientTempPath() - " + ex.Message);
                     }
                 }
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Error in GetClientTempPath() - " + ex.Message.ToString());
+                Manager.WriteLog("Error in GetClientTempPath() - " + ex.Message);
             }
         }
     }
