@@ -46,7 +46,7 @@ namespace Restore.UIControls
                             }
                             catch (Exception ex)
                             {
-                                Manager.WriteLog("Excp(1) - " + ex.Message.ToString(), 0);
+                                Manager.WriteLog("Excp(1) - " + ex.Message, 0);
                             }
                         }
                     }
@@ -55,7 +55,7 @@ namespace Restore.UIControls
             }
             catch (Exception excp)
             {
-                Manager.WriteLog("Excp(Remove_RestoredFiles_From_Coll) - " + excp.Message.ToString(), 0);
+                Manager.WriteLog("Excp(Remove_RestoredFiles_From_Coll) - " + excp.Message, 0);
             }
         }
 
@@ -215,7 +215,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(UpdateINI_ForResume) - " + ex.Message.ToString(), 0);
+                Manager.WriteLog("Excp(UpdateINI_ForResume) - " + ex.Message, 0);
             }
         }
 
@@ -243,7 +243,7 @@ namespace Restore.UIControls
                 }
                 catch (Exception ex)
                 {
-                    Manager.WriteLog("Excp(RestartWindowsService) - " + ex.Message.ToString(), 0);
+                    Manager.WriteLog("Excp(RestartWindowsService) - " + ex.Message, 0);
                 }
 
             }
@@ -283,7 +283,7 @@ namespace Restore.UIControls
                         }
                         catch (Exception ex)
                         {
-                            Manager.WriteLog("Excp(UpdateFiles) - " + ex.Message.ToString());
+                            Manager.WriteLog("Excp(UpdateFiles) - " + ex.Message);
                         }
                     }
 
@@ -303,13 +303,13 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Excp(UpdateFiles) - " + ex.Message.ToString());
+                        Manager.WriteLog("Excp(UpdateFiles) - " + ex.Message);
                     }
                 }
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(UpdateFiles) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(UpdateFiles) - " + ex.Message);
             }
 		}
 
@@ -613,7 +613,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(MarkFilesForRestore) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(MarkFilesForRestore) - " + ex.Message);
             }
         }
 
@@ -764,7 +764,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(update_LongPaths) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(update_LongPaths) - " + ex.Message);
             }
         }
     }
