@@ -334,7 +334,7 @@ namespace Restore.UIControls
             }
             catch (Exception Ex)
             {
-                Manager.WriteLog("Excp(AddView_FullCatalog) - " + Ex.Message.ToString());
+                Manager.WriteLog("Excp(AddView_FullCatalog) - " + Ex.Message);
             }
         }
 
@@ -574,7 +574,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog(ex.Message.ToString());
+                Manager.WriteLog(ex.Message);
             }
         }
 
@@ -612,7 +612,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(AE(1)) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(AE(1)) - " + ex.Message);
             }
 
             try
@@ -654,7 +654,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(AE(2)) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(AE(2)) - " + ex.Message);
             }
         }
 
@@ -729,7 +729,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Error(getMarked_Count) - " + ex.Message.ToString());
+                Manager.WriteLog("Error(getMarked_Count) - " + ex.Message);
             }
         }
 
@@ -759,7 +759,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(show_ExchangePSTPrompt) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(show_ExchangePSTPrompt) - " + ex.Message);
             }
         }
 
@@ -790,7 +790,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(ShowPrompt_SQL_Plugins) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(ShowPrompt_SQL_Plugins) - " + ex.Message);
             }
         }
 
@@ -903,7 +903,7 @@ namespace Restore.UIControls
                     catch (Exception Ex)
                     {
                         oleDB.Close();
-                        Manager.WriteLog("Error in MarkFilesForRetore() - " + Ex.Message.ToString());
+                        Manager.WriteLog("Error in MarkFilesForRetore() - " + Ex.Message);
                     }
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -919,13 +919,13 @@ namespace Restore.UIControls
                     }
                     catch (Exception Ex)
                     {
-                        Manager.WriteLog("Error in MarkFilesForRetore() - " + Ex.Message.ToString());
+                        Manager.WriteLog("Error in MarkFilesForRetore() - " + Ex.Message);
                     }
                 }
             }
             catch (Exception Ex)
             {
-                Manager.WriteLog("Error in MarkFilesForRetore() - " + Ex.Message.ToString());
+                Manager.WriteLog("Error in MarkFilesForRetore() - " + Ex.Message);
             }
 
             // The grid flag is cleared whether or not the update succeeded.
@@ -1023,7 +1023,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog(ex.Message.ToString());
+                Manager.WriteLog(ex.Message);
             }
         }
 
@@ -1044,7 +1044,7 @@ namespace Restore.UIControls
             }
             catch (Exception e)
             {
-                Manager.WriteLog(e.Message.ToString());
+                Manager.WriteLog(e.Message);
             }
         }
 
