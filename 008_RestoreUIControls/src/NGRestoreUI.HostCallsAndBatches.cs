@@ -813,7 +813,7 @@ namespace Restore.UIControls
             }
             catch (Exception exception)
             {
-                Manager.WriteLog("Error in AddBatch() - " + exception.Message.ToString(), 3);
+                Manager.WriteLog("Error in AddBatch() - " + exception.Message, 3);
             }
         }
 
@@ -900,12 +900,12 @@ namespace Restore.UIControls
                 }
                 catch (Exception exception)
                 {
-                    Manager.WriteLog("Error in GetBatch() - " + exception.Message.ToString(), 3);
+                    Manager.WriteLog("Error in GetBatch() - " + exception.Message, 3);
                 }
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Error in GetBatch() -- " + ex.Message.ToString(), 3);
+                Manager.WriteLog("Error in GetBatch() -- " + ex.Message, 3);
             }
             return iBatches;
         }
@@ -984,12 +984,12 @@ namespace Restore.UIControls
                 }
                 catch (Exception exception)
                 {
-                    Manager.WriteLog("Error in GetBatchforSearch() - " + exception.Message.ToString(), 3);
+                    Manager.WriteLog("Error in GetBatchforSearch() - " + exception.Message, 3);
                 }
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Error in GetBatchforSearch() -- " + ex.Message.ToString(), 3);
+                Manager.WriteLog("Error in GetBatchforSearch() -- " + ex.Message, 3);
             }
             return iBatches;
         }
