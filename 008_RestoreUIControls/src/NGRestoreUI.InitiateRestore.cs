@@ -812,7 +812,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Error in InitiateRestore() - " + ex.Message.ToString(), 3);
+                Manager.WriteLog("Error in InitiateRestore() - " + ex.Message, 3);
             }
         }
 
@@ -1050,7 +1050,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Error in RestoreAll() - " + ex.Message.ToString(), 3);
+                Manager.WriteLog("Error in RestoreAll() - " + ex.Message, 3);
             }
         }
 
