@@ -33,7 +33,7 @@ namespace Restore.UIControls
 
 				cmd.ExecuteNonQuery();
 			} catch (Exception ex) {
-				Manager.WriteLog("Excp(AlterFullCatalog) - " + ex.Message.ToString());
+				Manager.WriteLog("Excp(AlterFullCatalog) - " + ex.Message);
 			};
 		}
 
@@ -119,7 +119,7 @@ namespace Restore.UIControls
 							Application.DoEvents();
 						}
 					} catch (Exception ex) {
-						Manager.WriteLog("Excp(Update) - " + ex.Message.ToString());
+						Manager.WriteLog("Excp(Update) - " + ex.Message);
 					};
 
 					Manager.WriteLog("xxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxx");
@@ -169,11 +169,11 @@ namespace Restore.UIControls
 							}
 						}
 					} catch (Exception ex) {
-						Manager.WriteLog("Excp(Count) - " + ex.Message.ToString());
+						Manager.WriteLog("Excp(Count) - " + ex.Message);
 					};
 				}
 			} catch (Exception ex) {
-				Manager.WriteLog("Excp(UpdateDB_For_RestoreAll) - " + ex.Message.ToString());
+				Manager.WriteLog("Excp(UpdateDB_For_RestoreAll) - " + ex.Message);
 			}
 		}
 
@@ -200,7 +200,7 @@ namespace Restore.UIControls
 				connection.Close();
 				cmd = null;
 			} catch (Exception ex) {
-				Manager.WriteLog("Error in QUERY 1 - " + ex.Message.ToString());
+				Manager.WriteLog("Error in QUERY 1 - " + ex.Message);
 			};
 
 			return exists;
@@ -253,7 +253,7 @@ namespace Restore.UIControls
 				try {
 					DeleteQuery("FullCatalog");
 				} catch (Exception ex1) {
-					Manager.WriteLog("Error - " + ex1.Message.ToString());
+					Manager.WriteLog("Error - " + ex1.Message);
 				}
 
 				try {
@@ -273,7 +273,7 @@ namespace Restore.UIControls
 
 					objRestoreQuery.ExecuteNonQuery();
 				} catch (Exception ex0) {
-					Manager.WriteLog("Excp(0) - " + ex0.Message.ToString());
+					Manager.WriteLog("Excp(0) - " + ex0.Message);
 				}
 			}
 
@@ -312,7 +312,7 @@ namespace Restore.UIControls
 						DeleteQuery("FullCatalogLatest");
 					}
 				} catch (Exception ex1) {
-					Manager.WriteLog("Error - " + ex1.Message.ToString());
+					Manager.WriteLog("Error - " + ex1.Message);
 				}
 
 				try {
@@ -342,7 +342,7 @@ namespace Restore.UIControls
 							try {
 								objRestoreQuery.ExecuteNonQuery();
 							} catch (Exception ex1) {
-								Manager.WriteLog("Excp(1) - " + ex1.Message.ToString());
+								Manager.WriteLog("Excp(1) - " + ex1.Message);
 							}
 						}
 					}
@@ -475,7 +475,7 @@ namespace Restore.UIControls
 							UpdateCnt = objRestoreQuery.ExecuteNonQuery();
 							Manager.WriteLog("Updated : " + UpdateCnt + " record(s).");
 						} catch (Exception ex) {
-							Manager.WriteLog("Excp(Upd) - " + ex.Message.ToString());
+							Manager.WriteLog("Excp(Upd) - " + ex.Message);
 						}
 
 						try {
@@ -509,7 +509,7 @@ namespace Restore.UIControls
 								Manager.WriteLog("ENH_Total_Bytes_Count - " + Manager.ENH_Total_Bytes_Count);
 							}
 						} catch (Exception ex) {
-							Manager.WriteLog("Excp(Cnt) - " + ex.Message.ToString());
+							Manager.WriteLog("Excp(Cnt) - " + ex.Message);
 						};
 					}
 
@@ -529,7 +529,7 @@ namespace Restore.UIControls
 						objRestoreData = objRestoreQuery.ExecuteReader();
 					} catch (Exception ex) {
 						objRestoreData = null;
-						Manager.WriteLog("Excp(8) - " + ex.Message.ToString());
+						Manager.WriteLog("Excp(8) - " + ex.Message);
 					}
 				} catch (Exception ex) {
 					Manager.WriteLog("Excp(RestoreQuery_OPTIMIZED_VIEWS) - " + ex.Message);
