@@ -59,7 +59,7 @@ namespace Restore.UIControls
             }
             catch (Exception exc)
             {
-                Manager.WriteLog("Excp(Start_Search) - " + exc.Message.ToString());
+                Manager.WriteLog("Excp(Start_Search) - " + exc.Message);
             }
         }
 
@@ -154,7 +154,7 @@ namespace Restore.UIControls
             }
             catch (Exception exc)
             {
-                Manager.WriteLog("Excp() - " + exc.Message.ToString());
+                Manager.WriteLog("Excp() - " + exc.Message);
             }
         }
 
@@ -751,7 +751,7 @@ namespace Restore.UIControls
                 catch (Exception excep)
                 {
                     Manager.WriteLog("error");
-                    Manager.WriteLog(excep.Message.ToString());
+                    Manager.WriteLog(excep.Message);
                 }
 
                 Manager.WriteLog("From - btnRestore_Click");
