@@ -556,7 +556,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(setBackupSet) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(setBackupSet) - " + ex.Message);
             }
         }
 
