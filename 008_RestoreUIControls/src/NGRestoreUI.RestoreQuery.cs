@@ -48,7 +48,7 @@ namespace Restore.UIControls
                 }
                 catch (Exception eX)
                 {
-                    Manager.WriteLog("Error - " + eX.Message.ToString());
+                    Manager.WriteLog("Error - " + eX.Message);
                 }
 
                 try
@@ -70,7 +70,7 @@ namespace Restore.UIControls
                 }
                 catch (Exception eX)
                 {
-                    Manager.WriteLog("Error - " + eX.Message.ToString());
+                    Manager.WriteLog("Error - " + eX.Message);
                 }
             }
             Manager.WriteLog("sMask - " + sMask);
@@ -117,7 +117,7 @@ namespace Restore.UIControls
                 }
                 catch (Exception ex)
                 {
-                    Manager.WriteLog("Error - " + ex.Message.ToString());
+                    Manager.WriteLog("Error - " + ex.Message);
                 }
                 try
                 {
@@ -138,7 +138,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error - " + ex.Message.ToString());
+                        Manager.WriteLog("Error - " + ex.Message);
                     }
                     try
                     {
@@ -156,7 +156,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error - " + ex.Message.ToString());
+                        Manager.WriteLog("Error - " + ex.Message);
                     }
                     // qryGetLatest decides which version counts as latest. The date and location
                     // filters are applied here, before grouping, so "latest" means the latest
@@ -274,7 +274,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error - " + ex.Message.ToString());
+                        Manager.WriteLog("Error - " + ex.Message);
                     }
                     // With bLatestOnly, strTarget is switched to a view that has one row per
                     // OrigName. Without it, strTarget stays FullCatalog and lists every version.
@@ -377,7 +377,7 @@ namespace Restore.UIControls
                             }
                             catch (Exception ex)
                             {
-                                Manager.WriteLog("Error - " + ex.Message.ToString());
+                                Manager.WriteLog("Error - " + ex.Message);
                             }
                         }
                         else
@@ -459,7 +459,7 @@ namespace Restore.UIControls
                             }
                             catch (Exception ex)
                             {
-                                Manager.WriteLog("Error - " + ex.Message.ToString());
+                                Manager.WriteLog("Error - " + ex.Message);
                             }
                             strTarget = "FullCatalogLatestBySet";
                             if (intDBType == Manager.eDataBaseType.MDB)
@@ -493,7 +493,7 @@ namespace Restore.UIControls
                             }
                             catch (Exception ex)
                             {
-                                Manager.WriteLog("Error - " + ex.Message.ToString());
+                                Manager.WriteLog("Error - " + ex.Message);
                             }
                             strTarget = "FullCatalogLatestBySet";
                         }
@@ -681,7 +681,7 @@ namespace Restore.UIControls
                             }
                             catch (Exception ex)
                             {
-                                Manager.WriteLog("Error - " + ex.Message.ToString());
+                                Manager.WriteLog("Error - " + ex.Message);
                             }
                         }
 
@@ -893,7 +893,7 @@ namespace Restore.UIControls
                     catch (Exception ex)
                     {
                         reader = null;
-                        Manager.WriteLog("Error - " + ex.Message.ToString());
+                        Manager.WriteLog("Error - " + ex.Message);
                     }
                 }
                 catch (Exception ex)
