@@ -51,7 +51,7 @@ namespace Restore.UIControls
 			}
 			catch (Exception ex)
 			{
-				Manager.WriteLog("Error in QUERY 1 - " + ex.Message.ToString());
+				Manager.WriteLog("Error in QUERY 1 - " + ex.Message);
 			}
 			// A resumed restore ignores every filter passed in and lists only rows still marked
 			// for restore with Status 2.
@@ -78,7 +78,7 @@ namespace Restore.UIControls
 				catch (Exception ex)
 				{
 					connection?.Close();
-					Manager.WriteLog("Error in QUERY 1 - " + ex.Message.ToString());
+					Manager.WriteLog("Error in QUERY 1 - " + ex.Message);
 					return sqlDataReader;
 				}
 			}
@@ -114,7 +114,7 @@ namespace Restore.UIControls
 				}
 				catch (Exception ex)
 				{
-					Manager.WriteLog("Error in QUERY 2 - " + ex.Message.ToString());
+					Manager.WriteLog("Error in QUERY 2 - " + ex.Message);
 				}
 				try
 				{
@@ -133,7 +133,7 @@ namespace Restore.UIControls
 				}
 				catch (Exception ex)
 				{
-					Manager.WriteLog("Error in QUERY 3 - " + ex.Message.ToString());
+					Manager.WriteLog("Error in QUERY 3 - " + ex.Message);
 				}
 				try
 				{
@@ -202,7 +202,7 @@ namespace Restore.UIControls
 				}
 				catch (Exception ex)
 				{
-					Manager.WriteLog("Error in QUERY 4 - " + ex.Message.ToString());
+					Manager.WriteLog("Error in QUERY 4 - " + ex.Message);
 				}
 				// From here on, every filter is aimed at FullCatalog and not at the per-set view.
 				viewName = "FullCatalog";
@@ -353,7 +353,7 @@ namespace Restore.UIControls
 						}
 						catch (Exception ex)
 						{
-							Manager.WriteLog("Error - " + ex.Message.ToString());
+							Manager.WriteLog("Error - " + ex.Message);
 						}
 					}
 					Manager.WriteLog("sNewSQL - " + updateSql);
@@ -531,7 +531,7 @@ namespace Restore.UIControls
 				}
 				catch (Exception ex)
 				{
-					Manager.WriteLog("Error in QUERY 8 - " + ex.Message.ToString());
+					Manager.WriteLog("Error in QUERY 8 - " + ex.Message);
 				}
 			}
 			catch (Exception ex)
