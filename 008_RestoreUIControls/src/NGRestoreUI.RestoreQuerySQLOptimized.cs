@@ -85,7 +85,7 @@ namespace Restore.UIControls
                 }
                 catch (Exception ex)
                 {
-                    Manager.WriteLog("Excp(Qry 1) - " + ex.Message.ToString());
+                    Manager.WriteLog("Excp(Qry 1) - " + ex.Message);
                 }
                 #endregion
             }
@@ -114,7 +114,7 @@ namespace Restore.UIControls
                 }
                 catch (Exception ex)
                 {
-                    Manager.WriteLog("Error in QUERY 1 - " + ex.Message.ToString());
+                    Manager.WriteLog("Error in QUERY 1 - " + ex.Message);
                 }
                 #endregion
             }
@@ -136,7 +136,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Excp(DeleteViews) - " + ex.Message.ToString());
+                        Manager.WriteLog("Excp(DeleteViews) - " + ex.Message);
                     }
                     #endregion
                 }
@@ -195,7 +195,7 @@ namespace Restore.UIControls
                             }
                             catch (Exception ex)
                             {
-                                Manager.WriteLog("Excp(QUERY 2) - " + ex.Message.ToString());
+                                Manager.WriteLog("Excp(QUERY 2) - " + ex.Message);
                             }
 
                         }
@@ -417,7 +417,7 @@ namespace Restore.UIControls
                         }
                         catch (Exception ex)
                         {
-                            Manager.WriteLog("Excp(Upd) - " + ex.Message.ToString());
+                            Manager.WriteLog("Excp(Upd) - " + ex.Message);
                         }
 
                         #endregion
@@ -460,7 +460,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in QUERY 8 - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in QUERY 8 - " + ex.Message);
                     }
                 }
                 catch (Exception ex)
