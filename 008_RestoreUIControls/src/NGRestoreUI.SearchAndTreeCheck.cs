@@ -254,7 +254,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(txtSearchFile_KeyDown) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(txtSearchFile_KeyDown) - " + ex.Message);
             }
         }
 
@@ -636,7 +636,7 @@ namespace Restore.UIControls
                         }
                         catch (Exception exx)
                         {
-                            Manager.WriteLog("Excp(BindGrid_NEW(1)) - " + exx.Message.ToString());
+                            Manager.WriteLog("Excp(BindGrid_NEW(1)) - " + exx.Message);
                         }
                     }
 
@@ -830,7 +830,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(SearchFile_InGrid) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(SearchFile_InGrid) - " + ex.Message);
             }
 
 
@@ -866,7 +866,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog(ex.Message.ToString(), Log.LogType.FileOnly);
+                Manager.WriteLog(ex.Message, Log.LogType.FileOnly);
             }
         }
 
@@ -1011,7 +1011,7 @@ namespace Restore.UIControls
                 }
                 catch (Exception ex)
                 {
-                    Manager.WriteLog(ex.Message.ToString(), Log.LogType.FileOnly);
+                    Manager.WriteLog(ex.Message, Log.LogType.FileOnly);
                 }
                 try
                 {
@@ -1068,12 +1068,12 @@ namespace Restore.UIControls
                 }
                 catch (Exception ex)
                 {
-                    Manager.WriteLog("Excp(tvwSelection_AfterCheck) - " + ex.Message.ToString(), Log.LogType.FileOnly);
+                    Manager.WriteLog("Excp(tvwSelection_AfterCheck) - " + ex.Message, Log.LogType.FileOnly);
                 }
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(Folders_Check) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(Folders_Check) - " + ex.Message);
             }
         }
 
@@ -1143,7 +1143,7 @@ namespace Restore.UIControls
                             }
                             catch (Exception ex)
                             {
-                                Manager.WriteLog("Excp(CheckChildren(1)) - " + ex.Message.ToString(), Log.LogType.FileAndConsole);
+                                Manager.WriteLog("Excp(CheckChildren(1)) - " + ex.Message, Log.LogType.FileAndConsole);
 
                             }
                         }
@@ -1166,7 +1166,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(CheckChildren) - " + ex.Message.ToString(), Log.LogType.FileAndConsole);
+                Manager.WriteLog("Excp(CheckChildren) - " + ex.Message, Log.LogType.FileAndConsole);
             }
         }
 
