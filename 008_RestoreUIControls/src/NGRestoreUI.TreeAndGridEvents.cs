@@ -135,13 +135,13 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Excp(CheckChildren) - " + ex.Message.ToString(), 0);
+                        Manager.WriteLog("Excp(CheckChildren) - " + ex.Message, 0);
                     }
                 }
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(CheckChildren) - " + ex.Message.ToString(), 0);
+                Manager.WriteLog("Excp(CheckChildren) - " + ex.Message, 0);
             }
         }
 
@@ -175,7 +175,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Excp(CheckChildren) - " + ex.Message.ToString(), 0);
+                        Manager.WriteLog("Excp(CheckChildren) - " + ex.Message, 0);
                     }
                 }
                 // Re-enabling is queued after the loop, and the whole tree is collapsed once the
@@ -193,7 +193,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(CheckChildren) - " + ex.Message.ToString(), 0);
+                Manager.WriteLog("Excp(CheckChildren) - " + ex.Message, 0);
             }
         }
 
@@ -259,7 +259,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(tvwSelection_AfterSelect) - " + ex.Message.ToString(), 4);
+                Manager.WriteLog("Excp(tvwSelection_AfterSelect) - " + ex.Message, 4);
             }
         }
 
@@ -359,7 +359,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(sgFiles_CellContentClick) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(sgFiles_CellContentClick) - " + ex.Message);
             }
             
         }
@@ -401,13 +401,13 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Excp(Update_TreeNode) - " + ex.Message.ToString());
+                        Manager.WriteLog("Excp(Update_TreeNode) - " + ex.Message);
                     }
                 }
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(Update_TreeNode) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(Update_TreeNode) - " + ex.Message);
             }
             // Cleared even when the lookup fails, so later grid events are not held back.
             Manager.Grid_ProcessB = false;
@@ -501,7 +501,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(checkboxHeader_CheckedChanged) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(checkboxHeader_CheckedChanged) - " + ex.Message);
             }
         }
 
@@ -551,7 +551,7 @@ namespace Restore.UIControls
                     catch (Exception ex)
                     {
                         oleDB.Close();
-                        Manager.WriteLog("Excp(GHEvents_MarkFiles) - " + ex.Message.ToString());
+                        Manager.WriteLog("Excp(GHEvents_MarkFiles) - " + ex.Message);
                     }
                 }
                 else if (Manager.DBType == (int)Manager.dbType.MSSQL)
@@ -567,13 +567,13 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Excp(GHEvents_MarkFiles) - " + ex.Message.ToString());
+                        Manager.WriteLog("Excp(GHEvents_MarkFiles) - " + ex.Message);
                     }
                 }
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(GHEvents_MarkFiles) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(GHEvents_MarkFiles) - " + ex.Message);
             }
 
             // sStatus has already been turned into "-1" or "0" here, so this check tells marked
@@ -653,7 +653,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Excp(CheckUncheckTreeNodes) - " + ex.Message.ToString());
+                        Manager.WriteLog("Excp(CheckUncheckTreeNodes) - " + ex.Message);
                     }
                 }
                 tvwSelection.CollapseAll();
@@ -661,7 +661,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(CheckUncheckTreeNodes) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(CheckUncheckTreeNodes) - " + ex.Message);
             }
             // The flags are restored after the try/catch, so the outer call clears them even if the walk fails.
             bUpdating_ChildNodes = bPrevUpdating;
@@ -720,7 +720,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(get_FIB_Data) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(get_FIB_Data) - " + ex.Message);
             }
             return dtFIBData;
         }
@@ -741,7 +741,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(FirstLetterToUpper) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(FirstLetterToUpper) - " + ex.Message);
             }
             return str.ToUpper();
         }
@@ -852,7 +852,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(NodeExists) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(NodeExists) - " + ex.Message);
             }
             return false;
         }
@@ -990,7 +990,7 @@ namespace Restore.UIControls
                             }
                             catch (Exception exFIB)
                             {
-                                Manager.WriteLog("Excp(FIB) " + exFIB.Message.ToString());
+                                Manager.WriteLog("Excp(FIB) " + exFIB.Message);
                             }
                        
                         #endregion
@@ -1021,7 +1021,7 @@ namespace Restore.UIControls
                             }
                             catch (Exception ExHyperV)
                             {
-                                Manager.WriteLog("Excp(Hyper-V) " + ExHyperV.Message.ToString());
+                                Manager.WriteLog("Excp(Hyper-V) " + ExHyperV.Message);
                             }
                   
                         #endregion
@@ -1054,7 +1054,7 @@ namespace Restore.UIControls
                             }
                             catch (Exception ExVMBackup)
                             {
-                                Manager.WriteLog("Excp(VMBackup) " + ExVMBackup.Message.ToString());
+                                Manager.WriteLog("Excp(VMBackup) " + ExVMBackup.Message);
                             }
                    
 
@@ -1107,7 +1107,7 @@ namespace Restore.UIControls
                             }
                             catch (Exception ExVMBackup)
                             {
-                                Manager.WriteLog("Excp(VMBackup) " + ExVMBackup.Message.ToString());
+                                Manager.WriteLog("Excp(VMBackup) " + ExVMBackup.Message);
                             }
                         #endregion
 
@@ -1152,7 +1152,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(Bind_Treeview) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(Bind_Treeview) - " + ex.Message);
             }
 
             // Cleared whether loading succeeded or failed.
