@@ -728,7 +728,7 @@ namespace Restore.UIControls
 			}
 			catch (Exception ex)
 			{
-				Manager.WriteLog("Error in GetNTFSPermissionFileInfo() - " + ex.Message.ToString());
+				Manager.WriteLog("Error in GetNTFSPermissionFileInfo() - " + ex.Message);
 			}
 
 			if (ctConnection == null)
@@ -769,7 +769,7 @@ namespace Restore.UIControls
 					}
 					catch (Exception ex)
 					{
-						Manager.WriteLog("Error in GetNTFSPermissionFileInfo() - " + ex.Message.ToString());
+						Manager.WriteLog("Error in GetNTFSPermissionFileInfo() - " + ex.Message);
 						conn.Dispose();
 						conn = null;
 					}
@@ -789,7 +789,7 @@ namespace Restore.UIControls
 					}
 					catch (Exception ex)
 					{
-						Manager.WriteLog("Error in GetNTFSPermissionFileInfo() - " + ex.Message.ToString());
+						Manager.WriteLog("Error in GetNTFSPermissionFileInfo() - " + ex.Message);
 						conn.Dispose();
 					}
 				}
@@ -800,7 +800,7 @@ namespace Restore.UIControls
 			catch (Exception ex)
 			{
 
-				Manager.WriteLog("Error in GetNTFSPermissionFileInfo() - " + ex.Message.ToString());
+				Manager.WriteLog("Error in GetNTFSPermissionFileInfo() - " + ex.Message);
 				return dtNTFSPermission;
 			}
 		}
