@@ -44,7 +44,7 @@ namespace Restore.UIControls
                         }
                         catch (Exception ex)
                         {
-                            Manager.WriteLog("Excp(add_FileIndex) - " + ex.Message.ToString());
+                            Manager.WriteLog("Excp(add_FileIndex) - " + ex.Message);
                         }
                         // This message is written even when the add or the update failed, because
                         // both helpers log their errors and return instead of throwing.
@@ -54,7 +54,7 @@ namespace Restore.UIControls
             }
             catch (Exception e)
             {
-                Manager.WriteLog("Excp(add_FileIndex) - " + e.Message.ToString());
+                Manager.WriteLog("Excp(add_FileIndex) - " + e.Message);
             }
         }
 
@@ -130,7 +130,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Excp(AddFieldsWithDefault) - " + ex.Message.ToString());
+                        Manager.WriteLog("Excp(AddFieldsWithDefault) - " + ex.Message);
                     }
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -153,13 +153,13 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Excp(AddFieldsWithDefault) - " + ex.Message.ToString());
+                        Manager.WriteLog("Excp(AddFieldsWithDefault) - " + ex.Message);
                     }
                 }
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(AddFieldsWithDefault) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(AddFieldsWithDefault) - " + ex.Message);
                 if (ex.Message == "")
                 {
                     retVal = 0;
@@ -204,7 +204,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Excp(UpdateFieldsWithDefault) - " + ex.Message.ToString());
+                        Manager.WriteLog("Excp(UpdateFieldsWithDefault) - " + ex.Message);
                     }
 
                 }
@@ -227,7 +227,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Excp(UpdateFieldsWithDefault) - " + ex.Message.ToString());
+                        Manager.WriteLog("Excp(UpdateFieldsWithDefault) - " + ex.Message);
                     }
                 }
             }
