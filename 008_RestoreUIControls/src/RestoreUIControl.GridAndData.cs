@@ -217,7 +217,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(AddView_FullCatalog) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(AddView_FullCatalog) - " + ex.Message);
             }
         }
 
@@ -454,7 +454,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog(ex.Message.ToString());
+                Manager.WriteLog(ex.Message);
             }
             lblStatus.Text = "";
             this.Refresh();
@@ -535,7 +535,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog(ex.Message.ToString());
+                Manager.WriteLog(ex.Message);
             }
         }
 
@@ -551,7 +551,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog(ex.Message.ToString());
+                Manager.WriteLog(ex.Message);
             }
         }
 
@@ -584,7 +584,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog(ex.Message.ToString());
+                Manager.WriteLog(ex.Message);
             }
         }
 
@@ -709,7 +709,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception myAccesEx)
                     {
-                        Manager.WriteLog("Error in get_Data() - " + myAccesEx.Message.ToString());
+                        Manager.WriteLog("Error in get_Data() - " + myAccesEx.Message);
                     }     
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -733,7 +733,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception sqlEx)
                     {
-                        Manager.WriteLog("Error in get_Data() - " + sqlEx.Message.ToString());
+                        Manager.WriteLog("Error in get_Data() - " + sqlEx.Message);
                     }
                 }
 
@@ -742,7 +742,7 @@ namespace Restore.UIControls
             }
             catch (Exception Excp)
             {
-                Manager.WriteLog("Error in get_Data() - " + Excp.Message.ToString());
+                Manager.WriteLog("Error in get_Data() - " + Excp.Message);
             }
 
             return dsTemp.Tables.Count > 0 ? dsTemp.Tables[0] : new System.Data.DataTable();
@@ -780,7 +780,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception myAccessEx)
                     {
-                        Manager.WriteLog("Error in set_Data() - " + myAccessEx.Message.ToString());
+                        Manager.WriteLog("Error in set_Data() - " + myAccessEx.Message);
                     }
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -800,14 +800,14 @@ namespace Restore.UIControls
                     }
                     catch (Exception sqlEx)
                     {
-                        Manager.WriteLog("Error in set_Data() - " + sqlEx.Message.ToString());
+                        Manager.WriteLog("Error in set_Data() - " + sqlEx.Message);
                     }
                 }
                 
             }
             catch (Exception Excp)
             {
-                Manager.WriteLog("Error in set_Data() - " + Excp.Message.ToString());
+                Manager.WriteLog("Error in set_Data() - " + Excp.Message);
             }
             System.Windows.Forms.Application.DoEvents();
 
@@ -863,7 +863,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception myAccessEx)
                     {
-                        Manager.WriteLog("Error in getBackupSetID() - " + myAccessEx.Message.ToString());
+                        Manager.WriteLog("Error in getBackupSetID() - " + myAccessEx.Message);
                     }
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -890,14 +890,14 @@ namespace Restore.UIControls
                     }
                     catch (Exception sqlEx)
                     {
-                        Manager.WriteLog("Error in getBackupSetID() - " + sqlEx.Message.ToString());
+                        Manager.WriteLog("Error in getBackupSetID() - " + sqlEx.Message);
                     }
                 }
                 
             }
             catch (Exception Excp)
             {
-                Manager.WriteLog("Error in getBackupSetID() - " + Excp.Message.ToString());
+                Manager.WriteLog("Error in getBackupSetID() - " + Excp.Message);
             }
 
             return lngSetID;
@@ -947,7 +947,7 @@ namespace Restore.UIControls
                         strPatchPath = @"C:\Temp\Evvanex\BitBackup";
                         oCommand = null;
                         oleDB.Close();
-                        Manager.WriteLog("Error in getBRefPath() - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in getBRefPath() - " + ex.Message);
                     }
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -969,14 +969,14 @@ namespace Restore.UIControls
                         strPatchPath = @"C:\Temp\Evvanex\BitBackup";
                         mCommand = null;
                         sqlConn.Close();
-                        Manager.WriteLog("Error in getBRefPath() - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in getBRefPath() - " + ex.Message);
                     }
                 }
                 
             }
             catch (Exception Excp)
             {
-                Manager.WriteLog("Error in getBRefPath() - " + Excp.Message.ToString());
+                Manager.WriteLog("Error in getBRefPath() - " + Excp.Message);
                 strPatchPath = @"C:\Temp\Evvanex\BitBackup";
             }
             return strPatchPath;
