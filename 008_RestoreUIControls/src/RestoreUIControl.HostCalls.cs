@@ -173,7 +173,7 @@ namespace Restore.UIControls
             }
             catch (System.Exception err)
             {
-                Manager.WriteLog("Error in StartRestore() - " + err.Message.ToString());
+                Manager.WriteLog("Error in StartRestore() - " + err.Message);
             }
         }
         private void BindDateSearch()
