@@ -367,7 +367,7 @@ namespace Restore.UIControls
             }
             catch (Exception exp)
             {
-                Manager.WriteLog("Error(get_Million_Data(SQL)) - " + exp.Message.ToString());
+                Manager.WriteLog("Error(get_Million_Data(SQL)) - " + exp.Message);
             }
         }
 
@@ -427,7 +427,7 @@ namespace Restore.UIControls
             }
             catch (Exception exp)
             {
-                Manager.WriteLog("Error(getMarked_Count) - " + exp.Message.ToString());
+                Manager.WriteLog("Error(getMarked_Count) - " + exp.Message);
             }
         }
 
@@ -486,7 +486,7 @@ namespace Restore.UIControls
             }
             catch (Exception exp)
             {
-                Manager.WriteLog("Error(getMarked_Count) - " + exp.Message.ToString());
+                Manager.WriteLog("Error(getMarked_Count) - " + exp.Message);
             }
         }
 
@@ -558,7 +558,7 @@ namespace Restore.UIControls
             }
             catch (Exception exp)
             {
-                Manager.WriteLog("Error(MarkFilesForRestore) - " + exp.Message.ToString());
+                Manager.WriteLog("Error(MarkFilesForRestore) - " + exp.Message);
             }
         }
 
@@ -620,7 +620,7 @@ namespace Restore.UIControls
             }
             catch (Exception exp)
             {
-                Manager.WriteLog("Error(MarkFilesForRestore) - " + exp.Message.ToString());
+                Manager.WriteLog("Error(MarkFilesForRestore) - " + exp.Message);
             }
         }
 
@@ -639,7 +639,7 @@ namespace Restore.UIControls
             }
             catch (Exception exp)
             {
-                Manager.WriteLog("Error(Reset_Marked_Files) - " + exp.Message.ToString());
+                Manager.WriteLog("Error(Reset_Marked_Files) - " + exp.Message);
             }
         }
 
@@ -688,7 +688,7 @@ namespace Restore.UIControls
             }
             catch (Exception exp)
             {
-                Manager.WriteLog("Error in DeleteQuery() - " + exp.Message.ToString());
+                Manager.WriteLog("Error in DeleteQuery() - " + exp.Message);
             }
         }
 
@@ -732,7 +732,7 @@ namespace Restore.UIControls
             }
             catch (Exception exp)
             {
-                Manager.WriteLog("Excp(CheckViewExists) - " + exp.Message.ToString());
+                Manager.WriteLog("Excp(CheckViewExists) - " + exp.Message);
             }
         }
 
@@ -778,7 +778,7 @@ namespace Restore.UIControls
             }
             catch (Exception exp)
             {
-                Manager.WriteLog("Excp(AddView_FullCatalog) - " + exp.Message.ToString());
+                Manager.WriteLog("Excp(AddView_FullCatalog) - " + exp.Message);
             }
         }
 
@@ -844,7 +844,7 @@ namespace Restore.UIControls
             }
             catch (Exception exp)
             {
-                Manager.WriteLog("Excp(AddView_FullCatalogLatest) - " + exp.Message.ToString());
+                Manager.WriteLog("Excp(AddView_FullCatalogLatest) - " + exp.Message);
             }
         }
 
@@ -874,7 +874,7 @@ namespace Restore.UIControls
             }
             catch (Exception exp)
             {
-                Manager.WriteLog("Excp(Update_View_FullCatalog_SQL) - " + exp.Message.ToString());
+                Manager.WriteLog("Excp(Update_View_FullCatalog_SQL) - " + exp.Message);
             }
         }
     }
