@@ -131,7 +131,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog(ex.Message.ToString());
+                Manager.WriteLog(ex.Message);
             }
         }
         /// <summary>
@@ -198,7 +198,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(get_LongPathFolders) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(get_LongPathFolders) - " + ex.Message);
             }
         }
         
@@ -243,7 +243,7 @@ namespace Restore.UIControls
             }
             catch (Exception Ex)
             {
-                Manager.WriteLog("Error in  ConcatenateMultiDrives(return string)" + Ex.Message.ToString(), 3);
+                Manager.WriteLog("Error in  ConcatenateMultiDrives(return string)" + Ex.Message, 3);
             }
             return sFileLoc;
         }
@@ -309,7 +309,7 @@ namespace Restore.UIControls
             catch (Exception ex)
             {
                 Manager.WriteLog("error");
-                Manager.WriteLog(ex.Message.ToString());
+                Manager.WriteLog(ex.Message);
             }
             #region "Restore Count"            
             // The pool is limited to two worker and two completion-port threads for the whole
