@@ -609,7 +609,7 @@ namespace Restore.UIControls
                 catch (Exception er)
                 {
                     Manager.WriteLog("STEP 3");
-                    Manager.WriteLog("Error - " + er.Message.ToString());
+                    Manager.WriteLog("Error - " + er.Message);
                 }
 
                 Manager.WriteLog("STEP 4 - DBType - " + Manager.DBType.ToString());
@@ -701,7 +701,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(RegisterXceed) - " + ex.Message.ToString(), 0);
+                Manager.WriteLog("Excp(RegisterXceed) - " + ex.Message, 0);
             }
         }
         /// <summary>
