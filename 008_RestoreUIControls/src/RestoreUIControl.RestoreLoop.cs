@@ -135,7 +135,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(RestoreLoop) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(RestoreLoop) - " + ex.Message);
             }
         }		
 		
@@ -553,7 +553,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception excp)
                     {
-                        Manager.WriteLog("Excp(ClearMarkedFiles) - " + excp.Message.ToString(), 0);
+                        Manager.WriteLog("Excp(ClearMarkedFiles) - " + excp.Message, 0);
                     }
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -571,13 +571,13 @@ namespace Restore.UIControls
                     }
                     catch (Exception excp)
                     {
-                        Manager.WriteLog("Excp(ClearMarkedFiles) - " + excp.Message.ToString(), 0);
+                        Manager.WriteLog("Excp(ClearMarkedFiles) - " + excp.Message, 0);
                     }
                 }
             }
             catch (Exception excpmain)
             {
-                Manager.WriteLog("Excp(ClearMarkedFiles) - " + excpmain.Message.ToString(), 0);
+                Manager.WriteLog("Excp(ClearMarkedFiles) - " + excpmain.Message, 0);
             }
         }
 
@@ -605,7 +605,7 @@ namespace Restore.UIControls
             }
             catch (Exception excp)
             {
-                Manager.WriteLog("Excp(Update_FileIndex_BackEnd) - " + excp.Message.ToString());
+                Manager.WriteLog("Excp(Update_FileIndex_BackEnd) - " + excp.Message);
             }
             this.Refresh();
         }
@@ -704,7 +704,7 @@ namespace Restore.UIControls
             }
             catch (Exception excp)
             {
-                Manager.WriteLog("Excp(Update_FileIndex_MDB) - " + excp.Message.ToString());
+                Manager.WriteLog("Excp(Update_FileIndex_MDB) - " + excp.Message);
             }
         }
 
@@ -723,7 +723,7 @@ namespace Restore.UIControls
             }
             catch (Exception excp)
             {
-                Manager.WriteLog("Excp(FileIndex_Reset) - " + excp.Message.ToString());
+                Manager.WriteLog("Excp(FileIndex_Reset) - " + excp.Message);
             }
         }
 
