@@ -469,7 +469,7 @@ namespace Restore.UIControls
 			}
 			catch (Exception excpError)
 			{
-				Manager.WriteLog("Excp(get_Million_Data(UI)) - " + excpError.Message.ToString());
+				Manager.WriteLog("Excp(get_Million_Data(UI)) - " + excpError.Message);
 			}
 		}
 		#endregion
@@ -547,7 +547,7 @@ namespace Restore.UIControls
 				}
 				catch (System.Exception excpError)
 				{
-					Manager.WriteLog("Error - " + excpError.Message.ToString());
+					Manager.WriteLog("Error - " + excpError.Message);
 				}
 				#endregion
 
@@ -580,7 +580,7 @@ namespace Restore.UIControls
 					}
 					catch (System.Exception excpError)
 					{
-						Manager.WriteLog("Error - " + excpError.Message.ToString());
+						Manager.WriteLog("Error - " + excpError.Message);
 					}
 
 					#endregion
@@ -605,7 +605,7 @@ namespace Restore.UIControls
 					}
 					catch (System.Exception excpError)
 					{
-						Manager.WriteLog("Error - " + excpError.Message.ToString());
+						Manager.WriteLog("Error - " + excpError.Message);
 					}
 
 					#endregion
@@ -721,7 +721,7 @@ namespace Restore.UIControls
 					}
 					catch (System.Exception excpError)
 					{
-						Manager.WriteLog("Error - " + excpError.Message.ToString());
+						Manager.WriteLog("Error - " + excpError.Message);
 					}
 
 					#endregion
@@ -832,7 +832,7 @@ namespace Restore.UIControls
 							}
 							catch (System.Exception excpError)
 							{
-								Manager.WriteLog("Error - " + excpError.Message.ToString());
+								Manager.WriteLog("Error - " + excpError.Message);
 							}
 						}
 						else
@@ -931,7 +931,7 @@ namespace Restore.UIControls
 							}
 							catch (System.Exception excpError)
 							{
-								Manager.WriteLog("Error - " + excpError.Message.ToString());
+								Manager.WriteLog("Error - " + excpError.Message);
 							}
 
 							sTable = "FullCatalogLatestBySet";
@@ -967,7 +967,7 @@ namespace Restore.UIControls
 							}
 							catch (System.Exception excpError)
 							{
-								Manager.WriteLog("Error - " + excpError.Message.ToString());
+								Manager.WriteLog("Error - " + excpError.Message);
 							}
 
 							sTable = "FullCatalogLatestBySet";
@@ -1151,7 +1151,7 @@ namespace Restore.UIControls
 					catch (System.Exception excpError)
 					{
 						oleReader = null;
-						Manager.WriteLog("Error - " + excpError.Message.ToString());
+						Manager.WriteLog("Error - " + excpError.Message);
 					}
 					#endregion
 				}
@@ -1225,7 +1225,7 @@ namespace Restore.UIControls
 							}
 							catch (Exception excpError)
 							{
-								Manager.WriteLog("Excp(add_FileIndex) - " + excpError.Message.ToString());
+								Manager.WriteLog("Excp(add_FileIndex) - " + excpError.Message);
 							}
 						}
 					}
@@ -1233,7 +1233,7 @@ namespace Restore.UIControls
 			}
 			catch (Exception excpError)
 			{
-				Manager.WriteLog("Excp(add_FileIndex) - " + excpError.Message.ToString());
+				Manager.WriteLog("Excp(add_FileIndex) - " + excpError.Message);
 			}
 		}
 		#endregion
