@@ -54,7 +54,7 @@ namespace Restore.UIControls
 				}
 				catch (Exception ex)
 				{
-					Manager.WriteLog("Error in QUERY 1 - " + ex.Message.ToString());
+					Manager.WriteLog("Error in QUERY 1 - " + ex.Message);
 				}
 			}
 			else
@@ -93,7 +93,7 @@ namespace Restore.UIControls
 					}
 					catch (Exception ex)
 					{
-						Manager.WriteLog("Error in QUERY 2 - " + ex.Message.ToString());
+						Manager.WriteLog("Error in QUERY 2 - " + ex.Message);
 					}
 					
 					try
@@ -113,7 +113,7 @@ namespace Restore.UIControls
 					}
 					catch (Exception ex)
 					{
-						Manager.WriteLog("Error in QUERY 3 - " + ex.Message.ToString());
+						Manager.WriteLog("Error in QUERY 3 - " + ex.Message);
 					}
 					//2013.10.29 - GetLatest - redefine - date filter
 					try
@@ -197,7 +197,7 @@ namespace Restore.UIControls
 					}
 					catch (Exception ex)
 					{
-						Manager.WriteLog("Error in QUERY 4 - " + ex.Message.ToString());
+						Manager.WriteLog("Error in QUERY 4 - " + ex.Message);
 					}
 					
 					//Note: the problem with this is that an Include with multiple extensions results on a condition like
@@ -364,7 +364,7 @@ namespace Restore.UIControls
 					}
 					catch (Exception ex)
 					{
-						Manager.WriteLog("Error in QUERY 8 - " + ex.Message.ToString());
+						Manager.WriteLog("Error in QUERY 8 - " + ex.Message);
 					}
 				}
 				catch (Exception ex)
