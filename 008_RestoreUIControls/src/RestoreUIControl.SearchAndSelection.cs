@@ -54,7 +54,7 @@ namespace Restore.UIControls
                 }
                 catch (Exception exception)
                 {
-                    Manager.WriteLog("Error in QUERY 1 - " + exception.Message.ToString());
+                    Manager.WriteLog("Error in QUERY 1 - " + exception.Message);
                 }
             }
             else
@@ -93,7 +93,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in QUERY 2 - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in QUERY 2 - " + ex.Message);
                     }
                     try
                     {
@@ -111,7 +111,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in QUERY 3 - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in QUERY 3 - " + ex.Message);
                     }
                     try
                     {
@@ -187,7 +187,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in QUERY 4 - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in QUERY 4 - " + ex.Message);
                     }
                     // With "latest only", a set ID of 0 means all sets and builds
                     // FullCatalogLatest. Any other ID builds FullCatalogBySet and then
@@ -275,7 +275,7 @@ namespace Restore.UIControls
                             }
                             catch (Exception ex)
                             {
-                                Manager.WriteLog("Error in QUERY 5 - " + ex.Message.ToString());
+                                Manager.WriteLog("Error in QUERY 5 - " + ex.Message);
                             }
                         }
                         else
@@ -374,7 +374,7 @@ namespace Restore.UIControls
                             }
                             catch (Exception ex)
                             {
-                                Manager.WriteLog("Error in QUERY 6 - " + ex.Message.ToString());
+                                Manager.WriteLog("Error in QUERY 6 - " + ex.Message);
                             }
                             // FullCatalogLatestBySet reads from the FullCatalogBySet view just
                             // rebuilt, so it must be created after QUERY 6.
@@ -396,7 +396,7 @@ namespace Restore.UIControls
                             }
                             catch (Exception ex)
                             {
-                                Manager.WriteLog("Error in QUERY 7 - " + ex.Message.ToString());
+                                Manager.WriteLog("Error in QUERY 7 - " + ex.Message);
                             }
                         }
                     }
@@ -551,7 +551,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in QUERY 8 - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in QUERY 8 - " + ex.Message);
                     }
                 }
                 catch (Exception ex)
@@ -873,7 +873,7 @@ namespace Restore.UIControls
             }
             catch (Exception exception)
             {
-                Manager.WriteLog(exception.Message.ToString());
+                Manager.WriteLog(exception.Message);
             }
             // CheckChildren changes Checked on the child nodes, which raises this event again.
             // bLoading makes sure only the outermost call walks down the tree.
@@ -1045,7 +1045,7 @@ namespace Restore.UIControls
                 }
                 catch (Exception exception)
                 {
-                    MessageBox.Show(exception.Message.ToString());
+                    MessageBox.Show(exception.Message);
                 }
             }
             // The status label is always hidden on exit, even after the no-match message was set.
