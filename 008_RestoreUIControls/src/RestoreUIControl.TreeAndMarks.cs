@@ -103,7 +103,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Error(MarkFilesForRestore) - " + ex.Message.ToString());
+                Manager.WriteLog("Error(MarkFilesForRestore) - " + ex.Message);
             }
         }
 
@@ -313,7 +313,7 @@ namespace Restore.UIControls
             }
             catch (System.Exception ex)
             {
-                MessageBox.Show(ex.Message.ToString());
+                MessageBox.Show(ex.Message);
             }
             lblStatus.Text = "";
             this.Refresh();
@@ -375,7 +375,7 @@ namespace Restore.UIControls
             }
             catch (Exception ex)
             {
-                Manager.WriteLog(ex.Message.ToString());
+                Manager.WriteLog(ex.Message);
             }
         }
 
@@ -409,7 +409,7 @@ namespace Restore.UIControls
             }
             catch (System.Exception ex)
             {
-                Manager.WriteLog(ex.Message.ToString());
+                Manager.WriteLog(ex.Message);
             }
         }
 
@@ -677,7 +677,7 @@ namespace Restore.UIControls
             }
             catch (System.Exception ex)
             {
-                Manager.WriteLog(ex.Message.ToString());
+                Manager.WriteLog(ex.Message);
             }
 
             lblStatus.Text = "";
@@ -862,7 +862,7 @@ namespace Restore.UIControls
                         // If oleDB was never created, this throws, and the outer catch logs that
                         // instead of the first error.
                         oleDB.Close();
-                        Manager.WriteLog("Error in MarkFilesForRetore() - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in MarkFilesForRetore() - " + ex.Message);
                     }
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -879,13 +879,13 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in MarkFilesForRetore() - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in MarkFilesForRetore() - " + ex.Message);
                     }
                 }
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Error in MarkFilesForRetore() - " + ex.Message.ToString());
+                Manager.WriteLog("Error in MarkFilesForRetore() - " + ex.Message);
             }
         }
 
@@ -958,7 +958,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in GetLongPaths256() - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in GetLongPaths256() - " + ex.Message);
                     }
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -981,13 +981,13 @@ namespace Restore.UIControls
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in GetLongPaths256() - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in GetLongPaths256() - " + ex.Message);
                     }
                 }
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Error in GetLongPaths256() - " + ex.Message.ToString());
+                Manager.WriteLog("Error in GetLongPaths256() - " + ex.Message);
             }
         }
 
