@@ -82,7 +82,7 @@ namespace Restore.UIControls
             {
                 if (decryptstr == null || decryptstr == "")
                 {
-                    Manager.WriteLog("Error in decryption, Error Information: " + Ex.Message.ToString(), Manager.IMPORTANCE.VERBOSE);
+                    Manager.WriteLog("Error in decryption, Error Information: " + Ex.Message, Manager.IMPORTANCE.VERBOSE);
                 }
             }
             return decryptstr;
@@ -233,7 +233,7 @@ namespace Restore.UIControls
                     }
                     catch (Exception Ex)
                     {
-                        Manager.WriteLog("Error in GetClientTempPath() - " + Ex.Message.ToString());
+                        Manager.WriteLog("Error in GetClientTempPath() - " + Ex.Message);
                     }
                 }
                 if (Manager.DBType == (int)Manager.dbType.MSSQL)
@@ -261,13 +261,13 @@ namespace Restore.UIControls
                     }
                     catch (Exception Ex)
                     {
-                        Manager.WriteLog("Error in GetClientTempPath() - " + Ex.Message.ToString());
+                        Manager.WriteLog("Error in GetClientTempPath() - " + Ex.Message);
                     }
                 }
             }
             catch (Exception Ex)
             {
-                Manager.WriteLog("Error in GetClientTempPath() - " + Ex.Message.ToString());
+                Manager.WriteLog("Error in GetClientTempPath() - " + Ex.Message);
             }
         }
 
