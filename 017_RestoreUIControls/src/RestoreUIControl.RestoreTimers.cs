@@ -26,7 +26,7 @@ namespace Restore.UIControls {
                     }
                 }
             }
-            catch (Exception ex) { Manager.WriteLog("Excp(setBackupSet) - " + ex.Message.ToString()); }
+            catch (Exception ex) { Manager.WriteLog("Excp(setBackupSet) - " + ex.Message); }
         }
 
         #region Timer Events
