@@ -563,7 +563,7 @@ namespace Restore.UIControls
 
                             dbConn2.Open();
 
-                            iRes = Convert.ToInt32(objCmd.ExecuteNonQuery());
+                            iRes = objCmd.ExecuteNonQuery();
                             if (iRes > 0)
                                 RStatusUpdateCount++;
 
@@ -593,7 +593,7 @@ namespace Restore.UIControls
 
                             dbConn2.Open();
 
-                            iRes = Convert.ToInt32(objCmd.ExecuteNonQuery());
+                            iRes = objCmd.ExecuteNonQuery();
                             if (iRes > 0)
                                 RStatusUpdateCount++;
 
