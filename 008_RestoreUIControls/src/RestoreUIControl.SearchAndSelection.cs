@@ -688,7 +688,7 @@ namespace Restore.UIControls
                     sgFiles.Refresh();
                     sgFiles.Enabled = false;
                 }
-                this.Bind_Treeview(lngSetID, Convert.ToBoolean(chkLatest.Checked), sMask, dtFrom, dtTo, bAllSets, bAllDate, cmbDate.Text, sBackupLoc, sMask);
+                this.Bind_Treeview(lngSetID, chkLatest.Checked, sMask, dtFrom, dtTo, bAllSets, bAllDate, cmbDate.Text, sBackupLoc, sMask);
             }
             // For Restore All, the counts are shown and then the restore is started straight away,
             // with the timer tracking it.
