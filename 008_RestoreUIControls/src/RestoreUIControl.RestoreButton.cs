@@ -291,11 +291,11 @@ namespace Restore.UIControls
                 // the selection totals.
                 if (Manager.DBType == Manager.eDataBaseType.MSSQL)
                 {
-                    get_Million_Data(RestoreQuery_SQL(lngSetID, Convert.ToBoolean(chkLatest.Checked), "", dtFrom, dtTo, bAllSets, bAllDate, cmbDate.Text, sBackupLoc));
+                    get_Million_Data(RestoreQuery_SQL(lngSetID, chkLatest.Checked, "", dtFrom, dtTo, bAllSets, bAllDate, cmbDate.Text, sBackupLoc));
                 }
                 else
                 {
-                    get_Million_Data(RestoreQuery(lngSetID, Convert.ToBoolean(chkLatest.Checked), "", dtFrom, dtTo, bAllSets, bAllDate, cmbDate.Text, sBackupLoc));
+                    get_Million_Data(RestoreQuery(lngSetID, chkLatest.Checked, "", dtFrom, dtTo, bAllSets, bAllDate, cmbDate.Text, sBackupLoc));
                 }
                 Manager.WriteLog("end - (" + lngFilesSelected + ", " + Manager.FileSize(dblBytesSelected) + ")");                
                 
