@@ -149,7 +149,7 @@ namespace Restore.UIControls
                 Application.DoEvents();
 
                 // sSearchFile is passed both as the search text and as the last argument.
-                Bind_Treeview(lngSetID, Convert.ToBoolean(chkLatest.Checked), sSearchFile, dtFrom, dtTo, bAllSets, bAllDate, cmbDate.Text, sBackupLoc, sSearchFile);
+                Bind_Treeview(lngSetID, chkLatest.Checked, sSearchFile, dtFrom, dtTo, bAllSets, bAllDate, cmbDate.Text, sBackupLoc, sSearchFile);
                 EnableControls(true);
             }
             catch (Exception exc)
