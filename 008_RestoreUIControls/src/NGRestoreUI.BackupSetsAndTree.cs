@@ -978,8 +978,8 @@ namespace Restore.UIControls
                 // The picker dates are written out and read back through the English culture, so
                 // dtFrom and dtTo keep only the date part under one fixed format whatever the
                 // machine culture.
-                string sFrom = Convert.ToDateTime(dtpFrom.Value.Date).ToString(cEnglishCulture),
-                       sTo = Convert.ToDateTime(dtpTo.Value.Date).ToString(cEnglishCulture);
+                string sFrom = dtpFrom.Value.Date.ToString(cEnglishCulture),
+                       sTo = dtpTo.Value.Date.ToString(cEnglishCulture);
                 //Re-Convert to the datetime based on US Format
                 dtFrom = Convert.ToDateTime(sFrom, cEnglishCulture.DateTimeFormat);
                 dtTo = Convert.ToDateTime(sTo, cEnglishCulture.DateTimeFormat);
