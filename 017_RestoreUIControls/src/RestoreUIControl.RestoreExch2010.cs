@@ -117,7 +117,7 @@ namespace Restore.UIControls
 						if(user.Substring(user.Length -1,1) == @"\")
 						{
 							user = user.Substring(0,user.Length -1);
-							Manager.WriteLog("RestoreExch2010() => : strUser(1) : " + user.ToString(),0);
+							Manager.WriteLog("RestoreExch2010() => : strUser(1) : " + user,0);
 						}
 
 					}
