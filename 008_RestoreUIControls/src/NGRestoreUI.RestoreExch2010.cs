@@ -96,7 +96,7 @@ namespace Restore.UIControls
                         if (sUserName.Substring((sUserName.Length - 1), 1) == "\\")
                         {
                             sUserName = sUserName.Substring(0, (sUserName.Length - 1));
-                            Manager.WriteLog("RestoreExch2010() => : strUser(1) : " + sUserName.ToString(), 0);
+                            Manager.WriteLog("RestoreExch2010() => : strUser(1) : " + sUserName, 0);
                         }
                     }
                     catch (Exception excep)
