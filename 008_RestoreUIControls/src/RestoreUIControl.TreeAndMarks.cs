@@ -92,7 +92,7 @@ namespace Restore.UIControls
                         // rather than the folder.
                         if (!string.IsNullOrEmpty(sPath))
                         {
-                            Manager.WriteLog("Files marked - " + sPath.ToString());
+                            Manager.WriteLog("Files marked - " + sPath);
                         }
                         else
                         {
