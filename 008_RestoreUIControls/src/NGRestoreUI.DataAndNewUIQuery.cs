@@ -103,7 +103,7 @@ namespace Restore.UIControls
             }
             else
             {
-                return (DataTable)null;
+                return null;
             }
         }
 
