@@ -114,14 +114,14 @@ namespace ZalroVel
                                         // Long_Path, not under their source path. The LPathID ties
                                         // the row back to its LongPaths256 entry.
                                         sFinalFilePath = AppendBS(BackupSet_Info.Long_Path) + gen_LPFName;
-                                        oCmd.Parameters.AddWithValue("@File", sFinalFilePath.ToUpper().ToString());
+                                        oCmd.Parameters.AddWithValue("@File", sFinalFilePath.ToUpper());
                                         oCmd.Parameters.AddWithValue("@Filename", sFinalFilePath);
                                         oCmd.Parameters.AddWithValue("@LPathID", iLPathID);
                                     }
                                     else
                                     {
                                         sFinalFilePath = lstBatch[i].Filepath.ToString();
-                                        oCmd.Parameters.AddWithValue("@File", sFinalFilePath.ToUpper().ToString());
+                                        oCmd.Parameters.AddWithValue("@File", sFinalFilePath.ToUpper());
                                         oCmd.Parameters.AddWithValue("@Filename", sFinalFilePath.ToString());
                                         oCmd.Parameters.AddWithValue("@LPathID", 0);
                                     }
@@ -138,7 +138,7 @@ namespace ZalroVel
                                         // retry after a failed insert gets the same number again,
                                         // because the counter did not move.
                                         string sStoreName = objNameCreate.StoreNameCreate(sFinalFilePath,
-                                                            BackupSet_Info.Next_Extension.ToUpper().ToString(),
+                                                            BackupSet_Info.Next_Extension.ToUpper(),
                                                             Counter.Files_Inserted + 1,
                                                             BackupSet_Info.BackupType,
                                                             0,
@@ -409,14 +409,14 @@ namespace ZalroVel
                                     if (lstFinalList[i].LongPath)
                                     {
                                         sFinalFilePath = AppendBS(BackupSet_Info.Long_Path) + gen_LPFName;
-                                        oCmd.Parameters.AddWithValue("@File", sFinalFilePath.ToUpper().ToString());
+                                        oCmd.Parameters.AddWithValue("@File", sFinalFilePath.ToUpper());
                                         oCmd.Parameters.AddWithValue("@Filename", sFinalFilePath);
                                         oCmd.Parameters.AddWithValue("@LPathID", iLPathID);
                                     }
                                     else
                                     {
                                         sFinalFilePath = lstFinalList[i].Filepath.ToString();
-                                        oCmd.Parameters.AddWithValue("@File", sFinalFilePath.ToUpper().ToString());
+                                        oCmd.Parameters.AddWithValue("@File", sFinalFilePath.ToUpper());
                                         oCmd.Parameters.AddWithValue("@Filename", sFinalFilePath.ToString());
                                         oCmd.Parameters.AddWithValue("@LPathID", 0);
                                     }
@@ -429,7 +429,7 @@ namespace ZalroVel
                                         // Generate new Store Name
                                         GenerateStoreName objNameCreate = new GenerateStoreName();
                                         string sStoreName = objNameCreate.StoreNameCreate(sFinalFilePath,
-                                                            BackupSet_Info.Next_Extension.ToUpper().ToString(),
+                                                            BackupSet_Info.Next_Extension.ToUpper(),
                                                             Counter.Files_Inserted + 1,
                                                             BackupSet_Info.BackupType,
                                                             0,
@@ -626,7 +626,7 @@ namespace ZalroVel
                                     oCmd.Parameters.AddWithValue("@DateStamp", System.DateTime.Now.ToString());
                                     oCmd.Parameters.AddWithValue("@SetNameID", BackupSet_Info.SetNameID);
                                     oCmd.Parameters.AddWithValue("@Extension", BackupSet_Info.Next_Extension);
-                                    oCmd.Parameters.AddWithValue("@File", sFilename.ToUpper().ToString());
+                                    oCmd.Parameters.AddWithValue("@File", sFilename.ToUpper());
                                     oCmd.Parameters.AddWithValue("@Filename", sFilename.ToString());
                                     oCmd.Parameters.AddWithValue("@Exception", sException);
                                     oCmd.Parameters.AddWithValue("@ExcepCode", iExcepCode);
@@ -668,7 +668,7 @@ namespace ZalroVel
                                     oCmd.Parameters.AddWithValue("@DateStamp", System.DateTime.Now);
                                     oCmd.Parameters.AddWithValue("@SetNameID", BackupSet_Info.SetNameID);
                                     oCmd.Parameters.AddWithValue("@Extension", BackupSet_Info.Next_Extension);
-                                    oCmd.Parameters.AddWithValue("@File", sFilename.ToUpper().ToString());
+                                    oCmd.Parameters.AddWithValue("@File", sFilename.ToUpper());
                                     oCmd.Parameters.AddWithValue("@Filename", sFilename.ToString());
                                     oCmd.Parameters.AddWithValue("@Exception", sException);
                                     oCmd.Parameters.AddWithValue("@ExcepCode", iExcepCode);
