@@ -428,7 +428,7 @@ namespace ZalroVel
                                         // incremented, so each store name gets the index of its
                                         // own row. A failed insert leaves the count unchanged, and
                                         // the next file is given the same index.
-                                        strStoreFileName = generateStore.StoreNameCreate(sFilepath, sExt.ToUpper().ToString(), Counter.Files_Inserted, BackupSet_Info.BackupType, 0, sPluginType);
+                                        strStoreFileName = generateStore.StoreNameCreate(sFilepath, sExt.ToUpper(), Counter.Files_Inserted, BackupSet_Info.BackupType, 0, sPluginType);
 
                                         dbCmd.Parameters.AddWithValue("@StoreName", strStoreFileName);
                                         dbCmd.Parameters.AddWithValue("@OrigSize", lFileSize);
@@ -513,7 +513,7 @@ namespace ZalroVel
                                         GenerateStoreName generateStore = new GenerateStoreName();
                                         // The index argument follows the same rule as the OleDb
                                         // branch: the count before this insert.
-                                        strStoreFileName = generateStore.StoreNameCreate(sFilepath, sExt.ToUpper().ToString(), Counter.Files_Inserted, BackupSet_Info.BackupType, 0, sPluginType);
+                                        strStoreFileName = generateStore.StoreNameCreate(sFilepath, sExt.ToUpper(), Counter.Files_Inserted, BackupSet_Info.BackupType, 0, sPluginType);
 
                                         dbCmd.Parameters.AddWithValue("@StoreName", strStoreFileName);
                                         dbCmd.Parameters.AddWithValue("@OrigSize", lFileSize);
