@@ -197,7 +197,7 @@ namespace ZalroVel
             {
                 INIFile objSessionIni = new INIFile(AppendBS(gsClientPath) + "%session$info.ini");
                 objSessionIni.IniWriteValue("Session", "SetName", BackupSet_Info.BackupSetName.ToString());
-                objSessionIni.IniWriteValue("Session", "Ext", BackupSet_Info.Next_Extension.Replace("/", "").ToString());
+                objSessionIni.IniWriteValue("Session", "Ext", BackupSet_Info.Next_Extension.Replace("/", ""));
                 objSessionIni.IniWriteValue("Session", "BackupType", BackupSet_Info.BackupType.ToString());
                 objSessionIni.IniWriteValue("Session", "Window", Sch_Prop.Window.ToString());
                 objSessionIni.IniWriteValue("Session", "BLocation", Sch_Prop.BackupLocation.ToString());
