@@ -356,14 +356,14 @@ namespace ZalroVel
                                 if (obj_BB_Prop.LPathID > 0)
                                 {
                                     sPath = obj_BB_Prop.LPFileName;
-                                    cmd.Parameters.AddWithValue("@File", sPath.ToUpper().ToString());
+                                    cmd.Parameters.AddWithValue("@File", sPath.ToUpper());
                                     cmd.Parameters.AddWithValue("@Filename", sPath);
                                     cmd.Parameters.AddWithValue("@LPathID", obj_BB_Prop.LPathID);
                                 }
                                 else
                                 {
                                     sPath = obj_BB_Prop.FileName.ToString();
-                                    cmd.Parameters.AddWithValue("@File", sPath.ToUpper().ToString());
+                                    cmd.Parameters.AddWithValue("@File", sPath.ToUpper());
                                     cmd.Parameters.AddWithValue("@Filename", sPath.ToString());
                                     cmd.Parameters.AddWithValue("@LPathID", 0);
                                 }
@@ -374,7 +374,7 @@ namespace ZalroVel
                                     // Files_Inserted + 1 is passed to StoreNameCreate as the
                                     // 1-based sequence number of this file, since the counter is
                                     // incremented only after the insert.
-                                    String StoreName = gen.StoreNameCreate(sPath, BackupSet_Info.Next_Extension.ToUpper().ToString(), Counter.Files_Inserted + 1, BackupSet_Info.BackupType, 0, "File");
+                                    String StoreName = gen.StoreNameCreate(sPath, BackupSet_Info.Next_Extension.ToUpper(), Counter.Files_Inserted + 1, BackupSet_Info.BackupType, 0, "File");
 
                                     cmd.Parameters.AddWithValue("@StoreName", StoreName);
                                     cmd.Parameters.AddWithValue("@OrigSize", obj_BB_Prop.FileSize);
