@@ -49,11 +49,11 @@ namespace ZalroVel
 
                             // The full path is compared case-insensitively and must match exactly,
                             // unlike the substring test used for folders.
-                            if (lstExcludedFiles.Any(x => x.Filepath.ToLower().ToString() == Fi.FullName.ToLower().ToString()))
+                            if (lstExcludedFiles.Any(x => x.Filepath.ToLower() == Fi.FullName.ToLower()))
                             {
                                 log.WriteLog("SKIPPED(File excluded) - " + Fi.FullName.ToString(), LOG2, BACKUP_LOG, "S");
                             }
-                            else if (lstFileExclusions.Any(x => x.ToLower().ToString() == Fi.Extension.ToLower().ToString()))
+                            else if (lstFileExclusions.Any(x => x.ToLower() == Fi.Extension.ToLower()))
                             {
                                 log.WriteLog("SKIPPED(File Exclusion) - " + Fi.FullName.ToString(), LOG0, SESSION_LOG, "S");
                             }
@@ -64,7 +64,7 @@ namespace ZalroVel
                                 // extension except the listed ones is taken.
                                 if (this.SkipASInclusions == false)
                                 {
-                                    if (lstFileInclusions.Any(x => x.ToLower().ToString() == Fi.Extension.ToLower().ToString()))
+                                    if (lstFileInclusions.Any(x => x.ToLower() == Fi.Extension.ToLower()))
                                     {
                                         // Empty path and extension make Filter_Data_Delimon read
                                         // name, dates and size from Fi itself. The DateTime.Now
@@ -85,7 +85,7 @@ namespace ZalroVel
                                 }
                                 else
                                 {
-                                    if (lstFileInclusions.Any(x => x.ToLower().ToString() == Fi.Extension.ToLower().ToString()) == false)
+                                    if (lstFileInclusions.Any(x => x.ToLower() == Fi.Extension.ToLower()) == false)
                                     {
                                         Filter_Data_Delimon(Fi, "", "", DateTime.Now, DateTime.Now, 0);
 
@@ -161,11 +161,11 @@ namespace ZalroVel
                                 {
                                     Counter.Scan_Current_Filename = Fi.FullName.ToString();
 
-                                    if (lstExcludedFiles.Any(x => x.Filepath.ToLower().ToString() == Fi.FullName.ToLower().ToString()))
+                                    if (lstExcludedFiles.Any(x => x.Filepath.ToLower() == Fi.FullName.ToLower()))
                                     {
                                         log.WriteLog("SKIPPED(File excluded) - " + Fi.FullName.ToString(), LOG2, BACKUP_LOG, "S");
                                     }
-                                    else if (lstFileExclusions.Any(x => x.ToLower().ToString() == Fi.Extension.ToLower().ToString()))
+                                    else if (lstFileExclusions.Any(x => x.ToLower() == Fi.Extension.ToLower()))
                                     {
                                         log.WriteLog("SKIPPED(File Exclusion) - " + Fi.FullName.ToString(), LOG0, SESSION_LOG, "S");
                                     }
@@ -173,7 +173,7 @@ namespace ZalroVel
                                     {
                                         if (this.SkipASInclusions == false)
                                         {
-                                            if (lstFileInclusions.Any(x => x.ToLower().ToString() == Fi.Extension.ToLower().ToString()))
+                                            if (lstFileInclusions.Any(x => x.ToLower() == Fi.Extension.ToLower()))
                                             {
                                                 Filter_Data_Delimon(Fi, "", "", DateTime.Now, DateTime.Now, 0);
 
@@ -187,7 +187,7 @@ namespace ZalroVel
                                         }
                                         else
                                         {
-                                            if (lstFileInclusions.Any(x => x.ToLower().ToString() == Fi.Extension.ToLower().ToString()) == false)
+                                            if (lstFileInclusions.Any(x => x.ToLower() == Fi.Extension.ToLower()) == false)
                                             {
                                                 Filter_Data_Delimon(Fi, "", "", DateTime.Now, DateTime.Now, 0);
 
@@ -289,12 +289,12 @@ namespace ZalroVel
                     blnIsPath255 = true;
                 }
 
-                if (lstExcludedFiles.Any(x => x.Filepath.ToLower().ToString() == sFilePath.ToLower().ToString()))
+                if (lstExcludedFiles.Any(x => x.Filepath.ToLower() == sFilePath.ToLower()))
                 {
                     log.WriteLog("SKIPPED(File excluded) - " + sFilePath, LOG2, BACKUP_LOG, "S");
                     return;
                 }
-                else if (lstFileExclusions.Any(x => x.ToLower().ToString() == sExt.ToLower().ToString()))
+                else if (lstFileExclusions.Any(x => x.ToLower() == sExt.ToLower()))
                 {
                     log.WriteLog("SKIPPED(File Exclusion) - " + sFilePath, LOG0, SESSION_LOG, "S");
                     return;
@@ -305,7 +305,7 @@ namespace ZalroVel
                     Counter.Files_Skipped++;
                     return;
                 }
-                else if (sExt.ToLower().ToString() == ".lnk")
+                else if (sExt.ToLower() == ".lnk")
                 {
                     log.WriteLog("SKIPPED(Shortcut(lnk) - " + sFilePath, LOG2, BACKUP_LOG, "S");
                     Counter.Files_Skipped++;
