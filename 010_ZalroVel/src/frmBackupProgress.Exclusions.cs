@@ -461,7 +461,7 @@ namespace ZalroVel
                                         oCommand.Parameters.AddWithValue("@DateStamp", System.DateTime.Now.ToString());
                                         oCommand.Parameters.AddWithValue("@SetNameID", BackupSet_Info.SetNameID);
                                         oCommand.Parameters.AddWithValue("@Extension", BackupSet_Info.Next_Extension);
-                                        oCommand.Parameters.AddWithValue("@File", sPath.ToUpper().ToString());
+                                        oCommand.Parameters.AddWithValue("@File", sPath.ToUpper());
                                         oCommand.Parameters.AddWithValue("@Attributes", Preferences.EncryptPW.ToString());
                                         oCommand.Parameters.AddWithValue("@Filename", lstFinalList[i].Filepath.ToString());
 
@@ -471,7 +471,7 @@ namespace ZalroVel
                                             // Files_Inserted + 1 gives this file's sequence number
                                             // for its store name, so the counter must not be
                                             // raised before this call.
-                                            string strStoreName = generateStoreName.StoreNameCreate(sPath, BackupSet_Info.Next_Extension.ToUpper().ToString(), Counter.Files_Inserted + 1, BackupSet_Info.BackupType, 0, "File");
+                                            string strStoreName = generateStoreName.StoreNameCreate(sPath, BackupSet_Info.Next_Extension.ToUpper(), Counter.Files_Inserted + 1, BackupSet_Info.BackupType, 0, "File");
                                             oCommand.Parameters.AddWithValue("@StoreName", strStoreName);
 
                                             oCommand.Parameters.AddWithValue("@OrigSize", lstFinalList[i].FileSize);
