@@ -274,7 +274,7 @@ namespace ZalroVel
                                 // The store name is based on the count after this insert
                                 // (Files_Inserted + 1), so each row in the session gets a distinct
                                 // sequence number.
-                                sSName = objGN.StoreNameCreate(objSQLPlugin.FilePath, BackupSet_Info.Next_Extension.ToUpper().ToString(), Counter.Files_Inserted + 1, BackupSet_Info.BackupType, 0, "SQL Server");
+                                sSName = objGN.StoreNameCreate(objSQLPlugin.FilePath, BackupSet_Info.Next_Extension.ToUpper(), Counter.Files_Inserted + 1, BackupSet_Info.BackupType, 0, "SQL Server");
                                 cmd.Parameters.AddWithValue("@StoreName", sSName);
                                 cmd.Parameters.AddWithValue("@LongPathID", 0);
                                 cmd.Parameters.AddWithValue("@OrigSize", objSQLPlugin.FileSize);
