@@ -121,14 +121,14 @@ namespace ZalroVel
                             if (obj_BB_Prop.LPathID > 0)
                             {
                                 sFileName = obj_BB_Prop.LPFileName;
-                                cmdScanDetails.Parameters.AddWithValue("@File", sFileName.ToUpper().ToString());
+                                cmdScanDetails.Parameters.AddWithValue("@File", sFileName.ToUpper());
                                 cmdScanDetails.Parameters.AddWithValue("@Filename", sFileName);
                                 cmdScanDetails.Parameters.AddWithValue("@LPathID", obj_BB_Prop.LPathID);
                             }
                             else
                             {
                                 sFileName = obj_BB_Prop.FileName.ToString();
-                                cmdScanDetails.Parameters.AddWithValue("@File", sFileName.ToUpper().ToString());
+                                cmdScanDetails.Parameters.AddWithValue("@File", sFileName.ToUpper());
                                 cmdScanDetails.Parameters.AddWithValue("@Filename", sFileName.ToString());
                                 cmdScanDetails.Parameters.AddWithValue("@LPathID", 0);
                             }
@@ -139,7 +139,7 @@ namespace ZalroVel
                                 // Files_Inserted + 1 is the 1-based sequence number this row will
                                 // have if the insert succeeds, and it goes into the generated
                                 // store name.
-                                String sNewStoreName = objSName.StoreNameCreate(sFileName, BackupSet_Info.Next_Extension.ToUpper().ToString(), Counter.Files_Inserted + 1, BackupSet_Info.BackupType, 0, "File");
+                                String sNewStoreName = objSName.StoreNameCreate(sFileName, BackupSet_Info.Next_Extension.ToUpper(), Counter.Files_Inserted + 1, BackupSet_Info.BackupType, 0, "File");
 
                                 cmdScanDetails.Parameters.AddWithValue("@StoreName", sNewStoreName);
                                 cmdScanDetails.Parameters.AddWithValue("@OrigSize", obj_BB_Prop.FileSize);
@@ -508,7 +508,7 @@ namespace ZalroVel
                             try
                             {
                                 GenerateStoreName objSName = new GenerateStoreName();
-                                String sNewStoreName = objSName.StoreNameCreate(sFile, BackupSet_Info.Next_Extension.ToUpper().ToString(), Counter.Files_Inserted + 1, BackupSet_Info.BackupType, 0, "System State");
+                                String sNewStoreName = objSName.StoreNameCreate(sFile, BackupSet_Info.Next_Extension.ToUpper(), Counter.Files_Inserted + 1, BackupSet_Info.BackupType, 0, "System State");
                                 cmdScanDetails.Parameters.AddWithValue("@StoreName", sNewStoreName);
 
                                 cmdScanDetails.Parameters.AddWithValue("@LongPathID", 0);
