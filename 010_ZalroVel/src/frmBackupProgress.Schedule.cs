@@ -647,7 +647,7 @@ namespace ZalroVel
                                     cmdSQLDB.Parameters.AddWithValue("@DateStamp", System.DateTime.Now);
                                     cmdSQLDB.Parameters.AddWithValue("@SetNameID", BackupSet_Info.SetNameID);
                                     cmdSQLDB.Parameters.AddWithValue("@Extension", BackupSet_Info.Next_Extension);
-                                    cmdSQLDB.Parameters.AddWithValue("@File", oFile.Filepath.ToUpper().ToString());
+                                    cmdSQLDB.Parameters.AddWithValue("@File", oFile.Filepath.ToUpper());
                                     cmdSQLDB.Parameters.AddWithValue("@Attributes", Preferences.EncryptPW.ToString());
                                     cmdSQLDB.Parameters.AddWithValue("@Filename", oFile.Filepath);
                                     try
@@ -849,7 +849,7 @@ namespace ZalroVel
                     {
                         Counter.Files_Scanned = 1;
                     }
-                    objName.StoreNameCreate(oFile.Filepath.ToString(), BackupSet_Info.Next_Extension.ToUpper().ToString(), Counter.Files_Scanned, 3, 0, "Files");
+                    objName.StoreNameCreate(oFile.Filepath.ToString(), BackupSet_Info.Next_Extension.ToUpper(), Counter.Files_Scanned, 3, 0, "Files");
                     Counter.Files_Scanned++;
                 }
             }
