@@ -293,7 +293,7 @@ namespace ZalroVel
                             {
                                 // FastScan can only be switched on here; anything other than
                                 // "true" leaves the default false.
-                                if (sTemp.ToLower().ToString() == "true")
+                                if (sTemp.ToLower() == "true")
                                 {
                                     BackupSetUp_INI_Info.FastScan = true;
                                 }
@@ -350,7 +350,7 @@ namespace ZalroVel
                             sTemp = ini.IniReadValue("NGClient", "OverrideNGTransfer");
                             if (!string.IsNullOrEmpty(sTemp))
                             {
-                                if (sTemp.ToLower().ToString() == "true")
+                                if (sTemp.ToLower() == "true")
                                 {
                                     DBConn.OverrideNGTransfer = true;
                                 }
