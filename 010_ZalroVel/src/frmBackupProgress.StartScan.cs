@@ -135,14 +135,14 @@ namespace ZalroVel
                                    sName = obj_BB_Prop.LPFileName;
                                    // File holds the upper-cased name and Filename keeps the
                                    // original case.
-                                   cmd.Parameters.AddWithValue("@File", sName.ToUpper().ToString());
+                                   cmd.Parameters.AddWithValue("@File", sName.ToUpper());
                                    cmd.Parameters.AddWithValue("@Filename", sName);
                                    cmd.Parameters.AddWithValue("@LPathID", obj_BB_Prop.LPathID);
                                }
                                else
                                {
                                    sName = obj_BB_Prop.FileName.ToString();
-                                   cmd.Parameters.AddWithValue("@File", sName.ToUpper().ToString());
+                                   cmd.Parameters.AddWithValue("@File", sName.ToUpper());
                                    cmd.Parameters.AddWithValue("@Filename", sName.ToString());
                                    cmd.Parameters.AddWithValue("@LPathID", 0);
                                }
@@ -153,7 +153,7 @@ namespace ZalroVel
                                    // The sequence number is Files_Inserted + 1, so the first file
                                    // is number 1. It only grows on a successful insert, so a
                                    // failed file's number is given to the next file.
-                                   string sStore = obj_GetStore.StoreNameCreate(sName, BackupSet_Info.Next_Extension.ToUpper().ToString(), Counter.Files_Inserted + 1, BackupSet_Info.BackupType, 0, "File");
+                                   string sStore = obj_GetStore.StoreNameCreate(sName, BackupSet_Info.Next_Extension.ToUpper(), Counter.Files_Inserted + 1, BackupSet_Info.BackupType, 0, "File");
                                    cmd.Parameters.AddWithValue("@StoreName", sStore);
                                    cmd.Parameters.AddWithValue("@OrigSize", obj_BB_Prop.FileSize);
                                    cmd.Parameters.AddWithValue("@EncryptMethod", Sch_Prop.EncryptMethod);
@@ -765,18 +765,18 @@ namespace ZalroVel
                        if (!string.IsNullOrEmpty(sWILDCARD_FOLDER))
                        {
                            // Colons, which separate the wildcard entries, are shown as spaces.
-                           log.WriteLog("SCAN: WildCard Folder(s) Excluded: " + sWILDCARD_FOLDER.Replace(":", " ").ToString(), LOG0, BACKUP_LOG, "S");
+                           log.WriteLog("SCAN: WildCard Folder(s) Excluded: " + sWILDCARD_FOLDER.Replace(":", " "), LOG0, BACKUP_LOG, "S");
                            log.WriteLog("------------------------------------------------------------------------------------------", LOG0, BACKUP_LOG, "S");
                        }
                        if (!string.IsNullOrEmpty(sWILDCARD_FILE))
                        {
-                           log.WriteLog("SCAN: WildCard File(s) Excluded: " + sWILDCARD_FILE.Replace(":", " ").ToString(), LOG0, BACKUP_LOG, "S");
+                           log.WriteLog("SCAN: WildCard File(s) Excluded: " + sWILDCARD_FILE.Replace(":", " "), LOG0, BACKUP_LOG, "S");
                            log.WriteLog("------------------------------------------------------------------------------------------", LOG0, BACKUP_LOG, "S");
                        }
 
                        if (!string.IsNullOrEmpty(sWILDCARD_VIRTUAL))
                        {
-                           log.WriteLog("SCAN: WildCard Virtual Excluded: " + sWILDCARD_VIRTUAL.Replace("*", " ").ToString(), LOG0, BACKUP_LOG, "S");
+                           log.WriteLog("SCAN: WildCard Virtual Excluded: " + sWILDCARD_VIRTUAL.Replace("*", " "), LOG0, BACKUP_LOG, "S");
                            log.WriteLog("------------------------------------------------------------------------------------------", LOG0, BACKUP_LOG, "S");
                        }
                    }
@@ -864,18 +864,18 @@ namespace ZalroVel
                {
                    if (!string.IsNullOrEmpty(sWILDCARD_FOLDER))
                    {
-                       log.WriteLog("SCAN: WildCard Folder(s) Excluded: " + sWILDCARD_FOLDER.Replace(":", " ").ToString(), LOG0, BACKUP_LOG, "S");
+                       log.WriteLog("SCAN: WildCard Folder(s) Excluded: " + sWILDCARD_FOLDER.Replace(":", " "), LOG0, BACKUP_LOG, "S");
                        log.WriteLog("------------------------------------------------------------------------------------------", LOG0, BACKUP_LOG, "S");
                    }
                    if (!string.IsNullOrEmpty(sWILDCARD_FILE))
                    {
-                       log.WriteLog("SCAN: WildCard File(s) Excluded: " + sWILDCARD_FILE.Replace(":", " ").ToString(), LOG0, BACKUP_LOG, "S");
+                       log.WriteLog("SCAN: WildCard File(s) Excluded: " + sWILDCARD_FILE.Replace(":", " "), LOG0, BACKUP_LOG, "S");
                        log.WriteLog("------------------------------------------------------------------------------------------", LOG0, BACKUP_LOG, "S");
                    }
                    if (!string.IsNullOrEmpty(sWILDCARD_VIRTUAL))
                    {
                        // Asterisks in the virtual wildcard list are shown as spaces.
-                       log.WriteLog("SCAN: WildCard Virtual Excluded: " + sWILDCARD_VIRTUAL.Replace("*", " ").ToString(), LOG0, BACKUP_LOG, "S");
+                       log.WriteLog("SCAN: WildCard Virtual Excluded: " + sWILDCARD_VIRTUAL.Replace("*", " "), LOG0, BACKUP_LOG, "S");
                        log.WriteLog("------------------------------------------------------------------------------------------", LOG0, BACKUP_LOG, "S");
                    }
                }
