@@ -335,8 +335,8 @@ namespace ZalroVel
                         {
                             objTransfer.SubFolder = BackupSet_Info.Next_Extension.Replace("/", "");
                         }
-                        objTransfer.ST_LoginRcdID = Convert.ToString(sLoginRcdID);
-                        objTransfer.ST_AltSerialNo = Convert.ToString(sAltSerialNo);
+                        objTransfer.ST_LoginRcdID = sLoginRcdID;
+                        objTransfer.ST_AltSerialNo = sAltSerialNo;
                         if (string.IsNullOrEmpty(sOverrideHS))
                         {
                             objTransfer.bOverrideHS = false;
@@ -613,8 +613,8 @@ namespace ZalroVel
                         objTransfer.bUsePassive = UsePassive;
                         sConnString_AccessDB = DBConn.ConnectionString;
                         sConnString_SQLDB = DBConn.ConnectionString;
-                        objTransfer.ST_LoginRcdID = Convert.ToString(sLoginRcdID);
-                        objTransfer.ST_AltSerialNo = Convert.ToString(sAltSerialNo);
+                        objTransfer.ST_LoginRcdID = sLoginRcdID;
+                        objTransfer.ST_AltSerialNo = sAltSerialNo;
                         if (string.IsNullOrEmpty(sOverrideHS))
                         {
                             objTransfer.bOverrideHS = false;
