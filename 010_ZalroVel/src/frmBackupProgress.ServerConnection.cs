@@ -90,8 +90,8 @@ namespace ZalroVel
                 //Added On 29-Oct-10 To Have DBConn.ConnectionString(For Transfer Log (sConnString_MySQLDB))
                 sConnString_AccessDB = DBConn.ConnectionString;
                 sConnString_SQLDB = DBConn.ConnectionString;
-                objTransfer.ST_LoginRcdID = Convert.ToString(sLoginRcdID);
-                objTransfer.ST_AltSerialNo = Convert.ToString(sAltSerialNo);
+                objTransfer.ST_LoginRcdID = sLoginRcdID;
+                objTransfer.ST_AltSerialNo = sAltSerialNo;
                 objTransfer.ST_LOGFolder = RKey.LOGFolder;
                 objTransfer.FTPFileRetry = intFTPFileRetry;
                 objTransfer.ST_EnableTrace = bTraceLog;
@@ -248,8 +248,8 @@ namespace ZalroVel
                 //Added On 29-Oct-10 To Have DBConn.ConnectionString(For Transfer Log (sConnString_MySQLDB))
                 sConnString_AccessDB = DBConn.ConnectionString;
                 sConnString_SQLDB = DBConn.ConnectionString;
-                objTransfer.ST_LoginRcdID = Convert.ToString(sLoginRcdID);
-                objTransfer.ST_AltSerialNo = Convert.ToString(sAltSerialNo);
+                objTransfer.ST_LoginRcdID = sLoginRcdID;
+                objTransfer.ST_AltSerialNo = sAltSerialNo;
 
                 if (string.IsNullOrEmpty(sOverrideHS))
                     objTransfer.bOverrideHS = false;
@@ -421,8 +421,8 @@ namespace ZalroVel
                 //Added On 29-Oct-10 To Have DBConn.ConnectionString(For Transfer Log (sConnString_MySQLDB))
                 sConnString_AccessDB = DBConn.ConnectionString;
                 sConnString_SQLDB = DBConn.ConnectionString;
-                objTransfer.ST_LoginRcdID = Convert.ToString(sLoginRcdID);
-                objTransfer.ST_AltSerialNo = Convert.ToString(sAltSerialNo);
+                objTransfer.ST_LoginRcdID = sLoginRcdID;
+                objTransfer.ST_AltSerialNo = sAltSerialNo;
                 objTransfer.ST_LOGFolder = RKey.LOGFolder;
                 objTransfer.FTPFileRetry = intFTPFileRetry;
                 objTransfer.ST_EnableTrace = bTraceLog;
