@@ -143,8 +143,8 @@ namespace ZalroVel
                     sConnString_AccessDB = DBConn.ConnectionString;
                     sConnString_SQLDB = DBConn.ConnectionString;
 
-                    objTransfer.ST_LoginRcdID = Convert.ToString(sLoginRcdID);
-                    objTransfer.ST_AltSerialNo = Convert.ToString(sAltSerialNo);
+                    objTransfer.ST_LoginRcdID = sLoginRcdID;
+                    objTransfer.ST_AltSerialNo = sAltSerialNo;
 
                     // Only "true" in any letter case, with surrounding spaces allowed, turns the
                     // override on. Null, empty and anything else count as false.
@@ -242,7 +242,7 @@ namespace ZalroVel
 
                         if (string.IsNullOrEmpty(objTransfer.ST_LoginRcdID) == false)
                         {
-                            sLoginRCDID = Convert.ToString(objTransfer.ST_LoginRcdID);
+                            sLoginRCDID = objTransfer.ST_LoginRcdID;
                         }
 
                         // This call opens the same session info file and writes the current
