@@ -133,7 +133,7 @@ namespace ZalroVel
                     // The value is trimmed and compared case-insensitively, and either "true" or
                     // "scan" turns the flag on. Nothing here sets it back to false, so a value set
                     // earlier persists.
-                    if (sTemp.ToLower().ToString().Trim() == "true" || sTemp.ToLower().ToString().Trim() == "scan")
+                    if (sTemp.ToLower().Trim() == "true" || sTemp.ToLower().Trim() == "scan")
                         RKey.NPLog = true;
                 }
 
@@ -160,7 +160,7 @@ namespace ZalroVel
                 sTemp = GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "OSInfo", "");
                 if (!string.IsNullOrEmpty(sTemp))
                 {
-                    RKey.OSInfo = Convert.ToString(sTemp);
+                    RKey.OSInfo = sTemp;
                 }
 
                 // File Size Limit
@@ -222,7 +222,7 @@ namespace ZalroVel
                 sTemp = GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "MDBFullPatch", "");
                 if (!string.IsNullOrEmpty(sTemp))
                 {
-                    RKey.Bit_MDBFullPatch = Convert.ToString(sTemp);
+                    RKey.Bit_MDBFullPatch = sTemp;
                 }
 
                 sTemp = GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "MDBPatchThreshold", "100");
@@ -265,13 +265,13 @@ namespace ZalroVel
                 sTemp = GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "SetWindow", "False");
                 if (!string.IsNullOrEmpty(sTemp))
                 {
-                    strIsBackupWindow = Convert.ToString(sTemp);
+                    strIsBackupWindow = sTemp;
                 }
 
                 sTemp = GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "NGScheduleBackup", "False");
                 if (!string.IsNullOrEmpty(sTemp))
                 {
-                    strIsScheduleBackup = Convert.ToString(sTemp);
+                    strIsScheduleBackup = sTemp;
                 }
 
                 // Trace log
