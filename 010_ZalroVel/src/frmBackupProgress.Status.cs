@@ -88,8 +88,8 @@ namespace ZalroVel
                     objTransfer.bUsePassive = UsePassive;
                     sConnString_AccessDB = DBConn.ConnectionString;
                     sConnString_SQLDB = DBConn.ConnectionString;
-                    objTransfer.ST_LoginRcdID = Convert.ToString(sLoginRcdID);
-                    objTransfer.ST_AltSerialNo = Convert.ToString(sAltSerialNo);
+                    objTransfer.ST_LoginRcdID = sLoginRcdID;
+                    objTransfer.ST_AltSerialNo = sAltSerialNo;
                     objTransfer.ST_LOGFolder = RKey.LOGFolder;
                     objTransfer.FTPFileRetry = intFTPFileRetry;
                     objTransfer.ST_EnableTrace = bTraceLog;
@@ -344,14 +344,14 @@ namespace ZalroVel
                      // files, and transferred all of them with no errors. The exception is the
                      // always-sync case handled next. Neither case applies once the backup window
                      // has been exceeded.
-                     if (sBackupProgressStatus.ToUpper().ToString() != "CANCEL" && Counter.Files_Inserted == intTotalFilesTransferred  && intErrorCount == 0 && Counter.Files_Inserted > 0)
+                     if (sBackupProgressStatus.ToUpper() != "CANCEL" && Counter.Files_Inserted == intTotalFilesTransferred  && intErrorCount == 0 && Counter.Files_Inserted > 0)
                     {
                         if (!bBackupWindowExcedded)
                         {
                             lblProgress.Text = " Please wait synchronization processing...";
                         }
                     }
-                    else if (RKey.gSyncAlways && Sch_Prop.isKLV && sBackupProgressStatus.ToUpper().ToString() != "CANCEL" && Counter.Files_Inserted > 0 &&
+                    else if (RKey.gSyncAlways && Sch_Prop.isKLV && sBackupProgressStatus.ToUpper() != "CANCEL" && Counter.Files_Inserted > 0 &&
                         !bBackupWindowExcedded
                         )
                     {
