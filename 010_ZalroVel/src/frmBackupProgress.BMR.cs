@@ -204,7 +204,7 @@ namespace ZalroVel
 					// yet. Append_Catalog_BMR increments the counter only after the row is
 					// inserted.
 					sStoreName = objGen.StoreNameCreate_BMR(AppendBS(sDestPath) + sBMR_Filepath,
-						BackupSet_Info.Next_Extension.ToUpper().ToString(),
+						BackupSet_Info.Next_Extension.ToUpper(),
 						Counter.Files_Inserted + 1, BackupSet_Info.BackupType, iValue, "BMR", lDriveSize);
 
 					if (string.IsNullOrEmpty(sStoreName))
@@ -469,12 +469,12 @@ namespace ZalroVel
 											// @Filename keeps its case, so only the lowercase
 											// "vhd" is replaced. Replace changes every match in
 											// the path, not just the extension.
-											myCommand.Parameters.AddWithValue("@File", sFilepath.ToUpper().ToString().Replace("VHD", "VHDX"));
+											myCommand.Parameters.AddWithValue("@File", sFilepath.ToUpper().Replace("VHD", "VHDX"));
 											myCommand.Parameters.AddWithValue("@Filename", sFilepath.Replace("vhd", "vhdx"));
 										}
 										else
 										{
-											myCommand.Parameters.AddWithValue("@File", sFilepath.ToUpper().ToString());
+											myCommand.Parameters.AddWithValue("@File", sFilepath.ToUpper());
 											myCommand.Parameters.AddWithValue("@Filename", sFilepath);
 										}
 										myCommand.Parameters.AddWithValue("@LPathID", iLPathId);
@@ -483,12 +483,12 @@ namespace ZalroVel
 									{
 										if (BMR_Prop.BMR_INIFType.ToUpper() == "VHDX")
 										{
-											myCommand.Parameters.AddWithValue("@File", sFilepath.ToUpper().ToString().Replace("VHD", "VHDX"));
+											myCommand.Parameters.AddWithValue("@File", sFilepath.ToUpper().Replace("VHD", "VHDX"));
 											myCommand.Parameters.AddWithValue("@Filename", sFilepath.Replace("vhd", "vhdx"));
 										}
 										else
 										{
-											myCommand.Parameters.AddWithValue("@File", sFilepath.ToUpper().ToString());
+											myCommand.Parameters.AddWithValue("@File", sFilepath.ToUpper());
 											myCommand.Parameters.AddWithValue("@Filename", sFilepath);
 										}
 										myCommand.Parameters.AddWithValue("@LPathID", 0);
@@ -505,7 +505,7 @@ namespace ZalroVel
 										// The volume's sizes are read from the image path with
 										// ".VHD" removed. A failure here is ignored, and lFileSize
 										// then stays at the caller's value.
-										GetFreeSpaceThresholdKernal(sFilepath.ToUpper().ToString().Replace(".VHD", ""));
+										GetFreeSpaceThresholdKernal(sFilepath.ToUpper().Replace(".VHD", ""));
 										lFileSize = (long)TotalNumberOfBytes;
 										lPrepSize = lFileSize;
 
