@@ -649,7 +649,7 @@ namespace ZalroVel
 										lngTraTotOrigSize = System.Convert.ToInt64(Counter.Bytes_Inserted);
 										// This is the prepared size of this single image, not a
 										// running total.
-										lngTraTotPrepSize = System.Convert.ToInt64(lPrepSize);
+										lngTraTotPrepSize = lPrepSize;
 
 										objTransfer.FilesTransferred = intTotalFilesTransferred;
 										objTransfer.BytesTransferred = lngTraTotOrigSize;
