@@ -413,14 +413,14 @@ namespace ZalroVel
                 if (Counter.Files_Inserted > 0 && IsServerBackup == true)
                 {
                     lblFileTransferred.Text = ToFormattedThousands(intTotalFilesTransferred.ToString());
-                    lblBytesTransferred.Text = SizeSuffix(Convert.ToInt64(lngTraTotOrigSize));
+                    lblBytesTransferred.Text = SizeSuffix(lngTraTotOrigSize);
 
                     // Transfer percent counts bytes stored, bytes that failed and bytes skipped in
                     // preparation against bytes selected, so failed or skipped files still move
                     // the bar forward. The 0.5f rounds to the nearest whole percent before the int
                     // cast. Example: 600 stored plus 100 failed plus 50 skipped, over 1,000
                     // selected, gives 75.5, which becomes 75.
-                    tfp_percent = (int)(0.5f + ((100f) * ((Convert.ToInt64(lngTraTotOrigSize) + Convert.ToInt64(lngTraErrOrigSize)) + Convert.ToInt64(objPrepSet.BA_SkippedBytes)) / Convert.ToInt64(Counter.Bytes_Inserted)));
+                    tfp_percent = (int)(0.5f + ((100f) * ((lngTraTotOrigSize + lngTraErrOrigSize) + Convert.ToInt64(objPrepSet.BA_SkippedBytes)) / Convert.ToInt64(Counter.Bytes_Inserted)));
                     // A value above 100 is possible because the three byte totals can add up to
                     // more than the bytes selected, so the bar is clamped at 100 and the label is
                     // capped at "100%".
@@ -522,9 +522,9 @@ namespace ZalroVel
                         }
 
                         lblFileTransferred.Text = ToFormattedThousands(intTotalFilesTransferred.ToString());
-                        lblBytesTransferred.Text = SizeSuffix(Convert.ToInt64(lngTraTotOrigSize));
+                        lblBytesTransferred.Text = SizeSuffix(lngTraTotOrigSize);
 
-                        tfp_percent = (int)(0.5f + ((100f) * ((Convert.ToInt64(lngTraTotOrigSize) + Convert.ToInt64(lngTraErrOrigSize)) + Convert.ToInt64(objPrepSet.BA_SkippedBytes)) / Convert.ToInt64(Counter.Bytes_Inserted)));
+                        tfp_percent = (int)(0.5f + ((100f) * ((lngTraTotOrigSize + lngTraErrOrigSize) + Convert.ToInt64(objPrepSet.BA_SkippedBytes)) / Convert.ToInt64(Counter.Bytes_Inserted)));
                         if (tfp_percent >= 0)
                         {
                             pgBarTransferred.Minimum = 0;
