@@ -200,7 +200,7 @@ namespace ZalroVel
                 {
                     try
                     {
-                        if (Convert.ToString(cmdArgs[2]) == "R")
+                        if (cmdArgs[2] == "R")
                             IsResumeLast = true;
                         BackupSet_Info.SetNameID = Convert.ToInt32(cmdArgs[1]);
                     }
