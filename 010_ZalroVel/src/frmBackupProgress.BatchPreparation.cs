@@ -74,7 +74,7 @@ namespace ZalroVel
                     string tmpStatus = string.Empty;
                     string tmpDBName = string.Empty;
 
-                    log.WriteLog("BatchPrepration-strSelQry = " + strSelQry.ToString(), LOG3, SESSION_LOG, "P");
+                    log.WriteLog("BatchPrepration-strSelQry = " + strSelQry, LOG3, SESSION_LOG, "P");
                     log.WriteLog("BatchPrepration-Invoke Select querying...", LOG3, SESSION_LOG, "P");
                     dtDBNames = Select_DBTemp(strSelQry);
                     // An empty or failed lookup takes the else branch, which is the only place
@@ -106,8 +106,8 @@ namespace ZalroVel
                                 tmpDBName = dtDBNames.Rows[cntTbl]["DBName"].ToString();
                             }
 
-                            log.WriteLog("BatchPrepration-tmpStatus : " + tmpStatus.ToString(), LOG3, SESSION_LOG, "P");
-                            log.WriteLog("BatchPrepration-tmpDBName : " + tmpDBName.ToString(), LOG3, SESSION_LOG, "P");
+                            log.WriteLog("BatchPrepration-tmpStatus : " + tmpStatus, LOG3, SESSION_LOG, "P");
+                            log.WriteLog("BatchPrepration-tmpDBName : " + tmpDBName, LOG3, SESSION_LOG, "P");
 
                             // An empty DBName ends the whole call with false, even if later rows
                             // have valid names.
@@ -136,7 +136,7 @@ namespace ZalroVel
                                     DataTable dtCatalogRecords = new DataTable();
                                     DataTable dtCatTempRecords = new DataTable();
 
-                                    log.WriteLog("BatchPrepration-tmpStatus : " + tmpStatus.ToString(), LOG3, SESSION_LOG, "P");
+                                    log.WriteLog("BatchPrepration-tmpStatus : " + tmpStatus, LOG3, SESSION_LOG, "P");
                                     // For a database already in progress, work remains if Catalog
                                     // still has rows, or if Catalog_Temp has rows with
                                     // ProcessStage '0'. Only when both are empty is the database
@@ -144,12 +144,12 @@ namespace ZalroVel
                                     if (tmpStatus == "1")
                                     {
                                         strSelQry1 = "Select * From [Catalog] ";
-                                        log.WriteLog("BatchPrepration-Query1 : " + strSelQry1.ToString(), LOG3, SESSION_LOG, "P");
+                                        log.WriteLog("BatchPrepration-Query1 : " + strSelQry1, LOG3, SESSION_LOG, "P");
                                         dtCatalogRecords = Select_DBTemp_Prep(strSelQry1);
                                         if (dtCatalogRecords != null && dtCatalogRecords.Rows.Count > 0)
                                         {
                                             sPrepTempDBName = tmpDBName;
-                                            log.WriteLog("BatchPrepration-Found DBName[1] : " + sPrepTempDBName.ToString(), LOG3, SESSION_LOG, "P");
+                                            log.WriteLog("BatchPrepration-Found DBName[1] : " + sPrepTempDBName, LOG3, SESSION_LOG, "P");
                                             try
                                             {
                                                 dtCatalogRecords.Dispose();
@@ -162,12 +162,12 @@ namespace ZalroVel
                                         else
                                         {
                                             strSelQry2 = "Select * From [Catalog_Temp] Where ProcessStage='0' ";
-                                            log.WriteLog("BatchPrepration-Query2 : " + strSelQry2.ToString(), LOG3, SESSION_LOG, "P");
+                                            log.WriteLog("BatchPrepration-Query2 : " + strSelQry2, LOG3, SESSION_LOG, "P");
                                             dtCatTempRecords = Select_DBTemp_Prep(strSelQry2);
                                             if (dtCatTempRecords != null && dtCatTempRecords.Rows.Count > 0)
                                             {
                                                 sPrepTempDBName = tmpDBName;
-                                                log.WriteLog("BatchPrepration-Found DBName[2] : " + sPrepTempDBName.ToString(), LOG3, SESSION_LOG, "P");
+                                                log.WriteLog("BatchPrepration-Found DBName[2] : " + sPrepTempDBName, LOG3, SESSION_LOG, "P");
                                                 try
                                                 {
                                                     dtCatTempRecords.Dispose();
@@ -182,18 +182,18 @@ namespace ZalroVel
                                                 // so a row with a zero count keeps status '1' and is
                                                 // offered again on the next call.
                                                 strUpdQry = "Update DBNames Set Status='2' Where SetNameID=" + iSetID + " And DBName='" + tmpDBName.Replace("'", "''") + "' And RecordsCount>0";
-                                                log.WriteLog("BatchPrepration-Upd  Query : " + strUpdQry.ToString(), LOG3, SESSION_LOG, "P");
+                                                log.WriteLog("BatchPrepration-Upd  Query : " + strUpdQry, LOG3, SESSION_LOG, "P");
                                                 Updates_DBTemp(strUpdQry);
-                                                log.WriteLog("BatchPrepration-DB Process Completed for " + tmpDBName.ToString(), LOG3, SESSION_LOG, "P");
+                                                log.WriteLog("BatchPrepration-DB Process Completed for " + tmpDBName, LOG3, SESSION_LOG, "P");
                                             }
                                         }
                                     }
                                     else if (tmpStatus == "0")
                                     {
                                         sPrepTempDBName = tmpDBName;
-                                        log.WriteLog("BatchPrepration-Found DBName[3] : " + sPrepTempDBName.ToString(), LOG3, SESSION_LOG, "P");
+                                        log.WriteLog("BatchPrepration-Found DBName[3] : " + sPrepTempDBName, LOG3, SESSION_LOG, "P");
                                         strUpdQry = "Update DBNames Set Status='1' Where SetNameID=" + iSetID + " And DBName='" + tmpDBName.Replace("'", "''") + "'";
-                                        log.WriteLog("BatchPrepration-Update Query : " + strUpdQry.ToString(), LOG3, SESSION_LOG, "P");
+                                        log.WriteLog("BatchPrepration-Update Query : " + strUpdQry, LOG3, SESSION_LOG, "P");
                                         Updates_DBTemp(strUpdQry);
                                         log.WriteLog("BatchPrepration-DB Process Started for  : " + sPrepTempDBName.ToString(), LOG3, SESSION_LOG, "P");
                                         break;
@@ -293,7 +293,7 @@ namespace ZalroVel
 
                                 log.WriteLog("BatchPrepration- objPrepSet.PreprationStatus = " + objPrepSet.PreprationStatus.ToString(), LOG3, SESSION_LOG, "T");
                                 log.WriteLog("BatchPrepration- objTransfer.BatchStatus = " + objTransfer.BatchStatus.ToString(), LOG3, SESSION_LOG, "T");
-                                log.WriteLog("BatchPrepration- sTempDBName-1 = " + sTempDBName.ToString(), LOG3, SESSION_LOG, "T");
+                                log.WriteLog("BatchPrepration- sTempDBName-1 = " + sTempDBName, LOG3, SESSION_LOG, "T");
                             }
                         }
                         catch (Exception ex1)
@@ -315,7 +315,7 @@ namespace ZalroVel
                     {
                         sBatchConnStringMDB = "Provider=Microsoft.Jet.Oledb.4.0; Data Source=" + AppendBS(sDirName) + sTempDBName + "; Mode=16";
 
-                        log.WriteLog("BatchPrepration- sBatchConnStringMDB = " + sBatchConnStringMDB.ToString(), LOG3, SESSION_LOG, "T");
+                        log.WriteLog("BatchPrepration- sBatchConnStringMDB = " + sBatchConnStringMDB, LOG3, SESSION_LOG, "T");
                         // intBatchDBType is reset to 0 each time a database is chosen.
                         intBatchDBType = 0;
                         log.WriteLog("BatchPrepration- isSendSessionInfo = " + isSendSessionInfo.ToString(), LOG3, SESSION_LOG, "T");
