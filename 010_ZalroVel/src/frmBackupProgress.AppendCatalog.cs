@@ -249,7 +249,7 @@ namespace ZalroVel
                                         if (iRetry == 0)
                                         {
                                             iRetry++;
-                                            log.WriteLog("Retry File - " + lstBatch[i].Filepath + " => " + exF.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                                            log.WriteLog("Retry File - " + lstBatch[i].Filepath + " => " + exF.Message, LOG0, BACKUP_LOG, "S");
                                             // Stepping i back makes the for-loop retry this same
                                             // file once. iRetry is 1 now, so a second failure on
                                             // it goes to the else branch and the loop moves on.
@@ -267,7 +267,7 @@ namespace ZalroVel
                                             }
                                             else
                                             {
-                                                log.WriteLog("Excp(Append_CatalogB) - " + lstBatch[i].Filepath + " => " + exF.Message.ToString(),
+                                                log.WriteLog("Excp(Append_CatalogB) - " + lstBatch[i].Filepath + " => " + exF.Message,
                                                     LOG0, BACKUP_LOG, "S");//session log
                                                 Counter.Files_Inserted_Excp++;
                                             }
@@ -281,7 +281,7 @@ namespace ZalroVel
                                     if (iRetry == 0)
                                     {
                                         iRetry++;
-                                        log.WriteLog("Retry File - " + lstBatch[i].Filepath + " => " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                                        log.WriteLog("Retry File - " + lstBatch[i].Filepath + " => " + ex.Message, LOG0, BACKUP_LOG, "S");
                                         Thread.Sleep(5000);
                                         // This is the outer-block retry, used for failures before
                                         // the insert try, such as long-path handling, the folder
@@ -298,7 +298,7 @@ namespace ZalroVel
                                         }
                                         else
                                         {
-                                            log.WriteLog("Excp(Append_CatalogB) - " + lstBatch[i].Filepath + " => " + ex.Message.ToString(),
+                                            log.WriteLog("Excp(Append_CatalogB) - " + lstBatch[i].Filepath + " => " + ex.Message,
                                                 LOG0, BACKUP_LOG, "S");//session log
                                             Counter.Files_Inserted_Excp++;
                                         }
@@ -314,7 +314,7 @@ namespace ZalroVel
                     {
                         // An exception that gets past the per-file handlers ends the rest of the
                         // batch. Files after that point are not cataloged or counted.
-                        log.WriteLog("Excp(Append_CatalogB) - Phase - " + iPhase + " :: " + ex.Message.ToString(),
+                        log.WriteLog("Excp(Append_CatalogB) - Phase - " + iPhase + " :: " + ex.Message,
                             LOG0, BACKUP_LOG, "S");//session log
 
                     }
@@ -327,7 +327,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(Append_CatalogB) - Phase - " + iPhase + " :: " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                log.WriteLog("Excp(Append_CatalogB) - Phase - " + iPhase + " :: " + ex.Message, LOG0, BACKUP_LOG, "S");
             }
         }
 
@@ -516,7 +516,7 @@ namespace ZalroVel
                                         if (iRetry == 0)
                                         {
                                             iRetry++;
-                                            log.WriteLog("Retry File - " + lstFinalList[i].Filepath + " => " + exF.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                                            log.WriteLog("Retry File - " + lstFinalList[i].Filepath + " => " + exF.Message, LOG0, BACKUP_LOG, "S");
                                             i--;
                                         }
                                         else
@@ -527,7 +527,7 @@ namespace ZalroVel
                                             }
                                             else
                                             {
-                                                log.WriteLog("Excp(Append_Catalog) - " + lstFinalList[i].Filepath + " => " + exF.Message.ToString(),
+                                                log.WriteLog("Excp(Append_Catalog) - " + lstFinalList[i].Filepath + " => " + exF.Message,
                                                     LOG0, BACKUP_LOG, "S");//session log
                                                 Counter.Files_Inserted_Excp++;
                                             }
@@ -541,7 +541,7 @@ namespace ZalroVel
                                     if (iRetry == 0)
                                     {
                                         iRetry++;
-                                        log.WriteLog("Retry File - " + lstFinalList[i].Filepath + " => " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                                        log.WriteLog("Retry File - " + lstFinalList[i].Filepath + " => " + ex.Message, LOG0, BACKUP_LOG, "S");
                                         // The outer retry waits 5 seconds. This gives the file or
                                         // the database time to recover before the second attempt.
                                         Thread.Sleep(5000);
@@ -555,7 +555,7 @@ namespace ZalroVel
                                         }
                                         else
                                         {
-                                            log.WriteLog("Excp(Append_Catalog) - Phase - " + iPhase + " :: " + lstFinalList[i].Filepath + " => " + ex.Message.ToString(),
+                                            log.WriteLog("Excp(Append_Catalog) - Phase - " + iPhase + " :: " + lstFinalList[i].Filepath + " => " + ex.Message,
                                                 LOG0, BACKUP_LOG, "S");//session log
                                             Counter.Files_Inserted_Excp++;
                                         }
@@ -574,7 +574,7 @@ namespace ZalroVel
                     }
                     catch (Exception ex)
                     {
-                        log.WriteLog("Excp(Append_Catalog) - Phase - " + iPhase + " :: " + ex.Message.ToString(),
+                        log.WriteLog("Excp(Append_Catalog) - Phase - " + iPhase + " :: " + ex.Message,
                             LOG0, BACKUP_LOG, "S");//session log
 
                     }
@@ -587,7 +587,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(Append_Catalog) - Phase - " + iPhase + " :: " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                log.WriteLog("Excp(Append_Catalog) - Phase - " + iPhase + " :: " + ex.Message, LOG0, BACKUP_LOG, "S");
             }
         }
 
@@ -641,7 +641,7 @@ namespace ZalroVel
                                 {
                                     // A failed insert is logged, and the counters are left
                                     // unchanged.
-                                    log.WriteLog("Excp(Append_BackupAuditLog) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                    log.WriteLog("Excp(Append_BackupAuditLog) - " + ex.Message, LOG3, SESSION_LOG, "S");
                                 }
                                 oCmd.Dispose();
                             }
@@ -681,7 +681,7 @@ namespace ZalroVel
                                 }
                                 catch (Exception ex)
                                 {
-                                    log.WriteLog("Excp(Append_BackupAuditLog) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                    log.WriteLog("Excp(Append_BackupAuditLog) - " + ex.Message, LOG3, SESSION_LOG, "S");
                                 }
                                 oCmd.Dispose();
                             }
@@ -697,7 +697,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(Append_BackupAuditLog) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(Append_BackupAuditLog) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -751,7 +751,7 @@ namespace ZalroVel
                                 }
                                 catch (Exception ex)
                                 {
-                                    log.WriteLog("Excp(Append_LongPath) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                    log.WriteLog("Excp(Append_LongPath) - " + ex.Message, LOG3, SESSION_LOG, "S");
                                 }
                                 oCmd.Dispose();
                             }
@@ -786,7 +786,7 @@ namespace ZalroVel
                                 }
                                 catch (Exception ex)
                                 {
-                                    log.WriteLog("Excp(Append_LongPath) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                    log.WriteLog("Excp(Append_LongPath) - " + ex.Message, LOG3, SESSION_LOG, "S");
                                 }
                                 oCmd.Dispose();
                             }
@@ -802,7 +802,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(Append_LongPath) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(Append_LongPath) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
             return iRowsAffected;
         }
@@ -849,7 +849,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error(process_LongPath_File) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error(process_LongPath_File) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
     }
