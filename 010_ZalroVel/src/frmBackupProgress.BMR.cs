@@ -55,7 +55,7 @@ namespace ZalroVel
 				}
 				catch (Exception Ex)
 				{
-					log.WriteLog("Excp - " + Ex.Message.ToString(), LOG0, DEBUG_LOG, "S");
+					log.WriteLog("Excp - " + Ex.Message, LOG0, DEBUG_LOG, "S");
 				}
 
 				log.WriteLog("BBF 1 - " + BackupSet_Info.Next_SubFolder, LOG0, DEBUG_LOG, "S");
@@ -90,7 +90,7 @@ namespace ZalroVel
 				}
 				catch (Exception Ex)
 				{
-					log.WriteLog("Excp - " + Ex.Message.ToString(), LOG0, DEBUG_LOG, "S");
+					log.WriteLog("Excp - " + Ex.Message, LOG0, DEBUG_LOG, "S");
 				}
 
 				if (!System.IO.Directory.Exists(sDestPath))
@@ -178,7 +178,7 @@ namespace ZalroVel
 				}
 				catch (Exception Ex)
 				{
-					log.WriteLog("Excp - " + Ex.Message.ToString(), LOG0, DEBUG_LOG, "S");
+					log.WriteLog("Excp - " + Ex.Message, LOG0, DEBUG_LOG, "S");
 				}
 
 				#endregion
@@ -219,7 +219,7 @@ namespace ZalroVel
 				}
 				catch (Exception Ex)
 				{
-					log.WriteLog("Excp - " + Ex.Message.ToString(), LOG0, DEBUG_LOG, "S");
+					log.WriteLog("Excp - " + Ex.Message, LOG0, DEBUG_LOG, "S");
 				}
 
 				log.WriteLog("BBF 8 - " + sStoreName, LOG0, DEBUG_LOG, "S");
@@ -315,7 +315,7 @@ namespace ZalroVel
 			}
 			catch (Exception Ex)
 			{
-				log.WriteLog("Excp(Backup_BMRFiles) - " + Ex.Message.ToString(), LOG0, BACKUP_LOG, "");
+				log.WriteLog("Excp(Backup_BMRFiles) - " + Ex.Message, LOG0, BACKUP_LOG, "");
 			}
 		}
 
@@ -726,13 +726,13 @@ namespace ZalroVel
 										if (iRetry == 0)
 										{
 											iRetry++;
-											log.WriteLog("Retry File - " + sFilepath + " => " + Ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+											log.WriteLog("Retry File - " + sFilepath + " => " + Ex.Message, LOG0, BACKUP_LOG, "S");
 											Thread.Sleep(5000);
 											Counter.Files_Inserted_Excp++;
 										}
 										else
 										{
-											log.WriteLog("Excp(Append_Catalog_BMR) - Phase - " + iPhase + " :: " + sFilepath + " => " + Ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+											log.WriteLog("Excp(Append_Catalog_BMR) - Phase - " + iPhase + " :: " + sFilepath + " => " + Ex.Message, LOG0, BACKUP_LOG, "S");
 											Counter.Files_Inserted_Excp++;
 											iRetry = 0;
 										}
@@ -743,13 +743,13 @@ namespace ZalroVel
 									if (iRetry == 0)
 									{
 										iRetry++;
-										log.WriteLog("Retry File - " + sFilepath + " => " + Ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+										log.WriteLog("Retry File - " + sFilepath + " => " + Ex.Message, LOG0, BACKUP_LOG, "S");
 										Thread.Sleep(5000);
 										Counter.Files_Inserted_Excp++;
 									}
 									else
 									{
-										log.WriteLog("Excp(Append_Catalog_BMR) - Phase - " + iPhase + " :: " + sFilepath + " => " + Ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+										log.WriteLog("Excp(Append_Catalog_BMR) - Phase - " + iPhase + " :: " + sFilepath + " => " + Ex.Message, LOG0, BACKUP_LOG, "S");
 										Counter.Files_Inserted_Excp++;
 										iRetry = 0;
 									}
@@ -764,7 +764,7 @@ namespace ZalroVel
 						}
 						catch (Exception Ex)
 						{
-							log.WriteLog("Error(Append_Catalog_BMR) - " + Ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+							log.WriteLog("Error(Append_Catalog_BMR) - " + Ex.Message, LOG3, SESSION_LOG, "S");
 						}
 					}
 					finally
@@ -777,7 +777,7 @@ namespace ZalroVel
 			catch (Exception Ex)
 			{
 				log.WriteLog("Excp(Append_Catalog_BMR) - Phase - " + iPhase
-					+ " :: " + Ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+					+ " :: " + Ex.Message, LOG0, BACKUP_LOG, "S");
 			}
 		}
 
@@ -885,7 +885,7 @@ namespace ZalroVel
 			}
 			catch (Exception Ex)
 			{
-				log.WriteLog("Excp(Scan_Final_Update) - " + Ex.Message.ToString(), LOG0, BACKUP_LOG, "");
+				log.WriteLog("Excp(Scan_Final_Update) - " + Ex.Message, LOG0, BACKUP_LOG, "");
 			}
 		}
 
@@ -969,7 +969,7 @@ namespace ZalroVel
 			}
 			catch (Exception Ex)
 			{
-				log.WriteLog("Excp(update_BMR_Mode) - " + Ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+				log.WriteLog("Excp(update_BMR_Mode) - " + Ex.Message, LOG0, BACKUP_LOG, "S");
 			}
 
 			return bmr_driveValue;
