@@ -109,7 +109,7 @@ namespace ZalroVel
             catch (Exception ex)
             {
                 // - To Log exception message to file and update status in database
-                log.WriteLog("Excp(check_BMR_BackupStatus) - " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                log.WriteLog("Excp(check_BMR_BackupStatus) - " + ex.Message, LOG0, BACKUP_LOG, "S");
             }
         }
 
@@ -188,7 +188,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(calc_BMR_DriveSize) - " + ex.Message.ToString(), LOG0, DEBUG_LOG, "S");
+                log.WriteLog("Excp(calc_BMR_DriveSize) - " + ex.Message, LOG0, DEBUG_LOG, "S");
             }
 
             // Worked example: "500 GB" gives 500 * 1024^3 = 536,870,912,000. A number with no TB,
@@ -270,7 +270,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error(Process_ActiveDirectory_Files) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error(Process_ActiveDirectory_Files) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -335,7 +335,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error(Process_ActiveDirectory_Files) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error(Process_ActiveDirectory_Files) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -459,14 +459,14 @@ namespace ZalroVel
                                     }
                                     catch (Exception ex)
                                     {
-                                        log.WriteLog("Error(Append_Catalog_File_by_File) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                        log.WriteLog("Error(Append_Catalog_File_by_File) - " + ex.Message, LOG3, SESSION_LOG, "S");
                                     }
 
                                     dbCmd.Dispose();
                                 }
                                 catch (Exception ex)
                                 {
-                                    log.WriteLog("Error(Append_Catalog_File_by_File) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                    log.WriteLog("Error(Append_Catalog_File_by_File) - " + ex.Message, LOG3, SESSION_LOG, "S");
                                 }
                             }
                         }
@@ -538,14 +538,14 @@ namespace ZalroVel
                                     }
                                     catch (Exception ex)
                                     {
-                                        log.WriteLog("Error(Append_Catalog_File_by_File) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                        log.WriteLog("Error(Append_Catalog_File_by_File) - " + ex.Message, LOG3, SESSION_LOG, "S");
                                     }
 
                                     dbCmd.Dispose();
                                 }
                                 catch (Exception ex)
                                 {
-                                    log.WriteLog("Error(Append_Catalog_File_by_File) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                    log.WriteLog("Error(Append_Catalog_File_by_File) - " + ex.Message, LOG3, SESSION_LOG, "S");
                                 }
                                 finally
                                 {
@@ -569,7 +569,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error(Append_Catalog_File_by_File) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error(Append_Catalog_File_by_File) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -609,7 +609,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(Process_Data_BB) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(Process_Data_BB) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
