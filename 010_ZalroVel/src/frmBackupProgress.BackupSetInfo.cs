@@ -274,7 +274,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -305,7 +305,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error(Initiate_Connection) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error(Initiate_Connection) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -405,7 +405,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(check_Incremental_FirstTime) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(check_Incremental_FirstTime) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -461,7 +461,7 @@ namespace ZalroVel
                         }
                         catch (Exception exFP)
                         {
-                            log.WriteLog("Error in get_FastPickDate() - " + exFP.Message.ToString(), LOG3, SESSION_LOG, "S");
+                            log.WriteLog("Error in get_FastPickDate() - " + exFP.Message, LOG3, SESSION_LOG, "S");
                             BackupSet_Info.Incremental_FirstTime = true;
                         }
                     }
@@ -484,7 +484,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error in get_FastPickDate() - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error in get_FastPickDate() - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
             log.WriteLog("IncFT - " + BackupSet_Info.Incremental_FirstTime, LOG3, SESSION_LOG, "S");
             log.WriteLog("FPD - " + BackupSet_Info.FastPickDate, LOG3, SESSION_LOG, "S");
@@ -514,7 +514,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error(get_Files_ModifiedDate_FileByFile) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error(get_Files_ModifiedDate_FileByFile) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -611,7 +611,7 @@ namespace ZalroVel
                         }
                         catch (Exception inEx)
                         {
-                            log.WriteLog("Error - " + inEx.Message.ToString(), LOG3, SESSION_LOG, "S");
+                            log.WriteLog("Error - " + inEx.Message, LOG3, SESSION_LOG, "S");
                         }
                     }
                 }
@@ -640,7 +640,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -674,7 +674,7 @@ namespace ZalroVel
                         }
                         catch (Exception exUp)
                         {
-                            log.WriteLog("Error(add_ProcessStage) - " + exUp.Message.ToString(), LOG3, SESSION_LOG, "S");
+                            log.WriteLog("Error(add_ProcessStage) - " + exUp.Message, LOG3, SESSION_LOG, "S");
                         }
                         log.WriteLog("Column ProcessStage added successfully to Catalog table.", LOG0, SESSION_LOG, "");
                     }
@@ -683,7 +683,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error(add_ProcessStage) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error(add_ProcessStage) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -739,7 +739,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error(get_BackupSet_Info) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error(get_BackupSet_Info) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
             dtSet = null;
         }
