@@ -226,7 +226,7 @@ namespace ZalroVel
                                     {
                                         // The failure is logged and the loop moves on to the next
                                         // row. The caller is not told that this row was lost.
-                                        log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_MDB(ExecuteNonQuery)). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                                        log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_MDB(ExecuteNonQuery)). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
                                     }
 
                                     cmd.Dispose();
@@ -237,7 +237,7 @@ namespace ZalroVel
                         {
                             // This catches failures outside a single row, such as building the
                             // statement. Any rows inserted before the failure are kept.
-                            log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_MDB(command)). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                            log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_MDB(command)). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
                         }
                         finally
                         {
@@ -263,7 +263,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_MDB()). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_MDB()). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
                 return false;
             }
         }
@@ -454,7 +454,7 @@ namespace ZalroVel
                                     {
                                         // The failure is logged and the loop continues with the
                                         // next row.
-                                        log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_SQL(ExecuteNonQuery)) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                                        log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_SQL(ExecuteNonQuery)) - " + ex.Message, LOG0, SESSION_LOG, "");
                                     }
 
                                     cmd.Dispose();
@@ -464,7 +464,7 @@ namespace ZalroVel
                         }
                         catch (Exception ex)
                         {
-                            log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_SQL(command)). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                            log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_SQL(command)). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
                         }
                         finally
                         {
@@ -487,7 +487,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_SQL()). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Excp(InsertPrimaryCatalogforTransBatch_SQL()). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
                 return false;
             }
         }
@@ -843,7 +843,7 @@ namespace ZalroVel
             }
             catch (Exception exp)
             {
-                log.WriteLog("Error in CallSyncProcess(). Err --- " + exp.Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Error in CallSyncProcess(). Err --- " + exp.Message, LOG0, SESSION_LOG, "");
             }
 		}
 	}
