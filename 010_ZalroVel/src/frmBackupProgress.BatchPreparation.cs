@@ -238,7 +238,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("BatchPrepration-Excp : " + ex.Message.ToString(), LOG0, SESSION_LOG, "P");
+                    log.WriteLog("BatchPrepration-Excp : " + ex.Message, LOG0, SESSION_LOG, "P");
                     return false;
                 }
             }
@@ -298,7 +298,7 @@ namespace ZalroVel
                         }
                         catch (Exception ex1)
                         {
-                            log.WriteLog("Excp(BatchPrepration()) : " + ex1.Message.ToString(), LOG0, SESSION_LOG, "T");
+                            log.WriteLog("Excp(BatchPrepration()) : " + ex1.Message, LOG0, SESSION_LOG, "T");
                         }
                     }
 
@@ -339,7 +339,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(BatchPrepration()) : " + ex.Message.ToString(), LOG0, SESSION_LOG, "T");
+                    log.WriteLog("Excp(BatchPrepration()) : " + ex.Message, LOG0, SESSION_LOG, "T");
                     return false;
                 }
             }   //----------------------------------------Added for Backup Before DBTemp  --- End
@@ -366,7 +366,7 @@ namespace ZalroVel
                         }
                         catch (Exception oledb_fill_ex)
                         {
-                            log.WriteLog("Excp(getDataforBatch_OLDB(adapter)). Err --- " + oledb_fill_ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                            log.WriteLog("Excp(getDataforBatch_OLDB(adapter)). Err --- " + oledb_fill_ex.Message, LOG0, SESSION_LOG, "");
                         }
                         try
                         {
@@ -389,7 +389,7 @@ namespace ZalroVel
                         }
                         catch (Exception dsd_ex)
                         {
-                            log.WriteLog("Excp(getDataforBatch_OLDB(dsData)). Err --- " + dsd_ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                            log.WriteLog("Excp(getDataforBatch_OLDB(dsData)). Err --- " + dsd_ex.Message, LOG0, SESSION_LOG, "");
                             dtResult = null;
                         }
                     }
@@ -406,7 +406,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(getDataforBatch_OLDB()). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                    log.WriteLog("Excp(getDataforBatch_OLDB()). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
                     return dtResult;
                 }
             }
@@ -486,7 +486,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(GetCatalogRecordsforBatch()). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                    log.WriteLog("Excp(GetCatalogRecordsforBatch()). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
                     return dtCatalogTemp;
                 }
             }
@@ -723,7 +723,7 @@ namespace ZalroVel
                                         }
                                         catch (Exception exe_ex)
                                         {
-                                            log.WriteLog("Excp(InsertCatalogforPerpBatch_MDB(ExecuteNonQuery)). Err --- " + exe_ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                                            log.WriteLog("Excp(InsertCatalogforPerpBatch_MDB(ExecuteNonQuery)). Err --- " + exe_ex.Message, LOG0, SESSION_LOG, "");
                                         }
                                         myCmd.Dispose();
                                     }
@@ -731,7 +731,7 @@ namespace ZalroVel
                             }
                             catch (Exception exe_ex)
                             {
-                                log.WriteLog("Excp(InsertCatalogforPerpBatch_MDB(command)). Err --- " + exe_ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                                log.WriteLog("Excp(InsertCatalogforPerpBatch_MDB(command)). Err --- " + exe_ex.Message, LOG0, SESSION_LOG, "");
                             }
                             finally
                             {
@@ -755,7 +755,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(InsertCatalogforPerpBatch_MDB()). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                    log.WriteLog("Excp(InsertCatalogforPerpBatch_MDB()). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
                     return false;
                 }
             }
@@ -790,14 +790,14 @@ namespace ZalroVel
                                 }
                                 catch (Exception exe_ex)
                                 {
-                                    log.WriteLog("Excp(ClearCatalogforPerpBatch_MDB(ExecuteNonQuery)). Err --- " + exe_ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                                    log.WriteLog("Excp(ClearCatalogforPerpBatch_MDB(ExecuteNonQuery)). Err --- " + exe_ex.Message, LOG0, SESSION_LOG, "");
                                 }
                                 myCmd.Dispose();
                             }
                         }
                         catch (Exception exe_ex)
                         {
-                            log.WriteLog("Excp(ClearCatalogforPerpBatch_MDB(command)). Err --- " + exe_ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                            log.WriteLog("Excp(ClearCatalogforPerpBatch_MDB(command)). Err --- " + exe_ex.Message, LOG0, SESSION_LOG, "");
                         }
                         finally
                         {
@@ -811,7 +811,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(ClearCatalogforPerpBatch_MDB()). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                    log.WriteLog("Excp(ClearCatalogforPerpBatch_MDB()). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
                     return false;
                 }
             }
@@ -843,7 +843,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Error in GetCatalogTempRecordsforBatch(). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                    log.WriteLog("Error in GetCatalogTempRecordsforBatch(). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
                     return dtCatalogTemp;
                 }
             }
@@ -873,14 +873,14 @@ namespace ZalroVel
                                 }
                                 catch (Exception exe_ex)
                                 {
-                                    log.WriteLog("Excp(ClearCatalogTempforTranspBatch_MDB(ExecuteNonQuery)). Err --- " + exe_ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                                    log.WriteLog("Excp(ClearCatalogTempforTranspBatch_MDB(ExecuteNonQuery)). Err --- " + exe_ex.Message, LOG0, SESSION_LOG, "");
                                 }
                                 myCmd.Dispose();
                             }
                         }
                         catch (Exception exe_ex)
                         {
-                            log.WriteLog("Excp(ClearCatalogTempforTranspBatch_MDB(command)). Err --- " + exe_ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                            log.WriteLog("Excp(ClearCatalogTempforTranspBatch_MDB(command)). Err --- " + exe_ex.Message, LOG0, SESSION_LOG, "");
                         }
                         finally
                         {
@@ -892,7 +892,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(ClearCatalogTempforTranspBatch_MDB()). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                    log.WriteLog("Excp(ClearCatalogTempforTranspBatch_MDB()). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
                     return false;
                 }
             }
