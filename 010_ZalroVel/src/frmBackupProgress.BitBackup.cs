@@ -189,7 +189,7 @@ namespace ZalroVel
                     }
                     catch (Exception xpe)
                     {
-                        log.WriteLog("Excp(Process_BitBackup_File) - " + xpe.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                        log.WriteLog("Excp(Process_BitBackup_File) - " + xpe.Message, LOG0, BACKUP_LOG, "S");
                         // If the long-path copy fails, the file is skipped entirely. Continuing
                         // would leave LPFileName empty while LPathID could still be nonzero.
                         return;
@@ -469,7 +469,7 @@ namespace ZalroVel
                                         }
                                         catch (Exception xz)
                                         {
-                                            log.WriteLog("Excp(process_BitBackup_File) - " + xz.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                            log.WriteLog("Excp(process_BitBackup_File) - " + xz.Message, LOG3, SESSION_LOG, "S");
                                         }
                                     }
                                 }
@@ -567,7 +567,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(process_BitBackup_File_Delimon) - Phase - " + iPhase.ToString() + " :: " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(process_BitBackup_File_Delimon) - Phase - " + iPhase.ToString() + " :: " + ex.Message, LOG3, SESSION_LOG, "S");
             }
             finally
             {
@@ -711,7 +711,7 @@ namespace ZalroVel
                         }
                         catch (System.Exception exb)
                         {
-                            log.WriteLog("Copying base file - " + exb.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                            log.WriteLog("Copying base file - " + exb.Message, LOG0, BACKUP_LOG, "S");
                         }
 
                         // copy completed
@@ -848,7 +848,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(Do_Full_Routine_BB_Delimon) - Phase - " + iPhase.ToString() + " :: " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(Do_Full_Routine_BB_Delimon) - Phase - " + iPhase.ToString() + " :: " + ex.Message, LOG3, SESSION_LOG, "S");
             }
             finally
             {
