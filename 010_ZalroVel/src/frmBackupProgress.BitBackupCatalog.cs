@@ -133,7 +133,7 @@ namespace ZalroVel
                         }
                         catch (Exception ex)
                         {
-                            log.WriteLog("DFR - " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                            log.WriteLog("DFR - " + ex.Message, LOG0, BACKUP_LOG, "S");
                         }
 
                         NewStatusMessage = "";
@@ -240,7 +240,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(Do_Full_Routine_BB) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(Do_Full_Routine_BB) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
             finally
             {
@@ -445,7 +445,7 @@ namespace ZalroVel
                                 }
                                 catch (Exception ex)
                                 {
-                                    log.WriteLog("Excp(Append_Catalog_BitBkup) - " + obj_BB_Prop.FileName + " => " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                    log.WriteLog("Excp(Append_Catalog_BitBkup) - " + obj_BB_Prop.FileName + " => " + ex.Message, LOG3, SESSION_LOG, "S");
                                     Counter.Files_Inserted_Excp++;
                                 }
 
@@ -453,7 +453,7 @@ namespace ZalroVel
                             }
                             catch (Exception ex)
                             {
-                                log.WriteLog("Excp(Append_Catalog_BitBkup) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                log.WriteLog("Excp(Append_Catalog_BitBkup) - " + ex.Message, LOG3, SESSION_LOG, "S");
                                 Counter.Files_Inserted_Excp++;
                             }
                         }
@@ -471,7 +471,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(Append_Catalog_BitBkup) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(Append_Catalog_BitBkup) - " + ex.Message, LOG3, SESSION_LOG, "S");
                 Counter.Files_Inserted_Excp++;
             }
             finally
@@ -552,7 +552,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(get_LastPatchFile_For_Delete) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(get_LastPatchFile_For_Delete) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -639,7 +639,7 @@ namespace ZalroVel
                                 }
                                 catch (Exception ex)
                                 {
-                                    log.WriteLog("Excp(set_Patch_Entry) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                                    log.WriteLog("Excp(set_Patch_Entry) - " + ex.Message, LOG0, SESSION_LOG, "S");
                                 }
 
                                 cmd.Dispose();
@@ -657,12 +657,12 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(set_Patch_Entry) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                    log.WriteLog("Excp(set_Patch_Entry) - " + ex.Message, LOG3, SESSION_LOG, "S");
                 }
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(set_Patch_Entry) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                log.WriteLog("Excp(set_Patch_Entry) - " + ex.Message, LOG0, SESSION_LOG, "S");
             }
             finally
             {
@@ -714,7 +714,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(DelFileAndFolder) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(DelFileAndFolder) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -741,7 +741,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(GetFilePath) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(GetFilePath) - " + ex.Message, LOG3, SESSION_LOG, "S");
                 return "";
             }
         }
@@ -787,7 +787,7 @@ namespace ZalroVel
                         }
                         catch (Exception ex)
                         {
-                            log.WriteLog("Excp(add_LastBaseName) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                            log.WriteLog("Excp(add_LastBaseName) - " + ex.Message, LOG3, SESSION_LOG, "S");
                         }
                     }
                 }
@@ -804,7 +804,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(add_LastBaseName) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(add_LastBaseName) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -937,7 +937,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(BitBackup_Routine) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(BitBackup_Routine) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -956,7 +956,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(setPatchParams) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(setPatchParams) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -1006,13 +1006,13 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(FileCopyThread) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(FileCopyThread) - " + ex.Message, LOG3, SESSION_LOG, "S");
 
                 // This catch sees only failures to start the thread. Copy errors are handled
                 // inside FileCopy.
-                if (!string.IsNullOrEmpty(ex.Message.ToString()))
+                if (!string.IsNullOrEmpty(ex.Message))
                 {
-                    if (ex.Message.ToString().Contains("The process cannot access the file because it is being used by another process"))
+                    if (ex.Message.Contains("The process cannot access the file because it is being used by another process"))
                     {
                         ThreadStatus = "VSS file";
                     }
@@ -1045,13 +1045,13 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(FileCopy) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(FileCopy) - " + ex.Message, LOG3, SESSION_LOG, "S");
 
                 // The English locked-file message maps to "VSS file". Any other exception is
                 // also reported as "VSS file" so the wait loop ends and the file is skipped.
-                if (!string.IsNullOrEmpty(ex.Message.ToString()))
+                if (!string.IsNullOrEmpty(ex.Message))
                 {
-                    if (ex.Message.ToString().Contains("The process cannot access the file because it is being used by another process"))
+                    if (ex.Message.Contains("The process cannot access the file because it is being used by another process"))
                     {
                         ThreadStatus = "VSS file";
                     }
