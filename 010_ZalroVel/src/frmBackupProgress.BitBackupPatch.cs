@@ -135,7 +135,7 @@ namespace ZalroVel
                         }
                         catch (Exception ex)
                         {
-                            log.WriteLog("Excp(Do_Patch_Routine_BB) - Phase - " + iPhase + " :: " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                            log.WriteLog("Excp(Do_Patch_Routine_BB) - Phase - " + iPhase + " :: " + ex.Message, LOG3, SESSION_LOG, "S");
                         }
                     }
                 }
@@ -254,7 +254,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(Do_Patch_Routine_BB) - Phase - " + iPhase + " :: " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(Do_Patch_Routine_BB) - Phase - " + iPhase + " :: " + ex.Message, LOG3, SESSION_LOG, "S");
             }
             finally
             {
@@ -303,7 +303,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(get_UniqueFilename_From_Longpath256) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(get_UniqueFilename_From_Longpath256) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
 
             dtSearch = null;
@@ -376,7 +376,7 @@ namespace ZalroVel
                     }
                     catch (Exception ex1)
                     {
-                        log.WriteLog("Excp(Process_BitBackup_File) - " + ex1.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                        log.WriteLog("Excp(Process_BitBackup_File) - " + ex1.Message, LOG0, BACKUP_LOG, "S");
                         return;
                     }
 
@@ -602,7 +602,7 @@ namespace ZalroVel
                                     }
                                     catch (Exception ex)
                                     {
-                                        log.WriteLog("Excp(process_BitBackup_File) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                        log.WriteLog("Excp(process_BitBackup_File) - " + ex.Message, LOG3, SESSION_LOG, "S");
                                     }
                                 }
                             }
@@ -681,7 +681,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(process_BitBackup_File) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(process_BitBackup_File) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
             finally
             {
