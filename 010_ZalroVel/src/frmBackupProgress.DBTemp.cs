@@ -81,7 +81,7 @@ namespace ZalroVel
                             }
                             catch (Exception exc1)
                             {
-                                this.log.WriteLog("Excp(Update_DBTemp) => " + exc1.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                                this.log.WriteLog("Excp(Update_DBTemp) => " + exc1.Message, LOG0, BACKUP_LOG, "S");
                             }
 
                             ocmdx.Dispose();
@@ -89,7 +89,7 @@ namespace ZalroVel
                     }
                     catch (Exception exc1)
                     {
-                        this.log.WriteLog("Excp(Update_DBTemp(command)) => " + exc1.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                        this.log.WriteLog("Excp(Update_DBTemp(command)) => " + exc1.Message, LOG0, BACKUP_LOG, "S");
                     }
                     finally
                     {
@@ -100,7 +100,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                this.log.WriteLog("Excp(Update_DBTemp) => " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                this.log.WriteLog("Excp(Update_DBTemp) => " + ex.Message, LOG0, BACKUP_LOG, "S");
             }
         }
 
@@ -140,7 +140,7 @@ namespace ZalroVel
                     }
                     catch (Exception ex)
                     {
-                        this.log.WriteLog("Excp(Select_DBTemp) - 1 : " + ex.Message.ToString(), LOG0, SESSION_LOG, "P");
+                        this.log.WriteLog("Excp(Select_DBTemp) - 1 : " + ex.Message, LOG0, SESSION_LOG, "P");
                     }
 
                     ocmdx.Dispose();
@@ -161,7 +161,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(GetData_MDB(ds)). Ex -- " + ex.Message.ToString(), LOG0, SESSION_LOG, "P");
+                    log.WriteLog("Excp(GetData_MDB(ds)). Ex -- " + ex.Message, LOG0, SESSION_LOG, "P");
                     dtbl = null;
                 }
 
@@ -179,7 +179,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(Select_DBTemp) - 2 : " + ex.Message.ToString(), LOG0, SESSION_LOG, "P");
+                log.WriteLog("Excp(Select_DBTemp) - 2 : " + ex.Message, LOG0, SESSION_LOG, "P");
                 return dtbl;
             }
         }
@@ -209,14 +209,14 @@ namespace ZalroVel
                             }
                             catch (Exception exc)
                             {
-                                this.log.WriteLog("Excp(Updates_DBTemp) => " + exc.Message.ToString(), LOG0, BACKUP_LOG, "P");
+                                this.log.WriteLog("Excp(Updates_DBTemp) => " + exc.Message, LOG0, BACKUP_LOG, "P");
                             }
                             ocmdx.Dispose();
                         }
                     }
                     catch (Exception exc)
                     {
-                        this.log.WriteLog("Excp(Updates_DBTemp(command)) => " + exc.Message.ToString(), LOG0, BACKUP_LOG, "P");
+                        this.log.WriteLog("Excp(Updates_DBTemp(command)) => " + exc.Message, LOG0, BACKUP_LOG, "P");
                     }
                     finally
                     {
@@ -229,7 +229,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                this.log.WriteLog("Excp(Updates_DBTemp) => " + ex.Message.ToString(), LOG0, BACKUP_LOG, "P");
+                this.log.WriteLog("Excp(Updates_DBTemp) => " + ex.Message, LOG0, BACKUP_LOG, "P");
             }
         }
 
@@ -258,7 +258,7 @@ namespace ZalroVel
                     }
                     catch (Exception ex)
                     {
-                        this.log.WriteLog("Excp(Select_DBTemp_Prep) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                        this.log.WriteLog("Excp(Select_DBTemp_Prep) - " + ex.Message, LOG0, SESSION_LOG, "");
                     }
 
                     ocmdx.Dispose();
@@ -277,7 +277,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(Select_DBTemp_Prep(dsData)). Ex -- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                    log.WriteLog("Excp(Select_DBTemp_Prep(dsData)). Ex -- " + ex.Message, LOG0, SESSION_LOG, "");
                     dtbl = null;
                 }
 
@@ -294,7 +294,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                this.log.WriteLog("Excp(Select_DBTemp_Prep) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                this.log.WriteLog("Excp(Select_DBTemp_Prep) - " + ex.Message, LOG0, SESSION_LOG, "");
                 return dtbl;
             }
         }
@@ -341,7 +341,7 @@ namespace ZalroVel
                             }
                             catch (Exception ex1)
                             {
-                                this.log.WriteLog("Excp(Check_ZeroCountRecords_DBTemp) - " + ex1.Message.ToString(), LOG0, SESSION_LOG, "S");
+                                this.log.WriteLog("Excp(Check_ZeroCountRecords_DBTemp) - " + ex1.Message, LOG0, SESSION_LOG, "S");
                             }
                         }
                     }
@@ -349,7 +349,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                this.log.WriteLog("Excp(Check_ZeroCountRecords_DBTemp) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                this.log.WriteLog("Excp(Check_ZeroCountRecords_DBTemp) - " + ex.Message, LOG0, SESSION_LOG, "S");
             }
         }
 
@@ -383,14 +383,14 @@ namespace ZalroVel
                             }
                             catch (Exception exc)
                             {
-                                this.log.WriteLog("Excp(DeleteRecord_DBTemp) => " + exc.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                                this.log.WriteLog("Excp(DeleteRecord_DBTemp) => " + exc.Message, LOG0, BACKUP_LOG, "S");
                             }
                             ocmdx.Dispose();
                         }
                     }
                     catch (Exception exc)
                     {
-                        this.log.WriteLog("Excp(DeleteRecord_DBTemp) => " + exc.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                        this.log.WriteLog("Excp(DeleteRecord_DBTemp) => " + exc.Message, LOG0, BACKUP_LOG, "S");
                     }
                     finally
                     {
@@ -402,7 +402,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                this.log.WriteLog("Excp(DeleteRecord_DBTemp) => " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                this.log.WriteLog("Excp(DeleteRecord_DBTemp) => " + ex.Message, LOG0, BACKUP_LOG, "S");
             }
         }
 
@@ -484,7 +484,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                this.log.WriteLog("Excp(ST_TempdbNameforTransfer) => " + ex.Message.ToString(), LOG0, BACKUP_LOG, "T");
+                this.log.WriteLog("Excp(ST_TempdbNameforTransfer) => " + ex.Message, LOG0, BACKUP_LOG, "T");
                 return "";
             }
         }
@@ -529,7 +529,7 @@ namespace ZalroVel
                                     }
                                     catch (Exception exc)
                                     {
-                                        this.log.WriteLog("Excp(DeleteTempDBforTransfers(file.Delete)) => " + exc.Message.ToString(), LOG0, BACKUP_LOG, "T");
+                                        this.log.WriteLog("Excp(DeleteTempDBforTransfers(file.Delete)) => " + exc.Message, LOG0, BACKUP_LOG, "T");
                                     }
 
                                     log.WriteLog("TempDB - " + file.Name.ToString() + " deleted.", LOG2, SESSION_LOG, "T");
@@ -549,7 +549,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                this.log.WriteLog("Error(DeleteTempDBforTransfers) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "T");
+                this.log.WriteLog("Error(DeleteTempDBforTransfers) - " + ex.Message, LOG0, SESSION_LOG, "T");
             }
         }
 
