@@ -177,7 +177,7 @@ namespace ZalroVel
                                     }
                                     catch (Exception e)
                                     {
-                                        log.WriteLog("Excp(InsertCatalogfromTemp(ExecuteNonQuery)). Err --- " + e.Message.ToString(), LOG0, SESSION_LOG, "");
+                                        log.WriteLog("Excp(InsertCatalogfromTemp(ExecuteNonQuery)). Err --- " + e.Message, LOG0, SESSION_LOG, "");
                                     } // catch (Exception e)
                                     command.Dispose();
                                 }
@@ -185,7 +185,7 @@ namespace ZalroVel
                         }
                         catch (Exception e)
                         {
-                            log.WriteLog("Excp(InsertCatalogfromTemp(command)). Err --- " + e.Message.ToString(), LOG0, SESSION_LOG, "");
+                            log.WriteLog("Excp(InsertCatalogfromTemp(command)). Err --- " + e.Message, LOG0, SESSION_LOG, "");
                         }
                         finally
                         {
@@ -206,7 +206,7 @@ namespace ZalroVel
             }
             catch (Exception e)
             {
-                log.WriteLog("Excp(InsertCatalogfromTemp()). Err --- " + e.Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Excp(InsertCatalogfromTemp()). Err --- " + e.Message, LOG0, SESSION_LOG, "");
                 return false;
             }
         }
@@ -236,14 +236,14 @@ namespace ZalroVel
                             }
                             catch (Exception e)
                             {
-                                log.WriteLog("Excp(ClearTempCatalog(ExecuteNonQuery)) - Ex : " + e.Message.ToString(), LOG0, SESSION_LOG, "T");
+                                log.WriteLog("Excp(ClearTempCatalog(ExecuteNonQuery)) - Ex : " + e.Message, LOG0, SESSION_LOG, "T");
                             } // catch (Exception e)
                             command.Dispose();
                         }
                     }
                     catch (Exception e)
                     {
-                        log.WriteLog("Excp(ClearTempCatalog(command)) - Ex : " + e.Message.ToString(), LOG0, SESSION_LOG, "T");
+                        log.WriteLog("Excp(ClearTempCatalog(command)) - Ex : " + e.Message, LOG0, SESSION_LOG, "T");
                     }// catch (Exception e)
                     finally
                     {
@@ -255,7 +255,7 @@ namespace ZalroVel
             }
             catch (Exception e)
             {
-                log.WriteLog("Excp(ClearTempCatalog()) - Ex : " + e.Message.ToString(), LOG0, SESSION_LOG, "T");
+                log.WriteLog("Excp(ClearTempCatalog()) - Ex : " + e.Message, LOG0, SESSION_LOG, "T");
                 return false;
             }
         }
@@ -460,7 +460,7 @@ namespace ZalroVel
             }
             catch (Exception e)
             {
-                log.WriteLog("Excp(TransferC2D()). Err --- " + e.Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Excp(TransferC2D()). Err --- " + e.Message, LOG0, SESSION_LOG, "");
             }
         }//end TransferC2D
 
@@ -719,7 +719,7 @@ namespace ZalroVel
             }
             catch (Exception e)
             {
-                log.WriteLog("Excp(ServerTransfer()). Err --- " + e.Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Excp(ServerTransfer()). Err --- " + e.Message, LOG0, SESSION_LOG, "");
             }
         } // Trasfer to Server
         #endregion "Client to Server"
