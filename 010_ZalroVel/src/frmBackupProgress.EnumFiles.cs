@@ -120,7 +120,7 @@ namespace ZalroVel
                     {
                         // Any failure on this one file is logged as access denied, and the scan of
                         // other files goes on.
-                        log.WriteLog("SKIPPED(Access Denied) - " + Ex.Message.ToString(), LOG2, BACKUP_LOG, "S");
+                        log.WriteLog("SKIPPED(Access Denied) - " + Ex.Message, LOG2, BACKUP_LOG, "S");
                     }
                 }
                 else
@@ -226,13 +226,13 @@ namespace ZalroVel
                     catch (Exception Ex)
                     {
                         // A failure to read attributes or list the folder skips the whole folder.
-                        log.WriteLog("SKIPPED(Access Denied) - " + Ex.Message.ToString(), LOG2, BACKUP_LOG, "S");
+                        log.WriteLog("SKIPPED(Access Denied) - " + Ex.Message, LOG2, BACKUP_LOG, "S");
                     }
                 }
             }
             catch (Exception Ex)
             {
-                log.WriteLog("Excp(enum_Files_Delimon)" + Ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(enum_Files_Delimon)" + Ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -533,7 +533,7 @@ namespace ZalroVel
             }
             catch (Exception Ex)
             {
-                log.WriteLog("Excp(Filter_Data) - " + Ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(Filter_Data) - " + Ex.Message, LOG3, SESSION_LOG, "S");
             }
             finally
             {
@@ -605,7 +605,7 @@ namespace ZalroVel
             }
             catch (Exception Ex)
             {
-                log.WriteLog("Error(process_LongPath_Delimon) - " + Ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error(process_LongPath_Delimon) - " + Ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
     }
