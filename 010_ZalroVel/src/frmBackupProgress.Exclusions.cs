@@ -112,7 +112,7 @@ namespace ZalroVel
                         }
                         catch (Exception ex)
                         {
-                            log.WriteLog("Error - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                            log.WriteLog("Error - " + ex.Message, LOG3, SESSION_LOG, "S");
                         }
                     }
                 }
@@ -143,7 +143,7 @@ namespace ZalroVel
 
             }
             catch (Exception Excp6)
-            { log.WriteLog("Error - " + Excp6.Message.ToString(), LOG3, SESSION_LOG, "S"); }
+            { log.WriteLog("Error - " + Excp6.Message, LOG3, SESSION_LOG, "S"); }
         }
 
         /// <summary>
@@ -497,7 +497,7 @@ namespace ZalroVel
                                         }
                                         catch (Exception Excp7)
                                         {
-                                            log.WriteLog("Error(Append_Catalog) - " + Excp7.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                            log.WriteLog("Error(Append_Catalog) - " + Excp7.Message, LOG3, SESSION_LOG, "S");
                                             Counter.Files_Inserted_Excp++;
                                         }
 
@@ -508,7 +508,7 @@ namespace ZalroVel
                                     }
                                     catch (Exception Excp8)
                                     {
-                                        log.WriteLog("Error(Append_Catalog) - " + Excp8.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                        log.WriteLog("Error(Append_Catalog) - " + Excp8.Message, LOG3, SESSION_LOG, "S");
                                         Counter.Files_Inserted_Excp++;
                                     }
                                 }
@@ -526,7 +526,7 @@ namespace ZalroVel
             }
             catch (Exception Excp8)
             {
-                log.WriteLog("Error(Append_Catalog) - " + Excp8.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error(Append_Catalog) - " + Excp8.Message, LOG3, SESSION_LOG, "S");
                 Counter.Files_Inserted_Excp++;
             }
 
@@ -579,7 +579,7 @@ namespace ZalroVel
                                     }
                                     catch (Exception Excp9)
                                     {
-                                        log.WriteLog("Error(set_Backup_Audit) - " + Excp9.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                        log.WriteLog("Error(set_Backup_Audit) - " + Excp9.Message, LOG3, SESSION_LOG, "S");
                                     }
                                     oCommand.Dispose();
                                 }
@@ -620,7 +620,7 @@ namespace ZalroVel
                                 }
                                 catch (Exception Excp9)
                                 {
-                                    log.WriteLog("Error - " + Excp9.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                    log.WriteLog("Error - " + Excp9.Message, LOG3, SESSION_LOG, "S");
                                 }
                                 oCommand.Dispose();
                             }
@@ -638,7 +638,7 @@ namespace ZalroVel
             }
             catch (Exception Excp10)
             {
-                log.WriteLog("Error - " + Excp10.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error - " + Excp10.Message, LOG3, SESSION_LOG, "S");
             }
 
 
