@@ -147,7 +147,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(IsExceedBackupThresolds()) => " + ex.Message.ToString(), LOG0, BACKUP_LOG, "");
+                log.WriteLog("Excp(IsExceedBackupThresolds()) => " + ex.Message, LOG0, BACKUP_LOG, "");
                 IsExceedBackupThresold = false;
                 lngTempDirectorySize = 0;
             }
