@@ -158,7 +158,7 @@ namespace ZalroVel
                         }
                         catch (Exception ex)
                         {
-                            log.WriteLog("Excp(VSS process) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                            log.WriteLog("Excp(VSS process) - " + ex.Message, LOG3, SESSION_LOG, "S");
                         }
 
                         log.WriteLog("VSS Completed Files Count - " + lstVSSCompletedFiles.Count, LOG3, SESSION_LOG, "S");
@@ -266,7 +266,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(get_IncludedFiles) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(get_IncludedFiles) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -310,7 +310,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(Process_Included_Files) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(Process_Included_Files) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
             return lstIncludedFiles;
         }
@@ -363,7 +363,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(Process_Excluded_Files) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(Process_Excluded_Files) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
             return lstExcludedFiles;
         }
@@ -568,7 +568,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(Process_Data) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(Process_Data) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -650,7 +650,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(gen_Trans_DB) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(gen_Trans_DB) - " + ex.Message, LOG3, SESSION_LOG, "S");
 
                 DBConn.ConnString_TransDB = "";
                 DBConn.Active_TransDB_Name = "";
@@ -693,7 +693,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -774,7 +774,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(EnumFiles_Included(2)) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(EnumFiles_Included(2)) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
             return lstIncludedFiles;
         }
@@ -819,7 +819,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(EnumFiles_Exclude) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(EnumFiles_Exclude) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
 
             return lstExcludedFiles;
@@ -912,7 +912,7 @@ namespace ZalroVel
                                             }
                                             catch (Exception ex)
                                             {
-                                                log.WriteLog("SKIPPED(Access Denied) - " + ex.Message.ToString(), LOG2, BACKUP_LOG, "S");
+                                                log.WriteLog("SKIPPED(Access Denied) - " + ex.Message, LOG2, BACKUP_LOG, "S");
                                             }
                                         }
 
@@ -927,13 +927,13 @@ namespace ZalroVel
                                 }
                                 catch (Exception ex)
                                 {
-                                    log.WriteLog("SKIPPED(Access Denied) - " + ex.Message.ToString(), LOG2, BACKUP_LOG, "S");
+                                    log.WriteLog("SKIPPED(Access Denied) - " + ex.Message, LOG2, BACKUP_LOG, "S");
                                 }
                             }
                         }
                         catch (Exception ex)
                         {
-                            log.WriteLog("SKIPPED(Access Denied) - " + ex.Message.ToString(), LOG2, BACKUP_LOG, "S");
+                            log.WriteLog("SKIPPED(Access Denied) - " + ex.Message, LOG2, BACKUP_LOG, "S");
                         }
                     }
                 }
@@ -987,7 +987,7 @@ namespace ZalroVel
                                         }
                                         catch (Exception ex)
                                         {
-                                            log.WriteLog("SKIPPED(Access Denied) - " + ex.Message.ToString(), LOG2, BACKUP_LOG, "S");
+                                            log.WriteLog("SKIPPED(Access Denied) - " + ex.Message, LOG2, BACKUP_LOG, "S");
                                         }
                                     }
 
@@ -1000,14 +1000,14 @@ namespace ZalroVel
                         }
                         catch (Exception ex)
                         {
-                            log.WriteLog("SKIPPED(Access Denied) - " + ex.Message.ToString(), LOG2, BACKUP_LOG, "S");
+                            log.WriteLog("SKIPPED(Access Denied) - " + ex.Message, LOG2, BACKUP_LOG, "S");
                         }
                     }
                 }
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(Enum_Dirs_Delimon) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(Enum_Dirs_Delimon) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
     }
