@@ -153,7 +153,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(get_Plugin_Backup_Type) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(get_Plugin_Backup_Type) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
 
             return sBackupType;
@@ -326,7 +326,7 @@ namespace ZalroVel
                             }
                             catch (Exception ex)
                             {
-                                log.WriteLog("Excp(Append_Catalog_SQL_Plugin) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                log.WriteLog("Excp(Append_Catalog_SQL_Plugin) - " + ex.Message, LOG3, SESSION_LOG, "S");
                             }
                             cmd.Dispose();
                         }
@@ -343,7 +343,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(Append_Catalog_SQL_Plugin) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(Append_Catalog_SQL_Plugin) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
         #endregion
@@ -490,7 +490,7 @@ namespace ZalroVel
           
             catch (Exception ex)
             {
-                log.WriteLog("Excp(process_BB_Plugins) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(process_BB_Plugins) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
            finally
             {
@@ -627,7 +627,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(Do_Full_Routine_BB_Plugins) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(Do_Full_Routine_BB_Plugins) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
             finally
             {
@@ -753,7 +753,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(Do_Patch_Routine_BB_Plugins) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(Do_Patch_Routine_BB_Plugins) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
             finally
             {
