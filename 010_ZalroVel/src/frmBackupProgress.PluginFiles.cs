@@ -195,7 +195,7 @@ namespace ZalroVel
                             }
                             catch (System.Exception ex)
                             {
-                                log.WriteLog("Excp(Append_Catalog_BB_Plugins) - " + obj_BB_Prop.FileName + " => " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                log.WriteLog("Excp(Append_Catalog_BB_Plugins) - " + obj_BB_Prop.FileName + " => " + ex.Message, LOG3, SESSION_LOG, "S");
                                 Counter.Files_Inserted_Excp += 1;
                             }
 
@@ -203,7 +203,7 @@ namespace ZalroVel
                         }
                         catch (System.Exception ex)
                         {
-                            log.WriteLog("Excp(Append_Catalog_BB_Plugins) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                            log.WriteLog("Excp(Append_Catalog_BB_Plugins) - " + ex.Message, LOG3, SESSION_LOG, "S");
                             Counter.Files_Inserted_Excp += 1;
                         }
                     }
@@ -217,7 +217,7 @@ namespace ZalroVel
             }
             catch (System.Exception ex)
             {
-                log.WriteLog("Excp(Append_Catalog_BB_Plugins) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(Append_Catalog_BB_Plugins) - " + ex.Message, LOG3, SESSION_LOG, "S");
                 Counter.Files_Inserted_Excp += 1;
             }
             finally
@@ -258,7 +258,7 @@ namespace ZalroVel
                 }
                 catch (System.Exception ex)
                 {
-                    log.WriteLog("Unable to get directory path - " + sFilepath + " Excp - " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                    log.WriteLog("Unable to get directory path - " + sFilepath + " Excp - " + ex.Message, LOG0, BACKUP_LOG, "S");
                 }
 
                 // Any leftover folder and zip from an earlier run are removed first, so old
@@ -273,7 +273,7 @@ namespace ZalroVel
                 }
                 catch (System.Exception ex)
                 {
-                    log.WriteLog("Unable to delete directory - " + SSDir + " Excp - " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                    log.WriteLog("Unable to delete directory - " + SSDir + " Excp - " + ex.Message, LOG0, BACKUP_LOG, "S");
                 }
 
                 try
@@ -285,7 +285,7 @@ namespace ZalroVel
                 }
                 catch (System.Exception ex)
                 {
-                    log.WriteLog("Unable to delete file - " + sFilepath + " Excp - " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                    log.WriteLog("Unable to delete file - " + sFilepath + " Excp - " + ex.Message, LOG0, BACKUP_LOG, "S");
                 }
 
                 log.WriteLog("Collecting files to zip..", LOG0, BACKUP_LOG, "S");
@@ -352,7 +352,7 @@ namespace ZalroVel
             }
             catch (System.Exception ex)
             {
-                log.WriteLog("Excp(Process_SystemState_Plugin_Files) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(Process_SystemState_Plugin_Files) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -400,7 +400,7 @@ namespace ZalroVel
             }
             catch (System.Exception ex)
             {
-                log.WriteLog("Excp(collect_FilesForZip) - " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                log.WriteLog("Excp(collect_FilesForZip) - " + ex.Message, LOG0, BACKUP_LOG, "S");
             }
             return rtn;
         }
@@ -596,7 +596,7 @@ namespace ZalroVel
                             catch (System.Exception ex)
                             {
                                 Counter.Files_Inserted_Excp += 1;
-                                log.WriteLog("Excp(Append_Catalog_SS_Plugin) - " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                                log.WriteLog("Excp(Append_Catalog_SS_Plugin) - " + ex.Message, LOG0, BACKUP_LOG, "S");
                             }
 
                             cmdScanDetails.Dispose();
@@ -604,7 +604,7 @@ namespace ZalroVel
                         catch (System.Exception ex)
                         {
                             Counter.Files_Inserted_Excp += 1;
-                            log.WriteLog("Excp(Append_Catalog_SS_Plugin) - " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                            log.WriteLog("Excp(Append_Catalog_SS_Plugin) - " + ex.Message, LOG0, BACKUP_LOG, "S");
                         }
                     }
                 }
@@ -617,7 +617,7 @@ namespace ZalroVel
             }
             catch (System.Exception ex)
             {
-                log.WriteLog("Excp(Append_Catalog_SS_Plugin) - " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                log.WriteLog("Excp(Append_Catalog_SS_Plugin) - " + ex.Message, LOG0, BACKUP_LOG, "S");
             }
             return iResult;
         }
@@ -677,7 +677,7 @@ namespace ZalroVel
                 }
                 catch (System.Exception ex) 
                 {
-                    log.WriteLog(ex.Message.ToString() == null ? "" : ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                    log.WriteLog(ex.Message == null ? "" : ex.Message, LOG0, BACKUP_LOG, "S");
                 }
 
                 try
@@ -751,17 +751,17 @@ namespace ZalroVel
                     }
                     catch (System.Exception ex)
                     {
-                        log.WriteLog("Unable to delete file - " + sFilepath + " Excp - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                        log.WriteLog("Unable to delete file - " + sFilepath + " Excp - " + ex.Message, LOG3, SESSION_LOG, "S");
                     }
                 }
                 catch (System.Exception ex)
                 {
-                    log.WriteLog("Excp(Process_SystemState_BitBackup) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                    log.WriteLog("Excp(Process_SystemState_BitBackup) - " + ex.Message, LOG3, SESSION_LOG, "S");
                 }
             }
             catch (System.Exception ex)
             {
-                log.WriteLog("Excp(Process_SystemState_BitBackup) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(Process_SystemState_BitBackup) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -820,7 +820,7 @@ namespace ZalroVel
                     }
                     catch (System.Exception ex)
                     {
-                        log.WriteLog("Excp(get_Included_Plugins) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                        log.WriteLog("Excp(get_Included_Plugins) - " + ex.Message, LOG3, SESSION_LOG, "S");
                     } 
                 }
 
@@ -839,7 +839,7 @@ namespace ZalroVel
             }
             catch (System.Exception ex) 
             {
-                log.WriteLog("Excp(get_Included_Plugins) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(get_Included_Plugins) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -894,7 +894,7 @@ namespace ZalroVel
             }
             catch (System.Exception ex)
             {
-                log.WriteLog("Error(Process_BMR_Plugin_Files) - " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                log.WriteLog("Error(Process_BMR_Plugin_Files) - " + ex.Message, LOG0, BACKUP_LOG, "S");
             } 
         }
     }
