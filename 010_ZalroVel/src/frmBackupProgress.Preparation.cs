@@ -52,7 +52,7 @@ namespace ZalroVel
                     catch (Exception ex)
                     {
                         string completionTime = "";
-                        log.WriteLog("Error(NoEnc_NoComp) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                        log.WriteLog("Error(NoEnc_NoComp) - " + ex.Message, LOG0, SESSION_LOG, "");
                         // DB_Type 1 sends the failed-stage update to the SQL store. Any other
                         // value sends it to the OLE DB store.
                         if (DBConn.DB_Type == (int)DBTypes.SQLDB)
@@ -72,7 +72,7 @@ namespace ZalroVel
             {
                 // Only a failure outside the per-file handling reaches here, such as one thrown
                 // while copying the list, and it ends the whole pass.
-                log.WriteLog("Error(NoEnc_NoComp) - " + exce.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error(NoEnc_NoComp) - " + exce.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -157,7 +157,7 @@ namespace ZalroVel
             {
                 // Any failure still shows the user the backup log before the error is logged.
                 System.Diagnostics.Process.Start("notepad.exe", LogWriter.BACKUP_LOG_PATH);
-                log.WriteLog("Error(get_Exception_Info) - " + exce.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error(get_Exception_Info) - " + exce.Message, LOG3, SESSION_LOG, "S");
             }
             dt_Exceptions = null;
         }
@@ -198,7 +198,7 @@ namespace ZalroVel
                 }
                 catch (Exception exce)
                 {
-                    log.WriteLog("tmrPrep_Tick() Object Initialization : " + exce.Message.ToString(), LOG3, SESSION_LOG, "P");
+                    log.WriteLog("tmrPrep_Tick() Object Initialization : " + exce.Message, LOG3, SESSION_LOG, "P");
                 }
 
                 if (bDisPrep == "False" && bPrepTmr == true)
@@ -530,7 +530,7 @@ namespace ZalroVel
                 }
                 catch (Exception exce)
                 {
-                    log.WriteLog("tmrPrep_Tick() Object Initialization : " + exce.Message.ToString(), LOG0, SESSION_LOG, "P");
+                    log.WriteLog("tmrPrep_Tick() Object Initialization : " + exce.Message, LOG0, SESSION_LOG, "P");
                 }
 
                 log.WriteLog("tmrPrep_Tick() objPrepSet.PrepTmr = " + objPrepSet.PrepTmr.ToString(), LOG3, SESSION_LOG, "P");
