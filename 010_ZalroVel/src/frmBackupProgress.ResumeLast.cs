@@ -67,14 +67,14 @@ namespace ZalroVel
                             }
                             catch (Exception ex)
                             {
-                                log.WriteLog("Error in Scan_Update_BackupAudit_SQL(). Err. : " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                                log.WriteLog("Error in Scan_Update_BackupAudit_SQL(). Err. : " + ex.Message, LOG0, SESSION_LOG, "");
                             }
                             cmd.Dispose();
                         }
                     }
                     catch (Exception e)
                     {
-                        log.WriteLog("Excp(Scan_Update_BackupAudit_SQL(command)). Ex. : " + e.Message.ToString(), LOG0, SESSION_LOG, "");
+                        log.WriteLog("Excp(Scan_Update_BackupAudit_SQL(command)). Ex. : " + e.Message, LOG0, SESSION_LOG, "");
                     }
                     
                     finally
@@ -87,7 +87,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error in Scan_Update_BackupAudit_SQL(). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Error in Scan_Update_BackupAudit_SQL(). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
             }
         }
 
@@ -113,7 +113,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error in ResumeLast(). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Error in ResumeLast(). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
             }
         }
 
@@ -192,7 +192,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error(get_Next_SubFolder_For_ResumeLast) - " +ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Error(get_Next_SubFolder_For_ResumeLast) - " +ex.Message, LOG0, SESSION_LOG, "");
             }
         }
 
@@ -592,7 +592,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error(ResumeLast_ScannedFileSize.) - " +ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Error(ResumeLast_ScannedFileSize.) - " +ex.Message, LOG0, SESSION_LOG, "");
             }            
         }
         #endregion
@@ -653,7 +653,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error in CompactTheDatabase_MDB(). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Error in CompactTheDatabase_MDB(). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
             }
         }
 
@@ -736,7 +736,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(ShrinkLog()). --> Ex : " + ex.Message.ToString(), LOG3, SESSION_LOG, "T");
+                log.WriteLog("Excp(ShrinkLog()). --> Ex : " + ex.Message, LOG3, SESSION_LOG, "T");
                return;
             }
 
@@ -810,7 +810,7 @@ namespace ZalroVel
             }
             catch (Exception e)
             {
-                log.WriteLog("Excp(ShrinkLog()). --> Ex. : " + e.Message.ToString(), LOG3, SESSION_LOG, "T");
+                log.WriteLog("Excp(ShrinkLog()). --> Ex. : " + e.Message, LOG3, SESSION_LOG, "T");
                 return;
             }
 
@@ -871,7 +871,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(gen_DBTemp) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                log.WriteLog("Excp(gen_DBTemp) - " + ex.Message, LOG0, SESSION_LOG, "S");
                 DBConn.ConnString_DBTemp = "";
             }
         }
@@ -914,14 +914,14 @@ namespace ZalroVel
                             }
                             catch (Exception ex)
                             {
-                                log.WriteLog("Excp(Append_DBTemp) => " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                                log.WriteLog("Excp(Append_DBTemp) => " + ex.Message, LOG0, BACKUP_LOG, "S");
                             }
                             cmd.Dispose();
                         }
                     }
                     catch (Exception ex)
                     {
-                        log.WriteLog("Excp(Append_DBTemp(command)) => " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                        log.WriteLog("Excp(Append_DBTemp(command)) => " + ex.Message, LOG0, BACKUP_LOG, "S");
                     }
                     finally
                     {
@@ -933,7 +933,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(Append_DBTemp) => " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                log.WriteLog("Excp(Append_DBTemp) => " + ex.Message, LOG0, BACKUP_LOG, "S");
             }            
         }
     }
