@@ -101,7 +101,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error(get_Files_ModifiedDate_FileByFile) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error(get_Files_ModifiedDate_FileByFile) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
         
@@ -123,7 +123,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(get_Drives_Info) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Excp(get_Drives_Info) - " + ex.Message, LOG0, SESSION_LOG, "");
             }
         }
         /// <summary>
@@ -157,7 +157,7 @@ namespace ZalroVel
             }
             catch (Exception logEx)
             {
-                log.WriteLog("Excp(SpecialFilters) - " + logEx.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                log.WriteLog("Excp(SpecialFilters) - " + logEx.Message, LOG0, BACKUP_LOG, "S");
             }
             return nextFilter;
         }
@@ -246,7 +246,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(IncrementFolder) - " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                log.WriteLog("Excp(IncrementFolder) - " + ex.Message, LOG0, BACKUP_LOG, "S");
             }
             return folder + sCurrFolder;
         }
@@ -296,14 +296,14 @@ namespace ZalroVel
                             }
                             catch (Exception ex)
                             {
-                                log.WriteLog("Excp(getList) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                                log.WriteLog("Excp(getList) - " + ex.Message, LOG0, SESSION_LOG, "S");
                             }
                         }
                     }
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(getList) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                    log.WriteLog("Excp(getList) - " + ex.Message, LOG0, SESSION_LOG, "S");
                 }
 
                 string Disp_Include_Str;
@@ -342,7 +342,7 @@ namespace ZalroVel
                             }
                             catch (Exception ex)
                             {
-                                log.WriteLog("Excp(IncFolders) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                                log.WriteLog("Excp(IncFolders) - " + ex.Message, LOG0, SESSION_LOG, "S");
                             }
                         }
                         log.WriteLog("------------------------------------------------------------------------------------------", LOG0, BACKUP_LOG, "S");
@@ -350,7 +350,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(IncFolders) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                    log.WriteLog("Excp(IncFolders) - " + ex.Message, LOG0, SESSION_LOG, "S");
                 }
                 
                 string Disp_Fi_Include_Str;
@@ -386,7 +386,7 @@ namespace ZalroVel
                             }
                             catch (Exception ex)
                             {
-                                log.WriteLog("Excp(IncFiles) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                                log.WriteLog("Excp(IncFiles) - " + ex.Message, LOG0, SESSION_LOG, "S");
                             }
                         }
                         log.WriteLog("------------------------------------------------------------------------------------------", LOG0, BACKUP_LOG, "S");
@@ -394,12 +394,12 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(IncFiles) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                    log.WriteLog("Excp(IncFiles) - " + ex.Message, LOG0, SESSION_LOG, "S");
                 }
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(get_InclList_ForLogs) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                log.WriteLog("Excp(get_InclList_ForLogs) - " + ex.Message, LOG0, SESSION_LOG, "S");
             }
         }
         /// <summary>
@@ -457,7 +457,7 @@ namespace ZalroVel
                 }
                 catch (Exception exCommonFolders)
                 {
-                    log.WriteLog("Excp(getCommonExclFolders) - " + exCommonFolders.Message.ToString(), LOG0, SESSION_LOG, "S");
+                    log.WriteLog("Excp(getCommonExclFolders) - " + exCommonFolders.Message, LOG0, SESSION_LOG, "S");
                 }
 
                 string sqry;
@@ -490,14 +490,14 @@ namespace ZalroVel
                             }
                             catch (Exception ex)
                             {
-                                log.WriteLog("Excp(getExclList) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                                log.WriteLog("Excp(getExclList) - " + ex.Message, LOG0, SESSION_LOG, "S");
                             }
                         }
                     }
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(getExclList) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                    log.WriteLog("Excp(getExclList) - " + ex.Message, LOG0, SESSION_LOG, "S");
                 }
 
                 string Disp_Exclude_Str;
@@ -530,7 +530,7 @@ namespace ZalroVel
                             }
                             catch (Exception ex)
                             {
-                                log.WriteLog("Excp(ExclFolders) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                                log.WriteLog("Excp(ExclFolders) - " + ex.Message, LOG0, SESSION_LOG, "S");
                             }
                         }
                         log.WriteLog("------------------------------------------------------------------------------------------", LOG0, BACKUP_LOG, "S");
@@ -538,7 +538,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(ExclFolders) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                    log.WriteLog("Excp(ExclFolders) - " + ex.Message, LOG0, SESSION_LOG, "S");
                 }
 
                 string Disp_Fi_Exclude_Str;
@@ -570,7 +570,7 @@ namespace ZalroVel
                             }
                             catch (Exception ex)
                             {
-                                log.WriteLog("Excp(ExclFiles) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                                log.WriteLog("Excp(ExclFiles) - " + ex.Message, LOG0, SESSION_LOG, "S");
                             }
                         }
                         log.WriteLog("------------------------------------------------------------------------------------------", LOG0, BACKUP_LOG, "S");
@@ -578,12 +578,12 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(ExclFiles) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                    log.WriteLog("Excp(ExclFiles) - " + ex.Message, LOG0, SESSION_LOG, "S");
                 }
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(get_ExclList_ForLogs) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                log.WriteLog("Excp(get_ExclList_ForLogs) - " + ex.Message, LOG0, SESSION_LOG, "S");
             }
         }
         /// <summary>
@@ -610,7 +610,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(InclFileTypes) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                    log.WriteLog("Excp(InclFileTypes) - " + ex.Message, LOG0, SESSION_LOG, "S");
                 }
 
                 try
@@ -623,7 +623,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(ExclFileTypes) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                    log.WriteLog("Excp(ExclFileTypes) - " + ex.Message, LOG0, SESSION_LOG, "S");
                 }
 
                 try
@@ -648,12 +648,12 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(Wildcards) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                    log.WriteLog("Excp(Wildcards) - " + ex.Message, LOG0, SESSION_LOG, "S");
                 }
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(get_otherList_ForLogs) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                log.WriteLog("Excp(get_otherList_ForLogs) - " + ex.Message, LOG0, SESSION_LOG, "S");
             }
         }
         
@@ -686,7 +686,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(add_To_FailedCollection) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                log.WriteLog("Excp(add_To_FailedCollection) - " + ex.Message, LOG0, SESSION_LOG, "S");
             }
         }
         /// <summary>
@@ -717,14 +717,14 @@ namespace ZalroVel
                         }
                         catch (Exception ex1)
                         {
-                            log.WriteLog("Excp(get_Failed_Files_Collection) - " + ex1.Message.ToString(), LOG0, SESSION_LOG, "S");
+                            log.WriteLog("Excp(get_Failed_Files_Collection) - " + ex1.Message, LOG0, SESSION_LOG, "S");
                         }
                     }
                 }
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(get_Failed_Files_Collection) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                log.WriteLog("Excp(get_Failed_Files_Collection) - " + ex.Message, LOG0, SESSION_LOG, "S");
             }
         }
         /// <summary>
@@ -906,7 +906,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error(get_LongPath_ID) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error(get_LongPath_ID) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
 
             try
@@ -951,7 +951,7 @@ namespace ZalroVel
                                 }
                                 catch (Exception ex)
                                 {
-                                    log.WriteLog("Excp(Delete_LongPath_Entry) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                    log.WriteLog("Excp(Delete_LongPath_Entry) - " + ex.Message, LOG3, SESSION_LOG, "S");
                                 }
                                 insertCommand.Dispose();
                             }
@@ -982,7 +982,7 @@ namespace ZalroVel
                                 }
                                 catch (Exception ex)
                                 {
-                                    log.WriteLog("Excp(Delete_LongPath_Entry) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                    log.WriteLog("Excp(Delete_LongPath_Entry) - " + ex.Message, LOG3, SESSION_LOG, "S");
                                 }
                                 insertCommand.Dispose();
                             }
@@ -998,7 +998,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(Delete_LongPath_Entry) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(Delete_LongPath_Entry) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
             if (iFlag != 1)
             {
@@ -1043,7 +1043,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(get_ExcludedFiles) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(get_ExcludedFiles) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
     }
