@@ -53,7 +53,7 @@ namespace ZalroVel
                     }
                     catch (Exception ex)
                     {
-                        log.WriteLog("Error - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                        log.WriteLog("Error - " + ex.Message, LOG3, SESSION_LOG, "S");
                     }
                     finally
                     {
@@ -96,7 +96,7 @@ namespace ZalroVel
                     }
                     catch (Exception ex)
                     {
-                        log.WriteLog("Error - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                        log.WriteLog("Error - " + ex.Message, LOG3, SESSION_LOG, "S");
                     }
                     dsBackupSet.Tables.Clear();
                     daSQLDB.Dispose();
@@ -391,7 +391,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error(get_Schedule_Info) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error(get_Schedule_Info) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -453,7 +453,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error(get_Next_SubFolder) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error(get_Next_SubFolder) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -496,7 +496,7 @@ namespace ZalroVel
                     }
                     catch (Exception ex)
                     {
-                        log.WriteLog("Error - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                        log.WriteLog("Error - " + ex.Message, LOG0, SESSION_LOG, "S");
                     }
                     finally
                     {
@@ -515,7 +515,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(getData_OLDB(ds)). Ex -- " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                    log.WriteLog("Excp(getData_OLDB(ds)). Ex -- " + ex.Message, LOG0, SESSION_LOG, "S");
                     dt = null;
                 }
                 try
@@ -527,7 +527,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                log.WriteLog("Error - " + ex.Message, LOG0, SESSION_LOG, "S");
                 return dt;
             }
         }
@@ -556,7 +556,7 @@ namespace ZalroVel
                     }
                     catch (Exception ex)
                     {
-                        log.WriteLog("Error - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                        log.WriteLog("Error - " + ex.Message, LOG3, SESSION_LOG, "S");
                     }
                     daSQLDB.Dispose();
                     conn_SQLDB.Close();
@@ -571,7 +571,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(GetData_MDB(ds)). Ex -- " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                    log.WriteLog("Excp(GetData_MDB(ds)). Ex -- " + ex.Message, LOG0, SESSION_LOG, "S");
                     dt = null;
                 }
                 try
@@ -583,7 +583,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                log.WriteLog("Error - " + ex.Message, LOG0, SESSION_LOG, "S");
                 return dt;
             }
         }
@@ -660,7 +660,7 @@ namespace ZalroVel
                                     catch (Exception ex)
                                     {
                                         cmdSQLDB.Parameters.AddWithValue("@StoreName", "ERROR" + Counter.Files_Inserted.ToString() + ".rbx");
-                                        log.WriteLog("StoreName Error - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                        log.WriteLog("StoreName Error - " + ex.Message, LOG3, SESSION_LOG, "S");
                                     }
                                     cmdSQLDB.Parameters.AddWithValue("@OrigSize", oFile.FileSize);
 
@@ -714,7 +714,7 @@ namespace ZalroVel
                                 }
                                 catch (Exception ex)
                                 {
-                                    log.WriteLog("Error - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                    log.WriteLog("Error - " + ex.Message, LOG3, SESSION_LOG, "S");
                                 }
                                 cmdSQLDB.Dispose();
                             }
@@ -733,7 +733,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -768,7 +768,7 @@ namespace ZalroVel
                             }
                             catch (Exception ex)
                             {
-                                log.WriteLog("Error - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                log.WriteLog("Error - " + ex.Message, LOG3, SESSION_LOG, "S");
                             }
                             cmdMDB.Dispose();
                         }
@@ -783,7 +783,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -812,7 +812,7 @@ namespace ZalroVel
                             }
                             catch (Exception ex)
                             {
-                                log.WriteLog("Error - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                log.WriteLog("Error - " + ex.Message, LOG3, SESSION_LOG, "S");
                             }
                             cmdSQLDB.Dispose();
                         }
@@ -827,7 +827,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -855,7 +855,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error(gen_StoreName) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error(gen_StoreName) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
     }
