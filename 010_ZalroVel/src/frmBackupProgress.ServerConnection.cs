@@ -159,7 +159,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error in ConnectFTPforBatch(). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Error in ConnectFTPforBatch(). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
                 tmr_Progress.Enabled = true;
             }
         }
@@ -309,7 +309,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error in ConnectServerFTP(). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Error in ConnectServerFTP(). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
                 //Added On for Batch
                 tmr_Progress.Enabled = true;
                 tmrTransfer.Enabled = true;
@@ -601,7 +601,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(ConnectServerFTP()). Ex --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Excp(ConnectServerFTP()). Ex --- " + ex.Message, LOG0, SESSION_LOG, "");
                 tmr_Progress.Enabled = true;
                 tmrTransfer.Enabled = true;
                 return false;
@@ -673,7 +673,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error in RCDProcess_LoadEvent(). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Error in RCDProcess_LoadEvent(). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
                 tmr_Progress.Enabled = true;
             }
         }
