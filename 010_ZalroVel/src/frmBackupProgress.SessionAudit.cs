@@ -501,7 +501,7 @@ namespace ZalroVel
                                     }
                                     catch (Exception ex)
                                     {
-                                        log.WriteLog("Excp(RCDProcess(iniNew)). ex --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                                        log.WriteLog("Excp(RCDProcess(iniNew)). ex --- " + ex.Message, LOG0, SESSION_LOG, "");
                                     }
                                 }
 
@@ -525,7 +525,7 @@ namespace ZalroVel
                                     }
                                     catch (Exception ex)
                                     {
-                                        log.WriteLog("Excp(RCDProcess(SendSessionInfo)). exxx --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                                        log.WriteLog("Excp(RCDProcess(SendSessionInfo)). exxx --- " + ex.Message, LOG0, SESSION_LOG, "");
                                     }
 
                                     // Only a successful upload clears the failed state. If the
@@ -612,12 +612,12 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(RCDProcess()). Err1 --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                    log.WriteLog("Excp(RCDProcess()). Err1 --- " + ex.Message, LOG0, SESSION_LOG, "");
                 }
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(RCDProcess()). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Excp(RCDProcess()). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
                 tmr_Progress.Enabled = true;
             }
         }
@@ -739,13 +739,13 @@ namespace ZalroVel
                             }
                             catch (Exception ex)
                             {
-                                log.WriteLog("Excp(Update_BackupAudit_MDB(ExecuteNonQuery)). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                                log.WriteLog("Excp(Update_BackupAudit_MDB(ExecuteNonQuery)). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
                             }
                         }
                     }
                     catch (Exception ex)
                     {
-                        log.WriteLog("Excp(Update_BackupAudit_MDB(command)). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                        log.WriteLog("Excp(Update_BackupAudit_MDB(command)). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
                     }
                     finally
                     {
@@ -756,7 +756,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(Update_BackupAudit_MDB()). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Excp(Update_BackupAudit_MDB()). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
             }
         }
 
@@ -875,13 +875,13 @@ namespace ZalroVel
                             }
                             catch (Exception ex)
                             {
-                                log.WriteLog("Excp(Update_BackupAudit_SQL(ExecuteNonQuery)). Err. : " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                                log.WriteLog("Excp(Update_BackupAudit_SQL(ExecuteNonQuery)). Err. : " + ex.Message, LOG0, SESSION_LOG, "");
                             }
                         }
                     }
                     catch (Exception ex)
                     {
-                        log.WriteLog("Excp(Update_BackupAudit_SQL(command)). Err. : " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                        log.WriteLog("Excp(Update_BackupAudit_SQL(command)). Err. : " + ex.Message, LOG0, SESSION_LOG, "");
                     }
                     finally
                     {
@@ -892,7 +892,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(Update_BackupAudit_SQL()). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Excp(Update_BackupAudit_SQL()). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
             }
         }
 
@@ -935,7 +935,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error in Update_BackupAudit_Ini(). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Error in Update_BackupAudit_Ini(). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
             }
         }
 
@@ -981,7 +981,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error in AppendFileSizetoIni(). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Error in AppendFileSizetoIni(). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
             }
         }
 
@@ -1031,13 +1031,13 @@ namespace ZalroVel
                             }
                             catch (Exception ex)
                             {
-                                log.WriteLog("Error in Scan_Update_BackupAudit_MDB(). Err. : " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                                log.WriteLog("Error in Scan_Update_BackupAudit_MDB(). Err. : " + ex.Message, LOG0, SESSION_LOG, "");
                             }
                         }
                     }
                     catch (Exception ex)
                     {
-                        log.WriteLog("Excp(Scan_Update_BackupAudit_MDB(command)). Err. : " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                        log.WriteLog("Excp(Scan_Update_BackupAudit_MDB(command)). Err. : " + ex.Message, LOG0, SESSION_LOG, "");
                     }
                     finally
                     {
@@ -1048,7 +1048,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error in Scan_Update_BackupAudit_MDB(). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Error in Scan_Update_BackupAudit_MDB(). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
             }
         }
     }
