@@ -402,7 +402,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error(get_BackupSetUpINI_Info) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error(get_BackupSetUpINI_Info) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
 
         }
@@ -438,7 +438,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(ShowStatus) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                log.WriteLog("Excp(ShowStatus) - " + ex.Message, LOG0, SESSION_LOG, "S");
             }
         }
 
@@ -605,7 +605,7 @@ namespace ZalroVel
             {
                 // COM errors raised through InvokeMember arrive wrapped in
                 // TargetInvocationException, so the inner message is the useful one.
-                log.WriteLog("Error(CompactAccessDB) - " + (ex.InnerException ?? ex).Message.ToString(), LOG0, SESSION_LOG, "");
+                log.WriteLog("Error(CompactAccessDB) - " + (ex.InnerException ?? ex).Message, LOG0, SESSION_LOG, "");
             }
         }
         #endregion
@@ -730,7 +730,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(Process_SQL_Plugin_Files) - " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                    log.WriteLog("Excp(Process_SQL_Plugin_Files) - " + ex.Message, LOG0, BACKUP_LOG, "S");
                 }             
                 #endregion   
            
@@ -803,7 +803,7 @@ namespace ZalroVel
                 }
                 catch (Exception ex)
                 {
-                    log.WriteLog("Excp(Process_SQL_Plugin_Files) - " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                    log.WriteLog("Excp(Process_SQL_Plugin_Files) - " + ex.Message, LOG0, BACKUP_LOG, "S");
                 }
                 #region "Perform Backup"
                 //While Statement for new Validation Implementation
@@ -981,7 +981,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(Process_SQL_Plugin_Files) - " + ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                log.WriteLog("Excp(Process_SQL_Plugin_Files) - " + ex.Message, LOG0, BACKUP_LOG, "S");
             }
         }
         #endregion
