@@ -202,7 +202,7 @@ namespace ZalroVel
                                }
                                catch (Exception excp)
                                {
-                                   log.WriteLog("Excp(Append_Catalog_BitBkup_VSS) - " + obj_BB_Prop.FileName + " => " + excp.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                   log.WriteLog("Excp(Append_Catalog_BitBkup_VSS) - " + obj_BB_Prop.FileName + " => " + excp.Message, LOG3, SESSION_LOG, "S");
                                    Counter.Files_Inserted_Excp = Counter.Files_Inserted_Excp + 1;
                                }
 
@@ -212,7 +212,7 @@ namespace ZalroVel
                            }
                            catch (Exception exo)
                            {
-                               log.WriteLog("Excp(Append_Catalog_BitBkup_VSS) - " + exo.Message.ToString(), LOG3, SESSION_LOG, "S");
+                               log.WriteLog("Excp(Append_Catalog_BitBkup_VSS) - " + exo.Message, LOG3, SESSION_LOG, "S");
                                Counter.Files_Inserted_Excp = Counter.Files_Inserted_Excp + 1;
                            }
                        }
@@ -230,7 +230,7 @@ namespace ZalroVel
 
            catch (Exception ex)
            {
-               log.WriteLog("Excp(Append_Catalog_BitBkup_VSS) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+               log.WriteLog("Excp(Append_Catalog_BitBkup_VSS) - " + ex.Message, LOG3, SESSION_LOG, "S");
                Counter.Files_Inserted_Excp = Counter.Files_Inserted_Excp + 1;
            }
            finally
@@ -281,7 +281,7 @@ namespace ZalroVel
            }
            catch (Exception ex)
            {
-               log.WriteLog("Error(CancelBackup) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+               log.WriteLog("Error(CancelBackup) - " + ex.Message, LOG3, SESSION_LOG, "S");
            }
        }
 
@@ -317,7 +317,7 @@ namespace ZalroVel
                    log.WriteLog("DBConn.DB_Path value is empty.", LOG0, BACKUP_LOG, "S");
                }
            } catch (Exception ex) {
-               log.WriteLog("Error(DeleteTempDBs) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+               log.WriteLog("Error(DeleteTempDBs) - " + ex.Message, LOG0, SESSION_LOG, "S");
            }
        }
 
@@ -404,7 +404,7 @@ namespace ZalroVel
                }
                catch (Exception ex)
                {
-                   log.WriteLog(ex.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                   log.WriteLog(ex.Message, LOG0, BACKUP_LOG, "S");
                }
 
                gen_DBTemp();
@@ -536,12 +536,12 @@ namespace ZalroVel
                }
                catch (Exception ex)
                {
-                   log.WriteLog("Excp(Start_Scan(4)) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                   log.WriteLog("Excp(Start_Scan(4)) - " + ex.Message, LOG3, SESSION_LOG, "S");
                }
            }
            catch (Exception ex)
            {
-               log.WriteLog("Excp(Start_Scan) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+               log.WriteLog("Excp(Start_Scan) - " + ex.Message, LOG3, SESSION_LOG, "S");
            }
        }
 
@@ -678,7 +678,7 @@ namespace ZalroVel
            }
            catch (Exception ex)
            {
-               log.WriteLog("Excp(log_Included_List) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+               log.WriteLog("Excp(log_Included_List) - " + ex.Message, LOG3, SESSION_LOG, "S");
            }
        }
 
