@@ -180,7 +180,7 @@ namespace ZalroVel
             }
             catch (System.Exception ex)
             {
-                log.WriteLog("Excp(ConnectFTP()). Err --- " + ex.Message.ToString());
+                log.WriteLog("Excp(ConnectFTP()). Err --- " + ex.Message);
                 tmr_Progress.Enabled = true;
                 return false;
             }
@@ -241,7 +241,7 @@ namespace ZalroVel
             }
             catch (System.Exception ex)
             {
-                log.WriteLog("Excp(UpdateStatus()) - Ex : " + ex.Message.ToString(), LOG0, SESSION_LOG, "T");
+                log.WriteLog("Excp(UpdateStatus()) - Ex : " + ex.Message, LOG0, SESSION_LOG, "T");
             }
         }
 
@@ -362,7 +362,7 @@ namespace ZalroVel
             }
             catch (System.Exception ex)
             {
-                log.WriteLog("Excp(tmrSynch_Tick()) - Ex : " + ex.Message.ToString(), LOG0, SESSION_LOG, "T");
+                log.WriteLog("Excp(tmrSynch_Tick()) - Ex : " + ex.Message, LOG0, SESSION_LOG, "T");
             }
         }
 
@@ -585,7 +585,7 @@ namespace ZalroVel
             }
             catch (System.Exception ex)
             {
-                log.WriteLog("Excp(UpdateBackupStatus()) - Ex : " + ex.Message.ToString(), LOG0, SESSION_LOG, "T");
+                log.WriteLog("Excp(UpdateBackupStatus()) - Ex : " + ex.Message, LOG0, SESSION_LOG, "T");
             }
         }
 
@@ -614,7 +614,7 @@ namespace ZalroVel
             catch (System.Exception ex)
             {
                 log.WriteLog("GetTempDBNameforBatch()- Counter.Files_Inserted = " + Counter.Files_Inserted.ToString(), LOG3, SESSION_LOG, "T");
-                log.WriteLog("GetTempDBNameforBatch()- Exception : " + ex.Message.ToString(), LOG3, SESSION_LOG, "T");
+                log.WriteLog("GetTempDBNameforBatch()- Exception : " + ex.Message, LOG3, SESSION_LOG, "T");
                 // With no batch database found, the pending database count is reset. After the
                 // scan has finished, the preparation timer flag is also cleared, since no more
                 // batch databases will appear.
