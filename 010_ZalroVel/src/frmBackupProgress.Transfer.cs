@@ -114,7 +114,7 @@ namespace ZalroVel
             }
             catch (Exception e)
             {
-                log.WriteLog("Excp(GetPreparedFiles()). Err --- " + e.Message.ToString());
+                log.WriteLog("Excp(GetPreparedFiles()). Err --- " + e.Message);
                 return objFileDetails;
             }
         }
@@ -157,7 +157,7 @@ namespace ZalroVel
             }
             catch (Exception e)
             {
-                log.WriteLog("Excp(GetPreparedFiles()). Err --- " + e.Message.ToString());
+                log.WriteLog("Excp(GetPreparedFiles()). Err --- " + e.Message);
                 return objFileDetails;
             }
         }
@@ -195,7 +195,7 @@ namespace ZalroVel
             }
             catch (Exception e)
             {
-                log.WriteLog("Excp(GetFileTransferred()). Err --- " + e.Message.ToString());
+                log.WriteLog("Excp(GetFileTransferred()). Err --- " + e.Message);
                 return objTransDetails;
             }
         }
@@ -231,7 +231,7 @@ namespace ZalroVel
                             }
                             catch (Exception ex)
                             {
-                                log.WriteLog("Error in UpdateProcessStage_OLDB(ExecuteNonQuery). Err. : " + ex.Message.ToString());
+                                log.WriteLog("Error in UpdateProcessStage_OLDB(ExecuteNonQuery). Err. : " + ex.Message);
                             }
                             MyCommand.Dispose();
 
@@ -239,7 +239,7 @@ namespace ZalroVel
                     }
                     catch (Exception e)
                     {
-                        log.WriteLog("Excp(UpdateProcessStage_OLDB(command)). Err. : " + e.Message.ToString());
+                        log.WriteLog("Excp(UpdateProcessStage_OLDB(command)). Err. : " + e.Message);
                     }
                     finally
                     {
@@ -250,7 +250,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(UpdateProcessStage_OLDB()). Err. : " + ex.Message.ToString());
+                log.WriteLog("Excp(UpdateProcessStage_OLDB()). Err. : " + ex.Message);
             }
         }
 
@@ -283,7 +283,7 @@ namespace ZalroVel
                             }
                             catch (Exception e)
                             {
-                                log.WriteLog("Excp(UpdateProcessStage_SQL(ExecuteNonQuery)). Err -- " + e.Message.ToString());
+                                log.WriteLog("Excp(UpdateProcessStage_SQL(ExecuteNonQuery)). Err -- " + e.Message);
                             }
                             MyCommand.Dispose();
 
@@ -291,7 +291,7 @@ namespace ZalroVel
                     }
                     catch (Exception e)
                     {
-                        log.WriteLog("Excp(UpdateProcessStage_SQL(command)). Err -- " + e.Message.ToString());
+                        log.WriteLog("Excp(UpdateProcessStage_SQL(command)). Err -- " + e.Message);
                     }
                     finally
                     {
@@ -302,7 +302,7 @@ namespace ZalroVel
             }
             catch (Exception e)
             {
-                log.WriteLog("Excp(UpdateProcessStage_SQL()). Err -- " + e.Message.ToString());
+                log.WriteLog("Excp(UpdateProcessStage_SQL()). Err -- " + e.Message);
             }
         }
 
@@ -464,7 +464,7 @@ namespace ZalroVel
             }
             catch (Exception e)
             {
-                log.WriteLog("Error in LoadTransferDetails(). Err --- " + e.Message.ToString());
+                log.WriteLog("Error in LoadTransferDetails(). Err --- " + e.Message);
             }
         }
 
@@ -670,7 +670,7 @@ namespace ZalroVel
             }
             catch (Exception e)
             {
-                log.WriteLog("Excp(LoadTransferDetails()). Err --- " + e.Message.ToString());
+                log.WriteLog("Excp(LoadTransferDetails()). Err --- " + e.Message);
             }
         }
 
@@ -760,7 +760,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error in tmrTransfer_Tick(). Err --- " + ex.Message.ToString(), LOG3, SESSION_LOG, "");
+                log.WriteLog("Error in tmrTransfer_Tick(). Err --- " + ex.Message, LOG3, SESSION_LOG, "");
             }
         }
             #endregion
@@ -810,7 +810,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(tmrTransfer_Tick(Initialize)). Err --- " + ex.Message.ToString(), LOG0, SESSION_LOG, "T");
+                log.WriteLog("Excp(tmrTransfer_Tick(Initialize)). Err --- " + ex.Message, LOG0, SESSION_LOG, "T");
             }
             // transTMR counts ticks; no transfer work happens until it passes 30.
             transTMR++;
@@ -898,7 +898,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Excp(tmrTransfer_Tick()). Err --- " + ex.Message.ToString(), LOG3, SESSION_LOG, "T");
+                log.WriteLog("Excp(tmrTransfer_Tick()). Err --- " + ex.Message, LOG3, SESSION_LOG, "T");
             }
         }
 
@@ -913,7 +913,7 @@ namespace ZalroVel
             }
             catch (Exception e)
             {
-                log.WriteLog("Error in ResetArchieveBit(). Err --- " + e.Message.ToString());
+                log.WriteLog("Error in ResetArchieveBit(). Err --- " + e.Message);
             }
         }
 
@@ -1015,7 +1015,7 @@ namespace ZalroVel
             }
             catch (Exception e)
             {
-                log.WriteLog("Error in InsertCatalogfromTemp(). Err --- " + e.Message.ToString());
+                log.WriteLog("Error in InsertCatalogfromTemp(). Err --- " + e.Message);
                 return false;
             }
         }
@@ -1046,7 +1046,7 @@ namespace ZalroVel
             }
             catch (Exception e)
             {
-                log.WriteLog("Excp(GetCatalogTempRecords()). Err --- " + e.Message.ToString());
+                log.WriteLog("Excp(GetCatalogTempRecords()). Err --- " + e.Message);
                 return objTransDetails;
             }
         }
