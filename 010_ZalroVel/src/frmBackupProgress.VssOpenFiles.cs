@@ -360,7 +360,7 @@ namespace ZalroVel
                         }
                         catch (System.Exception ex)
                         {
-                            log.WriteLog("Excp(VSS) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                            log.WriteLog("Excp(VSS) - " + ex.Message, LOG0, SESSION_LOG, "S");
                         }
                     }
                 }
@@ -652,7 +652,7 @@ namespace ZalroVel
                         }
                         catch (System.Exception ex)
                         {
-                            log.WriteLog("Excp(VSS) - " + ex.Message.ToString(), LOG0, SESSION_LOG, "S");
+                            log.WriteLog("Excp(VSS) - " + ex.Message, LOG0, SESSION_LOG, "S");
                         }
                     }
                 }
@@ -707,14 +707,14 @@ namespace ZalroVel
                                 }
                                 catch (System.Exception exc)
                                 {
-                                    log.WriteLog("Excp(WriteExcp_VSS) - " + exc.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                    log.WriteLog("Excp(WriteExcp_VSS) - " + exc.Message, LOG3, SESSION_LOG, "S");
                                 }
                                 objOLECmdWEE.Dispose();
                             }
                         }
                         catch (System.Exception excp)
                         {
-                            log.WriteLog("Excp(WriteExcp_VSS) - " + excp.Message.ToString(), LOG3, SESSION_LOG, "S");
+                            log.WriteLog("Excp(WriteExcp_VSS) - " + excp.Message, LOG3, SESSION_LOG, "S");
                         }
                         finally
                         {
@@ -745,14 +745,14 @@ namespace ZalroVel
                                 }
                                 catch (System.Exception exc)
                                 {
-                                    log.WriteLog("Excp(WriteExcp_VSS) - " + exc.Message.ToString(), LOG3, SESSION_LOG, "S");
+                                    log.WriteLog("Excp(WriteExcp_VSS) - " + exc.Message, LOG3, SESSION_LOG, "S");
                                 }
                                 objSQLCmdWEE.Dispose();
                             }
                         }
                         catch (System.Exception excp)
                         {
-                            log.WriteLog("Excp(WriteExcp_VSS) - " + excp.Message.ToString(), LOG3, SESSION_LOG, "S");
+                            log.WriteLog("Excp(WriteExcp_VSS) - " + excp.Message, LOG3, SESSION_LOG, "S");
                         }
                         finally
                         {
@@ -764,7 +764,7 @@ namespace ZalroVel
             }
             catch (System.Exception exc)
             {
-                log.WriteLog("Excp(WriteExcp_VSS) - " + exc.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(WriteExcp_VSS) - " + exc.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -796,7 +796,7 @@ namespace ZalroVel
             }
             catch (System.Exception exc)
             {
-                log.WriteLog("Excp(DeleteFile()) - " + exc.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(DeleteFile()) - " + exc.Message, LOG3, SESSION_LOG, "S");
             }
 
         }
@@ -837,7 +837,7 @@ namespace ZalroVel
             }
             catch (System.Exception exc)
             {
-                log.WriteLog("Excp(GetVssStatus()) - " + exc.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Excp(GetVssStatus()) - " + exc.Message, LOG3, SESSION_LOG, "S");
             }
         }
 
@@ -936,14 +936,14 @@ namespace ZalroVel
                         }
                         catch (System.Exception excx)
                         {
-                            log.WriteLog("Excp(process_BitBkup_VSS) - " + excx.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                            log.WriteLog("Excp(process_BitBkup_VSS) - " + excx.Message, LOG0, BACKUP_LOG, "S");
                         }
                     }
                 }
             }
             catch (System.Exception exc)
             {
-                log.WriteLog("Excp(process_BitBkup_VSS) - " + exc.Message.ToString(), LOG0, BACKUP_LOG, "S");
+                log.WriteLog("Excp(process_BitBkup_VSS) - " + exc.Message, LOG0, BACKUP_LOG, "S");
             }
         }
     }
