@@ -260,7 +260,7 @@ namespace ZalroVel
             }
             catch (Exception ex)
             {
-                log.WriteLog("Error(frmBackupProgress_Load) - " + ex.Message.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("Error(frmBackupProgress_Load) - " + ex.Message, LOG3, SESSION_LOG, "S");
             }
         }
         #endregion
