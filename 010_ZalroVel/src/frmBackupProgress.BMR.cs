@@ -307,7 +307,7 @@ namespace ZalroVel
 					/**********************************************************
 					 * Update Catalog & Profile
 					 ***/
-					string sExtension = new System.IO.FileInfo(BMR_Prop.BMR_Bkup_Filepath).Extension.ToString();
+					string sExtension = new System.IO.FileInfo(BMR_Prop.BMR_Bkup_Filepath).Extension;
 					// The size passed here is replaced inside Append_Catalog_BMR by the volume
 					// size read from the kernel.
 					Append_Catalog_BMR(sFilename, sExtension, lDriveSize, sStoreName, "BMR", "Full", "");
