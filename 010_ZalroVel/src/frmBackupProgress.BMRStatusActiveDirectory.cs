@@ -248,7 +248,7 @@ namespace ZalroVel
                         // - To update catalog storage information to DB
                         DateTime dtModified = File.GetLastWriteTime(sFilepath);
                         long lFileSize = new FileInfo(sFilepath).Length;
-                        string sFileExt = new FileInfo(sFilepath).Extension.ToString();
+                        string sFileExt = new FileInfo(sFilepath).Extension;
 
                         // The plugin type "Active Directory" is passed on to StoreNameCreate and
                         // stored in the Plugin column.
@@ -316,7 +316,7 @@ namespace ZalroVel
                         // - To update catalog storage information to DB
                         DateTime dtModified = File.GetLastWriteTime(sFilepath);
                         long lFileSize = new FileInfo(sFilepath).Length;
-                        string sFileExt = new FileInfo(sFilepath).Extension.ToString();
+                        string sFileExt = new FileInfo(sFilepath).Extension;
 
                         Append_Catalog_File_by_File(sFilepath, sFileExt, lFileSize, dtModified, "Active Directory");
                     }
