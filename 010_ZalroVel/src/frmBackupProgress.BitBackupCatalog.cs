@@ -824,7 +824,7 @@ namespace ZalroVel
             try
             {
                 long iFolderSize = new FileInfo(sFilename).Length;
-                string sExt = new FileInfo(sFilename).Extension.ToString();
+                string sExt = new FileInfo(sFilename).Extension;
 
                 if (BackupSet_Info.BackupType == (int)BPCentral_BackupType.BitBackup)
                 {
