@@ -532,7 +532,7 @@ namespace ZalroVel
                                         this.log.WriteLog("Excp(DeleteTempDBforTransfers(file.Delete)) => " + exc.Message, LOG0, BACKUP_LOG, "T");
                                     }
 
-                                    log.WriteLog("TempDB - " + file.Name.ToString() + " deleted.", LOG2, SESSION_LOG, "T");
+                                    log.WriteLog("TempDB - " + file.Name + " deleted.", LOG2, SESSION_LOG, "T");
                                 }
                             }
                         }
