@@ -40,7 +40,7 @@ namespace ZalroVel
             
             try
             {
-                string sExtention = new System.IO.FileInfo(sFilepath).Extension.ToString();
+                string sExtention = new System.IO.FileInfo(sFilepath).Extension;
                 // The LIKE '%name' pattern matches any stored path that ends with this file name,
                 // so same-named files in other folders of the set also match. Single quotes are
                 // doubled so that a name such as O'Brien.bak stays inside the string literal.
