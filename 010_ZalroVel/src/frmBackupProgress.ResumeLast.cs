@@ -141,7 +141,7 @@ namespace ZalroVel
 
                     if (file != null)
                     {
-                        sLastTransDB = file.Name.ToString();
+                        sLastTransDB = file.Name;
                     }
 
                     if (!string.IsNullOrEmpty(sLastTransDB))
