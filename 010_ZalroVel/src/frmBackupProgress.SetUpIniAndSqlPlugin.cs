@@ -632,7 +632,7 @@ namespace ZalroVel
                
                 objSQLPlugin.FilePath = sFilepath;
                 objSQLPlugin.FileName = System.IO.Path.GetFileName(objSQLPlugin.FilePath);
-                objSQLPlugin.FileExt = new System.IO.FileInfo(objSQLPlugin.FilePath).Extension.ToString();
+                objSQLPlugin.FileExt = new System.IO.FileInfo(objSQLPlugin.FilePath).Extension;
                 // Replace removes every occurrence of the extension text, not only the trailing
                 // one.
                 objSQLPlugin.FileName = objSQLPlugin.FileName.Replace(objSQLPlugin.FileExt, "");
