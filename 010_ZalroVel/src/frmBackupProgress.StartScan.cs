@@ -306,7 +306,7 @@ namespace ZalroVel
                                // A file with the .ldb extension is never deleted.
                                if (sFileExtn != ".ldb") {
                                    fiTempDB.Delete();
-                                   log.WriteLog("TempDB - " + fiTempDB.Name.ToString() + " deleted.", LOG2, SESSION_LOG, "S");
+                                   log.WriteLog("TempDB - " + fiTempDB.Name + " deleted.", LOG2, SESSION_LOG, "S");
                                }
                            }
                        }
