@@ -604,7 +604,7 @@ namespace ZalroVel
 
                 if (fiDir != null)
                 {
-                    dName = fiDir.Name.ToString();
+                    dName = fiDir.Name;
                     intTotalDBFiles = 1;
                 }
                 log.WriteLog("GetTempDBNameforBatch()- intTotalDBFiles = " + intTotalDBFiles.ToString(), LOG3, SESSION_LOG, "T");
