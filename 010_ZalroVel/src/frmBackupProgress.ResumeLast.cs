@@ -534,7 +534,7 @@ namespace ZalroVel
                     // key, so both use the same extension text.
                     string sSQL = "SELECT * FROM BackupAuditLog WHERE SetNameID = " + BackupSet_Info.SetNameID + " AND [Extension] = '" 
                     + BackupSet_Info.Next_Extension.Replace("/", "") + "'";
-                    log.WriteLog("ResumeLast_ScannedFileSize() --> Get Exception Count Query : " + sSQL.ToString(), LOG3, SESSION_LOG, "");
+                    log.WriteLog("ResumeLast_ScannedFileSize() --> Get Exception Count Query : " + sSQL, LOG3, SESSION_LOG, "");
                     dtAuditLog = TeldeLioDAL.get_Data(sSQL, "BackupAuditLog");
                     // If get_Data returns null, this line throws before the null check below, and
                     // the catch logs it. FilesNotTransferred then keeps its earlier value.
@@ -714,15 +714,15 @@ namespace ZalroVel
             log.WriteLog("ShrinkLog(). --> STEP 5.", LOG3, SESSION_LOG, "T");
             if (blnTrusted != true)
             {
-                myConnString = "Data Source=" + strServerName.ToString() + ";" +
-                    "Database=" + strDatabase.ToString() + ";" +
+                myConnString = "Data Source=" + strServerName + ";" +
+                    "Database=" + strDatabase + ";" +
                     "UID=" + strUserID.ToString() + ";" +
                     "Pwd=" + strPassword.ToString();
             }
             else
             {
-                myConnString = "Data Source=" + strServerName.ToString() + ";" +
-                    "Database=" + strDatabase.ToString() + ";" +
+                myConnString = "Data Source=" + strServerName + ";" +
+                    "Database=" + strDatabase + ";" +
                     "Integrated Security=SSPI";
             }
             // The password is masked before the connection string is logged.
@@ -781,7 +781,7 @@ namespace ZalroVel
                       " JOIN sys.databases d ON f.database_id = d.database_id " +
                       " JOIN @tblLogUsage u ON u.DatabaseName = d.[name] " +
                       " WHERE f.type_desc = N'LOG'" +
-                      " AND d.[name] IN ('" + strDatabase.ToString().Replace("'", "''") + "')";
+                      " AND d.[name] IN ('" + strDatabase.Replace("'", "''") + "')";
 
             // The loop walks LogId in ascending order and appends one USE and DBCC SHRINKFILE per
             // log file, then runs everything as a single batch. For example, LogSize 100 with
@@ -815,7 +815,7 @@ namespace ZalroVel
             }
 
             myConnection.Close();
-            log.WriteLog("ShrinkLog(). --> End of shrink database  : " + strDatabase.ToString(), LOG3, SESSION_LOG, "T");
+            log.WriteLog("ShrinkLog(). --> End of shrink database  : " + strDatabase, LOG3, SESSION_LOG, "T");
             return;
         }
         #endregion
