@@ -267,7 +267,7 @@ namespace ZalroVel
                         // later from the server's copy, when intRCDID is still 0.
                         if (!string.IsNullOrEmpty(sLoginRCDID))
                         {
-                            objSessionIni.IniWriteValue("Session", "RcdID", sLoginRCDID.ToString());
+                            objSessionIni.IniWriteValue("Session", "RcdID", sLoginRCDID);
                         }
                     }
                 }
