@@ -122,7 +122,7 @@ namespace ZalroVel
                                     {
                                         sFinalFilePath = lstBatch[i].Filepath.ToString();
                                         oCmd.Parameters.AddWithValue("@File", sFinalFilePath.ToUpper());
-                                        oCmd.Parameters.AddWithValue("@Filename", sFinalFilePath.ToString());
+                                        oCmd.Parameters.AddWithValue("@Filename", sFinalFilePath);
                                         oCmd.Parameters.AddWithValue("@LPathID", 0);
                                     }
 
@@ -417,7 +417,7 @@ namespace ZalroVel
                                     {
                                         sFinalFilePath = lstFinalList[i].Filepath.ToString();
                                         oCmd.Parameters.AddWithValue("@File", sFinalFilePath.ToUpper());
-                                        oCmd.Parameters.AddWithValue("@Filename", sFinalFilePath.ToString());
+                                        oCmd.Parameters.AddWithValue("@Filename", sFinalFilePath);
                                         oCmd.Parameters.AddWithValue("@LPathID", 0);
                                     }
 
@@ -627,7 +627,7 @@ namespace ZalroVel
                                     oCmd.Parameters.AddWithValue("@SetNameID", BackupSet_Info.SetNameID);
                                     oCmd.Parameters.AddWithValue("@Extension", BackupSet_Info.Next_Extension);
                                     oCmd.Parameters.AddWithValue("@File", sFilename.ToUpper());
-                                    oCmd.Parameters.AddWithValue("@Filename", sFilename.ToString());
+                                    oCmd.Parameters.AddWithValue("@Filename", sFilename);
                                     oCmd.Parameters.AddWithValue("@Exception", sException);
                                     oCmd.Parameters.AddWithValue("@ExcepCode", iExcepCode);
                                     oCmd.ExecuteNonQuery();
@@ -669,7 +669,7 @@ namespace ZalroVel
                                     oCmd.Parameters.AddWithValue("@SetNameID", BackupSet_Info.SetNameID);
                                     oCmd.Parameters.AddWithValue("@Extension", BackupSet_Info.Next_Extension);
                                     oCmd.Parameters.AddWithValue("@File", sFilename.ToUpper());
-                                    oCmd.Parameters.AddWithValue("@Filename", sFilename.ToString());
+                                    oCmd.Parameters.AddWithValue("@Filename", sFilename);
                                     oCmd.Parameters.AddWithValue("@Exception", sException);
                                     oCmd.Parameters.AddWithValue("@ExcepCode", iExcepCode);
                                     oCmd.ExecuteNonQuery();
