@@ -256,7 +256,7 @@ namespace ZalroVel
                         log.WriteLog("---------------------------", LOG0, SESSION_LOG, "");
                         foreach (String sExcFile in lstFileExclusions)
                         {
-                            log.WriteLog(sExcFile.ToString(), LOG0, SESSION_LOG, "");
+                            log.WriteLog(sExcFile, LOG0, SESSION_LOG, "");
                         }
                     }
 
@@ -267,7 +267,7 @@ namespace ZalroVel
                         log.WriteLog("-----------------------------", LOG0, SESSION_LOG, "");
                         foreach (String sVirtFolder in lstWILDCARD_VIRTUAL)
                         {
-                            log.WriteLog(sVirtFolder.ToString(), LOG0, SESSION_LOG, "");
+                            log.WriteLog(sVirtFolder, LOG0, SESSION_LOG, "");
                         }
                     }
                 }
