@@ -364,7 +364,7 @@ namespace ZalroVel
                                 {
                                     sPath = obj_BB_Prop.FileName.ToString();
                                     cmd.Parameters.AddWithValue("@File", sPath.ToUpper());
-                                    cmd.Parameters.AddWithValue("@Filename", sPath.ToString());
+                                    cmd.Parameters.AddWithValue("@Filename", sPath);
                                     cmd.Parameters.AddWithValue("@LPathID", 0);
                                 }
 
