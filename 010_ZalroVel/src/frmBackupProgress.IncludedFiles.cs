@@ -882,7 +882,7 @@ namespace ZalroVel
                                 {
                                     if (lstExcludedFolders.Exists(x => x == sVal) == false)
                                     {
-                                        enum_Files_Delimon(sVal.ToString(), false, IsIncl);
+                                        enum_Files_Delimon(sVal, false, IsIncl);
 
                                         lpSub = Delimon.Win32.IO.Directory.GetDirectories(sVal);
                                         foreach (string sSub in lpSub)
@@ -905,7 +905,7 @@ namespace ZalroVel
                                                 {
                                                     if (lstExcludedFolders.Exists(x => x == sSub) == false)
                                                     {
-                                                        enum_Files_Delimon(sSub.ToString(), false, IsIncl);
+                                                        enum_Files_Delimon(sSub, false, IsIncl);
                                                         SubDirStatus = true;
                                                     }
                                                 }
@@ -980,7 +980,7 @@ namespace ZalroVel
                                             {
                                                 if (lstExcludedFolders.Exists(x => x == sVal) == false)
                                                 {
-                                                    enum_Files_Delimon(sVal.ToString(), false, IsIncl);
+                                                    enum_Files_Delimon(sVal, false, IsIncl);
                                                     status = true;
                                                 }
                                             }
