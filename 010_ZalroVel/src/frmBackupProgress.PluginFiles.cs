@@ -129,7 +129,7 @@ namespace ZalroVel
                             {
                                 sFileName = obj_BB_Prop.FileName.ToString();
                                 cmdScanDetails.Parameters.AddWithValue("@File", sFileName.ToUpper());
-                                cmdScanDetails.Parameters.AddWithValue("@Filename", sFileName.ToString());
+                                cmdScanDetails.Parameters.AddWithValue("@Filename", sFileName);
                                 cmdScanDetails.Parameters.AddWithValue("@LPathID", 0);
                             }
 
