@@ -380,7 +380,7 @@ namespace ZalroVel
                                 }
                                 else
                                 {
-                                    log.WriteLog("WARN: Either this File/Folder cannot be accessed, or has been deleted. " + sIncludeFile.ToString(), LOG0, BACKUP_LOG, "S");
+                                    log.WriteLog("WARN: Either this File/Folder cannot be accessed, or has been deleted. " + sIncludeFile, LOG0, BACKUP_LOG, "S");
                                     intScanWarningCount++;
                                 }
                             }
@@ -564,7 +564,7 @@ namespace ZalroVel
                                 }
                                 else
                                 {
-                                    log.WriteLog("WARN: Either this File/Folder cannot be accessed, or has been deleted. " + sExcludeFile.ToString(), LOG0, BACKUP_LOG, "S");
+                                    log.WriteLog("WARN: Either this File/Folder cannot be accessed, or has been deleted. " + sExcludeFile, LOG0, BACKUP_LOG, "S");
                                     intScanWarningCount++;
                                 }
                             }
