@@ -123,7 +123,7 @@ namespace ZalroVel
                 log.WriteLog("get_Schedule_Info() BackupSet_Info.SetNameID : " + BackupSet_Info.SetNameID.ToString(), LOG3, SESSION_LOG, "S");
                 System.Data.DataTable dtSchedule = new System.Data.DataTable();
                 sQuery = "SELECT * FROM Schedule WHERE SetNameID = " + BackupSet_Info.SetNameID;
-                log.WriteLog("get_Schedule_Info() sQuery : " + sQuery.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("get_Schedule_Info() sQuery : " + sQuery, LOG3, SESSION_LOG, "S");
                 dtSchedule = TeldeLioDAL.get_Data(sQuery, "Schedule");
                 if (dtSchedule != null)
                 {
@@ -415,7 +415,7 @@ namespace ZalroVel
                 {
                     query = "SELECT Top 1 [Extension] From BackupAudit WHERE [Extension] <>'x01' ORDER BY [Extension] DESC";
                 }
-                log.WriteLog("get_Next_SubFolder - Query = " + query.ToString(), LOG3, SESSION_LOG, "S");
+                log.WriteLog("get_Next_SubFolder - Query = " + query, LOG3, SESSION_LOG, "S");
                 dtBackupAudit = TeldeLioDAL.get_Data(query, "BackupAudit");
                 if (dtBackupAudit != null)
                 {
