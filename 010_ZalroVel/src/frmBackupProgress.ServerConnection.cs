@@ -508,7 +508,7 @@ namespace ZalroVel
                 {
                     foreach (string strURL in strServerURL)
                     {
-                        log.WriteLog("ConnectServerFTP() -- strURL : " + strURL.ToString(), LOG3, SESSION_LOG, "T");
+                        log.WriteLog("ConnectServerFTP() -- strURL : " + strURL, LOG3, SESSION_LOG, "T");
 
                         //[16-May-2017] : Logging Colon Separation
                         string[] sHostAndPort = strURL.Split(':');
@@ -528,11 +528,11 @@ namespace ZalroVel
                             {
                                 log.WriteLog("ConnectServerFTP() -- sFinalURL.Length. : " + sHostAndPort.Length, LOG3, SESSION_LOG, "T");
                                 log.WriteLog("ConnectServerFTP() -- ServerURL : " + sHostAndPort[0].ToString(), LOG3, SESSION_LOG, "T");
-                                log.WriteLog("ConnectServerFTP() -- ServerPort : " + sServerPort.ToString(), LOG3, SESSION_LOG, "T");
+                                log.WriteLog("ConnectServerFTP() -- ServerPort : " + sServerPort, LOG3, SESSION_LOG, "T");
 
                                 //since it all kinds of child may be created with their local installation for testing so using this variable
                                 objTransfer.serverURL = sHostAndPort[0].ToString();
-                                objTransfer.ServerPort = sServerPort.ToString();
+                                objTransfer.ServerPort = sServerPort;
                                 break;
                             }
                         }
