@@ -143,7 +143,7 @@ namespace ZalroVel
                                {
                                    sName = obj_BB_Prop.FileName.ToString();
                                    cmd.Parameters.AddWithValue("@File", sName.ToUpper());
-                                   cmd.Parameters.AddWithValue("@Filename", sName.ToString());
+                                   cmd.Parameters.AddWithValue("@Filename", sName);
                                    cmd.Parameters.AddWithValue("@LPathID", 0);
                                }
 
