@@ -769,7 +769,6 @@ namespace ZalroVel
             char[] charArray;
             string sChar;
             char fChar;
-            string final;
             char[] strArray;
             try
             {
@@ -797,8 +796,7 @@ namespace ZalroVel
                         i++;
                     }
                 }
-                final = new string(charArray);
-                return final;
+                return new string(charArray);
             }
             catch (Exception)
             {
@@ -994,9 +992,7 @@ namespace ZalroVel
 
             string strSubCount = lCount.ToString("0000000");
 
-            string strFinalRes = strExt + "\\" + strCRC + strSubCount + OnlyFileName(FileNameOnly(strFileName)) + FileExtensionOnly(strFileName) + "patch" + PatchCount.ToString() + ".rbp";
-
-            return strFinalRes;
+            return strExt + "\\" + strCRC + strSubCount + OnlyFileName(FileNameOnly(strFileName)) + FileExtensionOnly(strFileName) + "patch" + PatchCount.ToString() + ".rbp";
         }
 
         /// <summary>
@@ -1146,7 +1142,6 @@ namespace ZalroVel
             char[] charArray;
             string sChar;
             char fChar;
-            string final;
             char[] strArray;
             try
             {
@@ -1174,8 +1169,7 @@ namespace ZalroVel
                         i++;
                     }
                 }
-                final = new string(charArray);
-                return final;
+                return new string(charArray);
             }
             catch (Exception)
             {
