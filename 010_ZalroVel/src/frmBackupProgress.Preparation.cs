@@ -78,8 +78,7 @@ namespace ZalroVel
 
         public string BackupTypeDescription(int intType)
         {
-            string n = "";
-            return n;
+            return "";
         }
 
         /// <summary>
