@@ -465,8 +465,7 @@ namespace ZalroVel
 
             // Only the Hours, Minutes and Seconds parts are shown. Whole days are dropped, so a
             // span of 1 day and 2 hours is shown as "(02:00:00sec)".
-            string s = string.Format("({0:D2}:{1:D2}:{2:D2}sec)", t.Hours, t.Minutes, t.Seconds);
-            return s;
+            return string.Format("({0:D2}:{1:D2}:{2:D2}sec)", t.Hours, t.Minutes, t.Seconds);
 
         }
         #endregion
