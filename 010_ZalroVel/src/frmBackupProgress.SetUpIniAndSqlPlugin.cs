@@ -565,8 +565,7 @@ namespace ZalroVel
         protected string ReadCustomINIValues(string path, string section, string Key)
         {
             INIFile ini = new INIFile(path);
-            string val = ini.IniReadValue(section, Key);
-            return val;
+            return ini.IniReadValue(section, Key);
 
         }
 
