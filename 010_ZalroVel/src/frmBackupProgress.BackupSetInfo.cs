@@ -376,8 +376,8 @@ namespace ZalroVel
                         {
                             // Values beyond Int32 make Convert throw. The catch then zeroes both
                             // counts, which forces a full run.
-                            lngSelected = Convert.ToInt32((dtBkpAudit.Rows[0]["Selected"] == System.DBNull.Value ? 0 : Convert.ToInt32(dtBkpAudit.Rows[0]["Selected"])));
-                            lngTransferred = Convert.ToInt32((dtBkpAudit.Rows[0]["Transferred"] == System.DBNull.Value ? 0 : Convert.ToInt32(dtBkpAudit.Rows[0]["Transferred"])));
+                            lngSelected = (dtBkpAudit.Rows[0]["Selected"] == System.DBNull.Value ? 0 : Convert.ToInt32(dtBkpAudit.Rows[0]["Selected"]));
+                            lngTransferred = (dtBkpAudit.Rows[0]["Transferred"] == System.DBNull.Value ? 0 : Convert.ToInt32(dtBkpAudit.Rows[0]["Transferred"]));
                             log.WriteLog("lngSelected - " + lngSelected, LOG3, SESSION_LOG, "S");
                         }
                         catch { lngSelected = 0; lngTransferred = 0; }
