@@ -326,7 +326,7 @@ namespace ZalroVel
                             try
                             {
                                 ID = Convert.ToInt16(dtbl.Rows[i]["ID"] == System.DBNull.Value ? 0 : Convert.ToInt16(dtbl.Rows[i]["ID"]));
-                                DBName = Convert.ToString(dtbl.Rows[i]["DBName"] == System.DBNull.Value ? "" : Convert.ToString(dtbl.Rows[i]["DBName"]));
+                                DBName = (dtbl.Rows[i]["DBName"] == System.DBNull.Value ? "" : Convert.ToString(dtbl.Rows[i]["DBName"]));
 
                                 if (ID > 0)
                                 {
