@@ -57,12 +57,12 @@ namespace ZalroVel
                     // Every column is null-checked because DBNull cannot be converted directly. A
                     // null SubFolder becomes "", and an empty SubFolder later keeps the result
                     // "Full" even when a full entry exists.
-                    sPreviousSubFolder = Convert.ToString(dtFullEntry.Rows[0]["SubFolder"] == DBNull.Value ? "" : Convert.ToString(dtFullEntry.Rows[0]["SubFolder"]));
-                    sDependentSN = Convert.ToString(dtFullEntry.Rows[0]["DependentSN"] == DBNull.Value ? "" : Convert.ToString(dtFullEntry.Rows[0]["DependentSN"]));
-                    iOrigSize = Convert.ToDouble(dtFullEntry.Rows[0]["OrigSize"] == DBNull.Value ? 0 : Convert.ToDouble(dtFullEntry.Rows[0]["OrigSize"]));
+                    sPreviousSubFolder = (dtFullEntry.Rows[0]["SubFolder"] == DBNull.Value ? "" : Convert.ToString(dtFullEntry.Rows[0]["SubFolder"]));
+                    sDependentSN = (dtFullEntry.Rows[0]["DependentSN"] == DBNull.Value ? "" : Convert.ToString(dtFullEntry.Rows[0]["DependentSN"]));
+                    iOrigSize = (dtFullEntry.Rows[0]["OrigSize"] == DBNull.Value ? 0 : Convert.ToDouble(dtFullEntry.Rows[0]["OrigSize"]));
                     // iCatID stays 0 when no row matched or the ID was null. Zero is treated the
                     // same as "no full entry yet" and forces a first-time full backup.
-                    iCatID = Convert.ToInt32(dtFullEntry.Rows[0]["ID"] == DBNull.Value ? 0 : Convert.ToInt32(dtFullEntry.Rows[0]["ID"]));
+                    iCatID = (dtFullEntry.Rows[0]["ID"] == DBNull.Value ? 0 : Convert.ToInt32(dtFullEntry.Rows[0]["ID"]));
                 }
                 // Differentials are only counted against a full entry that already exists. Only
                 // rows with a larger ID, written after that full, count toward the limits.
@@ -80,7 +80,7 @@ namespace ZalroVel
                         DataTable dtNoOfDiff = TeldeLioDAL.get_Data(sQry, "dtNoOfDiFF");
                         if (dtNoOfDiff != null && dtNoOfDiff.Rows.Count > 0)
                         {
-                            iDiffCount = Convert.ToInt32(dtNoOfDiff.Rows[0]["NoOfDiffs"] == DBNull.Value ? 0 : Convert.ToInt32(dtNoOfDiff.Rows[0]["NoOfDiffs"]));
+                            iDiffCount = (dtNoOfDiff.Rows[0]["NoOfDiffs"] == DBNull.Value ? 0 : Convert.ToInt32(dtNoOfDiff.Rows[0]["NoOfDiffs"]));
                             if (iDiffCount >= RKey.SQL_DiffMaxCount)
                             {
                                 // The decision is written both to the registry and to the
@@ -110,7 +110,7 @@ namespace ZalroVel
                         {
                             // When a later differential exists, its OrigSize replaces the size of
                             // the full entry as the base for the percentage.
-                            iOrigSize = Convert.ToDouble(dtNoOfDiff.Rows[0]["OrigSize"] == DBNull.Value ? 0 : Convert.ToDouble(dtNoOfDiff.Rows[0]["OrigSize"]));
+                            iOrigSize = (dtNoOfDiff.Rows[0]["OrigSize"] == DBNull.Value ? 0 : Convert.ToDouble(dtNoOfDiff.Rows[0]["OrigSize"]));
                         }
 
                         // All three values must be positive. The check on iOrigSize also prevents
