@@ -135,7 +135,7 @@ namespace ZalroVel
                         // characters is a 0/1 flag in a fixed position: server, local mirror,
                         // cloud, copy-to-disk. Later code reads them by position, so the string
                         // must stay exactly four characters.
-                        Sch_Prop.BackupLocation = Convert.ToString((dtSchedule.Rows[0]["BackupLocation"] == System.DBNull.Value) ? "1000" : Convert.ToString(dtSchedule.Rows[0]["BackupLocation"]));
+                        Sch_Prop.BackupLocation = (dtSchedule.Rows[0]["BackupLocation"] == System.DBNull.Value) ? "1000" : Convert.ToString(dtSchedule.Rows[0]["BackupLocation"]);
                         // An empty string and "0000" (no destination at all) are both replaced by
                         // "1000", so a schedule row always ends up with at least the server flag
                         // set.
@@ -164,7 +164,7 @@ namespace ZalroVel
 
                         Sch_Prop.SizeLimitSessionQuota = Convert.ToInt16((dtSchedule.Rows[0]["SizeLimit"] != System.DBNull.Value ? Convert.ToInt16(dtSchedule.Rows[0]["SizeLimit"]) : 0));
 
-                        Sch_Prop.isKLV = Convert.ToBoolean(((dtSchedule.Rows[0]["Permanent"] != System.DBNull.Value) && Convert.ToBoolean(dtSchedule.Rows[0]["Permanent"])));
+                        Sch_Prop.isKLV = ((dtSchedule.Rows[0]["Permanent"] != System.DBNull.Value) && Convert.ToBoolean(dtSchedule.Rows[0]["Permanent"]));
                         if (Sch_Prop.SizeLimitSessionQuota > 0)
                         {
                             // The session quota is treated as megabytes and capped at 99% of it.
