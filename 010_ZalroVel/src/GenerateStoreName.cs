@@ -1272,11 +1272,8 @@ namespace ZalroVel
         {
             try
             {
-                string strRes;
-
                 FileInfo Finfo = new FileInfo(strIn);
-                strRes = AppendBS(Finfo.DirectoryName);
-                return strRes;
+                return AppendBS(Finfo.DirectoryName);
             }
             catch (Exception)
             {
