@@ -734,10 +734,8 @@ namespace ZalroVel
             {
                 log.WriteLog("Calling GetFilePath() - " + strIn, LOG3, SESSION_LOG, "S");
 
-                string strRet;
                 FileInfo f = new FileInfo(strIn);
-                strRet = AppendBS(f.DirectoryName);
-                return strRet;
+                return AppendBS(f.DirectoryName);
             }
             catch (Exception ex)
             {
