@@ -664,7 +664,7 @@ namespace ZalroVel
 										BA_Skipped = Counter.Files_Inserted_Excp;
 										BA_Selected = Counter.Files_Inserted;
 										BA_Prepared = System.Convert.ToInt64(objPrepSet.FilesPrepared);
-										BA_Transferred = System.Convert.ToInt64(intTotalFilesTransferred);
+										BA_Transferred = intTotalFilesTransferred;
 
 										BA_PreparedBytes = BA_PreparedBytes + lPrepSize;
 										BA_TransferredBytes = BA_TransferredBytes + lPrepSize;
