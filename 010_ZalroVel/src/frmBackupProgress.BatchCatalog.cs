@@ -583,7 +583,7 @@ namespace ZalroVel
                             tmr_Progress.Enabled = false;
                             objTransfer = null;
                         }
-                        else if (System.Convert.ToInt32(objPrepSet.FilesPrepared) + System.Convert.ToInt32(objPrepSet.FilesNotPrepared) >= System.Convert.ToInt32(Counter.Files_Inserted) && System.Convert.ToInt32(objPrepSet.FilesPrepared) == System.Convert.ToInt64(intTotalFilesTransferred) + System.Convert.ToInt64(intErrorCount))
+                        else if (System.Convert.ToInt32(objPrepSet.FilesPrepared) + System.Convert.ToInt32(objPrepSet.FilesNotPrepared) >= Counter.Files_Inserted && System.Convert.ToInt32(objPrepSet.FilesPrepared) == intTotalFilesTransferred + intErrorCount)
                         {
                             log.WriteLog("CallSyncProcess() --> Step2", LOG3, SESSION_LOG, "T");
                             // This branch, and the Cancel and no-database-files branches below,
@@ -689,7 +689,7 @@ namespace ZalroVel
                             }
                         }
                     }
-                    else if (System.Convert.ToInt32(objPrepSet.FilesPrepared) == System.Convert.ToInt32(Counter.Files_Inserted) && System.Convert.ToInt32(objPrepSet.FilesPrepared) == System.Convert.ToInt64(intTotalFilesTransferred))
+                    else if (System.Convert.ToInt32(objPrepSet.FilesPrepared) == Counter.Files_Inserted && System.Convert.ToInt32(objPrepSet.FilesPrepared) == intTotalFilesTransferred)
                     {
                         log.WriteLog("CallSyncProcess() --> Step3", LOG3, SESSION_LOG, "T");
                         // Unlike the first branch, this path waits until isTransCompleted is
@@ -736,7 +736,7 @@ namespace ZalroVel
                             objTransfer = null;
                         }
                     }
-                    else if (System.Convert.ToInt32(objPrepSet.FilesPrepared) + System.Convert.ToInt32(objPrepSet.FilesNotPrepared) >= System.Convert.ToInt32(Counter.Files_Inserted) && System.Convert.ToInt32(objPrepSet.FilesPrepared) == System.Convert.ToInt64(intTotalFilesTransferred) + System.Convert.ToInt64(intErrorCount))
+                    else if (System.Convert.ToInt32(objPrepSet.FilesPrepared) + System.Convert.ToInt32(objPrepSet.FilesNotPrepared) >= Counter.Files_Inserted && System.Convert.ToInt32(objPrepSet.FilesPrepared) == intTotalFilesTransferred + intErrorCount)
                     {
                         log.WriteLog("CallSyncProcess() --> Step4", LOG3, SESSION_LOG, "T");
                         if (isTransCompleted == true)
