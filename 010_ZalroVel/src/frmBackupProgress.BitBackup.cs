@@ -641,7 +641,7 @@ namespace ZalroVel
                             log.WriteLog("fSize - " + fSize.ToString(), LOG3, SESSION_LOG, "S");
                             try
                             {
-                                NewStatusMessage = "Copying (" + SizeSuffix(Convert.ToInt64(fSize)) + "), Please wait";
+                                NewStatusMessage = "Copying (" + SizeSuffix(fSize) + "), Please wait";
                                 log.WriteLog("NewStatusMessage - " + NewStatusMessage, LOG3, SESSION_LOG, "S");
                             }
                             catch { }
@@ -793,7 +793,7 @@ namespace ZalroVel
                             }
                             else
                             {
-                                log.WriteLog("SKIPPED(Session Quota Limt Exceeded) : File - " + f.FullName + ", Size - " + SizeSuffix(Convert.ToInt64(objBitBkup.FileSize)), LOG0, BACKUP_LOG, "S");
+                                log.WriteLog("SKIPPED(Session Quota Limt Exceeded) : File - " + f.FullName + ", Size - " + SizeSuffix(objBitBkup.FileSize), LOG0, BACKUP_LOG, "S");
                             }
                         }
 
