@@ -83,7 +83,7 @@ namespace ZalroVel
 
                             try
                             {
-                                NewStatusMessage = "Copying (" + SizeSuffix(Convert.ToInt64(fSize)) + "), Please wait";
+                                NewStatusMessage = "Copying (" + SizeSuffix(fSize) + "), Please wait";
                             }
                             catch { }
 
@@ -201,7 +201,7 @@ namespace ZalroVel
                             }
                             else
                             {
-                                log.WriteLog("SKIPPED(Session Quota Limt Exceeded) : File - " + f.FullName + ", Size - " + SizeSuffix(Convert.ToInt64(objBitBkup.FileSize)), LOG0, BACKUP_LOG, "S");
+                                log.WriteLog("SKIPPED(Session Quota Limt Exceeded) : File - " + f.FullName + ", Size - " + SizeSuffix(objBitBkup.FileSize), LOG0, BACKUP_LOG, "S");
                             }
                         }
 
