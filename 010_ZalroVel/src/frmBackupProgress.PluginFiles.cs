@@ -569,8 +569,8 @@ namespace ZalroVel
                                         }
                                         else
                                         {
-                                            log.WriteLog("SKIPPED(Session Quota Limt Exceeded) - " + sFile + ", Size - " + SizeSuffix(Convert.ToInt64(FILESIZE)), LOG0, BACKUP_LOG, "S");
-                                            log.WriteLog("SKIPPED(Session Quota Limt Exceeded) - " + sFile + ", Size - " + SizeSuffix(Convert.ToInt64(FILESIZE)), LOG0, SESSION_LOG, "S");
+                                            log.WriteLog("SKIPPED(Session Quota Limt Exceeded) - " + sFile + ", Size - " + SizeSuffix(FILESIZE), LOG0, BACKUP_LOG, "S");
+                                            log.WriteLog("SKIPPED(Session Quota Limt Exceeded) - " + sFile + ", Size - " + SizeSuffix(FILESIZE), LOG0, SESSION_LOG, "S");
                                         }
                                     }
 
