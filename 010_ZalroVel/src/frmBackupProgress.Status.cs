@@ -197,7 +197,7 @@ namespace ZalroVel
                         // Files that were scanned but never prepared. For example, 120 inserted
                         // and 115 prepared gives 5 not prepared. On cancel this is skipped, so the
                         // counts from before the cancel are kept.
-                        objPrepSet.FilesNotPrepared = Convert.ToInt32(Counter.Files_Inserted) - Convert.ToInt32(objPrepSet.FilesPrepared);
+                        objPrepSet.FilesNotPrepared = Counter.Files_Inserted - Convert.ToInt32(objPrepSet.FilesPrepared);
 
                         // Files that were prepared but never sent count as transfer errors. For
                         // example, 115 prepared and 110 transferred gives an error count of 5.
