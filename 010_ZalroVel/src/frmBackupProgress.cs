@@ -441,7 +441,7 @@ namespace ZalroVel
                     else if (Counter.Files_Inserted == 0 && lblFileSelectedPerct.Text == "100%")
                         lblFileTransferredPerct.Text = "100%";
 
-                    if (Convert.ToInt32(intTotalFilesTransferred) == Convert.ToInt32(Counter.Files_Inserted))
+                    if (Convert.ToInt32(intTotalFilesTransferred) == Counter.Files_Inserted)
                     {
                         lblFileTransferred.ForeColor = ColorTranslator.FromHtml("#008000");
                     }
@@ -456,7 +456,7 @@ namespace ZalroVel
                 BA_PreparedBytes = objPrepSet.BA_BytesPrepared;
                 BA_Warnings = objPrepSet.FilesNotPrepared;
                 BA_SkippedBytes = objPrepSet.BA_SkippedBytes;
-                BA_Transferred = Convert.ToInt64(intTotalFilesTransferred);
+                BA_Transferred = intTotalFilesTransferred;
                 BA_TransferredBytes = lngTraTotOrigSize;
                 BA_NotStored = intErrorCount;
                 BA_NotStoredBytes = lngTraErrOrigSize;
@@ -516,7 +516,7 @@ namespace ZalroVel
                         else if (Counter.Files_Inserted == 0)
                             lblFilePreparedPerct.Text = "100%";
 
-                        if (Convert.ToInt32(objPrepSet.FilesPrepared) == Convert.ToInt32(Counter.Files_Inserted))
+                        if (Convert.ToInt32(objPrepSet.FilesPrepared) == Counter.Files_Inserted)
                         {
                             lblFilePrepared.ForeColor = ColorTranslator.FromHtml("#008000");
                         }
@@ -542,7 +542,7 @@ namespace ZalroVel
                         else if (Counter.Files_Inserted == 0)
                             lblFileTransferredPerct.Text = "100%";
 
-                        if (Convert.ToInt32(intTotalFilesTransferred) == Convert.ToInt32(Counter.Files_Inserted))
+                        if (Convert.ToInt32(intTotalFilesTransferred) == Counter.Files_Inserted)
                         {
                             lblFileTransferred.ForeColor = ColorTranslator.FromHtml("#008000");
                         }
@@ -554,7 +554,7 @@ namespace ZalroVel
                             lblBytesPrepared.Text = lblBytesTransferred.Text;
                             lblFilePreparedPerct.Text = lblFileTransferredPerct.Text;
                         }
-                        if (Convert.ToInt32(intTotalFilesTransferred) == Convert.ToInt32(Counter.Files_Inserted))
+                        if (Convert.ToInt32(intTotalFilesTransferred) == Counter.Files_Inserted)
                         {
                             lblFileTransferred.ForeColor = ColorTranslator.FromHtml("#008000");
                         }
