@@ -391,7 +391,7 @@ namespace ZalroVel
 
 									// Paths longer than 255 characters are stored by long-path ID
 									// and flat name rather than by full path.
-									if (sFilepath.Length > 255)
+									if (sFilepath.Length > Counter.LongPathFile_CharLimit)
 									{
 										bLPath = true;
 									}
