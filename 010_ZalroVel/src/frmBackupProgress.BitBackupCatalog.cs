@@ -497,7 +497,7 @@ namespace ZalroVel
 
                 // Paths longer than 255 characters are stored under a mapped name, so the lookup
                 // goes through LongPaths256 to match the original source path.
-                if (sFilename.Length > 255)
+                if (sFilename.Length > Counter.LongPathFile_CharLimit)
                 {
                     if (DBConn.DB_Type == (int)DBTypes.Access2K3DB)
                     {
