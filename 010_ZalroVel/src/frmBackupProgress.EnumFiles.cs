@@ -284,7 +284,7 @@ namespace ZalroVel
                 // Paths over 255 characters are flagged, not rejected. The flag travels with
                 // Included_Files so that later steps can stage the file through
                 // process_LongPath_Delimon.
-                if (sFilePath.Length > 255)
+                if (sFilePath.Length > Counter.LongPathFile_CharLimit)
                 {
                     blnIsPath255 = true;
                 }
