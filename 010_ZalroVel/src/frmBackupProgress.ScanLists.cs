@@ -30,7 +30,7 @@ namespace ZalroVel
                     // Names longer than 255 characters are not held in Catalog.Filename. They are
                     // found through LongPaths256, joined on SetNameID, LPathID and Extension, by
                     // comparing SourceFolder + '\' + SourceFile with the full name.
-                    if (sFilename.Length > 255) //  Long path name needs to be checked
+                    if (sFilename.Length > Counter.LongPathFile_CharLimit) //  Long path name needs to be checked
                         sQry = "SELECT Top 1 '' As Filename, ModifiedDate, C.LPathID,  SourceFolder, SourceFile "
                                 + " FROM [Catalog] C "
                                 + " LEFT JOIN LongPaths256 L ON C.SetNameID = L.SetNameID AND C.LPathID = L.LPathID AND C.Extension = L.Extension " 
@@ -46,7 +46,7 @@ namespace ZalroVel
                 {
                     // This branch uses the same queries, but with N'' literals, so non-ASCII
                     // characters in the name are compared as Unicode.
-                    if (sFilename.Length > 255) //  Long path name needs to be checked
+                    if (sFilename.Length > Counter.LongPathFile_CharLimit) //  Long path name needs to be checked
                         sQry = "SELECT Top 1 '' As Filename, ModifiedDate, C.LPathID,  SourceFolder, SourceFile " 
                                 + " FROM [Catalog] C " 
                                 + " LEFT OUTER JOIN LongPaths256 L ON C.SetNameID = L.SetNameID AND C.LPathID = L.LPathID AND C.Extension = L.Extension " 
@@ -712,7 +712,7 @@ namespace ZalroVel
                             DateTime dtModified = di.LastWriteTimeUtc;
                             dtModified = dtModified.ToUniversalTime();
                             bool isbiglpath = false;
-                            if (di.FullName.Length > 255) isbiglpath = true;
+                            if (di.FullName.Length > Counter.LongPathFile_CharLimit) isbiglpath = true;
                             lstFinalList.Add(new Included_Files(di.FullName, di.Extension, dtModified, di.Length, isbiglpath));
                         }
                         catch (Exception ex1)
