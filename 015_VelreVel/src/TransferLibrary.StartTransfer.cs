@@ -153,11 +153,11 @@ namespace VelreVel
                             intFileID = Convert.ToInt32(objDTtransfer.Rows[i]["ID"].ToString());
                             lngTraOrgSize = Convert.ToInt64(objDTtransfer.Rows[i]["OrigSize"].ToString());
                             lngTraPrepSize = Convert.ToInt64(objDTtransfer.Rows[i]["PrepSize"].ToString());
-                            sFileName = Convert.ToString(objDTtransfer.Rows[i]["Filename"].ToString());
-                            sProcessStage = Convert.ToString(objDTtransfer.Rows[i]["ProcessStage"].ToString());
+                            sFileName = objDTtransfer.Rows[i]["Filename"].ToString();
+                            sProcessStage = objDTtransfer.Rows[i]["ProcessStage"].ToString();
                             lngPathID = Convert.ToInt64(objDTtransfer.Rows[i]["LPathID"].ToString());
-                            sFilePathforBitBackup = Convert.ToString(objDTtransfer.Rows[i]["Filename"].ToString());
-                            strFileExtension = Convert.ToString(objDTtransfer.Rows[i]["Extension"].ToString());
+                            sFilePathforBitBackup = objDTtransfer.Rows[i]["Filename"].ToString();
+                            strFileExtension = objDTtransfer.Rows[i]["Extension"].ToString();
                             WriteLogFile("StartTransfer(). --> sProcessStage : " + sProcessStage, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             WriteLogFile("StartTransfer(). --> objDTtransfer.Rows.Count : " + objDTtransfer.Rows.Count.ToString(), gCATEGORY_OFF, gLOGMODE_VERBOSE);
                             WriteLogFile("StartTransfer(). --> sSourcePath : " + sSourcePath.ToString() + " (FileID : " + intFileID.ToString() + ")", gCATEGORY_OFF, gLOGMODE_VERBOSE);
@@ -233,7 +233,7 @@ namespace VelreVel
                                 break;
                             }
 
-                            strSubFolder = Convert.ToString(objDTtransfer.Rows[i]["SubFolder"].ToString());
+                            strSubFolder = objDTtransfer.Rows[i]["SubFolder"].ToString();
                             // Slashes are stripped so the subfolder is one plain name. For
                             // example, "/A/" becomes "A" and the local path becomes
                             // TemPath\A\StoreName.
@@ -244,10 +244,10 @@ namespace VelreVel
                             intFileID = Convert.ToInt32(objDTtransfer.Rows[i]["ID"].ToString());
                             lngTraOrgSize = Convert.ToInt64(objDTtransfer.Rows[i]["OrigSize"].ToString());
                             lngTraPrepSize = Convert.ToInt64(objDTtransfer.Rows[i]["PrepSize"].ToString());
-                            sFileName = Convert.ToString(objDTtransfer.Rows[i]["Filename"].ToString());
-                            sProcessStage = Convert.ToString(objDTtransfer.Rows[i]["ProcessStage"].ToString());
-                            sFilePathforBitBackup = Convert.ToString(objDTtransfer.Rows[i]["Filename"].ToString());
-                            strFileExtension = Convert.ToString(objDTtransfer.Rows[i]["Extension"].ToString());
+                            sFileName = objDTtransfer.Rows[i]["Filename"].ToString();
+                            sProcessStage = objDTtransfer.Rows[i]["ProcessStage"].ToString();
+                            sFilePathforBitBackup = objDTtransfer.Rows[i]["Filename"].ToString();
+                            strFileExtension = objDTtransfer.Rows[i]["Extension"].ToString();
                             lngPathID = Convert.ToInt64(objDTtransfer.Rows[i]["LPathID"].ToString());
 
                             // A positive LPathID means the real file name is kept in the long-path
