@@ -510,21 +510,21 @@ namespace VelreVel
                 // Connection details are logged only when strNpLog is "True" or "Trans". The
                 // password is always masked first.
                 if ((strNpLog == "True") || (strNpLog == "Trans"))
-                    WriteLogFile("gSQLConnectionString : " + HidePassword(gSQLConnectionString),0,DEBUG_LOG);
+                    WriteLogFile("gSQLConnectionString : " + HidePassword(gSQLConnectionString),gCATEGORY_OFF,DEBUG_LOG);
                 // An already open connection is closed before Open is called again, because Open
                 // on an open SqlConnection throws.
                 if (DB_SQL_Connection.State == ConnectionState.Open)
                 {
                     if ((strNpLog == "True") || (strNpLog == "Trans"))
-                        WriteLogFile("State Opened.",0,DEBUG_LOG);
+                        WriteLogFile("State Opened.",gCATEGORY_OFF,DEBUG_LOG);
                     SQLDB_Close();
                     if ((strNpLog == "True") || (strNpLog == "Trans"))
-                        WriteLogFile("State Closed.",0,DEBUG_LOG);
+                        WriteLogFile("State Closed.",gCATEGORY_OFF,DEBUG_LOG);
                 }
                 
                 DB_SQL_Connection.Open();
                 if ((strNpLog == "True") || (strNpLog == "Trans"))
-                    WriteLogFile("State Opened.", 0,DEBUG_LOG);
+                    WriteLogFile("State Opened.", gCATEGORY_OFF,DEBUG_LOG);
                 return true;
             }
             catch (SqlException ex)
@@ -541,8 +541,8 @@ namespace VelreVel
                 // the debug log. The caller sees false.
                 DB_Error_String = errormsg;
                 strErrorMessage = "Excp(SQLDB_Open()). Ex. : " + ex.Message.ToString();
-                WriteLogFile(strErrorMessage, 0,DEBUG_LOG);
-                WriteLogFile("SQLDB_Open() --> SQLConnectionString : " + HidePassword(gSQLConnectionString), 0,DEBUG_LOG);
+                WriteLogFile(strErrorMessage, gCATEGORY_OFF,DEBUG_LOG);
+                WriteLogFile("SQLDB_Open() --> SQLConnectionString : " + HidePassword(gSQLConnectionString), gCATEGORY_OFF,DEBUG_LOG);
                 return false;
             }
         }
@@ -561,7 +561,7 @@ namespace VelreVel
             {
                 string strErrorMessage;
                 strErrorMessage = "Excp(SQLDB_Close()). Ex. : " + ex.Message.ToString();
-                WriteLogFile(strErrorMessage, 0,DEBUG_LOG);
+                WriteLogFile(strErrorMessage, gCATEGORY_OFF,DEBUG_LOG);
             }
         }
 
@@ -578,7 +578,7 @@ namespace VelreVel
             {
                 string strErrorMessage;
                 strErrorMessage = "Excp(SQLDB_Begin_Transaction()). Ex. : " + ex.Message.ToString();
-                WriteLogFile(strErrorMessage,0, DEBUG_LOG);
+                WriteLogFile(strErrorMessage,gCATEGORY_OFF, DEBUG_LOG);
             }
         }
 
@@ -595,7 +595,7 @@ namespace VelreVel
             {
                 string strErrorMessage;
                 strErrorMessage = "Excp(SQLDB_Commit()). Ex. : " + ex.Message.ToString();
-                WriteLogFile(strErrorMessage,0, DEBUG_LOG);
+                WriteLogFile(strErrorMessage,gCATEGORY_OFF, DEBUG_LOG);
             }
         }
 
@@ -610,7 +610,7 @@ namespace VelreVel
             {
                 string strErrorMessage;
                 strErrorMessage = "Excp(SQLDB_RollBack()). Ex. : " + ex.Message.ToString();
-                WriteLogFile(strErrorMessage,0, DEBUG_LOG);
+                WriteLogFile(strErrorMessage,gCATEGORY_OFF, DEBUG_LOG);
             }
         }
 
@@ -666,7 +666,7 @@ namespace VelreVel
                 DB_Error_String = errormsg;
                 iAffectedRows = -1;
                 strErrorMessage = "Excp(DB_Execute_Non_Query()). Ex. : " + ex.Message.ToString();
-                WriteLogFile(strErrorMessage,0, DEBUG_LOG);
+                WriteLogFile(strErrorMessage,gCATEGORY_OFF, DEBUG_LOG);
                 return iAffectedRows;
             }
             finally
@@ -722,7 +722,7 @@ namespace VelreVel
                 strAffectedRows = "Error";
                 DB_Error_String = errormsg;
                 strErrorMessage = "Excp(DB_Execute_Query_Scalar()). Ex. : " + ex.Message.ToString();
-                WriteLogFile(strErrorMessage,0, DEBUG_LOG);
+                WriteLogFile(strErrorMessage,gCATEGORY_OFF, DEBUG_LOG);
                 return strAffectedRows;
             }
             finally
@@ -783,12 +783,12 @@ namespace VelreVel
                 if (ex.Number == 547)
                 {
                     strDBErrorMessage = "Excp(DB_Execute_Non_Query_Delete()). Ex. : Cannot delete this record." + Environment.NewLine + " First remove dependencies...";
-                    WriteLogFile(strDBErrorMessage,0, DEBUG_LOG);
+                    WriteLogFile(strDBErrorMessage,gCATEGORY_OFF, DEBUG_LOG);
                 }
                 else
                 {
                     strErrorMessage = "Excp(DB_Execute_Non_Query_Delete()). Ex. : " + ex.Message.ToString();
-                    WriteLogFile(strErrorMessage,0, DEBUG_LOG);
+                    WriteLogFile(strErrorMessage,gCATEGORY_OFF, DEBUG_LOG);
                 }
                 return iAffectedRows;
             }
@@ -845,7 +845,7 @@ namespace VelreVel
                 dr = null;
                 DB_Error_String = errormsg;
                 strErrorMessage = "Excp(DB_Execute_Query_Reader()). Ex. : " + DB_Error_String.ToString();
-                WriteLogFile(strErrorMessage,0, DEBUG_LOG);
+                WriteLogFile(strErrorMessage,gCATEGORY_OFF, DEBUG_LOG);
                 return dr;
             }
             finally
@@ -889,13 +889,13 @@ namespace VelreVel
         private int InsertRecordstoSQLDB(string strQuery, string strDBName, string strSerName, string strUserName, string strPassword)
         {
             if ((strNpLog == "True") || (strNpLog == "Trans"))
-                WriteLogFile("Calling InsertRecordstoSQLDB().",0,DEBUG_LOG);
+                WriteLogFile("Calling InsertRecordstoSQLDB().",gCATEGORY_OFF,DEBUG_LOG);
             SQLAffectedRows = 0;
             // array of parameters
             try
             {
                 if ((strNpLog == "True") || (strNpLog == "Trans"))
-                    WriteLogFile("InsertRecordstoSQLDB(). --> strQuery : " + strQuery,0,DEBUG_LOG);
+                    WriteLogFile("InsertRecordstoSQLDB(). --> strQuery : " + strQuery,gCATEGORY_OFF,DEBUG_LOG);
                 if (SQLDB_Open("open", strDBName, strSerName, strUserName, strPassword))
                 {
                     // A one-element placeholder array. Its element is never read because the
@@ -906,19 +906,19 @@ namespace VelreVel
                                                               "",
                                                               DB_Param_Array);
                     if ((strNpLog == "True") || (strNpLog == "Trans"))
-                        WriteLogFile("InsertRecordstoSQLDB(). --> SQLAffectedRows : " + SQLAffectedRows.ToString(),0,DEBUG_LOG);
+                        WriteLogFile("InsertRecordstoSQLDB(). --> SQLAffectedRows : " + SQLAffectedRows.ToString(),gCATEGORY_OFF,DEBUG_LOG);
                     SQLDB_Close();
                 }
                 return SQLAffectedRows;
             }
             catch (Exception ex)
             {
-                WriteLogFile("Excp(InsertRecordstoSQLDB()). Ex -- " + ex.Message.ToString(),0,DEBUG_LOG);
-                WriteLogFile("InsertRecordstoSQLDB(). --> Query : " + strQuery.ToString(),0,DEBUG_LOG);
-                WriteLogFile("InsertRecordstoSQLDB(). --> Server Name : " + strSerName.ToString(),0,DEBUG_LOG);
-                WriteLogFile("InsertRecordstoSQLDB(). --> DB Name : " + strDBName.ToString(),0,DEBUG_LOG);
-                WriteLogFile("InsertRecordstoSQLDB(). --> User Name : " + strUserName.ToString(),0,DEBUG_LOG);
-                WriteLogFile("InsertRecordstoSQLDB(). --> Password : *****",0,DEBUG_LOG);
+                WriteLogFile("Excp(InsertRecordstoSQLDB()). Ex -- " + ex.Message.ToString(),gCATEGORY_OFF,DEBUG_LOG);
+                WriteLogFile("InsertRecordstoSQLDB(). --> Query : " + strQuery.ToString(),gCATEGORY_OFF,DEBUG_LOG);
+                WriteLogFile("InsertRecordstoSQLDB(). --> Server Name : " + strSerName.ToString(),gCATEGORY_OFF,DEBUG_LOG);
+                WriteLogFile("InsertRecordstoSQLDB(). --> DB Name : " + strDBName.ToString(),gCATEGORY_OFF,DEBUG_LOG);
+                WriteLogFile("InsertRecordstoSQLDB(). --> User Name : " + strUserName.ToString(),gCATEGORY_OFF,DEBUG_LOG);
+                WriteLogFile("InsertRecordstoSQLDB(). --> Password : *****",gCATEGORY_OFF,DEBUG_LOG);
                 return SQLAffectedRows;
             }
         }
@@ -927,7 +927,7 @@ namespace VelreVel
         private int UpdateRecordstoSQLDB(string strQuery, string strDBName, string strSerName, string strUserName, string strPassword)
         {
             if ((strNpLog == "True") || (strNpLog == "Trans"))
-                WriteLogFile("Calling UpdateRecordstoSQLDB().",0,DEBUG_LOG);
+                WriteLogFile("Calling UpdateRecordstoSQLDB().",gCATEGORY_OFF,DEBUG_LOG);
             SQLAffectedRows = 0;
             try
             {
@@ -946,7 +946,7 @@ namespace VelreVel
                                            ";integrated security=SSPI;persist security info=false;";
                 }
                 if ((strNpLog == "True") || (strNpLog == "Trans"))
-                    WriteLogFile("UpdateRecordstoSQLDB(). --> gSQLConnectionString : " + HidePassword(gSQLConnectionString),0,DEBUG_LOG);
+                    WriteLogFile("UpdateRecordstoSQLDB(). --> gSQLConnectionString : " + HidePassword(gSQLConnectionString),gCATEGORY_OFF,DEBUG_LOG);
 
                 using (SqlConnection con = new SqlConnection(gSQLConnectionString))
                 {
@@ -958,13 +958,13 @@ namespace VelreVel
                         {
                             SQLAffectedRows = cmd.ExecuteNonQuery();
                             if ((strNpLog == "True") || (strNpLog == "Trans"))
-                                WriteLogFile("UpdateRecordstoSQLDB(). --> SQLAffectedRows : " + SQLAffectedRows.ToString(),0,DEBUG_LOG);
+                                WriteLogFile("UpdateRecordstoSQLDB(). --> SQLAffectedRows : " + SQLAffectedRows.ToString(),gCATEGORY_OFF,DEBUG_LOG);
                         }
                         catch (Exception ex)
                         {
-                            WriteLogFile("Excp(UpdateRecordstoSQLDB(ExecuteNonQuery)). Ex -- " + ex.Message.ToString(),0,DEBUG_LOG);
-                            WriteLogFile("UpdateRecordstoSQLDB(). --> SQL ConnectionString : " + HidePassword(gSQLConnectionString.ToString()),0,DEBUG_LOG);
-                            WriteLogFile("UpdateRecordstoSQLDB(). --> Query : " + strQuery.ToString(),0,DEBUG_LOG);
+                            WriteLogFile("Excp(UpdateRecordstoSQLDB(ExecuteNonQuery)). Ex -- " + ex.Message.ToString(),gCATEGORY_OFF,DEBUG_LOG);
+                            WriteLogFile("UpdateRecordstoSQLDB(). --> SQL ConnectionString : " + HidePassword(gSQLConnectionString.ToString()),gCATEGORY_OFF,DEBUG_LOG);
+                            WriteLogFile("UpdateRecordstoSQLDB(). --> Query : " + strQuery.ToString(),gCATEGORY_OFF,DEBUG_LOG);
                         }
                         cmd.Dispose();
                     }
@@ -975,16 +975,16 @@ namespace VelreVel
                     }
                     catch (Exception ex)
                     {
-                        WriteLogFile("Excp(UpdateRecordstoSQLDB(con.Close)). Ex -- " + ex.Message.ToString(),0,DEBUG_LOG);
+                        WriteLogFile("Excp(UpdateRecordstoSQLDB(con.Close)). Ex -- " + ex.Message.ToString(),gCATEGORY_OFF,DEBUG_LOG);
                     }
                 }
                 return SQLAffectedRows;
             }
             catch (Exception ex)
             {
-                WriteLogFile("Excp(UpdateRecordstoSQLDB()). Ex -- " + ex.Message.ToString(),0,DEBUG_LOG);
-                WriteLogFile("UpdateRecordstoSQLDB(). --> SQL ConnectionString : " + HidePassword(gSQLConnectionString.ToString()),0,DEBUG_LOG);
-                WriteLogFile("UpdateRecordstoSQLDB(). --> Query : " + strQuery.ToString(),0,DEBUG_LOG);
+                WriteLogFile("Excp(UpdateRecordstoSQLDB()). Ex -- " + ex.Message.ToString(),gCATEGORY_OFF,DEBUG_LOG);
+                WriteLogFile("UpdateRecordstoSQLDB(). --> SQL ConnectionString : " + HidePassword(gSQLConnectionString.ToString()),gCATEGORY_OFF,DEBUG_LOG);
+                WriteLogFile("UpdateRecordstoSQLDB(). --> Query : " + strQuery.ToString(),gCATEGORY_OFF,DEBUG_LOG);
                 return SQLAffectedRows;
             }
         }
@@ -993,7 +993,7 @@ namespace VelreVel
         private int DeleteRecordstoSQLDB(string strQuery, string strDBName, string strSerName, string strUserName, string strPassword)
         {
             if ((strNpLog == "True") || (strNpLog == "Trans"))
-                WriteLogFile("Calling DeleteRecordstoSQLDB().",0,DEBUG_LOG);
+                WriteLogFile("Calling DeleteRecordstoSQLDB().",gCATEGORY_OFF,DEBUG_LOG);
             SQLAffectedRows = 0;
             try
             {
@@ -1002,25 +1002,25 @@ namespace VelreVel
                     // array of parameters
                     SqlParameter[] DB_Param_Array = new SqlParameter[1];
                     if ((strNpLog == "True") || (strNpLog == "Trans"))
-                        WriteLogFile("DeleteRecordstoSQLDB(). --> strQuery : " + strQuery,0,DEBUG_LOG);
+                        WriteLogFile("DeleteRecordstoSQLDB(). --> strQuery : " + strQuery,gCATEGORY_OFF,DEBUG_LOG);
                     SQLAffectedRows = SQLDB_Execute_Non_Query_Delete(strQuery,
                                                        0,
                                                        "",
                                                        DB_Param_Array);
                     if ((strNpLog == "True") || (strNpLog == "Trans"))
-                        WriteLogFile("DeleteRecordstoSQLDB(). --> SQLAffectedRows : " + SQLAffectedRows.ToString(),0,DEBUG_LOG);
+                        WriteLogFile("DeleteRecordstoSQLDB(). --> SQLAffectedRows : " + SQLAffectedRows.ToString(),gCATEGORY_OFF,DEBUG_LOG);
                     SQLDB_Close();
                 }
                 return SQLAffectedRows;
             }
             catch (Exception ex)
             {
-                WriteLogFile("Excp(DeleteRecordstoSQLDB()). Ex -- " + ex.Message.ToString(),0,DEBUG_LOG);
-                WriteLogFile("DeleteRecordstoSQLDB(). --> Query : " + strQuery.ToString(),0,DEBUG_LOG);
-                WriteLogFile("DeleteRecordstoSQLDB(). --> DB Name : " + strDBName.ToString(),0,DEBUG_LOG);
-                WriteLogFile("DeleteRecordstoSQLDB(). --> Server Name : " + strSerName.ToString(),0,DEBUG_LOG);
-                WriteLogFile("DeleteRecordstoSQLDB(). --> User Name : " + strUserName.ToString(),0,DEBUG_LOG);
-                WriteLogFile("DeleteRecordstoSQLDB(). --> Password : *****",0,DEBUG_LOG);
+                WriteLogFile("Excp(DeleteRecordstoSQLDB()). Ex -- " + ex.Message.ToString(),gCATEGORY_OFF,DEBUG_LOG);
+                WriteLogFile("DeleteRecordstoSQLDB(). --> Query : " + strQuery.ToString(),gCATEGORY_OFF,DEBUG_LOG);
+                WriteLogFile("DeleteRecordstoSQLDB(). --> DB Name : " + strDBName.ToString(),gCATEGORY_OFF,DEBUG_LOG);
+                WriteLogFile("DeleteRecordstoSQLDB(). --> Server Name : " + strSerName.ToString(),gCATEGORY_OFF,DEBUG_LOG);
+                WriteLogFile("DeleteRecordstoSQLDB(). --> User Name : " + strUserName.ToString(),gCATEGORY_OFF,DEBUG_LOG);
+                WriteLogFile("DeleteRecordstoSQLDB(). --> Password : *****",gCATEGORY_OFF,DEBUG_LOG);
                 return SQLAffectedRows;
             }
         }
@@ -1032,7 +1032,7 @@ namespace VelreVel
         private DataTable GetData_MDB(string strDBPath, string strDBFile, string sSQL, string srcTableName)
         {
             if ((strNpLog == "True") || (strNpLog == "Trans"))
-                WriteLogFile("Calling GetData_MDB().",0,DEBUG_LOG);
+                WriteLogFile("Calling GetData_MDB().",gCATEGORY_OFF,DEBUG_LOG);
             DataTable dtAccess;
             dtAccess = null;
             try
@@ -1047,8 +1047,8 @@ namespace VelreVel
 
                 if ((strNpLog == "True") || (strNpLog == "Trans"))
                 {
-                    WriteLogFile("GetData_MDB() --> dbConn : " + dbConn.ToString(),0,DEBUG_LOG);
-                    WriteLogFile("GetData_MDB() --> sSQL : " + sSQL.ToString(),0,DEBUG_LOG);
+                    WriteLogFile("GetData_MDB() --> dbConn : " + dbConn.ToString(),gCATEGORY_OFF,DEBUG_LOG);
+                    WriteLogFile("GetData_MDB() --> sSQL : " + sSQL.ToString(),gCATEGORY_OFF,DEBUG_LOG);
                 }
 
                 try
@@ -1079,7 +1079,7 @@ namespace VelreVel
                         }
                         catch (Exception ex)
                         {
-                            WriteLogFile("Excp(GetData_MDB(Adapter)). Ex -- " + ex.Message.ToString(),0,DEBUG_LOG);
+                            WriteLogFile("Excp(GetData_MDB(Adapter)). Ex -- " + ex.Message.ToString(),gCATEGORY_OFF,DEBUG_LOG);
                         }
                         try
                         {
@@ -1100,20 +1100,20 @@ namespace VelreVel
                         }
                         catch (Exception ex)
                         {
-                            WriteLogFile("Excp(GetData_MDB(ds)). Ex -- " + ex.Message.ToString(),0,DEBUG_LOG);
+                            WriteLogFile("Excp(GetData_MDB(ds)). Ex -- " + ex.Message.ToString(),gCATEGORY_OFF,DEBUG_LOG);
                             dtAccess = null;
                         }
                     }
                     else
                     {
-                        WriteLogFile("GetData_MDB(). File doesn't exist. File : " + AppendBS(strDBPath) + strDBFile, 0,DEBUG_LOG);
+                        WriteLogFile("GetData_MDB(). File doesn't exist. File : " + AppendBS(strDBPath) + strDBFile, gCATEGORY_OFF,DEBUG_LOG);
                     }
                 }
                 catch (Exception ex)
                 {
-                    WriteLogFile("Excp(GetData_MDB()). Ex -- " + ex.Message.ToString(),0,DEBUG_LOG);
-                    WriteLogFile("GetData_MDB(). --> Query : " + sSQL.ToString(),0,DEBUG_LOG );
-                    WriteLogFile("GetData_MDB(). --> Connectionstring : " + dbConn.ToString(),0,DEBUG_LOG);
+                    WriteLogFile("Excp(GetData_MDB()). Ex -- " + ex.Message.ToString(),gCATEGORY_OFF,DEBUG_LOG);
+                    WriteLogFile("GetData_MDB(). --> Query : " + sSQL.ToString(),gCATEGORY_OFF,DEBUG_LOG );
+                    WriteLogFile("GetData_MDB(). --> Connectionstring : " + dbConn.ToString(),gCATEGORY_OFF,DEBUG_LOG);
                     dtAccess = null;
                 }
                 try
@@ -1136,7 +1136,7 @@ namespace VelreVel
         private DataTable GetData_SQL(string sSQL, string sServerName, string sUserName, string sPassword, string sDBName, string srcTableName)
         {
             if ((strNpLog == "True") || (strNpLog == "Trans"))
-                WriteLogFile("Calling GetData_SQL().",0,DEBUG_LOG);
+                WriteLogFile("Calling GetData_SQL().",gCATEGORY_OFF,DEBUG_LOG);
             DataTable dtSQL;
             dtSQL = null;
             try
@@ -1160,8 +1160,8 @@ namespace VelreVel
                 }
                 if ((strNpLog == "True") || (strNpLog == "Trans"))
                 {
-                    WriteLogFile("GetData_SQL() --> gSQLConnectionString : " + HidePassword(gSQLConnectionString),0,DEBUG_LOG);
-                    WriteLogFile("GetData_SQL() --> sSQL : " + sSQL,0,DEBUG_LOG);
+                    WriteLogFile("GetData_SQL() --> gSQLConnectionString : " + HidePassword(gSQLConnectionString),gCATEGORY_OFF,DEBUG_LOG);
+                    WriteLogFile("GetData_SQL() --> sSQL : " + sSQL,gCATEGORY_OFF,DEBUG_LOG);
                 }
                 // If Open or Fill fails, the connection and command are not disposed in this path.
                 try
@@ -1183,7 +1183,7 @@ namespace VelreVel
                     }
                     catch (Exception ex)
                     {
-                        WriteLogFile("Excp(GetData_SQL(sqlAdapter)). Exx -- " + ex.Message.ToString(),0,DEBUG_LOG);
+                        WriteLogFile("Excp(GetData_SQL(sqlAdapter)). Exx -- " + ex.Message.ToString(),gCATEGORY_OFF,DEBUG_LOG);
                     }
                     try
                     {
@@ -1194,15 +1194,15 @@ namespace VelreVel
                     }
                     catch (Exception ex)
                     {
-                        WriteLogFile("Excp(GetData_SQL(ds)). Ex -- " + ex.Message.ToString(),0,DEBUG_LOG);
+                        WriteLogFile("Excp(GetData_SQL(ds)). Ex -- " + ex.Message.ToString(),gCATEGORY_OFF,DEBUG_LOG);
                         dtSQL = null;
                     }
                 }
                 catch (Exception ex)
                 {
-                    WriteLogFile("Excp(GetData_SQL()). Ex. -- " + ex.Message.ToString(),0,DEBUG_LOG);
-                    WriteLogFile("GetData_SQL(). --> Query : " + sSQL.ToString(),0,DEBUG_LOG);
-                    WriteLogFile("GetData_SQL(). --> Connectionstring : " + HidePassword(gSQLConnectionString.ToString()),0,DEBUG_LOG);
+                    WriteLogFile("Excp(GetData_SQL()). Ex. -- " + ex.Message.ToString(),gCATEGORY_OFF,DEBUG_LOG);
+                    WriteLogFile("GetData_SQL(). --> Query : " + sSQL.ToString(),gCATEGORY_OFF,DEBUG_LOG);
+                    WriteLogFile("GetData_SQL(). --> Connectionstring : " + HidePassword(gSQLConnectionString.ToString()),gCATEGORY_OFF,DEBUG_LOG);
                 }
 
                 try
@@ -1217,9 +1217,9 @@ namespace VelreVel
             catch (Exception ex)
             {
                 dtSQL = null;
-                WriteLogFile("Excp(GetData_SQL()). Ex -- " + ex.Message.ToString(),0,DEBUG_LOG);
-                WriteLogFile("GetData_SQL(). --> Query : " + sSQL.ToString(),0,DEBUG_LOG);
-                WriteLogFile("GetData_SQL(). --> Connectionstring : " + HidePassword(gSQLConnectionString.ToString()),0,DEBUG_LOG);
+                WriteLogFile("Excp(GetData_SQL()). Ex -- " + ex.Message.ToString(),gCATEGORY_OFF,DEBUG_LOG);
+                WriteLogFile("GetData_SQL(). --> Query : " + sSQL.ToString(),gCATEGORY_OFF,DEBUG_LOG);
+                WriteLogFile("GetData_SQL(). --> Connectionstring : " + HidePassword(gSQLConnectionString.ToString()),gCATEGORY_OFF,DEBUG_LOG);
             }
             return dtSQL;
         }
