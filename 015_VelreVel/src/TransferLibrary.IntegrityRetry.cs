@@ -496,7 +496,7 @@ namespace VelreVel
                         }
                         else
                         {
-                            WriteLogFile("Excp(RetryIntegrityFailedFileswithOldClient). Ex : " + Excp.Message.ToString(), (int)enumLogType.Normal, 1);
+                            WriteLogFile("Excp(RetryIntegrityFailedFileswithOldClient). Ex : " + Excp.Message.ToString(), (int)enumLogType.Normal, gLOGMODE_VERBOSE);
                             return false;
                         }
                     }
