@@ -950,9 +950,8 @@ namespace VelreVel
 
                 using (SqlConnection con = new SqlConnection(gSQLConnectionString))
                 {
-                    string sSQL = strQuery;
                     con.Open();
-                    using (SqlCommand cmd = new SqlCommand(sSQL, con))
+                    using (SqlCommand cmd = new SqlCommand(strQuery, con))
                     {
                         try
                         {
