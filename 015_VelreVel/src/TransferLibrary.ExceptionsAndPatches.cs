@@ -1008,10 +1008,8 @@ namespace VelreVel
                     WriteLogFile("GetFilePath(). --> Filepath : " + strIn, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                 }
               
-                string strOut;
                 FileInfo f = new FileInfo(strIn);
-                strOut = AppendBS(f.DirectoryName);
-                return strOut;
+                return AppendBS(f.DirectoryName);
             }
             catch (Exception ex)
             {
