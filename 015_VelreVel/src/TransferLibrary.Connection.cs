@@ -568,11 +568,11 @@ namespace VelreVel
                                         string sSubFolder = fProp.DirectoryName;
                                         if(FileLength > 0)
                                         {
-                                            command.Parameters.AddWithValue("@FileIndex", Convert.ToInt32(0));
+                                            command.Parameters.AddWithValue("@FileIndex", 0);
                                         }
                                         else
                                         {
-                                            command.Parameters.AddWithValue("@FileIndex", Convert.ToInt32(sSubFolder.Length.ToString()));
+                                            command.Parameters.AddWithValue("@FileIndex", sSubFolder.Length);
                                         }
                                         command.Parameters.AddWithValue("@FileVersion", strVersion);
 
