@@ -499,14 +499,14 @@ namespace VelreVel
 
                                 if (length > 0)
                                 {
-                                    objComContact.Parameters.AddWithValue("@FileIndex", Convert.ToInt32(0));
+                                    objComContact.Parameters.AddWithValue("@FileIndex", 0);
                                 }
                                 else
                                 {
                                     // For example, "C:\Data\a.txt" has the DirectoryName
                                     // "C:\Data", so FileIndex is 7. For a root path such as
                                     // "C:\a.txt", DirectoryName is "C:\" and the index is 3.
-                                    objComContact.Parameters.AddWithValue("@FileIndex", Convert.ToInt32(PFolder.Length.ToString()));
+                                    objComContact.Parameters.AddWithValue("@FileIndex", PFolder.Length);
                                 }
 
                                 // Every inserted row is stamped with this client's version string
