@@ -156,14 +156,14 @@ namespace VelreVel
                                     lPathID = 0;
                                 }
 
-                                if (lPathID > 0) msverSql.Parameters.AddWithValue("@FileIndex", Convert.ToInt32(0));
+                                if (lPathID > 0) msverSql.Parameters.AddWithValue("@FileIndex", 0);
                                 else
                                 {
                                     // With no positive LPathID, FileIndex holds the length of the
                                     // file's directory path. For example, a FileName of
                                     // C:\Data\a.txt gives a DirectoryName of C:\Data, so FileIndex
                                     // is 7. With a positive LPathID it is always 0.
-                                    msverSql.Parameters.AddWithValue("@FileIndex", Convert.ToInt32(strSMDest.Length.ToString()));
+                                    msverSql.Parameters.AddWithValue("@FileIndex", strSMDest.Length);
                                 }
 
                                 // Every row inserted by this instance is stamped with the same
