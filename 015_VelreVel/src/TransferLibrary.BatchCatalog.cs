@@ -580,7 +580,7 @@ namespace VelreVel
                                     // DirectoryName is null for a root path or an empty name,
                                     // which throws here and is caught below, so that row is not
                                     // inserted.
-                                    cmd.Parameters.AddWithValue("@FileIndex", Convert.ToInt32(strName.Length.ToString()));
+                                    cmd.Parameters.AddWithValue("@FileIndex", strName.Length);
 
                                     // FileVersion comes from the class field rather than from the
                                     // temp row.
