@@ -66,7 +66,7 @@ namespace VelreVel
 
                         if (strNpLog == "True" || strNpLog == "Trans") WriteLogFile("InsertPrimaryCatalogforTransBatch_SQL() --> query : " + strSQL);
                         
-                        using (SqlCommand msverSql = new SqlCommand(strSQL, conTrans))
+                        using (SqlCommand insertCommand = new SqlCommand(strSQL, conTrans))
                         {
                             
                             try
@@ -75,64 +75,64 @@ namespace VelreVel
                                 // Dates are sent as text in month-first 12-hour form, e.g.
                                 // 03/07/2024 2:05:09 PM. The server must read that form as a date.
                                 // An empty or unparsable DateStamp throws before the insert.
-                                msverSql.Parameters.AddWithValue("@DateStamp", Convert.ToDateTime(objDTtransfer.Rows[count]["DateStamp"].ToString()).ToString("MM/dd/yyyy h:mm:ss tt", CultureInfo.InvariantCulture));
+                                insertCommand.Parameters.AddWithValue("@DateStamp", Convert.ToDateTime(objDTtransfer.Rows[count]["DateStamp"].ToString()).ToString("MM/dd/yyyy h:mm:ss tt", CultureInfo.InvariantCulture));
 
                                 // Each numeric column uses the same rule. An empty string is
                                 // stored as 0, and anything else must parse as an integer or
                                 // Convert throws. The throw is caught below and the insert is
                                 // skipped.
-                                if (objDTtransfer.Rows[count]["SetNameID"].ToString() == "") msverSql.Parameters.AddWithValue("@SetNameID", 0); else msverSql.Parameters.AddWithValue("@SetNameID", Convert.ToInt32(objDTtransfer.Rows[count]["SetNameID"].ToString()));
-                                msverSql.Parameters.AddWithValue("@Extension", objDTtransfer.Rows[count]["Extension"].ToString());
-                                msverSql.Parameters.AddWithValue("@File", objDTtransfer.Rows[count]["File"].ToString());
+                                if (objDTtransfer.Rows[count]["SetNameID"].ToString() == "") insertCommand.Parameters.AddWithValue("@SetNameID", 0); else insertCommand.Parameters.AddWithValue("@SetNameID", Convert.ToInt32(objDTtransfer.Rows[count]["SetNameID"].ToString()));
+                                insertCommand.Parameters.AddWithValue("@Extension", objDTtransfer.Rows[count]["Extension"].ToString());
+                                insertCommand.Parameters.AddWithValue("@File", objDTtransfer.Rows[count]["File"].ToString());
                                 // A new catalog entry always starts with Restore set to 0.
-                                msverSql.Parameters.AddWithValue("@Restore", 0);
-                                if (objDTtransfer.Rows[count]["Status"].ToString() == "") msverSql.Parameters.AddWithValue("@Status", 0); else msverSql.Parameters.AddWithValue("@Status", Convert.ToInt32(objDTtransfer.Rows[count]["Status"].ToString()));
+                                insertCommand.Parameters.AddWithValue("@Restore", 0);
+                                if (objDTtransfer.Rows[count]["Status"].ToString() == "") insertCommand.Parameters.AddWithValue("@Status", 0); else insertCommand.Parameters.AddWithValue("@Status", Convert.ToInt32(objDTtransfer.Rows[count]["Status"].ToString()));
 
-                                msverSql.Parameters.AddWithValue("@Attributes", objDTtransfer.Rows[count]["Attributes"].ToString());
-                                msverSql.Parameters.AddWithValue("@Filename", objDTtransfer.Rows[count]["Filename"].ToString());
-                                if (objDTtransfer.Rows[count]["StoreMethod"].ToString() == "") msverSql.Parameters.AddWithValue("@StoreMethod", 0); else msverSql.Parameters.AddWithValue("@StoreMethod", Convert.ToInt32(objDTtransfer.Rows[count]["StoreMethod"].ToString()));
+                                insertCommand.Parameters.AddWithValue("@Attributes", objDTtransfer.Rows[count]["Attributes"].ToString());
+                                insertCommand.Parameters.AddWithValue("@Filename", objDTtransfer.Rows[count]["Filename"].ToString());
+                                if (objDTtransfer.Rows[count]["StoreMethod"].ToString() == "") insertCommand.Parameters.AddWithValue("@StoreMethod", 0); else insertCommand.Parameters.AddWithValue("@StoreMethod", Convert.ToInt32(objDTtransfer.Rows[count]["StoreMethod"].ToString()));
 
-                                msverSql.Parameters.AddWithValue("@StoreName", objDTtransfer.Rows[count]["StoreName"].ToString());
+                                insertCommand.Parameters.AddWithValue("@StoreName", objDTtransfer.Rows[count]["StoreName"].ToString());
 
                                 // Sizes are parsed as 64-bit values, so files larger than 2 GB do
                                 // not overflow.
-                                if (objDTtransfer.Rows[count]["OrigSize"].ToString() == "") msverSql.Parameters.AddWithValue("@OrigSize", 0); else msverSql.Parameters.AddWithValue("@OrigSize", Convert.ToInt64(objDTtransfer.Rows[count]["OrigSize"].ToString()));
+                                if (objDTtransfer.Rows[count]["OrigSize"].ToString() == "") insertCommand.Parameters.AddWithValue("@OrigSize", 0); else insertCommand.Parameters.AddWithValue("@OrigSize", Convert.ToInt64(objDTtransfer.Rows[count]["OrigSize"].ToString()));
 
-                                if (objDTtransfer.Rows[count]["PrepSize"].ToString() == "") msverSql.Parameters.AddWithValue("@PrepSize", 0); else msverSql.Parameters.AddWithValue("@PrepSize", Convert.ToInt64(objDTtransfer.Rows[count]["PrepSize"].ToString()));
-                                if (objDTtransfer.Rows[count]["PrepResult"].ToString() == "") msverSql.Parameters.AddWithValue("@PrepResult", 0); else msverSql.Parameters.AddWithValue("@PrepResult", Convert.ToInt32(objDTtransfer.Rows[count]["PrepResult"].ToString()));
-                                if (objDTtransfer.Rows[count]["TrfResult"].ToString() == "") msverSql.Parameters.AddWithValue("@TrfResult", 0); else msverSql.Parameters.AddWithValue("@TrfResult", Convert.ToInt32(objDTtransfer.Rows[count]["TrfResult"].ToString()));
+                                if (objDTtransfer.Rows[count]["PrepSize"].ToString() == "") insertCommand.Parameters.AddWithValue("@PrepSize", 0); else insertCommand.Parameters.AddWithValue("@PrepSize", Convert.ToInt64(objDTtransfer.Rows[count]["PrepSize"].ToString()));
+                                if (objDTtransfer.Rows[count]["PrepResult"].ToString() == "") insertCommand.Parameters.AddWithValue("@PrepResult", 0); else insertCommand.Parameters.AddWithValue("@PrepResult", Convert.ToInt32(objDTtransfer.Rows[count]["PrepResult"].ToString()));
+                                if (objDTtransfer.Rows[count]["TrfResult"].ToString() == "") insertCommand.Parameters.AddWithValue("@TrfResult", 0); else insertCommand.Parameters.AddWithValue("@TrfResult", Convert.ToInt32(objDTtransfer.Rows[count]["TrfResult"].ToString()));
 
-                                if (objDTtransfer.Rows[count]["EncryptMethod"].ToString() == "") msverSql.Parameters.AddWithValue("@EncryptMethod", 0); else msverSql.Parameters.AddWithValue("@EncryptMethod", Convert.ToInt32(objDTtransfer.Rows[count]["EncryptMethod"].ToString()));
+                                if (objDTtransfer.Rows[count]["EncryptMethod"].ToString() == "") insertCommand.Parameters.AddWithValue("@EncryptMethod", 0); else insertCommand.Parameters.AddWithValue("@EncryptMethod", Convert.ToInt32(objDTtransfer.Rows[count]["EncryptMethod"].ToString()));
 
-                                msverSql.Parameters.AddWithValue("@SubFolder", objDTtransfer.Rows[count]["SubFolder"].ToString());
-                                if (objDTtransfer.Rows[count]["Patch"].ToString() == "") msverSql.Parameters.AddWithValue("@Patch", 0); else msverSql.Parameters.AddWithValue("@Patch", Convert.ToInt32(objDTtransfer.Rows[count]["Patch"].ToString()));
+                                insertCommand.Parameters.AddWithValue("@SubFolder", objDTtransfer.Rows[count]["SubFolder"].ToString());
+                                if (objDTtransfer.Rows[count]["Patch"].ToString() == "") insertCommand.Parameters.AddWithValue("@Patch", 0); else insertCommand.Parameters.AddWithValue("@Patch", Convert.ToInt32(objDTtransfer.Rows[count]["Patch"].ToString()));
 
                                 if (!string.IsNullOrEmpty(objDTtransfer.Rows[count]["PatchName"].ToString()))
                                 {
-                                    msverSql.Parameters.AddWithValue("@PatchName", objDTtransfer.Rows[count]["PatchName"].ToString());
+                                    insertCommand.Parameters.AddWithValue("@PatchName", objDTtransfer.Rows[count]["PatchName"].ToString());
                                 }
-                                msverSql.Parameters.AddWithValue("@FullPFolder", objDTtransfer.Rows[count]["FullPFolder"].ToString());
+                                insertCommand.Parameters.AddWithValue("@FullPFolder", objDTtransfer.Rows[count]["FullPFolder"].ToString());
 
                                 if (!string.IsNullOrEmpty(objDTtransfer.Rows[count]["Plugin"].ToString()))
                                 {
-                                    msverSql.Parameters.AddWithValue("@Plugin", objDTtransfer.Rows[count]["Plugin"].ToString());
+                                    insertCommand.Parameters.AddWithValue("@Plugin", objDTtransfer.Rows[count]["Plugin"].ToString());
                                 }
 
-                                msverSql.Parameters.AddWithValue("@BackupLocation", objDTtransfer.Rows[count]["BackupLocation"].ToString());
-                                msverSql.Parameters.AddWithValue("@DependentFolder", objDTtransfer.Rows[count]["DependentFolder"].ToString());
-                                msverSql.Parameters.AddWithValue("@DependentSN", objDTtransfer.Rows[count]["DependentSN"].ToString());
+                                insertCommand.Parameters.AddWithValue("@BackupLocation", objDTtransfer.Rows[count]["BackupLocation"].ToString());
+                                insertCommand.Parameters.AddWithValue("@DependentFolder", objDTtransfer.Rows[count]["DependentFolder"].ToString());
+                                insertCommand.Parameters.AddWithValue("@DependentSN", objDTtransfer.Rows[count]["DependentSN"].ToString());
 
-                                msverSql.Parameters.AddWithValue("@ModifiedDate", Convert.ToDateTime(objDTtransfer.Rows[count]["ModifiedDate"].ToString()).ToString("MM/dd/yyyy h:mm:ss tt", CultureInfo.InvariantCulture));
+                                insertCommand.Parameters.AddWithValue("@ModifiedDate", Convert.ToDateTime(objDTtransfer.Rows[count]["ModifiedDate"].ToString()).ToString("MM/dd/yyyy h:mm:ss tt", CultureInfo.InvariantCulture));
 
-                                if (objDTtransfer.Rows[count]["PatchResult"].ToString() == "") msverSql.Parameters.AddWithValue("@PatchResult", 0); else msverSql.Parameters.AddWithValue("@PatchResult", Convert.ToInt32(objDTtransfer.Rows[count]["PatchResult"].ToString()));
+                                if (objDTtransfer.Rows[count]["PatchResult"].ToString() == "") insertCommand.Parameters.AddWithValue("@PatchResult", 0); else insertCommand.Parameters.AddWithValue("@PatchResult", Convert.ToInt32(objDTtransfer.Rows[count]["PatchResult"].ToString()));
 
                                 // An unparsable LPathID throws here, before the guarded block
                                 // below runs. The outer catch then logs it and the row is not
                                 // inserted.
-                                if (objDTtransfer.Rows[count]["LPathID"].ToString() == "") msverSql.Parameters.AddWithValue("@LPathID", 0); else msverSql.Parameters.AddWithValue("@LPathID", Convert.ToInt32(objDTtransfer.Rows[count]["LPathID"].ToString()));
+                                if (objDTtransfer.Rows[count]["LPathID"].ToString() == "") insertCommand.Parameters.AddWithValue("@LPathID", 0); else insertCommand.Parameters.AddWithValue("@LPathID", Convert.ToInt32(objDTtransfer.Rows[count]["LPathID"].ToString()));
 
-                                msverSql.Parameters.AddWithValue("@PartialPurge", objDTtransfer.Rows[count]["PartialPurge"].ToString());
-                                msverSql.Parameters.AddWithValue("@ProcessStage", objDTtransfer.Rows[count]["ProcessStage"].ToString());
+                                insertCommand.Parameters.AddWithValue("@PartialPurge", objDTtransfer.Rows[count]["PartialPurge"].ToString());
+                                insertCommand.Parameters.AddWithValue("@ProcessStage", objDTtransfer.Rows[count]["ProcessStage"].ToString());
 
                                 int lPathID=0;
                                 // The row's "FileName" column is read here, while the parameter
@@ -156,19 +156,19 @@ namespace VelreVel
                                     lPathID = 0;
                                 }
 
-                                if (lPathID > 0) msverSql.Parameters.AddWithValue("@FileIndex", 0);
+                                if (lPathID > 0) insertCommand.Parameters.AddWithValue("@FileIndex", 0);
                                 else
                                 {
                                     // With no positive LPathID, FileIndex holds the length of the
                                     // file's directory path. For example, a FileName of
                                     // C:\Data\a.txt gives a DirectoryName of C:\Data, so FileIndex
                                     // is 7. With a positive LPathID it is always 0.
-                                    msverSql.Parameters.AddWithValue("@FileIndex", strSMDest.Length);
+                                    insertCommand.Parameters.AddWithValue("@FileIndex", strSMDest.Length);
                                 }
 
                                 // Every row inserted by this instance is stamped with the same
                                 // strVersion value.
-                                msverSql.Parameters.AddWithValue("@FileVersion",strVersion);
+                                insertCommand.Parameters.AddWithValue("@FileVersion",strVersion);
 
                                 // Executions are serialized on this instance, so concurrent
                                 // callers insert one row at a time.
@@ -176,10 +176,10 @@ namespace VelreVel
                                 {
                                     // intCommandTimeOut is in seconds. A value of 0 lets the
                                     // command wait without limit.
-                                    msverSql.CommandTimeout = intCommandTimeOut;
-                                    msverSql.ExecuteNonQuery();
+                                    insertCommand.CommandTimeout = intCommandTimeOut;
+                                    insertCommand.ExecuteNonQuery();
                                 }
-                                msverSql.Dispose();
+                                insertCommand.Dispose();
                             }
                             catch (Exception ex)
                             {
