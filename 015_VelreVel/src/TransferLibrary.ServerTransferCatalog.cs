@@ -326,146 +326,146 @@ namespace VelreVel
                             WriteLogFile("InsertPrimaryCatalogforTransBatch_MDB() --> query : " + sqlStatement);
                         }
 
-                        using (OleDbCommand objComContact = new OleDbCommand(sqlStatement, objTransDBCon))
+                        using (OleDbCommand insertCommand = new OleDbCommand(sqlStatement, objTransDBCon))
                         {
                             try
                             {
-                                objComContact.Parameters.AddWithValue("@DateStamp", objDTtransfer.Rows[count]["DateStamp"].ToString());
+                                insertCommand.Parameters.AddWithValue("@DateStamp", objDTtransfer.Rows[count]["DateStamp"].ToString());
 
                                 // For the numeric columns, an empty cell (including DBNull, whose
                                 // ToString is empty) is written as 0. Non-numeric text makes
                                 // Convert throw, which skips the insert.
                                 if (objDTtransfer.Rows[count]["SetNameID"].ToString() == "")
                                 {
-                                    objComContact.Parameters.AddWithValue("@SetNameID", 0);
+                                    insertCommand.Parameters.AddWithValue("@SetNameID", 0);
                                 }
                                 else
                                 {
-                                    objComContact.Parameters.AddWithValue("@SetNameID", Convert.ToInt32(objDTtransfer.Rows[count]["SetNameID"].ToString()));
+                                    insertCommand.Parameters.AddWithValue("@SetNameID", Convert.ToInt32(objDTtransfer.Rows[count]["SetNameID"].ToString()));
                                 }
 
-                                objComContact.Parameters.AddWithValue("@Extension", objDTtransfer.Rows[count]["Extension"].ToString());
-                                objComContact.Parameters.AddWithValue("@File", objDTtransfer.Rows[count]["File"].ToString());
+                                insertCommand.Parameters.AddWithValue("@Extension", objDTtransfer.Rows[count]["Extension"].ToString());
+                                insertCommand.Parameters.AddWithValue("@File", objDTtransfer.Rows[count]["File"].ToString());
                                 // Restore is always written as 0, whatever the temporary record
                                 // holds.
-                                objComContact.Parameters.AddWithValue("@Restore", 0);
+                                insertCommand.Parameters.AddWithValue("@Restore", 0);
 
                                 if (objDTtransfer.Rows[count]["Status"].ToString() == "")
                                 {
-                                    objComContact.Parameters.AddWithValue("@Status", 0);
+                                    insertCommand.Parameters.AddWithValue("@Status", 0);
                                 }
                                 else
                                 {
-                                    objComContact.Parameters.AddWithValue("@Status", Convert.ToInt32(objDTtransfer.Rows[count]["Status"].ToString()));
+                                    insertCommand.Parameters.AddWithValue("@Status", Convert.ToInt32(objDTtransfer.Rows[count]["Status"].ToString()));
                                 }
 
-                                objComContact.Parameters.AddWithValue("@Attributes", objDTtransfer.Rows[count]["Attributes"].ToString());
-                                objComContact.Parameters.AddWithValue("@Filename", objDTtransfer.Rows[count]["Filename"].ToString());
+                                insertCommand.Parameters.AddWithValue("@Attributes", objDTtransfer.Rows[count]["Attributes"].ToString());
+                                insertCommand.Parameters.AddWithValue("@Filename", objDTtransfer.Rows[count]["Filename"].ToString());
 
                                 if (objDTtransfer.Rows[count]["StoreMethod"].ToString() == "")
                                 {
-                                    objComContact.Parameters.AddWithValue("@StoreMethod", 0);
+                                    insertCommand.Parameters.AddWithValue("@StoreMethod", 0);
                                 }
                                 else
                                 {
-                                    objComContact.Parameters.AddWithValue("@StoreMethod", Convert.ToInt32(objDTtransfer.Rows[count]["StoreMethod"].ToString()));
+                                    insertCommand.Parameters.AddWithValue("@StoreMethod", Convert.ToInt32(objDTtransfer.Rows[count]["StoreMethod"].ToString()));
                                 }
 
-                                objComContact.Parameters.AddWithValue("@StoreName", objDTtransfer.Rows[count]["StoreName"].ToString());
+                                insertCommand.Parameters.AddWithValue("@StoreName", objDTtransfer.Rows[count]["StoreName"].ToString());
 
                                 if (objDTtransfer.Rows[count]["OrigSize"].ToString() == "")
                                 {
-                                    objComContact.Parameters.AddWithValue("@OrigSize", 0);
+                                    insertCommand.Parameters.AddWithValue("@OrigSize", 0);
                                 }
                                 else
                                 {
                                     // Sizes are parsed as 64-bit so files larger than 2 GB do not
                                     // overflow.
-                                    objComContact.Parameters.AddWithValue("@OrigSize", Convert.ToInt64(objDTtransfer.Rows[count]["OrigSize"].ToString()));
+                                    insertCommand.Parameters.AddWithValue("@OrigSize", Convert.ToInt64(objDTtransfer.Rows[count]["OrigSize"].ToString()));
                                 }
 
                                 if (objDTtransfer.Rows[count]["PrepSize"].ToString() == "")
                                 {
-                                    objComContact.Parameters.AddWithValue("@PrepSize", 0);
+                                    insertCommand.Parameters.AddWithValue("@PrepSize", 0);
                                 }
                                 else
                                 {
-                                    objComContact.Parameters.AddWithValue("@PrepSize", Convert.ToInt64(objDTtransfer.Rows[count]["PrepSize"].ToString()));
+                                    insertCommand.Parameters.AddWithValue("@PrepSize", Convert.ToInt64(objDTtransfer.Rows[count]["PrepSize"].ToString()));
                                 }
                                 if (objDTtransfer.Rows[count]["PrepResult"].ToString() == "")
                                 {
-                                    objComContact.Parameters.AddWithValue("@PrepResult", 0);
+                                    insertCommand.Parameters.AddWithValue("@PrepResult", 0);
                                 }
                                 else
                                 {
-                                    objComContact.Parameters.AddWithValue("@PrepResult", Convert.ToInt32(objDTtransfer.Rows[count]["PrepResult"].ToString()));
+                                    insertCommand.Parameters.AddWithValue("@PrepResult", Convert.ToInt32(objDTtransfer.Rows[count]["PrepResult"].ToString()));
                                 }
                                 if (objDTtransfer.Rows[count]["TrfResult"].ToString() == "")
                                 {
-                                    objComContact.Parameters.AddWithValue("@TrfResult", 0);
+                                    insertCommand.Parameters.AddWithValue("@TrfResult", 0);
                                 }
                                 else
                                 {
-                                    objComContact.Parameters.AddWithValue("@TrfResult", Convert.ToInt32(objDTtransfer.Rows[count]["TrfResult"].ToString()));
+                                    insertCommand.Parameters.AddWithValue("@TrfResult", Convert.ToInt32(objDTtransfer.Rows[count]["TrfResult"].ToString()));
                                 }
 
                                 if (objDTtransfer.Rows[count]["EncryptMethod"].ToString() == "")
                                 {
-                                    objComContact.Parameters.AddWithValue("@EncryptMethod", 0);
+                                    insertCommand.Parameters.AddWithValue("@EncryptMethod", 0);
                                 }
                                 else
                                 {
-                                    objComContact.Parameters.AddWithValue("@EncryptMethod", Convert.ToInt32(objDTtransfer.Rows[count]["EncryptMethod"].ToString()));
+                                    insertCommand.Parameters.AddWithValue("@EncryptMethod", Convert.ToInt32(objDTtransfer.Rows[count]["EncryptMethod"].ToString()));
                                 }
 
-                                objComContact.Parameters.AddWithValue("@SubFolder", objDTtransfer.Rows[count]["SubFolder"].ToString());
+                                insertCommand.Parameters.AddWithValue("@SubFolder", objDTtransfer.Rows[count]["SubFolder"].ToString());
 
                                 if (objDTtransfer.Rows[count]["Patch"].ToString() == "")
                                 {
-                                    objComContact.Parameters.AddWithValue("@Patch", 0);
+                                    insertCommand.Parameters.AddWithValue("@Patch", 0);
                                 }
                                 else
                                 {
-                                    objComContact.Parameters.AddWithValue("@Patch", Convert.ToInt32(objDTtransfer.Rows[count]["Patch"].ToString()));
+                                    insertCommand.Parameters.AddWithValue("@Patch", Convert.ToInt32(objDTtransfer.Rows[count]["Patch"].ToString()));
                                 }
 
                                 // This must use the same condition as the column list above so the
                                 // positional binding lines up.
                                 if (!String.IsNullOrEmpty(objDTtransfer.Rows[count]["PatchName"].ToString()))
                                 {
-                                    objComContact.Parameters.AddWithValue("@PatchName", objDTtransfer.Rows[count]["PatchName"].ToString());
+                                    insertCommand.Parameters.AddWithValue("@PatchName", objDTtransfer.Rows[count]["PatchName"].ToString());
                                 }
-                                objComContact.Parameters.AddWithValue("@FullPFolder", objDTtransfer.Rows[count]["FullPFolder"].ToString());
+                                insertCommand.Parameters.AddWithValue("@FullPFolder", objDTtransfer.Rows[count]["FullPFolder"].ToString());
                                 if (!String.IsNullOrEmpty(objDTtransfer.Rows[count]["Plugin"].ToString()))
                                 {
-                                    objComContact.Parameters.AddWithValue("@Plugin", objDTtransfer.Rows[count]["Plugin"].ToString());
+                                    insertCommand.Parameters.AddWithValue("@Plugin", objDTtransfer.Rows[count]["Plugin"].ToString());
 
                                 }
 
-                                objComContact.Parameters.AddWithValue("@BackupLocation", objDTtransfer.Rows[count]["BackupLocation"].ToString());
-                                objComContact.Parameters.AddWithValue("@DependentFolder", objDTtransfer.Rows[count]["DependentFolder"].ToString());
-                                objComContact.Parameters.AddWithValue("@DependentSN", objDTtransfer.Rows[count]["DependentSN"].ToString());
-                                objComContact.Parameters.AddWithValue("@ModifiedDate", objDTtransfer.Rows[count]["ModifiedDate"].ToString());
+                                insertCommand.Parameters.AddWithValue("@BackupLocation", objDTtransfer.Rows[count]["BackupLocation"].ToString());
+                                insertCommand.Parameters.AddWithValue("@DependentFolder", objDTtransfer.Rows[count]["DependentFolder"].ToString());
+                                insertCommand.Parameters.AddWithValue("@DependentSN", objDTtransfer.Rows[count]["DependentSN"].ToString());
+                                insertCommand.Parameters.AddWithValue("@ModifiedDate", objDTtransfer.Rows[count]["ModifiedDate"].ToString());
 
                                 if (objDTtransfer.Rows[count]["PatchResult"].ToString() == "")
                                 {
-                                    objComContact.Parameters.AddWithValue("@PatchResult", 0);
+                                    insertCommand.Parameters.AddWithValue("@PatchResult", 0);
                                 }
                                 else
                                 {
-                                    objComContact.Parameters.AddWithValue("@PatchResult", Convert.ToInt32(objDTtransfer.Rows[count]["PatchResult"].ToString()));
+                                    insertCommand.Parameters.AddWithValue("@PatchResult", Convert.ToInt32(objDTtransfer.Rows[count]["PatchResult"].ToString()));
                                 }
                                 if (objDTtransfer.Rows[count]["LPathID"].ToString() == "")
                                 {
-                                    objComContact.Parameters.AddWithValue("@LPathID", 0);
+                                    insertCommand.Parameters.AddWithValue("@LPathID", 0);
                                 }
                                 else
                                 {
-                                    objComContact.Parameters.AddWithValue("@LPathID", Convert.ToInt32(objDTtransfer.Rows[count]["LPathID"].ToString()));
+                                    insertCommand.Parameters.AddWithValue("@LPathID", Convert.ToInt32(objDTtransfer.Rows[count]["LPathID"].ToString()));
                                 }
 
-                                objComContact.Parameters.AddWithValue("@PartialPurge", objDTtransfer.Rows[count]["PartialPurge"].ToString());
-                                objComContact.Parameters.AddWithValue("@ProcessStage", objDTtransfer.Rows[count]["ProcessStage"].ToString());
+                                insertCommand.Parameters.AddWithValue("@PartialPurge", objDTtransfer.Rows[count]["PartialPurge"].ToString());
+                                insertCommand.Parameters.AddWithValue("@ProcessStage", objDTtransfer.Rows[count]["ProcessStage"].ToString());
 
                                 // The FileIndex written to Catalog depends on LPathID. A positive
                                 // LPathID gives 0; otherwise it is the length of the directory
@@ -499,29 +499,29 @@ namespace VelreVel
 
                                 if (length > 0)
                                 {
-                                    objComContact.Parameters.AddWithValue("@FileIndex", 0);
+                                    insertCommand.Parameters.AddWithValue("@FileIndex", 0);
                                 }
                                 else
                                 {
                                     // For example, "C:\Data\a.txt" has the DirectoryName
                                     // "C:\Data", so FileIndex is 7. For a root path such as
                                     // "C:\a.txt", DirectoryName is "C:\" and the index is 3.
-                                    objComContact.Parameters.AddWithValue("@FileIndex", PFolder.Length);
+                                    insertCommand.Parameters.AddWithValue("@FileIndex", PFolder.Length);
                                 }
 
                                 // Every inserted row is stamped with this client's version string
                                 // rather than a value from the temporary record.
-                                objComContact.Parameters.AddWithValue("@FileVersion", strVersion);
+                                insertCommand.Parameters.AddWithValue("@FileVersion", strVersion);
 
                                 // Uses the same instance lock as
                                 // ClearCatalogTempforServerTransfer_MDB, so inserts and
                                 // temporary-table updates from this object never run concurrently.
                                 lock (this)
                                 {
-                                    objComContact.CommandTimeout = intCommandTimeOut;
-                                    objComContact.ExecuteNonQuery();
+                                    insertCommand.CommandTimeout = intCommandTimeOut;
+                                    insertCommand.ExecuteNonQuery();
                                 }
-                                objComContact.Dispose();
+                                insertCommand.Dispose();
                             }
                             catch (System.Exception e)
                             {
