@@ -1062,14 +1062,14 @@ namespace VelreVel
             }
 
             string sQuery = "";
-            string sCatalogTemp = "";
-            sCatalogTemp = "[Catalog]";
+            string sTableName = "";
+            sTableName = "[Catalog]";
 
             try
             {
                 if (DBType == clsDBType.DBTYPE_MDB)
                 {
-                    if (UpdatePreparedFiles_OLDB(FileID, SetID, sValue, MDBPath, MDBName, sCatalogTemp)>0)
+                    if (UpdatePreparedFiles_OLDB(FileID, SetID, sValue, MDBPath, MDBName, sTableName)>0)
                     {
                         if (strNpLog == "True" || strNpLog == "Trans")
                         {
@@ -1090,19 +1090,19 @@ namespace VelreVel
 
                     if (sValue == "3")
                     {
-                        sQuery = "UPDATE " + sCatalogTemp + " SET ProcessStage  = '" + sSafeValue + "' WHERE SetNameID = " + SetID + " And [ID] = " + FileID ;
+                        sQuery = "UPDATE " + sTableName + " SET ProcessStage  = '" + sSafeValue + "' WHERE SetNameID = " + SetID + " And [ID] = " + FileID ;
                     }
                     else if (sValue == "2")
                     {
-                        sQuery = "UPDATE " + sCatalogTemp + " SET ProcessStage  = '" + sSafeValue + "' WHERE SetNameID = " + SetID + " And [ID] = " + FileID;
+                        sQuery = "UPDATE " + sTableName + " SET ProcessStage  = '" + sSafeValue + "' WHERE SetNameID = " + SetID + " And [ID] = " + FileID;
                     }
                     else if (sValue == "0")
                     {
-                        sQuery = "UPDATE " + sCatalogTemp + " SET ProcessStage  = '" + sSafeValue + "' WHERE SetNameID = " + SetID + " And [ID] = " + FileID;
+                        sQuery = "UPDATE " + sTableName + " SET ProcessStage  = '" + sSafeValue + "' WHERE SetNameID = " + SetID + " And [ID] = " + FileID;
                     }
                     else
                     {
-                        sQuery = "UPDATE " + sCatalogTemp + " SET ProcessStage  = '" + sSafeValue + "', [Status] = 2, TrfResult = 0 " +
+                        sQuery = "UPDATE " + sTableName + " SET ProcessStage  = '" + sSafeValue + "', [Status] = 2, TrfResult = 0 " +
                              "WHERE SetNameID = " + SetID + " And [ID] = " + FileID;
                     }
 
