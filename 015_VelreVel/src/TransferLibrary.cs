@@ -1142,7 +1142,7 @@ namespace VelreVel
             {
                 DataSet myDataSet = new DataSet();
 
-                SqlConnection accessConnection = new SqlConnection();
+                SqlConnection sqlConnection = new SqlConnection();
                 if (sUserName != "")
                 {
                     gSQLConnectionString = "Initial Catalog=" + sDBName +
@@ -1165,20 +1165,20 @@ namespace VelreVel
                 // If Open or Fill fails, the connection and command are not disposed in this path.
                 try
                 {
-                    accessConnection.ConnectionString = gSQLConnectionString;
-                    accessConnection.Open();
+                    sqlConnection.ConnectionString = gSQLConnectionString;
+                    sqlConnection.Open();
 
                     //- Create and Fill data Adapter 
-                    SqlCommand recordCommand = new SqlCommand(sSQL, accessConnection);
+                    SqlCommand recordCommand = new SqlCommand(sSQL, sqlConnection);
                     recordCommand.CommandTimeout = intCommandTimeOut;
-                    SqlDataAdapter accessDataSet = new SqlDataAdapter(recordCommand);
-                    accessDataSet.Fill(myDataSet, srcTableName);
+                    SqlDataAdapter sqlAdapter = new SqlDataAdapter(recordCommand);
+                    sqlAdapter.Fill(myDataSet, srcTableName);
                     recordCommand.Dispose();
                     try
                     {
-                        accessDataSet.Dispose();
-                        accessConnection.Close();
-                        accessConnection.Dispose();
+                        sqlAdapter.Dispose();
+                        sqlConnection.Close();
+                        sqlConnection.Dispose();
                     }
                     catch (Exception ex)
                     {
