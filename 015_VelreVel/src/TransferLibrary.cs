@@ -1068,13 +1068,13 @@ namespace VelreVel
 
                         try
                         {
-                            OleDbDataAdapter accessDataSet = new OleDbDataAdapter(recordCommand);
+                            OleDbDataAdapter accessAdapter = new OleDbDataAdapter(recordCommand);
                             // The table is named srcTableName inside the DataSet, but the result
                             // is always taken from Tables[0].
-                            accessDataSet.Fill(myDataSet, srcTableName);
+                            accessAdapter.Fill(myDataSet, srcTableName);
 
 
-                            accessDataSet.Dispose();
+                            accessAdapter.Dispose();
                         }
                         catch (Exception ex)
                         {
