@@ -525,7 +525,7 @@ namespace VelreVel
                     }
 
                     string strURL = null;
-                    string intPort = null;
+                    string strPort = null;
                     string strServerDetail;
                     string[] arrServerDetail;
 
@@ -566,26 +566,26 @@ namespace VelreVel
                                     strURL = arrServerDetail.GetValue(0).ToString();
                                     // This assumes exactly one colon. For "h:21", index 0 is the
                                     // host and index 1 is the port.
-                                    intPort = arrServerDetail.GetValue(1).ToString();
+                                    strPort = arrServerDetail.GetValue(1).ToString();
                                 }
                             }
                             else
                             {
                                 strURL = strServerDetail;
-                                intPort = strFTPPort;
+                                strPort = strFTPPort;
                             }
                         }
                         else
                         {
                             //resort to default Lastknown server
                             strURL = strServerDetail;
-                            intPort = strFTPPort;
+                            strPort = strFTPPort;
                         }
 
                         if (strNpLog == "True" || strNpLog == "Trans")
                         {
                             WriteLogFile("ConnectHSFTP() --> strURL : " + strURL, gCATEGORY_OFF, gLOGMODE_VERBOSE);
-                            WriteLogFile("ConnectHSFTP --> Connecting to Server, Address : " + strURL + " ,Port : " + intPort, gCATEGORY_OFF, gLOGMODE_VERBOSE);
+                            WriteLogFile("ConnectHSFTP --> Connecting to Server, Address : " + strURL + " ,Port : " + strPort, gCATEGORY_OFF, gLOGMODE_VERBOSE);
                         }
 
                         // Cancellation is checked before the wait. It marks the transfer Completed
@@ -624,7 +624,7 @@ namespace VelreVel
 
                         // A port that is not numeric in the server detail throws here and ends the
                         // whole loop through the outer catch.
-                        bIsConnectFTP = ConnectToServer(strURL, Convert.ToInt32(intPort), ref bReconnect);
+                        bIsConnectFTP = ConnectToServer(strURL, Convert.ToInt32(strPort), ref bReconnect);
                         WriteLogFile("ConnectHSFTP() --> Connected to server, Result : " + bIsConnectFTP, gCATEGORY_VERBOSE, gLOGMODE_VERBOSE);
                         WriteLogFile("ConnectHSFTP() --> Connected to server, Result : " + bIsConnectFTP, gCATEGORY_VERBOSE, gLOGMODE_DEFAULT);
 
