@@ -985,8 +985,7 @@ namespace RemoteExchClient
 
 		public static void WriteLog(string strMessage, int iLevel)
 		{
-			string strFile = AppDomain.CurrentDomain.BaseDirectory;
-			string strLogFileName = strFile;
+			string strLogFileName = AppDomain.CurrentDomain.BaseDirectory;
 			strLogFileName = strLogFileName + @"RemoteExchClient_" + DateTime.Now.ToString("yyyy-MM-dd").Replace("-", "") + ".log";
 
 			try
