@@ -657,7 +657,7 @@ namespace VelreVel
                                 {
                                     ST_LoginRcdID = sLoginRcdID;
                                     WriteLogFile("RCDProcess(). --> RCDID : " + sLoginRcdID, gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
-                                    iniFile.IniWriteValue("Session", "RcdID", sLoginRcdID.ToString());
+                                    iniFile.IniWriteValue("Session", "RcdID", sLoginRcdID);
                                 }
                             }
                         }
