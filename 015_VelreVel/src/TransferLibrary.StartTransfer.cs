@@ -105,7 +105,7 @@ namespace VelreVel
                             {
                                 ST_LoginRcdID = sRcdID;
                                 WriteLogFile("RCDProcess(). --> RCDID : " + sRcdID, gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
-                                objINIFile.IniWriteValue("Session", "RcdID", sRcdID.ToString());
+                                objINIFile.IniWriteValue("Session", "RcdID", sRcdID);
                             }
                         }
                     }
