@@ -93,7 +93,7 @@ namespace VelreVel
                             // characters after stripping makes Substring throw, and the method
                             // then returns false without writing a row.
                             strSourceFileName = sExtension.Replace("/", "");
-                        strExtension = strSourceFileName.Substring(0, 3).ToString().Replace("'", "''");
+                        strExtension = strSourceFileName.Substring(0, 3).Replace("'", "''");
                         // The date is formatted on the client. In a custom format, '/' and ':' are
                         // replaced by the current culture's separators. Every text value has its
                         // single quotes doubled so it stays inside its SQL literal.
@@ -195,7 +195,7 @@ namespace VelreVel
                         string strExtension = string.Empty;
                       
                             strSourceFileName = sExtension.Replace("/", "");
-                       strExtension = strSourceFileName.Substring(0, 3).ToString().Replace("'", "''");
+                       strExtension = strSourceFileName.Substring(0, 3).Replace("'", "''");
                        // Same row as the Access version, except the text columns use N'' literals
                        // so SQL Server keeps non-ASCII characters in file names and messages.
                        query = "INSERT INTO [BackupAuditLog] ([DateStamp], [SetNameID], [Extension], [File], [Filename], [Exception], [ExcepCode], [Status]) Values ('" + DateTime.Now.ToString("MM/dd/yyyy h:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + "'," + SetID + ",'" + strExtension + "',N'" + sFile.Replace("'", "''") + "',N'" + sFileName.Replace("'", "''") + "',N'" + sErrorMessage.Replace("'", "''") + "'," + sErrorCode + ", 1)";
