@@ -225,7 +225,7 @@ namespace VelreVel
                         {
                             // OLE DB binds parameters by position, not by name. This single value
                             // fills the only "?" in either query.
-                            cmd.Parameters.AddWithValue("?", Convert.ToInt32(intFileID));
+                            cmd.Parameters.AddWithValue("?", intFileID);
 
                             // Serialises the command with any other code that locks this instance,
                             // so only one of these catalogue writes runs at a time.
