@@ -662,7 +662,7 @@ namespace VelreVel
                 WriteLogFile("Calling ST_GetPatchDetails().", gCATEGORY_OFF, gLOGMODE_VERBOSE);
             }
 
-                DataTable dtOU = new DataTable();
+                DataTable dtPatch = new DataTable();
                 string sSQL = "";
 
                 try
@@ -677,9 +677,9 @@ namespace VelreVel
                     }
                     
                    // The rows come from BatchDBPath and BatchDBName through GetData_MDB.
-                   dtOU = GetData_MDB(BatchDBPath, BatchDBName, sSQL, "Patch");
+                   dtPatch = GetData_MDB(BatchDBPath, BatchDBName, sSQL, "Patch");
 
-                    return dtOU;
+                    return dtPatch;
                 }
                 catch (Exception ex)
                 {
@@ -688,7 +688,7 @@ namespace VelreVel
                     WriteLogFile("ST_GetPatchDetails(). --> BatchDBPath : " + BatchDBPath.ToString(), gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
                     WriteLogFile("ST_GetPatchDetails(). --> BatchDBName : " + BatchDBName.ToString(), gCATEGORY_DEBUG, gLOGMODE_VERBOSE);
 
-                    return dtOU;
+                    return dtPatch;
                 }
             
         }
