@@ -1016,8 +1016,8 @@ namespace lanriVik
                 Collection<PSObject> results = m_ExchangePS.Invoke();
                 // Errors are read and the stream is cleared, but this variant returns the results
                 // anyway. Its catch blocks return null instead of throwing.
-                Collection<ErrorRecord> ErrReca = m_ExchangePS.Streams.Error.ReadAll();
-                if (ErrReca != null && ErrReca.Count > 0)
+                Collection<ErrorRecord> errorRecords = m_ExchangePS.Streams.Error.ReadAll();
+                if (errorRecords != null && errorRecords.Count > 0)
                 {
                     ExchangePSException psError = new ExchangePSException(m_ExchangePS.Streams.Error);
                     m_ExchangePS.Streams.Error.Clear();
@@ -1102,8 +1102,8 @@ namespace lanriVik
                 // This variant throws an ExchangePSException built from the error stream after
                 // clearing that stream, so the next call starts with no errors.
                 Collection<PSObject> results = m_ExchangePS.Invoke();
-                Collection<ErrorRecord> ErrReca = m_ExchangePS.Streams.Error.ReadAll();
-                if (ErrReca != null && ErrReca.Count > 0)
+                Collection<ErrorRecord> errorRecords = m_ExchangePS.Streams.Error.ReadAll();
+                if (errorRecords != null && errorRecords.Count > 0)
                 {
                     ExchangePSException psError = new ExchangePSException(m_ExchangePS.Streams.Error);
                     m_ExchangePS.Streams.Error.Clear();
