@@ -845,9 +845,7 @@ namespace VelreVel
                 DirectorySeparatorPosition = AlternateDirectorySeparatorPosition;
             }
 
-            string Filename = Path.Substring(DirectorySeparatorPosition + 1);
-
-            return Filename;
+            return Path.Substring(DirectorySeparatorPosition + 1);
         }
 
         private static string GetPath(string Filename)
@@ -860,9 +858,7 @@ namespace VelreVel
                 DirectorySeparatorPosition = AlternateDirectorySeparatorPosition;
             }
 
-            string Path = Filename.Substring(0, DirectorySeparatorPosition + 1);
-
-            return Path;
+            return Filename.Substring(0, DirectorySeparatorPosition + 1);
         }
 
         private static string GetSafeFileName(string Filename)
