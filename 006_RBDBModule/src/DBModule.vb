@@ -88,7 +88,7 @@ Public Class DBModule
             Next x
             DB_Error_String = sErrorMessage
             x = -1
-            LogEntry("Error on DB_Execute_Non_Query : " + ex.Message.ToString)
+            LogEntry("Error on DB_Execute_Non_Query : " + ex.Message)
             LogEntry("Error Query : " + DB_SP_Name.ToString)
             Return (x)
         Finally
@@ -144,7 +144,7 @@ Public Class DBModule
             ' -429 separates a failed catalog-backup query from the -1 that DB_Execute_Non_Query
             ' returns.
             x = -429
-            LogEntry("Error on DB_Execute_Non_Query : " + ex.Message.ToString)
+            LogEntry("Error on DB_Execute_Non_Query : " + ex.Message)
             LogEntry("Error Query : " + DB_SP_Name.ToString)
             Return (x)
         Finally
@@ -206,7 +206,7 @@ Public Class DBModule
                 "Error: " & ex.Errors(x).ToString() & "\n"
             Next x
             DB_Error_String = sErrorMessage
-            LogEntry("Error on DB_Open : " + ex.Message.ToString)
+            LogEntry("Error on DB_Open : " + ex.Message)
             DB_Open = False
         End Try
 
@@ -311,7 +311,7 @@ Public Class DBModule
                 ' Callers can only detect failure by comparing the result with "Error".
                 RValue = "Error"
                 DB_Error_String = sErrorMessage
-                LogEntry("Error on DB_Execute_Query_Scalar : " + ex.Message.ToString)
+                LogEntry("Error on DB_Execute_Query_Scalar : " + ex.Message)
                 LogEntry("Error Query : " + DB_SP_Name.ToString)
                 Return (RValue)
             End Try
@@ -364,7 +364,7 @@ Public Class DBModule
             If (ex.Number = 547) Then 'constraint error
                 LogEntry("Error on DB_Execute_Non_Query_Delete : Cannot delete this record." + vbCrLf + " First remove dependencies...")
             Else
-                LogEntry("Error on DB_Execute_Non_Query_Delete : " + ex.Message.ToString)
+                LogEntry("Error on DB_Execute_Non_Query_Delete : " + ex.Message)
             End If
             LogEntry("Error Query : " + DB_SP_Name.ToString)
             Return (RowsAffected)
@@ -415,7 +415,7 @@ Public Class DBModule
                 Next x2
                 DR_Reader = Nothing
                 DB_Error_String = sErrorMessage
-                LogEntry("Error on DB_Execute_Query_Reader : " + DB_Error_String.ToString)
+                LogEntry("Error on DB_Execute_Query_Reader : " + DB_Error_String)
                 LogEntry("Error Query : " + DB_SP_Name.ToString)
                 Return (DR_Reader)
             End Try
@@ -448,7 +448,7 @@ Public Class DBModule
                 "Error: " & ex.Errors(x2).ToString() & "\n"
             Next x2
             DB_Error_String = sErrorMessage
-            LogEntry("Error on DB_Execute_Query_Check_Index : " + DB_Error_String.ToString)
+            LogEntry("Error on DB_Execute_Query_Check_Index : " + DB_Error_String)
             LogEntry("Error Query : " + DB_SP_Name.ToString)
             Return (False)
         Finally
