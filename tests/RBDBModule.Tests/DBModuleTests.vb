@@ -4,29 +4,29 @@ Imports Xunit
 Public Class DBModuleTests
     Private ReadOnly db As New RBDBModule.DBModule()
     Private ReadOnly Server As TestSupport.SqlServerStandIn
-    Private ReadOnly s, Database, User, Password As String
+    Private ReadOnly ServerName, Database, User, Password As String
 
     Public Sub New(catalogue As Catalogue)
         Server = catalogue.Server
-        s = Server.DBServer
+        ServerName = Server.DBServer
         Database = catalogue.Database
         User = catalogue.User
         Password = catalogue.Password
     End Sub
 
     Private Function Insert(sql As String) As Integer
-        Return db.InsertRecordstoDB(sql, Database, s, User, Password)
+        Return db.InsertRecordstoDB(sql, Database, ServerName, User, Password)
     End Function
 
     Private Function Scalar(sql As String) As Integer
-        Return db.GetScalarRecord(sql, Database, s, User, Password)
+        Return db.GetScalarRecord(sql, Database, ServerName, User, Password)
     End Function
 
     <Fact>
     Public Sub UpdateRecordstoDB_ReturnsRowsUpdated()
         Insert("INSERT INTO DBNames (DBName, SetNameID, RecordsCount) VALUES ('a', 602, 0)")
         Insert("INSERT INTO DBNames (DBName, SetNameID, RecordsCount) VALUES ('b', 602, 0)")
-        Assert.Equal(2, db.UpdateRecordstoDB("UPDATE DBNames SET RecordsCount = 9 WHERE SetNameID = 602", Database, s, User, Password))
+        Assert.Equal(2, db.UpdateRecordstoDB("UPDATE DBNames SET RecordsCount = 9 WHERE SetNameID = 602", Database, ServerName, User, Password))
         Assert.Equal(18, Scalar("SELECT SUM(RecordsCount) FROM DBNames WHERE SetNameID = 602"))
     End Sub
 
@@ -34,7 +34,7 @@ Public Class DBModuleTests
     Public Sub DeleteRecordstoDB_ReturnsRowsDeleted()
         Insert("INSERT INTO DBNames (DBName, SetNameID) VALUES ('a', 603)")
         Insert("INSERT INTO DBNames (DBName, SetNameID) VALUES ('b', 603)")
-        Assert.Equal(2, db.DeleteRecordstoDB("DELETE FROM DBNames WHERE SetNameID = 603", Database, s, User, Password))
+        Assert.Equal(2, db.DeleteRecordstoDB("DELETE FROM DBNames WHERE SetNameID = 603", Database, ServerName, User, Password))
         Assert.Equal(0, Scalar("SELECT COUNT(*) FROM DBNames WHERE SetNameID = 603"))
     End Sub
 
@@ -48,25 +48,25 @@ Public Class DBModuleTests
     Public Sub FailedStatements_ReturnTheirErrorCodes()
         ' A statement that fails gives -1 (and -429 for the catalogue backup); a failed scalar gives 0.
         Assert.Equal(-1, Insert("INSERT INTO NoSuchTable (x) VALUES (1)"))
-        Assert.Equal(-1, db.DeleteRecordstoDB("DELETE FROM NoSuchTable", Database, s, User, Password))
-        Assert.Equal(-429, db.SQLCatalogBackup("INSERT INTO NoSuchTable (x) VALUES (1)", Database, s, User, Password))
+        Assert.Equal(-1, db.DeleteRecordstoDB("DELETE FROM NoSuchTable", Database, ServerName, User, Password))
+        Assert.Equal(-429, db.SQLCatalogBackup("INSERT INTO NoSuchTable (x) VALUES (1)", Database, ServerName, User, Password))
         Assert.Equal(0, Scalar("SELECT x FROM NoSuchTable"))
     End Sub
 
     <Fact>
     Public Sub SQLCatalogBackup_ReturnsRowsCopied()
         Insert("INSERT INTO DBNames (DBName, SetNameID) VALUES ('backup', 605)")
-        Assert.Equal(1, db.SQLCatalogBackup("INSERT INTO DBNames (DBName, SetNameID) SELECT DBName, 606 FROM DBNames WHERE SetNameID = 605", Database, s, User, Password))
+        Assert.Equal(1, db.SQLCatalogBackup("INSERT INTO DBNames (DBName, SetNameID) SELECT DBName, 606 FROM DBNames WHERE SetNameID = 605", Database, ServerName, User, Password))
         Assert.Equal(1, Scalar("SELECT COUNT(*) FROM DBNames WHERE SetNameID = 606"))
     End Sub
 
     <Fact>
     Public Sub CheckIndexExists_TellsWhetherTheQueryFindsRows_AndTheNextCallStillWorks()
         Insert("INSERT INTO DBNames (DBName, SetNameID) VALUES ('IX_Test', 607)")
-        Assert.True(db.CheckIndexExists("SELECT ID FROM DBNames WHERE DBName = 'IX_Test'", Database, s, User, Password))
+        Assert.True(db.CheckIndexExists("SELECT ID FROM DBNames WHERE DBName = 'IX_Test'", Database, ServerName, User, Password))
         ' CheckIndexExists leaves its connection open; the next call on the same object opens anew.
         Assert.Equal(1, Insert("INSERT INTO DBNames (DBName, SetNameID) VALUES ('after', 607)"))
-        Assert.False(db.CheckIndexExists("SELECT ID FROM DBNames WHERE DBName = 'IX_None'", Database, s, User, Password))
+        Assert.False(db.CheckIndexExists("SELECT ID FROM DBNames WHERE DBName = 'IX_None'", Database, ServerName, User, Password))
     End Sub
 
     <Fact>
@@ -74,7 +74,7 @@ Public Class DBModuleTests
         Dim ini = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(RBDBModule.DBModule).Assembly.Location), "UpdateIndex.ini")
         Insert("INSERT INTO DBNames (DBName, SetNameID, RecordsCount) VALUES ('index', 608, 0)")
         IO.File.WriteAllLines(ini, {"[INXUPDATE]", "Query=UPDATE DBNames SET RecordsCount = 5 WHERE SetNameID = 608",
-            "DBUserName=" & User, "DBPassword=" & Password, "DBName=" & Database, "DBServerName=" & s, "Status=Running"})
+            "DBUserName=" & User, "DBPassword=" & Password, "DBName=" & Database, "DBServerName=" & ServerName, "Status=Running"})
         Try
             db.UpdateIndextoDB("", "", "", "", "")
             Dim ini2 As New RBDBModule.clsINIReadWrite
