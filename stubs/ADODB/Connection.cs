@@ -56,9 +56,8 @@ namespace ADODB
         public Recordset Execute(string CommandText, out object RecordsAffected, int Options = -1)
         {
             var rs = new Recordset();
-            int affected = rs.Fill(this, CommandText, CursorLocation == CursorLocationEnum.adUseClient
+            RecordsAffected = rs.Fill(this, CommandText, CursorLocation == CursorLocationEnum.adUseClient
                 ? CursorTypeEnum.adOpenStatic : CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly);
-            RecordsAffected = affected;
             return rs;
         }
 
