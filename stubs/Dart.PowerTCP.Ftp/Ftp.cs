@@ -91,8 +91,7 @@ namespace Dart.PowerTCP.Ftp
         public string SendCommand(string command)
         {
             if (!Connected) RawConnect(Server, ServerPort);
-            Response r = Execute(command);
-            return r.ToString();
+            return Execute(command).ToString();
         }
 
         public Response Invoke(FtpCommand command, string argument)
