@@ -497,7 +497,7 @@ sealed class Session : IDisposable
             var target = nodes[into + 1];
             var rest = nodes.Take(into).Concat(nodes.Skip(into + 2)).ToList();
             bool temp = target.Tok.Text.StartsWith("#");
-            var r0 = Run("CREATE " + (temp ? "TEMP " : "") + "TABLE " + Rewriter.EmitToken(target.Tok) + " AS " + rw.Sql(rest), scope);
+            Run("CREATE " + (temp ? "TEMP " : "") + "TABLE " + Rewriter.EmitToken(target.Tok) + " AS " + rw.Sql(rest), scope);
             var counted = Run("SELECT COUNT(*) FROM " + Rewriter.EmitToken(target.Tok), scope);
             Count((long)counted.Rows[0][0], scope, sink);
             return;
