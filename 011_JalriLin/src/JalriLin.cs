@@ -653,13 +653,13 @@ namespace JalriLin
             {
                 case (int)HCBT_ACTIVATE:   // change button names 
                     {
-                        SetDlgItemText((IntPtr)wParam, (int)ID_BUT_OK, BUT_OK);
-                        SetDlgItemText((IntPtr)wParam, (int)ID_BUT_CANCEL, BUT_CANCEL);
-                        SetDlgItemText((IntPtr)wParam, (int)ID_BUT_ABORT, BUT_ABORT);
-                        SetDlgItemText((IntPtr)wParam, (int)ID_BUT_RETRY, BUT_RETRY);
-                        SetDlgItemText((IntPtr)wParam, (int)ID_BUT_IGNORE, BUT_IGNORE);
-                        SetDlgItemText((IntPtr)wParam, (int)ID_BUT_YES, BUT_YES);
-                        SetDlgItemText((IntPtr)wParam, (int)ID_BUT_NO, BUT_NO);
+                        SetDlgItemText(wParam, ID_BUT_OK, BUT_OK);
+                        SetDlgItemText(wParam, ID_BUT_CANCEL, BUT_CANCEL);
+                        SetDlgItemText(wParam, ID_BUT_ABORT, BUT_ABORT);
+                        SetDlgItemText(wParam, ID_BUT_RETRY, BUT_RETRY);
+                        SetDlgItemText(wParam, ID_BUT_IGNORE, BUT_IGNORE);
+                        SetDlgItemText(wParam, ID_BUT_YES, BUT_YES);
+                        SetDlgItemText(wParam, ID_BUT_NO, BUT_NO);
                         break;
                     }
                 default:
