@@ -847,7 +847,7 @@ namespace JalriLin
                         System.Data.OleDb.OleDbDataReader objReader = myCommand.ExecuteReader();
                         while (objReader.Read())
                         {
-                            strBRefPath = Convert.ToString(objReader.GetString(0));
+                            strBRefPath = objReader.GetString(0);
                         }
                         objReader.Close();
                     }
@@ -876,7 +876,7 @@ namespace JalriLin
                         System.Data.SqlClient.SqlDataReader objReader = myCommand.ExecuteReader();
                         while (objReader.Read())
                         {
-                            strBRefPath = Convert.ToString(objReader.GetString(0));
+                            strBRefPath = objReader.GetString(0);
                         }
                         objReader.Close();
                     }
