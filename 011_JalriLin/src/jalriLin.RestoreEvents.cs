@@ -590,7 +590,7 @@ namespace JalriLin
                         // collected in subqry. Each one starts with " AND" and they are appended
                         // after the status condition of the main query.
                         sBodyClause = "FullCatalog";
-                        string sDateDelim = (intDBType == 1) ? "'" : "#";
+                        string sDateDelim = (intDBType == Manager.eDataBaseType.MSSQL) ? "'" : "#";
 
                         if (!bAllDate)
                         {
