@@ -84,8 +84,7 @@ namespace CalbeZo
 
                 if (System.IO.File.Exists(System.IO.Path.Combine(sClientDBPath, "rbicon.ico")))
                 {
-                    Icon ic = new Icon(System.IO.Path.Combine(sClientDBPath, "rbicon.ico"));
-                    this.Icon = ic;
+                    this.Icon = new Icon(System.IO.Path.Combine(sClientDBPath, "rbicon.ico"));
                 }
                 try
                 {
@@ -211,8 +210,7 @@ namespace CalbeZo
                     // and is logged by the outer catch.
                     if (System.IO.File.Exists(System.IO.Path.Combine(sClientDBPath, "rbicon.ico")))
                     {
-                        Icon ic = new Icon(System.IO.Path.Combine(sClientDBPath, "rbicon.ico"));
-                        this.Icon = ic;
+                        this.Icon = new Icon(System.IO.Path.Combine(sClientDBPath, "rbicon.ico"));
                     }
                 }
             }
