@@ -202,8 +202,7 @@ namespace JalriLin
                 _DBPath = Path.Combine(ClientDB, @"backup.mdb");
                 if (File.Exists(Path.Combine(ClientDB, @"rbicon.ico")))
                 {
-                    Icon ico = new Icon(Path.Combine(ClientDB, @"rbicon.ico"));
-                    this.Icon = ico;
+                    this.Icon = new Icon(Path.Combine(ClientDB, @"rbicon.ico"));
                 }
 
                 try
@@ -364,8 +363,7 @@ namespace JalriLin
                     // throws into the outer catch, which only logs the error.
                     if (File.Exists(Path.Combine(ClientDB, @"rbicon.ico")))
                     {
-                        Icon ico = new Icon(Path.Combine(ClientDB, @"rbicon.ico"));
-                        this.Icon = ico;
+                        this.Icon = new Icon(Path.Combine(ClientDB, @"rbicon.ico"));
                     }
                 }
             }
