@@ -598,9 +598,7 @@ namespace CalbeZo
                 sClientDBPath = rk.GetValue("ClientDB").ToString();
                 inifilepath = GarleVikUI.AppendBS(sClientDBPath) + "cinfo.ini";
                 System.IO.FileInfo fileInf = new System.IO.FileInfo(inifilepath);
-                string sCultureCode;
-                sCultureCode = CalbeZo.calbeZo.GetIniFileString(fileInf.FullName, "Culture Info", c, "");
-                return sCultureCode;
+                return CalbeZo.calbeZo.GetIniFileString(fileInf.FullName, "Culture Info", c, "");
             }
             catch (Exception e)
             {
