@@ -833,8 +833,7 @@ namespace JalriLin
                 string ClientDB = SettingsKey.GetValue("ClientDB").ToString();
                 string tpath = GarleVikUI.AppendBS(ClientDB) + "cinfo.ini";
                 FileInfo t = new FileInfo(tpath);
-                string wcode = GetIniFileString(t.FullName, "Culture Info", c, "");
-                return wcode;
+                return GetIniFileString(t.FullName, "Culture Info", c, "");
             }
             catch (Exception)
             {
