@@ -389,8 +389,7 @@ namespace CalbeZo
                     oConn.Open();
                     // CloseConnection ties the connection's lifetime to the reader, so closing the
                     // reader releases it.
-                    SqlDataReader iSqlReader = oCmd.ExecuteReader(CommandBehavior.CloseConnection);
-                    _SqlReader = iSqlReader;
+                    _SqlReader = oCmd.ExecuteReader(CommandBehavior.CloseConnection);
                 }
                 catch (System.Exception ex)
                 {
