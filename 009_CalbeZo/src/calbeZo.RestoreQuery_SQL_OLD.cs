@@ -47,8 +47,7 @@ namespace CalbeZo
 					conn.Open();
 					// CloseConnection ties the connection to the reader, so closing the reader
 					// also closes the connection opened here.
-					System.Data.SqlClient.SqlDataReader reader = cmd.ExecuteReader (System.Data.CommandBehavior.CloseConnection);
-					dataReader = reader;
+					dataReader = cmd.ExecuteReader (System.Data.CommandBehavior.CloseConnection);
 				}
 				catch(System.Exception ex) {Manager.WriteLog("Error - " + ex.Message.ToString());}
 			}
