@@ -507,8 +507,7 @@ namespace JalriLin
                 {
                     // The SQL Server instance, user and password come from the backup set's
                     // SetNames row. The user and password are stored encrypted.
-                    string sSQLID = "SELECT * FROM SetNames WHERE ID = " + lSNID;
-                    oCmd.CommandText = sSQLID;
+                    oCmd.CommandText = "SELECT * FROM SetNames WHERE ID = " + lSNID;
                     if (Restore.UIControls.Manager.sDEVLOG.ToUpper() == "TRUE" || Restore.UIControls.Manager.sDEVLOG.ToUpper() == "LANLAREL")
                         Restore.UIControls.Manager.WriteLog("PopulateRestore1(10) : Query - " + oCmd.CommandText, 3);
                     if (oCmd.Connection.State != System.Data.ConnectionState.Open)
