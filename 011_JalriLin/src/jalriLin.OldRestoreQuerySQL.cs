@@ -54,8 +54,7 @@ namespace JalriLin
                     // The reader needs its connection open while it is read, so the connection is
                     // not wrapped in a using block. It stays open until the caller closes the
                     // reader.
-                    SqlDataReader objReader = cmd.ExecuteReader();
-                    FileRestoreSQL = objReader;
+                    FileRestoreSQL = cmd.ExecuteReader();
                      
                 }
                 catch (Exception retException)
