@@ -80,9 +80,7 @@ namespace JalriLin
                     oConn = new SqlConnection(_ConnString);
                     SqlCommand oCmd = new SqlCommand(sSQL, oConn);
                     oConn.Open();
-                    SqlDataReader oDRef = oCmd.ExecuteReader(CommandBehavior.CloseConnection);
-
-                    oDR = oDRef;
+                    oDR = oCmd.ExecuteReader(CommandBehavior.CloseConnection);
                 }
                 catch (Exception ex)
                 {
