@@ -861,7 +861,6 @@ namespace JalriLin
         {
             Manager.WriteLog("CALLING - get_Data()...", 3);
             DataSet ds = new DataSet();
-            DataTable dt = new DataTable();
 
             try
             {
@@ -917,8 +916,7 @@ namespace JalriLin
             }
             // When the query fails or DBType is neither 0 nor 1, the DataSet has no tables and
             // this line throws instead of returning an empty table.
-            dt = ds.Tables[0];
-                return dt;
+                return ds.Tables[0];
             }
 
             /* ************************************************************ */
