@@ -266,7 +266,6 @@ namespace CalbeZo
 			object oBase;
 			Boolean bReWriteComm = false;
 			int methodIndex = 0;
-			String modifiedKey = null;
 			string strDestPath = Path.GetDirectoryName(strDest);
 
 			try
@@ -290,8 +289,7 @@ namespace CalbeZo
 						methodIndex = 0;
 					else
 						methodIndex = processMethod;
-					modifiedKey = Manager.CheckandAddKeyLength(strEnteredKey, methodIndex);
-					strKey = modifiedKey;
+					strKey = Manager.CheckandAddKeyLength(strEnteredKey, methodIndex);
 				}
 
 				//Array strkey is converted intothe string strKey now looop for entire string (rather then doing for strKey[0]) to check for the special char
