@@ -197,7 +197,7 @@ namespace CalbeZo
                     Manager.DBType = intDBType;
                     Manager.DBPath = _DBPath;
                 }
-                catch (Exception ess) { }
+                catch (Exception ex) { }
 
                 if (bSilent)
                 {
