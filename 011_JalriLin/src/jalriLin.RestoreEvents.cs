@@ -195,9 +195,9 @@ namespace JalriLin
                     DeleteQuery("qryGetLatestBySet");
                     DeleteQuery("qryGetLatest");
                 }
-                catch (Exception Eerr)
+                catch (Exception error)
                 {
-                    Manager.WriteLog("Error IN DeleteQuery() Module: - " + Eerr.Message.ToString());
+                    Manager.WriteLog("Error IN DeleteQuery() Module: - " + error.Message.ToString());
                 }
                 try
                 {
