@@ -185,7 +185,7 @@ namespace JalriLin
                                 else
                                 {
                                     hasLongPath = true;
-                                    long ressLPID = FileRead.GetInt32(FileRead.GetOrdinal("LongPathID"));
+                                    long lngLPathID = FileRead.GetInt32(FileRead.GetOrdinal("LongPathID"));
                                 }
                                 // Filename, Extension, SetNameID, DateStamp and Attributes are
                                 // read with no null check. A null in any of them throws and ends
@@ -350,7 +350,7 @@ namespace JalriLin
                                 else
                                 {
                                     hasLongPath = true;
-                                    long ressLPID = FileRead.GetInt32(FileRead.GetOrdinal("LongPathID"));
+                                    long lngLPathID = FileRead.GetInt32(FileRead.GetOrdinal("LongPathID"));
                                 }
                                 sFilename = FileRead.GetString(FileRead.GetOrdinal("Filename"));
 
