@@ -66,7 +66,7 @@ namespace CalbeZo
                 DeleteQuery("qryGetLatest");
             }
             catch (Exception ex)
-            { Manager.WriteLog("Error - " + ex.Message.ToString()); }
+            { Manager.WriteLog("Error - " + ex.Message); }
 
             try
             {
@@ -90,7 +90,7 @@ namespace CalbeZo
                     filesCommand.ExecuteNonQuery();
                 }
                 catch (Exception ex)
-                { Manager.WriteLog("Error - " + ex.Message.ToString()); }
+                { Manager.WriteLog("Error - " + ex.Message); }
                 
                 try
                 {
@@ -103,7 +103,7 @@ namespace CalbeZo
                     }
                     filesCommand.ExecuteNonQuery();
                 }
-                catch (Exception ex) { Manager.WriteLog("Error - " + ex.Message.ToString()); }
+                catch (Exception ex) { Manager.WriteLog("Error - " + ex.Message); }
 
                 strGetLatest = "CREATE PROC qryGetLatest AS SELECT FullCatalog.OrigName AS OrigName, Max(FullCatalog.DateStamp) AS DateStamp, " +
                         "Max(FullCatalog.ID) AS ID FROM FullCatalog ";
@@ -193,7 +193,7 @@ namespace CalbeZo
                     filesCommand.ExecuteNonQuery();
                 }
                 catch (Exception ex)
-                { Manager.WriteLog("Error - " + ex.Message.ToString()); }
+                { Manager.WriteLog("Error - " + ex.Message); }
 
                 if (bLatestOnly)
                 {
@@ -273,7 +273,7 @@ namespace CalbeZo
                             filesCommand.ExecuteNonQuery();
                         }
                         catch (Exception ex)
-                        { Manager.WriteLog("Error - " + ex.Message.ToString()); }
+                        { Manager.WriteLog("Error - " + ex.Message); }
                     }
                     else
                     {
@@ -345,7 +345,7 @@ namespace CalbeZo
                             filesCommand.ExecuteNonQuery();
                         }
                         catch (Exception ex)
-                        { Manager.WriteLog("Error - " + ex.Message.ToString()); }
+                        { Manager.WriteLog("Error - " + ex.Message); }
 
                         sFromSQL = "FullCatalogLatestBySet";
                         if (intDBType == (int)Constants.eDatabaseType.Access)
@@ -376,7 +376,7 @@ namespace CalbeZo
                             filesCommand.ExecuteNonQuery();
                         }
                         catch (Exception ex)
-                        { Manager.WriteLog("Error - " + ex.Message.ToString()); }
+                        { Manager.WriteLog("Error - " + ex.Message); }
 
                         sFromSQL = "FullCatalogLatestBySet";
 
@@ -525,7 +525,7 @@ namespace CalbeZo
                 catch (Exception ex)
                 {
                     myOleDbDataReader = null;
-                    Manager.WriteLog("Error - " + ex.Message.ToString());
+                    Manager.WriteLog("Error - " + ex.Message);
                 }
             }
             catch (Exception ex)
