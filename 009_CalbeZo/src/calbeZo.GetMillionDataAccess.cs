@@ -376,7 +376,7 @@ namespace CalbeZo
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(get_Million_Data(UI)) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(get_Million_Data(UI)) - " + ex.Message);
             }
         }
         #endregion
