@@ -344,7 +344,7 @@ namespace CalbeZo
             }
             catch (System.Exception ex)
             {
-                Manager.WriteLog("Error(get_Million_Data(SQL)) - " + ex.Message.ToString());
+                Manager.WriteLog("Error(get_Million_Data(SQL)) - " + ex.Message);
             }
 
         }
@@ -393,7 +393,7 @@ namespace CalbeZo
                 }
                 catch (System.Exception ex)
                 {
-                    Manager.WriteLog("Error in QUERY 1 - " + ex.Message.ToString());
+                    Manager.WriteLog("Error in QUERY 1 - " + ex.Message);
                 }
             }
             else
@@ -428,7 +428,7 @@ namespace CalbeZo
                     }
                     catch (System.Exception ex)
                     {
-                        Manager.WriteLog("Error in QUERY 2 - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in QUERY 2 - " + ex.Message);
                     }
 
 
@@ -447,7 +447,7 @@ namespace CalbeZo
                     }
                     catch (System.Exception ex)
                     {
-                        Manager.WriteLog("Error in QUERY 3 - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in QUERY 3 - " + ex.Message);
                     }
 
                     try
@@ -524,7 +524,7 @@ namespace CalbeZo
                     }
                     catch (System.Exception ex)
                     {
-                        Manager.WriteLog("Error in QUERY 4 - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in QUERY 4 - " + ex.Message);
                     }
                     if (bLatestOnly)
                     {
@@ -612,7 +612,7 @@ namespace CalbeZo
                             }
                             catch (System.Exception ex)
                             {
-                                Manager.WriteLog("Error in QUERY 5 - " + ex.Message.ToString());
+                                Manager.WriteLog("Error in QUERY 5 - " + ex.Message);
                             }
                         }
                         else
@@ -713,7 +713,7 @@ namespace CalbeZo
                             }
                             catch (System.Exception ex)
                             {
-                                Manager.WriteLog("Error in QUERY 6 - " + ex.Message.ToString());
+                                Manager.WriteLog("Error in QUERY 6 - " + ex.Message);
                             }
 
                             sTable = "FullCatalogLatestBySet";
@@ -735,7 +735,7 @@ namespace CalbeZo
                             }
                             catch (System.Exception ex)
                             {
-                                Manager.WriteLog("Error in QUERY 7 - " + ex.Message.ToString());
+                                Manager.WriteLog("Error in QUERY 7 - " + ex.Message);
                             }
 
                         }
@@ -892,7 +892,7 @@ namespace CalbeZo
                     }
                     catch (System.Exception ex)
                     {
-                        Manager.WriteLog("Error in QUERY 8 - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in QUERY 8 - " + ex.Message);
                     }
                 }
                 catch (System.Exception ex)
