@@ -249,7 +249,7 @@ namespace CalbeZo
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in AddMarkedFilestoRestore() - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in AddMarkedFilestoRestore() - " + ex.Message);
                         oleConn.Dispose();
                         oleConn = null;
                     }
@@ -418,7 +418,7 @@ namespace CalbeZo
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in AddMarkedFilestoRestore() - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in AddMarkedFilestoRestore() - " + ex.Message);
                         sqlDB.Dispose();
                     }
                 }
@@ -464,7 +464,7 @@ namespace CalbeZo
                     }
                     catch (Exception Ex)
                     {
-                        Manager.WriteLog("Error in GetLongPaths() - " + Ex.Message.ToString());
+                        Manager.WriteLog("Error in GetLongPaths() - " + Ex.Message);
                     }
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -489,13 +489,13 @@ namespace CalbeZo
                     }
                     catch (Exception Ex)
                     {
-                        Manager.WriteLog("Error in GetLongPaths() - " + Ex.Message.ToString());
+                        Manager.WriteLog("Error in GetLongPaths() - " + Ex.Message);
                     }
                 }
             }
             catch (Exception Ex)
             {
-                Manager.WriteLog("Error in GetLongPaths() - " + Ex.Message.ToString());
+                Manager.WriteLog("Error in GetLongPaths() - " + Ex.Message);
             }
         }
 
@@ -535,7 +535,7 @@ namespace CalbeZo
                     }
                     catch (Exception Ex)
                     {
-                        Manager.WriteLog("Error in GetVMFiles() - " + Ex.Message.ToString());
+                        Manager.WriteLog("Error in GetVMFiles() - " + Ex.Message);
                         connection.Dispose();
                         connection = null;
                     }
@@ -556,14 +556,14 @@ namespace CalbeZo
                     }
                     catch (Exception Ex)
                     {
-                        Manager.WriteLog("Error in GetVMFiles() - " + Ex.Message.ToString());
+                        Manager.WriteLog("Error in GetVMFiles() - " + Ex.Message);
                         connection.Dispose();
                     }
                 }
             }
             catch (Exception Ex)
             {
-                Manager.WriteLog("Error in GetVMFiles() - " + Ex.Message.ToString());
+                Manager.WriteLog("Error in GetVMFiles() - " + Ex.Message);
             }
 
             return dsVMs;
@@ -631,7 +631,7 @@ namespace CalbeZo
                     }
                     catch (Exception Ex)
                     {
-                        Manager.WriteLog("Error in GetLongPaths256() - " + Ex.Message.ToString());
+                        Manager.WriteLog("Error in GetLongPaths256() - " + Ex.Message);
                     }
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -656,13 +656,13 @@ namespace CalbeZo
                     }
                     catch (Exception Ex)
                     {
-                        Manager.WriteLog("Error in GetLongPaths256() - " + Ex.Message.ToString());
+                        Manager.WriteLog("Error in GetLongPaths256() - " + Ex.Message);
                     }
                 }
             }
             catch (Exception Ex)
             {
-                Manager.WriteLog("Error in GetLongPaths256() - " + Ex.Message.ToString());
+                Manager.WriteLog("Error in GetLongPaths256() - " + Ex.Message);
             }
         }
 
@@ -702,7 +702,7 @@ namespace CalbeZo
                     }
                     catch (Exception Ex)
                     {
-                        Manager.WriteLog("Error in GetTempPath() - " + Ex.Message.ToString());
+                        Manager.WriteLog("Error in GetTempPath() - " + Ex.Message);
                     }
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -726,7 +726,7 @@ namespace CalbeZo
                     }
                     catch (Exception Ex)
                     {
-                        Manager.WriteLog("Error in GetTempPath() - " + Ex.Message.ToString());
+                        Manager.WriteLog("Error in GetTempPath() - " + Ex.Message);
                     }
                 }
                 // The caller always receives a table. It is empty when the query failed or
@@ -809,7 +809,7 @@ namespace CalbeZo
                     }
                     catch (Exception Ex)
                     {
-                        Manager.WriteLog("Error in GetLongPaths256() - " + Ex.Message.ToString());
+                        Manager.WriteLog("Error in GetLongPaths256() - " + Ex.Message);
                     }
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -834,13 +834,13 @@ namespace CalbeZo
                     }
                     catch (Exception Ex)
                     {
-                        Manager.WriteLog("Error in GetLongPaths256() - " + Ex.Message.ToString());
+                        Manager.WriteLog("Error in GetLongPaths256() - " + Ex.Message);
                     }
                 }
             }
             catch (Exception Ex)
             {
-                Manager.WriteLog("Error in GetLongPaths256() - " + Ex.Message.ToString());
+                Manager.WriteLog("Error in GetLongPaths256() - " + Ex.Message);
             }
         }
 
