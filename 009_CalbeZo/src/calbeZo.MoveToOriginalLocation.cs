@@ -107,7 +107,7 @@ namespace CalbeZo
                 }
             }
             catch (Exception ex)
-            { Manager.WriteLog("Error in MoveFilesToOrgLocation() - " + ex.Message.ToString()); }
+            { Manager.WriteLog("Error in MoveFilesToOrgLocation() - " + ex.Message); }
         }
 
         /// <summary>
