@@ -167,7 +167,7 @@ namespace CalbeZo
                         // Close throws into the outer handler, which returns HasFullInformation =
                         // 2.
                         oleReader.Close();
-                        Restore.UIControls.Manager.WriteLog("Excp - " + ex.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("Excp - " + ex.Message);
                     }
                 }
 
@@ -261,13 +261,13 @@ namespace CalbeZo
                         catch (Exception ex)
                         {
                             oleReader.Close();
-                            Restore.UIControls.Manager.WriteLog("Excp - " + ex.Message.ToString());
+                            Restore.UIControls.Manager.WriteLog("Excp - " + ex.Message);
                         }
                     }
                     catch (Exception ex)
                     {
                         oleReader.Close();
-                        Restore.UIControls.Manager.WriteLog("Excp - " + ex.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("Excp - " + ex.Message);
                     }
 
                     // If both attempts returned no rows, the code falls to the else branch, which
@@ -418,7 +418,7 @@ namespace CalbeZo
                                 catch (Exception ex)
                                 {
                                     oleReader2.Close();
-                                    Restore.UIControls.Manager.WriteLog("Excp - " + ex.Message.ToString());
+                                    Restore.UIControls.Manager.WriteLog("Excp - " + ex.Message);
                                 }
                             }
 
@@ -479,7 +479,7 @@ namespace CalbeZo
                             catch (Exception ex)
                             {
                                 oleReader2.Close();
-                                Restore.UIControls.Manager.WriteLog("Excp - " + ex.Message.ToString());
+                                Restore.UIControls.Manager.WriteLog("Excp - " + ex.Message);
                             }
                         }
 
@@ -540,7 +540,7 @@ namespace CalbeZo
                         catch (Exception ex)
                         {
                             oleReader2.Close();
-                            Restore.UIControls.Manager.WriteLog("Excp - " + ex.Message.ToString());
+                            Restore.UIControls.Manager.WriteLog("Excp - " + ex.Message);
                         }
                     }
                 }
