@@ -581,7 +581,7 @@ namespace CalbeZo
 					{
 						// On failure the shared connection is disposed, not just closed, which is
 						// why the checks above initialise it again.
-						Restore.UIControls.Manager.WriteLog("Error in GarleVikUI_RestoreStarted() - " + ex.Message.ToString());
+						Restore.UIControls.Manager.WriteLog("Error in GarleVikUI_RestoreStarted() - " + ex.Message);
 						oleDB.Dispose();
 						oSQL_Command = null;
 					}
@@ -624,7 +624,7 @@ namespace CalbeZo
 					}
 					catch (Exception ex)
 					{
-						Restore.UIControls.Manager.WriteLog("Error in GarleVikUI_RestoreStarted() - " + ex.Message.ToString());
+						Restore.UIControls.Manager.WriteLog("Error in GarleVikUI_RestoreStarted() - " + ex.Message);
 						sqlConn.Dispose();
 						oSQL_Command = null;
 					}
@@ -632,7 +632,7 @@ namespace CalbeZo
 			}
 			catch (Exception ex)
 			{
-				Restore.UIControls.Manager.WriteLog("Error(process_Million_Data) - " + ex.Message.ToString());
+				Restore.UIControls.Manager.WriteLog("Error(process_Million_Data) - " + ex.Message);
 			}
 		}
 
