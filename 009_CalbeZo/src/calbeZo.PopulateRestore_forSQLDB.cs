@@ -199,7 +199,7 @@ namespace CalbeZo
 				  catch (Exception excp)
 				  {
 					  sqlReader1.Close();
-					  Manager.WriteLog("Excp(1) - " + excp.Message.ToString());
+					  Manager.WriteLog("Excp(1) - " + excp.Message);
 				  }
 
 
@@ -324,14 +324,14 @@ namespace CalbeZo
 					  catch (Exception excp)
 					  {
 						  sqlReader1.Close();
-						  Manager.WriteLog("Excp - " + excp.Message.ToString());
+						  Manager.WriteLog("Excp - " + excp.Message);
 					  }
 
 				  }
 				  catch (Exception excp)
 				  {
 					  sqlReader1.Close();
-					  Manager.WriteLog("Excp - " + excp.Message.ToString());
+					  Manager.WriteLog("Excp - " + excp.Message);
 				  }
 
 
@@ -391,7 +391,7 @@ namespace CalbeZo
 							  }
 							  catch (Exception excp)
 							  {
-								  Manager.WriteLog("Excp - " + excp.Message.ToString());
+								  Manager.WriteLog("Excp - " + excp.Message);
 							  }
 
 
@@ -754,7 +754,7 @@ namespace CalbeZo
 						  }
 						  catch (Exception excp)
 						  {
-							  Manager.WriteLog("Excp - " + excp.Message.ToString());
+							  Manager.WriteLog("Excp - " + excp.Message);
 						  }
 						  base_extension = sqlReader1.GetString(sqlReader1.GetOrdinal("Extension"));
 						  base_setnameid = sqlReader1.GetInt32(sqlReader1.GetOrdinal("SetNameID"));
@@ -1026,7 +1026,7 @@ namespace CalbeZo
       }
       catch (Exception excp)
       {
-        Manager.WriteLog("Error in PopulateRestore_SQLDB() - " + excp.Message.ToString());
+        Manager.WriteLog("Error in PopulateRestore_SQLDB() - " + excp.Message);
         
         // On failure, a default cRestore is returned, so none of the values read above reach the
         // caller.
