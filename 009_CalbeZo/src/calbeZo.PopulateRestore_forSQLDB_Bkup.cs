@@ -687,7 +687,7 @@ namespace CalbeZo
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Error in PopulateRestore_SQLDB() - " + ex.Message.ToString());
+                Manager.WriteLog("Error in PopulateRestore_SQLDB() - " + ex.Message);
                 
                 // On any failure the caller gets a fresh, empty record marked 2. None of the
                 // fields gathered before the error are kept, so callers must check
