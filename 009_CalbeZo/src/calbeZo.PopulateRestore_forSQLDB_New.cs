@@ -785,7 +785,7 @@ namespace CalbeZo
             {
                 // Any failure, including one inside a reader block that was rethrown by Close,
                 // discards all partial results and returns an empty record marked 2.
-                Manager.WriteLog("Error in PopulateRestore_SQLDB() - " + iEx.Message.ToString());
+                Manager.WriteLog("Error in PopulateRestore_SQLDB() - " + iEx.Message);
                 restore = new cRestore();
                 restore.HasFullInformation = 2;
             }
