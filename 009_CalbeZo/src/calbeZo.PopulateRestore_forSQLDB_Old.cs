@@ -702,7 +702,7 @@ namespace CalbeZo
             {
                 // Any exception lands here: a missing column, a null base name, or a failed open
                 // or query. All input fields are dropped and a blank cRestore is returned.
-                Manager.WriteLog("Error in PopulateRestore_SQLDB() - " + e.Message.ToString());
+                Manager.WriteLog("Error in PopulateRestore_SQLDB() - " + e.Message);
                 restObj = new cRestore();
                 restObj.HasFullInformation = 2;
             }
