@@ -801,7 +801,7 @@ namespace CalbeZo
 			}
 			catch (Exception ex)
 			{
-				Restore.UIControls.Manager.WriteLog("Error in PopulateRestore_SQLDB() - " + ex.Message.ToString());
+				Restore.UIControls.Manager.WriteLog("Error in PopulateRestore_SQLDB() - " + ex.Message);
                 var cRest = new Restore.UIControls.cRestore();
                 cRest.HasFullInformation = 2;
                 return cRest;
