@@ -52,7 +52,7 @@ namespace CalbeZo
                 }
                 catch (Exception ex)
                 {
-                    Restore.UIControls.Manager.WriteLog("Error in QUERY 1 - " + ex.Message.ToString());
+                    Restore.UIControls.Manager.WriteLog("Error in QUERY 1 - " + ex.Message);
                 }
             }
             else
@@ -103,7 +103,7 @@ namespace CalbeZo
                     }
                     catch (Exception ex)
                     {
-                        Restore.UIControls.Manager.WriteLog("Error in QUERY 2 - " + ex.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("Error in QUERY 2 - " + ex.Message);
                     }
 
                     // ************ Create second view
@@ -127,7 +127,7 @@ namespace CalbeZo
                     }
                     catch (Exception ex)
                     {
-                        Restore.UIControls.Manager.WriteLog("Error in QUERY 3 - " + ex.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("Error in QUERY 3 - " + ex.Message);
                     }
 
                     // ************ Create third view
@@ -218,7 +218,7 @@ namespace CalbeZo
                     }
                     catch (Exception ex)
                     {
-                        Restore.UIControls.Manager.WriteLog("Error in QUERY 4 - " + ex.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("Error in QUERY 4 - " + ex.Message);
                     }
 
 
@@ -334,7 +334,7 @@ namespace CalbeZo
                             }
                             catch (Exception ex)
                             {
-                                Restore.UIControls.Manager.WriteLog("Error in QUERY 5 - " + ex.Message.ToString());
+                                Restore.UIControls.Manager.WriteLog("Error in QUERY 5 - " + ex.Message);
                             }
                         }
                         else
@@ -457,7 +457,7 @@ namespace CalbeZo
                             }
                             catch (Exception ex)
                             {
-                                Restore.UIControls.Manager.WriteLog("Error in QUERY 6 - " + ex.Message.ToString());
+                                Restore.UIControls.Manager.WriteLog("Error in QUERY 6 - " + ex.Message);
                             }
 
                             // Add the latest query to filter latest
@@ -490,7 +490,7 @@ namespace CalbeZo
                             }
                             catch (Exception ex)
                             {
-                                Restore.UIControls.Manager.WriteLog("Error in QUERY 7 - " + ex.Message.ToString());
+                                Restore.UIControls.Manager.WriteLog("Error in QUERY 7 - " + ex.Message);
                             }
                         }
                     }
@@ -680,7 +680,7 @@ namespace CalbeZo
                     }
                     catch (Exception ex)
                     {
-                        Restore.UIControls.Manager.WriteLog("Error in QUERY 8 - " + ex.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("Error in QUERY 8 - " + ex.Message);
                     }
                 }
                 catch (Exception ex)
