@@ -49,7 +49,7 @@ namespace CalbeZo
 					// also closes the connection opened here.
 					dataReader = cmd.ExecuteReader (System.Data.CommandBehavior.CloseConnection);
 				}
-				catch(System.Exception ex) {Manager.WriteLog("Error - " + ex.Message.ToString());}
+				catch(System.Exception ex) {Manager.WriteLog("Error - " + ex.Message);}
 			}
 			else
 			{
@@ -107,7 +107,7 @@ namespace CalbeZo
 					}
 					catch(System.Exception ex) 
 					{
-						Manager.WriteLog("Error in QUERY 2 - " + ex.Message.ToString());
+						Manager.WriteLog("Error in QUERY 2 - " + ex.Message);
 					}
 					#endregion
 
@@ -134,7 +134,7 @@ namespace CalbeZo
 					}
 					catch(System.Exception ex) 
 					{
-						Manager.WriteLog("Error in QUERY 3 - " + ex.Message.ToString());
+						Manager.WriteLog("Error in QUERY 3 - " + ex.Message);
 					}
 					#endregion
 
@@ -219,7 +219,7 @@ namespace CalbeZo
 					}
 					catch(System.Exception ex) 
 					{
-						Manager.WriteLog("Error in QUERY 4 - " + ex.Message.ToString());
+						Manager.WriteLog("Error in QUERY 4 - " + ex.Message);
 					}
 					#endregion
 					
@@ -333,7 +333,7 @@ namespace CalbeZo
 							}
 							catch(System.Exception ex) 
 							{
-								Manager.WriteLog("Error in QUERY 5 - " + ex.Message.ToString());
+								Manager.WriteLog("Error in QUERY 5 - " + ex.Message);
 							}
 							#endregion
 
@@ -449,7 +449,7 @@ namespace CalbeZo
 							}
 							catch(System.Exception ex) 
 							{
-								Manager.WriteLog("Error in QUERY 6 - " + ex.Message.ToString());
+								Manager.WriteLog("Error in QUERY 6 - " + ex.Message);
 							}
 							#endregion
 	
@@ -487,7 +487,7 @@ namespace CalbeZo
 							}
 							catch(System.Exception ex) 
 							{
-								Manager.WriteLog("Error in QUERY 7 - " + ex.Message.ToString());
+								Manager.WriteLog("Error in QUERY 7 - " + ex.Message);
 							}
 							#endregion
 						}
@@ -680,7 +680,7 @@ namespace CalbeZo
 					}
 					catch(System.Exception ex) 
 					{
-						Manager.WriteLog("Error in QUERY 8 - " + ex.Message.ToString());
+						Manager.WriteLog("Error in QUERY 8 - " + ex.Message);
 					}
 
 				} 
