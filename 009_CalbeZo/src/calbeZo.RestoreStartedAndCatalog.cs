@@ -76,7 +76,7 @@ namespace CalbeZo
                 {
                     // On error the shared connection is disposed. A disposed connection is not
                     // Open, so the next caller rebuilds it through InitiateConnection.
-                    Restore.UIControls.Manager.WriteLog("Error in GarleVikUI_RestoreStarted() - " + ex.Message.ToString());
+                    Restore.UIControls.Manager.WriteLog("Error in GarleVikUI_RestoreStarted() - " + ex.Message);
                     oleDB.Dispose();
                     oleDBGetPrefs = null;
                 }
@@ -115,7 +115,7 @@ namespace CalbeZo
                 {
                     // On error the shared SqlConnection is disposed. Its state is no longer Open,
                     // so it is rebuilt on next use.
-                    Restore.UIControls.Manager.WriteLog("Error in GarleVikUI_RestoreStarted() - " + ex.Message.ToString());
+                    Restore.UIControls.Manager.WriteLog("Error in GarleVikUI_RestoreStarted() - " + ex.Message);
                     sqlConn.Dispose();
                     sqlDBGetPrefs = null;
                 }
@@ -148,7 +148,7 @@ namespace CalbeZo
                 }
                 catch (Exception ex)
                 {
-                    Restore.UIControls.Manager.WriteLog("Error in Try_Restore() - " + ex.Message.ToString());
+                    Restore.UIControls.Manager.WriteLog("Error in Try_Restore() - " + ex.Message);
                 }
             }
             catch (Exception)
@@ -211,7 +211,7 @@ namespace CalbeZo
                 catch (Exception ex)
                 {
                     Restore.UIControls.Manager.WriteLog("STEP 3");
-                    Restore.UIControls.Manager.WriteLog("Error - " + ex.Message.ToString());
+                    Restore.UIControls.Manager.WriteLog("Error - " + ex.Message);
                 }
 
                 Restore.UIControls.Manager.WriteLog("STEP 4 - (DBType) - " + Restore.UIControls.Manager.DBType.ToString());
@@ -389,7 +389,7 @@ namespace CalbeZo
             }
             catch (Exception ex)
             {
-                Restore.UIControls.Manager.WriteLog("Error in DeleteQuery() - " + ex.Message.ToString());
+                Restore.UIControls.Manager.WriteLog("Error in DeleteQuery() - " + ex.Message);
             }
         }
         /// <summary>
@@ -433,7 +433,7 @@ namespace CalbeZo
                     }
                     catch (Exception ex)
                     {
-                        Restore.UIControls.Manager.WriteLog("Error in getBackupSetID() - " + ex.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("Error in getBackupSetID() - " + ex.Message);
                     }
                 }
                 else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
@@ -459,13 +459,13 @@ namespace CalbeZo
                     }
                     catch (Exception ex)
                     {
-                        Restore.UIControls.Manager.WriteLog("Error in getBackupSetID() - " + ex.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("Error in getBackupSetID() - " + ex.Message);
                     }
                 }
             }
             catch (Exception ex)
             {
-                Restore.UIControls.Manager.WriteLog("Error in getBackupSetID() - " + ex.Message.ToString());
+                Restore.UIControls.Manager.WriteLog("Error in getBackupSetID() - " + ex.Message);
             }
             return retVal;
         }
@@ -505,7 +505,7 @@ namespace CalbeZo
                         retVal = @"C:\Temp\Rbackup\BitBackup";
                         cmdOleDB = null;
                         oleDB.Close();
-                        Restore.UIControls.Manager.WriteLog("Error in getBRefPath() - " + ex.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("Error in getBRefPath() - " + ex.Message);
                     }
                 }
                 else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
@@ -527,13 +527,13 @@ namespace CalbeZo
                         retVal = @"C:\Temp\Rbackup\BitBackup";
                         cmdSQL = null;
                         sqlConn.Close();
-                        Restore.UIControls.Manager.WriteLog("Error in getBRefPath() - " + ex.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("Error in getBRefPath() - " + ex.Message);
                     }
                 }
             }
             catch (Exception ex)
             {
-                 Restore.UIControls.Manager.WriteLog("Error in getBRefPath() - " + ex.Message.ToString());
+                 Restore.UIControls.Manager.WriteLog("Error in getBRefPath() - " + ex.Message);
                  retVal = @"C:\Temp\Rbackup\BitBackup";
             }
             return retVal;
@@ -573,7 +573,7 @@ namespace CalbeZo
                     catch (Exception ex)
                     {
                         retVal = @"C:\RBS\";
-                        Restore.UIControls.Manager.WriteLog("Error in getBackupLoc() - " + ex.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("Error in getBackupLoc() - " + ex.Message);
                     }
                 }
                 else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
@@ -598,14 +598,14 @@ namespace CalbeZo
                     catch (Exception ex)
                     {
                         retVal = @"C:\RBS\";
-                        Restore.UIControls.Manager.WriteLog("Error in getBackupLoc() - " + ex.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("Error in getBackupLoc() - " + ex.Message);
                     }
                 }
             }
             catch (Exception ex)
             {
                 retVal = @"C:\RBS\";
-                Restore.UIControls.Manager.WriteLog("Error in getBackupLoc() - " + ex.Message.ToString());
+                Restore.UIControls.Manager.WriteLog("Error in getBackupLoc() - " + ex.Message);
             }
             return retVal;
         }
@@ -645,7 +645,7 @@ namespace CalbeZo
                     catch (Exception ex)
                     {
                         retVal = @"C:\Temp\Rbackup";
-                        Restore.UIControls.Manager.WriteLog("Error in getRefPath() - " + ex.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("Error in getRefPath() - " + ex.Message);
                     }
                 }
                 else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
@@ -670,14 +670,14 @@ namespace CalbeZo
                     catch (Exception ex)
                     {
                         retVal = @"C:\Temp\Rbackup";
-                        Restore.UIControls.Manager.WriteLog("Error in getRefPath() - " + ex.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("Error in getRefPath() - " + ex.Message);
                     }
                 }
             }
             catch (Exception ex)
             {
                 retVal = @"C:\Temp\Rbackup";
-                Restore.UIControls.Manager.WriteLog("Error in getRefPath() - " + ex.Message.ToString());
+                Restore.UIControls.Manager.WriteLog("Error in getRefPath() - " + ex.Message);
             }
             return retVal;
         }
@@ -722,7 +722,7 @@ namespace CalbeZo
                     }
                     catch (Exception ex)
                     {
-                        Restore.UIControls.Manager.WriteLog("Error in getBackupDate() - " + ex.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("Error in getBackupDate() - " + ex.Message);
                         retVal = DateTime.Now;
                     }
                 }
@@ -747,14 +747,14 @@ namespace CalbeZo
                     }
                     catch (Exception ex)
                     {
-                        Restore.UIControls.Manager.WriteLog("Error in getBackupDate() - " + ex.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("Error in getBackupDate() - " + ex.Message);
                         retVal = DateTime.Now;
                     }
                 }
             }
             catch (Exception ex)
             {
-                Restore.UIControls.Manager.WriteLog("Error in getBackupDate() - " + ex.Message.ToString());
+                Restore.UIControls.Manager.WriteLog("Error in getBackupDate() - " + ex.Message);
                 retVal = DateTime.Now;
             }
             return retVal;
@@ -799,7 +799,7 @@ namespace CalbeZo
                     catch (Exception ex)
                     {
                         retVal = false;
-                        Restore.UIControls.Manager.WriteLog("Error in MarkedForRestore() - " + ex.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("Error in MarkedForRestore() - " + ex.Message);
                     }
                 }
                 else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
@@ -826,14 +826,14 @@ namespace CalbeZo
                     catch (Exception ex)
                     {
                         retVal = false;
-                        Restore.UIControls.Manager.WriteLog("Error in MarkedForRestore() - " + ex.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("Error in MarkedForRestore() - " + ex.Message);
                     }
                 }
             }
             catch (Exception ex)
             {
                 retVal = false;
-                Restore.UIControls.Manager.WriteLog("Error in MarkedForRestore() - " + ex.Message.ToString());
+                Restore.UIControls.Manager.WriteLog("Error in MarkedForRestore() - " + ex.Message);
             }
             return retVal;
         }
@@ -990,7 +990,7 @@ namespace CalbeZo
                     }
                     catch (Exception ex)
                     {
-                        Restore.UIControls.Manager.WriteLog("Error in getBackupsets() - " + ex.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("Error in getBackupsets() - " + ex.Message);
                     }
                 }
                 else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
@@ -1014,13 +1014,13 @@ namespace CalbeZo
                     }
                     catch (Exception ex)
                     {
-                        Restore.UIControls.Manager.WriteLog("Error in getBackupsets() - " + ex.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("Error in getBackupsets() - " + ex.Message);
                     }
                 }
             }
             catch (Exception ex)
             {
-                Restore.UIControls.Manager.WriteLog("Error in getBackupsets() - " + ex.Message.ToString());
+                Restore.UIControls.Manager.WriteLog("Error in getBackupsets() - " + ex.Message);
             }
             return retVal;
         }
