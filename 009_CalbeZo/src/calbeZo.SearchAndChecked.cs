@@ -134,7 +134,7 @@ namespace CalbeZo
             {
                 // A connection failure is only logged here. The query below then runs against
                 // whatever connection state is left.
-                Manager.WriteLog("Error in GarleVikUI_SearchStarted(1) - " + ex.Message.ToString());
+                Manager.WriteLog("Error in GarleVikUI_SearchStarted(1) - " + ex.Message);
             }
 
             // An empty backup set name means all sets are searched. searchID then stays 0, and
@@ -742,7 +742,7 @@ namespace CalbeZo
                 }
                 catch (System.Exception ex)
                 {
-                    Manager.WriteLog("Error in GarleVikUI_SearchStarted() - " + ex.Message.ToString());
+                    Manager.WriteLog("Error in GarleVikUI_SearchStarted() - " + ex.Message);
                     // The same close happens on failure, so the next search reopens the
                     // connection.
                     oleDB.Close();
@@ -1277,7 +1277,7 @@ namespace CalbeZo
                 }
                 catch (System.Exception ex)
                 {
-                    Manager.WriteLog("Error in GarleVikUI_SearchStarted() - " + ex.Message.ToString());
+                    Manager.WriteLog("Error in GarleVikUI_SearchStarted() - " + ex.Message);
                     sqlConn.Close();
                 }
             }
@@ -1339,7 +1339,7 @@ namespace CalbeZo
                                     // tick or search reopens it through InitiateConnection.
                                     oleDB.Close();
                                     oCmd = null;
-                                    Manager.WriteLog("Error in GarleVikUI_Checked() - " + ex.Message.ToString());
+                                    Manager.WriteLog("Error in GarleVikUI_Checked() - " + ex.Message);
                                 }
                             }
                             else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -1366,7 +1366,7 @@ namespace CalbeZo
                                     // the next call that needs it.
                                     sqlConn.Close();
                                     sqlCommand = null;
-                                    Manager.WriteLog("Error in GarleVikUI_Checked() - " + ex.Message.ToString());
+                                    Manager.WriteLog("Error in GarleVikUI_Checked() - " + ex.Message);
                                 }
                             }
                             #endregion
