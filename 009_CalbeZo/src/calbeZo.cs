@@ -523,7 +523,7 @@ namespace CalbeZo
                 catch (Exception ex)
                 {
                     Manager.WriteLog("ERROR STEP 3");
-                    Manager.WriteLog("Error - " + ex.Message.ToString());
+                    Manager.WriteLog("Error - " + ex.Message);
                 }
 
                 Manager.WriteLog("DBType - " + Manager.DBType.ToString());
@@ -819,7 +819,7 @@ namespace CalbeZo
 
                 }
             }
-            catch (Exception ex) { Manager.WriteLog("Error in MoveFilesToOrgLocation_ChnLoc() - " + ex.Message.ToString()); }
+            catch (Exception ex) { Manager.WriteLog("Error in MoveFilesToOrgLocation_ChnLoc() - " + ex.Message); }
         }
 
         private string GetFolderNamewithoutRootName(string sPat)
