@@ -369,7 +369,7 @@ namespace JalriLin
             }
             catch (Exception ex)
             {
-                Restore.UIControls.Manager.WriteLog("ERROR in jalriLin(): " + ex.Message.ToString(), 3);
+                Restore.UIControls.Manager.WriteLog("ERROR in jalriLin(): " + ex.Message, 3);
             }
         }
 
@@ -576,7 +576,7 @@ namespace JalriLin
                     }
                     catch (Exception exc)
                     {
-                        Manager.WriteLog("Excp(getBackupSetNameWhileResume) - " + exc.Message.ToString());
+                        Manager.WriteLog("Excp(getBackupSetNameWhileResume) - " + exc.Message);
                     }
                 }
                 else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
@@ -596,14 +596,14 @@ namespace JalriLin
                     }
                     catch (Exception exc)
                     {
-                        Manager.WriteLog("Excp(getBackupSetNameWhileResume) - " + exc.Message.ToString());
+                        Manager.WriteLog("Excp(getBackupSetNameWhileResume) - " + exc.Message);
                     }
 
                 }
             }
             catch (Exception exc)
             {
-                Manager.WriteLog("Excp(getBackupSetNameWhileResume) - " + exc.Message.ToString());
+                Manager.WriteLog("Excp(getBackupSetNameWhileResume) - " + exc.Message);
             }
             try
             {
@@ -624,7 +624,7 @@ namespace JalriLin
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(getBackupSetNameWhileResume) - " + ex.Message.ToString());
+                Manager.WriteLog("Excp(getBackupSetNameWhileResume) - " + ex.Message);
             }
         }
         
@@ -706,14 +706,14 @@ namespace JalriLin
             }
             catch (Exception excp)
             {
-                Restore.UIControls.Manager.WriteLog("Error in GetConnection():" + excp.Message.ToString(), 0);
+                Restore.UIControls.Manager.WriteLog("Error in GetConnection():" + excp.Message, 0);
                 if (bSilentInterface == true)
                 {
-                    Restore.UIControls.Manager.WriteLog("ERROR in establishing connection to the database " + excp.Message.ToString(), 0);
+                    Restore.UIControls.Manager.WriteLog("ERROR in establishing connection to the database " + excp.Message, 0);
                 }
                 else
                 {
-                    MessageBox.Show("ERROR in establishing connection to the database " + excp.Message.ToString());
+                    MessageBox.Show("ERROR in establishing connection to the database " + excp.Message);
                 }
                 cnn = null;
             }
@@ -1031,7 +1031,7 @@ namespace JalriLin
                 }
                 catch (Exception exc)
                 {
-                    Restore.UIControls.Manager.WriteLog("Error - " + exc.Message.ToString());
+                    Restore.UIControls.Manager.WriteLog("Error - " + exc.Message);
                 }
                 Restore.UIControls.Manager.WriteLog("DBType - " + Restore.UIControls.Manager.DBType.ToString());
 
@@ -1070,7 +1070,7 @@ namespace JalriLin
             }
             catch (Exception excp)
             {
-                Restore.UIControls.Manager.WriteLog("ERROR in InitiateConnection(Ctrl) - " + excp.Message.ToString());
+                Restore.UIControls.Manager.WriteLog("ERROR in InitiateConnection(Ctrl) - " + excp.Message);
             }
         }
 
