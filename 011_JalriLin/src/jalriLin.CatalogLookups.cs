@@ -58,7 +58,7 @@ namespace JalriLin
                     catch (System.Exception exc)
                     {
                         bkupLoc = "";
-                        Restore.UIControls.Manager.WriteLog("ERROR in getBackupLoc() - " + exc.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("ERROR in getBackupLoc() - " + exc.Message);
                     }
 
                 }
@@ -90,7 +90,7 @@ namespace JalriLin
                     catch (System.Exception exc)
                     {
                         bkupLoc = "";
-                        Restore.UIControls.Manager.WriteLog("ERROR in getBackupLoc() - " + exc.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("ERROR in getBackupLoc() - " + exc.Message);
                     }
 
                 }
@@ -98,7 +98,7 @@ namespace JalriLin
             catch (System.Exception exc)
             {
                 bkupLoc = "";
-                Restore.UIControls.Manager.WriteLog("ERROR in getBackupLoc() - " + exc.Message.ToString());
+                Restore.UIControls.Manager.WriteLog("ERROR in getBackupLoc() - " + exc.Message);
             }
 
             return bkupLoc;
@@ -148,7 +148,7 @@ namespace JalriLin
                     catch (System.Exception exc)
                     {
                         refLoc = "C:\\Temp\\Rbackup";
-                        Restore.UIControls.Manager.WriteLog("ERROR in getRefPath() - " + exc.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("ERROR in getRefPath() - " + exc.Message);
                     }
 
                 }
@@ -180,7 +180,7 @@ namespace JalriLin
                     catch (System.Exception exc)
                     {
                         refLoc = "C:\\Temp\\Rbackup";
-                        Restore.UIControls.Manager.WriteLog("ERROR in getRefPath() - " + exc.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("ERROR in getRefPath() - " + exc.Message);
                     }
 
                 }
@@ -188,7 +188,7 @@ namespace JalriLin
             catch (System.Exception exc)
             {
                 refLoc = "C:\\Temp\\Rbackup";
-                Restore.UIControls.Manager.WriteLog("ERROR in getRefPath() - " + exc.Message.ToString());
+                Restore.UIControls.Manager.WriteLog("ERROR in getRefPath() - " + exc.Message);
             }
 
             return refLoc;
@@ -243,7 +243,7 @@ namespace JalriLin
                     }
                     catch (System.Exception exc)
                     {
-                        Restore.UIControls.Manager.WriteLog("ERROR in getBackupDate() - " + exc.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("ERROR in getBackupDate() - " + exc.Message);
                         bkupDate = DateTime.Now;
                     }
 
@@ -275,7 +275,7 @@ namespace JalriLin
                     }
                     catch (System.Exception exc)
                     {
-                        Restore.UIControls.Manager.WriteLog("ERROR in getBackupDate() - " + exc.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("ERROR in getBackupDate() - " + exc.Message);
                         bkupDate = DateTime.Now;
                     }
 
@@ -283,7 +283,7 @@ namespace JalriLin
             }
             catch (System.Exception exc)
             {
-                Restore.UIControls.Manager.WriteLog("ERROR in getBackupDate() - " + exc.Message.ToString());
+                Restore.UIControls.Manager.WriteLog("ERROR in getBackupDate() - " + exc.Message);
                 bkupDate = DateTime.Now;
             }
 
@@ -336,7 +336,7 @@ namespace JalriLin
                     catch (System.Exception exc)
                     {
                         blnMarked = false;
-                        Restore.UIControls.Manager.WriteLog("ERROR in MarkedForRestore() - " + exc.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("ERROR in MarkedForRestore() - " + exc.Message);
                     }
                 }
                 else if (Restore.UIControls.Manager.DBType == Restore.UIControls.Manager.eDataBaseType.MSSQL)
@@ -366,7 +366,7 @@ namespace JalriLin
                     catch (System.Exception exc)
                     {
                         blnMarked = false;
-                        Restore.UIControls.Manager.WriteLog("ERROR in MarkedForRestore() - " + exc.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("ERROR in MarkedForRestore() - " + exc.Message);
                     }
 
                 }
@@ -374,7 +374,7 @@ namespace JalriLin
             catch (System.Exception exc)
             {
                 blnMarked = false;
-                Restore.UIControls.Manager.WriteLog("ERROR in MarkedForRestore() - " + exc.Message.ToString());
+                Restore.UIControls.Manager.WriteLog("ERROR in MarkedForRestore() - " + exc.Message);
 
             }
 
@@ -576,7 +576,7 @@ namespace JalriLin
                     }
                     catch (System.Exception exc)
                     {
-                        Restore.UIControls.Manager.WriteLog("ERROR in getBackupsets() - " + exc.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("ERROR in getBackupsets() - " + exc.Message);
                     }
 
                 }
@@ -607,14 +607,14 @@ namespace JalriLin
                     }
                     catch (System.Exception exc)
                     {
-                        Restore.UIControls.Manager.WriteLog("ERROR in getBackupsets() - " + exc.Message.ToString());
+                        Restore.UIControls.Manager.WriteLog("ERROR in getBackupsets() - " + exc.Message);
                     }
 
                 }
             }
             catch (System.Exception exc)
             {
-                Restore.UIControls.Manager.WriteLog("ERROR in getBackupsets() - " + exc.Message.ToString());
+                Restore.UIControls.Manager.WriteLog("ERROR in getBackupsets() - " + exc.Message);
             }
 
             return backupsets;
@@ -1239,7 +1239,7 @@ namespace JalriLin
                 // Any failure while reading ends here and shows a message. This includes a missing
                 // column, or a NULL in a column read with GetString or GetInt32. The result is an
                 // empty cRestore, never null.
-                MessageBox.Show("ERROR in retriving file information from the catalog, Error Information: " + exc.Message.ToString());
+                MessageBox.Show("ERROR in retriving file information from the catalog, Error Information: " + exc.Message);
                 return new Restore.UIControls.cRestore();
             }
         }
