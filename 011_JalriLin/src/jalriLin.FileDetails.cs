@@ -360,7 +360,7 @@ namespace JalriLin
                         // Errors in the base lookup are only logged. The method still goes on to
                         // build the record, with whatever base fields were filled before the
                         // failure.
-                        Restore.UIControls.Manager.WriteLog("error - " + ex.Message.ToString(), 3);
+                        Restore.UIControls.Manager.WriteLog("error - " + ex.Message, 3);
                     }
                 }
                 else if (sDependent != "" && sDependent != null && sDependent != "Full")
