@@ -662,7 +662,7 @@ namespace JalriLin
             }
             catch (Exception Ex)
             {
-                Manager.WriteLog("ERROR in PopulateRestore_SQLDB(cRestore) - " + Ex.Message.ToString());
+                Manager.WriteLog("ERROR in PopulateRestore_SQLDB(cRestore) - " + Ex.Message);
 
                 // On any failure an empty cRestore is returned with HasFullInformation = 2, so
                 // callers must check that flag instead of expecting an exception.
@@ -750,7 +750,7 @@ namespace JalriLin
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Excp(AddFieldsWithDefault) - " + ex.Message.ToString(), 0);
+                        Manager.WriteLog("Excp(AddFieldsWithDefault) - " + ex.Message, 0);
                     }
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -774,13 +774,13 @@ namespace JalriLin
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Excp(AddFieldsWithDefault) - " + ex.Message.ToString(), 0);
+                        Manager.WriteLog("Excp(AddFieldsWithDefault) - " + ex.Message, 0);
                     }
                 }
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(AddFieldsWithDefault) - " + ex.Message.ToString(), 0);
+                Manager.WriteLog("Excp(AddFieldsWithDefault) - " + ex.Message, 0);
                 if (ex.Message == "")
                 {
                     iResult = 0;
@@ -823,7 +823,7 @@ namespace JalriLin
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Excp(UpdateFieldsWithDefault) - " + ex.Message.ToString(), 0);
+                        Manager.WriteLog("Excp(UpdateFieldsWithDefault) - " + ex.Message, 0);
                     }
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -845,7 +845,7 @@ namespace JalriLin
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Excp(UpdateFieldsWithDefault) - " + ex.Message.ToString(), 0);
+                        Manager.WriteLog("Excp(UpdateFieldsWithDefault) - " + ex.Message, 0);
                     }
                 }
             }
@@ -884,7 +884,7 @@ namespace JalriLin
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in get_Data() - " + ex.Message.ToString(), 0);
+                        Manager.WriteLog("Error in get_Data() - " + ex.Message, 0);
                     }
                 }
                 else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -906,13 +906,13 @@ namespace JalriLin
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in get_Data() - " + ex.Message.ToString(), 0);
+                        Manager.WriteLog("Error in get_Data() - " + ex.Message, 0);
                     }
                 }
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Error in get_Data() - " + ex.Message.ToString(), 0);
+                Manager.WriteLog("Error in get_Data() - " + ex.Message, 0);
             }
             // When the query fails or DBType is neither 0 nor 1, the DataSet has no tables and
             // this line throws instead of returning an empty table.
@@ -945,7 +945,7 @@ namespace JalriLin
                         }
                         catch (Exception ex)
                         {
-                            Manager.WriteLog("Error in set_Data() - " + ex.Message.ToString(), 0);
+                            Manager.WriteLog("Error in set_Data() - " + ex.Message, 0);
                         }
                     }
                     else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -964,13 +964,13 @@ namespace JalriLin
                         }
                         catch (Exception ex)
                         {
-                            Manager.WriteLog("Error in set_Data() - " + ex.Message.ToString(), 0);
+                            Manager.WriteLog("Error in set_Data() - " + ex.Message, 0);
                         }
                     }
                 }
                 catch (Exception ex)
                 {
-                    Manager.WriteLog("Error in set_Data() - " + ex.Message.ToString(), 0);
+                    Manager.WriteLog("Error in set_Data() - " + ex.Message, 0);
                 }
                 // ExecuteNonQuery returns -1 for statements that report no row count; that is
                 // changed to 1 so callers see success rather than a negative value.
