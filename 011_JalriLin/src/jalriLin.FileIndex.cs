@@ -76,7 +76,7 @@ namespace JalriLin
                 }
                 catch (Exception exception)
                 {
-                    Manager.WriteLog("ERROR in AddColumnToDB() - " + exception.Message.ToString(), 0);
+                    Manager.WriteLog("ERROR in AddColumnToDB() - " + exception.Message, 0);
                     return;
                 }
             }
@@ -121,7 +121,7 @@ namespace JalriLin
             }
             catch (Exception exception)
             {
-                Manager.WriteLog("ERROR in AddColumnToDB() - " + exception.Message.ToString());
+                Manager.WriteLog("ERROR in AddColumnToDB() - " + exception.Message);
             }
         }
 
@@ -141,7 +141,7 @@ namespace JalriLin
             {
                 // Errors are only logged, so a failed delete does not stop the window from
                 // closing.
-                Manager.WriteLog("Error in jalriLin_FormClosing()" + exception.Message.ToString(), 0);
+                Manager.WriteLog("Error in jalriLin_FormClosing()" + exception.Message, 0);
             }
         }
 
@@ -209,14 +209,14 @@ namespace JalriLin
                         }
                         catch (Exception exception)
                         {
-                            Manager.WriteLog("Excp(add_FileIndex) - " + exception.Message.ToString(), 0);
+                            Manager.WriteLog("Excp(add_FileIndex) - " + exception.Message, 0);
                         }
                     }
                 }
             }
             catch (Exception exception)
             {
-                Manager.WriteLog("Excp(add_FileIndex) - " + exception.Message.ToString(), 0);
+                Manager.WriteLog("Excp(add_FileIndex) - " + exception.Message, 0);
             }
         }
 
@@ -237,7 +237,7 @@ namespace JalriLin
             }
             catch (Exception exception)
             {
-                Manager.WriteLog("Excp(Update_FileIndex_BackEnd) - " + exception.Message.ToString(), 0);
+                Manager.WriteLog("Excp(Update_FileIndex_BackEnd) - " + exception.Message, 0);
             }
         }
 
@@ -325,7 +325,7 @@ namespace JalriLin
             }
             catch (Exception exception)
             {
-                Manager.WriteLog("Excp(Update_FileIndex_MDB) - " + exception.Message.ToString(), 0);
+                Manager.WriteLog("Excp(Update_FileIndex_MDB) - " + exception.Message, 0);
             }
         }
 
@@ -343,7 +343,7 @@ namespace JalriLin
             }
             catch (Exception exception)
             {
-                Manager.WriteLog("Excp(FileIndex_Reset) - " + exception.Message.ToString(), 0);
+                Manager.WriteLog("Excp(FileIndex_Reset) - " + exception.Message, 0);
             }
         }
 
