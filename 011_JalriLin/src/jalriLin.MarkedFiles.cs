@@ -82,7 +82,7 @@ namespace JalriLin
                 }
                 catch (Exception errDelQue)
                 {
-                    Manager.WriteLog("ERROR in DeleteQuery() - " + errDelQue.Message.ToString(), 0);
+                    Manager.WriteLog("ERROR in DeleteQuery() - " + errDelQue.Message, 0);
                     oleDB.Close();
                 }
             }
@@ -106,7 +106,7 @@ namespace JalriLin
                 catch (Exception errDelQue)
                 {
 
-                    Manager.WriteLog("ERROR in DeleteQuery() - " + errDelQue.Message.ToString(), 0);
+                    Manager.WriteLog("ERROR in DeleteQuery() - " + errDelQue.Message, 0);
                     oleDB.Close();
                 }
             }
@@ -543,7 +543,7 @@ namespace JalriLin
 				    }
 				    catch (Exception errDelQue)
 				    {
-					    Manager.WriteLog("ERROR in GetLongPaths() - " + errDelQue.Message.ToString());
+					    Manager.WriteLog("ERROR in GetLongPaths() - " + errDelQue.Message);
 				    }
 			    }
 			    else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -566,13 +566,13 @@ namespace JalriLin
 				    catch (Exception errDelQue)
 				    {
 
-					    Manager.WriteLog("ERROR in GetLongPaths() - " + errDelQue.Message.ToString());
+					    Manager.WriteLog("ERROR in GetLongPaths() - " + errDelQue.Message);
 				    }
 			    }
 		    }
 		    catch (Exception errExec)
 		    {
-			    Manager.WriteLog("ERROR in GetLongPaths() - " + errExec.Message.ToString());
+			    Manager.WriteLog("ERROR in GetLongPaths() - " + errExec.Message);
 		    }
 	    }
 	    /// <summary>
@@ -611,7 +611,7 @@ namespace JalriLin
 				    }
 				    catch (Exception errExec)
 				    {
-					    Restore.UIControls.Manager.WriteLog("ERROR in GetLongPathFile() - " + errExec.Message.ToString());
+					    Restore.UIControls.Manager.WriteLog("ERROR in GetLongPathFile() - " + errExec.Message);
 				    }
 			    }
 			    else if (Restore.UIControls.Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -635,7 +635,7 @@ namespace JalriLin
 				    }
 				    catch (Exception errMD5)
 				    {
-					    Restore.UIControls.Manager.WriteLog("ERROR in GetLongPathFile() - " + errMD5.Message.ToString());
+					    Restore.UIControls.Manager.WriteLog("ERROR in GetLongPathFile() - " + errMD5.Message);
 				    }
 			    }
 		    }
