@@ -59,7 +59,7 @@ namespace JalriLin
                 }
                 catch (Exception retException)
                 {
-                    Manager.WriteLog("Error in QUERY 1 - " + retException.Message.ToString());
+                    Manager.WriteLog("Error in QUERY 1 - " + retException.Message);
                 }
             }
             else
@@ -110,7 +110,7 @@ namespace JalriLin
                     }
                     catch (Exception retException)
                     {
-                        Manager.WriteLog("Error in QUERY 2 - " + retException.Message.ToString());
+                        Manager.WriteLog("Error in QUERY 2 - " + retException.Message);
                     }
 
                     // Latest by set
@@ -134,7 +134,7 @@ namespace JalriLin
                     }
                     catch (Exception retException)
                     {
-                        Manager.WriteLog("Error in QUERY 3 - " + retException.Message.ToString());
+                        Manager.WriteLog("Error in QUERY 3 - " + retException.Message);
                     }
 
                     // Get Latest
@@ -224,7 +224,7 @@ namespace JalriLin
                     }
                     catch (Exception retException)
                     {
-                        Manager.WriteLog("Error in QUERY 4 - " + retException.Message.ToString());
+                        Manager.WriteLog("Error in QUERY 4 - " + retException.Message);
                     }
 
                     // Now go form the query
@@ -342,7 +342,7 @@ namespace JalriLin
                             }
                             catch (Exception retException)
                             {
-                                Manager.WriteLog("Error in QUERY 5 - " + retException.Message.ToString());
+                                Manager.WriteLog("Error in QUERY 5 - " + retException.Message);
 
                             }
                         }
@@ -449,7 +449,7 @@ namespace JalriLin
                             }
                             catch (Exception retException)
                             {
-                                Manager.WriteLog("Error in QUERY 6 - " + retException.Message.ToString());
+                                Manager.WriteLog("Error in QUERY 6 - " + retException.Message);
                             }
 
                             // Setup new view
@@ -473,7 +473,7 @@ namespace JalriLin
                             }
                             catch (Exception retException)
                             {
-                                Manager.WriteLog("Error in QUERY 7 - " + retException.Message.ToString());
+                                Manager.WriteLog("Error in QUERY 7 - " + retException.Message);
 
                             }
                         }
@@ -653,7 +653,7 @@ namespace JalriLin
                     }
                     catch (Exception retException)
                     {
-                        Manager.WriteLog("Error in QUERY 8 - " + retException.Message.ToString());
+                        Manager.WriteLog("Error in QUERY 8 - " + retException.Message);
 
                     }
 
@@ -702,7 +702,7 @@ namespace JalriLin
                     {
                         // A failed drop, for example because the view does not exist, is logged
                         // and swallowed so that callers can always drop before they create.
-                        Manager.WriteLog("ERROR in DeleteQuery() - " + retException.Message.ToString());
+                        Manager.WriteLog("ERROR in DeleteQuery() - " + retException.Message);
 
                         oleDB.Close();
                     }
@@ -725,7 +725,7 @@ namespace JalriLin
                     }
                     catch (Exception retException)
                     {
-                        Manager.WriteLog("ERROR in DeleteQuery() - " + retException.Message.ToString());
+                        Manager.WriteLog("ERROR in DeleteQuery() - " + retException.Message);
 
                         oleDB?.Close();
                     }
@@ -734,7 +734,7 @@ namespace JalriLin
             }
             catch (Exception retException)
             {
-                Manager.WriteLog("ERROR in DeleteQuery() - " + retException.Message.ToString());
+                Manager.WriteLog("ERROR in DeleteQuery() - " + retException.Message);
 
 
                 oleDB?.Close();
@@ -781,7 +781,7 @@ namespace JalriLin
                     }
                     catch (Exception retException)
                     {
-                        Manager.WriteLog("ERROR in getBackupSetID() - " + retException.Message.ToString());
+                        Manager.WriteLog("ERROR in getBackupSetID() - " + retException.Message);
                     }
 
                 }
@@ -809,14 +809,14 @@ namespace JalriLin
                     }
                     catch (Exception retException)
                     {
-                        Manager.WriteLog("ERROR in getBackupSetID() - " + retException.Message.ToString());
+                        Manager.WriteLog("ERROR in getBackupSetID() - " + retException.Message);
                     }
 
                 }
             }
             catch (Exception retException)
             {
-                Manager.WriteLog("ERROR in getBackupSetID() - " + retException.Message.ToString());
+                Manager.WriteLog("ERROR in getBackupSetID() - " + retException.Message);
             }
             return intBackupSetID;
         }
@@ -855,7 +855,7 @@ namespace JalriLin
                         strBRefPath = "C:\\Temp\\Evvanex\\BitBackup";
                         myCommand = null;
                         oleDB.Close();
-                        Manager.WriteLog("ERROR in getBRefPath() - " + retException.Message.ToString());
+                        Manager.WriteLog("ERROR in getBRefPath() - " + retException.Message);
                     }
 
                 }
@@ -886,14 +886,14 @@ namespace JalriLin
                         // On failure the shared connection is closed, so the next user of sqlConn
                         // has to reopen it.
                         sqlConn.Close();
-                        Manager.WriteLog("ERROR in getBRefPath() - " + retException.Message.ToString());
+                        Manager.WriteLog("ERROR in getBRefPath() - " + retException.Message);
                     }
 
                 }
             }
             catch (Exception retException)
             {
-                Manager.WriteLog("ERROR in getBRefPath() - " + retException.Message.ToString());
+                Manager.WriteLog("ERROR in getBRefPath() - " + retException.Message);
                 strBRefPath = "C:\\Temp\\Evvanex\\BitBackup";
             }
 
