@@ -495,7 +495,7 @@ namespace JalriLin
             {
                 // Any failure while reading shows a message and returns a default cRestore instead
                 // of null.
-                MessageBox.Show("ERROR in retriving file information from the catalog, Error Information: " + ex.Message.ToString());
+                MessageBox.Show("ERROR in retriving file information from the catalog, Error Information: " + ex.Message);
                 return new cRestore();
             }
 
