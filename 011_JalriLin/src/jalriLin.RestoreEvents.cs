@@ -69,7 +69,7 @@ namespace JalriLin
                 }
                 catch (Exception error)
                 {
-                    Manager.WriteLog("ERROR in GarleVikUI_RestoreStarted() - " + error.Message.ToString());
+                    Manager.WriteLog("ERROR in GarleVikUI_RestoreStarted() - " + error.Message);
                 }
             }
             else if (Manager.DBType == Manager.eDataBaseType.MSSQL)
@@ -100,7 +100,7 @@ namespace JalriLin
                 }
                 catch (Exception error)
                 {
-                    Manager.WriteLog("ERROR in GarleVikUI_RestoreStarted() - " + error.Message.ToString());
+                    Manager.WriteLog("ERROR in GarleVikUI_RestoreStarted() - " + error.Message);
                 }
             }   
         }
@@ -113,7 +113,7 @@ namespace JalriLin
             }
             catch (Exception error)
             {
-                Manager.WriteLog("ERROR in GarleVikUI_FileRestoreFinished() - " + error.Message.ToString());
+                Manager.WriteLog("ERROR in GarleVikUI_FileRestoreFinished() - " + error.Message);
             }
         }
 
@@ -131,7 +131,7 @@ namespace JalriLin
             }
             catch (Exception error)
             {
-                Manager.WriteLog("ERROR in GarleVikUI_RestoreFinished() - " + error.Message.ToString());
+                Manager.WriteLog("ERROR in GarleVikUI_RestoreFinished() - " + error.Message);
             }            
         }
 
@@ -177,7 +177,7 @@ namespace JalriLin
                 }
                 catch (System.Exception error)
                 {
-                    Manager.WriteLog("Error in Restore File selection Query :" + error.Message.ToString());
+                    Manager.WriteLog("Error in Restore File selection Query :" + error.Message);
                 }
 
             }
@@ -197,7 +197,7 @@ namespace JalriLin
                 }
                 catch (Exception error)
                 {
-                    Manager.WriteLog("Error IN DeleteQuery() Module: - " + error.Message.ToString());
+                    Manager.WriteLog("Error IN DeleteQuery() Module: - " + error.Message);
                 }
                 try
                 {
@@ -221,7 +221,7 @@ namespace JalriLin
                     }
                     catch (System.Exception error)
                     {
-                        Manager.WriteLog("Error - " + error.Message.ToString());
+                        Manager.WriteLog("Error - " + error.Message);
 
                     }
                     try
@@ -239,7 +239,7 @@ namespace JalriLin
                     }
                     catch (System.Exception error)
                     {
-                        Manager.WriteLog("Error - " + error.Message.ToString());
+                        Manager.WriteLog("Error - " + error.Message);
 
                     }
 
@@ -354,7 +354,7 @@ namespace JalriLin
                     }
                     catch (System.Exception error)
                     {
-                        Manager.WriteLog("Error - " + error.Message.ToString());
+                        Manager.WriteLog("Error - " + error.Message);
 
                     }
 
@@ -461,7 +461,7 @@ namespace JalriLin
                             }
                             catch (System.Exception error)
                             {
-                                Manager.WriteLog("Error - " + error.Message.ToString());
+                                Manager.WriteLog("Error - " + error.Message);
                             }
                         }
                         else
@@ -545,7 +545,7 @@ namespace JalriLin
                             }
                             catch (System.Exception error)
                             {
-                                Manager.WriteLog("Error - " + error.Message.ToString());
+                                Manager.WriteLog("Error - " + error.Message);
                             }
 
                             sBodyClause = "FullCatalogLatestBySet";
@@ -579,7 +579,7 @@ namespace JalriLin
                             }
                             catch (System.Exception error)
                             {
-                                Manager.WriteLog("Error - " + error.Message.ToString());
+                                Manager.WriteLog("Error - " + error.Message);
                             }
                             sBodyClause = "FullCatalogLatestBySet";
                         }
@@ -744,7 +744,7 @@ namespace JalriLin
                     catch (System.Exception error)
                     {
                         dbreader = null;
-                        Manager.WriteLog("Error - " + error.Message.ToString());
+                        Manager.WriteLog("Error - " + error.Message);
                     }
 
                 }
