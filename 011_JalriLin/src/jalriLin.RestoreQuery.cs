@@ -69,7 +69,7 @@ namespace JalriLin
                 }
                 catch (Exception e)
                 {
-                    Manager.WriteLog("Error in RestoreQuery(1) :" + e.Message.ToString(), 0);
+                    Manager.WriteLog("Error in RestoreQuery(1) :" + e.Message, 0);
                 }
             }
             else
@@ -86,7 +86,7 @@ namespace JalriLin
                 }
                 catch (Exception e)
                 {
-                    Manager.WriteLog("Error in RestoreQuery(2) : " + e.Message.ToString(), 0);
+                    Manager.WriteLog("Error in RestoreQuery(2) : " + e.Message, 0);
                 }
 
                 // Fetch records from FullCatalog based on Export Method selected
@@ -109,7 +109,7 @@ namespace JalriLin
                     }
                     catch (Exception e)
                     {
-                        Manager.WriteLog("Error in RestoreQuery(3)  - " + e.Message.ToString(), 0);
+                        Manager.WriteLog("Error in RestoreQuery(3)  - " + e.Message, 0);
                     }
 
                     try
@@ -125,7 +125,7 @@ namespace JalriLin
                     }
                     catch (Exception e)
                     {
-                        Manager.WriteLog("Error in RestoreQuery(4): " + e.Message.ToString(), 0);
+                        Manager.WriteLog("Error in RestoreQuery(4): " + e.Message, 0);
                     }
 
                     // query to get based on Sets
@@ -208,7 +208,7 @@ namespace JalriLin
                     }
                     catch (Exception e)
                     {
-                        Manager.WriteLog("Error in RestoreQuery(5)" + e.Message.ToString(), 0);
+                        Manager.WriteLog("Error in RestoreQuery(5)" + e.Message, 0);
                     }
 
                     // if only the latest version of a file should be restored
@@ -294,7 +294,7 @@ namespace JalriLin
                             }
                             catch (Exception e)
                             {
-                                Manager.WriteLog("Error in RestoreQuery(6) - " + e.Message.ToString(), 0);
+                                Manager.WriteLog("Error in RestoreQuery(6) - " + e.Message, 0);
                             }
                         }
                         else
@@ -357,7 +357,7 @@ namespace JalriLin
                             }
                             catch (Exception e)
                             {
-                                Manager.WriteLog("Error in RestoreQuery(7) : " + e.Message.ToString(), 0);
+                                Manager.WriteLog("Error in RestoreQuery(7) : " + e.Message, 0);
                             }
                             // The latest-per-set view joins FullCatalogBySet to qryGetLatestBySet
                             // on ID, so it returns one row per file name in the set, restricted to
@@ -382,7 +382,7 @@ namespace JalriLin
                             }
                             catch (Exception e)
                             {
-                                Manager.WriteLog("Error in RestoreQuery(8) - " + e.Message.ToString(), 0);
+                                Manager.WriteLog("Error in RestoreQuery(8) - " + e.Message, 0);
                             }
                             sTable = "FullCatalogLatestBySet";
 
@@ -571,12 +571,12 @@ namespace JalriLin
                         // On failure, the caller receives null rather than a reader, and the error
                         // is only logged.
                         oleDBReader = null;
-                        Manager.WriteLog("Error in RestoreQuery(9) - " + e.Message.ToString(), 0);
+                        Manager.WriteLog("Error in RestoreQuery(9) - " + e.Message, 0);
                     }
                 }
                 catch (Exception e)
                 {
-                    Manager.WriteLog("Error in RestoreQuery() - " + e.Message.ToString(), 0);
+                    Manager.WriteLog("Error in RestoreQuery() - " + e.Message, 0);
                 }
             }
 
