@@ -65,7 +65,7 @@ namespace JalriLin
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Error in RestoreQuery_SQL (1) - " + ex.Message.ToString(), 0);
+                Manager.WriteLog("Error in RestoreQuery_SQL (1) - " + ex.Message, 0);
             }
 
             // A mask of "-1" or "1" skips every other filter and returns only entries already
@@ -84,7 +84,7 @@ namespace JalriLin
                 }
                 catch (Exception ex)
                 {
-                    Manager.WriteLog("Error in RestoreQuery_SQL(2) : " + ex.Message.ToString(), 0);
+                    Manager.WriteLog("Error in RestoreQuery_SQL(2) : " + ex.Message, 0);
                     if (oConn != null) oConn.Close();
                 }
             }
@@ -124,7 +124,7 @@ namespace JalriLin
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in RestoreQuery_SQL(3) - " + ex.Message.ToString(), 0);
+                        Manager.WriteLog("Error in RestoreQuery_SQL(3) - " + ex.Message, 0);
                     }
 
                     try
@@ -145,7 +145,7 @@ namespace JalriLin
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in RestoreQuery_SQL (4) - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in RestoreQuery_SQL (4) - " + ex.Message);
                     }
 
                     try
@@ -227,7 +227,7 @@ namespace JalriLin
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in RestoreQuery_SQL(5) - " + ex.Message.ToString(), 0);
+                        Manager.WriteLog("Error in RestoreQuery_SQL(5) - " + ex.Message, 0);
                     }
 
 
@@ -329,7 +329,7 @@ namespace JalriLin
                             }
                             catch (Exception ex)
                             {
-                                Manager.WriteLog("Error in RestoreQuery_SQL(6)" + ex.Message.ToString(), 0);
+                                Manager.WriteLog("Error in RestoreQuery_SQL(6)" + ex.Message, 0);
                             }
                         }
                         else
@@ -427,7 +427,7 @@ namespace JalriLin
                             }
                             catch (Exception ex)
                             {
-                                Manager.WriteLog("Error in QUERY 6 - " + ex.Message.ToString());
+                                Manager.WriteLog("Error in QUERY 6 - " + ex.Message);
                             }
 
                             sViewName = "FullCatalogLatestBySet";
@@ -453,7 +453,7 @@ namespace JalriLin
                             }
                             catch (Exception ex)
                             {
-                                Manager.WriteLog("Error in QUERY 7 - " + ex.Message.ToString());
+                                Manager.WriteLog("Error in QUERY 7 - " + ex.Message);
                             }
                         }
                     }
@@ -676,7 +676,7 @@ namespace JalriLin
                     }
                     catch (Exception ex)
                     {
-                        Manager.WriteLog("Error in QUERY 8 - " + ex.Message.ToString());
+                        Manager.WriteLog("Error in QUERY 8 - " + ex.Message);
                         if (oConn != null) oConn.Close();
                     }
                 }
@@ -723,7 +723,7 @@ namespace JalriLin
                         }
                         catch (Exception ex)
                         {
-                            Manager.WriteLog("Excp(add_FileIndex) - " + ex.Message.ToString(), 0);
+                            Manager.WriteLog("Excp(add_FileIndex) - " + ex.Message, 0);
                         }
                         // This success message is written even if setting the default to 0 failed.
                         // That failure appears only as the earlier log entry.
@@ -734,7 +734,7 @@ namespace JalriLin
             }
             catch (Exception ex)
             {
-                Manager.WriteLog("Excp(add_FileIndex) - " + ex.Message.ToString(), 0);
+                Manager.WriteLog("Excp(add_FileIndex) - " + ex.Message, 0);
             }
         }
     }
