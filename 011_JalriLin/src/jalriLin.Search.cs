@@ -142,7 +142,7 @@ namespace JalriLin
             }
             catch(Exception ex)
             {
-                Manager.WriteLog("ERROR in GarleVikUI_SearchStarted(1) - " + ex.Message.ToString());
+                Manager.WriteLog("ERROR in GarleVikUI_SearchStarted(1) - " + ex.Message);
             }
 
 
@@ -188,7 +188,7 @@ namespace JalriLin
             {
                 // A failed index update is logged, and the search continues with the catalog as it
                 // stands.
-                Manager.WriteLog("Error - " + ex.Message.ToString());
+                Manager.WriteLog("Error - " + ex.Message);
             }
             // END ... add new fields for LongPath Upgrade January 2011
 
@@ -781,7 +781,7 @@ namespace JalriLin
                 }
                 catch (Exception ex)
                 {
-                    Manager.WriteLog("ERROR in GarleVikUI_SearchStarted() - " + ex.Message.ToString());
+                    Manager.WriteLog("ERROR in GarleVikUI_SearchStarted() - " + ex.Message);
                     GarleVikUI.SearchFinishedDelegate();
                     oleDB.Close();
                 }
@@ -1278,7 +1278,7 @@ namespace JalriLin
                 }
                 catch (Exception ex)
                 {
-                    Manager.WriteLog("ERROR in GarleVikUI_SearchStarted() - " + ex.Message.ToString());
+                    Manager.WriteLog("ERROR in GarleVikUI_SearchStarted() - " + ex.Message);
                     GarleVikUI.SearchFinishedDelegate();
                     sqlConn.Close();
                 }
@@ -1337,7 +1337,7 @@ namespace JalriLin
                                 }
                                 catch (Exception ex)
                                 {
-                                    Manager.WriteLog("ERROR in GarleVikUI_Checked() - " + ex.Message.ToString(), 0);
+                                    Manager.WriteLog("ERROR in GarleVikUI_Checked() - " + ex.Message, 0);
                                     oleDB.Close();
                                     cmdDBCommand = null;
                                 }
@@ -1364,7 +1364,7 @@ namespace JalriLin
                                 }
                                 catch (Exception ex)
                                 {
-                                    Manager.WriteLog("ERROR in GarleVikUI_Checked() - " + ex.Message.ToString(), 0);
+                                    Manager.WriteLog("ERROR in GarleVikUI_Checked() - " + ex.Message, 0);
                                     sqlConn.Close();
                                     cmdDBCommand = null;
                                 }
