@@ -388,7 +388,7 @@ namespace CalbeZo
 			catch (Exception ex)
 			{
 				if (Manager.DevLog.ToUpper()== "TRUE" || Manager.DevLog.ToUpper() == "SREST")
-					Manager.WriteLog("Error in DecompressFile() - " +  ex.Message.ToString(),3);
+					Manager.WriteLog("Error in DecompressFile() - " +  ex.Message,3);
 			}
 			// This point is reached only when an exception was caught in the outer block, and the
 			// method then returns true even though it failed.
@@ -590,7 +590,7 @@ namespace CalbeZo
             }
             catch (Exception ex)
             {
-                rbManager.WriteLog("Error in ReadBaseInfo(). Err-- " + ex.Message.ToString(), 0);
+                rbManager.WriteLog("Error in ReadBaseInfo(). Err-- " + ex.Message, 0);
             }
             return sBaseMDB;
         }
