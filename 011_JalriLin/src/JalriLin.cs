@@ -799,23 +799,23 @@ namespace JalriLin
         /// already starts with "/" loses its last two characters, for example "/ab/" becomes "/a".
         /// Empty input is returned as is, and null throws.
         /// </summary>
-        public string FirstSlash(string strA)
+        public string FirstSlash(string strPath)
         {
             string strRet = null;
-            if (strA != "")
+            if (strPath != "")
             {
-                if (strA.StartsWith("/"))
+                if (strPath.StartsWith("/"))
                 {
-                    strRet = strA.Substring(0, strA.Length - 2);
+                    strRet = strPath.Substring(0, strPath.Length - 2);
                 }
                 else
                 {
-                    strRet = "/" + strA;
+                    strRet = "/" + strPath;
                 }
             }
             else
             {
-                strRet = strA;
+                strRet = strPath;
             }
             return strRet;
         }
