@@ -831,9 +831,9 @@ namespace JalriLin
                 RegistryKey LocalKey = Registry.LocalMachine;
                 RegistryKey SettingsKey = LocalKey.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
                 string ClientDB = SettingsKey.GetValue("ClientDB").ToString();
-                string tpath = GarleVikUI.AppendBS(ClientDB) + "cinfo.ini";
-                FileInfo t = new FileInfo(tpath);
-                return GetIniFileString(t.FullName, "Culture Info", c, "");
+                string inifilepath = GarleVikUI.AppendBS(ClientDB) + "cinfo.ini";
+                FileInfo fileInf = new FileInfo(inifilepath);
+                return GetIniFileString(fileInf.FullName, "Culture Info", c, "");
             }
             catch (Exception)
             {
