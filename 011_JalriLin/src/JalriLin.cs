@@ -872,23 +872,23 @@ namespace JalriLin
         /// </summary>
         public string GetLangFilePath(string lang)
         {
-            string lfile = null;
+            string inifilepath = null;
             try
             {
                 RegistryKey LocalKey = Registry.LocalMachine;
                 RegistryKey SettingsKey = LocalKey.OpenSubKey(@"Software\FennoVik, Inc.\QuadaVio\Settings");
                 string ClientDB = SettingsKey.GetValue("ClientDB").ToString();
-                string tpath = GarleVikUI.AppendBS(GarleVikUI.AppendBS(ClientDB) + "Culture\\" + lang) + lang + ".ini";
-                if (System.IO.File.Exists(tpath))
+                string sLangPath = GarleVikUI.AppendBS(GarleVikUI.AppendBS(ClientDB) + "Culture\\" + lang) + lang + ".ini";
+                if (System.IO.File.Exists(sLangPath))
                 {
-                    lfile = tpath;
+                    inifilepath = sLangPath;
                 }
             }
             catch (Exception)
             {
                 return "";
             }
-            return lfile;
+            return inifilepath;
         }
 
         bool bLoadCustom = false;
