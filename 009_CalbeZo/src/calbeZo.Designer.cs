@@ -438,9 +438,7 @@ namespace CalbeZo
                 {
                     sExtSQL = "(" + sFromSQL + ".Extension " + sExtSQL + ")";
                 }
-
-                String strcMask = sMask;
-                foreach (String sMaskValue in strcMask.Split(';'))
+                foreach (String sMaskValue in sMask.Split(';'))
                 {
                     mask = sMaskValue;
                     mask = mask.Replace("'", "''");
