@@ -570,10 +570,9 @@ namespace CalbeZo
 					}
 
 					//For User Masks
-					string bMaskThis = sMask;
 					// Several masks can be given, separated by ';'. Any one of them matching is
 					// enough, because they are joined with OR.
-					string[] sMasks = bMaskThis.Split(';');
+					string[] sMasks = sMask.Split(';');
 					foreach (string sMaskX in sMasks) 
 					{
 						tmpMask = sMaskX;
