@@ -40,7 +40,7 @@ namespace JalriLin
             double dOrigSize2 = 0, dPrepSize2 = 0;
             string sFullPFolder = null, sRootDir = null, sFile = null, sDRtoPut = null;
             long nPatchType;
-            bool bFlag = false, bFull = false;
+            bool baseExists = false, bFull = false;
             long nLongPath = 0;
             bool bLANLAREL = false;
             string sPath;
@@ -106,22 +106,22 @@ namespace JalriLin
                         while (oleReader1.Read())
                         {
                             // Only the Patch row whose CatalogID is this copy's own RcdID counts.
-                            // The loop stops at that row, so it decides bFlag.
+                            // The loop stops at that row, so it decides baseExists.
                             if (lRcdID == oleReader1.GetInt32(oleReader1.GetOrdinal("CatalogID")))
                             {
                                 sBasePatchName = GarleVikUI.AppendBS(getPatchRefPath()) + oleReader1.GetString(oleReader1.GetOrdinal("BasePatchName"));
                                 if (File.Exists(sBasePatchName))
-                                    bFlag = true;
+                                    baseExists = true;
                                 else
-                                    bFlag = false;
+                                    baseExists = false;
                                 break;
                             }
                             else
-                                bFlag = false;
+                                baseExists = false;
                         }
                     }
                     else
-                        bFlag = false;
+                        baseExists = false;
                     oleReader1.Close();
                 }
                 else
@@ -305,17 +305,17 @@ namespace JalriLin
                                         {
                                             sBasePatchName = GarleVikUI.AppendBS(getPatchRefPath()) + oleReader2.GetString(oleReader2.GetOrdinal("BasePatchName"));
                                             if (File.Exists(sBasePatchName))
-                                                bFlag = true;
+                                                baseExists = true;
                                             else
-                                                bFlag = false;
+                                                baseExists = false;
                                             break;
                                         }
                                         else
-                                            bFlag = false;
+                                            baseExists = false;
                                     }
                                 }
                                 else
-                                    bFlag = false;
+                                    baseExists = false;
                                 oleReader2.Close();
                             }
                             else
@@ -343,15 +343,15 @@ namespace JalriLin
                                 {
                                     sBasePatchName = GarleVikUI.AppendBS(getPatchRefPath()) + oleReader1.GetString(oleReader1.GetOrdinal("BasePatchName"));
                                     if (File.Exists(sBasePatchName))
-                                        bFlag = true;
+                                        baseExists = true;
                                     else
-                                        bFlag = false;
+                                        baseExists = false;
                                 }
                                 else
-                                    bFlag = false;
+                                    baseExists = false;
                             }
                             else
-                                bFlag = false;
+                                baseExists = false;
                             oleReader1.Close();
                         }
                     }
@@ -486,7 +486,7 @@ namespace JalriLin
                                 if (nID == oleReader1.GetInt32(oleReader1.GetOrdinal("CatalogID")))
                                 {
                                     sDependentPatch = GarleVikUI.AppendBS(getPatchRefPath()) + oleReader1.GetString(oleReader1.GetOrdinal("BasePatchName"));
-                                    bFlag = File.Exists(sDependentPatch);
+                                    baseExists = File.Exists(sDependentPatch);
                                 }
                             }
                         }
@@ -546,11 +546,11 @@ namespace JalriLin
                 if (nPatchType == 2 || bDependent)
                 {
                     cRest.AddBaseInfo(nID, sLongPath, sExt2, sSubFolder2, lSNID2, dtDateStamp2, sAttrib2, sLongPath, iStoreMethod2,
-                        sStoreName2, iEncryptMethod2, dOrigSize2, dPrepSize2, bFlag);
+                        sStoreName2, iEncryptMethod2, dOrigSize2, dPrepSize2, baseExists);
                 }
                 else if (nPatchType == 1)
                 {
-                    cRest.bBaseExists = bFlag;
+                    cRest.bBaseExists = baseExists;
                 }
                 if (bDependent == true)
                 {
