@@ -45,7 +45,7 @@ namespace CalbeZo
             double PrepSize;
             string sSubFolder;
             string sExt;
-            bool PathID = false;
+            bool bPathID = false;
             long LPathID = 0;
             string sFFolder = null;
             string FullPFolder = null;
@@ -203,7 +203,7 @@ namespace CalbeZo
                             }
 
                             string sLPID = Convert.ToString(rd.GetValue(rd.GetOrdinal("LPathID")));
-                            PathID = false;
+                            bPathID = false;
                             LPathID = 0;
                             // An LPathID that is empty or "0" means the row has no long-path
                             // entry. Any other value must be numeric, because Convert.ToInt32
@@ -212,7 +212,7 @@ namespace CalbeZo
                             {
                                 if (!sLPID.Trim().Equals("0"))
                                 {
-                                    PathID = true;
+                                    bPathID = true;
                                     LPathID = Convert.ToInt32(sLPID);
                                     Manager.WriteLog("**lngPathID - " + LPathID);
                                 }
@@ -474,7 +474,7 @@ namespace CalbeZo
                             //HV changes end
 
                             objFile = new cRestore(ID, sFileName, sExt, sSubFolder, SetNameID, FileDate, sAttrs, sFileName, StoreMethod, sStoreName, EncryptMethod, sPlugIn, sFile, OrigSize, PrepSize, nPatch, "", false, "", LPathID);
-                            objFile.bPathID = PathID;
+                            objFile.bPathID = bPathID;
                             objFile.FullPFolder = sFFolder;
 
                             // PatchName carries either the patch file path or the VM marker set
@@ -792,7 +792,7 @@ namespace CalbeZo
                             }
 
                             string sLPID = Convert.ToString(rdSQL.GetValue(rdSQL.GetOrdinal("LPathID")));
-                            PathID = false;
+                            bPathID = false;
                             LPathID = 0;
                             // This has the same meaning as in the OleDb branch: empty or "0" means
                             // no long-path link. Other values must parse as a 32-bit integer.
@@ -800,7 +800,7 @@ namespace CalbeZo
                             {
                                 if (!sLPID.Trim().Equals("0"))
                                 {
-                                    PathID = true;
+                                    bPathID = true;
                                     LPathID = Convert.ToInt32(sLPID);
                                     Manager.WriteLog("LPathID - " + LPathID);
                                 }
@@ -1055,7 +1055,7 @@ namespace CalbeZo
                             Manager.WriteLog("sfile - " + sFileName + "; sFileOnly - " + sFile);
 
                             objFile = new cRestore(ID, sFileName, sExt, sSubFolder, SetNameID, FileDate, sAttrs, sFileName, StoreMethod, sStoreName, EncryptMethod, sPlugIn, sFile, OrigSize, PrepSize, nPatch, "", false, "", LPathID);
-                            objFile.bPathID = PathID;
+                            objFile.bPathID = bPathID;
                             objFile.FullPFolder = sFFolder;
 
                             objFile.PatchName = sPatchPath;
