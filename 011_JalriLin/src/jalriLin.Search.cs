@@ -32,7 +32,7 @@ namespace JalriLin
             OleDbDataReader drBackupSet;
             SqlDataReader drBackupSetSQL;
 
-            bool bPathCheck = false;
+            bool AllBkpSet = false;
             long lngBackupID = 0;
             string TypeName = "";
             string GroupName = "";
@@ -199,7 +199,7 @@ namespace JalriLin
             }
             else
             {
-                bPathCheck = true;
+                AllBkpSet = true;
             }
 
             // Manager.strLPID holds the set ID as text, for example "0" when no set is chosen. It
@@ -225,7 +225,7 @@ namespace JalriLin
             {
                 try
                 {
-                    drBackupSet = RestoreQuery(lngBackupID, e.Latest, e.SearchString, e.DateFrom, e.DateTo, bPathCheck, e.AllDate, e.SearchDate, e.BackupLocation);
+                    drBackupSet = RestoreQuery(lngBackupID, e.Latest, e.SearchString, e.DateFrom, e.DateTo, AllBkpSet, e.AllDate, e.SearchDate, e.BackupLocation);
                     int iFieldCount = drBackupSet.FieldCount;
                     Manager.WriteLog("Number of Fields in Reader :" + iFieldCount.ToString());
 
@@ -792,7 +792,7 @@ namespace JalriLin
                 {
                     // This is the SQL Server version of the same loop. Numeric columns are checked
                     // for null through ToString() being empty instead of by comparing with DBNull.
-                    drBackupSetSQL = RestoreQuery_SQL(lngBackupID, e.Latest, e.SearchString, e.DateFrom, e.DateTo, bPathCheck, e.AllDate, e.SearchDate, e.BackupLocation);
+                    drBackupSetSQL = RestoreQuery_SQL(lngBackupID, e.Latest, e.SearchString, e.DateFrom, e.DateTo, AllBkpSet, e.AllDate, e.SearchDate, e.BackupLocation);
                     if (drBackupSetSQL != null)
                     {
                         while (drBackupSetSQL.Read())
