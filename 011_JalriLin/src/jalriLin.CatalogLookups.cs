@@ -642,8 +642,8 @@ namespace JalriLin
             string strExt;
             double lngPrepSize;
             double lngOrigSize;
-            string strBasePlugin;
             string strSubFolder;
+            string strFile;
             long lngPatch;
             string strBaseFileName = null;
             string strBaseExt = null;
@@ -698,7 +698,7 @@ namespace JalriLin
                 strFileName = oleReader.GetString(oleReader.GetOrdinal("OrigName"));
 
 
-                strSubFolder = oleReader.GetString(oleReader.GetOrdinal("File"));
+                strFile = oleReader.GetString(oleReader.GetOrdinal("File"));
                 strExt = oleReader.GetString(oleReader.GetOrdinal("Extension"));
                 lngSubFolderID = oleReader.GetInt32(oleReader.GetOrdinal("SetNameID"));
                 dateFileStamp = oleReader.GetDateTime(oleReader.GetOrdinal("DateStamp"));
@@ -732,11 +732,11 @@ namespace JalriLin
                 }
                 if (oleReader.GetValue(oleReader.GetOrdinal("SubFolder")) == System.DBNull.Value)
                 {
-                    strBasePlugin = "";
+                    strSubFolder = "";
                 }
                 else
                 {
-                    strBasePlugin = oleReader.GetString(oleReader.GetOrdinal("SubFolder"));
+                    strSubFolder = oleReader.GetString(oleReader.GetOrdinal("SubFolder"));
                 }
                 // Missing sizes become 0. Sizes are held as double, so values beyond the 32-bit
                 // range are kept.
@@ -1217,8 +1217,8 @@ namespace JalriLin
                 // file that was not found, which bBaseExists records. For entries that are not
                 // patches it is always null.
                 Restore.UIControls.cRestore restoreFile = new Restore.UIControls.cRestore(lngFileID, strFileName, strExt,
-                    strBasePlugin, lngSubFolderID, dateFileStamp, strFileAttrs, strFileName, intStorMethod, strStorFile,
-                    intEncrMethod, strPlugin, strSubFolder, lngOrigSize, lngPrepSize, lngPatch, superBasePluginVersion, blnIsSuperBase, superBasePath, 0);
+                    strSubFolder, lngSubFolderID, dateFileStamp, strFileAttrs, strFileName, intStorMethod, strStorFile,
+                    intEncrMethod, strPlugin, strFile, lngOrigSize, lngPrepSize, lngPatch, superBasePluginVersion, blnIsSuperBase, superBasePath, 0);
 
                 // Only patch 2 entries carry base details. Patch 1 entries carry just the exists
                 // flag, and other Patch values add nothing here.
