@@ -632,7 +632,7 @@ namespace JalriLin
             Restore.UIControls.Manager.WriteLog("CALLING PopulateRestore(oledb)...");
             string strFileName;
             long lngFileID;
-            long lngSubFolderID;
+            long lngSetNameID;
             DateTime dateFileStamp;
             string strFileAttrs;
             int intStorMethod;
@@ -700,7 +700,7 @@ namespace JalriLin
 
                 strFile = oleReader.GetString(oleReader.GetOrdinal("File"));
                 strExt = oleReader.GetString(oleReader.GetOrdinal("Extension"));
-                lngSubFolderID = oleReader.GetInt32(oleReader.GetOrdinal("SetNameID"));
+                lngSetNameID = oleReader.GetInt32(oleReader.GetOrdinal("SetNameID"));
                 dateFileStamp = oleReader.GetDateTime(oleReader.GetOrdinal("DateStamp"));
                 strFileAttrs = GarleVikUI.DecryptString(oleReader.GetString(oleReader.GetOrdinal("Attributes")));
                 if (oleReader.GetValue(oleReader.GetOrdinal("StoreMethod")) == System.DBNull.Value)
@@ -811,7 +811,7 @@ namespace JalriLin
                     // must stay in the same order as the placeholders. The set ID is concatenated
                     // into the text as a number.
                     oleCmd.Parameters.AddWithValue("@FileName", strQry);
-                    strQry = "SELECT * FROM [Patch] WHERE [FileName] = ? AND SetNameID = " + lngSubFolderID + " AND PatchStatus = 0";
+                    strQry = "SELECT * FROM [Patch] WHERE [FileName] = ? AND SetNameID = " + lngSetNameID + " AND PatchStatus = 0";
 
                     Restore.UIControls.Manager.WriteLog("Query(1) - " + strQry);
 
@@ -876,23 +876,23 @@ namespace JalriLin
                             // LIKE receives the path with no wildcard added by this code. The
                             // long-path variants bind only the SubFolder parameter, because
                             // LongPathID is already in the text.
-                            strQry = "SELECT * FROM Catalog WHERE LongPathID = " + lngLongPathID + " AND SetNameID = " + lngSubFolderID + " AND SubFolder LIKE ? AND Patch = 1 ORDER BY DateStamp DESC";
+                            strQry = "SELECT * FROM Catalog WHERE LongPathID = " + lngLongPathID + " AND SetNameID = " + lngSetNameID + " AND SubFolder LIKE ? AND Patch = 1 ORDER BY DateStamp DESC";
                             oleCmd.Parameters.AddWithValue("@SubFolder", strFilePath);
 
                         }
                         else
                         {
-                            strQry = "SELECT * FROM Catalog WHERE Filename = ? AND SetNameID = " + lngSubFolderID + " AND SubFolder LIKE ? AND Patch = 1 ORDER BY DateStamp DESC";
+                            strQry = "SELECT * FROM Catalog WHERE Filename = ? AND SetNameID = " + lngSetNameID + " AND SubFolder LIKE ? AND Patch = 1 ORDER BY DateStamp DESC";
                             oleCmd.Parameters.AddWithValue("@Filename", strFileName);
                             oleCmd.Parameters.AddWithValue("@SubFolder", strFilePath);
 
                         }
                     }
                     else if (blnLongPath)
-                        strQry = "SELECT * FROM Catalog WHERE LongPathID = " + lngLongPathID + " AND SetNameID = " + lngSubFolderID + " AND ID < " + lngFileID + " AND Patch = 1 ORDER BY DateStamp DESC";
+                        strQry = "SELECT * FROM Catalog WHERE LongPathID = " + lngLongPathID + " AND SetNameID = " + lngSetNameID + " AND ID < " + lngFileID + " AND Patch = 1 ORDER BY DateStamp DESC";
                     else
                     {
-                        strQry = "SELECT * FROM Catalog WHERE Filename = ? AND SetNameID = " + lngSubFolderID + " AND ID < " + lngFileID + " AND Patch = 1 ORDER BY DateStamp DESC";
+                        strQry = "SELECT * FROM Catalog WHERE Filename = ? AND SetNameID = " + lngSetNameID + " AND ID < " + lngFileID + " AND Patch = 1 ORDER BY DateStamp DESC";
                         oleCmd.Parameters.AddWithValue("@Filename", strFileName);
                     }
 
@@ -915,13 +915,13 @@ namespace JalriLin
                             if (blnLongPath)
                             {
 
-                                strQry = "SELECT * FROM Catalog WHERE LongPathID = " + lngLongPathID + " AND SetNameID = " + lngSubFolderID + " AND SubFolder = ? AND Patch = 1 ORDER BY DateStamp DESC";
+                                strQry = "SELECT * FROM Catalog WHERE LongPathID = " + lngLongPathID + " AND SetNameID = " + lngSetNameID + " AND SubFolder = ? AND Patch = 1 ORDER BY DateStamp DESC";
                                 oleCmd.Parameters.AddWithValue("@SubFolder", strFirstFolder);
 
                             }
                             else
                             {
-                                strQry = "SELECT * FROM Catalog WHERE Filename = ? AND SetNameID = " + lngSubFolderID + " AND SubFolder = ? AND Patch = 1 ORDER BY DateStamp DESC";
+                                strQry = "SELECT * FROM Catalog WHERE Filename = ? AND SetNameID = " + lngSetNameID + " AND SubFolder = ? AND Patch = 1 ORDER BY DateStamp DESC";
                                 oleCmd.Parameters.AddWithValue("@Filename", strFileName);
                                 oleCmd.Parameters.AddWithValue("@SubFolder", strFirstFolder);
 
@@ -929,13 +929,13 @@ namespace JalriLin
                         }
                         else if (blnLongPath)
                         {
-                            strQry = "SELECT * FROM Catalog WHERE LongPathID = " + lngLongPathID + " AND SetNameID = " + lngSubFolderID + " AND ID < " + lngFileID + " AND Patch = 1 ORDER BY DateStamp DESC";
+                            strQry = "SELECT * FROM Catalog WHERE LongPathID = " + lngLongPathID + " AND SetNameID = " + lngSetNameID + " AND ID < " + lngFileID + " AND Patch = 1 ORDER BY DateStamp DESC";
 
 
                         }
                         else
                         {
-                            strQry = "SELECT * FROM Catalog WHERE Filename = ? AND SetNameID = " + lngSubFolderID + " AND ID < " + lngFileID + " AND Patch = 1 ORDER BY DateStamp DESC";
+                            strQry = "SELECT * FROM Catalog WHERE Filename = ? AND SetNameID = " + lngSetNameID + " AND ID < " + lngFileID + " AND Patch = 1 ORDER BY DateStamp DESC";
                             oleCmd.Parameters.AddWithValue("@Filename", strFileName);
 
 
@@ -1060,7 +1060,7 @@ namespace JalriLin
                             // characters as above, but still filters by this file's SetNameID.
                             oleCmd.Parameters.Clear();
                             oleCmd.Parameters.AddWithValue("@FileName", strQry);
-                            strQry = "SELECT * FROM Patch WHERE FileName = ? AND SetNameID = " + lngSubFolderID + " AND PatchStatus = 0";
+                            strQry = "SELECT * FROM Patch WHERE FileName = ? AND SetNameID = " + lngSetNameID + " AND PatchStatus = 0";
 
                             oleCmd.CommandText = strQry;
 
@@ -1120,7 +1120,7 @@ namespace JalriLin
                         //check if super base exists....
                         oleCmd.Parameters.Clear();
                         oleCmd.Parameters.AddWithValue("@FileName", strQry);
-                        strQry = "SELECT * FROM Patch WHERE FileName = ? AND SetNameID = " + lngSubFolderID + " AND PatchStatus = 0";
+                        strQry = "SELECT * FROM Patch WHERE FileName = ? AND SetNameID = " + lngSetNameID + " AND PatchStatus = 0";
 
                         oleCmd.CommandText = strQry;
 
@@ -1178,7 +1178,7 @@ namespace JalriLin
                 }
                 else if (strPlugin == "SQL Server")
                 {
-                    strQry = "SELECT * FROM SetNames WHERE ID = " + lngSubFolderID;
+                    strQry = "SELECT * FROM SetNames WHERE ID = " + lngSetNameID;
 
                     oleCmd.Parameters.Clear();
                     oleCmd.CommandText = strQry;
@@ -1217,7 +1217,7 @@ namespace JalriLin
                 // file that was not found, which bBaseExists records. For entries that are not
                 // patches it is always null.
                 Restore.UIControls.cRestore restoreFile = new Restore.UIControls.cRestore(lngFileID, strFileName, strExt,
-                    strSubFolder, lngSubFolderID, dateFileStamp, strFileAttrs, strFileName, intStorMethod, strStorFile,
+                    strSubFolder, lngSetNameID, dateFileStamp, strFileAttrs, strFileName, intStorMethod, strStorFile,
                     intEncrMethod, strPlugin, strFile, lngOrigSize, lngPrepSize, lngPatch, superBasePluginVersion, blnIsSuperBase, superBasePath, 0);
 
                 // Only patch 2 entries carry base details. Patch 1 entries carry just the exists
