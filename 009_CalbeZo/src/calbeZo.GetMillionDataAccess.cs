@@ -42,7 +42,7 @@ namespace CalbeZo
                 double dOrigSize;
                 double dPrepSize;
                 int iPatchNum;
-                string strIsPatched;
+                string sPluginName;
                 string strDepFolder = "";
                 string strFullPFolder = "";
                 string strPatchName = "";
@@ -240,9 +240,9 @@ namespace CalbeZo
 
                         if (oleReader["Plugin"] != null && oleReader["Plugin"] != DBNull.Value && System.Convert.ToString(oleReader["Plugin"]) != "")
                         {
-                            strIsPatched = System.Convert.ToString(oleReader["Plugin"]);
+                            sPluginName = System.Convert.ToString(oleReader["Plugin"]);
                         }
-                        else { strIsPatched = ""; }
+                        else { sPluginName = ""; }
 
                         if (oleReader["DependentFolder"] != null && oleReader["DependentFolder"] != DBNull.Value && System.Convert.ToString(oleReader["DependentFolder"]) != "")
                         {
@@ -282,27 +282,27 @@ namespace CalbeZo
                             && System.Convert.ToString(oleReader["SetName"]) == "VMware")
                         {
                             // strVMFolder carries over between consecutive VMware rows and is
-                            // cleared by the first non-VMware row. In every branch strIsPatched
+                            // cleared by the first non-VMware row. In every branch sPluginName
                             // ends up as strFilename's folder with its file-name part swapped for
                             // that of strCurrFolder; the Plugin column value read earlier is
                             // discarded for these rows.
                             if (strVMFolder == "")
                             {
                                 strVMFolder = strFilename;
-                                strIsPatched = strVMFolder.Replace(GarleVikUI.FileNameOnly(strVMFolder),
+                                sPluginName = strVMFolder.Replace(GarleVikUI.FileNameOnly(strVMFolder),
                                                                    GarleVikUI.FileNameOnly(strCurrFolder));
                             }
                             else
                             {
-                                if (strIsPatched != strVMFolder)
+                                if (sPluginName != strVMFolder)
                                 {
                                     strVMFolder = strFilename;
-                                    strIsPatched = strVMFolder.Replace(GarleVikUI.FileNameOnly(strVMFolder),
+                                    sPluginName = strVMFolder.Replace(GarleVikUI.FileNameOnly(strVMFolder),
                                                                        GarleVikUI.FileNameOnly(strCurrFolder));
                                 }
                                 else
                                 {
-                                    strIsPatched = strVMFolder.Replace(GarleVikUI.FileNameOnly(strVMFolder),
+                                    sPluginName = strVMFolder.Replace(GarleVikUI.FileNameOnly(strVMFolder),
                                                                        GarleVikUI.FileNameOnly(strCurrFolder));
                                 }
                             }
@@ -319,14 +319,14 @@ namespace CalbeZo
                                 // strVMFolderAry keeps each distinct derived VM path once, in
                                 // first-seen order. The empty-list branch adds unconditionally,
                                 // which gives the same result as the Contains check.
-                                if (!strVMFolderAry.Contains(strIsPatched))
+                                if (!strVMFolderAry.Contains(sPluginName))
                                 {
-                                    strVMFolderAry.Add(strIsPatched);
+                                    strVMFolderAry.Add(sPluginName);
                                 }
                             }
                             else
                             {
-                                strVMFolderAry.Add(strIsPatched);
+                                strVMFolderAry.Add(sPluginName);
                             }
 
                             // Each VMware row overwrites this, so the last VMware row's path wins,
@@ -341,7 +341,7 @@ namespace CalbeZo
 
                         //-------------------
                         ctrl = new cRestore(iID, strFilename, strExt, strSubfolder, iSetNameID, dtDateStamp, strAttributes,
-                                            strFilename, iStoreMethod, strStoreName, iEncryptMethod, strIsPatched, strCurrFolder,
+                                            strFilename, iStoreMethod, strStoreName, iEncryptMethod, sPluginName, strCurrFolder,
                                             dOrigSize, dPrepSize, System.Convert.ToInt64(iPatchNum), "", false, "", lLPathID);
 
                         // These values are set after construction and must be assigned before the
