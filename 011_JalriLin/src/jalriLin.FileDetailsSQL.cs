@@ -58,7 +58,7 @@ namespace JalriLin
             bool bBasePatchExists = false;
             string strPlugIn;
             string longPath2;
-            long lPatchStatus = 0;
+            long lCatalogID = 0;
             bool bDependent = false;
             string strDependentFolder = null;
             string strPatchFile = null;
@@ -121,11 +121,9 @@ namespace JalriLin
                         // there, so that row decides bBasePatchExists.
                         while (sqlReader.Read())
                         {
-                            // lPatchStatus is reused here to hold CatalogID, not the PatchStatus
-                            // column.
-                            lPatchStatus = sqlReader.GetInt64(sqlReader.GetOrdinal("CatalogID"));
+                            lCatalogID = sqlReader.GetInt64(sqlReader.GetOrdinal("CatalogID"));
 
-                            if (lID == lPatchStatus)
+                            if (lID == lCatalogID)
                             {
                                 strBasePatchPath = GarleVikUI.AppendBS(getPatchRefPath()) + sqlReader.GetString(sqlReader.GetOrdinal("BasePatchName"));
 
