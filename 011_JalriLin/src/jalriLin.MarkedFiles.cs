@@ -140,7 +140,7 @@ namespace JalriLin
             string sFile = null;
             string sFullPFolder = null;
 
-            string sTempPID = null;
+            string strTempPatchName = null;
             bool bPatchExists = false;
             string PatchName = null;
             Manager.WriteLog("CALLING AddMarkedFilestoRestore()...");
@@ -277,10 +277,10 @@ namespace JalriLin
                                 }
                                 else
                                 {
-                                    sTempPID = FileRead.GetString(FileRead.GetOrdinal("PatchName"));
+                                    strTempPatchName = FileRead.GetString(FileRead.GetOrdinal("PatchName"));
                                     PatchName = null;
 
-                                    if (!string.IsNullOrEmpty(sTempPID))
+                                    if (!string.IsNullOrEmpty(strTempPatchName))
                                         PatchName = GarleVikUI.AppendBS(getPatchRefPath()) + FileRead.GetString(FileRead.GetOrdinal("PatchName"));
 
                                     Manager.WriteLog("AddMarkedFilestoRestore :" + PatchName);
@@ -428,14 +428,14 @@ namespace JalriLin
                                 }
                                 else
                                 {
-                                    sTempPID = FileRead.GetString(FileRead.GetOrdinal("PatchName"));
+                                    strTempPatchName = FileRead.GetString(FileRead.GetOrdinal("PatchName"));
                                     PatchName = null;
 
                                     // This branch tests with IsNullOrWhiteSpace, so a
                                     // whitespace-only PatchName gives null here. The OLE DB branch
                                     // tests with IsNullOrEmpty and would build a path from such a
                                     // name.
-                                    if (!string.IsNullOrWhiteSpace(sTempPID))
+                                    if (!string.IsNullOrWhiteSpace(strTempPatchName))
                                         PatchName = GarleVikUI.AppendBS(getPatchRefPath()) + FileRead.GetString(FileRead.GetOrdinal("PatchName"));
 
                                 }
