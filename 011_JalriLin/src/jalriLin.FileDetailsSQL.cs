@@ -231,10 +231,10 @@ namespace JalriLin
                             {
                                 Manager.WriteLog("PopulateRestore_SQLDB(4)" + lLongPathID1.ToString());
                                 strFilename = sqlReader.GetString(sqlReader.GetOrdinal("Filename"));
-                                Manager.WriteLog("PopulateRestore_SQLDB(5)" + strFilename.ToString());
+                                Manager.WriteLog("PopulateRestore_SQLDB(5)" + strFilename);
                             }
                             fExtension2 = sqlReader.GetString(sqlReader.GetOrdinal("Extension"));
-                            Manager.WriteLog("PopulateRestore_SQLDB(6)" + fExtension2.ToString());
+                            Manager.WriteLog("PopulateRestore_SQLDB(6)" + fExtension2);
                             iSetNameID = sqlReader.GetInt32(sqlReader.GetOrdinal("SetNameID"));
                             Manager.WriteLog("PopulateRestore_SQLDB(7)" + iSetNameID.ToString());
                             dtDatestamp2 = sqlReader.GetDateTime(sqlReader.GetOrdinal("DateStamp"));
@@ -262,7 +262,7 @@ namespace JalriLin
                             {
                                 strStoreName2 = sqlReader.GetString(sqlReader.GetOrdinal("StoreName"));
                             }
-                            Manager.WriteLog("PopulateRestore_SQLDB(6)" + strStoreName2.ToString());
+                            Manager.WriteLog("PopulateRestore_SQLDB(6)" + strStoreName2);
                             if (sqlReader.GetValue(sqlReader.GetOrdinal("EncryptMethod")) == System.DBNull.Value)
                             {
                                 iEncryptMethod2 = 0;
