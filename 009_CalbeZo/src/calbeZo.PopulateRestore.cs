@@ -819,7 +819,7 @@ namespace CalbeZo
                     }
 
                     oleReader2.Close();
-                    Restore.UIControls.Manager.WriteLog("SQLInstance - " + SQLInstance.ToString());
+                    Restore.UIControls.Manager.WriteLog("SQLInstance - " + SQLInstance);
                     Restore.UIControls.Manager.WriteLog("SQLUser - " + SQLUser.ToString());
                     // Only whether a password exists is logged, never its value.
                     Restore.UIControls.Manager.WriteLog("SQLPass - " + (SQLPass.Length > 0 ? "********" : ""));
