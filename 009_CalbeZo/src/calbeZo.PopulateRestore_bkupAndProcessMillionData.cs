@@ -465,7 +465,7 @@ namespace CalbeZo
 					}
 					dr.Close();
 					// Only the instance and user are logged. The password stays out of the log.
-					Restore.UIControls.Manager.WriteLog("SQLInstance - " + SQLInstance.ToString());
+					Restore.UIControls.Manager.WriteLog("SQLInstance - " + SQLInstance);
 					Restore.UIControls.Manager.WriteLog("SQLUser - " + SQLUser.ToString());
 				}
 
