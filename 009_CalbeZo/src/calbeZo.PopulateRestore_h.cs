@@ -707,7 +707,7 @@ namespace CalbeZo
                     }
                     myOleReader.Close();
 
-                    Restore.UIControls.Manager.WriteLog("SQLInstance - " + sSQLIns.ToString());
+                    Restore.UIControls.Manager.WriteLog("SQLInstance - " + sSQLIns);
                     Restore.UIControls.Manager.WriteLog("SQLUser - " + sSQLUser.ToString());
                     // Only an empty value or a mask is logged, so the decrypted password never
                     // goes into the log.
