@@ -744,7 +744,7 @@ namespace JalriLin
                             cConn.Close();
                             cCmd = null;
                         }
-                        finally { if (cConn != null)((IDisposable)cConn).Dispose(); }
+                        finally { if (cConn != null)cConn.Dispose(); }
                     }
                     catch (Exception ex)
                     {
@@ -768,7 +768,7 @@ namespace JalriLin
                             cConn.Close();
                             cCmd = null;
                         }
-                        finally { if (cConn != null)((IDisposable)cConn).Dispose(); }
+                        finally { if (cConn != null)cConn.Dispose(); }
                     }
                     catch (Exception ex)
                     {
@@ -817,7 +817,7 @@ namespace JalriLin
                             cConn.Close();
                             cCmd = null;
                         }
-                        finally { if (cConn != null)((IDisposable)cConn).Dispose(); }
+                        finally { if (cConn != null)cConn.Dispose(); }
                     }
                     catch (Exception ex)
                     {
@@ -839,7 +839,7 @@ namespace JalriLin
                             cConn.Close();
                             cCmd = null;
                         }
-                        finally { if (cConn != null)((IDisposable)cConn).Dispose(); }
+                        finally { if (cConn != null)cConn.Dispose(); }
                     }
                     catch (Exception ex)
                     {
