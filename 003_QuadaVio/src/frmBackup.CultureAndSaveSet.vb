@@ -191,13 +191,13 @@ Partial Public Class frmBackup
 
             ' The tooltip is built from four keys, with a line break after each of the first
             ' three. It is assigned to chkSystem only after all four parts are joined.
-            SystemToolTip = Convert.ToString(GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "chkSystemToolTip1", "Checking this option will make the backups invisible. ")) & vbCrLf
+            SystemToolTip = GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "chkSystemToolTip1", "Checking this option will make the backups invisible. ") & vbCrLf
 
-            SystemToolTip = SystemToolTip & Convert.ToString(GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "chkSystemToolTip2", "The backups will continue to run, but in the background.")) & vbCrLf
+            SystemToolTip = SystemToolTip & GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "chkSystemToolTip2", "The backups will continue to run, but in the background.") & vbCrLf
 
-            SystemToolTip = SystemToolTip & Convert.ToString(GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "chkSystemToolTip3", "If you want to view the backup progress screen, uncheck this option")) & vbCrLf
+            SystemToolTip = SystemToolTip & GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "chkSystemToolTip3", "If you want to view the backup progress screen, uncheck this option") & vbCrLf
 
-            SystemToolTip = SystemToolTip & Convert.ToString(GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "chkSystemToolTip4", "and enter the logged-in user information."))
+            SystemToolTip = SystemToolTip & GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "chkSystemToolTip4", "and enter the logged-in user information.")
 
             ToolTip1.SetToolTip(chkSystem, SystemToolTip)
 
@@ -231,26 +231,26 @@ Partial Public Class frmBackup
 
             ' Each step hint is built from several separate keys, one per line. Translators must
             ' split the text across the same keys for the line breaks to fall in place.
-            StepOneToolTip = Convert.ToString(GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "step1_1", "STEP 1 of 3 : Edit Backup Set: Select a Backup Set to edit from")) & vbCrLf
+            StepOneToolTip = GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "step1_1", "STEP 1 of 3 : Edit Backup Set: Select a Backup Set to edit from") & vbCrLf
 
-            StepOneToolTip = StepOneToolTip & Convert.ToString(GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "step1_2", "the Backup Set Name drop down box, or to create a new Backup Set,")) & vbCrLf
+            StepOneToolTip = StepOneToolTip & GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "step1_2", "the Backup Set Name drop down box, or to create a new Backup Set,") & vbCrLf
 
-            StepOneToolTip = StepOneToolTip & Convert.ToString(GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "step1_3", "select Create New Backup Set and select the Next button.")) & vbCrLf
+            StepOneToolTip = StepOneToolTip & GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "step1_3", "select Create New Backup Set and select the Next button.") & vbCrLf
 
-            StepOneToolTip = StepOneToolTip & Convert.ToString(GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "step1_4", "You can alternatively select one of the buttons below."))
+            StepOneToolTip = StepOneToolTip & GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "step1_4", "You can alternatively select one of the buttons below.")
 
-            StepTwoToolTip = Convert.ToString(GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "step2_1", "STEP 2 of 3 : Select Files: Use this page to select files to back up.")) & vbCrLf
+            StepTwoToolTip = GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "step2_1", "STEP 2 of 3 : Select Files: Use this page to select files to back up.") & vbCrLf
 
-            StepTwoToolTip = StepTwoToolTip & Convert.ToString(GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "step2_2", "You can place a checkmark beside a File Set on the left, and you can")) & vbCrLf
+            StepTwoToolTip = StepTwoToolTip & GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "step2_2", "You can place a checkmark beside a File Set on the left, and you can") & vbCrLf
 
-            StepTwoToolTip = StepTwoToolTip & Convert.ToString(GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "step2_3", "also select individual folders and files using the File Explorer on the right.")) & vbCrLf
+            StepTwoToolTip = StepTwoToolTip & GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "step2_3", "also select individual folders and files using the File Explorer on the right.") & vbCrLf
 
-            StepTwoToolTip = StepTwoToolTip & Convert.ToString(GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "step2_4", "In the File Explorer, a green checkmark (top right of the screen) selects an item for backup.")) & vbCrLf
+            StepTwoToolTip = StepTwoToolTip & GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "step2_4", "In the File Explorer, a green checkmark (top right of the screen) selects an item for backup.") & vbCrLf
 
 
-            StepTwoToolTip = StepTwoToolTip & Convert.ToString(GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "step2_5", "A red X excludes an item from the backup. Right-click an item for more options."))
+            StepTwoToolTip = StepTwoToolTip & GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "step2_5", "A red X excludes an item from the backup. Right-click an item for more options.")
 
-            StepThreeToolTip = Convert.ToString(GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "step3_1", "STEP 3 of 3 : Set a Schedule: Use this page to set a schedule and other options for your Backup Set.")) & vbCrLf
+            StepThreeToolTip = GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "step3_1", "STEP 3 of 3 : Set a Schedule: Use this page to set a schedule and other options for your Backup Set.") & vbCrLf
 
             ' This flag is set only after every caption and tooltip above has been assigned. If
             ' any lookup throws, control jumps to the Catch, so the flag keeps its old value and
