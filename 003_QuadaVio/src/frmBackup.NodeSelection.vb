@@ -466,7 +466,7 @@ PROC_ERR:
                 ' exact and case-sensitive.
                 If Not BoldList Is Nothing Then
                     For Each sBoldPath In BoldList
-                        If Convert.ToString(sBoldPath) = tempParentPath Then
+                        If sBoldPath = tempParentPath Then
                             Exit Sub
                         End If
                     Next
