@@ -247,7 +247,7 @@ Public Class frmSettings
                         End If
                         ' Like the log level, this is written whether or not isPreferencesChanged
                         ' finds a login change.
-                        root.SetValue("Culture", ddlLanguage.Text.ToString())
+                        root.SetValue("Culture", ddlLanguage.Text)
 
                         ''Validate global app settings
                         If isPreferencesChanged() Then
@@ -299,7 +299,7 @@ Public Class frmSettings
                         ' changeCulture and the messages below use the new file.
                         If Not sLanguage = ddlLanguage.Text Then
 
-                            clsProperty.Language = ddlLanguage.Text.ToString()
+                            clsProperty.Language = ddlLanguage.Text
                             clsProperty.LanguagePath = Application.StartupPath & "\Culture\" & clsProperty.Language & "\" & clsProperty.Language & ".ini"
                             strLangPath = clsProperty.LanguagePath
                             changeCulture()
