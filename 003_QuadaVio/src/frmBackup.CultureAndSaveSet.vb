@@ -325,7 +325,7 @@ Partial Public Class frmBackup
                 ' written to that row is cmbBSName.Text, so a changed combo text renames the set
                 ' identified by BUSetName.
                 iBackupSetID = RDAL.GetSetID(RDAL.BUSetName)
-                RDAL.UpdateSet(iBackupSetID, cmbBSName.Text.ToString(), iBackupType, iUserDefined, SQLConn.SQLInstanceName, clsProperty.strEncSQLUser, clsProperty.strEncSQLPass)
+                RDAL.UpdateSet(iBackupSetID, cmbBSName.Text, iBackupType, iUserDefined, SQLConn.SQLInstanceName, clsProperty.strEncSQLUser, clsProperty.strEncSQLPass)
             End If
         Catch ex As Exception
             ' Save failures are always logged, whatever DLog holds. The exception is not rethrown
