@@ -626,7 +626,7 @@ L1:
             strBSName = Trim(txtBSName.Text)
             SaveBackupExclusions(RDAL.BUSetID)
         Else
-            strBSName = cmbBSName.Text.ToString
+            strBSName = cmbBSName.Text
         End If
         val_result = 3
         RDAL.IncludeExcludeFile(RDAL.BUSetID, strBSName, arrSelectedFilePath)
