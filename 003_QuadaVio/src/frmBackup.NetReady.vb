@@ -120,7 +120,7 @@ Partial Public Class frmBackup
                     sSetName = CStr(rd("Name"))
                     ' Frequency 5 is the value this check treats as NETReady; the set named in
                     ' cmbBSName is skipped so re-saving that set doesn't warn against itself.
-                    If iFrequency = 5 And Not sSetName = cmbBSName.Text.ToString Then
+                    If iFrequency = 5 And Not sSetName = cmbBSName.Text Then
                         bReturn = True
                         sNETReadyWarning = GetLanguageValues(strLangPath.ToString, "SimpleInterface", "NETReadyWarining1", "There is an existing backup set already marked as NETReady") & " - " & sSetName & ". " & GetLanguageValues(strLangPath.ToString, "SimpleInterface", "NETReadyWarining2", "You cannot have more than one set with this feature.")
                         ' Only the first other NETReady set is reported, and sNETReadyWarning
