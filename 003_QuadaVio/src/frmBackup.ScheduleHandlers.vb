@@ -165,7 +165,7 @@ Partial Public Class frmBackup
             RDAL.BUSetID = RDAL.GetSetID(Trim(txtBSName.Text))
             BSlastselected = Trim(txtBSName.Text)
         Else
-            BSlastselected = cmbBSName.Text.ToString
+            BSlastselected = cmbBSName.Text
         End If
         ' The include/exclude list is written from arrSelectedFilePath before the list is cleared
         ' on the next line. Swapping these two would save an empty selection.
