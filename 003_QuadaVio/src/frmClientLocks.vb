@@ -403,17 +403,17 @@ Public Class frmClientLocks
             dal.Provider = clsProperty.Provider
             Val = dal.SaveClientLocks(GetClientLocksValue)
 
-            root.SetValue("QueueLimit", txtQueueLimit.Text.ToString)
-            root.SetValue("SubfolderLimit", txtSubFolderLimit.Text.ToString)
-            root.SetValue("TimeOut", txtTimeOut.Text.ToString)
-            root.SetValue("StoreNameChars", txtStoreNameChars.Text.ToString)
-            root.SetValue("ShowSchedule", cmbShowSchedule.Text.ToString)
-            root.SetValue("RetainLogs", txtRetainLogs.Text.ToString)
-            root.SetValue("SkipTempFiles", cmbExcludeTempFiles.Text.ToString)
-            root.SetValue("BitBackupFolderLimit", txtBitBackupFolder.Text.ToString)
-            root.SetValue("BitMaxMemoryUsage", cmbMaxMemory.Text.ToString)
-            root.SetValue("BitSpeedLevel", cmbSpeedLevel.Text.ToString)
-            root.SetValue("LogFolder", txtLogFolder.Text.ToString)
+            root.SetValue("QueueLimit", txtQueueLimit.Text)
+            root.SetValue("SubfolderLimit", txtSubFolderLimit.Text)
+            root.SetValue("TimeOut", txtTimeOut.Text)
+            root.SetValue("StoreNameChars", txtStoreNameChars.Text)
+            root.SetValue("ShowSchedule", cmbShowSchedule.Text)
+            root.SetValue("RetainLogs", txtRetainLogs.Text)
+            root.SetValue("SkipTempFiles", cmbExcludeTempFiles.Text)
+            root.SetValue("BitBackupFolderLimit", txtBitBackupFolder.Text)
+            root.SetValue("BitMaxMemoryUsage", cmbMaxMemory.Text)
+            root.SetValue("BitSpeedLevel", cmbSpeedLevel.Text)
+            root.SetValue("LogFolder", txtLogFolder.Text)
             If Val = True Then
                 MessageBox.Show(GetLanguageValues(strLangPath.ToString, "SimpleInterface", "AdminOptionsMsg", "Admin Options") & " " & GetLanguageValues(strLangPath.ToString, "SimpleInterface", "UpdatedMsg", "Updated Successfully"), "Information", MessageBoxButtons.OK)
             Else
