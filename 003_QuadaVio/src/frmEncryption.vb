@@ -89,7 +89,7 @@ Public Class frmEncryption
                 txtEncryptionKey.Text = clsEscrow.EncryptPW
 
                 encKey = txtEncryptionKey.Text.Trim
-                clsEscrow.InHexadecimal = rbCrypto.StringToHex(txtEncryptionKey.Text.ToString)
+                clsEscrow.InHexadecimal = rbCrypto.StringToHex(txtEncryptionKey.Text)
 
                 txtInHex.Text = clsEscrow.InHexadecimal
                 encInHex = txtInHex.Text
@@ -127,7 +127,7 @@ Public Class frmEncryption
                 'set mode to ok
                 btnMode = "Ok"
             Else
-                s = GetLanguageValues(strLangPath.ToString, "SimpleInterface", "EncryptionMsg1", "You must enter a valid ") + " " + encKeyLength.ToString + " " + GetLanguageValues(strLangPath.ToString, "SimpleInterface", "EncryptionMsg2", "character encryption key for the") + " " + cmbEncryptionMethod.Text.ToString
+                s = GetLanguageValues(strLangPath.ToString, "SimpleInterface", "EncryptionMsg1", "You must enter a valid ") + " " + encKeyLength.ToString + " " + GetLanguageValues(strLangPath.ToString, "SimpleInterface", "EncryptionMsg2", "character encryption key for the") + " " + cmbEncryptionMethod.Text
                 MessageBox.Show(s, GetLanguageValues(strLangPath.ToString, "SimpleInterface", "Warning", "Warning"), MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 ' A rejected key is cleared, which also clears the hex box through TextChanged.
                 txtEncryptionKey.Text = ""
