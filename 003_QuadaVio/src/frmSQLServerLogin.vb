@@ -118,7 +118,7 @@ Public Class frmSQLServerLogin
     Private Sub btnConnect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnConnect.Click
         ' SQLConn is updated from the controls before saving. SaveSQLSettings logs its own
         ' failures, so the dialog still closes with OK.
-        SQLConn.SQLInstanceName = cmbInstances.Text.ToString
+        SQLConn.SQLInstanceName = cmbInstances.Text
         SQLConn.SQLUserName = txtUsername.Text
         SQLConn.SQLPassword = txtPassword.Text
         SaveSQLSettings()
@@ -154,14 +154,14 @@ Public Class frmSQLServerLogin
             RDAL.Provider = clsProperty.Provider
             If cmbInstances.Text <> "" Then
                 If txtUsername.Text <> "" Then
-                    strEncSQLUser = rbCrypto.stringEncrypt(txtUsername.Text.ToString, sdecSQLPass)
+                    strEncSQLUser = rbCrypto.stringEncrypt(txtUsername.Text, sdecSQLPass)
                     clsProperty.strEncSQLUser = strEncSQLUser
                 End If
                 If txtPassword.Text <> "" Then
-                    strEncSQLPass = rbCrypto.stringEncrypt(txtPassword.Text.ToString, sdecSQLPass)
+                    strEncSQLPass = rbCrypto.stringEncrypt(txtPassword.Text, sdecSQLPass)
                     clsProperty.strEncSQLPass = strEncSQLPass
                 End If
-                RDAL.UpdateSQLDetails(clsProperty.IntBackupSetID, cmbInstances.Text.ToString.Trim, strEncSQLUser, strEncSQLPass)
+                RDAL.UpdateSQLDetails(clsProperty.IntBackupSetID, cmbInstances.Text.Trim, strEncSQLUser, strEncSQLPass)
             Else
                 MessageBox.Show(GetLanguageValues(strLangPath.ToString, "SimpleInterface", "ConnectionStringEmptyMsg", "Connection String cannot be empty"), GetLanguageValues(strLangPath.ToString, "SimpleInterface", "SQLConnectionString", "SQL Connection String"), MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Exit Sub
