@@ -531,12 +531,12 @@ Public Class frmSettings
         Dim sFilePath As String
         Dim IniRW As New clsINIReadWrite
         Dim cultureCode As String
-        sFilePath = Application.StartupPath.ToString()
+        sFilePath = Application.StartupPath
 
         Dim LanguageFile As System.IO.FileInfo
         LanguageFile = New System.IO.FileInfo(sFilePath & "/cinfo.ini")
 
-        cultureCode = IniRW.INIRead(LanguageFile.FullName.ToString, "Culture Info", c)
+        cultureCode = IniRW.INIRead(LanguageFile.FullName, "Culture Info", c)
         Return cultureCode
     End Function
 
