@@ -530,14 +530,12 @@ Public Class frmSettings
     Private Function GetCultureCode(ByVal c As String) As String
         Dim sFilePath As String
         Dim IniRW As New clsINIReadWrite
-        Dim cultureCode As String
         sFilePath = Application.StartupPath
 
         Dim LanguageFile As System.IO.FileInfo
         LanguageFile = New System.IO.FileInfo(sFilePath & "/cinfo.ini")
 
-        cultureCode = IniRW.INIRead(LanguageFile.FullName, "Culture Info", c)
-        Return cultureCode
+        Return IniRW.INIRead(LanguageFile.FullName, "Culture Info", c)
     End Function
 
 #Region " Advanced Administrative Features "
