@@ -66,7 +66,7 @@ Public Class EstimateFiles
                         ' VerifyParent sets nParentIndex to the nearest ancestor listed with the
                         ' same type. cFile is a class, so changing oFile below changes that listed
                         ' entry.
-                        If Not VerifyParent(oDrive.Parent.FullName.ToString, nParentIndex) Then
+                        If Not VerifyParent(oDrive.Parent.FullName, nParentIndex) Then
                             If Mode = 1 Then
                                 clsProperty.FileList.Add(oFileDetails)
                                 nIdx = clsProperty.FileList.Count - 1
@@ -116,7 +116,7 @@ Public Class EstimateFiles
                         End If
                     Else
                         Dim nParentIndex As Integer
-                        If Not VerifyParent(oDrive.Parent.FullName.ToString, nParentIndex) Then
+                        If Not VerifyParent(oDrive.Parent.FullName, nParentIndex) Then
                             If Mode = 1 Then
                                 clsProperty.FileList.Add(oFileDetails)
                                 nIdx = clsProperty.FileList.Count - 1
@@ -251,7 +251,7 @@ Public Class EstimateFiles
                         VerifyParent = False
                         Exit While
                     Else
-                        drPath = Drv.Parent.FullName.ToString
+                        drPath = Drv.Parent.FullName
                         Drv = New DirectoryInfo(drPath)
                     End If
                 Else
