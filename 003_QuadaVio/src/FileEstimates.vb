@@ -315,9 +315,7 @@ Public Class EstimateFiles
     End Function
 
     Public Function GetDrives() As String()
-        Dim Drives As String()
-        Drives = Directory.GetLogicalDrives()
-        Return Drives
+        Return Directory.GetLogicalDrives()
     End Function
 
     ''' <summary>
