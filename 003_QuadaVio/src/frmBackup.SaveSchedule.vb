@@ -170,7 +170,7 @@ Partial Public Class frmBackup
             ' Reads the number from the first two characters, e.g. "12 hours" gives 12 and "4
             ' hours" gives "4 " trimmed to 4. Text shorter than two characters throws and ends up
             ' in L1.
-            ScheduleOptions.Window = Convert.ToInt32(ddlAttemptWindow.Text.Substring(0, 2).ToString().Trim)
+            ScheduleOptions.Window = Convert.ToInt32(ddlAttemptWindow.Text.Substring(0, 2).Trim)
         End If
 
         ScheduleOptions.StoreMethod = 1
