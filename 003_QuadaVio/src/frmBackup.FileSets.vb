@@ -274,7 +274,7 @@ Partial Public Class frmBackup
                         If clsProperty.AutoSelectLOCK = False Then
                             Dim sFType As String = arrPreBackupSet(IdxCount).ToString
                             Dim n As Integer = arrPreBackupSet(IdxCount).IndexOf("/")
-                            Dim sExtensions As String = arrPreBackupSet(IdxCount).Substring(n + 1).ToString
+                            Dim sExtensions As String = arrPreBackupSet(IdxCount).Substring(n + 1)
                             Dim val As String
                             If (InStr(sExtensions, ",") <> 0) Then
                                 val = sExtensions.Substring(0, arrPreBackupSet(IdxCount).Substring(n + 1).IndexOf(","))
@@ -291,7 +291,7 @@ Partial Public Class frmBackup
                                 With fs
                                     .FileSetName = arrPreBackupSet(IdxCount).Substring(0, n)
                                     .FileSetPath = "HKEY_CLASSES_ROOT"
-                                    .FileSetExt = arr(i).ToString()
+                                    .FileSetExt = arr(i)
                                 End With
                                 arrFileSet.Add(fs)
                             Next
