@@ -106,8 +106,7 @@ Public Class frmClientLocks
             ' throws. Without write access, this call throws.
             root = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Settings", True)
             Me.Text = sAdminOption
-            Dim FileErrorIcon As Icon = New Icon(Application.StartupPath & "\RBIcon.ico")
-            Me.Icon = FileErrorIcon
+            Me.Icon = New Icon(Application.StartupPath & "\RBIcon.ico")
             clsProperty.ClientEdition = root.GetValue("PType")
             CheckAdminOptions()
             GetAdminOptions()
