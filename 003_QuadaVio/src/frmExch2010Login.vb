@@ -22,8 +22,7 @@ Public Class frmExch2010Login
 
         'Set Icon for the form
         If File.Exists(AppendBS(Application.StartupPath) + "rbicon.ico") Then
-            Dim objNewIcon As Icon = New Icon(Application.StartupPath & "\RBIcon.ico")
-            Me.Icon = objNewIcon
+            Me.Icon = New Icon(Application.StartupPath & "\RBIcon.ico")
         End If
 
 
