@@ -361,7 +361,7 @@ LOOP_DOWN:
                         ' If the child is not found, the selection stays on the root. This check
                         ' keeps the root from being marked.
                         If Not clickednode.DisplayName = "My Computer" Then
-                            changeIcon(clickednode, 1)
+                            changeIcon(clickednode, iNodeIcon.Include)
                             clickednode.Bold = True
                         End If
                     End If
@@ -372,7 +372,7 @@ LOOP_DOWN:
                         folderView.SelectChild("System State")
                         clickednode = folderView.SelectedNode
                         If Not clickednode.DisplayName = "My Computer" Then
-                            changeIcon(clickednode, 1)
+                            changeIcon(clickednode, iNodeIcon.Include)
                             clickednode.Bold = True
                         End If
                     End If
@@ -386,7 +386,7 @@ LOOP_DOWN:
                         If Not IsNothing(clickednode) Then
                             If Not clickednode.DisplayName = "My Computer" Then
                                 If Not SQLConn.SQLDB Is Nothing Then
-                                    changeIcon(clickednode, 1)
+                                    changeIcon(clickednode, iNodeIcon.Include)
                                     clickednode.Bold = True
                                 End If
                             End If
@@ -416,7 +416,7 @@ LOOP_DOWN:
                                 ' If the database node is not found, the selection stays on "SQL
                                 ' Server". That node and its parent are then left unmarked.
                                 If clickednode.DisplayName <> "SQL Server" Then
-                                    changeIcon(clickednode, 1)
+                                    changeIcon(clickednode, iNodeIcon.Include)
                                     clickednode.Bold = True
                                     clickednode.Parent.Bold = True
                                 End If
@@ -435,7 +435,7 @@ LOOP_DOWN:
                         folderView.SelectChild("Exchange Server")
                         clickednode = folderView.SelectedNode
                         If Not clickednode.DisplayName = "My Computer" Then
-                            changeIcon(clickednode, 1)
+                            changeIcon(clickednode, iNodeIcon.Include)
                             clickednode.Bold = True
                         End If
                     End If
@@ -446,7 +446,7 @@ LOOP_DOWN:
                         folderView.SelectChild("SharePoint")
                         clickednode = folderView.SelectedNode
                         If Not clickednode.DisplayName = "My Computer" Then
-                            changeIcon(clickednode, 1)
+                            changeIcon(clickednode, iNodeIcon.Include)
                             clickednode.Bold = True
                         End If
                     End If
@@ -458,7 +458,7 @@ LOOP_DOWN:
                         folderView.SelectChild("Active Directory(VSS)")
                         clickednode = folderView.SelectedNode
                         If Not clickednode.DisplayName = "My Computer" Then
-                            changeIcon(clickednode, 1)
+                            changeIcon(clickednode, iNodeIcon.Include)
                             clickednode.Bold = True
                         End If
                     End If
@@ -470,7 +470,7 @@ LOOP_DOWN:
                         folderView.SelectChild("Exchange Server-Database Level")
                         clickednode = folderView.SelectedNode
                         If Not clickednode.DisplayName = "My Computer" Then
-                            changeIcon(clickednode, 1)
+                            changeIcon(clickednode, iNodeIcon.Include)
                             clickednode.Bold = True
                         End If
                     End If
@@ -642,7 +642,7 @@ END1:
                         If Not clickednode Is Nothing Then
 
                             If isCustomNodeIncluded(clickednode, sExt, foundRows) Then
-                                changeIcon(clickednode, 1)
+                                changeIcon(clickednode, iNodeIcon.Include)
                                 clickednode.Bold = True
                             End If
                             foundrows1 = RDAL.dtPlugin.Select("FileExt='" & sExt & "'")
@@ -681,7 +681,7 @@ END1:
                         If Not clickednode Is Nothing Then
 
                             If isCustomNodeIncluded(clickednode, sExt, foundRows) Then
-                                changeIcon(clickednode, 1)
+                                changeIcon(clickednode, iNodeIcon.Include)
                             End If
                         End If
                         ' This is outside the Nothing check, but the loop condition already
