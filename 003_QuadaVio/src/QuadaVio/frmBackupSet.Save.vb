@@ -367,7 +367,7 @@ Partial Public Class frmBackupSet
 
                 ' The row is found through RDAL.BUSetName. cmbBSName.Text is only the name written
                 ' into it.
-                RDAL.UpdateSet(pBackupSetID, cmbBSName.Text.ToString, pStoreMethod, pAutoSelect)
+                RDAL.UpdateSet(pBackupSetID, cmbBSName.Text, pStoreMethod, pAutoSelect)
 
             End If
 
