@@ -418,10 +418,10 @@ Partial Public Class frmBackupSet
         SaveSchedule()
 
         If rbCreateBackupSet.Checked = True Then
-            RDAL.BUSetID = RDAL.GetSetID(txtBSName.Text.ToString)
-            backupSetName = txtBSName.Text.ToString
+            RDAL.BUSetID = RDAL.GetSetID(txtBSName.Text)
+            backupSetName = txtBSName.Text
         Else
-            backupSetName = cmbBSName.Text.ToString
+            backupSetName = cmbBSName.Text
         End If
 
         ' The selected paths are written first and the list is then emptied, so a second save in
