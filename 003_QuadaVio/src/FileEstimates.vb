@@ -281,7 +281,7 @@ Public Class EstimateFiles
             Next
             findDrive = nCount
         Catch ex As Exception
-            MessageBox.Show(ex.Message.ToString)
+            MessageBox.Show(ex.Message)
         End Try
         Return findDrive
     End Function
