@@ -110,7 +110,7 @@ Public Class PrintForm
         Catch ex As Exception
             ' Any exception ends the remaining load steps. For example, a missing rbicon.ico makes
             ' New Icon throw, which leaves lblToday empty.
-            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "Print Form Load " & ex.Message.ToString)
+            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "Print Form Load " & ex.Message)
         End Try
     End Sub
 
@@ -225,7 +225,7 @@ Public Class PrintForm
                 lblAccountGroup1.Text = "Group"
             End If
         Catch ex As Exception
-            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "Change Culture" & ex.Message.ToString)
+            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "Change Culture" & ex.Message)
         End Try
     End Sub
 
