@@ -203,7 +203,7 @@ ErrorHandler:
                 TaskCreation = bSuccess
             Catch ex As Exception
                 ' TaskCreation is never assigned on this path, so the function returns False.
-                cLog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & cFunctionName & " : " & ex.Message.ToString())
+                cLog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & cFunctionName & " : " & ex.Message)
             End Try
         End Function
     End Class
