@@ -134,7 +134,7 @@ Partial Public Class frmBackupSet
                 ClearForms()
             End If
         Catch e1 As Exception
-            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & StrProcName & " : " & e1.Message.ToString)
+            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & StrProcName & " : " & e1.Message)
         End Try
 
     End Sub
@@ -149,7 +149,7 @@ Partial Public Class frmBackupSet
                 LoadSettings()
             End If
         Catch e1 As Exception
-            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & StrProcName & " : " & e1.Message.ToString)
+            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & StrProcName & " : " & e1.Message)
         End Try
     End Sub
 
@@ -205,7 +205,7 @@ Partial Public Class frmBackupSet
         Try
             thRunNow.Start()
         Catch e1 As Exception
-            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & StrProcName & " : " & e1.Message.ToString)
+            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & StrProcName & " : " & e1.Message)
         End Try
     End Sub
 
@@ -245,7 +245,7 @@ analyzePath:
                 End If
             End If
         Catch e1 As Exception
-            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & StrProcName & " : " & e1.Message.ToString)
+            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & StrProcName & " : " & e1.Message)
         End Try
     End Sub
 
@@ -315,7 +315,7 @@ analyzePath:
                 lvUserTypes.Columns.Add("File Type", 300, HorizontalAlignment.Left)
                 lvUserTypes.Columns.Add("Extension", 150, HorizontalAlignment.Left)
             Catch e1 As Exception
-                cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & StrProcName & " : " & e1.Message.ToString)
+                cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & StrProcName & " : " & e1.Message)
             End Try
         End If
     End Sub
@@ -392,7 +392,7 @@ analyzePath:
                 End If
             End If
         Catch e1 As Exception
-            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & StrProcName & " : " & e1.Message.ToString)
+            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & StrProcName & " : " & e1.Message)
         End Try
     End Sub
 
@@ -586,7 +586,7 @@ analyzePath:
                 boldParent(chNode, True, False)
             End If
         Catch e1 As Exception
-            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & StrProcName & " : " & e1.Message.ToString)
+            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & StrProcName & " : " & e1.Message)
         End Try
 
     End Sub
@@ -628,7 +628,7 @@ analyzePath:
                 boldParent(chNode, True, False)
             End If
         Catch e1 As Exception
-            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & StrProcName & " : " & e1.Message.ToString)
+            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & StrProcName & " : " & e1.Message)
         End Try
     End Sub
 
@@ -669,7 +669,7 @@ analyzePath:
                 boldParent(chNode, False, False)
             End If
         Catch e1 As Exception
-            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & StrProcName & " : " & e1.Message.ToString)
+            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & StrProcName & " : " & e1.Message)
         End Try
     End Sub
 
