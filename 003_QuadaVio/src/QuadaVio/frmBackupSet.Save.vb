@@ -374,7 +374,7 @@ Partial Public Class frmBackupSet
         Catch ex As Exception
 
             'Log the error
-            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Procedure: " & sFn & " : " & ex.Message.ToString)
+            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Procedure: " & sFn & " : " & ex.Message)
 
         End Try
 
