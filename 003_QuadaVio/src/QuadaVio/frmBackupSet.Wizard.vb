@@ -88,7 +88,7 @@ Partial Public Class frmBackupSet
                 threadIconIndex.Start()
 
             Catch exThread As Exception
-                cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " + sFuncName + " : " + exThread.Message.ToString)
+                cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " + sFuncName + " : " + exThread.Message)
             End Try
 
             ' From here on the schedule handlers do their full work, so the frequency radio
@@ -216,7 +216,7 @@ Partial Public Class frmBackupSet
             cmbPatchThreshold.SelectedIndex = 0
 
         Catch ex As Exception
-            cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " + sFuncName + " : " + ex.Message.ToString)
+            cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " + sFuncName + " : " + ex.Message)
         End Try
     End Sub
 
@@ -255,7 +255,7 @@ Partial Public Class frmBackupSet
             cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Unloaded] Backup Set")
 
         Catch ex As Exception
-            cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " + sFuncName + " : " + ex.Message.ToString)
+            cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " + sFuncName + " : " + ex.Message)
         End Try
     End Sub
     Private Sub btnNext_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnNext.Click
