@@ -97,7 +97,7 @@ Public Class frmEditSetName
             btnCancel_Click(sender, e)
         Catch ex As Exception
             ' Failures are logged and shown to the user; the form stays open.
-            cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " + ModuleName + " : " + ex.Message.ToString)
+            cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " + ModuleName + " : " + ex.Message)
             MessageBox.Show(ex.Message, GetLanguageValues(strLangPath.ToString, "SimpleInterface", "BackupSet", "Backup Set"), MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
