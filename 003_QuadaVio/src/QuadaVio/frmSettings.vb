@@ -197,7 +197,7 @@ Public Class frmSettings
             cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "[Loaded] : Preferences")
             RDAL = Nothing
         Catch ex As Exception
-            cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & sFuncName & " : " & ex.Message.ToString)
+            cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & sFuncName & " : " & ex.Message)
             If root Is Nothing Then
                 MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Me.Close()
@@ -341,7 +341,7 @@ Public Class frmSettings
                 End If
 
             Catch ex As Exception
-                cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & sFuncName & " : " & ex.Message.ToString)
+                cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & sFuncName & " : " & ex.Message)
             End Try
         Else
             frmClient.Show()
