@@ -70,7 +70,7 @@ Partial Public Class frmBackup
             End If
         Catch ex As Exception
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in txtBSName_TextChanged() method :: " & ex.Message.ToString)
+                cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in txtBSName_TextChanged() method :: " & ex.Message)
             End If
         End Try
     End Sub
@@ -328,7 +328,7 @@ Partial Public Class frmBackup
                 MessageBox.Show(String.Concat(msgParts), GetLanguageValues(strLangPath.ToString, "SimpleInterface", "BackupSet", "Backup Set"), MessageBoxButtons.OK, MessageBoxIcon.Information)
             End If
         Catch ex As Exception
-            cLog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & moduleName & " : " & ex.Message.ToString)
+            cLog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & moduleName & " : " & ex.Message)
         End Try
     End Sub
 
@@ -346,7 +346,7 @@ Partial Public Class frmBackup
                 LoadSettings()
             End If
         Catch ex As Exception
-            cLog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & moduleName & " : " & ex.Message.ToString)
+            cLog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & moduleName & " : " & ex.Message)
         End Try
     End Sub
 
@@ -443,7 +443,7 @@ initialize:
             prgLoading.Value = 100
             Me.bBSLoaded = True
         Catch ex As Exception
-            cLog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Procedure: " & "LoadSettings() " & ex.Message.ToString)
+            cLog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Procedure: " & "LoadSettings() " & ex.Message)
             Me.Cursor = Cursors.Default
         End Try
         ' Init2Completed is raised outside the Try, so listeners are notified even when loading
@@ -485,7 +485,7 @@ initialize:
                     t.Start()
                     frmClient.timerBackupLog.Enabled = True
                 Catch ex As Exception
-                    cLog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & moduleName & " : " & ex.Message.ToString)
+                    cLog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & moduleName & " : " & ex.Message)
                 End Try
             Else
                 cLog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "[Tried to run ] in Module: " & moduleName & " : " & RDAL.BUSetName.ToString & "But it is suspended")
@@ -499,7 +499,7 @@ initialize:
                 rbThread.Start()
                 frmClient.timerBackupLog.Enabled = True
             Catch ex As Exception
-                cLog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & moduleName & " : " & ex.Message.ToString)
+                cLog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & moduleName & " : " & ex.Message)
             End Try
         End If
     End Sub
