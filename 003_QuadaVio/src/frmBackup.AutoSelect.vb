@@ -46,7 +46,7 @@ Partial Public Class frmBackup
             ' Errors are written to the log only when DLog is "True" or "DEV-SI". Otherwise the
             ' handler swallows them silently.
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in rbOnDemand_CheckedChanged() method :: " & ex.Message.ToString())
+                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in rbOnDemand_CheckedChanged() method :: " & ex.Message)
             End If
 
         End Try
@@ -95,7 +95,7 @@ Partial Public Class frmBackup
             End If
         Catch ex As Exception
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in btnSAdvanced_Click() method :: " & ex.Message.ToString())
+                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in btnSAdvanced_Click() method :: " & ex.Message)
             End If
         End Try
 
@@ -109,7 +109,7 @@ Partial Public Class frmBackup
             enableFinish()
         Catch ex As Exception
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in chkSystem_CheckedChanged() method :: " & ex.Message.ToString())
+                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in chkSystem_CheckedChanged() method :: " & ex.Message)
             End If
 
         End Try
@@ -132,7 +132,7 @@ Partial Public Class frmBackup
 
         Catch ex As Exception
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in txtUserName_TextChanged() method :: " & ex.Message.ToString())
+                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in txtUserName_TextChanged() method :: " & ex.Message)
             End If
         End Try
     End Sub
@@ -151,7 +151,7 @@ Partial Public Class frmBackup
 
         Catch ex As Exception
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in txtPassword_TextChanged() method :: " & ex.Message.ToString())
+                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in txtPassword_TextChanged() method :: " & ex.Message)
             End If
         End Try
     End Sub
@@ -174,7 +174,7 @@ Partial Public Class frmBackup
             Me.lvFileTypes.Sort()
         Catch ex As Exception
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in lvFileTypes_ColumnClick() method :: " & ex.Message.ToString())
+                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in lvFileTypes_ColumnClick() method :: " & ex.Message)
             End If
         End Try
     End Sub
@@ -195,7 +195,7 @@ Partial Public Class frmBackup
 
         Catch ex As Exception
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in btnAutoAdd_Click() method :: " & ex.Message.ToString())
+                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in btnAutoAdd_Click() method :: " & ex.Message)
             End If
         End Try
     End Sub
@@ -218,7 +218,7 @@ Partial Public Class frmBackup
             txtTypeExt.Text = lvUserTypes.FocusedItem.SubItems(1).Text
         Catch ex As Exception
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in btnAutoEdit_Click() method :: " & ex.Message.ToString())
+                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in btnAutoEdit_Click() method :: " & ex.Message)
             End If
         End Try
     End Sub
@@ -251,7 +251,7 @@ Partial Public Class frmBackup
 
         Catch ex As Exception
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in btnAutoDelete_Click() method :: " & ex.Message.ToString())
+                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in btnAutoDelete_Click() method :: " & ex.Message)
             End If
         End Try
     End Sub
@@ -283,7 +283,7 @@ Partial Public Class frmBackup
             ClearAutoSelect()
         Catch ex As Exception
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in btnAddToList_Click() method :: " & ex.Message.ToString())
+                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in btnAddToList_Click() method :: " & ex.Message)
             End If
         End Try
     End Sub
@@ -330,7 +330,7 @@ Partial Public Class frmBackup
             End If
         Catch ex As Exception
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in InitHanlder() method :: " & ex.Message.ToString())
+                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in InitHanlder() method :: " & ex.Message)
             End If
         End Try
     End Sub
@@ -367,7 +367,7 @@ Partial Public Class frmBackup
             Cursor = Cursors.Default
         Catch ex As Exception
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in btnAutoSelect_Click() method :: " & ex.Message.ToString())
+                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in btnAutoSelect_Click() method :: " & ex.Message)
             End If
         End Try
 
@@ -390,7 +390,7 @@ Partial Public Class frmBackup
 
         Catch ex As Exception
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in btnOk_Click() method :: " & ex.Message.ToString())
+                cLog.WriteLog(System.DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in btnOk_Click() method :: " & ex.Message)
             End If
         End Try
     End Sub
