@@ -122,7 +122,7 @@ GotoHereSuspended:
             End If
         Catch ex As Exception
             ' Failures are only written to the client log, and the user sees no message.
-            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & strFunctionName & " : " & ex.Message.ToString())
+            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & strFunctionName & " : " & ex.Message)
         End Try
     End Sub
 
@@ -198,7 +198,7 @@ GotoHereSuspended:
             lvUserTypes.Columns.Add("Extension", 150, HorizontalAlignment.Left)
 
         Catch ex As Exception
-            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & strFunctionName & " : " & ex.Message.ToString())
+            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & strFunctionName & " : " & ex.Message)
         End Try
     End Sub
 
