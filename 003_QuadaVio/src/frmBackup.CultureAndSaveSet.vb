@@ -266,7 +266,7 @@ Partial Public Class frmBackup
             ' other setting the exception is swallowed, and the form keeps whatever text was
             ' assigned before the failure.
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in changeCulture() method :: " & ex.Message.ToString())
+                cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in changeCulture() method :: " & ex.Message)
             End If
         End Try
     End Sub
@@ -331,7 +331,7 @@ Partial Public Class frmBackup
             ' Save failures are always logged, whatever DLog holds. The exception is not rethrown
             ' and nothing is shown to the user, so the caller cannot tell that the save did not
             ' happen.
-            cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Procedure: " & sProcName & " : " & ex.Message.ToString())
+            cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Procedure: " & sProcName & " : " & ex.Message)
         Finally
             ' The connection is closed whether the calls above return normally or throw.
             RDAL.CloseConnection()
