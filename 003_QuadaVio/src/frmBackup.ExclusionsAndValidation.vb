@@ -384,7 +384,7 @@ Partial Public Class frmBackup
         Catch ex As Exception
             ' Errors are logged only when DLog is "True" or "DEV-SI"; otherwise they are dropped.
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                Call cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in CustomizeFolderViewDrive() method :: " & ex.Message.ToString)
+                Call cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in CustomizeFolderViewDrive() method :: " & ex.Message)
             End If
         End Try
 
