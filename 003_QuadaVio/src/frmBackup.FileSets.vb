@@ -87,7 +87,7 @@ Partial Public Class frmBackup
                 imgIconList.Images.Add(oIcon1)
             Catch ex As Exception
                 If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                    cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in AddImgIconList1() method :: " & ex.Message.ToString())
+                    cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in AddImgIconList1() method :: " & ex.Message)
                 End If
             End Try
         End If
@@ -168,7 +168,7 @@ Partial Public Class frmBackup
             RaiseEvent InitCompleted()
         Catch ex As Exception
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in Read_Predefined_Set() method :: " & ex.Message.ToString())
+                cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in Read_Predefined_Set() method :: " & ex.Message)
             End If
         End Try
     End Sub
@@ -416,7 +416,7 @@ Partial Public Class frmBackup
             End If
         Catch ex As Exception
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in GetSpecialFolderPath() method :: " & ex.Message.ToString())
+                cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "DEV-LOG : Error in GetSpecialFolderPath() method :: " & ex.Message)
             End If
         End Try
         Return sPath
