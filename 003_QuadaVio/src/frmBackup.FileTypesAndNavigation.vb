@@ -467,7 +467,7 @@ L1:
             Me.Dispose(True)
             cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Unloaded] Backup Set")
         Catch exp As Exception
-            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & strMethodDetail & " : " & exp.Message.ToString)
+            cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & strMethodDetail & " : " & exp.Message)
         End Try
 
     End Sub
