@@ -591,7 +591,7 @@ Partial Public Class frmBackup
             End If
         Catch Ex As Exception
 
-            cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & sErr & " : " & Ex.Message.ToString)
+            cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & sErr & " : " & Ex.Message)
 
         End Try
     End Sub
@@ -650,7 +650,7 @@ Partial Public Class frmBackup
             End If
         Catch Ex As Exception
 
-            cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & sErr & " : " & Ex.Message.ToString)
+            cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & sErr & " : " & Ex.Message)
 
         End Try
     End Sub
@@ -764,7 +764,7 @@ Partial Public Class frmBackup
             End If
         Catch Ex As Exception
 
-            cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & sErr & " : " & Ex.Message.ToString)
+            cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & sErr & " : " & Ex.Message)
 
         End Try
 
