@@ -38,7 +38,7 @@ Partial Public Class frmBackup
                 newThread.Start()
             End If
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in InitHanlder() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in InitHanlder() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -50,7 +50,7 @@ Partial Public Class frmBackup
             bClearForms = True
             HideProgress()
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in Init2Hanlder() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in Init2Hanlder() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -74,7 +74,7 @@ Partial Public Class frmBackup
                 CollapseAllNode()
             End If
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in HideProgress() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in HideProgress() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -127,7 +127,7 @@ Partial Public Class frmBackup
                 RaiseEvent InitCompleted()
             End If
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in Init() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in Init() method :: " & ex.Message)
         End Try
     End Sub
     Private Sub InitForm(ByVal worker As BackgroundWorker, ByVal e As DoWorkEventArgs)
@@ -172,10 +172,10 @@ Partial Public Class frmBackup
                 threadFileSet.Start()
                 threadTempPath.Start()
             Catch ex As Exception
-                cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & mName & " : " & ex.Message.ToString)
+                cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & mName & " : " & ex.Message)
             End Try
         Catch ex As Exception
-            cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & mName & " : " & ex.Message.ToString)
+            cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & mName & " : " & ex.Message)
         End Try
     End Sub
     Private Sub Init2()
@@ -207,7 +207,7 @@ Partial Public Class frmBackup
             iToolTipDuration = Convert.ToInt32(settingsKey.GetValue("TooltipDuration", "10000"))
             EditBackupSet()
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in Init2() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in Init2() method :: " & ex.Message)
         End Try
     End Sub
     Private Sub EditBackupSet()
@@ -227,7 +227,7 @@ Partial Public Class frmBackup
                 End If
             End If
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in EditBackupSet() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in EditBackupSet() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -254,7 +254,7 @@ Partial Public Class frmBackup
                 MainTimer.Enabled = True
             End If
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in frmBackup_Activated() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in frmBackup_Activated() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -302,7 +302,7 @@ Partial Public Class frmBackup
             ' PnlStep1; showing the step-1 panel again puts it on top, as Back does.
             PnlStep1.Hide() : PnlStep1.Show()
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in frmBackup_Load() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in frmBackup_Load() method :: " & ex.Message)
         Finally
         End Try
     End Sub
@@ -388,11 +388,11 @@ Partial Public Class frmBackup
                     ADOCn.Close()
                     ADOCn = Nothing
                 Catch ex As Exception
-                    cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "Error in ForPersonalEdition() : " & ex.Message.ToString)
+                    cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "Error in ForPersonalEdition() : " & ex.Message)
                 End Try
             End If
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in ForPersonalEdition() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in ForPersonalEdition() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -415,7 +415,7 @@ Partial Public Class frmBackup
 
             cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Unloaded] Backup Set")
         Catch ex As Exception
-            cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & mName & " : " & ex.Message.ToString)
+            cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & mName & " : " & ex.Message)
         End Try
     End Sub
 
