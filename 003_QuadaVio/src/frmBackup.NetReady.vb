@@ -55,7 +55,7 @@ Partial Public Class frmBackup
             ' Errors are only logged when DLog is "True" or "DEV-SI"; otherwise they are silently
             ' dropped.
             If QuadaVio.clsProperty.DLog = "True" Or QuadaVio.clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(DateTime.Now.ToString(), QuadaVio.clsProperty.ProductVersion, "DEV-LOG : Error in BindAttemptWindow() method :: " & ex.Message.ToString())
+                cLog.WriteLog(DateTime.Now.ToString(), QuadaVio.clsProperty.ProductVersion, "DEV-LOG : Error in BindAttemptWindow() method :: " & ex.Message)
             End If
         Finally
 
