@@ -196,7 +196,7 @@ Partial Public Class frmBackup
         Catch ex As Exception
             ' Errors are logged only when DLog is "True" or "DEV-SI". Otherwise they are dropped.
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in ShowPanel() method :: " & ex.Message.ToString)
+                cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in ShowPanel() method :: " & ex.Message)
             End If
         End Try
 
@@ -332,7 +332,7 @@ PROC_ERR:
             ExchServer.IsNodeAdded = False
         Catch ex As Exception
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in ClearFolderView() method :: " & ex.Message.ToString)
+                cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in ClearFolderView() method :: " & ex.Message)
             End If
         End Try
     End Sub
@@ -352,7 +352,7 @@ PROC_ERR:
             Next
         Catch ex As Exception
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in ClearLVFileSet() method :: " & ex.Message.ToString)
+                cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in ClearLVFileSet() method :: " & ex.Message)
             End If
         End Try
     End Sub
