@@ -277,7 +277,7 @@ Partial Public Class frmBackup
             ' A missing image stops the remaining assignments. Outside the DEV logging modes the
             ' failure leaves no log entry.
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in SetAutoSelectButtonImage() method :: " & ex.Message.ToString)
+                cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in SetAutoSelectButtonImage() method :: " & ex.Message)
             End If
         End Try
     End Sub
@@ -398,7 +398,7 @@ Partial Public Class frmBackup
             End If
         Catch ex As Exception
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in SetAdvanceOptions() method :: " & ex.Message.ToString)
+                cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in SetAdvanceOptions() method :: " & ex.Message)
             End If
         End Try
 
@@ -481,7 +481,7 @@ Partial Public Class frmBackup
 
         Catch ex As Exception
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in CheckFileType() method :: " & ex.Message.ToString)
+                cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in CheckFileType() method :: " & ex.Message)
             End If
         End Try
 
@@ -515,7 +515,7 @@ Partial Public Class frmBackup
             End If
         Catch ex As Exception
             If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then
-                cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in ChangeAttributes() method :: " & ex.Message.ToString)
+                cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in ChangeAttributes() method :: " & ex.Message)
             End If
         End Try
     End Sub
