@@ -441,7 +441,7 @@ Partial Public Class frmBackup
                         End If
 
                     Catch ex As Exception
-                        cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "The " & CurrPlugIn.FriendlyName & " : " & ex.Message.ToString)
+                        cLog.WriteLog(DateTime.Now.ToString, clsProperty.ProductVersion, "The " & CurrPlugIn.FriendlyName & " : " & ex.Message)
                     End Try
                 End If
             End If
