@@ -488,7 +488,7 @@ L1:
             End While
 
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in PopulateBackupSetList() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in PopulateBackupSetList() method :: " & ex.Message)
         End Try
 
     End Sub
