@@ -55,7 +55,7 @@ Partial Public Class frmBackup
         Catch ex As Exception
             ' Errors are written only when DLog is "True" or "DEV-SI"; otherwise they are dropped
             ' without a message.
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in rbCreateBackupSet_CheckedChanged() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in rbCreateBackupSet_CheckedChanged() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -262,7 +262,7 @@ ErrorHandler:
                 lblPassword.ForeColor = System.Drawing.Color.Black
             End If
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkSystem_CheckStateChanged() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkSystem_CheckStateChanged() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -279,7 +279,7 @@ ErrorHandler:
                 Exit Sub
             End If
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in rbDaily_CheckedChanged() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in rbDaily_CheckedChanged() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -306,7 +306,7 @@ ErrorHandler:
                 Exit Sub
             End If
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in rbWeekly_CheckedChanged() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in rbWeekly_CheckedChanged() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -323,7 +323,7 @@ ErrorHandler:
             clsBackup.bFinish = validateForms()
             enableFinish()
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkSunday_CheckedChanged() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkSunday_CheckedChanged() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -338,7 +338,7 @@ ErrorHandler:
             clsBackup.bFinish = validateForms()
             enableFinish()
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkMonday_CheckedChanged() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkMonday_CheckedChanged() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -354,7 +354,7 @@ ErrorHandler:
             enableFinish()
 
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkTuesday_CheckedChanged() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkTuesday_CheckedChanged() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -369,7 +369,7 @@ ErrorHandler:
             clsBackup.bFinish = validateForms()
             enableFinish()
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkWednesday_CheckedChanged() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkWednesday_CheckedChanged() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -384,7 +384,7 @@ ErrorHandler:
             clsBackup.bFinish = validateForms()
             enableFinish()
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkThursday_CheckedChanged() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkThursday_CheckedChanged() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -399,7 +399,7 @@ ErrorHandler:
             clsBackup.bFinish = validateForms()
             enableFinish()
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkFriday_CheckedChanged() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkFriday_CheckedChanged() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -414,7 +414,7 @@ ErrorHandler:
             clsBackup.bFinish = validateForms()
             enableFinish()
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkSaturday_CheckedChanged() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkSaturday_CheckedChanged() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -432,7 +432,7 @@ ErrorHandler:
                 enableFinish()
             End If
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in rbMonthly_CheckedChanged() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in rbMonthly_CheckedChanged() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -451,7 +451,7 @@ ErrorHandler:
             clsBackup.bFinish = validateForms()
             enableFinish()
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkFirst_CheckedChanged() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkFirst_CheckedChanged() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -466,7 +466,7 @@ ErrorHandler:
             clsBackup.bFinish = validateForms()
             enableFinish()
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkSecond_CheckedChanged() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkSecond_CheckedChanged() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -481,7 +481,7 @@ ErrorHandler:
             clsBackup.bFinish = validateForms()
             enableFinish()
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkThird_CheckedChanged() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkThird_CheckedChanged() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -496,7 +496,7 @@ ErrorHandler:
             clsBackup.bFinish = validateForms()
             enableFinish()
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkFourth_CheckedChanged() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkFourth_CheckedChanged() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -511,7 +511,7 @@ ErrorHandler:
             clsBackup.bFinish = validateForms()
             enableFinish()
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkFifth_CheckedChanged() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in chkFifth_CheckedChanged() method :: " & ex.Message)
         End Try
     End Sub
 
@@ -537,7 +537,7 @@ ErrorHandler:
             pnlFinish.Enabled = True
             Exit Sub
         Catch ex As Exception
-            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in rbOnceOnly_CheckedChanged() method :: " & ex.Message.ToString)
+            If clsProperty.DLog = "True" Or clsProperty.DLog = "DEV-SI" Then cLog.WriteLog(System.DateTime.Now.ToString, clsProperty.ProductVersion, "DEV-LOG : Error in rbOnceOnly_CheckedChanged() method :: " & ex.Message)
         End Try
     End Sub
 
