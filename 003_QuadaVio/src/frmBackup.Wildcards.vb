@@ -81,7 +81,7 @@ Partial Public Class frmBackup
                 End If
             End If
         Catch ex As Exception
-            cLog.WriteLog(Date.Now.ToString, QuadaVio.clsProperty.ProductVersion, "folderView_AfterSelect : Error : " & ex.Message.ToString)
+            cLog.WriteLog(Date.Now.ToString, QuadaVio.clsProperty.ProductVersion, "folderView_AfterSelect : Error : " & ex.Message)
         Finally
             bInFolderViewSelect = False
         End Try
@@ -113,7 +113,7 @@ Partial Public Class frmBackup
                     RDAL.dtPlugin.Clear()
                 End If
             Catch ex As Exception
-                cLog.WriteLog(Date.Now.ToString, QuadaVio.clsProperty.ProductVersion, "[Failure] in Module: btnClearAll_Click : " + ex.Message.ToString)
+                cLog.WriteLog(Date.Now.ToString, QuadaVio.clsProperty.ProductVersion, "[Failure] in Module: btnClearAll_Click : " + ex.Message)
             End Try
         End If
     End Sub
@@ -234,7 +234,7 @@ Partial Public Class frmBackup
             ' The node held in e.Node when the error happened is removed. Null-reference errors
             ' are removed without being logged.
             e.Node.Delete()
-            If (InStr(ex.Message.ToString, "Object reference not set to an instance of an object") = 0) Then
+            If (InStr(ex.Message, "Object reference not set to an instance of an object") = 0) Then
                 cLog.WriteLog(Date.Now.ToString, QuadaVio.clsProperty.ProductVersion, "[Failure] in Procedure: FolderView_NodeAdd() : " & ex.Message)
             End If
         End Try
