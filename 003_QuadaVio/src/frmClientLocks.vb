@@ -140,7 +140,7 @@ Public Class frmClientLocks
             End If
 
         Catch Excep As Exception
-            cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & ProcName & " : " & Excep.Message.ToString)
+            cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & ProcName & " : " & Excep.Message)
         End Try
     End Sub
 
@@ -419,7 +419,7 @@ Public Class frmClientLocks
                 cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & ProcName & " : SaveClientLocks returned False")
             End If
         Catch Excep As Exception
-            cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & ProcName & " : " & Excep.Message.ToString)
+            cLog.WriteLog(Date.Now.ToString, clsProperty.ProductVersion, "[Failure] in Module: " & ProcName & " : " & Excep.Message)
         End Try
     End Sub
 
