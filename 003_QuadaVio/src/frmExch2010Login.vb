@@ -36,7 +36,7 @@ Public Class frmExch2010Login
                 clog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "Exchange Plugins Login Loaded")
             End If
         Catch ex As Exception
-            clog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: frmExchange2010Login : " & ex.Message.ToString())
+            clog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: frmExchange2010Login : " & ex.Message)
         End Try
     End Sub
 
