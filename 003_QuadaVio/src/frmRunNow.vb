@@ -100,7 +100,7 @@ Public Class frmRunNow
                 Me.Close()
             End If
         Catch ex As Exception
-            cLog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & strProcName & " : " & ex.Message.ToString())
+            cLog.WriteLog(Date.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & strProcName & " : " & ex.Message)
         End Try
 
     End Sub
