@@ -112,7 +112,7 @@ Public Class frmSQLServerLogin
         Try
             SaveSQLSettings()
         Catch ex As Exception
-            cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & strMthdName & " : " & ex.Message.ToString())
+            cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & strMthdName & " : " & ex.Message)
         End Try
     End Sub
     Private Sub btnConnect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnConnect.Click
@@ -167,7 +167,7 @@ Public Class frmSQLServerLogin
                 Exit Sub
             End If
         Catch ex As Exception
-            cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & strMthdName & " : " & ex.Message.ToString())
+            cLog.WriteLog(DateTime.Now.ToString(), clsProperty.ProductVersion, "[Failure] in Module: " & strMthdName & " : " & ex.Message)
         End Try
     End Sub
 
