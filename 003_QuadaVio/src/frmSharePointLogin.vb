@@ -61,7 +61,7 @@ Public Class frmSharePointLogin
             btnSave.Text = GetLanguageValues(strLangPath.ToString, "SimpleInterface", "btnSave", "Save")
             btnCancel.Text = GetLanguageValues(strLangPath.ToString, "SimpleInterface", "btnCancel", "Cancel")
         Catch ex As Exception
-            MessageBox.Show(ex.Message.ToString())
+            MessageBox.Show(ex.Message)
         End Try
     End Sub
 
