@@ -37,7 +37,7 @@ Partial Public Class frmBackup
                                 If strFileExt.ToUpper = objFileType.FileTypeExt.ToUpper Then
                                     ' autoselect means overlay is set, else trying to clear overlay
                                     If bAutoSelect Then
-                                        childnode.OverlayIconIndex = CType(includeIconIndex, OverlayIcons)
+                                        childnode.OverlayIconIndex = includeIconIndex
                                     ElseIf Not bAutoSelect Then
                                         childnode.OverlayIconIndex = CType(0, OverlayIcons)
                                     End If
