@@ -234,7 +234,7 @@ Partial Public Class frmBackup
                                     currChildNode.OverlayIconIndex = excludeIconIndex
                                 Else
                                     If (currChildNode.Parent.OverlayIconIndex <> includeIconIndex) And (currChildNode.Parent.OverlayIconIndex <> includeIconIndex) Then
-                                        currChildNode.OverlayIconIndex = 0
+                                        currChildNode.OverlayIconIndex = OverlayIcons.None
                                     End If
                                 End If
 
@@ -676,7 +676,7 @@ Partial Public Class frmBackup
                     Dim fSelect As RBackupDAL.FileSelection = New RBackupDAL.FileSelection
                     folderView.SelectNode(path, True)
                     pNode = folderView.SelectedNode
-                    pNode.OverlayIconIndex = 0
+                    pNode.OverlayIconIndex = OverlayIcons.None
 
                     If pNode.DisplayName.ToString = "My Computer" Then
                         ClearLVFileSet()
