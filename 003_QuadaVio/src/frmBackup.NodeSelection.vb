@@ -33,7 +33,7 @@ Partial Public Class frmBackup
             ElseIf CheckStatus = 2 Then
                 currNode.OverlayIconIndex = excludeIconIndex
             ElseIf CheckStatus = 3 Or CheckStatus = 4 Then
-                currNode.OverlayIconIndex = 0
+                currNode.OverlayIconIndex = OverlayIcons.None
                 currNode.Bold = False
                 If CheckStatus = 4 Then
                     ClearFileSet(currNode.Path.ToString)
@@ -321,7 +321,7 @@ PROC_ERR:
                     End While
                 End If
                 Dim outString As String = root.Path
-                root.OverlayIconIndex = 0
+                root.OverlayIconIndex = OverlayIcons.None
                 root.Bold = False
                 root = CType(root.NextSibling, LogicNP.FolderViewControl.FOVTreeNode)
             End While
@@ -549,7 +549,7 @@ PROC_ERR:
                                         ElseIf fileTypes.FileTypeStatus = FileTypeStatus.Include Then
                                             currChildNode.OverlayIconIndex = excludeIconIndex
                                         ElseIf fileTypes.FileTypeStatus = 3 Then
-                                            currChildNode.OverlayIconIndex = 0
+                                            currChildNode.OverlayIconIndex = OverlayIcons.None
                                         End If
                                         If fileTypes.FileTypeStatus = FileTypeStatus.Exclude Then
                                             currChildNode.Bold = True
@@ -563,7 +563,7 @@ PROC_ERR:
                                     ' With bAutoSelect False every matching file loses its
                                     ' overlay, excluded ones included. This parameter hides the
                                     ' field of the same name.
-                                    currChildNode.OverlayIconIndex = 0
+                                    currChildNode.OverlayIconIndex = OverlayIcons.None
                                 End If
                             End If
                         Next
@@ -609,7 +609,7 @@ PROC_ERR:
                                     ElseIf fileTypes.FileTypeStatus = FileTypeStatus.Include Then
                                         currChildNode.OverlayIconIndex = excludeIconIndex
                                     ElseIf fileTypes.FileTypeStatus = 3 Then
-                                        currChildNode.OverlayIconIndex = 0
+                                        currChildNode.OverlayIconIndex = OverlayIcons.None
                                     End If
 
                                     If fileTypes.FileTypeStatus = FileTypeStatus.Exclude Then
@@ -656,7 +656,7 @@ PROC_ERR:
                             For Each dr As DataRow In dtClearedItems.Rows
                                 If filepath = dr(0).ToString Then
                                     ''removes this folder from he set list
-                                    currChildNode.OverlayIconIndex = 0
+                                    currChildNode.OverlayIconIndex = OverlayIcons.None
                                     currChildNode.Bold = False
                                     ' The parent's bold is cleared as well, whatever its other
                                     ' children hold.
@@ -683,7 +683,7 @@ PROC_ERR:
                                 For Each dr As DataRow In dtClearedItems.Rows
                                     If filepath = dr(0).ToString Then
                                         ''removes this file from he set list
-                                        currChildNode.OverlayIconIndex = 0
+                                        currChildNode.OverlayIconIndex = OverlayIcons.None
                                         currChildNode.Bold = False
                                         currChildNode.Parent.Bold = False
                                         IsExcept = True
