@@ -39,7 +39,7 @@ Partial Public Class frmBackup
                                     If bAutoSelect Then
                                         childnode.OverlayIconIndex = includeIconIndex
                                     ElseIf Not bAutoSelect Then
-                                        childnode.OverlayIconIndex = CType(0, OverlayIcons)
+                                        childnode.OverlayIconIndex = OverlayIcons.None
                                     End If
                                     ' autoselect means bold is set, else trying to clear bold
                                     If bAutoSelect Then
