@@ -360,7 +360,7 @@ analyzePath:
                         ClearLVFileSet()
                     End If
                 ElseIf e.Caption = "Clear" Then
-                    e.Node.OverlayIconIndex = 0
+                    e.Node.OverlayIconIndex = OverlayIcons.None
                     chnCheckState = 3
                     If e.Node.DisplayName.ToString = "My Computer" Then
                         ClearLVFileSet()
@@ -647,7 +647,7 @@ analyzePath:
                 chNode = folderView.SelectedNode
                 ' Overlay 0 removes the include or exclude mark, and state 3 records the cleared
                 ' state.
-                chNode.OverlayIconIndex = 0
+                chNode.OverlayIconIndex = OverlayIcons.None
                 chnCheckState = 3
                 If chNode.DisplayName.ToString = "My Computer" Then
                     ClearLVFileSet()
