@@ -302,7 +302,7 @@ Namespace QuadaVio
                 ElseIf CheckStatus = 2 Then
                     currNode.OverlayIconIndex = excludeIconIndex
                 ElseIf CheckStatus = 3 Then
-                    currNode.OverlayIconIndex = 0
+                    currNode.OverlayIconIndex = OverlayIcons.None
                 End If
                 'If node expend, assisgn node to Clsnode.fNode to check child node inlcude or exclude icon
 
