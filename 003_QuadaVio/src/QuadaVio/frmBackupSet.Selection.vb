@@ -55,7 +55,7 @@ Partial Public Class frmBackupSet
                                 ElseIf FTypes.FileTypeStatus = 1 Then
                                     cNode.OverlayIconIndex = excludeIconIndex
                                 ElseIf FTypes.FileTypeStatus = 3 Then
-                                    cNode.OverlayIconIndex = 0
+                                    cNode.OverlayIconIndex = OverlayIcons.None
                                 End If
 
                                 'change node's font to bold when its filetype is backup
@@ -67,7 +67,7 @@ Partial Public Class frmBackupSet
                                     boldParent(cNode, False, False)
                                 End If
                             Else 'turning off autoselect; clear the overlay icon
-                                cNode.OverlayIconIndex = 0
+                                cNode.OverlayIconIndex = OverlayIcons.None
                             End If 'bAutoSelect
                         End If 'strExt.ToUpper = filetype.ext.ToUpper
                     Next
@@ -118,7 +118,7 @@ Partial Public Class frmBackupSet
                             ElseIf FTypes.FileTypeStatus = 1 Then
                                 cNode.OverlayIconIndex = excludeIconIndex
                             ElseIf FTypes.FileTypeStatus = 3 Then
-                                cNode.OverlayIconIndex = 0
+                                cNode.OverlayIconIndex = OverlayIcons.None
                             End If
 
                             'change node's font to bold when its filetype is backup
