@@ -246,13 +246,13 @@ Partial Public Class frmBackup
         ' reaches the caller with the earlier buttons already set. Each file stays locked while
         ' its image is in use.
         img = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\include.jpg"))
-        Me.btnInclude.Image = CType(img, Image)
+        Me.btnInclude.Image = img
         img = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\exclude.jpg"))
-        Me.btnExclude.Image = CType(img, Image)
+        Me.btnExclude.Image = img
         img = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\clear.jpg"))
-        Me.btnClear.Image = CType(img, Image)
+        Me.btnClear.Image = img
         img = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\clearall.jpg"))
-        Me.btnClearAll.Image = CType(img, Image)
+        Me.btnClearAll.Image = img
 
     End Sub
 
@@ -260,19 +260,19 @@ Partial Public Class frmBackup
         Dim img As Image
         Try
             img = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\include.jpg"))
-            btnAInclude.Image = CType(img, Image)
+            btnAInclude.Image = img
             img = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\exclude.jpg"))
-            btnAExclude.Image = CType(img, Image)
+            btnAExclude.Image = img
             img = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\clear.jpg"))
-            btnAClear.Image = CType(img, Image)
+            btnAClear.Image = img
             img = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\clearall.jpg"))
-            btnAClearAll.Image = CType(img, Image)
+            btnAClearAll.Image = img
             img = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\include.jpg"))
-            Me.btnUInclude.Image = CType(img, Image)
+            Me.btnUInclude.Image = img
             img = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\exclude.jpg"))
-            Me.btnUExclude.Image = CType(img, Image)
+            Me.btnUExclude.Image = img
             img = Image.FromStream(IO.File.OpenRead(Application.StartupPath & "\Img\clear.jpg"))
-            Me.btnUClear.Image = CType(img, Image)
+            Me.btnUClear.Image = img
         Catch ex As Exception
             ' A missing image stops the remaining assignments. Outside the DEV logging modes the
             ' failure leaves no log entry.
