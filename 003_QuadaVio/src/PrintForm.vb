@@ -101,7 +101,7 @@ Public Class PrintForm
             ChangeCulture()
             ' load the image into the label; this is the company logo that will be displayed on the printed page
             Dim frmIcon As Icon = New Icon(Application.StartupPath & "\rbicon.ico")
-            Me.picIcon.Image = CType(frmIcon.ToBitmap, Image)
+            Me.picIcon.Image = frmIcon.ToBitmap
             frmIcon.Dispose()
             lblDateTime.Text = lblDateTime.Text
 
