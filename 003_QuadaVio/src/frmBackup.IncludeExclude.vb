@@ -295,7 +295,7 @@ Partial Public Class frmBackup
                     currNode.Expanded = False
                 Else
                     currNode.Expanded = False
-                    rNode = CType(currNode, LogicNP.FolderViewControl.FOVTreeNode)
+                    rNode = currNode
                 End If
 
             Else
