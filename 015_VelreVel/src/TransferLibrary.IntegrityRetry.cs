@@ -664,6 +664,16 @@ namespace VelreVel
                     return false;
                 }
             }
+            finally
+            {
+                // BCTransfer.ini holds the server login: it is not left on disk once the tool has
+                // ended or failed to start. On cancel the running tool still reads IsCancelled there.
+                if (this.BackupProgressStatus != "Cancel")
+                {
+                    try { File.Delete(AppendBS(MDBPath) + "BCTransfer.ini"); }
+                    catch { }
+                }
+            }
 
             return bRst;
         }

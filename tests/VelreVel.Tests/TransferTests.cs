@@ -92,6 +92,21 @@ namespace VelreVel.Tests
         }
 
         [Fact]
+        public void IntegrityRetryThroughTheRetryToolLeavesNoLoginOnDisk()
+        {
+            Assert.True(transfer.ConnectFTP());
+            Assert.True(transfer.DoMakeDirectory("A1F"));
+            string local = Path.Combine(work, "Cache", "A1F", "doc_201901011200.rbx");
+            Directory.CreateDirectory(Path.GetDirectoryName(local));
+            File.WriteAllBytes(local, new byte[5000]);
+
+            // The retry goes to the external tool through BCTransfer.ini, which holds the login;
+            // the tool is not here, so it ends with no transfer status.
+            Call("FileTransfer", local, "A1F", "doc_201901011200.rbx", "C:\\Data\\doc.txt", 5000L, true);
+            Assert.False(File.Exists(Path.Combine(work, "BCTransfer.ini")));
+        }
+
+        [Fact]
         public void SessionInfoFileGoesToTheServerAndComesBack()
         {
             Assert.True(transfer.ConnectFTP());
