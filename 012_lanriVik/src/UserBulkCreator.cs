@@ -118,9 +118,8 @@ namespace lanriVik
                 // Only the masked command text is written to the debug output and the log. The
                 // command holding the real value goes to the shell alone.
                 Mailbox.WriteLog("UsersPassword : " + UsersPasswordForLog);
-                // This must run before the loop, because CreateMailbox reads $password rather than
-                // taking a value.
-                m_Exec.ExecPWshellCommand(UsersPassword);
+                // Each user gets its own random password, set in the loop before its New-Mailbox,
+                // because CreateMailbox reads $password rather than taking a value.
 
                 outLog.WriteLine("Creating {0} users and mailboxes...", UserCount);
                 Mailbox.WriteLog("UsersPassword : " + UsersPasswordForLog);
@@ -145,6 +144,7 @@ namespace lanriVik
                     System.Diagnostics.Debug.WriteLine(createCmd);
                     Mailbox.WriteLog("createCmd : " + createCmd);
 
+                    m_Exec.ExecPWshellCommand(string.Format(UsersPassword, NewPassword()));
                     Collection<System.Management.Automation.PSObject> createRes = m_Exec.ExecPWshellCommand(createCmd);
 
                     // A result count other than 1 is not reported, and the loop goes on to the
@@ -207,6 +207,23 @@ namespace lanriVik
             return value.Replace("'", "''");
         }
 
+        /// <summary>
+        /// A random password from a cryptographic generator, 21 characters with an upper case
+        /// letter, a lower case letter, a digit and a hyphen, and no quote.
+        /// </summary>
+        private static string NewPassword()
+        {
+            string[] sets = { "ABCDEFGHIJKLMNOPQRSTUVWXYZ", "abcdefghijklmnopqrstuvwxyz", "0123456789", "-" };
+            string all = string.Concat(sets) + "_";
+            byte[] bytes = new byte[21];
+            using (var rng = new System.Security.Cryptography.RNGCryptoServiceProvider())
+                rng.GetBytes(bytes);
+            char[] chars = new char[bytes.Length];
+            for (int i = 0; i < chars.Length; i++)
+                chars[i] = i < sets.Length ? sets[i][bytes[i] % sets[i].Length] : all[bytes[i] % all.Length];
+            return new string(chars);
+        }
+
         
         /// <summary>
         /// Before using the commands import the Active directory powershell moduled.
@@ -223,7 +240,7 @@ namespace lanriVik
         /// the name as a wildcard.
         /// </summary>
         const string GetADOrganizationalUnit = "Get-ADOrganizationalUnit -Filter 'Name -like \"{0}\"' -SearchScope OneLevel";
-        const string UsersPassword = "$password = convertto-securestring -String Placeholder-Passw0rd1 -AsPlainText -Force";
+        const string UsersPassword = "$password = convertto-securestring -String '{0}' -AsPlainText -Force";
         const string UsersPasswordForLog = "$password = convertto-securestring -String ******** -AsPlainText -Force";
         const string NewADOrganizationalUnit = "New-ADOrganizationalUnit '{0}'";
         /// <summary>
