@@ -646,9 +646,9 @@ namespace Restore.UIControls
 							if (cRestoreList.FTPConnected() && !cRestoreList.DownloadinProgress) cRestoreList.Logout();
 						}
 
-						// This gate counts only successful downloads. Failed downloads do not
-						// trigger an extraction here.
-						if (cRestoreList.RestoreDoneCount + cRestoreList.RestoreErrorCount < cRestoreList.DownloadDoneCount)
+						// A failed download counts as a restore error too, so both sides count
+						// failed downloads and only a successful one triggers an extraction.
+						if (cRestoreList.RestoreDoneCount + cRestoreList.RestoreErrorCount < cRestoreList.DownloadDoneCount + cRestoreList.DownloadErrorCount)
 						{
 							try
 							{

@@ -834,8 +834,9 @@ namespace Restore.UIControls
                         }
 
                         // One extraction per pass, and only while finished downloads outnumber
-                        // handled restores. Extraction waits while decryption is blocking.
-                        if (cRestoreList.RestoreDoneCount + cRestoreList.RestoreErrorCount < cRestoreList.DownloadDoneCount)
+                        // handled restores (a failed download counts on both sides). Extraction
+                        // waits while decryption is blocking.
+                        if (cRestoreList.RestoreDoneCount + cRestoreList.RestoreErrorCount < cRestoreList.DownloadDoneCount + cRestoreList.DownloadErrorCount)
                         {
                             try
                             {

@@ -46,6 +46,7 @@ public class RestoreTests
         }
     }
 
+    /// <summary>The missing file fails its download first: the file after it is still restored and the restore ends.</summary>
     [Fact]
     public void AFileMissingOnTheServerEndsTheRestoreWithErrorsAndIsNotReportedRestored()
     {
@@ -56,8 +57,8 @@ public class RestoreTests
             var ui = host.SilentControl(server);
             bool finished = false;
             ui.RestoreFinished += (s, e) => finished = true;
-            ui.AddItemToRestore(Host.File(1, @"C:\Data\good.txt", "Q0001", "GOOD01.rbx", size));
             ui.AddItemToRestore(Host.File(2, @"C:\Data\lost.txt", "Q0001", "LOST02.rbx", size));
+            ui.AddItemToRestore(Host.File(1, @"C:\Data\good.txt", "Q0001", "GOOD01.rbx", size));
 
             Host.RunSilent(ui);
 
