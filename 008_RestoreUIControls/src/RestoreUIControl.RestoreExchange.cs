@@ -116,6 +116,7 @@ namespace Restore.UIControls
 					{
 						string strExchObj = (string)enumExchList.Current;
 						Manager.WriteLog(("Restore Exchange Item " + strExchObj), 0);
+						bExchangeErr = false;
 						string strItemPath = System.IO.Path.Combine(Manager.AppendBS(Manager.RefPath) + "Exchange Server", strExchObj);
 						Manager.WriteLog(("Restoring Exchange Objects: " + strExchObj), 0);
 						this.Invoke(new UpdateStatus(AddThreadStatus), new object[] { "Updating " + strExchObj });
