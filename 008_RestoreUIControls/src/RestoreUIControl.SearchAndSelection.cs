@@ -930,7 +930,7 @@ namespace Restore.UIControls
         }
         /// <summary>
         /// The header checkbox applies its state to every row in the grid and marks each row by the
-        /// value in column 2.
+        /// value in column 1, its catalogue ID.
         /// </summary>
         private void chkboxSelect_CheckedChanged(object sender, EventArgs e)
         {
@@ -939,7 +939,7 @@ namespace Restore.UIControls
                 for (int i = 0; i < this.sgFiles.RowCount; i++)
                 {
                     this.sgFiles[0, i].Value = ((CheckBox)this.sgFiles.Controls.Find("chkboxSelect", true)[0]).Checked;
-                    this.MarkFilesForRetore(Convert.ToInt32(this.sgFiles[2, i].Value), this.sgFiles[0, i].Value.ToString(), "");
+                    this.MarkFilesForRetore(Convert.ToInt32(this.sgFiles[1, i].Value), this.sgFiles[0, i].Value.ToString(), "");
                 }
                 Application.DoEvents();
                 this.sgFiles.EndEdit();

@@ -28,10 +28,16 @@ public class CatalogueTests
             Assert.NotNull(docs);
             docs.Checked = true;
             Application.DoEvents();
+            Assert.Equal(1, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog] WHERE ID = @p0", id)));
 
+            // The grid's header checkbox, as AddCheckboxHeader makes it: clearing it clears the mark of each file listed.
+            var header = new CheckBox { Name = "chkboxSelect", Checked = true };
+            header.CheckedChanged += (EventHandler)Delegate.CreateDelegate(typeof(EventHandler), ui, "chkboxSelect_CheckedChanged");
+            Host.Control<DataGridView>(ui, "sgFiles").Controls.Add(header);
+            header.Checked = false;
             form.Close();
 
-            Assert.Equal(1, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog] WHERE ID = @p0", id)));
+            Assert.Equal(0, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog] WHERE ID = @p0", id)));
         }
     }
 
