@@ -299,8 +299,8 @@ Public Class frmEncryption
         Dim strPaddedString As String = String.Empty
 
         If txtEncryptionKey.Text.Length < encKeyLength Then
-            ' Chr(219) is the filler. For example, "abc" for AES 128 becomes "abc" followed by 13
-            ' filler characters. A Blowfish key is padded out to 56 characters.
+            ' Chr(219) is the filler. Only a Blowfish key can be shorter: "abc" becomes "abc"
+            ' followed by 53 filler characters.
             strPaddedString = txtEncryptionKey.Text.PadRight(encKeyLength, Chr(219))
         Else
             strPaddedString = txtEncryptionKey.Text
@@ -376,8 +376,7 @@ Public Class frmEncryption
             strSQL = "Update Preferences Set EncryptPW='" & DESBytesNew.EncryptStringNew(clsEscrow.EncryptPW).Replace("'", "''") & "',EncryptMethod=" & clsEscrow.EncryptMethod
 
             '  Remove the end padding of chars used to fill out
-            '   the ASCII key to be 32 chars for aes-256, 24 chars for 192,
-            '   or 16 chars for 128
+            '   a Blowfish key to 56 chars
             clsEscrow.EncryptPW = RemovePadString(clsEscrow.EncryptPW)
             nAffected = RDAL.UpdateCommand(strSQL)
 
@@ -455,13 +454,13 @@ Public Class frmEncryption
     End Sub
 
     ''' <summary>
-    ''' Only keys longer than encKeyLength fail. Shorter ones, including an empty key, pass and are
-    ''' padded on save. MaxLength limits only typing, so text set from the hex box or from code
-    ''' still needs this check.
+    ''' A key must be exactly encKeyLength long, but a Blowfish key may be 1 to 56 and is padded on
+    ''' save. An empty key fails. MaxLength limits only typing, so text set from the hex box or
+    ''' from code still needs this check.
     ''' </summary>
     Public Function ValidateEncryptionKey() As Boolean
         Dim strLength As Integer = txtEncryptionKey.Text.Length
-        If strLength <= encKeyLength Then
+        If strLength > 0 And (strLength = encKeyLength Or (cmbEncryptionMethod.SelectedIndex = 3 And strLength < encKeyLength)) Then
             Return True
         Else
             Return False

@@ -1,0 +1,31 @@
+Imports System.Windows.Forms
+Imports Xunit
+
+Public Class RegistryAndKeyTests
+    <Fact>
+    Public Sub EncryptionKeyShorterThanItsMethodIsRefusedButAShortBlowfishKeyIsPadded()
+        StartClient()
+        Dim before As Object = Sql.Scalar("SELECT EncryptPW FROM Preferences")
+        Dim d As New Global.QuadaVio.frmEncryption
+        Try
+            d.Show()
+            ProgramFolder.Pump(200)
+            Using w As New DialogWatcher(Sub(f) f.Close())
+                w.Answer = DialogResult.No
+                d.cmbEncryptionMethod.SelectedIndex = 4
+                d.txtEncryptionKey.Text = "abc"
+                d.btnApply.PerformClick()
+                Assert.StartsWith("Warning: You must enter a valid  16 character", w.Messages.Single())
+                Assert.Equal(before, Sql.Scalar("SELECT EncryptPW FROM Preferences"))
+                d.cmbEncryptionMethod.SelectedIndex = 3
+                d.txtEncryptionKey.Text = "abc"
+                d.btnApply.PerformClick()
+            End Using
+            Dim stored As String = Global.QuadaVio.DESBytesNew.DecryptStringNew(CStr(Sql.Scalar("SELECT EncryptPW FROM Preferences")))
+            Assert.Equal("abc".PadRight(56, Chr(219)), stored)
+            Assert.Equal(4, CInt(Sql.Scalar("SELECT EncryptMethod FROM Preferences")))
+        Finally
+            d.Close()
+        End Try
+    End Sub
+End Class
