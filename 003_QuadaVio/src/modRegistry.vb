@@ -13,9 +13,9 @@ Module modRegistry
     (ByVal hKey As Long, _
     ByVal lpValueName As String, _
     ByVal lpReserved As Long, _
-    ByVal lpType As Long, _
+    ByRef lpType As Long, _
     ByVal lpData As String, _
-    ByVal lpcbData As Long) As Long
+    ByRef lpcbData As Long) As Long
 
     Private Declare Function RegCloseKey Lib "advapi32.dll" Alias "RegCloseKey" (ByVal hKey As Long) As Long
 
