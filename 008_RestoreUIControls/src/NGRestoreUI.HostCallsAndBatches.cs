@@ -37,15 +37,15 @@ namespace Restore.UIControls
             {
                 while (!bFinished)
                 {
-                    // Cancelling logs out and releases the FTP component but never sets the finish
-                    // flag. The loop keeps polling after OnCancelled, so leaving it relies on the
-                    // counters reaching their end state or on an exception.
+                    // Cancelling logs out, releases the FTP component and sets the finish flag, so
+                    // the loop ends after OnCancelled.
                     if (Manager.ProcessCancelled)
                     {
                         this.cRestoreList.Logout();
                         Manager.CanClose = true;
                         this.cRestoreList.ReleaseFTPComponent();
                         this.OnCancelled(e);
+                        bFinished = true;
                     }
                     else if (this.cRestoreList.Count > 0)
                     {
