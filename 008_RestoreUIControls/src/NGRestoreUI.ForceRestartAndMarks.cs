@@ -164,10 +164,10 @@ namespace Restore.UIControls
                 if (strTempVal != "All")
                 {
                     IniFile_BackupSetUp.IniWriteValue(Manager.ForceRestart_SectionName, "RDtSearch", strTempVal);
-                    IniFile_BackupSetUp.IniWriteValue(Manager.ForceRestart_SectionName, "RDtFrom", cmbDate.Text.Trim());
+                    IniFile_BackupSetUp.IniWriteValue(Manager.ForceRestart_SectionName, "RDtFrom", dtpFrom.Value.Date.ToString(cEnglishCulture));
                     if (strTempVal == "Between Dates")
                     {
-                        IniFile_BackupSetUp.IniWriteValue(Manager.ForceRestart_SectionName, "RDtTo", cmbDate.Text.Trim());
+                        IniFile_BackupSetUp.IniWriteValue(Manager.ForceRestart_SectionName, "RDtTo", dtpTo.Value.Date.ToString(cEnglishCulture));
                     }
                 }
 
