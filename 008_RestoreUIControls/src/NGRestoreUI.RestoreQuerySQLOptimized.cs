@@ -145,7 +145,7 @@ namespace Restore.UIControls
                 {
                     Manager.WriteLog("Most Recent Version - " + bLatestOnly);
                     string sAlias = "C";
-                    if (bLatestOnly)
+                    if (bLatestOnly || Manager.Start_RestoreAll)
                     {
                         #region QRY - 5
                         sSQL = "FullCatalogLatest";
