@@ -721,14 +721,15 @@ namespace Restore.UIControls
                 while (!bFinished)
                 {
 
-                    // Cancellation does not set bFinished, so the loop keeps running and logs out again
-                    // on each pass while ProcessCancelled stays true.
+                    // Cancellation logs out, releases the FTP component and sets bFinished, so the
+                    // loop ends after OnCancelled.
                     if (Manager.ProcessCancelled)
                     {
                         cRestoreList.Logout();
                         Manager.CanClose = true;
                         cRestoreList.ReleaseFTPComponent();
                         OnCancelled(e);
+                        bFinished = true;
                     }
                     else if (cRestoreList.Count > 0)
                     {

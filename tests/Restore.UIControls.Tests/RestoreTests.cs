@@ -69,6 +69,30 @@ public class RestoreTests
     }
 
     [Fact]
+    public void CancellingTheSilentRestoreEndsItAndTellsTheHostOnce()
+    {
+        using (var host = new Host())
+        using (var server = new BackupServerStandIn())
+        {
+            var ui = host.SilentControl(server);
+            int cancelled = 0;
+            ui.Cancelled += (s, e) => cancelled++;
+            ui.AddItemToRestore(Host.File(1, @"C:\Data\good.txt", "Q0001", "GOOD01.rbx", 7));
+            Manager.ProcessCancelled = true;
+            try
+            {
+                Host.RunSilent(ui);
+            }
+            finally
+            {
+                Manager.ProcessCancelled = false;
+            }
+
+            Assert.Equal(1, cancelled);
+        }
+    }
+
+    [Fact]
     public void APlugInFileGoesToItsPlugInRestoreWhichReportsItsOutcomeOnTheFile()
     {
         using (var host = new Host())
