@@ -505,7 +505,7 @@ namespace Restore.UIControls
                     strExteNsion = Path.GetExtension(strDFleName);
                     // Replace removes every occurrence of the extension text, not only the
                     // trailing one.
-                    strOnlyFileName = strDFleName.Replace(strExteNsion, "");
+                    strOnlyFileName = strExteNsion == "" ? strDFleName : strDFleName.Replace(strExteNsion, "");
                     intDFleCNT = intDFleCNT + 1;
                     strDFName = strOnlyFileName + "(" + intDFleCNT.ToString() + ")" + strExteNsion;
                     // The recursive result is carried back through the strDFName field, which the

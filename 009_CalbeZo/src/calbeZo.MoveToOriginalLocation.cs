@@ -132,7 +132,7 @@ namespace CalbeZo
                     // tries are "a.txt", "a(1).txt", then "a(2).txt", never "a(1)(2).txt".
                     strExtension = Path.GetExtension(strFleName);
 
-                    strFName = strFleName.Replace(strExtension, "");
+                    strFName = strExtension == "" ? strFleName : strFleName.Replace(strExtension, "");
                     intFleCNT = intFleCNT + 1;
                     strFName = strFName + "(" + intFleCNT + ")" + strExtension;
                     FileNameCreation(strFolderName, strFName);

@@ -383,5 +383,35 @@ namespace CalbeZo.Tests
                 Assert.Equal(0, Convert.ToInt32(sql.Scalar("SELECT [Restore] FROM [Catalog] WHERE ID = @p0", marked)));
             }
         }
+
+        /// <summary>
+        /// Restored files whose original folder can't be made go to the temporary folder's LongFileName_Restore: a name
+        /// without an extension that is taken there gets a number, and the next rows still move.
+        /// </summary>
+        [Fact]
+        public void MovingToTheTemporaryFolderNumbersATakenNameWithoutExtensionAndGoesOn()
+        {
+            var sql = Host.Catalogue();
+            using (var work = new TempFolder())
+            using (var window = Open())
+            {
+                sql.Execute("UPDATE Preferences SET TempPath = @p0", work.Path);
+                string fallback = work.Sub("LongFileName_Restore"), restored = work.Sub("restored");
+                File.WriteAllText(Path.Combine(fallback, "README"), "older");
+                File.WriteAllText(Path.Combine(restored, "README"), "read me");
+                File.WriteAllText(Path.Combine(restored, "notes.txt"), "notes");
+                // A file where the original folder's parent should be, so that the folder can't be made.
+                File.WriteAllText(Path.Combine(work.Path, "blocked"), "");
+                var rows = new System.Data.DataTable();
+                for (int i = 0; i < 5; i++) rows.Columns.Add();
+                foreach (string name in new[] { "README", "notes.txt" })
+                    rows.Rows.Add("", Path.Combine(work.Path, "blocked", "sub") + "/", name, restored, name);
+                Manager.objds256 = rows;
+                Host.Call(window, "MoveFilesToOrgLocation");
+                Manager.objds256 = new System.Data.DataTable();
+                Assert.Equal("read me", File.ReadAllText(Path.Combine(fallback, "README(1)")));
+                Assert.Equal("notes", File.ReadAllText(Path.Combine(fallback, "notes.txt")));
+            }
+        }
     }
 }
