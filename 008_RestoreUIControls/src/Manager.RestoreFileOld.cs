@@ -337,6 +337,7 @@ namespace Restore.UIControls
                                 CopyFromFile = (Xceed.Zip.ZippedFile)CopyFromtF;
                                 //Copy the file, using all its events.
                                 CopyFromFile.CopyTo(FSys, oFolder, CopyTo, true);
+                                sUnZipFile = AppendBS(strDestPath) + FileNameOnly(sFileName);
                                 strUnZipFileName = sUnZipFile;
                                 sFullBasePath = CopyFromFile.Comment;
                             }
@@ -373,6 +374,7 @@ namespace Restore.UIControls
                             CopyFromFile = (Xceed.Zip.ZippedFile)CopyFromtF;
                             //Copy the file, using all its events.
                             CopyFromFile.CopyTo(FSys, oFolder, CopyTo, true);
+                            sUnZipFile = AppendBS(strDestPath) + FileNameOnly(sFileName);
                             strUnZipFileName = sUnZipFile;
                             sFullBasePath = CopyFromFile.Comment;
                         }
@@ -386,8 +388,8 @@ namespace Restore.UIControls
                 }
             }
             // Success is judged only by whether the sUnZipFile field points at an existing file.
-            // Every branch that can reach this point has to set that field: the zero-size copy and
-            // both CCryptoSys unzip calls do.
+            // Every branch that can reach this point has to set that field: the zero-size copy, both
+            // CCryptoSys unzip calls and both Xceed copies do.
             if (System.IO.File.Exists(sUnZipFile))
             {
                 WriteLog("CompressedFN 1 : " + strFileToDecryptHome, LogStatus.Process);
