@@ -36,13 +36,12 @@ namespace CalbeZo
                     string strRestoredFile = "";
                     for (int iFile = 0; iFile < Manager.objds256.Rows.Count; iFile++)
                     {
-                        strFullDestinationFileName = Manager.objds256.Rows[iFile].ItemArray[1].ToString()
+                        strFullDestinationFileName = Manager.AppendBS(Manager.objds256.Rows[iFile].ItemArray[1].ToString())
                                                     + Manager.objds256.Rows[iFile].ItemArray[2].ToString();
                         strFolderName = Manager.objds256.Rows[iFile].ItemArray[1].ToString();
                         strRestoredFile = Manager.AppendBS(Manager.objds256.Rows[iFile].ItemArray[3].ToString())
                                     + Manager.objds256.Rows[iFile].ItemArray[4].ToString();
-                        // Rows whose restored file is no longer on disk, or which have an empty
-                        // destination, are skipped silently.
+                        // Rows whose restored file is no longer on disk are skipped silently.
                         if (Microsoft.Experimental.IO.LongPathFile.Exists(strRestoredFile))
                         {
                             if (strFullDestinationFileName != "")

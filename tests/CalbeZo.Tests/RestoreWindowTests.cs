@@ -385,11 +385,12 @@ namespace CalbeZo.Tests
         }
 
         /// <summary>
-        /// Restored files whose original folder can't be made go to the temporary folder's LongFileName_Restore: a name
-        /// without an extension that is taken there gets a number, and the next rows still move.
+        /// Restored long-path files go back into their original folder (kept, as the backup writes it, without a
+        /// closing backslash); where that folder can't be made, into the temporary folder's LongFileName_Restore, where
+        /// a taken name without an extension gets a number, and the next rows still move.
         /// </summary>
         [Fact]
-        public void MovingToTheTemporaryFolderNumbersATakenNameWithoutExtensionAndGoesOn()
+        public void MovingToTheOriginalLocationFillsTheFolderOrNumbersATakenNameInTheTemporaryFolder()
         {
             var sql = Host.Catalogue();
             using (var work = new TempFolder())
@@ -400,17 +401,20 @@ namespace CalbeZo.Tests
                 File.WriteAllText(Path.Combine(fallback, "README"), "older");
                 File.WriteAllText(Path.Combine(restored, "README"), "read me");
                 File.WriteAllText(Path.Combine(restored, "notes.txt"), "notes");
+                File.WriteAllText(Path.Combine(restored, "plan.txt"), "plan");
                 // A file where the original folder's parent should be, so that the folder can't be made.
                 File.WriteAllText(Path.Combine(work.Path, "blocked"), "");
                 var rows = new System.Data.DataTable();
                 for (int i = 0; i < 5; i++) rows.Columns.Add();
                 foreach (string name in new[] { "README", "notes.txt" })
-                    rows.Rows.Add("", Path.Combine(work.Path, "blocked", "sub") + "/", name, restored, name);
+                    rows.Rows.Add("", Path.Combine(work.Path, "blocked", "sub"), name, restored, name);
+                rows.Rows.Add("", work.Sub("original"), "plan.txt", restored, "plan.txt");
                 Manager.objds256 = rows;
                 Host.Call(window, "MoveFilesToOrgLocation");
                 Manager.objds256 = new System.Data.DataTable();
                 Assert.Equal("read me", File.ReadAllText(Path.Combine(fallback, "README(1)")));
                 Assert.Equal("notes", File.ReadAllText(Path.Combine(fallback, "notes.txt")));
+                Assert.Equal("plan", File.ReadAllText(Path.Combine(work.Path, "original", "plan.txt")));
             }
         }
     }
