@@ -1052,7 +1052,7 @@ namespace Restore.UIControls
 
         /// <summary>
         /// The header checkbox applies its state to every row. Column 0 holds the row's check state
-        /// and column 2 holds the file ID passed on to MarkFilesForRetore. get_Marked_Count runs
+        /// and column 1 holds the catalogue ID passed on to MarkFilesForRetore. get_Marked_Count runs
         /// after the loop so the count reflects all the rows.
         /// </summary>
         private void chkboxSelect_CheckedChanged(object sender, EventArgs e)
@@ -1062,7 +1062,7 @@ namespace Restore.UIControls
                 for (int i = 0; i < sgFiles.RowCount; i++)
                 {
                     sgFiles[0, i].Value = ((System.Windows.Forms.CheckBox)this.sgFiles.Controls.Find("chkboxSelect", true)[0]).Checked;
-                    MarkFilesForRetore(Convert.ToInt32(sgFiles[2, i].Value), sgFiles[0, i].Value.ToString(), "");
+                    MarkFilesForRetore(Convert.ToInt32(sgFiles[1, i].Value), sgFiles[0, i].Value.ToString(), "");
                 }
 
                 Application.DoEvents();
