@@ -150,10 +150,11 @@ namespace Restore.UIControls
                         }
 
                         // Extraction trails the downloads: one restore is started per pass while
-                        // fewer items are restored or failed than have been downloaded. It is
+                        // fewer items are restored or failed than have been downloaded or failed
+                        // to download (a failed download counts as a restore error too). It is
                         // skipped while Manager.bBlockingDecryption is set, and errors from
                         // StartRestore are swallowed so the loop keeps going.
-                        if ((this.cRestoreList.DownloadDoneCount > 0) && ((this.cRestoreList.RestoreDoneCount + this.cRestoreList.RestoreErrorCount) < this.cRestoreList.DownloadDoneCount))
+                        if ((this.cRestoreList.DownloadDoneCount > 0) && ((this.cRestoreList.RestoreDoneCount + this.cRestoreList.RestoreErrorCount) < this.cRestoreList.DownloadDoneCount + this.cRestoreList.DownloadErrorCount))
                         {
                             try
                             {
