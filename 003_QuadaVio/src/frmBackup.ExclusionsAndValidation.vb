@@ -376,6 +376,8 @@ Partial Public Class frmBackup
                         Dim tempNode As LogicNP.FolderViewControl.FOVTreeNode = nod
                         nod = nod.NextSibling
                         tempNode.Delete()
+                    Else
+                        nod = nod.NextSibling
                     End If
                 End If
 
