@@ -591,7 +591,7 @@ NextSelectedPath:
         Dim iRegIndex As Integer
 
         If Me.InvokeRequired Then
-            Me.Invoke(New MethodInvoker(AddressOf PopulateRegFileType))
+            Me.Invoke(New MethodInvoker(AddressOf Overlay_AutoSelect_Types))
         Else
             Try
                 For Each objTypes In arrFileTypes
