@@ -209,6 +209,22 @@ Public Class WizardTests
     End Sub
 
     <Fact>
+    Public Sub RunNowLockDisablesTheWizardsRunNowButton()
+        Sql.Execute("UPDATE Preferences SET ClientLocks = '000000001000000000000000'")
+        Dim client = StartClient()
+        client.SetClientLockValue()
+        Dim b = OpenWizard(client)
+        Try
+            Assert.False(b.btnRunNow.Enabled)
+        Finally
+            b.Close()
+            Sql.Execute("UPDATE Preferences SET ClientLocks = NULL")
+            client.SetClientLockValue()
+            client.SetClientLocks()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub WizardCopiesASetToDiskThroughTheClient()
         Dim name As String = NewSet("CopyToDisk")
         Dim target As String = Path.Combine(Path.GetTempPath(), "qv-c2d")
