@@ -176,6 +176,34 @@ Public Class WizardTests
     End Sub
 
     <Fact>
+    Public Sub ClearingAFileSetTypeDropsItsStatus()
+        Registry.ClassesRoot.CreateSubKey(".jpg").SetValue("", "jpegfile")
+        Registry.ClassesRoot.CreateSubKey("jpegfile").SetValue("", "JPEG Image")
+        Dim name As String = NewSet("Types")
+        Dim id As Integer = CInt(Sql.Scalar("SELECT ID FROM SetNames WHERE [Name] = @p0", name))
+        Sql.Execute("INSERT INTO BackupSet (SetNameID, FilePath, [FileName], FileExt, [Type], [Status]) VALUES (@p0, 'HKEY_CLASSES_ROOT', '.jpg', '.jpg', 1, 2)", id)
+        Dim client = StartClient()
+        client.RefreshDB()
+        Dim b = OpenWizard(client)
+        Try
+            b.rbEditBackupSet.Checked = True
+            b.cmbBSName.SelectedIndex = b.cmbBSName.FindStringExact(name)
+            ProgramFolder.Pump(1000)
+            Click(b.btnAutoSelect)
+            Dim until As DateTime = DateTime.Now.AddSeconds(30)
+            Do
+                ProgramFolder.Pump(200)
+            Loop Until Not b.prgFileTypes.Visible OrElse DateTime.Now > until
+            Assert.Contains(".jpg", b.lblFTypeIncluded.Text)
+            b.lvFileTypes.Items.Cast(Of ListViewItem)().Single(Function(i) i.SubItems(1).Text = ".jpg").Selected = True
+            b.mnuFClear.PerformClick()
+            Assert.DoesNotContain(".jpg", b.lblFTypeIncluded.Text)
+        Finally
+            b.Close()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub WizardRenamesAndDeletesASet()
         Dim name As String = NewSet("Rename")
         NewSet("Other")
