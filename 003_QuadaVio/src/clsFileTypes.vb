@@ -16,9 +16,9 @@ Namespace QuadaVio
 End Namespace
 
 Public Enum FileTypeStatus
-    Clear = 0
-    Include = 1
-    Exclude = 2
+    Exclude = 1
+    Include = 2
+    Clear = 3
 End Enum
 
 Public Enum PurgeMethod

@@ -123,7 +123,7 @@ Partial Public Class frmBackup
                                 With fileType
                                     .FileTypeName = clsFileIcon.GetFileDescription(objFileExt.FileSetExt)
                                     .FileTypeExt = objFileExt.FileSetExt
-                                    .FileTypeStatus = FileTypeStatus.Exclude
+                                    .FileTypeStatus = FileTypeStatus.Include
                                     .UserDefined = False
                                 End With
                                 ' Remove Selected File Type From the File Type lists, if Found

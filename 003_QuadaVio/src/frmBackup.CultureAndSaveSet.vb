@@ -304,7 +304,7 @@ Partial Public Class frmBackup
             Else
                 Dim objFileTypes As New clsFileTypes
                 For Each objFileTypes In arrFileTypes1
-                    If objFileTypes.FileTypeStatus = FileTypeStatus.Exclude Then
+                    If objFileTypes.FileTypeStatus = FileTypeStatus.Include Then
                         ' One matching entry is enough, so the loop stops at the first one.
                         iUserDefined = 1
                         Exit For

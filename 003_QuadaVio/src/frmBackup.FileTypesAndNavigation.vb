@@ -31,13 +31,13 @@ Partial Public Class frmBackup
         lblFTypeIncluded.Text = ""
         lblFTypeExcluded.Text = ""
         For Each ftObj In arrFileTypes
-            If ftObj.FileTypeStatus = FileTypeStatus.Exclude Then
+            If ftObj.FileTypeStatus = FileTypeStatus.Include Then
                 If lblFTypeIncluded.Text = "" Then
                     lblFTypeIncluded.Text = ftObj.FileTypeExt
                 Else
                     lblFTypeIncluded.Text = lblFTypeIncluded.Text & "," & ftObj.FileTypeExt
                 End If
-            ElseIf ftObj.FileTypeStatus = FileTypeStatus.Include Then
+            ElseIf ftObj.FileTypeStatus = FileTypeStatus.Exclude Then
                 If lblFTypeExcluded.Text = "" Then
                     lblFTypeExcluded.Text = ftObj.FileTypeExt
                 Else
@@ -47,13 +47,13 @@ Partial Public Class frmBackup
         Next
 
         For Each ftObj In arrFileTypes1
-            If ftObj.FileTypeStatus = FileTypeStatus.Exclude Then
+            If ftObj.FileTypeStatus = FileTypeStatus.Include Then
                 If lblFTypeIncluded.Text = "" Then
                     lblFTypeIncluded.Text = ftObj.FileTypeExt
                 Else
                     lblFTypeIncluded.Text = lblFTypeIncluded.Text & "," & ftObj.FileTypeExt
                 End If
-            ElseIf ftObj.FileTypeStatus = FileTypeStatus.Include Then
+            ElseIf ftObj.FileTypeStatus = FileTypeStatus.Exclude Then
                 If lblFTypeExcluded.Text = "" Then
                     lblFTypeExcluded.Text = ftObj.FileTypeExt
                 Else

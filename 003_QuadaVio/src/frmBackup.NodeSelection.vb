@@ -538,20 +538,20 @@ PROC_ERR:
                             If tempExt.ToUpper = fileTypes.FileTypeExt.ToUpper Then
                                 If bAutoSelect Then
                                     If CType(currChildNode.OverlayIconIndex, Integer) <> excludeIconIndex Then
-                                        ' FileTypeStatus maps to the icons the other way round: 2
-                                        ' gives the include icon, 1 the exclude icon, and 3 clears
-                                        ' it. A child already showing the exclude icon is skipped,
+                                        ' FileTypeStatus 2 (Include) gives the include icon, 1
+                                        ' (Exclude) the exclude icon, and 3 (Clear) clears it. A
+                                        ' child already showing the exclude icon is skipped,
                                         ' so an exclude from an earlier matching entry stays,
                                         ' while include and clear can be overwritten by later
                                         ' entries.
-                                        If fileTypes.FileTypeStatus = FileTypeStatus.Exclude Then
+                                        If fileTypes.FileTypeStatus = FileTypeStatus.Include Then
                                             currChildNode.OverlayIconIndex = includeIconIndex
-                                        ElseIf fileTypes.FileTypeStatus = FileTypeStatus.Include Then
+                                        ElseIf fileTypes.FileTypeStatus = FileTypeStatus.Exclude Then
                                             currChildNode.OverlayIconIndex = excludeIconIndex
                                         ElseIf fileTypes.FileTypeStatus = 3 Then
                                             currChildNode.OverlayIconIndex = OverlayIcons.None
                                         End If
-                                        If fileTypes.FileTypeStatus = FileTypeStatus.Exclude Then
+                                        If fileTypes.FileTypeStatus = FileTypeStatus.Include Then
                                             currChildNode.Bold = True
                                             boldParent(currChildNode, True)
                                         Else
@@ -604,15 +604,15 @@ PROC_ERR:
                         For Each fileTypes In arrFileTypes1
                             If tempExt.ToUpper = fileTypes.FileTypeExt.ToUpper Then
                                 If CType(currChildNode.OverlayIconIndex, Integer) <> excludeIconIndex Then
-                                    If fileTypes.FileTypeStatus = FileTypeStatus.Exclude Then
+                                    If fileTypes.FileTypeStatus = FileTypeStatus.Include Then
                                         currChildNode.OverlayIconIndex = includeIconIndex
-                                    ElseIf fileTypes.FileTypeStatus = FileTypeStatus.Include Then
+                                    ElseIf fileTypes.FileTypeStatus = FileTypeStatus.Exclude Then
                                         currChildNode.OverlayIconIndex = excludeIconIndex
                                     ElseIf fileTypes.FileTypeStatus = 3 Then
                                         currChildNode.OverlayIconIndex = OverlayIcons.None
                                     End If
 
-                                    If fileTypes.FileTypeStatus = FileTypeStatus.Exclude Then
+                                    If fileTypes.FileTypeStatus = FileTypeStatus.Include Then
                                         currChildNode.Bold = True
                                         boldParent(currChildNode, True)
                                     Else

@@ -176,7 +176,7 @@ Public Class WizardTests
     End Sub
 
     <Fact>
-    Public Sub ClearingAFileSetTypeDropsItsStatus()
+    Public Sub ClearingAFileSetTypeDropsItsStatusAndIncludingItIncludesIt()
         Registry.ClassesRoot.CreateSubKey(".jpg").SetValue("", "jpegfile")
         Registry.ClassesRoot.CreateSubKey("jpegfile").SetValue("", "JPEG Image")
         Dim name As String = NewSet("Types")
@@ -198,6 +198,9 @@ Public Class WizardTests
             b.lvFileTypes.Items.Cast(Of ListViewItem)().Single(Function(i) i.SubItems(1).Text = ".jpg").Selected = True
             b.mnuFClear.PerformClick()
             Assert.DoesNotContain(".jpg", b.lblFTypeIncluded.Text)
+            b.lvFileTypes.Items.Cast(Of ListViewItem)().Single(Function(i) i.SubItems(1).Text = ".jpg").Selected = True
+            b.mnuFInclude.PerformClick()
+            Assert.Contains(".jpg", b.lblFTypeIncluded.Text)
         Finally
             b.Close()
         End Try
