@@ -506,7 +506,7 @@ ErrHandler:
 
             If Me.InvokeRequired = True Then
                 'MUST BE CALLED AS A DELEGATE, NO CONFLICT MUST OCCUR
-                Me.Invoke(New MethodInvoker(AddressOf PopulateRegFileType))
+                Me.Invoke(New MethodInvoker(AddressOf Overlay_AutoSelect_Types))
             Else
                 Try
                     ' A failure on one type ends the loop, so the remaining types keep their
