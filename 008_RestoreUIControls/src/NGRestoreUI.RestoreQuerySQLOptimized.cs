@@ -202,10 +202,6 @@ namespace Restore.UIControls
                         sAlias = "FC";
                         #endregion
                     }
-                    if (Manager.Start_RestoreAll)
-                    {
-                        sAlias = "FC";
-                    }
                     if (sAlias != "FC")
                     {
                         sSQL = "FullCatalog";
