@@ -24,9 +24,9 @@ namespace JalriLin
 			    {
 				    //if RB is setup to use seperate username/password than Windows Credentials.
 				    if (sDBUser != null && sDBUser != "")
-					    this._ConnString = "Provider=SQLOLEDB;Data Source=" + sDBServer + ";Initial Catalog=" + sDBDatabase + ";UserId="+ sDBUser +";Password="+ sDBPass + ";";	
+					    this._ConnString = "Data Source=" + sDBServer + ";Initial Catalog=" + sDBDatabase + ";User ID="+ sDBUser +";Password="+ sDBPass + ";MultipleActiveResultSets=true;";	
 				    else
-					    this._ConnString = "Provider=SQLOLEDB;Data Source=" + sDBServer + ";Initial Catalog=" + sDBDatabase + ";Integrated Security=SSPI;";				
+					    this._ConnString = "Data Source=" + sDBServer + ";Initial Catalog=" + sDBDatabase + ";Integrated Security=SSPI;MultipleActiveResultSets=true;";				
 			    }
 			    SqlConnection conn = new SqlConnection(_ConnString);
 			    conn.Open();
