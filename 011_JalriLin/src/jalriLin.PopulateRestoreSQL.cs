@@ -227,11 +227,11 @@ namespace JalriLin
                             query = "SELECT * FROM Catalog WHERE [Filename] = @FileName AND SetNameID = " + dbsetnameID + " AND ID < " + dbID + " AND Patch = 1 ORDER BY DateStamp DESC"; 
                     }
 
-                    query = "SELECT * FROM Catalog";
-
                     Manager.WriteLog("Query(2) - " + query);
                     queryDB.CommandText = query;
                     queryDB.Parameters.Clear();
+                    queryDB.Parameters.AddWithValue("@FileName", origname);
+                    queryDB.Parameters.AddWithValue("@SubFolder", fullpluginpath);
                     dbRdr = queryDB.ExecuteReader();
                     // When the first Catalog query returns nothing, the lookup is rebuilt. A
                     // plugin folder filters on SubFolder; otherwise only entries with a lower ID
