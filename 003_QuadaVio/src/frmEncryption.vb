@@ -48,7 +48,7 @@ Public Class frmEncryption
             cCrypto = New clsEncrypt
 
             ' Opened writable because NeedsKey is written later. If the key is absent, root is
-            ' Nothing, and the registry steps fail into the empty Catch blocks.
+            ' Nothing, and the registry steps fail into the Catch blocks.
             root = Registry.LocalMachine.OpenSubKey("SOFTWARE\FennoVik, Inc.\QuadaVio\Settings", True)
             Dim rs As IDataReader = Nothing
 
@@ -120,12 +120,10 @@ Public Class frmEncryption
         If btnMode = "Ok" Then
             Me.Close()
         Else
-            ' On success btnMode is set to "Ok" here as well, even though a save that throws
-            ' inside SaveBackupOptions has already left it unchanged.
+            ' SaveBackupOptions sets btnMode to "Ok" only when the save succeeds; a save that throws
+            ' is reported there and leaves the button in Apply mode.
             If ValidateEncryptionKey() Then
                 SaveBackupOptions()
-                'set mode to ok
-                btnMode = "Ok"
             Else
                 s = GetLanguageValues(strLangPath.ToString, "SimpleInterface", "EncryptionMsg1", "You must enter a valid ") + " " + encKeyLength.ToString + " " + GetLanguageValues(strLangPath.ToString, "SimpleInterface", "EncryptionMsg2", "character encryption key for the") + " " + cmbEncryptionMethod.Text
                 MessageBox.Show(s, GetLanguageValues(strLangPath.ToString, "SimpleInterface", "Warning", "Warning"), MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -381,7 +379,7 @@ Public Class frmEncryption
             nAffected = RDAL.UpdateCommand(strSQL)
 
             ' The Preferences update has already run by this point. If a registry step throws, the
-            ' save stays in the database, but the button remains in Apply mode.
+            ' save stays in the database, but the error is shown and the button remains in Apply mode.
             If root.GetValue("pfonly") = False Then
                 If MessageBox.Show(GetLanguageValues(strLangPath.ToString, "SimpleInterface", "EncryptionChangedMsg", "Your encryption Key or other settings have been changed.  Would you like to create an updated emergency key File?"), GetLanguageValues(strLangPath.ToString, "SimpleInterface", "CreateKeyFile", "Create Key File"), MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = DialogResult.Yes Then
                     'put up folder browser dialog to capture where to put the key file
@@ -407,7 +405,7 @@ Public Class frmEncryption
             btnCreateKeyFile.Enabled = True
 
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
