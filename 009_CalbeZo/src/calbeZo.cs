@@ -806,9 +806,11 @@ namespace CalbeZo
                         }
                         // Trims the temp path down to and including the first folder named sTempFolderName.
                         // Example: sDPathTmp "D:\x\RBackup\a\", sTempFolderName "RBackup" gives
-                        // "D:\x\RBackup". If that folder is missing, IndexOf is -1 and Substring
-                        // throws, which the outer catch logs.
-                        sTempRoot = sDPathTmp.Substring(0, (sDPathTmp.IndexOf("\\" + sTempFolderName + "\\") + sTempFolderName.Length + 1));
+                        // "D:\x\RBackup". If that folder is not in the path, the root stays "" and
+                        // nothing is deleted.
+                        int iTempFolder = sDPathTmp.IndexOf("\\" + sTempFolderName + "\\");
+                        if (iTempFolder >= 0)
+                            sTempRoot = sDPathTmp.Substring(0, (iTempFolder + sTempFolderName.Length + 1));
 
                         Manager.WriteLog("sVal2 - " + sTempRoot);
                         // Recursive delete of the whole restore temp tree. It runs only after

@@ -417,5 +417,32 @@ namespace CalbeZo.Tests
                 Assert.Equal("plan", File.ReadAllText(Path.Combine(work.Path, "original", "plan.txt")));
             }
         }
+
+        /// <summary>
+        /// After a move to a changed location the restore's temporary tree is deleted from the folder that TempPath
+        /// names; a temporary folder outside it is left, and so is the user's folder that its path starts with.
+        /// </summary>
+        [Fact]
+        public void MovingToAChangedLocationDeletesNoFolderWhenTheTemporaryFolderIsNotUnderTempPath()
+        {
+            var sql = Host.Catalogue();
+            using (var work = new TempFolder())
+            using (var window = Open())
+            {
+                string documents = work.Sub("Documents");
+                File.WriteAllText(Path.Combine(documents, "letter.txt"), "keep");
+                // A TempPath folder whose name is as long as the user's folder path.
+                sql.Execute("UPDATE Preferences SET TempPath = @p0", @"C:\" + new string('T', documents.Length));
+                Manager.sDPathTemps = Path.Combine(documents, "Restore");
+                Manager.sDPathNew = work.Sub("new");
+                var rows = new System.Data.DataTable();
+                for (int i = 0; i < 5; i++) rows.Columns.Add();
+                rows.Rows.Add("", @"C:\Data", "report.txt", "", "report.txt");
+                Manager.objds256 = rows;
+                Host.Call(window, "MoveFilesToOrgLocation_ChnLoc");
+                Manager.objds256 = new System.Data.DataTable();
+                Assert.True(File.Exists(Path.Combine(documents, "letter.txt")));
+            }
+        }
     }
 }
