@@ -718,9 +718,8 @@ namespace CalbeZo
                         {
                             patchLookupName = basePath;
                         }
-                        
-                        oleReader.Close();
                     }
+                    oleReader.Close();
 
                     if (parentPatch == 1)
                     {

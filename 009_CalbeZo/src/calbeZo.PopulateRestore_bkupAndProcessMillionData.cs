@@ -343,8 +343,7 @@ namespace CalbeZo
 							oleCmd.Connection.Open();
 						oleRd1 = oleCmd.ExecuteReader();
 					}
-					// When no row is found here, the reader stays open and the base fields keep
-					// their initial values.
+					// When no row is found here, the base fields keep their initial values.
 					if (oleRd1.Read())
 					{
 						baseLPathID = 0;
@@ -387,8 +386,8 @@ namespace CalbeZo
 							patch = 0;
 						else
 							patch = oleRd1.GetInt32(oleRd1.GetOrdinal("Patch"));
-						oleRd1.Close();
 					}
+					oleRd1.Close();
 					if (patch == 1)
 					{
 						string nameNow;

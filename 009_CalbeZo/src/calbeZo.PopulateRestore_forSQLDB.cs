@@ -836,10 +836,9 @@ namespace CalbeZo
 						  {
 							  sourcefile = base_filename;
 						  }
-
-						  sqlReader1.Close();
-
 					  }
+
+					  sqlReader1.Close();
 				  }
 				  catch (Exception)
 				  {

@@ -559,9 +559,8 @@ namespace CalbeZo
                             sPatchFileName = sBaseFile.Substring(0, 250);
                         else
                             sPatchFileName = sBaseFile;
-
-                        sqlReader5.Close();
                     }
+                    sqlReader5.Close();
 
                     if (lPatch == 1)
                     {

@@ -612,9 +612,8 @@ namespace CalbeZo
                                 lPath = rName.Substring(0, 250);
                             else
                                 lPath = rName;
-
-                            iReader.Close();
                         }
+                        iReader.Close();
                     }
                     catch (Exception iEx)
                     {

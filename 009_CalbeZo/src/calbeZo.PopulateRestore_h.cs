@@ -606,8 +606,8 @@ namespace CalbeZo
                         {
                             sFileName256 = sFullFileName;
                         }
-                        myOleReader.Close();
                     }
+                    myOleReader.Close();
 
                     // When the dependent base is a patch, its BasePatchName is looked up in the
                     // same way. The name is cut to its first 250 characters when it is longer than
