@@ -79,6 +79,21 @@ namespace CalbeZo.Tests
             }
         }
 
+        /// <summary>A host that clears the window's connection string: the next SQL Server connection is made from the settings.</summary>
+        [Fact]
+        public void ASqlServerConnectionIsMadeFromTheSettingsWhenNoConnectionStringIsSet()
+        {
+            Host.Catalogue();
+            using (var boxes = new MessageBoxes(DialogResult.OK))
+            using (var window = Open())
+            {
+                window.ConnectionString = null;
+                using (var connection = (System.Data.SqlClient.SqlConnection)Host.Call(window, "getSQLConnection"))
+                    Assert.Equal(System.Data.ConnectionState.Open, connection?.State);
+                Assert.Empty(boxes.Seen);
+            }
+        }
+
         [Fact]
         public void TickingAFileMarksItForRestoreAndUntickingClearsIt()
         {
