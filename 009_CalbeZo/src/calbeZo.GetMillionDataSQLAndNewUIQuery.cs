@@ -415,7 +415,7 @@ namespace CalbeZo
                     DeleteQuery(sTable);
                     try
                     {
-                        sQuery = "SELECT DISTINCT(LEFT([Filename], LEN([Filename]) - CHARINDEX('',REVERSE([Filename])))) AS FolderName  FROM SetNames INNER JOIN FullCatalog ON SetNames.ID = FullCatalog.SetNameID ";
+                        sQuery = "SELECT FullCatalog.* FROM SetNames INNER JOIN FullCatalog ON SetNames.ID = FullCatalog.SetNameID ";
                         Manager.WriteLog("QUERY 2 - CREATE VIEW  FullCatalogBySet AS " + sQuery);
                         using (SqlConnection sqlconn = new SqlConnection(this._ConnString))
                         {
@@ -434,7 +434,7 @@ namespace CalbeZo
 
                     try
                     {
-                        sQuery = "CREATE VIEW qryGetLatestBySet AS SELECT DISTINCT(LEFT([Filename], LEN([Filename]) - CHARINDEX('',REVERSE([Filename])))) AS FolderName  From FullCatalogBySet ";
+                        sQuery = "CREATE VIEW qryGetLatestBySet AS SELECT FullCatalogBySet.OrigName AS OrigName, Max(FullCatalogBySet.DateStamp) AS DateStamp, Max(FullCatalogBySet.[ID]) AS [ID] From FullCatalogBySet GROUP BY FullCatalogBySet.OrigName";
                         Manager.WriteLog("QUERY 3 - " + sQuery);
                         using (SqlConnection sqlconn = new SqlConnection(this._ConnString))
                         {
@@ -452,7 +452,7 @@ namespace CalbeZo
 
                     try
                     {
-                        strQuery = "CREATE VIEW qryGetLatest AS SELECT DISTINCT(LEFT([Filename], LEN([Filename]) - CHARINDEX('',REVERSE([Filename])))) AS FolderName  FROM FullCatalog ";
+                        strQuery = "CREATE VIEW qryGetLatest AS SELECT FullCatalog.OrigName AS OrigName, Max(FullCatalog.DateStamp) AS DateStamp, Max(FullCatalog.ID) AS ID FROM FullCatalog ";
                         // strClause starts as " WHERE" and turns into " AND" after the first
                         // condition, so later conditions join with AND. The dates are written in
                         // en-US format, for example "1/31/2024 12:00:00 AM", because they are
@@ -511,6 +511,7 @@ namespace CalbeZo
                             strClause = " AND";
                         }
 
+                        strQuery = strQuery + " GROUP BY FullCatalog.OrigName";
                         Manager.WriteLog("QUERY 4 - " + strQuery);
                         using (SqlConnection sqlconn = new SqlConnection(this._ConnString))
                         {
@@ -539,7 +540,7 @@ namespace CalbeZo
                             {
                                 sTable = "FullCatalogLatest";
                                 DeleteQuery(sTable);
-                                sQuery = "SELECT DISTINCT(LEFT([Filename], LEN([Filename]) - CHARINDEX('',REVERSE([Filename])))) AS FolderName  FROM FullCatalog INNER JOIN qryGetLatest ON qryGetLatest.ID = FullCatalog.ID WHERE FullCatalog.Status = 2 ";
+                                sQuery = "SELECT FullCatalog.* FROM FullCatalog INNER JOIN qryGetLatest ON qryGetLatest.ID = FullCatalog.ID WHERE FullCatalog.Status = 2 ";
                                 if (!(bAllDate))
                                 {
                                     if (sDateSearch == "Before Date")
@@ -619,7 +620,7 @@ namespace CalbeZo
                         {
                             sTable = "FullCatalogBySet";
                             DeleteQuery(sTable);
-                            sQuery = "SELECT DISTINCT(LEFT([Filename], LEN([Filename]) - CHARINDEX('',REVERSE([Filename])))) AS FolderName FROM SetNames INNER JOIN FullCatalog ON SetNames.ID = FullCatalog.SetNameID;";
+                            sQuery = "SELECT FullCatalog.* FROM SetNames INNER JOIN FullCatalog ON SetNames.ID = FullCatalog.SetNameID;";
                             // The query text ends in ';'. Cutting at that index removes the
                             // terminator before the WHERE clause is appended.
                             addWhere = sQuery.IndexOf(';');
@@ -718,7 +719,7 @@ namespace CalbeZo
 
                             sTable = "FullCatalogLatestBySet";
                             DeleteQuery(sTable);
-                            sQuery = "SELECT DISTINCT(LEFT([Filename], LEN([Filename]) - CHARINDEX('',REVERSE([Filename])))) AS FolderName From FullCatalogBySet WHERE FullCatalogBySet.Status = 2 ";
+                            sQuery = "SELECT FullCatalogBySet.* From FullCatalogBySet INNER JOIN qryGetLatestBySet ON FullCatalogBySet.ID = qryGetLatestBySet.ID WHERE FullCatalogBySet.Status = 2 ";
 
                             try
                             {

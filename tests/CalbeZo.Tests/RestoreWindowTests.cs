@@ -94,6 +94,27 @@ namespace CalbeZo.Tests
             }
         }
 
+        /// <summary>The folder listing's query with only the most recent version, over all sets and then over one.</summary>
+        [Fact]
+        public void TheMostRecentVersionQueryReturnsTheNewestRowOfEachFile()
+        {
+            var sql = Host.Catalogue();
+            int set = Host.AddSet(sql, "Documents");
+            Host.AddFile(sql, set, @"C:\Data\report.txt", "Q0001", "A1", 10);
+            int newest = Host.AddFile(sql, set, @"C:\Data\report.txt", "Q0002", "A2", 10);
+            sql.Execute("UPDATE [Catalog] SET DateStamp = @p1 WHERE ID = @p0", newest, DateTime.Today.AddDays(1));
+
+            using (var window = Open())
+                foreach (long setId in new long[] { 0, set })
+                    using (var reader = window.RestoreQuery_SQL_NewUI(setId, true, "report", DateTime.Today, DateTime.Today, setId == 0, true, "", null))
+                    {
+                        Assert.NotNull(reader);
+                        Assert.True(reader.Read());
+                        Assert.Equal(newest, Convert.ToInt32(reader["ID"]));
+                        Assert.False(reader.Read());
+                    }
+        }
+
         [Fact]
         public void TickingAFileMarksItForRestoreAndUntickingClearsIt()
         {
