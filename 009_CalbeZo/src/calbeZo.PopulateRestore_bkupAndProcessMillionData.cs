@@ -67,6 +67,7 @@ namespace CalbeZo
 
 				rcdID = cRestCopy.RcdID;
 				hasLongPath = cRestCopy.bPathID;
+				pathID = cRestCopy.LPathID;
 				fileName = cRestCopy.FileName;
 				fullPath = cRestCopy.File;
 				extension = cRestCopy.Ext;

@@ -95,6 +95,7 @@ namespace CalbeZo
 
                 lRcdID = cRestCopy.RcdID;
                 bLongName = cRestCopy.bPathID;
+                lLPathID = cRestCopy.LPathID;
                 sFileName = cRestCopy.FileName;
                 sFile = cRestCopy.File;
                 sExtension = cRestCopy.Ext;

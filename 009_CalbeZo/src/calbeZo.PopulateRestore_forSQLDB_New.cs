@@ -75,10 +75,10 @@ namespace CalbeZo
                 //original information based on selection - cRestCopy - defining this way in case of SQL exception
                 //*************************************************************************************************
                 catID = cRestCopy.RcdID;                //unique ID from FullCatalog
-                // When bPathID is true the name lives in the LongPaths table, but the queries
-                // below use longPathID, which stays 0 here, so those branches match LongPathID =
-                // 0.
+                // When bPathID is true the name lives in the LongPaths table, and the queries
+                // below match on longPathID instead of the file name.
                 bPathID = cRestCopy.bPathID;            //if bool = FALSE then string file is in cRestCopy.FileName else a Longpath ID is in RestoreLongPath
+                longPathID = cRestCopy.LPathID;
                 filename = cRestCopy.FileName;          //filename of item
                 rPath = cRestCopy.File;                 //FULL PATH of item
                 extension = cRestCopy.Ext;              //what is the extension of the file

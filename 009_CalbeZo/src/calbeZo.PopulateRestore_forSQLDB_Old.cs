@@ -95,7 +95,7 @@ namespace CalbeZo
                 FullPFolder = cRestCopy.FullPFolder;
                 bOrigPatchExists = cRestCopy.bPatchExists;
 
-                long lPathID = 0;
+                long lPathID = cRestCopy.LPathID;
 
                 SqlDataReader reader, reader2;
 

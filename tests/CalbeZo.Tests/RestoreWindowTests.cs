@@ -223,6 +223,22 @@ namespace CalbeZo.Tests
             }
         }
 
+        /// <summary>A patch (type 2) whose name is kept by long path ID: its base is the earlier row of that ID.</summary>
+        [Fact]
+        public void TheDetailsOfALongPathPatchFindItsBaseByTheLongPathID()
+        {
+            var sql = Host.Catalogue();
+            int set = Host.AddSet(sql, "Documents");
+            int baseId = Host.AddFile(sql, set, @"C:\Data\report.txt", "Q0001", "A1", 10);
+            int file = Host.AddFile(sql, set, @"C:\Data\report.txt", "Q0002", "A2", 10);
+            sql.Execute("UPDATE [Catalog] SET LongPathID = 5, Patch = 1 WHERE ID = @p0", baseId);
+            var entry = new cRestore(file, @"C:\Data\report.txt", "001", "Q0002", set, DateTime.Today, "", @"C:\Data\report.txt", 1, "A2", 7, "",
+                @"C:\DATA\REPORT.TXT", 10, 10, 2, "", false, "", 5) { bPathID = true, FullPFolder = "" };
+
+            using (var window = Open())
+                Assert.Equal(baseId, ((cRestore)Host.Call(window, "PopulateRestore_forSQLDB_New", entry)).bRcdID);
+        }
+
         [Fact]
         public void TheDetailsOfAFileOfADependentFolderCarryItsParentsRow()
         {
