@@ -23,6 +23,7 @@ namespace VelreVel
             string sEncryptedPass, sVal;
             long iEncryption, lngOrgKeyVal;
             bool bRet = false;
+            bool bLogin = false;
             Response respString = null;
             string strEndChars = null;
             string welcomMess = null;
@@ -229,7 +230,7 @@ namespace VelreVel
                                     if (strNpLog == "True" || strNpLog == "Trans")
                                         WriteLogFile("ConnectToServer(). --> itPosKey : 1", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
-                                    Login(strURL, intPort, sEncryptedName, sEncryptedPass, sAccount, ref bOKToRun);
+                                    bLogin = Login(strURL, intPort, sEncryptedName, sEncryptedPass, sAccount, ref bOKToRun);
                                 }
                                 else
                                 {
@@ -261,14 +262,14 @@ namespace VelreVel
                                         if (strNpLog == "True" || strNpLog == "Trans")
                                             WriteLogFile("ConnectToServer(). --> itPosKey : 2", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
-                                        Login(strURL, intPort, sFinalLogin, sFinalPassword, sAccount, ref bOKToRun);
+                                        bLogin = Login(strURL, intPort, sFinalLogin, sFinalPassword, sAccount, ref bOKToRun);
                                     }
                                     else if (itPosKey < 0)
                                     {
                                         if (strNpLog == "True" || strNpLog == "Trans")
                                             WriteLogFile("ConnectToServer(). --> itPosKey : 3", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
-                                        Login(strURL, intPort, sFinalLogin, sFinalPassword, sAccount, ref bOKToRun);
+                                        bLogin = Login(strURL, intPort, sFinalLogin, sFinalPassword, sAccount, ref bOKToRun);
                                     }
                                 }
 
@@ -280,7 +281,7 @@ namespace VelreVel
                                 if (strNpLog == "True" || strNpLog == "Trans")
                                     WriteLogFile("ConnectToServer(). --> itPosKey : 4", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
 
-                                Login(strURL, intPort, sFinalLogin, sFinalPassword, sAccount, ref bOKToRun);
+                                bLogin = Login(strURL, intPort, sFinalLogin, sFinalPassword, sAccount, ref bOKToRun);
                             }
                         }
                         else
@@ -299,7 +300,7 @@ namespace VelreVel
 
                             if (strNpLog == "True" || strNpLog == "Trans")
                                 WriteLogFile("ConnectToServer(). --> itPosKey : 5", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
-                            Login(strURL, intPort, sFinalLogin, sFinalPassword);
+                            bLogin = Login(strURL, intPort, sFinalLogin, sFinalPassword);
                         }
                     }
                     else
@@ -319,15 +320,21 @@ namespace VelreVel
 
                         if (strNpLog == "True" || strNpLog == "Trans")
                             WriteLogFile("ConnectToServer(). --> itPosKey : 6", (int)enumLogLevel.Normal, gLOGMODE_VERBOSE);
-                        Login(strURL, intPort, sFinalLogin, sFinalPassword);
+                        bLogin = Login(strURL, intPort, sFinalLogin, sFinalPassword);
                     }
 
-                    sFTPDirectory = "/";
+                    // A rejected login (or a quota, suspension or trial reply) ends the attempt as failed, and the
+                    // link is closed, so that the next attempt does not take it for a connection.
+                    sFTPDirectory = bLogin ? "/" : "";
 
                     if (sFTPDirectory != "")
                     {
                         bRet = true;
                         intConnectAttempt = 0;
+                    }
+                    else
+                    {
+                        ftpClnt.Close();
                     }
                 }
                 catch (Exception conE)

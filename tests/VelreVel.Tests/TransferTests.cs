@@ -143,7 +143,9 @@ namespace VelreVel.Tests
             transfer.Username = "held";
             transfer.Password = "heldpass";
 
-            transfer.ConnectFTP();
+            // The refused login is no connection, also when the run tries again.
+            Assert.False(transfer.ConnectFTP());
+            Assert.False(transfer.ConnectFTP());
 
             // The reason goes to the run's status (BCComplete.ini ServerQuotaError); the server takes nothing.
             Assert.Equal("531 Account Suspended.", transfer.ST_ServerQuotaError);
