@@ -211,7 +211,7 @@ namespace Restore.UIControls
                   intPluginFiles = intPluginFiles + 1;
                 }
 
-                if(cRest.PlugIn.ToUpper() == "FULL IMAGE BACKUP")
+                if(cRest.PlugIn != null && cRest.PlugIn.ToUpper() == "FULL IMAGE BACKUP")
                 {
                   bBMRItemSelected = true;
                 }

@@ -1,5 +1,6 @@
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Windows.Forms;
 using Restore.UIControls;
 using TestSupport;
@@ -61,6 +62,25 @@ public class ScreenTests
             Assert.True(cancelled);
             Assert.False(finished);
             Assert.True(Manager.CanClose);
+        }
+    }
+
+    /// <summary>A file of no plug-in (PlugIn null) that the host's search lists is ticked into the restore list.</summary>
+    [Fact]
+    public void TickingASearchedFileOfNoPlugInAddsItToTheRestoreList()
+    {
+        using (var host = new Host())
+        {
+            var ui = host.ShownControl(null, out Form form);
+            cRestore file = Host.File(51, @"C:\Data\plain.txt", "Q0005", "PLAIN5.rbx", 10);
+            file.PlugIn = null;
+            ui.AddItem(@"C:\", @"C:\Data\plain.txt", file);
+            TreeNode node = Host.Control<TreeView>(ui, "tvwSelection").Nodes.Find(@"C:\Data\plain.txt\", true).Single();
+
+            node.Checked = true;
+            form.Close();
+
+            Assert.Equal("1", Host.Control<Label>(ui, "lblFilesSelected").Text);
         }
     }
 }
