@@ -424,7 +424,7 @@ namespace Restore.UIControls
 					else if (bExch2010)
 					{
 						Manager.WriteLog("Exchange 2010 detected", 0);
-						this.RestoreExch2010("2013");
+						this.RestoreExch2010("2010");
 					}
 					else if (bExch2007)
 					{

@@ -2,6 +2,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
+using Microsoft.Win32;
 using Restore.UIControls;
 using TestSupport;
 using Xunit;
@@ -62,6 +63,35 @@ public class ScreenTests
             Assert.True(cancelled);
             Assert.False(finished);
             Assert.True(Manager.CanClose);
+        }
+    }
+
+    /// <summary>A mail file restored where only Exchange 2010 is installed goes to the mail restore as 2010.</summary>
+    [Fact]
+    public void AMailFileWhereOnlyExchange2010IsSetIsRestoredAsExchange2010()
+    {
+        const string plugin = @"SOFTWARE\FennoVik, Inc.\QuadaVio\Plugins\Exchange Server";
+        using (var host = new Host())
+        using (var server = new BackupServerStandIn())
+        {
+            using (RegistryKey exchange = Registry.LocalMachine.CreateSubKey(plugin))
+            {
+                exchange.SetValue("64Bit", "False");
+                exchange.SetValue("exch2010", @"C:\Exchange");
+            }
+            long size = host.Store(server.FileOf("/Q0007/MAIL01.rbx"), "box.pst", "mailbox");
+            var ui = host.ShownControl(server, out Form form);
+            cRestore mail = Host.File(71, @"C:\Mail\box.pst", "Q0007", "MAIL01.rbx", size);
+            mail.PlugIn = "Exchange Server";
+            ui.AddItemToRestore(mail);
+
+            Host.Click(ui, "btnRestore");
+            Host.PumpUntil(() => host.Log().Contains("Error connecting to Exchange "));
+            form.Close();
+            Registry.LocalMachine.DeleteSubKeyTree(plugin);
+
+            // No Exchange server is here: the login fails, and the log names the version detected.
+            Assert.Contains("Error connecting to Exchange 2010:", host.Log());
         }
     }
 
