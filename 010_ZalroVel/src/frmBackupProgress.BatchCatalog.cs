@@ -115,9 +115,9 @@ namespace ZalroVel
                                         cmd.Parameters.AddWithValue("@DateStamp", dtTemp.Rows[i]["DateStamp"].ToString());
                                         // Every numeric field below follows one rule: empty text
                                         // becomes 0, and anything else goes through
-                                        // Convert.ToInt32. Text that is not a whole number, or a
-                                        // value above 2,147,483,647, throws. The row is then
-                                        // skipped by the catch below.
+                                        // Convert.ToInt32 (Convert.ToInt64 for the sizes). Text
+                                        // that is not a whole number, or a value out of range,
+                                        // throws. The row is then skipped by the catch below.
                                         if (dtTemp.Rows[i]["SetNameID"].ToString() == "")
                                             cmd.Parameters.AddWithValue("@SetNameID", 0);
                                         else
@@ -149,18 +149,17 @@ namespace ZalroVel
                                         else
                                             cmd.Parameters.AddWithValue("@LongPathID", System.Convert.ToInt32(dtTemp.Rows[i]["LongPathID"].ToString()));
 
-                                        // OrigSize and PrepSize are stored as 32-bit values. A
-                                        // file of 3,000,000,000 bytes cannot be converted, so its
-                                        // row is logged and not inserted.
+                                        // OrigSize and PrepSize are converted as 64-bit values, so
+                                        // sizes above 2 GB are kept.
                                         if (dtTemp.Rows[i]["OrigSize"].ToString() == "")
                                             cmd.Parameters.AddWithValue("@OrigSize", 0);
                                         else
-                                            cmd.Parameters.AddWithValue("@OrigSize", System.Convert.ToInt32(dtTemp.Rows[i]["OrigSize"].ToString()));
+                                            cmd.Parameters.AddWithValue("@OrigSize", System.Convert.ToInt64(dtTemp.Rows[i]["OrigSize"].ToString()));
 
                                         if (dtTemp.Rows[i]["PrepSize"].ToString() == "")
                                             cmd.Parameters.AddWithValue("@PrepSize", 0);
                                         else
-                                            cmd.Parameters.AddWithValue("@PrepSize", System.Convert.ToInt32(dtTemp.Rows[i]["PrepSize"].ToString()));
+                                            cmd.Parameters.AddWithValue("@PrepSize", System.Convert.ToInt64(dtTemp.Rows[i]["PrepSize"].ToString()));
 
                                         if (dtTemp.Rows[i]["PrepResult"].ToString() == "")
                                             cmd.Parameters.AddWithValue("@PrepResult", 0);

@@ -625,7 +625,7 @@ namespace ZalroVel
                                             }
                                             else
                                             {
-                                                myCmd.Parameters.AddWithValue("@OrigSize", Convert.ToInt32(dtCatTemp.Rows[cntCat]["OrigSize"].ToString()));
+                                                myCmd.Parameters.AddWithValue("@OrigSize", Convert.ToInt64(dtCatTemp.Rows[cntCat]["OrigSize"].ToString()));
                                             }
 
                                             if (dtCatTemp.Rows[cntCat]["PrepSize"].ToString() == "")
@@ -634,7 +634,7 @@ namespace ZalroVel
                                             }
                                             else
                                             {
-                                                myCmd.Parameters.AddWithValue("@PrepSize", Convert.ToInt32(dtCatTemp.Rows[cntCat]["PrepSize"].ToString()));
+                                                myCmd.Parameters.AddWithValue("@PrepSize", Convert.ToInt64(dtCatTemp.Rows[cntCat]["PrepSize"].ToString()));
                                             }
 
                                             if (dtCatTemp.Rows[cntCat]["PrepResult"].ToString() == "")

@@ -105,7 +105,7 @@ namespace ZalroVel
                                         }
                                         else
                                         {
-                                            command.Parameters.AddWithValue("@OrigSize", Convert.ToInt32(dtCatalog.Rows[i]["OrigSize"].ToString()));
+                                            command.Parameters.AddWithValue("@OrigSize", Convert.ToInt64(dtCatalog.Rows[i]["OrigSize"].ToString()));
                                         }
                                         if (dtCatalog.Rows[i]["PrepSize"].ToString() == "")
                                         {
@@ -113,7 +113,7 @@ namespace ZalroVel
                                         }
                                         else
                                         {
-                                            command.Parameters.AddWithValue("@PrepSize", Convert.ToInt32(dtCatalog.Rows[i]["PrepSize"].ToString()));
+                                            command.Parameters.AddWithValue("@PrepSize", Convert.ToInt64(dtCatalog.Rows[i]["PrepSize"].ToString()));
                                         }
                                         if (dtCatalog.Rows[i]["PrepResult"].ToString() == "")
                                         {
