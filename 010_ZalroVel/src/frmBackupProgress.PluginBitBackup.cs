@@ -108,9 +108,9 @@ namespace ZalroVel
                         DataTable dtNoOfDiff = TeldeLioDAL.get_Data(sQry, "dtNoOfDiFF");
                         if (dtNoOfDiff != null && dtNoOfDiff.Rows.Count > 0)
                         {
-                            // When a later differential exists, its OrigSize replaces the size of
-                            // the full entry as the base for the percentage.
-                            iOrigSize = (dtNoOfDiff.Rows[0]["OrigSize"] == DBNull.Value ? 0 : Convert.ToDouble(dtNoOfDiff.Rows[0]["OrigSize"]));
+                            // A later differential's OrigSize is the size measured against the
+                            // full entry's size.
+                            dClientBytesTransferred = (dtNoOfDiff.Rows[0]["OrigSize"] == DBNull.Value ? 0 : Convert.ToDouble(dtNoOfDiff.Rows[0]["OrigSize"]));
                         }
 
                         // All three values must be positive. The check on iOrigSize also prevents

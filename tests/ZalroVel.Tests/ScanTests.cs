@@ -4,6 +4,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Reflection;
+using TestSupport;
 using Xunit;
 
 namespace ZalroVel.Tests
@@ -63,6 +64,32 @@ namespace ZalroVel.Tests
                 Scan("unchanged.txt", new DateTime(2019, 5, 1));
                 Scan("changed.bak", new DateTime(2019, 5, 1));
                 Assert.Equal(new[] { "unchanged.txt" }, Kept());
+            }
+        }
+
+        [Fact]
+        public void SqlPluginDifferentialAtThePercentageLimitForcesAFullBackup()
+        {
+            using (var sql = new SqlServerStandIn(writeSettings: false))
+            using (var form = new frmBackupProgress())
+            {
+                typeof(frmBackupProgress).GetField("log", BindingFlags.Instance | BindingFlags.NonPublic).SetValue(form, new LogWriter());
+                DBConn.DB_Type = (int)DBTypes.SQLDB;
+                DBConn.ConnectionString = sql.ConnectionString;
+                BackupSet_Info.SetNameID = 1;
+                // The full backup of 1000 bytes, then a differential of 600: 60 percent of it.
+                sql.Execute("INSERT INTO Catalog (SetNameID, Filename, SubFolder, DependentFolder, DependentSN, OrigSize, TrfResult) VALUES (1, '/SQL/Sales.bak', '/001', 'Full', 'SN1', 1000, 0)");
+                sql.Execute("INSERT INTO Catalog (SetNameID, Filename, SubFolder, DependentFolder, DependentSN, OrigSize, TrfResult) VALUES (1, '/SQL/Sales.bak', '/002', '/001', 'SN1', 600, 0)");
+                RKey.SQL_DiffMaxCount = 0;
+                RKey.SQL_DiffPerct = 50;
+                RKey.SQL_AllowDifferential = true;
+                // The plug-in's key, as a configured SQL Server plug-in has it.
+                Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@"SOFTWARE\" + RKey.QUADAVIO_SQL_SERVER).Close();
+
+                var args = new object[] { "/SQL/Sales.bak", null, null, null };
+                typeof(frmBackupProgress).GetMethod("get_Plugin_Backup_Type", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(form, args);
+
+                Assert.False(RKey.SQL_AllowDifferential);
             }
         }
 
