@@ -216,6 +216,10 @@ namespace ZalroVel
 
                 string sADFolder = AppendBS(BackupSet_Info.Temp_Folder) + @"RBackup\Active Directory";
 
+                // - Delete ADSystemData.zip file of an earlier run; this run's file stays for its transfer.
+                if (File.Exists(sFilepath))
+                    File.Delete(sFilepath);
+
                 if (ADBackup(strServerName, sFilepath))
                 {
                     log.WriteLog("AD - step 2", LOG0, SESSION_LOG, "");
@@ -234,10 +238,6 @@ namespace ZalroVel
                     if (ziped == XceedZipLib.xcdError.xerSuccess)
                     {
                         log.WriteLog("AD - step 3", LOG0, SESSION_LOG, "");
-
-                        // - Delete ADSystemData.zip file after transfer.
-                        if (File.Exists(sFilepath))
-                            File.Delete(sFilepath);
 
                         // - Set depend folder value
                         BackupSet_Info.PL_Dep_Folder = "Full";
@@ -287,6 +287,10 @@ namespace ZalroVel
 
                 string sADFolder = AppendBS(BackupSet_Info.Temp_Folder) + @"RBackup\Active Directory";
 
+                // - Delete ADSystemData.zip file of an earlier run; this run's file stays for its transfer.
+                if (File.Exists(sFilepath))
+                    File.Delete(sFilepath);
+
                 // - '1' for success, '0' for failed
                 if (ADBackup(strServerName, sFilepath))
                 {
@@ -304,10 +308,6 @@ namespace ZalroVel
                     if (ziped == XceedZipLib.xcdError.xerSuccess)
                     {
                         log.WriteLog("AD - step 3", LOG0, SESSION_LOG, "");
-
-                        // - Delete ADSystemData.zip file after transfer.
-                        if (File.Exists(sFilepath))
-                            File.Delete(sFilepath);
 
                         // - Set depend folder value
                         BackupSet_Info.PL_Dep_Folder = "Full";
