@@ -28,7 +28,7 @@ namespace ZalroVel
             // the progress timer running.
             try
             {
-                // Setup failures are swallowed here on purpose. Whether the server work below runs
+                // Setup failures are logged, and the method goes on. Whether the server work below runs
                 // depends only on the session info file existing, not on every property having
                 // been set.
                 try
@@ -271,8 +271,9 @@ namespace ZalroVel
                         }
                     }
                 }
-                catch (Exception)
+                catch (Exception ex)
                 {
+                    log.WriteLog("Excp(RCDProcess(setup)). Err --- " + ex.Message, LOG0, SESSION_LOG, "");
                 }
 
                 // Nothing is sent to the server unless the session info file exists. If it could

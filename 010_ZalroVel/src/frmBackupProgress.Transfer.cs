@@ -358,15 +358,15 @@ namespace ZalroVel
                 // timeout time
                 try
                 {
-                    sTimeout = r2Reg.GetValue("Timeout").ToString();
+                    sTimeout = Convert.ToInt32(r2Reg.GetValue("Timeout").ToString()).ToString();
                 }
                 catch (Exception)
                 {
                     sTimeout = "30";
                 }
 
-                // Timeouts outside 15 to 6000 seconds become 60. A non-numeric value throws here,
-                // and the outer catch skips every setting after this point.
+                // A missing or non-numeric timeout is 30 (above); timeouts outside 15 to 6000
+                // seconds become 60.
                 if (Convert.ToInt32(sTimeout) < 15 || Convert.ToInt32(sTimeout) > 6000)
                     sTimeout = "60"; // we don;t want to open the connection for too long
 
@@ -563,15 +563,15 @@ namespace ZalroVel
                 // timeout time
                 try
                 {
-                    sTimeout = GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "Timeout", "30");
+                    sTimeout = Convert.ToInt32(GetRegKeyValue(RKey.QUADAVIO_SETTINGS, "Timeout", "30")).ToString();
                 }
                 catch (Exception)
                 {
                     sTimeout = "30";
                 }
 
-                // Same range check as in the registry-based loader: a non-numeric timeout throws,
-                // and the later settings are then never read.
+                // Same as in the registry-based loader: a missing or non-numeric timeout is 30,
+                // and one outside 15 to 6000 seconds becomes 60.
                 if (Convert.ToInt32(sTimeout) < 15 || Convert.ToInt32(sTimeout) > 6000)
                     sTimeout = "60"; // we don;t want to open the connection for too long
 

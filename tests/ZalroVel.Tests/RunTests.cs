@@ -55,7 +55,7 @@ namespace ZalroVel.Tests
         }
 
         /// <summary>Starts rbclient.exe; a <paramref name="bufferSize"/> (bytes a second) slows the transfer down.</summary>
-        private void Start(string arguments, string bufferSize = "6553600", string lang = null)
+        private void Start(string arguments, string bufferSize = "6553600", string lang = null, string timeout = null)
         {
             // The path as 003 starts it: AppFolder & "\rbclient.exe".
             var start = new ProcessStartInfo("mono", "\"" + Path.Combine(SqlServerStandIn.FindRoot(), "out") + "\\rbclient.exe\" " + arguments)
@@ -75,6 +75,7 @@ namespace ZalroVel.Tests
                 Value("DBType", "1"), Value("DBServer", sql.DBServer), Value("DBName", SqlServerStandIn.DBName),
                 Value("DBUser", SqlServerStandIn.DBUser), Value("DBPass", SqlServerStandIn.DBPass),
                 Value("ClientDB", sql.Folder + "/"), Value("OverrideHS", "True"), Value("BufferSize", bufferSize));
+            if (timeout != null) settings.Add(Value("Timeout", timeout));
             foreach (string key in new[] { "software/fennovik, inc./quadavio/settings", "software/wow6432node/fennovik, inc./quadavio/settings" })
             {
                 Directory.CreateDirectory(Path.Combine(registry, "LocalMachine", key));
@@ -157,6 +158,17 @@ namespace ZalroVel.Tests
         {
             sql.Execute("UPDATE Schedule SET SizeLimit = 4096 WHERE SetNameID = 1");
             Start("run Daily");
+
+            WaitForFinishedSession();
+
+            AssertStored(sub => server.FileOf(sub));
+        }
+
+        [Fact]
+        public void RunWithANonNumericTimeoutSettingStoresEveryFile()
+        {
+            // A timeout that is not a number is taken as the default, as a missing one is.
+            Start("run Daily", timeout: "30s");
 
             WaitForFinishedSession();
 
