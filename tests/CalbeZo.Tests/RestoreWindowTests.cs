@@ -132,29 +132,17 @@ namespace CalbeZo.Tests
             }
         }
 
-        [Fact]
-        public void TheDetailsOfAFileOfTheSqlServerPlugInCarryTheInstanceOfItsSet()
+        /// <summary>Also when the file's dependent folder holds no copy of it.</summary>
+        [Theory]
+        [InlineData(null)]
+        [InlineData("Q0001")]
+        public void TheDetailsOfAFileOfTheSqlServerPlugInCarryTheInstanceOfItsSet(string dependentFolder)
         {
             var sql = Host.Catalogue();
             int set = Host.AddSet(sql, "Databases");
             sql.Execute("UPDATE SetNames SET SQLInstance = 'SQLEXPRESS' WHERE ID = @p0", set);
             int file = Host.AddFile(sql, set, @"C:\SQL\sales.bak", "Q0003", "A4", 10);
-            sql.Execute("UPDATE [Catalog] SET Plugin = 'SQL Server' WHERE ID = @p0", file);
-
-            cRestore entry = Details("Databases", "sales", "SQL Server/sales - ");
-            Assert.Equal(1, entry.HasFullInformation);
-            Assert.Equal("SQLEXPRESS", entry.SQLInstance);
-        }
-
-        /// <summary>A file of the SQL Server plug-in whose dependent folder holds no copy of it.</summary>
-        [Fact]
-        public void TheDetailsOfAFileWithNoCopyInItsDependentFolderStillCarryTheInstanceOfItsSet()
-        {
-            var sql = Host.Catalogue();
-            int set = Host.AddSet(sql, "Databases");
-            sql.Execute("UPDATE SetNames SET SQLInstance = 'SQLEXPRESS' WHERE ID = @p0", set);
-            int file = Host.AddFile(sql, set, @"C:\SQL\sales.bak", "Q0003", "A4", 10);
-            sql.Execute("UPDATE [Catalog] SET Plugin = 'SQL Server', DependentFolder = 'Q0001' WHERE ID = @p0", file);
+            sql.Execute("UPDATE [Catalog] SET Plugin = 'SQL Server', DependentFolder = @p1 WHERE ID = @p0", file, dependentFolder);
 
             cRestore entry = Details("Databases", "sales", "SQL Server/sales - ");
             Assert.Equal(1, entry.HasFullInformation);
