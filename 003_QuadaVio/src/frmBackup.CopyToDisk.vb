@@ -49,10 +49,11 @@ Partial Public Class frmBackup
                     ' copy-to-disk question.
                     If MessageBox.Show(GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "PathChoosenMsg", "The Path you have choosen for the local backup is:") & ": " & clsProperty.strc2dPath.ToString() & ".  " & GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "YesToConfirm", "Click Yes to Confirm, No to Change"), GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "CopyToDisk", "Copy-to-Disk"), MessageBoxButtons.YesNo) = Windows.Forms.DialogResult.Yes Then
                         modRBackup.CheckClientProcess()
-                        ' The client takes one argument of fields joined by "$$". The set name is
-                        ' trimmed but the path is not, so set "Daily " with path D:\Bk gives
-                        ' "runc2d$$Daily$$D:\Bk".
-                        System.Diagnostics.Process.Start(clsProperty.AppFolder & "\rbclient.exe", "runc2d$$" & Trim(Rdal.BUSetName) & "$$" & clsProperty.strc2dPath.ToString())
+                        ' The client takes one argument of fields joined by "$$", quoted so that a
+                        ' space does not split it; a trailing backslash is doubled so that it does
+                        ' not escape the closing quote. The set name is trimmed but the path is not,
+                        ' so set "Daily " with path D:\Bk gives "runc2d$$Daily$$D:\Bk".
+                        System.Diagnostics.Process.Start(clsProperty.AppFolder & "\rbclient.exe", """runc2d$$" & Trim(Rdal.BUSetName) & "$$" & clsProperty.strc2dPath.ToString() & If(clsProperty.strc2dPath.EndsWith("\"), "\", "") & """")
                         Exit Sub
                     Else
                         pathc2d = ""
@@ -74,7 +75,7 @@ GotoHere:
                 If Trim(pathc2d) <> "" Then
                     If MessageBox.Show(GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "PathChoosenMsg", "The Path you have choosen for the local backup is:") & ": " & pathc2d.ToString() & ".  " & GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "YesToConfirm", "Click Yes to Confirm, No to Change"), GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "CopyToDisk", "Copy-to-Disk"), MessageBoxButtons.YesNo) = Windows.Forms.DialogResult.Yes Then
                         modRBackup.CheckClientProcess()
-                        System.Diagnostics.Process.Start(clsProperty.AppFolder & "\rbclient.exe", "runc2d$$" & Trim(Rdal.BUSetName) & "$$" & pathc2d)
+                        System.Diagnostics.Process.Start(clsProperty.AppFolder & "\rbclient.exe", """runc2d$$" & Trim(Rdal.BUSetName) & "$$" & pathc2d & If(pathc2d.EndsWith("\"), "\", "") & """")
                     Else
                         pathc2d = ""
                         ' No on the confirmation reopens the browser. The loop repeats until the
@@ -91,7 +92,7 @@ GotoHere:
                     If clsProperty.strc2dPath <> "" Then
                         If MessageBox.Show(GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "PathChoosenMsg", "The Path you have choosen for the local backup is:") & ": " & clsProperty.strc2dPath.ToString() & ".  " & GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "YesToConfirm", "Click Yes to Confirm, No to Change"), GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "CopyToDisk", "Copy-to-Disk"), MessageBoxButtons.YesNo) = Windows.Forms.DialogResult.Yes Then
                             modRBackup.CheckClientProcess()
-                            System.Diagnostics.Process.Start(clsProperty.AppFolder & "\rbclient.exe", "runc2d$$" & Trim(Rdal.BUSetName) & "$$" & clsProperty.strc2dPath.ToString())
+                            System.Diagnostics.Process.Start(clsProperty.AppFolder & "\rbclient.exe", """runc2d$$" & Trim(Rdal.BUSetName) & "$$" & clsProperty.strc2dPath.ToString() & If(clsProperty.strc2dPath.EndsWith("\"), "\", "") & """")
                             Exit Sub
                         Else
                             pathc2d = ""
@@ -109,7 +110,7 @@ GotoHereSuspended:
                     If Trim(pathc2d) <> "" Then
                         If MessageBox.Show(GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "PathChoosenMsg", "The Path you have choosen for the local backup is:") & ": " & pathc2d.ToString() & ".  " & GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "YesToConfirm", "Click Yes to Confirm, No to Change"), GetLanguageValues(strLangPath.ToString(), "SimpleInterface", "CopyToDisk", "Copy-to-Disk"), MessageBoxButtons.YesNo) = Windows.Forms.DialogResult.Yes Then
                             modRBackup.CheckClientProcess()
-                            System.Diagnostics.Process.Start(clsProperty.AppFolder & "\rbclient.exe", "runc2d$$" & Trim(Rdal.BUSetName) & "$$" & pathc2d)
+                            System.Diagnostics.Process.Start(clsProperty.AppFolder & "\rbclient.exe", """runc2d$$" & Trim(Rdal.BUSetName) & "$$" & pathc2d & If(pathc2d.EndsWith("\"), "\", "") & """")
                         Else
                             pathc2d = ""
                             GoTo GotoHereSuspended

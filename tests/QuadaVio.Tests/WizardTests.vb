@@ -258,7 +258,8 @@ Public Class WizardTests
     <Fact>
     Public Sub WizardCopiesASetToDiskThroughTheClient()
         Dim name As String = NewSet("CopyToDisk")
-        Dim target As String = Path.Combine(Path.GetTempPath(), "qv-c2d")
+        ' A folder whose name holds spaces reaches the client whole, as one argument.
+        Dim target As String = Path.Combine(Path.GetTempPath(), "qv  c2d")
         Settings.SetValue("C2DPath", target)
         Dim client = StartClient()
         ' The program reads its settings when it starts; it may have started in an earlier test.

@@ -233,9 +233,10 @@ analyzePath:
                 Else
                     dResult = MessageBox.Show("The path you have chosen for the Local backup is: " & outPath.ToString() & ".  Click Yes to Confirm, No to Change", "Copy to Disk", MessageBoxButtons.YesNo)
                     If dResult = DialogResult.Yes Then
-                        ' Example: set Docs and path E:\Backup give "runc2d$$Docs$$E:\Backup". The
-                        ' set name and the path are split on "$$".
-                        System.Diagnostics.Process.Start(AppFolder & "\rbclient.exe", "runc2d$$" & Trim(RDAL.BUSetName) & "$$" & outPath)
+                        ' Example: set Docs and path E:\Backup give "runc2d$$Docs$$E:\Backup", quoted
+                        ' as one argument (a trailing backslash doubled). The set name and the path
+                        ' are split on "$$".
+                        System.Diagnostics.Process.Start(AppFolder & "\rbclient.exe", """runc2d$$" & Trim(RDAL.BUSetName) & "$$" & outPath & If(outPath.EndsWith("\"), "\", "") & """")
                     Else
                         outPath = ""
                         ' Answering No shows the folder dialog again. The loop ends only on a
