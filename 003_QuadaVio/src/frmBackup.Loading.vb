@@ -32,8 +32,7 @@ Partial Public Class frmBackup
             ' raised. Each loader that sets its flag and raises the event gives Init2 another
             ' chance to start.
             If (bInitLoaded And bPredefinedSetLoaded And bCultureLoaded And bBackupSetLoaded And bFileSetLoaded And bTempPathLoaded) = True Then
-                ' Init2 runs off the UI thread. The control work it reaches through EditBackupSet
-                ' is marshalled with Invoke.
+                ' Init2 is started off the UI thread and marshals itself onto it with Invoke.
                 Dim newThread As New Thread(AddressOf Init2)
                 newThread.Start()
             End If
@@ -179,6 +178,9 @@ Partial Public Class frmBackup
         End Try
     End Sub
     Private Sub Init2()
+        ' Init2 is started on a separate thread and re-runs itself on the UI thread, which owns
+        ' the controls that it sets.
+        If InvokeRequired Then Invoke(New MethodInvoker(AddressOf Init2)) : Exit Sub
         Try
             ' Only English US gets these fonts; other languages keep the fonts set at design time.
             If clsProperty.Language.ToString = "English US" Then

@@ -12,6 +12,9 @@ Public Class WizardTests
 
     ''' <summary>Opens the wizard from the main window and waits until it has loaded.</summary>
     Private Shared Function OpenWizard(ByVal client As Global.QuadaVio.frmClient) As Global.QuadaVio.frmBackup
+        ' While the wizard loads, a control touched off the window's thread throws, as on Windows
+        ' under a debugger, so that a loading step that does so stops the load and fails the test.
+        Control.CheckForIllegalCrossThreadCalls = True
         client.btnBackupSet.PerformClick()
         Dim b = Global.QuadaVio.My.MyProject.Forms.frmBackup
         Dim until As DateTime = DateTime.Now.AddSeconds(30)
@@ -21,6 +24,7 @@ Public Class WizardTests
             Loop Until (b.folderView.GetFirstNode() IsNot Nothing AndAlso Not b.prgLoading.Visible) OrElse DateTime.Now > until
             ProgramFolder.Pump(500)
         End Using
+        Control.CheckForIllegalCrossThreadCalls = False
         Return b
     End Function
 
