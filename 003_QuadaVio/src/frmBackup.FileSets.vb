@@ -29,9 +29,9 @@ Partial Public Class frmBackup
             arrRegFileType = rKey.GetSubKeyNames()
             For i As Integer = 0 To arrRegFileType.Length - 1
                 If Microsoft.VisualBasic.Left(arrRegFileType(i), 1) = "." Then
-                    ' Opened with write access, so an account that cannot write HKEY_CLASSES_ROOT
-                    ' fails here and the walk stops at the first such key.
-                    Dim rsubkey As RegistryKey = Registry.ClassesRoot.OpenSubKey(arrRegFileType(i), True)
+                    ' Opened for reading only, so an account that cannot write HKEY_CLASSES_ROOT
+                    ' still walks every key.
+                    Dim rsubkey As RegistryKey = Registry.ClassesRoot.OpenSubKey(arrRegFileType(i), False)
                     ' A key with no default value gives Nothing, which Trim turns into "", so that
                     ' extension is skipped.
                     If Trim(rsubkey.GetValue(Nothing)) <> "" Then
