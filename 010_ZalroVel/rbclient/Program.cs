@@ -70,7 +70,9 @@ namespace rbclient
             {
                 if (key == null) return 0;
                 DBConn.DB_Type = Convert.ToInt32(key.GetValue("DBType", "0"));
-                DBConn.DB_Path = Convert.ToString(key.GetValue("ClientDB", ""));
+                // As the backup window reads it: ApplicationFolder, else ClientDB.
+                DBConn.DB_Path = Convert.ToString(key.GetValue("ApplicationFolder", ""));
+                if (string.IsNullOrEmpty(DBConn.DB_Path)) DBConn.DB_Path = Convert.ToString(key.GetValue("ClientDB", ""));
                 DBConn.DB_Server = Convert.ToString(key.GetValue("DBServer", ""));
                 DBConn.DB_User = Convert.ToString(key.GetValue("DBUser", ""));
                 DBConn.DB_Pass = Convert.ToString(key.GetValue("DBPass", ""));
@@ -85,7 +87,7 @@ namespace rbclient
 
         /// <summary>
         /// A copy-to-disk run: the target path goes to the C2DPath setting and C2D.ini in the
-        /// catalogue folder makes the window run this one session to disk.
+        /// application folder makes the window run this one session to disk.
         /// </summary>
         private static void PrepareCopyToDisk(string path)
         {

@@ -55,7 +55,7 @@ namespace ZalroVel.Tests
         }
 
         /// <summary>Starts rbclient.exe; a <paramref name="bufferSize"/> (bytes a second) slows the transfer down.</summary>
-        private void Start(string arguments, string bufferSize = "6553600", string lang = null, string timeout = null)
+        private void Start(string arguments, string bufferSize = "6553600", string lang = null, string timeout = null, string clientDB = null)
         {
             // The path as 003 starts it: AppFolder & "\rbclient.exe".
             var start = new ProcessStartInfo("mono", "\"" + Path.Combine(SqlServerStandIn.FindRoot(), "out") + "\\rbclient.exe\" " + arguments)
@@ -74,8 +74,10 @@ namespace ZalroVel.Tests
             var settings = new XElement("values",
                 Value("DBType", "1"), Value("DBServer", sql.DBServer), Value("DBName", SqlServerStandIn.DBName),
                 Value("DBUser", SqlServerStandIn.DBUser), Value("DBPass", SqlServerStandIn.DBPass),
-                Value("ClientDB", sql.Folder + "/"), Value("OverrideHS", "True"), Value("BufferSize", bufferSize));
+                Value("ClientDB", clientDB ?? sql.Folder + "/"), Value("OverrideHS", "True"), Value("BufferSize", bufferSize));
             if (timeout != null) settings.Add(Value("Timeout", timeout));
+            // The application folder, which the run reads before ClientDB.
+            if (clientDB != null) settings.Add(Value("ApplicationFolder", sql.Folder + "/"));
             foreach (string key in new[] { "software/fennovik, inc./quadavio/settings", "software/wow6432node/fennovik, inc./quadavio/settings" })
             {
                 Directory.CreateDirectory(Path.Combine(registry, "LocalMachine", key));
@@ -210,7 +212,9 @@ namespace ZalroVel.Tests
         {
             string target = Path.Combine(sql.Folder, "disk");
             Directory.CreateDirectory(target);
-            Start("runc2d$$Daily$$" + target);
+            // ClientDB names another folder than the application folder that the run reads.
+            Directory.CreateDirectory(Path.Combine(sql.Folder, "client"));
+            Start("runc2d$$Daily$$" + target, clientDB: Path.Combine(sql.Folder, "client") + "/");
 
             WaitForFinishedSession();
 
